@@ -1,0 +1,9 @@
+Public Enum EditorItemStatus
+    ''' <summary>
+    ''' Idle is the zero value, so a default-initialised status is Idle.
+    ''' </summary>
+    Idle
+    Hovered
+    Selected
+
+End Enum

@@ -1,0 +1,3 @@
+Public Class OPCClients
+    Public Property Clients As New List(Of clsConfigOPCClient)
+End Class

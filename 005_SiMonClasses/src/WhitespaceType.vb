@@ -1,0 +1,8 @@
+Public Enum WhitespaceType
+    ''' <summary>
+    ''' Space is the zero value and the default.
+    ''' </summary>
+    Space
+    Tab
+    Custom
+End Enum

@@ -1,0 +1,156 @@
+Imports SiMon_Classes.CSharp
+
+
+''' <summary>
+''' Classifies data points by name, id and value type, and writes their last value from text.
+''' </summary>
+Public Module modDataKonfigExtensions
+
+  ''' <summary>
+  ''' Uses the default comparer, so lookups are case-sensitive, unlike the case-insensitive prefix
+  ''' checks in this module.
+  ''' </summary>
+  Private _TriggerDKNames As HashSet(Of String) = New HashSet(Of String) From {"@100Ms",
+                                                                               "@Sekunde",
+                                                                               "@Minute",
+                                                                               "@Stunde",
+                                                                               "@Tag",
+                                                                               "@Monat",
+                                                                               "@Jahr",
+                                                                               "@OnStartUp",
+                                                                               "@OnStartUp+10",
+                                                                               "@OnStartUp+30",
+                                                                               "@OnStartUp+60",
+                                                                               "@OnStartUp+300",
+                                                                               "@DateTime"}
+
+  Private _SystemDKNames As HashSet(Of String) = New HashSet(Of String) From {"xNetSqlExecute",
+                                                                              "xNetCommandLineExecute",
+                                                                              "xNetStartUpLog",
+                                                                              "xNetPushHostLogs",
+                                                                              "xSmartGrid",
+                                                                              "xInterfaceModBusSlaveXAML",
+                                                                              "xInterfaceModBusMasterXAML",
+                                                                              "xInterfaceBACNetServerXAML",
+                                                                              "xInterfaceBACNetXAML",
+                                                                              "xInterfaceKNXReadXAML",
+                                                                              "xInterfaceKNXWriteXAML",
+                                                                              "xInterfaceBeckhoffReadXAML",
+                                                                              "xInterfaceBeckhoffWriteXAML",
+                                                                              "xInterfaceTAXAML",
+                                                                              "xUserCreatedDataKonfigs"}
+
+  ''' <summary>
+  ''' Converts the text with VB conversions, which throw on text that does not fit the type; CDbl
+  ''' and CDate read it in the current culture.
+  ''' </summary>
+  <Runtime.CompilerServices.Extension()>
+  Public Sub SetLastValueBasedOnValueType(dk As clsDataKonfig, lastValue As String)
+    Select Case dk.valuetyp
+      Case clsDataKonfig.DataKonfigTyp._Bool
+        ' Bool points store their value as an integer.
+        dk.lastvaluebool(True) = CInt(lastValue)
+      Case clsDataKonfig.DataKonfigTyp._Integer
+        dk.lastvalueint(True) = CLng(lastValue)
+      Case clsDataKonfig.DataKonfigTyp._Numeric
+        dk.lastvalue(True) = CDbl(lastValue)
+      Case clsDataKonfig.DataKonfigTyp._String
+        dk.lastvaluetext(True) = lastValue
+      Case clsDataKonfig.DataKonfigTyp._XAML
+        dk.lastvaluetext(True) = lastValue
+      Case clsDataKonfig.DataKonfigTyp._DateTime
+        dk.lastvaluedatetime(True) = CDate(lastValue)
+      ' _nix points store nothing; value types not listed here are also left unchanged.
+      Case clsDataKonfig.DataKonfigTyp._nix
+        Return
+    End Select
+  End Sub
+
+  <Runtime.CompilerServices.Extension()>
+  Public Sub SetLastValueUpdate(dk As clsDataKonfig, lastValueUpdate As Date)
+    dk.lastvalueupdate(True) = lastValueUpdate
+  End Sub
+
+  <Runtime.CompilerServices.Extension()>
+  Public Function HasValueCorrectFormat(dk As clsDataKonfig, value As String) As Boolean
+    ' A null value or null point gives False before the type check runs.
+    If IsNothing(value) Then Return False
+    If dk Is Nothing Then Return False
+    Return HasDKValueCorrectFormat(dk.valuetyp, value)
+  End Function
+
+
+  ''' <summary>
+  ''' Prefix match ignores case; sName must not be Nothing.
+  ''' </summary>
+  <Runtime.CompilerServices.Extension()>
+  Public Function IsAutogenerated(dk As clsDataKonfig) As Boolean
+    Dim currentName As String = dk.sName
+    If currentName.StartsWith("xNetMacroEditorConfig", StringComparison.OrdinalIgnoreCase) Then
+      Return True
+    ElseIf currentName.StartsWith("xNetPackageManagerConfig", StringComparison.OrdinalIgnoreCase) Then
+      Return True
+    ElseIf currentName.StartsWith("xNetMacroEditorPages", StringComparison.OrdinalIgnoreCase) Then
+      Return True
+    ElseIf currentName.StartsWith("xEDT_", StringComparison.OrdinalIgnoreCase) Then
+      Return True
+    Else
+      Return False
+    End If
+  End Function
+
+  <Runtime.CompilerServices.Extension()>
+  Public Function IsNumericDK(dk As clsDataKonfig) As Boolean
+    Select Case dk.valuetyp
+      ' Bool counts as numeric, so bool points take part in numeric handling.
+      Case clsDataKonfig.DataKonfigTyp._Bool,
+           clsDataKonfig.DataKonfigTyp._Integer,
+           clsDataKonfig.DataKonfigTyp._Numeric : Return True
+      Case Else : Return False
+    End Select
+  End Function
+
+  <Runtime.CompilerServices.Extension()>
+  Public Function IsTextBasedDK(dk As clsDataKonfig) As Boolean
+    Select Case dk.valuetyp
+      ' DateTime counts as text-based; _nix is in neither group.
+      Case clsDataKonfig.DataKonfigTyp._String,
+           clsDataKonfig.DataKonfigTyp._XAML,
+           clsDataKonfig.DataKonfigTyp._DateTime : Return True
+      Case Else : Return False
+    End Select
+  End Function
+
+  <Runtime.CompilerServices.Extension()>
+  Public Function IsTriggerDK(dk As clsDataKonfig) As Boolean
+    Dim currentName As String = dk.sName
+    Return _TriggerDKNames.Contains(currentName)
+  End Function
+
+  ''' <summary>
+  ''' Any name starting with "@" is a system name, so every trigger name is also a system name.
+  ''' </summary>
+  <Runtime.CompilerServices.Extension()>
+  Public Function IsSystemDK(dk As clsDataKonfig) As Boolean
+    Dim currentName As String = dk.sName
+    Dim currentID As Long = dk.ID
+    If currentName.StartsWith("@", StringComparison.OrdinalIgnoreCase) Then
+      Return True
+    ElseIf currentID = -1337 OrElse currentID = -999 Then
+      Return True
+    ElseIf _SystemDKNames.Contains(currentName) Then
+      Return True
+    End If
+    Return False
+  End Function
+
+
+  ''' <summary>
+  ''' Returns the module's own set, so adding or removing entries changes IsTriggerDK for every
+  ''' caller.
+  ''' </summary>
+  Public Function GetTriggerDKNames() As HashSet(Of String)
+    Return _TriggerDKNames
+  End Function
+
+End Module

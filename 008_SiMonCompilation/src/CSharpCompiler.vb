@@ -1,0 +1,3 @@
+Public Class CSharpCompiler
+
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' Interaction logic for ChartCurrentlyLoadingControl.xaml
+''' </summary>
+Public Class ChartCurrentlyLoadingControl
+End Class

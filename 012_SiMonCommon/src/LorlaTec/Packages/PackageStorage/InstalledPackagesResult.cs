@@ -1,0 +1,11 @@
+using OneOf.Types;
+using OneOf;
+
+using LorlaTec.Models;
+using LorlaTec.ReturnValues;
+
+namespace LorlaTec.Packages.PackageStorage
+{
+    [GenerateOneOf]
+    public partial class InstalledPackagesResult : OneOfBase<List<InstalledPackage>, Error<ErrorData>> { }
+}

@@ -1,0 +1,34 @@
+using System;
+using System.Collections.Generic;
+
+using LorlaTec.Models;
+using LorlaTec.Packages.Contracts;
+using LorlaTec.ReturnValues;
+using PrinoMex_Classes;
+
+using OneOf.Types;
+
+namespace LorlaTec.Packages.PackageStorage;
+
+/// <summary>
+/// Carries one or more errors from a storage provider to subscribers of its Errors event.
+/// </summary>
+public class PackageErrorEventArgs : EventArgs
+{
+    /// <summary>
+    /// The list is created empty and filled only by the constructors, so it is never null.
+    /// </summary>
+    public List<Error<ErrorData>> Errors { get; } = new List<Error<ErrorData>>();
+
+    public PackageErrorEventArgs() { }
+    public PackageErrorEventArgs(IEnumerable<Error<ErrorData>> errors)
+    {
+        Errors.AddRange(errors);
+    }
+
+    public static PackageErrorEventArgs FromError(Error<ErrorData> error)
+        => new PackageErrorEventArgs(new[] { error });
+
+    public static PackageErrorEventArgs FromErrors(IEnumerable<Error<ErrorData>> errors)
+        => new PackageErrorEventArgs(errors);
+}

@@ -1,0 +1,9 @@
+using OneOf;
+using OneOf.Types;
+using PrinoMex_Common.Extensions;
+using PrinoMex_Common.ReturnValues;
+namespace PelroVan.WPF.MacroEditorV2.Pathfinding;
+public record PathFindingParameter(SearchGrid Grid, Coordinate2D SourceNode, Coordinate2D DestinationNode);
+
+[GenerateOneOf]
+public partial class SearchResult : OneOfBase<Success<List<Coordinate2D>>, Error<ErrorData>>;

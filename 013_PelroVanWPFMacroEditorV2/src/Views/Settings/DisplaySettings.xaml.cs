@@ -1,0 +1,31 @@
+using PelroVan.WPF.MacroEditorV2.Models;
+using PelroVan.WPF.MacroEditorV2.ViewModels;
+using System.Windows;
+using System.Windows.Controls;
+
+namespace PelroVan.WPF.MacroEditorV2.Views.Settings
+{
+    /// <summary>
+    /// Interaction logic for DisplaySettings.xaml
+    /// </summary>
+    public partial class DisplaySettings : System.Windows.Controls.UserControl
+    {
+        /// <summary>
+        /// DataContext is inherited from the settings host, so this cast holds only when that host
+        /// supplies a WorkspaceSettingsViewModel.
+        /// </summary>
+        public WorkspaceSettingsViewModel ViewModel => (WorkspaceSettingsViewModel)DataContext;
+        public DisplaySettings()
+        {
+            InitializeComponent();
+        }
+
+        #region [Event-Receiver]
+
+        private void Control_Loaded(object sender, RoutedEventArgs e)
+        {
+        }
+
+        #endregion [Event-Receiver]
+    }
+}

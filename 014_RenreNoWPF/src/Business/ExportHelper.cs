@@ -1,0 +1,201 @@
+using SiMon_Classes;
+using RenreNo.WPF.Models;
+
+namespace RenreNo.WPF.Business
+{
+    internal static class ExportHelper
+    {
+        /// <summary>
+        /// Returns a new list on each call, so callers may change the selection flags without
+        /// affecting later calls. Only the export information entry starts selected.
+        /// </summary>
+        internal static List<ExportTypeHelperItem> GetExportHelperItems()
+        {
+            // This order is the order shown to the user; it does not match the order of the cases
+            // in Export.
+            return new List<ExportTypeHelperItem>()
+            {
+                new ExportTypeHelperItem(DevOpsExportType.ExportInformation,  "Export information","Contains basic export information",true),
+                new ExportTypeHelperItem(DevOpsExportType.SystemInformation,  "System configuration","Exports the system configuration",false),
+                new ExportTypeHelperItem(DevOpsExportType.Meldungen,  "Meldungen","Exports Meldungen",false),
+                new ExportTypeHelperItem(DevOpsExportType.SystemHistoryInformation,  "System history configuration", "Exports the system history configuration",false),
+                new ExportTypeHelperItem(DevOpsExportType.Schemas, "XAML schemas","Exports xaml schemas",false),
+                new ExportTypeHelperItem(DevOpsExportType.Bilder, "Images","Exports all images",false),
+                new ExportTypeHelperItem(DevOpsExportType.Benutzer,"Users","Exports all users",false),
+                new ExportTypeHelperItem(DevOpsExportType.Filter, "FilterIN","Exports all filter in",false),
+                new ExportTypeHelperItem(DevOpsExportType.DataKonfig,"DataKonfigs","Exports all datakonfigs",false),
+                new ExportTypeHelperItem(DevOpsExportType.MailClients,"Mail clients","Exports all mail clients",false),
+                new ExportTypeHelperItem(DevOpsExportType.CMI_CGI_DATA,"CMI CGI Data","Exports CMI CGI Data",false),
+                new ExportTypeHelperItem(DevOpsExportType.CMI_CGI_NET,"CMI CGI Net","Exports CMI CGI Net",false),
+                new ExportTypeHelperItem(DevOpsExportType.Makros,"Macros","Exports all macros",false),
+                new ExportTypeHelperItem(DevOpsExportType.MakrosVorlagen,"Macro templates","Exports all macro templates",false),
+                new ExportTypeHelperItem(DevOpsExportType.Export,"Export","Exports all exports",false),
+                new ExportTypeHelperItem(DevOpsExportType.UDP_CMI_READ,"UDP CMI Read","Exports UDP CMI Read",false),
+                new ExportTypeHelperItem(DevOpsExportType.UDP_CMI_WRITE,"UDP CMI Write","Exports UDP CMI Write",false),
+                new ExportTypeHelperItem(DevOpsExportType.BasicUDP,"Basic UDP","Exports all basic UDP",false),
+                new ExportTypeHelperItem(DevOpsExportType.MOD_BUS_IO,"ModBus IO","Exports ModBus IO",false),
+                new ExportTypeHelperItem(DevOpsExportType.KNX,"KNX","Exports KNX",false),
+                new ExportTypeHelperItem(DevOpsExportType.BACNet,"BACNet","Exports BACNet",false),
+                new ExportTypeHelperItem(DevOpsExportType.Beckhoff,"Beckhoff","Exports Beckhoff Instances",false),
+                new ExportTypeHelperItem(DevOpsExportType.OPC,"OPC","Exports OPC Clients",false),
+                new ExportTypeHelperItem(DevOpsExportType.API,"API","Exports API",false),
+                new ExportTypeHelperItem(DevOpsExportType.SNMP,"SNMP","Exports SNMP",false),
+                new ExportTypeHelperItem(DevOpsExportType.HostWebSocketConnector,"HostWebSocketConnectors","Exports HostWebSocketConnectors",false),
+                new ExportTypeHelperItem(DevOpsExportType.Formeln,"Formeln","Exports Formeln",false),
+                new ExportTypeHelperItem(DevOpsExportType.NeuralNet,"NeuralNet","Exports all NeuralNet's",false),
+                new ExportTypeHelperItem(DevOpsExportType.S7,"S7","Export all S7 Instances",false),
+            };
+        }
+
+        internal static void ExportBaseInformation(DevOpsCache cache, string exportPath)
+        {
+            cache.ExportBaseInformation(exportPath);
+        }
+        /// <summary>
+        /// Writes one configuration area to exportPath. Some areas write several parts in sequence
+        /// (ModBus, KNX, BACNet, API); if one part throws, the later parts are not written and no
+        /// progress is reported.
+        /// </summary>
+        internal static void Export(DevOpsCache cache, string exportPath, DevOpsExportType itemType, CryptWithSalt crypter, IProgress<clsDateString>? progress = null)
+        {
+            // An area without a case, or with an unknown value, falls through to the default and
+            // writes nothing, but progress still reports it as exported.
+            switch (itemType)
+            {
+                case DevOpsExportType.ExportInformation:
+                    // The base information does not use the crypter, unlike every other area.
+                    ExportBaseInformation(cache, exportPath);
+                    break;
+                case DevOpsExportType.SystemInformation:
+                    // The false argument here and for schemas and macro templates selects the full
+                    // export; ExportSelectedSchemas passes true together with a chosen subset.
+                    cache.ExportXNSYSTEM(exportPath, false, ref crypter);
+                    break;
+                case DevOpsExportType.SystemHistoryInformation:
+                    cache.ExportXNSYSTEMHistory(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.Schemas:
+                    cache.ExportSchemas(exportPath, false, ref crypter);
+                    break;
+                case DevOpsExportType.Bilder:
+                    cache.ExportBilder(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.Benutzer:
+                    cache.ExportUsers(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.Filter:
+                    cache.ExportFilterIN(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.DataKonfig:
+                    cache.ExportDataKonfigs(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.MailClients:
+                    cache.ExportMailClients(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.Makros:
+                    cache.ExportMacros(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.MakrosVorlagen:
+                    cache.ExportMacroVorlagen(exportPath, false, ref crypter);
+                    break;
+                case DevOpsExportType.Export:
+                    cache.ExportExport(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.UDP_CMI_WRITE:
+                    cache.ExportConfigUDPCMIWrite(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.UDP_CMI_READ:
+                    cache.ExportConfigUDPCMIRead(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.CMI_CGI_DATA:
+                    cache.ExportConfigCMICGIDATA(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.CMI_CGI_NET:
+                    cache.ExportConfigCMICGINET(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.MOD_BUS_IO:
+                    cache.ExportModBus(exportPath, ref crypter);
+                    cache.ExportModBusMaster(exportPath, ref crypter);
+                    cache.ExportModBusSlave(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.BasicUDP:
+                    cache.ExportBasicUDP(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.KNX:
+                    cache.ExportConfigKNXNet(exportPath, ref crypter);
+                    cache.ExportConfigKNXr(exportPath, ref crypter);
+                    cache.ExportConfigKNXw(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.BACNet:
+                    cache.ExportConfigBACnetP(exportPath, ref crypter);
+                    cache.ExportConfigBacNetServer(exportPath, ref crypter);
+                    cache.ExportConfigBACnetT(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.Beckhoff:
+                    cache.ExportConfigBeckhoff(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.OPC:
+                    cache.ExportOPCClients(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.SNMP:
+                    cache.ExportConfigSNMP(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.API:
+                    cache.ExportConfigAPIClasses(exportPath, ref crypter);
+                    cache.ExportConfigAPIMethods(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.HostWebSocketConnector:
+                    cache.ExportHostWebsocketConnector(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.Meldungen:
+                    cache.ExportMeldungen(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.NeuralNet:
+                    cache.ExportNeuralNets(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.Formeln:
+                    cache.ExportFormeln(exportPath, ref crypter);
+                    break;
+                case DevOpsExportType.S7:
+                    cache.ExportS7(exportPath, ref crypter);
+                    break;
+                default:
+                    break;
+            }
+
+            // Reported after the export returns, so it is skipped when an export throws.
+            progress?.Report(new clsDateString($"Exported {itemType}"));
+        }
+        /// <summary>
+        /// Exports only the given schemas instead of all of them.
+        /// </summary>
+        internal static void ExportSelectedSchemas(DevOpsCache cache, string exportPath, CryptWithSalt crypter, IEnumerable<clsSchemaXAML> schemas)
+        {
+            cache.ExportSchemas(exportPath, true, ref crypter, schemas);
+        }
+
+        /// <summary>
+        /// Returns true when the directory already exists or was created, false when it still does
+        /// not exist after the wait. Errors from CreateDirectory, such as an invalid path or
+        /// missing access, are thrown to the caller rather than turned into false.
+        /// </summary>
+        internal static async Task<bool> CheckIfDirectoryExists(string path)
+        {
+            // create path if it doenst exist
+            if (!Directory.Exists(path))
+            {
+                Directory.CreateDirectory(path);
+
+                // ensure directory exists
+                await Task.Delay(200);
+
+                if (!Directory.Exists(path))
+                {
+                    return false;
+                }
+            }
+
+            return true;
+        }
+    }
+}

@@ -1,0 +1,7 @@
+namespace SiMon_Common.Messages
+{
+    /// <summary>
+    /// Carries no data; the type alone signals that the application is shutting down.
+    /// </summary>
+    public record AppShutdownMessage;
+}

@@ -1,0 +1,11 @@
+using OneOf;
+using OneOf.Types;
+
+using System.Collections.Generic;
+
+namespace SiMon_Common.ReturnValues;
+
+[GenerateOneOf]
+public partial class ListContainerResult: OneOfBase<List<ContainerInfo>, DaemonOffline>
+{
+}

@@ -1,0 +1,32 @@
+using SiMon_Classes;
+using SiMon_Common.Interfaces.Services;
+using System.Collections.ObjectModel;
+
+namespace SiMon_Common.Services;
+
+public class TracingActivityLogService : IActivityLogService
+{
+    /// <summary>
+    /// Each read returns a new empty collection, so added items are not kept between calls.
+    /// </summary>
+    public ObservableCollection<clsDateString> ActivityLogItems => [];
+
+    /// <summary>
+    /// refreshView is passed along but never acted on by the overload that finally adds the item.
+    /// </summary>
+    public void AddToActivityLog(string activityMessage, MessagePriority priority = MessagePriority.Information, bool refreshView = true)
+    {
+        AddToActivityLog(new clsDateString(activityMessage, DateTime.Now, priority), refreshView);
+    }
+
+    public void AddToActivityLog(clsDateString activityItem, bool refreshView = true)
+    {
+        ActivityLogItems.Add(activityItem);
+    }
+
+    /// <summary>
+    /// The timestamp is handed to clsDateString as given, including null.
+    /// </summary>
+    public void AddToActivityLog(string activityMessage, MessagePriority priority, DateTime? timestamp, bool refreshView = true) =>
+        AddToActivityLog(new clsDateString(activityMessage, timestamp, priority), refreshView);
+}
