@@ -143,6 +143,7 @@ Public Class CacheImportContainer(Of T)
 End Class
 
 Public Module CacheImportContainerExtensions
+    <Runtime.CompilerServices.Extension>
     Public Sub Add(Of T)(collection As Dictionary(Of SimonImportType, CacheImportContainer),
                          importIdentifier As SimonImportType,
                          defaultImportFileName As String,

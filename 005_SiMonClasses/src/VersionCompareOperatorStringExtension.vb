@@ -38,6 +38,7 @@ Public Module VersionCompareOperatorStringExtension
         Return result
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Function GetVersionOperator(ByVal EnumConstant As [Enum]) As String()
         ' If the value is not a named member, such as an undefined number, fi is Nothing and the
         ' next line throws.

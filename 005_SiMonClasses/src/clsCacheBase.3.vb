@@ -694,7 +694,7 @@ Partial Public MustInherit Class clsCacheBase
                 ' The selection is copied into an ObservableCollection because the serializer
                 ' is built for exactly that type.
                 Dim filteredCollection As New ObservableCollection(Of clsSchemaXAML)
-                For Each schema In selectedItems
+                For Each schema As clsSchemaXAML In selectedItems
                     filteredCollection.Add(schema)
                 Next
 

@@ -699,7 +699,7 @@ Partial Public MustInherit Class clsCacheBase
 
             Dim writer As StringWriter = New StringWriter()
             ' A StringWriter reports UTF-16, so the XML declaration written here says utf-16.
-            Using xmlWriter = XmlWriter.Create(writer)
+            Using xmlWriter = System.Xml.XmlWriter.Create(writer)
                 x.Serialize(xmlWriter, value)
                 x = Nothing
                 Return writer.ToString()

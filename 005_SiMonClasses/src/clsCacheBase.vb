@@ -38,80 +38,11 @@ Public MustInherit Partial Class clsCacheBase
 
 Private _LastCompiledMacroCode As String
 
-Public xNetAES As Global.CryptWithSalt
+Public xNetAES As CryptWithSalt
 
-
-''' <summary>
-''' These are auto-properties, so assigning a new collection raises no PropertyChanged even though
-''' the class derives from ObservableObject. Observers see only CollectionChanged from edits inside
-''' the collection instance they already hold. ObservableCollection(Of T) is not thread-safe and
-''' allows duplicates.
-''' </summary>
-Public Property CachedUser As ObservableCollection(Of clsUser)
-Public Property CachedSchemaXAML As ObservableCollection(Of clsSchemaXAML)
-Public Property CachedSchemaHTML As ObservableCollection(Of clsWWWSchema)
-Public Property CachedRegeln As ObservableCollection(Of clsRegel)
-Public Property CachedFormeln As ObservableCollection(Of clsFormel)
-Public Property CachedMeldungen As ObservableCollection(Of clsMeldung)
-Public Property CachedFilterIN As ObservableCollection(Of clsFilterIN)
-Public Property CachedMailClients As ObservableCollection(Of clsMail)
-Public Property CachedMacroVorlagen As ObservableCollection(Of clsMacroVorlage)
-Public Property CachedMacros As ObservableCollection(Of clsMacro)
-Public Property CachedExports As ObservableCollection(Of clsExport)
-Public Property SiMonUDPList As ObservableCollection(Of clsSiMonInstanz)
-Public Property NewDKCacheDictionary As clsObservableConcurrentDictionary(Of String, clsDataKonfig)
-''' <summary>
-''' ConcurrentDictionary makes single calls atomic, but a ContainsKey followed by a separate add is
-''' not. Use TryAdd or GetOrAdd for check-and-insert.
-''' </summary>
-Public Property NewDKCacheDictionaryX As ConcurrentDictionary(Of String, clsDataKonfig)
-Public Property ConvertedXamlsCacheDictionary As ConcurrentDictionary(Of String, String)
-Public Property CachedXNSystem As ObservableCollection(Of clsXNSystem)
-Public Property CachedXNSystemHistory As ObservableCollection(Of clsXNSystemHistory)
-Public Property CachedBasicUDP As ObservableCollection(Of clsBasicUDP)
 
 'Beinhaltet die Definitionen für FolderImport
-Public Property CachedImages As ObservableCollection(Of clsBilder)
-Public Property CachedPushIds As ObservableCollection(Of String)
 
-Public Property CachedNeuralNetConfig As ObservableCollection(Of clsConfigNeuralNet)
-Public Property CachedS7Config As ObservableCollection(Of clsConfigS7Base)
-Public Property CachedHostWebsocketConnectors As ObservableCollection(Of clsHostWebsocketConnector)
-Public Property CachedCallBacks As ConcurrentDictionary(Of String, clsCallBackHandler)
-
-Public Property ConfigUDPCMIRead_Collect As ObservableCollection(Of clsConfigUDPCMI)
-Public Property ConfigUDPCMIWrite_Collect As ObservableCollection(Of clsConfigUDPCMI)
-Public Property ConfigUDPCMIRead_aktiv As Integer
-Public Property ConfigUDPCMIRead_port As Integer
-Public Property ConfigUDPCMIWrite_aktiv As Integer
-Public Property ConfigUDPCMIWrite_port As Integer
-Public Property ConfigUDPCMIWrite_ResendIntervalSeconds As Integer
-Public Property ConfigCGIRead_Collect_Net As ObservableCollection(Of clsConfigCMICGINET)
-Public Property ConfigCGIRead_Collect_Data As ObservableCollection(Of clsConfigCMICGIDATA)
-Public Property ConfigNModBusMaster_Collect As ObservableCollection(Of clsConfigNModBusMaster)
-Public Property ConfigNModBusMaster_aktiv As Integer
-Public Property ConfigNModBusSlave_Collect As ObservableCollection(Of clsConfigNModbusSlave)
-Public Property ConfigNModBusSlave_aktiv As Integer
-Public Property ConfigSNMPManager_Collect As ObservableCollection(Of clsConfigSNMPManager)
-Public Property ConfigSNMPManager_active As Integer
-Public Property ConfigOPCClient_Collect As ObservableCollection(Of clsConfigOPCClient)
-Public Property ConfigOPCClient_Active As Integer
-
-Public Property ConfigKNXNet_Collect As ObservableCollection(Of clsConfigKNXNet)
-Public Property ConfigKNXDataR_Collect As ObservableCollection(Of clsConfigKNXData)
-Public Property ConfigKNXDataW_Collect As ObservableCollection(Of clsConfigKNXData)
-
-Public Property ConfigBeckhoff_Collect As ObservableCollection(Of clsConfigBeckhoffNet)
-
-Public Property ConfigMQTT_Collect As ObservableCollection(Of clsConfigMQTTBroker)
-
-Public Property ConfigBACnetTransport_Collect As ObservableCollection(Of clsBACnetTransport)
-Public Property ConfigBACnetProperty_Collect As ObservableCollection(Of clsBACnetProperty)
-Public Property ConfigBACnetServerProperty_Collect As ObservableCollection(Of clsBACnetServerProperty)
-
-Public Property ConfigApiClass_Collect As ObservableCollection(Of clsConfigApiClass)
-Public Property ConfigApiMethod_Collect As ObservableCollection(Of clsConfigApiMethod)
-Public Property CachedApiKeys As ObservableCollection(Of clsApiKey)
 
 #End Region
 
@@ -225,113 +156,6 @@ Private m_dbstack_WaitingForCancelDelayMS As Integer
 Private m_dbstack_ConsumeLoopDelayMS As Integer
 Private _dbstack_UseExecuteBlocks As Boolean
 
-''' <summary>
-''' Auto-properties start as Nothing, so each data point reference is usable only after a host
-''' assigns it.
-''' </summary>
-Public Property xNetDKDateTime As clsDataKonfig
-Public Property xNetDKToggleWebsocketPush As clsDataKonfig
-
-Public Property xNetDKJahr As clsDataKonfig
-Public Property xNetDKMonat As clsDataKonfig
-Public Property xNetDKTag As clsDataKonfig
-Public Property xNetDKStunde As clsDataKonfig
-Public Property xNetDKMinute As clsDataKonfig
-Public Property xNetDKSekunde As clsDataKonfig
-Public Property xNetDK100Ms As clsDataKonfig
-Public Property xNetDKPushIds As clsDataKonfig
-
-Public Property xNetDKDatum As clsDataKonfig ' Sinn???
-Public Property xNetDKUhrzeitSekunde As clsDataKonfig ' Wird bei dbStack an der Speicherposition von xNetDK100Ms hinzugefügt
-Public Property xNetDKUhrzeitMinute As clsDataKonfig ' Wird bei dbStack an der Speicherposition von xNetDK100Ms hinzugefügt
-Public Property xNetDKTicks As clsDataKonfig
-Public Property xNetDKTicksMinuten As clsDataKonfig
-
-Public Property xNetDKBWCountFormeln As clsDataKonfig
-Public Property xNetDKBWCountMacros As clsDataKonfig
-Public Property xNetDKBWCountRegeln As clsDataKonfig
-Public Property xNetDKUDPListCount As clsDataKonfig
-
-Public Property xNetDKDBStackCount As clsDataKonfig
-Public Property xNetDKRegelFehler As clsDataKonfig
-Public Property xNetDKMacroFehler As clsDataKonfig
-Public Property xNetDKFormelFehler As clsDataKonfig
-
-Public Property xNetDKOnStartUp As clsDataKonfig
-Public Property xNetDKOnStartUp10 As clsDataKonfig
-Public Property xNetDKOnStartUp30 As clsDataKonfig
-Public Property xNetDKOnStartUp60 As clsDataKonfig
-Public Property xNetDKOnStartUp300 As clsDataKonfig
-Public Property xNetDKAllowIOs As clsDataKonfig
-
-Public Property xNetDKWetterLong As clsDataKonfig
-Public Property xNetDKWetterLat As clsDataKonfig
-
-Public Property xNetDKPush As clsDataKonfig
-
-Public Property xNetDKWartungAll As clsDataKonfig
-Public Property xNetDKWartungRegeln As clsDataKonfig
-Public Property xNetDKWartungMacros As clsDataKonfig
-Public Property xNetDKWartungFormeln As clsDataKonfig
-
-Public Property xNetCGIReadxNetSiMon As clsDataKonfig
-
-Public Property xNetDKHostStatus As clsDataKonfig
-Public Property xNetDKUserPropertyChanged As clsDataKonfig
-Public Property xNetDKUserName As clsDataKonfig
-Public Property xNetDKHostAssemblyVersion As clsDataKonfig
-Public Property xNetDKActivityLog As clsDataKonfig
-Public Property xNetDKCPUUsage As clsDataKonfig
-
-Public Property xNetDKLoggingViewer As clsDataKonfig
-Public Property xNetDKLoggingViewerAktiv As clsDataKonfig
-Public Property xNetDKLoggingConfig As clsDataKonfig
-Public Property xNetDKLoggingConfigAktiv As clsDataKonfig
-
-Public Property xNetDKDebuggerVersion As clsDataKonfig
-Public Property xNetDKDebuggerShowMacros As clsDataKonfig
-Public Property xNetDKDebuggerTA As clsDataKonfig
-Public Property xNetDKDebuggerKNX As clsDataKonfig
-Public Property xNetDKDebuggerModBus As clsDataKonfig
-Public Property xNetDKDebuggerBacNet As clsDataKonfig
-Public Property xNetDKDebuggerDBStack As clsDataKonfig
-Public Property xNetDKDebuggerBeckhoff As clsDataKonfig
-Public Property xNetDKDebuggerUDP As clsDataKonfig
-
-Public Property xNetDKWSConnectionInformation As clsDataKonfig
-
-Public Property xNetDKCompilerFlags As clsDataKonfig
-
-Public Property xNetDKCancelMacros As clsDataKonfig
-Public Property xNetDKCancelSingleMacro As clsDataKonfig
-Public Property xNetDKReloadMacros As clsDataKonfig
-
-Public Property xNetDKViewerDkNotFound As clsDataKonfig
-Public Property xNetTimerDateRun As clsDataKonfig
-
-Public Property xNetDKRedundanzIsMaster As clsDataKonfig
-Public Property xNetStartUpLog As clsDataKonfig
-Public Property xNetPushHostLogs As clsDataKonfig
-
-Public Property xSmartGrid As clsDataKonfig
-
-Public Property xNetMacroEditorConfig As clsDataKonfig
-Public Property xNetMacroEditorPages As clsDataKonfig
-
-Public Property xNetPackageManagerConfig As clsDataKonfig
-
-Public Property xNetDKManualMacroInvoke As clsDataKonfig
-
-Public Property xNetDKDBStackExecute As clsDataKonfig
-
-Public Property xNetDKMacroImports As clsDataKonfig
-
-Public Property xNetDebugLevel As clsDataKonfig
-
-Public Property xNetSystemInfoMessage As clsDataKonfig
-Public Property xNetSystemErrorMessage As clsDataKonfig
-
-Public Property xNetDKSiMonAlert As clsDataKonfig
 
 #End Region
 
@@ -451,33 +275,33 @@ Public MustOverride Function DBWGetDBCommand() As DbCommand
 Public MustOverride Function DBWGetDBParameter(paramName As String, paramValue As Object) As DbParameter
 
 ''' <summary>
-''' The database members default ConnType to ConfigConnection, so any other target has to be passed
+''' The database members default ConnType to Config, so any other target has to be passed
 ''' explicitly.
 ''' </summary>
 <DBWFunction("DBWSQLDeleteAllFromTable", CodeSample:="SI.DBWSQLDeleteAllFromTable(tablename, OptionalConnType)", Description:="Deletes content of given table")>
-Public MustOverride Sub DBWSQLDeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
+Public MustOverride Sub DBWSQLDeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.Config)
 
 ''' <summary>
 ''' The ByRef command lets an override hand back the command it created for the reader. The caller
 ''' can then release that command together with the reader.
 ''' </summary>
 <DBWFunction("DBWSQLExecuteReader", CodeSample:="Dim result as DbDataReader = SI.DBWSQLExecuteReader(statment, commandobj, conntype)", Description:="Returns Reader to given statement")>
-Public MustOverride Function DBWSQLExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As DbDataReader
+Public MustOverride Function DBWSQLExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As DbDataReader
 
 ''' <summary>
 ''' SQLParameters defaults to Nothing, not to an empty list.
 ''' </summary>
 <DBWFunction("DBWSQLExecuteNonQuery", CodeSample:="Dim result as Integer = SI.DBWSQLExecuteNonQuery(statement, Cconntype, sqlparameterslist)", Description:="Calls ExecuteNonQuery for the statement and returns the result")>
-Public MustOverride Function DBWSQLExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+Public MustOverride Function DBWSQLExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
 
 <DBWFunction("DBWSQLExecuteNonQuery", CodeSample:="Dim result as Integer = SI.DBWSQLExecuteNonQuery(commandobj, conntype)", Description:="Calls ExecuteNonQuery for the commandobj and returns the result")>
-Public MustOverride Function DBWSQLExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
+Public MustOverride Function DBWSQLExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
 
 <DBWFunction("DBWSQLExecuteScalar", CodeSample:="Dim result as Integer = SI.DBWSQLExecuteScalar(commandobj, conntype)", Description:="Calls ExecuteScalar for the statement and returns the result")>
-Public MustOverride Function DBWSQLExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+Public MustOverride Function DBWSQLExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
 
 <DBWFunction("DBWSQLExecuteScalar", CodeSample:="Dim result as Integer = SI.DBWSQLExecuteScalar(commandobj, conntype)", Description:="Calls ExecuteScalar for the commandobj and returns the result")>
-Public MustOverride Function DBWSQLExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
+Public MustOverride Function DBWSQLExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
 
 ''' <summary>
 ''' ChangeDict is keyed by enumDKProperties, so one call carries at most one new value per property.

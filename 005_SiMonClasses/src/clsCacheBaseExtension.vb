@@ -119,13 +119,13 @@ Partial Public MustInherit Class clsCacheBase
     Public Function GetXNSystemEntry(_bez As String) As clsXNSystem
         Dim xNetSys As clsXNSystem
         ' A missing or empty list returns Nothing. The match ignores case and the first hit wins.
-        ' A null _bez or SystemType throws.
+        ' A null _bez or BEZ throws.
         If CachedXNSystem Is Nothing Then
             Return Nothing
         ElseIf CachedXNSystem.Count = 0 Then
             Return Nothing
         Else
-            xNetSys = CachedXNSystem.FirstOrDefault(Function(x) x.SystemType.ToLower() = _bez.ToLower())
+            xNetSys = CachedXNSystem.FirstOrDefault(Function(x) x.BEZ.ToLower() = _bez.ToLower())
             Return xNetSys
         End If
     End Function
@@ -413,8 +413,6 @@ Partial Public MustInherit Class clsCacheBase
     Public Sub AddBackgroundLogMessage(ByVal message As String, Optional ByVal timestamp As Date? = Nothing)
         AddBackgroundLogMessage(New clsDateString(message, timestamp, MessagePriority.Default))
     End Sub
-
-    Protected Friend Shared ReadOnly Property DefaultHostVersion As Version
 
     ' Retrieves the current host version from the DataKonfig object
     Public Overridable Function GetHostAssemblyVersion() As Version

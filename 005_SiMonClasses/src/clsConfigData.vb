@@ -455,11 +455,11 @@ Public Class clsConfigBeckhoffNet
         End If
 
         'Check read and write blocks
-        If Not ShallowCompareHelper.AreShallowEqual(ReadBlock, other.ReadBlock).TryPickT0(triedShallowEquals, unequalPropertyInfo) Then
+        If Not ShallowCompareHelper.AreShallowEqual(Of List(Of clsConfigBeckhoffReadBlock), clsConfigBeckhoffReadBlock)(ReadBlock, other.ReadBlock).TryPickT0(triedShallowEquals, unequalPropertyInfo) Then
             Return unequalPropertyInfo
         End If
 
-        If Not ShallowCompareHelper.AreShallowEqual(WriteBlock, other.WriteBlock).TryPickT0(triedShallowEquals, unequalPropertyInfo) Then
+        If Not ShallowCompareHelper.AreShallowEqual(Of List(Of clsConfigBeckhoffWriteBlock), clsConfigBeckhoffWriteBlock)(WriteBlock, other.WriteBlock).TryPickT0(triedShallowEquals, unequalPropertyInfo) Then
             Return unequalPropertyInfo
         End If
 

@@ -92,6 +92,10 @@ Partial Public Class clsConfigNModbusDKAddr
     Public Sub SetIdentifier(ParamArray identifierValues() As String) Implements IDevOpsChangeable.SetIdentifier
     End Sub
 
+    Public Function ShallowEquals(other As clsConfigNModbusDKAddr) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsConfigNModbusDKAddr).ShallowEquals
+        Return ShallowCompareHelper.AreShallowEqual(Me, other)
+    End Function
+
     Public Function GetDevOpsSaveType() As DevOpsSaveType Implements IDevOpsChangeable.GetDevOpsSaveType
         Return DevOpsSaveType.ModbusDkAddress
     End Function

@@ -27,19 +27,19 @@ Public Class clsDBCommandHolder
         If ReleaseFuncConnection Is Nothing Then
             ' Nicht freigeben
         Else
-            ReleaseFuncConnection(Connection)
+            ReleaseFuncConnection.Invoke(Connection)
         End If
 
         If ReleaseFuncCommand Is Nothing Then
             ' Nicht freigeben
         Else
-            ReleaseFuncCommand(Command)
+            ReleaseFuncCommand.Invoke(Command)
         End If
 
         If ReleaseFuncReader Is Nothing Then
             ' Nicht freigeben
         Else
-            ReleaseFuncReader(Reader)
+            ReleaseFuncReader.Invoke(Reader)
         End If
     End Sub
 

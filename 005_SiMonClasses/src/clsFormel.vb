@@ -128,7 +128,7 @@ Public Class clsFormel
 
     ''' <summary>Sämtliche Condition oder Variablen beinhaltenden Ausdrücke ohne Relationen zu anderen
     ''' Objekten oder Eigenschaften einer Station</summary>
-    <ShallowEqualProperty(write:=True, create:=True)>
+    <ShallowEqualProperty(True, True)>
     Public Property formel As String
         Get
             Return m_formel

@@ -259,6 +259,10 @@ Public Class clsLastgang
 
     End Sub
 
+    Public Function ShallowEquals(other As clsLastgang) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsLastgang).ShallowEquals
+        Return ShallowCompareHelper.AreShallowEqual(Me, other)
+    End Function
+
     Public Function GetDevOpsSaveType() As DevOpsSaveType Implements IDevOpsChangeable.GetDevOpsSaveType
         Return DevOpsSaveType.Lastgang
     End Function

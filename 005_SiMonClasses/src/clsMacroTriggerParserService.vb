@@ -314,11 +314,11 @@ Public Class MacroTriggerParserService
         Dim replaceMetaData As Dictionary(Of String, clsMacroReplacesMetaData) = metaDataMacro.Replaces
         For Each templateInput In templateInputs
             Dim MacroReplaceMetaData As clsMacroReplacesMetaData = Nothing
-            ' Placeholders with no replace entry are skipped, and only replaces of type
-            ' trigger supply their Value.
+            ' Placeholders with no replace entry are skipped, and only replaces that name a
+            ' data point supply their Value.
             If replaceMetaData.TryGetValue(templateInput, MacroReplaceMetaData) Then
                 Select Case MacroReplaceMetaData.InputType
-                    Case IOType.trigger
+                    Case MetaValueInputType.DataKonfig
                         resultItems.Add(MacroReplaceMetaData.Value)
                     Case Else 'do nothing, not a trigger
                 End Select

@@ -31,7 +31,7 @@ Public Class clsWWWSchema
         sName = identifierValues(0)
     End Sub
 
-    Public Function ShallowEquals(other As clsWWWSchema) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo)
+    Public Function ShallowEquals(other As clsWWWSchema) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsWWWSchema).ShallowEquals
         Return ShallowCompareHelper.AreShallowEqual(Me, other)
     End Function
 

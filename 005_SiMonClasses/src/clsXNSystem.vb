@@ -103,7 +103,7 @@ Public Class clsXNSystem
         Return BEZ
     End Function
 
-    Public Function ShallowEquals(other As clsXNSystem) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo)
+    Public Function ShallowEquals(other As clsXNSystem) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsXNSystem).ShallowEquals
         Return ShallowCompareHelper.AreShallowEqual(Me, other)
     End Function
 
@@ -149,7 +149,7 @@ Public Class clsXNSystemHistory
         Return BEZ
     End Function
 
-    Public Function ShallowEquals(other As clsXNSystemHistory) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo)
+    Public Function ShallowEquals(other As clsXNSystemHistory) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsXNSystemHistory).ShallowEquals
         Return ShallowCompareHelper.AreShallowEqual(Me, other)
     End Function
 

@@ -123,6 +123,28 @@ Partial Public MustInherit Class XamlReplacer
 	End Function
 
 	''' <summary>
+	''' Replaces each &lt;SimonVis:simonInclude IncludeSchema="name" ReplaceTag="a|b"/&gt; tag (self-closing or
+	''' with a closing tag) by the replaced XAML of that schema ("DK:name": the value of that data
+	''' point). ReplaceTag holds search/replace pairs. The names of included schemas go into Includes.
+	''' </summary>
+	Friend Function ReplaceIncludes(inputS As String, isCacheable As Integer, replaceTagArray As String()) As ReplaceResult
+		Dim includes As New HashSet(Of String)
+		Dim includeRegex As New Regex("<SimonVis:simonInclude\b[^>]*?(/>|>[\s\S]*?</SimonVis:simonInclude>)")
+		Dim result = includeRegex.Replace(inputS,
+			Function(m As Match)
+				Dim schemaName = Regex.Match(m.Value, "IncludeSchema=""([^""]*)""").Groups(1).Value
+				Dim tagText = Regex.Match(m.Value, "ReplaceTag=""([^""]*)""").Groups(1).Value
+				Dim tags = If(tagText.Contains("|"), tagText.Split("|"c), replaceTagArray)
+				Dim included = If(schemaName.StartsWith("DK:"), HandleDKAsNewSchema(schemaName, tags), ReplaceCachedSchema(schemaName, isCacheable, tags))
+				includes.Add(schemaName)
+				includes.UnionWith(included.Includes)
+				isCacheable = SetStaticVariable(isCacheable, included.MayBeStatic)
+				Return included.Replacement
+			End Function)
+		Return New ReplaceResult(result, isCacheable, includes)
+	End Function
+
+	''' <summary>
 	''' Every "DK:" in the name is removed, not only a leading one. The result is always passed on
 	''' with isCacheable 0.
 	''' </summary>

@@ -53,7 +53,7 @@ Public Module modDataKonfigExtensions
       Case clsDataKonfig.DataKonfigTyp._Integer
         dk.lastvalueint(True) = CLng(lastValue)
       Case clsDataKonfig.DataKonfigTyp._Numeric
-        dk.lastvalue(True) = CDbl(lastValue)
+        dk.lastvaluenumeric(True) = CDbl(lastValue)
       Case clsDataKonfig.DataKonfigTyp._String
         dk.lastvaluetext(True) = lastValue
       Case clsDataKonfig.DataKonfigTyp._XAML

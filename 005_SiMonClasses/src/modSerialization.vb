@@ -37,7 +37,7 @@ Public Module modSerialization
       Dim serializer = New XmlSerializer(GetType(T))
       ' An XmlWriter over a StringWriter declares encoding utf-16 in its output.
       Dim writer = New StringWriter()
-      Using xmlWriter = XmlWriter.Create(writer)
+      Using xmlWriter = System.Xml.XmlWriter.Create(writer)
 
         serializer.Serialize(xmlWriter, value)
         serializer = Nothing
@@ -74,7 +74,7 @@ Public Module modSerialization
       Dim serializer = New XmlSerializer(valueType)
       Dim writer = New StringWriter()
       ' With settings left as Nothing, the default writer settings apply.
-      Using xmlWriter = XmlWriter.Create(writer, settings)
+      Using xmlWriter = System.Xml.XmlWriter.Create(writer, settings)
         serializer.Serialize(xmlWriter, value)
         serializer = Nothing
         Return writer.ToString()
@@ -97,7 +97,7 @@ Public Module modSerialization
     Dim rtVal As T = Nothing
     Try
       Dim serializer = New XmlSerializer(GetType(T))
-      Using xmlReader = XmlReader.Create(GenerateStreamFromString(value))
+      Using xmlReader = System.Xml.XmlReader.Create(GenerateStreamFromString(value))
         rtVal = CType(serializer.Deserialize(xmlReader), T)
       End Using
       serializer = Nothing
@@ -136,7 +136,7 @@ Public Module modSerialization
     Dim rtVal = Nothing
     Try
       Dim serializer = New XmlSerializer(valueType)
-      Using xmlReader = XmlReader.Create(GenerateStreamFromString(value))
+      Using xmlReader = System.Xml.XmlReader.Create(GenerateStreamFromString(value))
         rtVal = serializer.Deserialize(xmlReader)
       End Using
       serializer = Nothing
