@@ -115,4 +115,7 @@ Public Interface IHostWebsocketSender
 
     Function SendToRedundanzHosts(stringToSend As JObject) As WebsocketSendingResult
 
+    Function IsWebsocketSendingAllowed() As Boolean
+    Function IsWebsocketSendingAllowed(dkSname As String, dkValue As String) As Boolean
+
 End Interface

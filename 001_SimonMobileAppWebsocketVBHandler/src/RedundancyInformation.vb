@@ -18,7 +18,7 @@ Public Class RedundancyInformation
     ''' it directly.
     ''' </summary>
     Public Function IsRedundancyMaster() As Boolean
-        Return (1 = Me.IsRedundancyMasterDK.get_lastvaluebool(IsInitialData:=True, defaultwert:=1))
+        Return (1 = Me.IsRedundancyMasterDK.lastvaluebool(IsInitialData:=True, defaultwert:=1))
     End Function
 
 #End Region 'Public Methods

@@ -152,7 +152,7 @@ Public MustInherit Class RequestHandlerBase
         Return _CancellationToken.IsCancellationRequested
     End Function
 
-    Protected Sub SendMessage(message As String, Optional priority As MessagePriority = MessagePriority.Normal)
+    Protected Sub SendMessage(message As String, Optional priority As MessagePriority = MessagePriority.Default)
         Dim dt = DateTime.Now()
         ' Prefix is the local time, for example "[14:03:07.125] Timeout". Progress gets the
         ' message without the prefix, and the event gets it with the prefix.

@@ -20,4 +20,10 @@ Public Enum UnsuccessfulHostRequestReason
     Timeout
 
     Cancelled
+
+    OK
+
+    Other
+
+    OtherLoginNeeded
 End Enum

@@ -35,6 +35,7 @@ Public Module WebsocketClientInfoDtoMapper
     ''' <summary>
     ''' Copies every property one to one; passing Nothing throws a NullReferenceException.
     ''' </summary>
+    <Runtime.CompilerServices.Extension>
     Public Function ToDto(info As WebsocketClientInfo) As WebsocketClientInfoDto
         Return New WebsocketClientInfoDto With
         {

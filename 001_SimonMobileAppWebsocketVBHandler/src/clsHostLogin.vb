@@ -111,11 +111,11 @@ Public Class clsHostLogin
 
   Public Async Function TryLoginAsync(profile As clsUserProfile, password As String, Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
     ' Profiles of type Remote go through the router, and HostIdentifier serves as the hostname.
-    Return Await TryLoginAsync(profile.HostIdentifier, profile.ProfileType = UserProfileType.Remote, profile.LoginName, password, options)
+    Return Await TryLoginAsync(profile.HostIdentifier, profile.ProfileType = UserProfileType.Online, profile.LoginName, password, options)
   End Function
 
   Public Async Function TryLoginAsync(profile As clsUserProfile, password As SecureString, Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
-    Return Await TryLoginAsync(profile.HostIdentifier, profile.ProfileType = UserProfileType.Remote, profile.LoginName, password, options)
+    Return Await TryLoginAsync(profile.HostIdentifier, profile.ProfileType = UserProfileType.Online, profile.LoginName, password, options)
   End Function
 
   Public Async Function TryLoginAsync(hostname As String, isRemote As Boolean, username As String, password As SecureString, Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
@@ -178,7 +178,7 @@ Public Class clsHostLogin
     If options IsNot Nothing Then forceRouter = options.ForceRouter
     Dim logMessageToSend As String = $"Init connection: [remote: {isRemote}]{If(Not isRemote, "", ", [router-url: " & _RouterURL & "], [router-port: " & CStr(_RouterPort) & "], [force-router: " & CStr(forceRouter) & "]")}, [hostname: {hostname}], [port: {hostport}]"
     Trace.TraceWarning(logMessageToSend)
-    SendMessage(logMessageToSend, MessagePriority.Normal)
+    SendMessage(logMessageToSend, MessagePriority.Default)
 
     Dim wsInitInfo As clsWSInitInfo
 
@@ -218,7 +218,7 @@ Public Class clsHostLogin
       AddHandler socket.ConnectionStateChanged, AddressOf SocketConnectionStateChangedHandler
       Const waitingText As String = "Trying to connect, waiting for either timeout ({0}ms), cancellation or connection response"
       Dim message As String = String.Format(waitingText, _TimeoutInterval)
-      SendMessage(message, MessagePriority.Normal)
+      SendMessage(message, MessagePriority.Default)
       Trace.TraceWarning(message)
       RestartTimer(_TimeoutTimer, _TimeoutInterval)
 
@@ -238,7 +238,7 @@ Public Class clsHostLogin
   End Function
   Private Function SendAndWaitForHostInfoRequest(socket As IWebsocket, hostname As String) As Boolean
     Try
-      SendMessage("Trying to fetch host information, waiting for either timeout or connection response", MessagePriority.Normal)
+      SendMessage("Trying to fetch host information, waiting for either timeout or connection response", MessagePriority.Default)
       AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
       AddHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
       RestartTimer(_TimeoutTimer, _TimeoutInterval)
@@ -347,16 +347,16 @@ Public Class clsHostLogin
     ' Precedence is cancellation, then timeout, then no answer. A cancelled operation reports
     ' Cancelled even if the timeout also elapsed.
     If WasOperationCancelled() Then
-      SendMessage("Cancelled", MessagePriority.Normal)
+      SendMessage("Cancelled", MessagePriority.Default)
       Return False
     ElseIf _TimeoutHasHappened Then
-      SendMessage("Timeout", MessagePriority.Normal)
+      SendMessage("Timeout", MessagePriority.Default)
       Return False
     ElseIf Not _WebsocketAnswerWasReceived Then
-      SendMessage("No answer received", MessagePriority.Normal)
+      SendMessage("No answer received", MessagePriority.Default)
       Return False
     Else
-      SendMessage("Connection response received", MessagePriority.Normal)
+      SendMessage("Connection response received", MessagePriority.Default)
       Return True
     End If
   End Function

@@ -14,7 +14,7 @@ Public Class clsHostLoginResultArgs
     ''' <summary>
     ''' gets the result socket into the opened channel
     ''' </summary>
-    Public ReadOnly Property ResultingSocket As Common.IWebsocket
+    Public ReadOnly Property ResultingSocket As IWebsocket
 
     ''' <summary>
     ''' gets the reason why request wasn't successful
@@ -67,7 +67,7 @@ Public Class clsHostLoginResultArgs
     ''' <param name="socket"></param>
     ''' <param name="startupschema"></param>
     ''' <param name="userxamltag"></param>
-    Sub New(socket As Common.IWebsocket, startupschema As string, userxamltag As String)
+    Sub New(socket As IWebsocket, startupschema As string, userxamltag As String)
         Me.WasSuccessful = True
         Me.ResultingSocket = socket
         ' Passing Nothing replaces the String.Empty default, and IsSuccessful then returns False
@@ -81,7 +81,7 @@ Public Class clsHostLoginResultArgs
     ''' </summary>
     ''' <param name="socket"></param>
     ''' <param name="serviceID"></param>
-    Sub New(socket As Common.IWebsocket,serviceID As String)
+    Sub New(socket As IWebsocket,serviceID As String)
         Me.WasSuccessful = True
         Me.ResultingSocket = socket
         ' StartupSchema and UserXamlTag keep String.Empty here, so a service result still passes

@@ -13,7 +13,7 @@ Public Class clsRouterLoginResultArgs
     ''' <summary>
     ''' gets the result socket into the 'operating' channel
     ''' </summary>
-    Public ReadOnly Property ResultingSocket As Common.IWebsocket
+    Public ReadOnly Property ResultingSocket As IWebsocket
 
     ''' <summary>
     ''' creates the result to return after trylogin to router

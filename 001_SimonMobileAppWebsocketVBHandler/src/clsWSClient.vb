@@ -308,7 +308,7 @@ Public Class clsWSClient
             ' and port.
             If _PunchthroughHelper Is Nothing Then
                 SetConnectionInformation(enumConnectionInformation.wsConnInfo_tryingToConnectLocal)
-                MyWSLocalClient.OpenBlocking(URIToOpen, InitInfo.networkname, False, False, "", "", "*")
+                MyWSLocalClient.OpenBlocking(URIToOpen, InitInfo.networkname, InitInfo.isHost, False, "", "", "*")
             Else
                 SetConnectionInformation(enumConnectionInformation.wsConnInfo_tryingToConnectPunchThrough)
                 MyWSLocalClient.OpenBlocking(New Uri("ws://" & _PunchthroughHelper.HostExternalIP & ":" & CStr(_PunchthroughHelper.HostExternalPort) & "/simon"), InitInfo.networkname, False, False, _PunchthroughHelper.ClientInternalIP, CStr(_PunchthroughHelper.ClientInternalPort), "*")

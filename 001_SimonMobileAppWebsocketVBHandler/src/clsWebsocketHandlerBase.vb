@@ -250,31 +250,31 @@ Public MustInherit Class clsWebsocketHandlerBase
         Dim parsedValue As Object
 
         Select Case dk.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 ' Bool values arrive as integer text, for example "1", and are stored as an
                 ' Integer.
                 Dim intValue = Integer.Parse(dataValueString)
                 dk.lastvaluebool(False) = intValue
                 parsedValue = intValue
-            Case clsDataKonfig.DataKonfigTyp.Int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Dim intValue = Integer.Parse(dataValueString)
                 dk.lastvalueint(False) = intValue
                 parsedValue = intValue
-            Case clsDataKonfig.DataKonfigTyp.Numeric
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 ' Parsing uses _WebsocketCulture rather than the device culture, so both ends
                 ' agree on number and date formats.
                 Dim doubleValue = Double.Parse(dataValueString, _WebsocketCulture)
                 dk.lastvaluenumeric(False) = doubleValue
                 parsedValue = doubleValue
-            Case clsDataKonfig.DataKonfigTyp.Text,
-                 clsDataKonfig.DataKonfigTyp.Language
+            Case clsDataKonfig.DataKonfigTyp._String,
+                 clsDataKonfig.DataKonfigTyp._String
                 dk.lastvaluetext(False) = dataValueString
                 parsedValue = dataValueString
-            Case clsDataKonfig.DataKonfigTyp.DateTime
+            Case clsDataKonfig.DataKonfigTyp._DateTime
                 Dim datetimeValue = DateTime.Parse(dataValueString, _WebsocketCulture)
                 dk.lastvaluedatetime(False) = datetimeValue
                 parsedValue = datetimeValue
-            Case clsDataKonfig.DataKonfigTyp.Kein
+            Case clsDataKonfig.DataKonfigTyp._nix
                 Throw New InvalidOperationException($"Dk with type: {dk.valuetyp}")
             Case Else
                 Throw New InvalidOperationException($"Dk with unknown type: {dk.valuetyp}")
@@ -316,27 +316,27 @@ Public MustInherit Class clsWebsocketHandlerBase
         Dim parsedValue As Object
 
         Select Case dk.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 Dim intValue = Integer.Parse(stringValue)
                 dk.lastvaluebool(False) = intValue
                 parsedValue = intValue
-            Case clsDataKonfig.DataKonfigTyp.Int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Dim intValue = Integer.Parse(stringValue)
                 dk.lastvalueint(False) = intValue
                 parsedValue = intValue
-            Case clsDataKonfig.DataKonfigTyp.Numeric
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 Dim doubleValue = Double.Parse(stringValue, _WebsocketCulture)
                 dk.lastvaluenumeric(False) = doubleValue
                 parsedValue = doubleValue
-            Case clsDataKonfig.DataKonfigTyp.Text,
-                 clsDataKonfig.DataKonfigTyp.Language
+            Case clsDataKonfig.DataKonfigTyp._String,
+                 clsDataKonfig.DataKonfigTyp._String
                 dk.lastvaluetext(False) = stringValue
                 parsedValue = stringValue
-            Case clsDataKonfig.DataKonfigTyp.DateTime
+            Case clsDataKonfig.DataKonfigTyp._DateTime
                 Dim datetimeValue = DateTime.Parse(stringValue, _WebsocketCulture)
                 dk.lastvaluedatetime(False) = datetimeValue
                 parsedValue = datetimeValue
-            Case clsDataKonfig.DataKonfigTyp.Kein
+            Case clsDataKonfig.DataKonfigTyp._nix
                 Throw New InvalidOperationException($"Dk with type: {dk.valuetyp}")
             Case Else
                 Throw New InvalidOperationException($"Dk with unknown type: {dk.valuetyp}")
@@ -390,19 +390,19 @@ Public MustInherit Class clsWebsocketHandlerBase
             '-- ja, also nur aktualisieren
             fnddk.valuetyp = dk.valuetyp
             Select Case fnddk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     fnddk.lastvaluebool = dk.lastvaluebool
-                Case clsDataKonfig.DataKonfigTyp.Int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     fnddk.lastvalueint = dk.lastvalueint
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     fnddk.lastvaluenumeric = dk.lastvaluenumeric
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     fnddk.lastvaluetext = dk.LastValue
-                Case clsDataKonfig.DataKonfigTyp.Language
+                Case clsDataKonfig.DataKonfigTyp._String
                     fnddk.lastvaluetext = dk.LastValue
-                Case clsDataKonfig.DataKonfigTyp.DateTime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     fnddk.lastvaluedatetime = dk.lastvaluedatetime
-                Case clsDataKonfig.DataKonfigTyp.Kein
+                Case clsDataKonfig.DataKonfigTyp._nix
                     '-- nix
             End Select
             ' Copied for every type, including Kein.

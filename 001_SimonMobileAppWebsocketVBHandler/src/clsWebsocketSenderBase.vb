@@ -382,7 +382,7 @@ Public MustInherit Class clsWebsocketSenderBase
             ' The IDs are joined with "|". For example, IDs 3, 7 and 12 become "3|7|12".
             Dim RequestID As String = String.Join("|", images.Select(Function(x) x.ID))
 
-            SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.BILD,
+            SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.viewerrequestimagebinaries,
                                  value:=RequestID,
                                  callBackID:=xCallBackID,
                                  paramKeyValues:=Nothing)
@@ -476,7 +476,7 @@ Public MustInherit Class clsWebsocketSenderBase
             AddHandler xTimer.Elapsed, Ontimedevent
             AddHandler xCallBackHandler.PropertyChanged, xOnPropertyChanged
 
-            SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.LISTEDKS,
+            SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.viewerrequestdkscomp,
                                  value:=Nothing,
                                  callBackID:=xCallBackID,
                                  paramKeyValues:=Nothing)
@@ -625,7 +625,7 @@ Public MustInherit Class clsWebsocketSenderBase
     Public Sub SendReloadHostRequest() _
         Implements IWebsocketSender.SendReloadHostRequest
 
-        Dim Method As String = clsCacheBase.WebsocketMessageType.Reload.GetEnumDescription
+        Dim Method As String = clsCacheBase.WebsocketMessageType.configreloadhost.GetEnumDescription
 
         Dim Request As JObject = SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(
                 _Socket.GetActiveClient.WebSocketServiceID,
@@ -657,7 +657,7 @@ Public MustInherit Class clsWebsocketSenderBase
         Implements IWebsocketSender.AnswerHostRequest
 
         Dim Client As String = _Socket.GetActiveClient.WebSocketServiceID
-        Dim Method As String = clsCacheBase.WebsocketMessageType.Host_Request.GetEnumDescription
+        Dim Method As String = clsCacheBase.WebsocketMessageType.hostclientrequestanswer.GetEnumDescription
 
         ' requestId goes in as the callback ID, so the host can match this answer to its own
         ' request. The value goes under the name "d".
@@ -758,13 +758,13 @@ Public MustInherit Class clsWebsocketSenderBase
 
         End If
 
-        SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.DK,
+        SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.viewerpostdk,
                              value:=xValue,
                              nameForValue:="d",
                              paramKeyValues:=Nothing)
 
         ' This trace uses the enum name, not the description that is sent on the wire.
-        Dim xMessage As String = $"Sending {clsCacheBase.WebsocketMessageType.DK}: {xValue}"
+        Dim xMessage As String = $"Sending {clsCacheBase.WebsocketMessageType.viewerpostdk}: {xValue}"
 
         Trace.TraceInformation(xMessage)
 
@@ -934,7 +934,7 @@ Public MustInherit Class clsWebsocketSenderBase
             Dim xLogMessage As String = String.Format(xMessage, seriesDK, requestString)
             If _Debug Then _Logger.LogInfo(xLogMessage)
 
-            SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.XvalueList,
+            SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.viewerrequestdiagramm,
                                  value:=requestString,
                                  callBackID:=xCallBackHandler.CallBackID,
                                  paramKeyValues:=Nothing)

@@ -1,0 +1,60 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports Newtonsoft.Json.Linq
+Imports SiMon_Classes
+Imports SiMon_Logging
+Imports Simon_MobileAppWebsocketVBHandler
+Imports WebSockets.Common
+Imports WebSockets.Server
+Imports Xunit
+
+Public Class WSClientTests
+
+    <Fact>
+    Public Sub ClientConnectsSendsInitRequestAndGetsAnswerOrTimeout()
+        Dim logger As New WebSocketLogger(New clsMainLogger(False, False, "WSClientTest"))
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+
+        Using server As New WebServer(New ServiceFactory(AppContext.BaseDirectory, logger), logger)
+            ' Answers requestinitconfigcomp as the host does (echoing c_id and clientID, version
+            ' clamped to 1); anything else stays unanswered.
+            AddHandler server.NewTextFrame,
+                Sub(s, e)
+                    Dim request = CType(e.Data(1), JObject)
+                    If CStr(request("m")) <> "requestinitconfigcomp" Then Return
+                    Dim answer As New JObject From {{"c_id", request("c_id")}, {"clientID", request("clientID")},
+                                                    {"m", request("m")}, {"datenpunkte", "[]"}, {"version", Math.Min(CInt(request("version")), 1)}}
+                    CType(e.Data(2), SimonWebSocketService).SendJObjectAfterEncryption(answer)
+                End Sub
+            server.Listen(port, IPAddress.Loopback, "", "")
+
+            ' isHost as a redundancy partner opens it: the server must see a Host connection.
+            Dim client As New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = port, .isHost = True, .logginObj = logger})
+            client.ChangeSyncContext(Nothing)
+            client.InitConnection()
+            Try
+                Assert.True(SpinWait.SpinUntil(Function() client.ConnectionUsable, 10000))
+                Assert.Equal(enumConnectionInformation.wsConnInfo_connectedLocal, client.ConnectionInformationEnumValue)
+                Assert.True(SpinWait.SpinUntil(Function() server.OpenConnections.Any(Function(c) c.SimonClientType = enumSimonTyp.Host), 5000))
+
+                Dim init As New clsInitRequest(client, clsCacheBase.WebsocketMessageType.configrequestinitconfigcomp, 3, CancellationToken.None, Nothing, 5000)
+                Dim result = init.SendAndWaitForInitRequest()
+                Assert.True(result.WasSuccessful)
+                Assert.Equal(1, CInt(result.AnswerItem("version")))
+                Assert.Equal(client.GetActiveClient().WebSocketServiceID, CStr(result.AnswerItem("clientID")))
+
+                Dim unanswered As New clsInitRequest(client, clsCacheBase.WebsocketMessageType.viewerrequestviewerinicomp, 1, CancellationToken.None, Nothing, 500)
+                Dim timedOut = unanswered.SendAndWaitForInitRequest()
+                Assert.False(timedOut.WasSuccessful)
+                Assert.Equal(UnsuccessfulRequestReason.Timeout, timedOut.UnsuccessfulReason)
+            Finally
+                client.ManuallyClose()
+            End Try
+        End Using
+    End Sub
+
+End Class
