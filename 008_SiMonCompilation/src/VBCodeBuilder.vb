@@ -76,7 +76,7 @@ Public Module VBCodeBuilder
             Next
 
             'Alle selbständigen, selbstgeschriebenen Macros in den Produktivcode übergeben
-            For Each Macro In usedMacros.Where(Function(x) (String.IsNullOrEmpty(x.refMacroVorlage) AndAlso x.MetaData Is Nothing) OrElse x.MacroTypeBasedOnMetaData = MetaMacroType.codeBased)
+            For Each Macro In usedMacros.Where(Function(x) (String.IsNullOrEmpty(x.refMacroVorlage) AndAlso x.MetaData Is Nothing) OrElse x.MacroTypeBasedOnMetaData = MetaMacroType.CustomMacro)
                 If Not String.IsNullOrEmpty(Macro.MacroText) Then result.Append(GetMacroAsSourceCode(Macro, symbols))
             Next
 
@@ -451,7 +451,7 @@ Public Module VBCodeBuilder
                     Case clsRegel.RegelCTyp.DK
                         cvalueValue = "Cache.RegelWert(""" & rDetail.CValue & """, asTemp:=False, valuetyp:=4)"
                     Case clsRegel.RegelCTyp.Formel
-                        cvalueValue = "Cache.GetFormelErgFromMain(""" & rDetail.CValue & """)"
+                        cvalueValue = "Cache.GetFormelErg(""" & rDetail.CValue & """)"
                     Case clsRegel.RegelCTyp.Value
                         cvalueValue = """" & rDetail.CValue & """"
                     ' This produces the always-true condition (True = True). It also overwrites
@@ -555,7 +555,7 @@ Public Module VBCodeBuilder
                                     regelTmp.Append(Environment.NewLine).Append("Dim M").Append(rule.RegelErg.IndexOf(regelerg)).Append(" = Cache.ReturnMeldungSingleForRegeln(""").Append(regelerg.TargetDataKonfig).Append(""")")
                                     regelTmp.Append(Environment.NewLine).Append("Cache.MeldungToFile(M").Append(rule.RegelErg.IndexOf(regelerg)).Append(")")
                                 Case clsMeldung.MeldungTyp.SMS
-                                    regelTmp.Append(Environment.NewLine).Append("Cache.SendSMSForRegeln(""").Append(notification.Ziel).Append(""", """).Append(notification.Text1).Append(""").Append(Environment.NewLine).Append(""").Append(notification.Text2).Append(""").Append(Environment.NewLine).Append(""").Append(notification.Text3).Append(""").Append(Environment.NewLine).Append(""").Append(notification.Text4).Append(""", """).Append(notification.Text5).Append(""", """).Append(notification.sName).Append(""")")
+                                    regelTmp.Append(Environment.NewLine).Append("Cache.SendSMSForRegeln(""").Append(notification.Ziel).Append(""", """).Append(notification.Text1).Append(Environment.NewLine).Append(notification.Text2).Append(Environment.NewLine).Append(notification.Text3).Append(Environment.NewLine).Append(notification.Text4).Append(""", """).Append(notification.Text5).Append(""", """).Append(notification.sName).Append(""")")
                                 Case clsMeldung.MeldungTyp.PUSH
                                     regelTmp.Append(Environment.NewLine).Append("Cache.SendPUSHForRegeln(Cache.MeldungTextReplace(""").Append(notification.Text1).Append("""), Cache.MeldungTextReplace(""").Append(notification.Text2).Append("""), Cache.MeldungTextReplace(""").Append(notification.Text3).Append("""))")
                             End Select

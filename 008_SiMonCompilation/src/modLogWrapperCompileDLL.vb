@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports SiMon_Classes
 
-Friend Module modLogWrapperCompileDLL
+Public Module modLogWrapperCompileDLL
     Private Const _LoggingSystem As String = "Compile_DLL"
     ''' <summary>
     ''' Default until InitialiseLogger is called: no push action or push check, with console and
