@@ -10,7 +10,7 @@ public static class ObservableCollectionExtensions
     /// timestamp may be null; clsDateString receives it as given.
     /// </summary>
     public static void Add(this ObservableCollection<clsDateString> collection, string message,
-                           MessagePriority priority = MessagePriority.Normal, DateTime? timestamp = null)
+                           MessagePriority priority = MessagePriority.Default, DateTime? timestamp = null)
     {
         var logEntry = new clsDateString(message, timestamp, priority);
         collection.Add(logEntry);

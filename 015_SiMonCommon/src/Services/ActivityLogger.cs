@@ -4,7 +4,7 @@ using SiMon_Common.Interfaces.Services;
 namespace SiMon_Common.Services;
 
 /// <summary>
-/// Forwards every level to the activity log; debug and trace both go out as Info_NoPopup, so they
+/// Forwards every level to the activity log; debug and trace both go out as Trace, so they
 /// are not told apart there.
 /// </summary>
 public class ActivityLogger: IExtendedLogger
@@ -18,7 +18,7 @@ public class ActivityLogger: IExtendedLogger
     
     public void LogDebug(string msg)
     {
-        _ActivityLogService.AddToActivityLog(msg, MessagePriority.Info_NoPopup, true);
+        _ActivityLogService.AddToActivityLog(msg, MessagePriority.Trace, true);
     }
 
     public void LogError(Exception ex)
@@ -39,7 +39,7 @@ public class ActivityLogger: IExtendedLogger
 
     public void LogInfo(string msg)
     {
-        _ActivityLogService.AddToActivityLog(msg, MessagePriority.Info, true);
+        _ActivityLogService.AddToActivityLog(msg, MessagePriority.Default, true);
     }
 
     public void LogWarning(string msg)
@@ -54,6 +54,6 @@ public class ActivityLogger: IExtendedLogger
 
     public void LogTrace(string msg)
     {
-        _ActivityLogService.AddToActivityLog(msg, MessagePriority.Info_NoPopup, true);
+        _ActivityLogService.AddToActivityLog(msg, MessagePriority.Trace, true);
     }
 }

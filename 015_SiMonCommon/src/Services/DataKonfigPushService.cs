@@ -31,7 +31,7 @@ public class DataKonfigPushService : IDataKonfigPushService
             // Numeric data points whose text parses as a double go out as numbers; anything else,
             // including unparsable numeric values, goes out as text. The parse uses the current
             // culture.
-            if (dataKonfig.valuetyp == clsDataKonfig.DataKonfigTyp.dk_Numeric && double.TryParse(valueString, out double doubleValue))
+            if (dataKonfig.valuetyp == clsDataKonfig.DataKonfigTyp._Numeric && double.TryParse(valueString, out double doubleValue))
             {
                 _WebsocketSender.PostDKToWebsocket(dataKonfig, doubleValue, "");
             }

@@ -3,6 +3,7 @@ using System.IO;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.ReturnValues;
 using SiMon_Common.Services.Docker;
+using SiMon_Common.Enums;
 using SiMon_Common.Models;
 using SiMon_Classes;
 using System.Threading.Tasks;

@@ -1,4 +1,5 @@
 using OneOf;
+using OneOf.Types;
 using SiMon_Classes;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Models;
@@ -108,7 +109,7 @@ namespace SiMon_Common.Services
 		public FoundPackageProjectsResult FindPackageProjectsFromRoot(DirectoryInfo simonRootDirectory)
 		{
 			OneOf<DirectoryInfo, Error<ErrorData>> legacyPackagePath = GetLegacyPackagePath(simonRootDirectory);
-			if (!legacyPackagePath.TryPickT0(out DirectoryInfo? packageDirectory, out Error<ErrorData>? errorData))
+			if (!legacyPackagePath.TryPickT0(out DirectoryInfo? packageDirectory, out Error<ErrorData> errorData))
 			{
 				return errorData;
 			}

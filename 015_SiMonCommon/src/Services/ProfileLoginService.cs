@@ -21,7 +21,7 @@ namespace SiMon_Common.Services
 		}
 
 		/// <summary>
-		/// An unknown profile string yields a result with no profile and reason Other, after
+		/// An unknown profile string yields a result with no profile and reason ProfileNotFound, after
 		/// notifying the user.
 		/// </summary>
 		public async Task<ProfileLoginResults> LoginProfileByProfileName(string profileString, clsHostLoginOptions? options = null)
@@ -31,7 +31,7 @@ namespace SiMon_Common.Services
 			if (profile == null)
 			{
 				await _DialogService.SendNotification("Profile not found", "Profile for startup parameter not found, please add profile and restart");
-				clsHostLoginResultArgs hostLoginResult = new clsHostLoginResultArgs(UnsuccessfulHostRequestReason.Other, UnsuccessfulHostRequestReason.OK);
+				clsHostLoginResultArgs hostLoginResult = new clsHostLoginResultArgs(UnsuccessfulHostRequestReason.ProfileNotFound, UnsuccessfulHostRequestReason.Unknown);
 				return new ProfileLoginResults(null, hostLoginResult);
 			}
 			return await LoginProfile(profile, options);
@@ -45,7 +45,7 @@ namespace SiMon_Common.Services
 			(string? password, bool shouldRemember) = await AssureProfilePassword(profile);
 			if (password == null)
 			{
-				clsHostLoginResultArgs hostLoginResult = new clsHostLoginResultArgs(UnsuccessfulHostRequestReason.OtherLoginNeeded, UnsuccessfulHostRequestReason.OK);
+				clsHostLoginResultArgs hostLoginResult = new clsHostLoginResultArgs(UnsuccessfulHostRequestReason.InvalidPassword, UnsuccessfulHostRequestReason.Unknown);
 				return new ProfileLoginResults(profile, hostLoginResult);
 			}
 
@@ -117,7 +117,7 @@ namespace SiMon_Common.Services
 			UserProfileType profiletype = matched.ProfileType;
 			// The port parsed from the profile string is not passed on; the profile is created
 			// with 80.
-			var result = clsUserProfile.CreateUser(loginname, hostname, profiletype == UserProfileType.Managed, "", "No group", true, 80, false);
+			var result = clsUserProfile.CreateUser(loginname, hostname, profiletype == UserProfileType.Online, "", "No group", true, 80, false);
 			return result;
 		}
 
@@ -132,7 +132,7 @@ namespace SiMon_Common.Services
 			}
 
 			bool shouldRemember = false;
-			PasswordRequestResult requestResult = PasswordRequestResult.Other;
+			PasswordRequestResult requestResult = PasswordRequestResult.Unknown;
 			PasswordDialogResult result = await _DialogService.SendPasswordRequest("Enter password", "Profile has no stored password. Please enter password:");
 			// Only the Invalid branch produces a real task, the notification; the other branches
 			// only record the outcome.
@@ -141,7 +141,7 @@ namespace SiMon_Common.Services
 				{
 					password = x.Password;
 					shouldRemember = x.ShouldRemember;
-					requestResult = PasswordRequestResult.Ok;
+					requestResult = PasswordRequestResult.ValidAnswer;
 					return Task.CompletedTask;
 				},
 				(Cancelled x) =>
@@ -151,13 +151,13 @@ namespace SiMon_Common.Services
 				},
 				(Invalid x) =>
 				{
-					requestResult = PasswordRequestResult.Invalid;
+					requestResult = PasswordRequestResult.InvalidPassword;
 					return _DialogService.SendNotification("Password incorrect", "Password was incorrect");
 				}
 			);
 			await resultTask;
 
-			if (requestResult != PasswordRequestResult.Ok)
+			if (requestResult != PasswordRequestResult.ValidAnswer)
 			{
 				return (null, false);
 			}

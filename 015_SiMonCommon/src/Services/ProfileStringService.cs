@@ -27,7 +27,7 @@ namespace SiMon_Common.Services
 
 			string username = "";
 			string hostname = "";
-			UserProfileType type = UserProfileType.Normal;
+			UserProfileType type = UserProfileType.Lokal;
 			int port = 80;
 
 			var groups = match.Groups;
@@ -37,11 +37,11 @@ namespace SiMon_Common.Services
 			{ hostname = host; }
 			if (groups.TryGetValue("profiletype", out var profiletypeGroup) && profiletypeGroup?.Value is string profiletypeString)
 			{
-				// Only "1" maps to Managed; the pattern allows just 0 or 1 here.
+				// Only "1" maps to Online; the pattern allows just 0 or 1 here.
 				type = profiletypeString switch
 				{
-					"1" => UserProfileType.Managed,
-					_ => UserProfileType.Normal
+					"1" => UserProfileType.Online,
+					_ => UserProfileType.Lokal
 				};
 			}
 			// The port is optional; without it, or if it does not fit in an int, it stays 80.
@@ -55,7 +55,7 @@ namespace SiMon_Common.Services
 
 		/// <summary>
 		/// Lazy groups make the login name end at the first "@", e.g. "bob@host:8080/1" gives login
-		/// "bob", host "host", port 8080, type Managed. The pattern is unanchored, so extra text
+		/// "bob", host "host", port 8080, type Online. The pattern is unanchored, so extra text
 		/// around a match is accepted.
 		/// </summary>
 		private readonly Regex _ExtendedProfileStringRegex = new Regex(@"(?<loginname>.+?)@(?<hostname>.+?)(:(?<port>[0-9]+))?/(?<profiletype>[01])");

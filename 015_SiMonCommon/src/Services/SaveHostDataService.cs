@@ -1,7 +1,6 @@
 namespace SiMon_Common.Services;
 
 using System.Collections.ObjectModel;
-using SiMon.Module.Common.Contracts;
 using SiMon_Classes;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Models;
@@ -16,20 +15,20 @@ public class SaveHostDataService : ISaveHostDataService
     protected readonly Version? _HostAssemblyVersion;
 
     protected static readonly List<clsCacheBase.WebsocketMessageType> WebsocketRequests_5_0_0_3 = [
-        clsCacheBase.WebsocketMessageType.BacNetProperty,
-        clsCacheBase.WebsocketMessageType.BacNetServerProperty,
-        clsCacheBase.WebsocketMessageType.BacNetTransport,
-        clsCacheBase.WebsocketMessageType.Beckhoff,
-        clsCacheBase.WebsocketMessageType.KNXnetIP,
-        clsCacheBase.WebsocketMessageType.KNXDataRead,
-        clsCacheBase.WebsocketMessageType.KNXDataWrite,
-        clsCacheBase.WebsocketMessageType.ModBusMaster,
-        clsCacheBase.WebsocketMessageType.ModBusSlave,
-        clsCacheBase.WebsocketMessageType.NeuralNet,
-        clsCacheBase.WebsocketMessageType.OPCClients,
-        clsCacheBase.WebsocketMessageType.SNMP,
-        clsCacheBase.WebsocketMessageType.XNSystemHistory,
-        clsCacheBase.WebsocketMessageType.S7
+        clsCacheBase.WebsocketMessageType.configsave_bacnetproperty,
+        clsCacheBase.WebsocketMessageType.configsave_bacnetserverproperty,
+        clsCacheBase.WebsocketMessageType.configsave_bacnettransport,
+        clsCacheBase.WebsocketMessageType.configsave_beckhoff,
+        clsCacheBase.WebsocketMessageType.configsave_knxnet,
+        clsCacheBase.WebsocketMessageType.configsave_knxread,
+        clsCacheBase.WebsocketMessageType.configsave_knxwrite,
+        clsCacheBase.WebsocketMessageType.configsave_modbusmaster,
+        clsCacheBase.WebsocketMessageType.configsave_modbusslave,
+        clsCacheBase.WebsocketMessageType.configsave_neuralNet,
+        clsCacheBase.WebsocketMessageType.configsave_opcclient,
+        clsCacheBase.WebsocketMessageType.configsave_snmp,
+        clsCacheBase.WebsocketMessageType.configsave_xnsystemHistorycomp,
+        clsCacheBase.WebsocketMessageType.configsave_s7
     ];
 
     #region static
@@ -42,40 +41,40 @@ public class SaveHostDataService : ISaveHostDataService
     public static List<DevOpsSaveType> SupportedSaveTypes { get; } =
 
         [
-            DevOpsSaveType.MacrosCommonPre,
-            DevOpsSaveType.formeln,
-            DevOpsSaveType.Bilder,
+            DevOpsSaveType.CommonMacroCode,
+            DevOpsSaveType.Formulas,
+            DevOpsSaveType.Images,
             DevOpsSaveType.Macros,
             DevOpsSaveType.MacroTemplates,
-            DevOpsSaveType.ConfigFilterIn,
-            DevOpsSaveType.xaml,
-            DevOpsSaveType.users,
-            DevOpsSaveType.datakonfigs,
-            DevOpsSaveType.HostWebsocketConnectors,
-            DevOpsSaveType.System,
-            DevOpsSaveType.xNSystemHistory,
-            DevOpsSaveType.ConfigApiClass,
-            DevOpsSaveType.ConfigApiMethod,
-            DevOpsSaveType.ConfigBacNetProperty,
-            DevOpsSaveType.ConfigBacNetTransport,
-            DevOpsSaveType.ConfigBacNetServerProperty,
-            DevOpsSaveType.ConfigBeckhoff,
-            DevOpsSaveType.ConfigCMICGIDATA,
-            DevOpsSaveType.ConfigCMICGINET,
-            DevOpsSaveType.ConfigUDPCMI,
-            DevOpsSaveType.ConfigKNXNet,
-            DevOpsSaveType.ConfigKNXData,
-            DevOpsSaveType.ConfigNModBusMaster,
-            DevOpsSaveType.ConfigNModBusSlave,
-            DevOpsSaveType.ConfigNeuralNet,
-            DevOpsSaveType.ConfigOPCClient,
-            DevOpsSaveType.ConfigSNMPManager,
+            DevOpsSaveType.FilterIN,
+            DevOpsSaveType.XAML,
+            DevOpsSaveType.Users,
+            DevOpsSaveType.Datakonfigs,
+            DevOpsSaveType.HostWebSocketConnector,
+            DevOpsSaveType.XNSystem,
+            DevOpsSaveType.XNSystemHistory,
+            DevOpsSaveType.REST_API_Classes,
+            DevOpsSaveType.REST_API_Methods,
+            DevOpsSaveType.BACNetProperty,
+            DevOpsSaveType.BACNetTransport,
+            DevOpsSaveType.BACNetServerProperty,
+            DevOpsSaveType.BeckhoffNet,
+            DevOpsSaveType.CMICGIData,
+            DevOpsSaveType.CMICGINet,
+            DevOpsSaveType.CMIUDP,
+            DevOpsSaveType.KNXNet,
+            DevOpsSaveType.KNXData,
+            DevOpsSaveType.ModbusMaster,
+            DevOpsSaveType.ModbusSlave,
+            DevOpsSaveType.NeuralNet,
+            DevOpsSaveType.OPCClients,
+            DevOpsSaveType.SNMP,
             DevOpsSaveType.Exports,
-            DevOpsSaveType.Mails,
-            DevOpsSaveType.Meldungen,
-            DevOpsSaveType.ConfigS7,
-            DevOpsSaveType.Meldungen,
-            DevOpsSaveType.ConfigBasicUDP,
+            DevOpsSaveType.Mail,
+            DevOpsSaveType.Notification,
+            DevOpsSaveType.S7,
+            DevOpsSaveType.Notification,
+            DevOpsSaveType.BasicUDP,
             DevOpsSaveType.ApiKey
         ];
 
@@ -154,75 +153,75 @@ public class SaveHostDataService : ISaveHostDataService
 
         content switch
         {
-            SavableContent.DataKonfigs => [DevOpsSaveType.datakonfigs],
-            SavableContent.CommonMacroCode => [DevOpsSaveType.MacrosCommonPre],
-            SavableContent.Macros => [DevOpsSaveType.datakonfigs, DevOpsSaveType.Macros],
-            SavableContent.MacroTemplates => [DevOpsSaveType.MacroTemplates],
-            SavableContent.MacroCode => [DevOpsSaveType.Macros],
-            SavableContent.Images => [DevOpsSaveType.Bilder],
-            SavableContent.Users => [DevOpsSaveType.users],
-            SavableContent.XAMLSchemas => [DevOpsSaveType.xaml],
-            SavableContent.Formulas => [DevOpsSaveType.formeln],
-            SavableContent.HostWebsocketConnectors => [DevOpsSaveType.HostWebsocketConnectors],
-            SavableContent.Beckhoff => [DevOpsSaveType.ConfigBeckhoff],
-            SavableContent.XNSystem => [DevOpsSaveType.System],
-            SavableContent.XNSystemHistory => [DevOpsSaveType.xNSystemHistory],
+            SavableContent.DK => [DevOpsSaveType.Datakonfigs],
+            SavableContent.CommonMacroCode => [DevOpsSaveType.CommonMacroCode],
+            SavableContent.MacroEditorConfiguration => [DevOpsSaveType.Datakonfigs, DevOpsSaveType.Macros],
+            SavableContent.MacroTemplate => [DevOpsSaveType.MacroTemplates],
+            SavableContent.Macro => [DevOpsSaveType.Macros],
+            SavableContent.Image => [DevOpsSaveType.Images],
+            SavableContent.User => [DevOpsSaveType.Users],
+            SavableContent.XamlSchema => [DevOpsSaveType.XAML],
+            SavableContent.Formula => [DevOpsSaveType.Formulas],
+            SavableContent.IO_HostWebsocketConnector => [DevOpsSaveType.HostWebSocketConnector],
+            SavableContent.Beckhoff => [DevOpsSaveType.BeckhoffNet],
+            SavableContent.XNSystemConfig => [DevOpsSaveType.XNSystem],
+            SavableContent.XNSystemHistory => [DevOpsSaveType.XNSystemHistory],
             SavableContent.ApiKeys => [DevOpsSaveType.ApiKey],
-            SavableContent.APIClasses => [DevOpsSaveType.ConfigApiClass],
-            SavableContent.APIMethods => [DevOpsSaveType.ConfigApiMethod],
-            SavableContent.KNXNet => [DevOpsSaveType.ConfigKNXNet, DevOpsSaveType.ConfigKNXData],
-            SavableContent.ModBusMaster => [DevOpsSaveType.ConfigNModBusMaster],
-            SavableContent.ModbusSlave => [DevOpsSaveType.ConfigNModBusSlave],
-            SavableContent.BacNetProperty => [DevOpsSaveType.ConfigBacNetProperty],
-            SavableContent.BacNetTransport => [DevOpsSaveType.ConfigBacNetTransport],
-            SavableContent.BacNetServer => [DevOpsSaveType.ConfigBacNetServerProperty],
-            SavableContent.CMICGIData => [DevOpsSaveType.ConfigCMICGIDATA],
-            SavableContent.CMICGINet => [DevOpsSaveType.ConfigCMICGINET],
-            SavableContent.OPCClients => [DevOpsSaveType.ConfigOPCClient],
-            SavableContent.SNMP => [DevOpsSaveType.ConfigSNMPManager],
-            SavableContent.UDPCMI => [DevOpsSaveType.ConfigUDPCMI],
-            SavableContent.Exports => [DevOpsSaveType.Exports],
-            SavableContent.MailClients => [DevOpsSaveType.Mails],
-            SavableContent.Notification => [DevOpsSaveType.Meldungen],
-            SavableContent.NeuralNet => [DevOpsSaveType.ConfigNeuralNet],
-            SavableContent.FilterIn => [DevOpsSaveType.ConfigFilterIn],
-            SavableContent.S7 => [DevOpsSaveType.ConfigS7],
-            SavableContent.BasicUDP => [DevOpsSaveType.ConfigBasicUDP],
+            SavableContent.IO_APIClasses => [DevOpsSaveType.REST_API_Classes],
+            SavableContent.IO_APIMethods => [DevOpsSaveType.REST_API_Methods],
+            SavableContent.IO_KNX => [DevOpsSaveType.KNXNet, DevOpsSaveType.KNXData],
+            SavableContent.IO_ModBusMaster => [DevOpsSaveType.ModbusMaster],
+            SavableContent.IO_ModBusSlave => [DevOpsSaveType.ModbusSlave],
+            SavableContent.IO_BacNetProp => [DevOpsSaveType.BACNetProperty],
+            SavableContent.IO_BacNetTransport => [DevOpsSaveType.BACNetTransport],
+            SavableContent.IO_BacNetServerProp => [DevOpsSaveType.BACNetServerProperty],
+            SavableContent.CMICGIDATA => [DevOpsSaveType.CMICGIData],
+            SavableContent.CMICGINET => [DevOpsSaveType.CMICGINet],
+            SavableContent.OPCClients => [DevOpsSaveType.OPCClients],
+            SavableContent.SNMP => [DevOpsSaveType.SNMP],
+            SavableContent.CMIUDP => [DevOpsSaveType.CMIUDP],
+            SavableContent.export => [DevOpsSaveType.Exports],
+            SavableContent.mail => [DevOpsSaveType.Mail],
+            SavableContent.Notification => [DevOpsSaveType.Notification],
+            SavableContent.NeuralNet => [DevOpsSaveType.NeuralNet],
+            SavableContent.FilterIN => [DevOpsSaveType.FilterIN],
+            SavableContent.S7 => [DevOpsSaveType.S7],
+            SavableContent.BasicUDP => [DevOpsSaveType.BasicUDP],
             _ => []
         };
 
     public static DevOpsSaveType MatchDevOpsTypesToSaveTypeEnum(Type type) =>
         type switch
         {
-            _ when type == typeof(clsFormel) => DevOpsSaveType.formeln,
-            _ when type == typeof(clsBilder) => DevOpsSaveType.Bilder,
+            _ when type == typeof(clsFormel) => DevOpsSaveType.Formulas,
+            _ when type == typeof(clsBilder) => DevOpsSaveType.Images,
             _ when type == typeof(clsMacro) => DevOpsSaveType.Macros,
             _ when type == typeof(clsMacroVorlage) => DevOpsSaveType.MacroTemplates,
-            _ when type == typeof(clsXNSystem) => DevOpsSaveType.MacrosCommonPre,
-            _ when type == typeof(clsSchemaXAML) => DevOpsSaveType.xaml,
-            _ when type == typeof(clsUser) => DevOpsSaveType.users,
-            _ when type == typeof(clsDataKonfig) => DevOpsSaveType.datakonfigs,
-            _ when type == typeof(clsConfigApiClass) => DevOpsSaveType.ConfigApiClass,
-            _ when type == typeof(clsConfigApiMethod) => DevOpsSaveType.ConfigApiMethod,
-            _ when type == typeof(clsConfigBeckhoffNet) => DevOpsSaveType.ConfigBeckhoff,
-            _ when type == typeof(clsConfigCMICGIDATA) => DevOpsSaveType.ConfigCMICGIDATA,
-            _ when type == typeof(clsConfigCMICGINET) => DevOpsSaveType.ConfigCMICGINET,
-            _ when type == typeof(clsConfigUDPCMI) => DevOpsSaveType.ConfigUDPCMI,
-            _ when type == typeof(clsConfigKNXNet) => DevOpsSaveType.ConfigKNXNet,
-            _ when type == typeof(clsConfigKNXData) => DevOpsSaveType.ConfigKNXData,
-            _ when type == typeof(clsConfigNModBusMaster) => DevOpsSaveType.ConfigNModBusMaster,
-            _ when type == typeof(clsConfigNModbusSlave) => DevOpsSaveType.ConfigNModBusSlave,
-            _ when type == typeof(clsConfigOPCClient) => DevOpsSaveType.ConfigOPCClient,
-            _ when type == typeof(clsConfigSNMPManager) => DevOpsSaveType.ConfigSNMPManager,
+            _ when type == typeof(clsXNSystem) => DevOpsSaveType.CommonMacroCode,
+            _ when type == typeof(clsSchemaXAML) => DevOpsSaveType.XAML,
+            _ when type == typeof(clsUser) => DevOpsSaveType.Users,
+            _ when type == typeof(clsDataKonfig) => DevOpsSaveType.Datakonfigs,
+            _ when type == typeof(clsConfigApiClass) => DevOpsSaveType.REST_API_Classes,
+            _ when type == typeof(clsConfigApiMethod) => DevOpsSaveType.REST_API_Methods,
+            _ when type == typeof(clsConfigBeckhoffNet) => DevOpsSaveType.BeckhoffNet,
+            _ when type == typeof(clsConfigCMICGIDATA) => DevOpsSaveType.CMICGIData,
+            _ when type == typeof(clsConfigCMICGINET) => DevOpsSaveType.CMICGINet,
+            _ when type == typeof(clsConfigUDPCMI) => DevOpsSaveType.CMIUDP,
+            _ when type == typeof(clsConfigKNXNet) => DevOpsSaveType.KNXNet,
+            _ when type == typeof(clsConfigKNXData) => DevOpsSaveType.KNXData,
+            _ when type == typeof(clsConfigNModBusMaster) => DevOpsSaveType.ModbusMaster,
+            _ when type == typeof(clsConfigNModbusSlave) => DevOpsSaveType.ModbusSlave,
+            _ when type == typeof(clsConfigOPCClient) => DevOpsSaveType.OPCClients,
+            _ when type == typeof(clsConfigSNMPManager) => DevOpsSaveType.SNMP,
             _ when type == typeof(clsExport) => DevOpsSaveType.Exports,
-            _ when type == typeof(clsMail) => DevOpsSaveType.Mails,
-            _ when type == typeof(clsMeldung) => DevOpsSaveType.Meldungen,
-            _ when type == typeof(clsConfigNeuralNet) => DevOpsSaveType.ConfigNeuralNet,
-            _ when type == typeof(clsFilterIN) => DevOpsSaveType.ConfigFilterIn,
-            _ when type == typeof(clsBasicUDP) => DevOpsSaveType.ConfigBasicUDP,
-            _ when type == typeof(clsXNSystem) => DevOpsSaveType.System,
-            _ when type == typeof(clsXNSystemHistory) => DevOpsSaveType.xNSystemHistory,
-            _ when type == typeof(clsConfigS7Base) => DevOpsSaveType.ConfigS7,
+            _ when type == typeof(clsMail) => DevOpsSaveType.Mail,
+            _ when type == typeof(clsMeldung) => DevOpsSaveType.Notification,
+            _ when type == typeof(clsConfigNeuralNet) => DevOpsSaveType.NeuralNet,
+            _ when type == typeof(clsFilterIN) => DevOpsSaveType.FilterIN,
+            _ when type == typeof(clsBasicUDP) => DevOpsSaveType.BasicUDP,
+            _ when type == typeof(clsXNSystem) => DevOpsSaveType.XNSystem,
+            _ when type == typeof(clsXNSystemHistory) => DevOpsSaveType.XNSystemHistory,
+            _ when type == typeof(clsConfigS7Base) => DevOpsSaveType.S7,
             _ when type == typeof(clsApiKey) => DevOpsSaveType.ApiKey,
             _ => DevOpsSaveType.Unknown
         };
@@ -284,7 +283,7 @@ public class SaveHostDataService : ISaveHostDataService
             }
 
             // Several input types can map to the same save type, and their counts are added
-            // together. For example, {clsFormel: 2, clsMacro: 3} gives {formeln: 2, Macros: 3}.
+            // together. For example, {clsFormel: 2, clsMacro: 3} gives {Formulas: 2, Macros: 3}.
             if (outputDictionary.ContainsKey(key))
                 outputDictionary[key] += value;
             else
@@ -313,12 +312,12 @@ public class SaveHostDataService : ISaveHostDataService
         // failed. The first failure returns false at once, so no later type in the order is
         // attempted and AfterSaveSelection does not run. A type that is not selected leaves Saved
         // false.
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.formeln) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Formulas) ?? false))
             Saved = !await SaveFormulas(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Bilder) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Images) ?? false))
             Saved = !await SaveImages(args);
         if (Saved)
             return false;
@@ -333,27 +332,27 @@ public class SaveHostDataService : ISaveHostDataService
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.MacrosCommonPre) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.CommonMacroCode) ?? false))
             Saved = !await SaveCommonMacroCode(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.users) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Users) ?? false))
             Saved = !await SaveUsers(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.xaml) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.XAML) ?? false))
             Saved = !await SaveXAMLSchemas(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.datakonfigs) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Datakonfigs) ?? false))
             Saved = !await SaveDataKonfigs(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.HostWebsocketConnectors) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.HostWebSocketConnector) ?? false))
             Saved = !await SaveHostWebsocketConnectors(args);
         if (Saved)
             return false;
@@ -363,42 +362,42 @@ public class SaveHostDataService : ISaveHostDataService
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Mails) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Mail) ?? false))
             Saved = !await SaveMails(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Meldungen) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Notification) ?? false))
             Saved = !await SaveNotification(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigNeuralNet) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.NeuralNet) ?? false))
             Saved = !await SaveNeuralNet(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigFilterIn) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.FilterIN) ?? false))
             Saved = !await SaveFilterIn(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigS7) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.S7) ?? false))
             Saved = !await SaveS7(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigBasicUDP) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BasicUDP) ?? false))
             Saved = !await SaveBasicUDP(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.System) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.XNSystem) ?? false))
             Saved = !await SaveXNSystem(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.xNSystemHistory) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.XNSystemHistory) ?? false))
             Saved = !await SaveXNSystemHistory(args);
         if (Saved)
             return false;
@@ -426,54 +425,54 @@ public class SaveHostDataService : ISaveHostDataService
     protected async Task<bool> SaveIOSelection(List<DevOpsSaveType> saveSelection, SaveHostDataArguments args)
     {
         bool Saved;
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigApiClass) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.REST_API_Classes) ?? false))
             Saved = !await SaveAPIClasses(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigApiMethod) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.REST_API_Methods) ?? false))
             Saved = !await SaveAPIMethods(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigBacNetProperty) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BACNetProperty) ?? false))
             Saved = !await SaveBacNetProperty(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigBacNetTransport) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BACNetTransport) ?? false))
             Saved = !await SaveBacNetTransport(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigBacNetServerProperty) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BACNetServerProperty) ?? false))
             Saved = !await SaveBacNetServerProperty(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigBeckhoff) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BeckhoffNet) ?? false))
             Saved = !await SaveBeckhoff(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigCMICGIDATA) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.CMICGIData) ?? false))
             Saved = !await SaveCMICGIData(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigCMICGINET) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.CMICGINet) ?? false))
             Saved = !await SaveCMICGINet(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigKNXNet) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.KNXNet) ?? false))
             Saved = !await SaveKNXNet(args);
         if (Saved)
             return false;
 
         // The read and write sets are both sent even when the first one fails. Only then does
         // either failure stop the sequence.
-        if (saveSelection?.Contains(DevOpsSaveType.ConfigKNXData) ?? false)
+        if (saveSelection?.Contains(DevOpsSaveType.KNXData) ?? false)
         {
             bool readResult = await SaveKNXread(args);
             bool writeResult = await SaveKNXwrite(args);
@@ -481,24 +480,24 @@ public class SaveHostDataService : ISaveHostDataService
                 return false;
         }
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigNModBusMaster) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ModbusMaster) ?? false))
             Saved = !await SaveModbusMaster(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigNModBusSlave) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ModbusSlave) ?? false))
             Saved = !await SaveModbusSlave(args);
         if (Saved)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigSNMPManager) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.SNMP) ?? false))
             Saved = !await SaveSNMP(args);
         if (Saved)
             return false;
 
         // Same as KNX: the read and write sets are always both attempted before the combined
         // result is checked.
-        if (saveSelection?.Contains(DevOpsSaveType.ConfigUDPCMI) ?? false)
+        if (saveSelection?.Contains(DevOpsSaveType.CMIUDP) ?? false)
         {
             bool readResult = await SaveUDPCMIRead(args);
             bool writeResult = await SaveUDPCMIWrite(args);
@@ -506,7 +505,7 @@ public class SaveHostDataService : ISaveHostDataService
                 return false;
         }
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ConfigOPCClient) ?? false))
+        if ((Saved = saveSelection?.Contains(DevOpsSaveType.OPCClients) ?? false))
             Saved = !await SaveOPCClients(args);
         if (Saved)
             return false;
@@ -542,7 +541,7 @@ public class SaveHostDataService : ISaveHostDataService
         // the request is in flight are not included.
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.formeln,
+            clsCacheBase.WebsocketMessageType.configsave_formelncomp,
             requestData,
             args,
             identifier: "formulas"
@@ -554,7 +553,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsBilder>? data = _Cache.CachedImages;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.Picture,
+            clsCacheBase.WebsocketMessageType.configsave_bildercomp,
             requestData,
             args,
             identifier: "images"
@@ -570,7 +569,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsXNSystem> data = [.. dataItems];
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.XNSystem,
+            clsCacheBase.WebsocketMessageType.configsave_xnsystemcomp,
             requestData,
             args,
             identifier: "common macro code"
@@ -582,7 +581,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsMacro>? data = _Cache.CachedMacros;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.Macros,
+            clsCacheBase.WebsocketMessageType.configsave_macroscomp,
             requestData,
             args,
             identifier: "macros"
@@ -594,7 +593,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsMacroVorlage>? data = _Cache.CachedMacroVorlagen;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.MacroVorlagen,
+            clsCacheBase.WebsocketMessageType.configsave_macrovorlagencomp,
             requestData,
             args,
             identifier: "macro templates"
@@ -606,7 +605,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsMail>? data = _Cache.CachedMailClients;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.Mail,
+            clsCacheBase.WebsocketMessageType.configsave_mailcomp,
             requestData,
             args,
             identifier: "MailClients"
@@ -618,7 +617,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsMeldung>? data = _Cache.CachedMeldungen;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.Meldung,
+            clsCacheBase.WebsocketMessageType.configsave_notificationcomp,
             requestData,
             args,
             identifier: "Meldungen"
@@ -630,7 +629,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigNeuralNet>? data = _Cache.CachedNeuralNetConfig;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.NeuralNet,
+            clsCacheBase.WebsocketMessageType.configsave_neuralNet,
             requestData,
             args,
             identifier: "neuralNet"
@@ -642,7 +641,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsHostWebsocketConnector>? data = _Cache.CachedHostWebsocketConnectors;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.HostWebsocketConnectors,
+            clsCacheBase.WebsocketMessageType.configsave_hostwebsocketconnectorscomp,
             requestData,
             args,
             identifier: "HostWebsocketConnectors"
@@ -654,7 +653,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsExport>? data = _Cache.CachedExports;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.Export,
+            clsCacheBase.WebsocketMessageType.configsave_exportscomp,
             requestData,
             args,
             identifier: "Exports"
@@ -666,7 +665,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsXNSystem>? data = _Cache.CachedXNSystem;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.XNSystem,
+            clsCacheBase.WebsocketMessageType.configsave_xnsystemcomp,
             requestData,
             args,
             identifier: "system"
@@ -678,7 +677,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsXNSystemHistory>? data = _Cache.CachedXNSystemHistory;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.XNSystemHistory,
+            clsCacheBase.WebsocketMessageType.configsave_xnsystemHistorycomp,
             requestData,
             args,
             identifier: "systemhistory"
@@ -690,7 +689,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsApiKey>? data = _Cache.CachedApiKeys;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.ApiKeys,
+            clsCacheBase.WebsocketMessageType.configsave_apikeyscomp,
             requestData,
             args,
             identifier: "apikeys"
@@ -702,7 +701,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsFilterIN>? data = _Cache.CachedFilterIN;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.FilterIN,
+            clsCacheBase.WebsocketMessageType.configsave_filterin,
             requestData,
             args,
             identifier: "filterIn"
@@ -714,7 +713,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigS7Base>? data = _Cache.CachedS7Config;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.S7,
+            clsCacheBase.WebsocketMessageType.configsave_s7,
             requestData,
             args,
             identifier: "s7"
@@ -726,7 +725,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsBasicUDP>? data = _Cache.CachedBasicUDP;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.BasicUDP,
+            clsCacheBase.WebsocketMessageType.configsave_basicupdcomp,
             requestData,
             args,
             identifier: "BasicUDP"
@@ -747,7 +746,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigApiClass>? data = _Cache.ConfigApiClass_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.APIClass,
+            clsCacheBase.WebsocketMessageType.configsave_apiclassescomp,
             requestData,
             args,
             identifier: "APIClasses"
@@ -759,7 +758,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigApiMethod>? data = _Cache.ConfigApiMethod_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.APIMethods,
+            clsCacheBase.WebsocketMessageType.configsave_apimethodscomp,
             requestData,
             args,
             identifier: "APIMethods"
@@ -771,7 +770,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsBACnetProperty>? data = _Cache.ConfigBACnetProperty_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.BacNetProperty,
+            clsCacheBase.WebsocketMessageType.configsave_bacnetproperty,
             requestData,
             args,
             identifier: "BacNetProperty"
@@ -783,7 +782,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsBACnetTransport>? data = _Cache.ConfigBACnetTransport_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.BacNetTransport,
+            clsCacheBase.WebsocketMessageType.configsave_bacnettransport,
             requestData,
             args,
             identifier: "BacNetTransport"
@@ -795,7 +794,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsBACnetServerProperty>? data = _Cache.ConfigBACnetServerProperty_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.BacNetServerProperty,
+            clsCacheBase.WebsocketMessageType.configsave_bacnetserverproperty,
             requestData,
             args,
             identifier: "BacNetServerProperty"
@@ -807,7 +806,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigBeckhoffNet>? data = _Cache.ConfigBeckhoff_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.Beckhoff,
+            clsCacheBase.WebsocketMessageType.configsave_beckhoff,
             requestData,
             args,
             identifier: "beckhoff"
@@ -819,7 +818,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigCMICGIDATA>? data = _Cache.ConfigCGIRead_Collect_Data;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.CMICGIData,
+            clsCacheBase.WebsocketMessageType.configsave_cmicgidatacomp,
             requestData,
             args,
             identifier: "cmicgiData"
@@ -831,7 +830,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigCMICGINET>? data = _Cache.ConfigCGIRead_Collect_Net;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.CMICGINet,
+            clsCacheBase.WebsocketMessageType.configsave_cmicginetcomp,
             requestData,
             args,
             identifier: "cmicginet"
@@ -843,7 +842,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigKNXNet>? data = _Cache.ConfigKNXNet_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.KNXnetIP,
+            clsCacheBase.WebsocketMessageType.configsave_knxnet,
             requestData,
             args,
             identifier: "knxnet"
@@ -855,7 +854,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigKNXData>? data = _Cache.ConfigKNXDataR_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.KNXDataRead,
+            clsCacheBase.WebsocketMessageType.configsave_knxread,
             requestData,
             args,
             identifier: "knxread"
@@ -867,7 +866,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigKNXData>? data = _Cache.ConfigKNXDataW_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.KNXDataWrite,
+            clsCacheBase.WebsocketMessageType.configsave_knxwrite,
             requestData,
             args,
             identifier: "knxwrite"
@@ -879,7 +878,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigNModBusMaster>? data = _Cache.ConfigNModBusMaster_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.ModBusMaster,
+            clsCacheBase.WebsocketMessageType.configsave_modbusmaster,
             requestData,
             args,
             identifier: "modbusmaster"
@@ -891,7 +890,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigNModbusSlave>? data = _Cache.ConfigNModBusSlave_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.ModBusSlave,
+            clsCacheBase.WebsocketMessageType.configsave_modbusslave,
             requestData,
             args,
             identifier: "modbusslave"
@@ -903,7 +902,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigOPCClient>? data = _Cache.ConfigOPCClient_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.OPCClients,
+            clsCacheBase.WebsocketMessageType.configsave_opcclient,
             requestData,
             args,
             identifier: "opcclients"
@@ -915,7 +914,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigSNMPManager>? data = _Cache.ConfigSNMPManager_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.SNMP,
+            clsCacheBase.WebsocketMessageType.configsave_snmp,
             requestData,
             args,
             identifier: "snmp"
@@ -927,7 +926,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigUDPCMI>? data = _Cache.ConfigUDPCMIRead_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.UDPCMIRead,
+            clsCacheBase.WebsocketMessageType.configsave_cmiudpreadcomp,
             requestData,
             args,
             identifier: "udpcmiread"
@@ -939,7 +938,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsConfigUDPCMI>? data = _Cache.ConfigUDPCMIWrite_Collect;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.UDPCMIWrite,
+            clsCacheBase.WebsocketMessageType.configsave_cmiudpwritecomp,
             requestData,
             args,
             identifier: "udpcmiwrite"
@@ -951,7 +950,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsSchemaXAML>? data = _Cache.CachedSchemaXAML;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         return await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.SchemaXAML,
+            clsCacheBase.WebsocketMessageType.configsave_xamlscomp,
             requestData,
             args,
             identifier: "XAML schemas"
@@ -963,7 +962,7 @@ public class SaveHostDataService : ISaveHostDataService
         ObservableCollection<clsUser>? data = _Cache.CachedUser;
         string? requestData = modWebsocket.SerialiseAndCompress(data);
         bool saveResult = await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.Login,
+            clsCacheBase.WebsocketMessageType.configsave_usercomp,
             requestData,
             args,
             identifier: "users"
@@ -989,7 +988,7 @@ public class SaveHostDataService : ISaveHostDataService
         string? requestData = modWebsocket.SerialiseAndCompress(datakonfigsToCreate);
 
         bool success = await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.DataKonfig,
+            clsCacheBase.WebsocketMessageType.configsave_datakonfigscomp,
             requestData,
             args,
             identifier: "datakonfigs",

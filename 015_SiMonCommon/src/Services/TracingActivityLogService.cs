@@ -14,7 +14,7 @@ public class TracingActivityLogService : IActivityLogService
     /// <summary>
     /// refreshView is passed along but never acted on by the overload that finally adds the item.
     /// </summary>
-    public void AddToActivityLog(string activityMessage, MessagePriority priority = MessagePriority.Information, bool refreshView = true)
+    public void AddToActivityLog(string activityMessage, MessagePriority priority = MessagePriority.Default, bool refreshView = true)
     {
         AddToActivityLog(new clsDateString(activityMessage, DateTime.Now, priority), refreshView);
     }

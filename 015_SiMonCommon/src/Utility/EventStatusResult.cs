@@ -1,4 +1,3 @@
-using SiMon.Shared.Classes.Devices;
 using System.Diagnostics.CodeAnalysis;
 
 namespace SiMon_Common.Utility;

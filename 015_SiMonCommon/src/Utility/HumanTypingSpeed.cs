@@ -1,5 +1,3 @@
-using SiMon_Common.Automation;
-
 namespace SiMon_Common.Utility
 {
     /// <summary>

@@ -42,6 +42,11 @@ public class RandomGeneratorService : IRandomGeneratorService
 	public Random GetRandom() => _Random;
 
 	/// <summary>
+	/// Each value is the SHA-1 hex digest of GetBytes.
+	/// </summary>
+	public RandomGenerator<string> Sha1Generator => new(() => Convert.ToHexString(System.Security.Cryptography.SHA1.HashData(GetBytes())));
+
+	/// <summary>
 	/// Returns a value between 0 and 255
 	/// </summary>
 	/// <returns></returns>

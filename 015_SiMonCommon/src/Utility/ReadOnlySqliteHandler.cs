@@ -3,8 +3,6 @@ using System.Diagnostics;
 using System.IO;
 using System.Threading.Tasks;
 using Microsoft.Extensions.Configuration;
-using SiMon_Common.Interfaces.Database;
-using SiMon_Common.Models.Settings;
 using SQLite;
 
 namespace SiMon_Common.Utility;

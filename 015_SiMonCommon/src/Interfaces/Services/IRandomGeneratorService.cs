@@ -3,7 +3,7 @@ namespace SiMon_Common.Interfaces.Services
     /// <summary>
     /// Interface for a random generator service provider.
     /// </summary>
-    public interface IRandomGeneratorService
+    public partial interface IRandomGeneratorService
     {
         /// <summary>
         /// Returns the random instance of the service.

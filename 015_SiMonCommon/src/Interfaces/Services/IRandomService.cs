@@ -4,7 +4,7 @@ using Microsoft.Extensions.DependencyInjection;
 
 namespace SiMon_Common.Interfaces.Services;
 
-public interface IRandomGeneratorService
+public partial interface IRandomGeneratorService
 {
     public RandomGenerator<String> Sha1Generator { get; }
 }

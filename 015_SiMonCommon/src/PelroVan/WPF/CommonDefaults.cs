@@ -15,7 +15,7 @@ namespace PelroVan.WPF
         public const int TimeoutFetchingInitData = 60;
         public const int ShowLastXLogins = 5;
         public const string DefaultProfileBagName = "Default";
-        public const LocalisationType Localisation = LocalisationType.America;
+        public const LocalisationType Localisation = LocalisationType.English;
         public const bool ForceRouterConnection = false;
         public const bool ShowDialogAnimations = false;
 

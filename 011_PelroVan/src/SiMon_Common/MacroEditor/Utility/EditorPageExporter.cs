@@ -372,7 +372,7 @@ namespace SiMon_Common.MacroEditor.Utility
             return template != null;
         }
 
-        private void SendActivity(string text, MessagePriority priority = MessagePriority.Info)
+        private void SendActivity(string text, MessagePriority priority = MessagePriority.Default)
         {
             AddMessageToEditorActivityMessage message = new AddMessageToEditorActivityMessage(text, priority);
             _Messenger.Send(message);

@@ -1,12 +1,12 @@
 using PelroVan.WPF.MacroEditorV2.Models;
 using PelroVan.WPF.MacroEditorV2.Pathfinding;
 using PelroVan.WPF.MacroEditorV2.ViewModels;
-using PrinoMex_Classes;
-using Prinomex_MobileAppWebsocketVBHandler;
+using SiMon_Classes;
+using Simon_MobileAppWebsocketVBHandler;
 using System;
 using System.Collections.Generic;
-using LorlaTec.Interfaces;
-using LorlaTec.Models;
+using SiMon_Common.Interfaces;
+using SiMon_Common.Models;
 
 namespace PelroVan.WPF.MacroEditorV2.Messages;
 
@@ -16,7 +16,7 @@ public class AddMessageToEditorActivityMessage(clsDateString content)
   /// When no timestamp is given, the current local time is used.
   /// </summary>
   public AddMessageToEditorActivityMessage(string message,
-    MessagePriority priority = MessagePriority.Message,
+    MessagePriority priority = MessagePriority.Default,
     DateTime? timestamp = null) :
     this(new clsDateString(message, timestamp ?? DateTime.Now, priority))
   { }

@@ -1,6 +1,5 @@
 using SiMon_Classes;
 using SiMon_Common.Interfaces;
-using PelroVan.WPF.MacroEditorV2.Messages.Base;
 using PelroVan.WPF.MacroEditorV2.Models;
 
 namespace PelroVan.WPF.MacroEditorV2.Messages;

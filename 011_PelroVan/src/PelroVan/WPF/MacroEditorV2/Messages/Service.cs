@@ -1,9 +1,7 @@
 using PelroVan.WPF.MacroEditorV2.Models;
-using PelroVan.WPF.MacroEditorV2.Services.Page;
-using PelroVan.WPF.MacroEditorV2.Services.Window;
 using PelroVan.WPF.MacroEditorV2.ViewModels;
-using LorlaTec;
-using LorlaTec.Interfaces;
+using SiMon_Common;
+using SiMon_Common.Interfaces;
 
 namespace PelroVan.WPF.MacroEditorV2.Messages;
 

@@ -37,7 +37,7 @@ namespace PelroVan.WPF.MacroEditorV2.Messages
             RequestTrigger = requestTrigger;
             // A null trigger becomes an empty string, so Trigger is never null.
             Trigger = trigger ?? "";
-            MacroType = ManualMacroInvokeType.MACRO;
+            MacroType = ManualMacroInvokeType.macro;
         }
 
         /// <summary>
@@ -50,7 +50,7 @@ namespace PelroVan.WPF.MacroEditorV2.Messages
 
             RequestTrigger = requestTrigger;
             Trigger = trigger ?? "";
-            MacroType = ManualMacroInvokeType.MACROVORLAGE;
+            MacroType = ManualMacroInvokeType.macrovorlage;
         }
 
         /// <summary>
@@ -66,10 +66,10 @@ namespace PelroVan.WPF.MacroEditorV2.Messages
 
             switch (type)
             {
-                case ManualMacroInvokeType.MACRO:
+                case ManualMacroInvokeType.macro:
                     MacroName = macroName;
                     break;
-                case ManualMacroInvokeType.MACROVORLAGE:
+                case ManualMacroInvokeType.macrovorlage:
                     TemplateName = macroName;
                     break;
                 // Any other type sets no name, leaving both name properties null.
@@ -82,12 +82,12 @@ namespace PelroVan.WPF.MacroEditorV2.Messages
             => new TriggerMacroMessage(macro, requestTrigger, trigger);
 
         public static TriggerMacroMessage ForMacro(string macroName, bool requestTrigger, string trigger = "")
-            => new TriggerMacroMessage(macroName, ManualMacroInvokeType.MACRO, requestTrigger, trigger);
+            => new TriggerMacroMessage(macroName, ManualMacroInvokeType.macro, requestTrigger, trigger);
 
         public static TriggerMacroMessage ForTemplate(clsMacroVorlage macro, bool requestTrigger, string trigger = "")
             => new TriggerMacroMessage(macro, requestTrigger, trigger);
 
         public static TriggerMacroMessage ForTemplate(string macroName, bool requestTrigger, string trigger = "")
-            => new TriggerMacroMessage(macroName, ManualMacroInvokeType.MACROVORLAGE, requestTrigger, trigger);
+            => new TriggerMacroMessage(macroName, ManualMacroInvokeType.macrovorlage, requestTrigger, trigger);
     }
 }

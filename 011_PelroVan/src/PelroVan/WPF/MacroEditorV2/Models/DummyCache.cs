@@ -110,7 +110,7 @@ public class DummyCache : clsCacheBase
     /// <summary>
     /// Throws whatever method, header or body is passed.
     /// </summary>
-    public override string DBWHTTPRequest(string _uri, string _method = "GET", List<(string name, string data)> _header = null, byte[] _stream = null, string _contentType = "application/x-www-form-urlencoded")
+    public override string DBWHTTPRequest(string _uri, string _method = "GET", List<(string, string)> _header = null, byte[] _stream = null, string _contentType = "application/x-www-form-urlencoded")
     {
         throw new NotImplementedException();
     }
@@ -163,32 +163,32 @@ public class DummyCache : clsCacheBase
         throw new NotImplementedException();
     }
 
-    public override void DBWSQLDeleteAllFromTable(string tablename, DBConnectionType ConnType = DBConnectionType.NoConnection)
+    public override void DBWSQLDeleteAllFromTable(string tablename, DBConnectionType ConnType = DBConnectionType.undefined)
     {
         throw new NotImplementedException();
     }
 
-    public override int DBWSQLExecuteNonQuery(string _statement, DBConnectionType ConnType = DBConnectionType.NoConnection, List<System.Data.Common.DbParameter>? SQLParameters = null)
+    public override int DBWSQLExecuteNonQuery(string _statement, DBConnectionType ConnType = DBConnectionType.undefined, List<System.Data.Common.DbParameter>? SQLParameters = null)
     {
         throw new NotImplementedException();
     }
 
-    public override int DBWSQLExecuteNonQuery(ref System.Data.Common.DbCommand commandobj, DBConnectionType ConnType = DBConnectionType.NoConnection)
+    public override int DBWSQLExecuteNonQuery(ref System.Data.Common.DbCommand commandobj, DBConnectionType ConnType = DBConnectionType.undefined)
     {
         throw new NotImplementedException();
     }
 
-    public override System.Data.Common.DbDataReader DBWSQLExecuteReader(string _statement, ref System.Data.Common.DbCommand commandobj, DBConnectionType ConnType = DBConnectionType.NoConnection)
+    public override System.Data.Common.DbDataReader DBWSQLExecuteReader(string _statement, ref System.Data.Common.DbCommand commandobj, DBConnectionType ConnType = DBConnectionType.undefined)
     {
         throw new NotImplementedException();
     }
 
-    public override int DBWSQLExecuteScalar(string _statement, DBConnectionType ConnType = DBConnectionType.NoConnection, List<System.Data.Common.DbParameter>? SQLParameters = null)
+    public override int DBWSQLExecuteScalar(string _statement, DBConnectionType ConnType = DBConnectionType.undefined, List<System.Data.Common.DbParameter>? SQLParameters = null)
     {
         throw new NotImplementedException();
     }
 
-    public override int DBWSQLExecuteScalar(ref System.Data.Common.DbCommand commandobj, DBConnectionType ConnType = DBConnectionType.NoConnection)
+    public override int DBWSQLExecuteScalar(ref System.Data.Common.DbCommand commandobj, DBConnectionType ConnType = DBConnectionType.undefined)
     {
         throw new NotImplementedException();
     }
@@ -228,7 +228,7 @@ public class DummyCache : clsCacheBase
         throw new NotImplementedException();
     }
 
-    public override void ErzeugeLastgang(string lastgangSName, string refSName, string bez = "", clsLastgang.CalculationMode mode = clsLastgang.CalculationMode.standard, DateTime von = new DateTime(), DateTime bis = new DateTime(), int autocalc = 0)
+    public override void ErzeugeLastgang(string lastgangSName, string refSName, string bez = "", clsLastgang.CalculationMode mode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek, DateTime von = new DateTime(), DateTime bis = new DateTime(), int autocalc = 0)
     {
         throw new NotImplementedException();
     }
@@ -246,9 +246,9 @@ public class DummyCache : clsCacheBase
         throw new NotImplementedException();
     }
 
-    public override object? get_DKBeforeLastValue(string _sName)
+    public override object? this[string _sName]
     {
-        throw new NotImplementedException();
+        get { throw new NotImplementedException(); }
     }
 
     /// <summary>

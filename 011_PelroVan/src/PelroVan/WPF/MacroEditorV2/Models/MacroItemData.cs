@@ -1,5 +1,6 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using Newtonsoft.Json;
+using SiMon_Classes;
 using SiMon_Common.Models;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
 using System;

@@ -1,5 +1,5 @@
 using CommunityToolkit.Mvvm.ComponentModel;
-using PrinoMex_Classes;
+using SiMon_Classes;
 
 namespace PelroVan.WPF.MacroEditorV2.Models;
 

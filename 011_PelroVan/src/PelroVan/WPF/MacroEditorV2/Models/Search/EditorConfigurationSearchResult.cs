@@ -1,6 +1,6 @@
 using OneOf;
-using LorlaTec.ReturnValues;
-using LorlaTec.Models;
+using SiMon_Common.ReturnValues;
+using SiMon_Common.Models;
 
 namespace PelroVan.WPF.MacroEditorV2.Models.Search;
 

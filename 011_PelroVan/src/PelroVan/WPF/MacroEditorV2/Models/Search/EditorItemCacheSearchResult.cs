@@ -1,5 +1,5 @@
 using PelroVan.WPF.MacroEditorV2.Enums;
-using LorlaTec.Models;
+using SiMon_Common.Models;
 using System.Collections.Generic;
 using System.Linq;
 

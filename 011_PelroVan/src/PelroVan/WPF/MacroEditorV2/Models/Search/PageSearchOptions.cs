@@ -1,6 +1,6 @@
 using PelroVan.WPF.MacroEditorV2.Enums;
-using LorlaTec.Enums;
-using LorlaTec.Services;
+using SiMon_Common.Enums;
+using SiMon_Common.Services;
 
 namespace PelroVan.WPF.MacroEditorV2.Models.Search;
 

@@ -1,0 +1,10 @@
+namespace SiMon_Common.Enums;
+
+/// <summary>
+/// The icon a dialog shows.
+/// </summary>
+public enum DialogIconKind
+{
+    QuestionMark,
+    Warning
+}

@@ -1,0 +1,6 @@
+namespace SiMon_Common.Interfaces.Services;
+
+public interface IClipboardService
+{
+    void CopyToClipboard(string text);
+}

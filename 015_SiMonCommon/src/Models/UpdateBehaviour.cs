@@ -1,0 +1,10 @@
+namespace SiMon_Common.Models;
+
+/// <summary>
+/// What changed in a memory log.
+/// </summary>
+public enum UpdateBehaviour
+{
+    LogsAdded,
+    LogsCleared
+}

@@ -1,0 +1,6 @@
+namespace SiMon_Common.ReturnValues;
+
+/// <summary>
+/// The container daemon could not be reached.
+/// </summary>
+public record DaemonOffline;
