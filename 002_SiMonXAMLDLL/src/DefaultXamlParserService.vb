@@ -78,9 +78,22 @@ Partial Public Class DefaultXamlParserService
         End Try
     End Function
     
+    ''' <summary>
+    ''' Parses a XAML fragment with the shared parser context, so the markup needs no xmlns
+    ''' declarations of its own (default, x, SimonVis and CommonControls prefixes are known).
+    ''' </summary>
+    Public Function ParseXamlString(xamlString As String) As Object Implements IXamlParserService.ParseXamlString
+        InitParserContext()
+        Try
+            Return XamlReader.Parse(xamlString, _ParserContext)
+        Catch ex As XamlParseException
+            Throw New XamlParseWithCodeException(ex, xamlString)
+        End Try
+    End Function
+
     Public Function ParseXamlSchema(cache As clsCacheBase, schemaname As String, logger As ILogger, Optional showExceptionContent As Boolean = False, Optional targetSchemaIsXamlString As Boolean = False, Optional socket As Simon_MobileAppWebsocketVBHandler.IWebsocket = Nothing, Optional allowWebsocketPush As Boolean = False, Optional loadGlobalResources As Boolean = True, Optional viewerVersion As Version = Nothing) As Object Implements IXamlParserService.ParseXamlSchema
         'We need to create a *copy* of the main cache for the parsing logic
-        Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew
+        Dim sw As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew
         ' Parsing works on this copy: datakonfigs, schemas and XNSystem entries are new objects,
         ' so ViewerVariable and isStatic changes made while copying leave the source cache
         ' unchanged.
@@ -153,7 +166,7 @@ Partial Public Class DefaultXamlParserService
         Dim schemastring As String = schema.bXAML
         ' This replacer gets no DatakonfigProvider or XamlSchemaProvider, unlike the one built in
         ' ParseXamlSchemaLazy.
-        Dim xamlresult As Xaml.XamlReplacement = replacer.ReplaceAll(schemastring, 0, Nothing)
+        Dim xamlresult As ReplaceResult = replacer.ReplaceAll(schemastring, 0, Nothing)
         Return xamlresult.Replacement
     End Function
 
@@ -379,8 +392,8 @@ Partial Public Class DefaultXamlParserService
             'Add the required XML namespace URIs to the parser context
             _ParserContext.XmlnsDictionary.Add("", "http://schemas.microsoft.com/winfx/2006/xaml/presentation")
             _ParserContext.XmlnsDictionary.Add("x", "http://schemas.microsoft.com/winfx/2006/xaml")
-            _ParserContext.XmlnsDictionary.Add("SimonVis", "clr-namespace:SimonVis;assembly=SiMon_ViewerControl")
-            _ParserContext.XmlnsDictionary.Add("CommonControls", "clr-namespace:PelroVan.Controls;assembly=PelroVan")
+            _ParserContext.XmlnsDictionary.Add("SimonVis", "clr-namespace:SimonVis;assembly=SiMon_ViewerLibrary")
+            _ParserContext.XmlnsDictionary.Add("CommonControls", "clr-namespace:PelroVan.WPF.Controls;assembly=PelroVan.WPF")
 
             'Set the flag to indicate that the parser context has been initialised
             _ParserContextInitialised = True

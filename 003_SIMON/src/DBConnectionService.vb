@@ -8,7 +8,7 @@ Public MustInherit Class DBConnectionService
     ''' Releasing the command also closes and disposes the command's own connection, even when the
     ''' connection argument is Nothing. The reader is released last.
     ''' </summary>
-    Public Sub ReleaseDbObjects(connection As IDbConnection, command As IDbCommand, reader As IDataReader) Implements IDBConnectionService.ReleaseDbObjects
+    Public Sub ReleaseDbObjects(connection As IDbConnection, Optional command As IDbCommand = Nothing, Optional reader As IDataReader = Nothing) Implements IDBConnectionService.ReleaseDbObjects
         ReleaseDbObject(connection)
         ReleaseDbObject(command)
         ReleaseDbObject(reader)

@@ -19,7 +19,7 @@ Public MustInherit Class DBQueryService
 
     Public MustOverride Function GetDBParameter(name As String, value As Object) As DbParameter Implements IDBQueryService.GetDBParameter
 
-    Public Overridable Sub DeleteAllFromTable(tablename As String, Optional connectionType As DBConnectionType = DBConnectionType.config) Implements IDBQueryService.DeleteAllFromTable
+    Public Overridable Sub DeleteAllFromTable(tablename As String, Optional connectionType As DBConnectionType = DBConnectionType.Config) Implements IDBQueryService.DeleteAllFromTable
         Try
             DoExecuteNonQuery($"DELETE FROM {tablename}", connectionType)
         Catch ex As Exception
@@ -31,7 +31,7 @@ Public MustInherit Class DBQueryService
     ''' On error this overload returns 0, the same value as "no rows affected". The statement
     ''' overload returns -999 instead. A command passed in here is not released.
     ''' </summary>
-    Public Function DoExecuteNonQuery(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.config) As Integer Implements IDBQueryService.DoExecuteNonQuery
+    Public Function DoExecuteNonQuery(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBQueryService.DoExecuteNonQuery
         Try
             If command Is Nothing Then command = GetDBCommand()
 
@@ -50,7 +50,7 @@ Public MustInherit Class DBQueryService
         End Try
     End Function
 
-    Public Function DoExecuteNonQuery(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.config, Optional sqlParameters As List(Of DbParameter) = Nothing) As Integer Implements IDBQueryService.DoExecuteNonQuery
+    Public Function DoExecuteNonQuery(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.Config, Optional sqlParameters As List(Of DbParameter) = Nothing) As Integer Implements IDBQueryService.DoExecuteNonQuery
         Dim command As IDbCommand = Nothing
         Try
             command = GetDBCommand(statement, connectionType, sqlParameters)
@@ -91,7 +91,7 @@ Public MustInherit Class DBQueryService
     ''' Reader overloads do not release the command, because a data reader needs its connection
     ''' while it is read. The caller owns the reader and the connection.
     ''' </summary>
-    Public Function DoExecuteReader(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.config) As IDataReader Implements IDBQueryService.DoExecuteReader
+    Public Function DoExecuteReader(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As IDataReader Implements IDBQueryService.DoExecuteReader
         Try
 
             If command Is Nothing Then Return Nothing
@@ -113,7 +113,7 @@ Public MustInherit Class DBQueryService
     ''' The statement is used only when no command is given. A supplied command keeps its own
     ''' CommandText.
     ''' </summary>
-    Public Function DoExecuteReader(statement As String, command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.config) As IDataReader Implements IDBQueryService.DoExecuteReader
+    Public Function DoExecuteReader(statement As String, command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As IDataReader Implements IDBQueryService.DoExecuteReader
         Try
             If command Is Nothing Then
                 command = GetDBCommand()
@@ -136,7 +136,7 @@ Public MustInherit Class DBQueryService
     ''' <summary>
     ''' Integer.MinValue marks failure, because 0 can be a valid scalar result.
     ''' </summary>
-    Public Function DoExecuteScalar(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.config) As Integer Implements IDBQueryService.DoExecuteScalar
+    Public Function DoExecuteScalar(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBQueryService.DoExecuteScalar
         Dim result As Integer = 0
 
         If Not TryExecuteScalar(Of Integer)(command, connectionType, result) Then
@@ -147,7 +147,7 @@ Public MustInherit Class DBQueryService
 
     End Function
 
-    Public Function DoExecuteScalar(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.config, Optional sqlParameters As List(Of DbParameter) = Nothing) As Integer Implements IDBQueryService.DoExecuteScalar
+    Public Function DoExecuteScalar(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.Config, Optional sqlParameters As List(Of DbParameter) = Nothing) As Integer Implements IDBQueryService.DoExecuteScalar
         Dim result As Integer = 0
 
         If Not TryExecuteScalar(Of Integer)(statement, connectionType, sqlParameters, result) Then
@@ -234,7 +234,7 @@ Public MustInherit Class DBQueryService
 
     End Function
 
-    Public Overloads Function GetDBCommand(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.config, Optional sqlParameters As List(Of DbParameter) = Nothing) As IDbCommand Implements IDBQueryService.GetDBCommand
+    Public Overloads Function GetDBCommand(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.Config, Optional sqlParameters As List(Of DbParameter) = Nothing) As IDbCommand Implements IDBQueryService.GetDBCommand
 
         Dim command As IDbCommand = GetDBCommand(connectionType, sqlParameters)
 

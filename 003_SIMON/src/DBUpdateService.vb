@@ -80,7 +80,7 @@ Public MustInherit Class DBUpdateService
                 ' DoesTableExist returns -1 when the table is missing, which creates the full
                 ' history schema. It returns 0 when the table exists. -99, or any other value, is
                 ' treated as an error. History is checked before config.
-                Select Case .DoesTableExist(TableNames.getXNSystemNameByConnType(DBConnectionType.history), DBConnectionType.history)
+                Select Case .DoesTableExist(TableNames.getXNSystemNameByConnType(DBConnectionType.History), DBConnectionType.History)
 
                     Case -99
                         errHist = -99
@@ -92,7 +92,7 @@ Public MustInherit Class DBUpdateService
                         errHist = -99
                 End Select
 
-                Select Case _TableService.DoesTableExist(TableNames.getXNSystemNameByConnType(DBConnectionType.config), DBConnectionType.config)
+                Select Case _TableService.DoesTableExist(TableNames.getXNSystemNameByConnType(DBConnectionType.Config), DBConnectionType.Config)
 
                     Case -99
                         errConfig = -99
@@ -131,8 +131,8 @@ Public MustInherit Class DBUpdateService
 
         Try
 
-            Dim verHist = _XnSystem.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.history)
-            Dim verConf = _XnSystem.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.config)
+            Dim verHist = _XnSystem.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.History)
+            Dim verConf = _XnSystem.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.Config)
 
             Trace.TraceInformation($"Current config db version: {verConf}")
             Trace.TraceInformation($"Current history db version: {verHist}")
@@ -157,16 +157,16 @@ Public MustInherit Class DBUpdateService
             For Each dbUpdate In dbUpdates
 
                 'DB version prüfen
-                currentVersionHist = _XnSystem.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.history)
-                currentVersionConf = _XnSystem.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.config)
+                currentVersionHist = _XnSystem.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.History)
+                currentVersionConf = _XnSystem.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.Config)
 
                 Dim connType As DBConnectionType = DBConnectionType.undefined
 
                 ' Matching is exact string equality, so "10.1" never matches "10.10". Example:
                 ' history at 10.20 and config at 10.21 gives history only for step 10.20→10.21,
                 ' then both for 10.21→10.22.
-                If currentVersionHist = dbUpdate.currentVersion Then connType = connType Or DBConnectionType.history
-                If currentVersionConf = dbUpdate.currentVersion Then connType = connType Or DBConnectionType.config
+                If currentVersionHist = dbUpdate.currentVersion Then connType = connType Or DBConnectionType.History
+                If currentVersionConf = dbUpdate.currentVersion Then connType = connType Or DBConnectionType.Config
 
                 Trace.TraceInformation($"Trying to apply update to version {dbUpdate.targetVersion} for: {connType}")
 
@@ -182,14 +182,14 @@ Public MustInherit Class DBUpdateService
                 Dim errConf As Integer = 0
                 Dim errHist As Integer = 0
 
-                If connType.HasFlag(DBConnectionType.config) Then
-                    errConf = _XnSystem.setDBVersion(dbUpdate.targetVersion, DBConnectionType.config)
-                    _XnSystem.UpdateLastDatabaseUpdateDate(DBConnectionType.config)
+                If connType.HasFlag(DBConnectionType.Config) Then
+                    errConf = _XnSystem.setDBVersion(dbUpdate.targetVersion, DBConnectionType.Config)
+                    _XnSystem.UpdateLastDatabaseUpdateDate(DBConnectionType.Config)
                 End If
 
-                If connType.HasFlag(DBConnectionType.history) Then
-                    errHist = _XnSystem.setDBVersion(dbUpdate.targetVersion, DBConnectionType.history)
-                    _XnSystem.UpdateLastDatabaseUpdateDate(DBConnectionType.history)
+                If connType.HasFlag(DBConnectionType.History) Then
+                    errHist = _XnSystem.setDBVersion(dbUpdate.targetVersion, DBConnectionType.History)
+                    _XnSystem.UpdateLastDatabaseUpdateDate(DBConnectionType.History)
                 End If
 
                 ' setDBVersion results are summed, so a failure on either database stops the

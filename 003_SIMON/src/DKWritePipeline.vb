@@ -208,7 +208,7 @@ Public MustInherit Class DKWritePipeline
     Protected Friend Overridable Sub AddTimePeriodDelegates(dk As clsDataKonfig, writeList As List(Of clsDataKonfig.DelegateCheckNoType))
       ' A Default period adds neither cut step. Otherwise the input date and the DK date are both
       ' cut, so both sides of the old-date test share the same granularity.
-      If dk.timePeriod = DataKonfigTimeperiod.Default Then Exit Sub
+      If dk.timePeriod = DataKonfigTimeperiod.NoTimePeriod Then Exit Sub
       writeList.Add(AddressOf CutWriteDate)
       writeList.Add(AddressOf CutDatakonfigDate)
     End Sub
@@ -278,8 +278,8 @@ Public MustInherit Class DKWritePipeline
         Dim dkHandler As IDBHandlerDataKonfigs = .DataKonfigs
         Dim trans As IDBHandlerConnections = conns
         ' One connection is opened per connection type, and both are passed to DbDkWrite.
-        Dim con1 As IDbConnection = trans.GetNewConnection(DBConnectionType.Normal, True, "")
-        Dim con2 As IDbConnection = trans.GetNewConnection(DBConnectionType.Longterm, True, "")
+        Dim con1 As IDbConnection = trans.GetNewConnection(DBConnectionType.Config, True, "")
+        Dim con2 As IDbConnection = trans.GetNewConnection(DBConnectionType.History, True, "")
 
         Try
           Dim args As New DbDkWriteArgs(myDK) With {
@@ -290,17 +290,17 @@ Public MustInherit Class DKWritePipeline
           ' bool and int share the integer input field. Any other value type makes no write and
           ' returns False.
           Select Case myDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.tbool
+            Case clsDataKonfig.DataKonfigTyp._Bool
               args.Wert = Input.InputValueIntBool
-            Case clsDataKonfig.DataKonfigTyp.tint
+            Case clsDataKonfig.DataKonfigTyp._Integer
               args.Wert = Input.InputValueIntBool
-            Case clsDataKonfig.DataKonfigTyp.tnum
+            Case clsDataKonfig.DataKonfigTyp._Numeric
               args.Wert = Input.InputValueNumeric
-            Case clsDataKonfig.DataKonfigTyp.texc
+            Case clsDataKonfig.DataKonfigTyp._String
               args.Wert = GetInputValue(Input)
-            Case clsDataKonfig.DataKonfigTyp.tobj
+            Case clsDataKonfig.DataKonfigTyp._XAML
               args.Wert = GetInputValue(Input)
-            Case clsDataKonfig.DataKonfigTyp.ttime
+            Case clsDataKonfig.DataKonfigTyp._DateTime
               args.Wert = Input.InputValueDateTime
             Case Else
               trans.ReleaseDBObject(con1)
@@ -331,7 +331,7 @@ Public MustInherit Class DKWritePipeline
 
     Protected Friend Overridable Function CutWriteDate(ByRef myDK As clsDataKonfig, ByRef Input As clsWriteAction_Input) As Boolean
       Try
-        myDK.timePeriod.CutDate(Input.InputDate)
+        DataKonfigTimeperiodHelpers.CutDate(myDK.timePeriod, Input.InputDate)
       Catch myEx As Exception
         LogError(myEx, True, False)
         Return False

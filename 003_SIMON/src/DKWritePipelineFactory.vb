@@ -22,12 +22,12 @@ Public Class DKWritePipelineFactory
 
         ' Dictionary.Add throws on a duplicate key, so each value type can be registered only
         ' once.
-        _PipelineImplementations.Add(DataKonfigTyp.integer, New IntegerDKWritePipeline(_ServiceManager))
-        _PipelineImplementations.Add(DataKonfigTyp.bool, New BooleanDKWritePipeline(_ServiceManager))
-        _PipelineImplementations.Add(DataKonfigTyp.numeric, New NumericDKWritePipeline(_ServiceManager))
-        _PipelineImplementations.Add(DataKonfigTyp.string, New StringDKWritePipeline(_ServiceManager))
-        _PipelineImplementations.Add(DataKonfigTyp.blob, New BlobDKWritePipeline(_ServiceManager))
-        _PipelineImplementations.Add(DataKonfigTyp.datetime, New DateTimeDKWritePipeline(_ServiceManager))
+        _PipelineImplementations.Add(DataKonfigTyp._Integer, New IntegerDKWritePipeline(_ServiceManager))
+        _PipelineImplementations.Add(DataKonfigTyp._Bool, New BooleanDKWritePipeline(_ServiceManager))
+        _PipelineImplementations.Add(DataKonfigTyp._Numeric, New NumericDKWritePipeline(_ServiceManager))
+        _PipelineImplementations.Add(DataKonfigTyp._String, New StringDKWritePipeline(_ServiceManager))
+        _PipelineImplementations.Add(DataKonfigTyp._XAML, New BlobDKWritePipeline(_ServiceManager))
+        _PipelineImplementations.Add(DataKonfigTyp._DateTime, New DateTimeDKWritePipeline(_ServiceManager))
     End Sub
 
     Public Sub GenerateWriteActions(input As IEnumerable(Of KeyValuePair(Of String, clsDataKonfig))) Implements IDKWritePipelineFactory.GenerateWriteActions

@@ -4,7 +4,7 @@ Imports System.Data.Common
 ''' Implementations must also fulfil ISingleDBHandler, which this interface inherits.
 ''' </summary>
 Public Interface IDBCommonQueries
-    Inherits SiMon_Classes.ISingleDBHandler
+    Inherits ISingleDBHandler
 
 #Region "Commands"
     ''' <summary>
@@ -25,7 +25,7 @@ Public Interface IDBCommonQueries
     ''' Every ConnType parameter in this interface defaults to the config connection type, so
     ''' omitting it never targets another database.
     ''' </summary>
-    Sub DeleteAllFromTable(tablename As String, Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.config)
+    Sub DeleteAllFromTable(tablename As String, Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.Config)
 
 #End Region
 
@@ -37,25 +37,25 @@ Public Interface IDBCommonQueries
     ''' reader.
     ''' </summary>
     Function DoExecuteReader(_statement As String, ByRef commandobj As DbCommand,
-                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.config) As DbDataReader
+                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.Config) As DbDataReader
 
     Function DoExecuteNonQuery(_statement As String,
-                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.config,
+                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.Config,
                             Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
 
     Function DoExecuteNonQuery(ByRef commandobj As DbCommand,
-                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.config) As Integer
+                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.Config) As Integer
 
     ''' <summary>
     ''' Both scalar overloads return Integer rather than Object, so the scalar result must fit an
     ''' Integer.
     ''' </summary>
     Function DoExecuteScalar(_statement As String,
-                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.config,
+                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.Config,
                             Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
 
     Function DoExecuteScalar(ByRef commandobj As DbCommand,
-                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.config) As Integer
+                            Optional ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.Config) As Integer
 
 
 #End Region

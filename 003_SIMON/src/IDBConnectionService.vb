@@ -46,7 +46,7 @@ Public Interface IDBConnectionService
     ''' <param name="connection">The database connection to release and dispose.</param>
     ''' <param name="command">The database command to release and dispose.</param>
     ''' <param name="reader">The database data reader to release and dispose.</param>
-    Sub ReleaseDbObjects(connection As IDbConnection, command As IDbCommand, reader As IDataReader)
+    Sub ReleaseDbObjects(connection As IDbConnection, Optional command As IDbCommand = Nothing, Optional reader As IDataReader = Nothing)
     ''' <summary>
     ''' Releases the specified database command object, freeing any resources associated with it.
     ''' </summary>

@@ -12,22 +12,22 @@ Public Interface IDBQueryService
     Sub AddCommandParameter(command As IDbCommand, sqlParameter As DbParameter)
     Sub AddCommandParameter(command As IDbCommand, name As String, value As Object)
 
-    Sub DeleteAllFromTable(tablename As String, Optional connectionType As DBConnectionType = DBConnectionType.onlyDefault)
-    Function DoExecuteNonQuery(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.onlyDefault) As Integer
-    Function DoExecuteNonQuery(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.onlyDefault, Optional sqlParameters As List(Of DbParameter) = Nothing) As Integer
+    Sub DeleteAllFromTable(tablename As String, Optional connectionType As DBConnectionType = DBConnectionType.Config)
+    Function DoExecuteNonQuery(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As Integer
+    Function DoExecuteNonQuery(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.Config, Optional sqlParameters As List(Of DbParameter) = Nothing) As Integer
     Function DoExecuteReader(command As IDbCommand) As IDataReader
     ''' <summary>
     ''' A call with only a command binds to the overload above, so this one runs only when
     ''' connectionType is given.
     ''' </summary>
-    Function DoExecuteReader(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.onlyDefault) As IDataReader
-    Function DoExecuteReader(statement As String, command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.onlyDefault) As IDataReader
+    Function DoExecuteReader(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As IDataReader
+    Function DoExecuteReader(statement As String, command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As IDataReader
     ''' <summary>
     ''' The result is always an Integer, so for scalars of another type use TryExecuteScalar(Of
     ''' TResult).
     ''' </summary>
-    Function DoExecuteScalar(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.onlyDefault) As Integer
-    Function DoExecuteScalar(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.onlyDefault, Optional sqlParameters As List(Of DbParameter) = Nothing) As Integer
+    Function DoExecuteScalar(command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As Integer
+    Function DoExecuteScalar(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.Config, Optional sqlParameters As List(Of DbParameter) = Nothing) As Integer
     ''' <summary>
     ''' Result is non-null only when True is returned, so do not read it after a False return.
     ''' </summary>
@@ -38,7 +38,7 @@ Public Interface IDBQueryService
     Function GetDBParameter(name As String, value As Object) As DbParameter
 
     Function GetDBCommand() As IDbCommand
-    Function GetDBCommand(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.onlyDefault, Optional sqlParameters As List(Of DbParameter) = Nothing) As IDbCommand
+    Function GetDBCommand(statement As String, Optional connectionType As DBConnectionType = DBConnectionType.Config, Optional sqlParameters As List(Of DbParameter) = Nothing) As IDbCommand
     Function GetDBCommand(sqlParameters As List(Of DbParameter)) As IDbCommand
     Function GetDBCommand(connectionType As DBConnectionType) As IDbCommand
     Function GetDBCommand(connectionType As DBConnectionType, sqlParameters As List(Of DbParameter)) As IDbCommand

@@ -9,15 +9,15 @@ Public Interface IDBTableService
     Inherits IDBTableCreator
 
     Function AddColumn(tablename As String, columnname As String, columnProperties As String,
-                       Optional ConnType As DBConnectionType = DBConnectionType.onlyDefault) As Integer
-    Function CreateTable(cmd As IDbCommand, tableName As String, data As String, Optional ConnType As DBConnectionType = DBConnectionType.onlyDefault) As Integer
-    Function CreateTable(tableName As String, data As String, Optional ConnType As DBConnectionType = DBConnectionType.onlyDefault) As Integer
+                       Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
+    Function CreateTable(cmd As IDbCommand, tableName As String, data As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
+    Function CreateTable(tableName As String, data As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
 
     Function DoesColumnForTableExist(tableName As String, columnName As String, connectionType As DBConnectionType) As Boolean
 
-    Function DropColumn(tablename As String, columnname As String, Optional ConnType As DBConnectionType = DBConnectionType.onlyDefault) As Integer
-    Function DropTable(cmd As IDbCommand, tableName As String, Optional ConnType As DBConnectionType = DBConnectionType.onlyDefault) As Integer
-    Function DropTable(tableName As String, Optional ConnType As DBConnectionType = DBConnectionType.onlyDefault) As Integer
+    Function DropColumn(tablename As String, columnname As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
+    Function DropTable(cmd As IDbCommand, tableName As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
+    Function DropTable(tableName As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
 
     Function GetColumnNamesForTable(tableName As String, connectionType As DBConnectionType) As List(Of String)
 

@@ -32,8 +32,7 @@ Public Class IntegerDKWritePipeline
     End Sub
 
     Protected Friend Overrides Sub TriggerLastValue(dk As clsDataKonfig)
-        ' CType(Nothing, Long) is 0, so triggering sets the last value to 0.
-        dk.lastvalueint = CType(Nothing, Long)
+        dk.lastvalueint(True, Nothing) = Nothing
     End Sub
 
     Protected Friend Overrides Sub SetLastValueWithoutTrigger(dk As clsDataKonfig, Input As clsWriteAction_Input)

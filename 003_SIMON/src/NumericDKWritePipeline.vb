@@ -32,8 +32,7 @@ Public Class NumericDKWritePipeline
     End Sub
 
     Protected Friend Overrides Sub TriggerLastValue(dk As clsDataKonfig)
-        ' CType(Nothing, Double) is 0.0, so triggering sets the last value to 0.
-        dk.lastvaluenumeric = CType(Nothing, Double)
+        dk.lastvaluenumeric(True, Nothing) = Nothing
     End Sub
 
     Protected Friend Overrides Sub SetLastValueWithoutTrigger(dk As clsDataKonfig, Input As clsWriteAction_Input)

@@ -23,7 +23,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' <summary>
     ''' Checks if the Images in the image table are present in the destination path.
     ''' </summary>
-    Public Sub CheckImages(Optional BilderColl As ObservableCollection(Of clsBilder) = Nothing) Implements IDBEvents.CheckImages
+    Public Sub CheckImages(Optional BilderColl As ObservableCollection(Of clsBilder) = Nothing)
         Try
             Dim myBilder As New ObservableCollection(Of clsBilder)
             myBilder = LoadBilder(False, False)
@@ -70,25 +70,24 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' Returns the fieldname of DkobjColl dependig ont he datatype
     ''' </summary>
     ''' <returns>String.</returns>
-    Public Function GetDKDBFieldNameByType(mytype As clsDataKonfig.DataKonfigTyp) As String _
-        Implements IDBHandlerDataKonfigs.GetDKDBFieldNameByType
+    Public Function GetDKDBFieldNameByType(mytype As clsDataKonfig.DataKonfigTyp) As String
         Try
             Select Case mytype
-                Case clsDataKonfig.DataKonfigTyp.noIn
+                Case clsDataKonfig.DataKonfigTyp._nix
                     Return ""
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Text and blob types share lastvaluetext. noIn and unknown types return an
                     ' empty string, meaning there is no value column.
                     Return "lastvalueint"
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     Return "lastvaluebool"
-                Case clsDataKonfig.DataKonfigTyp.num
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     Return "lastvaluenumeric"
-                Case clsDataKonfig.DataKonfigTyp.str
+                Case clsDataKonfig.DataKonfigTyp._String
                     Return "lastvaluetext"
-                Case clsDataKonfig.DataKonfigTyp.blb
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     Return "lastvaluetext"
-                Case clsDataKonfig.DataKonfigTyp.dat
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     Return "lastvaluedatetime"
                 Case Else
                     Return ""
@@ -107,8 +106,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' Gets the bez of a datakonfig by it's ID
     ''' </summary>
     ''' <returns>String.</returns>
-    Public Function getBezDataKonfigFromID(ID As Long) As String _
-        Implements IDBHandlerDataKonfigs.getBezDataKonfigFromID
+    Public Function getBezDataKonfigFromID(ID As Long) As String
         Dim temp = ""
         Try
             ' The cache is keyed by string, so a search by ID scans every entry; an unknown ID
@@ -125,8 +123,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Return temp
     End Function
 
-    Public Function getValueTypDataKonfigFromID(ID As Long) As clsDataKonfig.DataKonfigTyp _
-        Implements IDBHandlerDataKonfigs.getValueTypDataKonfigFromID
+    Public Function getValueTypDataKonfigFromID(ID As Long) As clsDataKonfig.DataKonfigTyp
         ' An unknown ID returns the enum value 0.
         Dim temp As clsDataKonfig.DataKonfigTyp = 0
         Try
@@ -142,8 +139,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Return temp
     End Function
 
-    Public Function getDez(refid As Long) As Long _
-        Implements IDBHandlerDataKonfigs.getDez
+    Public Function getDez(refid As Long) As Long
         ' An unknown ID returns 0 decimals.
         Dim temp As Long = 0
         Try
@@ -162,19 +158,19 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Private Sub SetValueDependingOnValueType(dk As clsDataKonfig, ByRef valDate As clsValueDate, value As Object)
         Try
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     ' Booleans are stored as 0 or 1 in WertBool. A value that cannot be converted
                     ' is logged and leaves valDate unchanged for that type.
                     valDate.WertBool = Convert.ToInt32(Convert.ToBoolean(value))
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     valDate.WertInt = Convert.ToInt32(value)
-                Case clsDataKonfig.DataKonfigTyp.num
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     valDate.WertNumeric = Convert.ToDouble(value)
-                Case clsDataKonfig.DataKonfigTyp.str
+                Case clsDataKonfig.DataKonfigTyp._String
                     valDate.WertText = Convert.ToString(value)
-                Case clsDataKonfig.DataKonfigTyp.blb
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     valDate.WertText = Convert.ToString(value)
-                Case clsDataKonfig.DataKonfigTyp.dat
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     valDate.WertDateTime = Convert.ToDateTime(value)
             End Select
         Catch ex As Exception
@@ -182,8 +178,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         End Try
     End Sub
 
-    Public Function FindDKForFormel(formelText As String) As ObservableCollection(Of String) _
-        Implements IDBHandlerDataKonfigs.FindDKForFormel
+    Public Function FindDKForFormel(formelText As String) As ObservableCollection(Of String)
         Dim result As New ObservableCollection(Of String)
 
         Try
@@ -313,7 +308,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 #Region "Helper"
 
-    Public Sub MyFastLog(myMessage As String) Implements IDBEvents.MyFastLog
+    Public Sub MyFastLog(myMessage As String)
         Try
 
             ' Realtime messages go through the error log, tagged with the local time.
@@ -328,7 +323,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' Generates a stream from a string.
     ''' </summary>
     ''' <returns>Stream.</returns>
-    Public Function GenerateStreamFromString(s As String) As Stream Implements IDBEvents.GenerateStreamFromString
+    Public Function GenerateStreamFromString(s As String) As Stream
         Try
             Dim stream As New MemoryStream()
             ' Encoding.Unicode writes UTF-16 with a byte order mark, from which XmlReader detects
@@ -372,7 +367,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 #End Region
 
-    Public Function Serialize(Of T)(ByVal value As T) As String Implements IDBEvents.Serialize
+    Public Function Serialize(Of T)(ByVal value As T) As String
         Dim sb3 As String = ""
         ' A null value serializes to an empty string, the same as a failed serialization.
         If value Is Nothing Then
@@ -393,7 +388,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Return sb3
     End Function
 
-    Public Function Deserialize(Of T)(ByVal value As String) As T Implements IDBEvents.Deserialize
+    Public Function Deserialize(Of T)(ByVal value As String) As T
         ' Returns the default of T when the text cannot be parsed.
         Deserialize = Nothing
         Try
@@ -409,15 +404,15 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
     End Function
 
-    Public Function CompressString(ByVal text As String) As String Implements IDBEvents.CompressString
+    Public Function CompressString(ByVal text As String) As String
         Return modWebsocket.CompressString(text)
     End Function
 
-    Public Function DecompressString(ByVal compressedText As String) As String Implements IDBEvents.DecompressString
+    Public Function DecompressString(ByVal compressedText As String) As String
         Return modWebsocket.DecompressString(compressedText)
     End Function
 
-    Public Function GetLocalIPv4Addresses() As IPAddress() Implements IDBHandlerConnections.GetLocalIPv4Addresses
+    Public Function GetLocalIPv4Addresses() As IPAddress()
         Dim result As IPAddress() = {}
 
         Try
@@ -439,7 +434,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 #Region "DBInfos"
 
-    Public Overridable Function GetDBSubVersion() As String Implements IDBHandlerConnections.GetDBSubVersion
+    Public Overridable Function GetDBSubVersion() As String
         Dim myIniOutput = FullInitInfo
         ' An empty string covers both missing init info and a blank sub type.
         If myIniOutput Is Nothing Then Return ""
@@ -453,15 +448,15 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' <summary>
     ''' Gets all column names of a table from the Schema.
     ''' </summary>
-    Public Overridable Function GetColumnNamesForTable(tableName As String, connectionType As DBConnectionType) As System.Collections.Generic.List(Of String) Implements IDBHandlerConnections.GetColumnNamesForTable
+    Public Overridable Function GetColumnNamesForTable(tableName As String, connectionType As DBConnectionType) As System.Collections.Generic.List(Of String)
         ' The base returns an empty list; handlers that can read the schema override this.
         Return New System.Collections.Generic.List(Of String)
 
     End Function
 
 
-    Friend Function GetBinaryColumnForBilderTable() As String
-        Dim bilderColumns = GetColumnNamesForTable("TBILDER", DBConnectionType.readOnly)
+    Protected Friend Function GetBinaryColumnForBilderTable() As String
+        Dim bilderColumns = GetColumnNamesForTable("TBILDER", DBConnectionType.Config)
         ' With the base implementation of GetColumnNamesForTable this always ends here and returns
         ' Nothing.
         If bilderColumns Is Nothing OrElse bilderColumns.Count = 0 Then
@@ -482,9 +477,8 @@ Partial Public MustInherit Class SQLDBHandlingBase
 #End Region
 
 #Region "DK helper"
-    Public Property CollectionOfDKWriteOperationOrderings As Dictionary(Of String, List(Of DBOperationsWriting))
 
-    Public Function DKSetProperty(ByRef dkobj As clsDataKonfig, ByRef ChangeDict As Dictionary(Of clsDataKonfig.enumDKProperties, Object)) As Integer Implements ISingleDBHandler.DKSetProperty
+    Public Function DKSetProperty(ByRef dkobj As clsDataKonfig, ByRef ChangeDict As Dictionary(Of clsDataKonfig.enumDKProperties, Object)) As Integer Implements ISingleDBHandler.DKSetProperty, IDBHandlerDataKonfigs.DKSetProperty
 
         Dim result As Integer = 0
 
@@ -521,7 +515,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Dim result As New Concurrent.ConcurrentDictionary(Of String, clsDataKonfig)
 
         Dim command_holder As clsDBCommandHolder = GenerateSQLHolder(input.Connection, input.Command, input.Reader,
-                                                                      input.ReleaseConnection, input.ReleaseCommand, input.ReleaseReader, DBConnectionType.readOnly)
+                                                                      input.ReleaseConnection, input.ReleaseCommand, input.ReleaseReader, DBConnectionType.Config)
 
         Try
             Dim sqlstring As New StringBuilder
@@ -621,7 +615,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
     Public Function schreibeDataWert2DB(_refTDataConfig As Integer, _wertTyp As Integer, _Datum As Date _
                                         , Optional _WertInt As Integer = 0, Optional _WertBool As Integer = 0, Optional _WertNumeric As Double = 0.0, Optional _WertText As String = "" _
-                                        , Optional isUDPReceive As Boolean = False, Optional dontTriggerNotify As Boolean = False, Optional websocketsToIgnore As List(Of WebSocketBase) = Nothing) As Integer Implements IDBUpdater.schreibeDataWert2DB
+                                        , Optional isUDPReceive As Boolean = False, Optional dontTriggerNotify As Boolean = False, Optional websocketsToIgnore As List(Of WebSocketBase) = Nothing) As Integer Implements IDBHandlerDataKonfigs.schreibeDataWert2DB
         Dim myDkObj As New clsDataKonfig
 
         Try
@@ -655,7 +649,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Public Function schreibeDataWert2DB(_refTDataConfig As String, _wertTyp As Integer, _Datum As Date _
                                         , Optional _WertInt As Integer = 0, Optional _WertBool As Integer = 0, Optional _WertNumeric As Double = 0.0, Optional _WertText As String = "" _
                                         , Optional isUDPReceive As Boolean = False, Optional dontTriggerNotify As Boolean = False, Optional websocketsToIgnore As List(Of WebSocketBase) = Nothing _
-                                        , Optional _WertDate As Date = Nothing) As Integer Implements IDBUpdater.schreibeDataWert2DB
+                                        , Optional _WertDate As Date = Nothing) As Integer Implements IDBHandlerDataKonfigs.schreibeDataWert2DB
         Dim myDkObj As New clsDataKonfig
 
         Try

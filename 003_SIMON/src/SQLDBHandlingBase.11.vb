@@ -7,7 +7,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Dim Output_Retval = New clsDKWriteOutput
         ' The holder wraps the caller's connection, command and reader, and the release flags
         ' decide which of them this method frees.
-        Dim _sql_holder = GenerateSQLHolder(input.Connection, input.Command, input.Reader, input.ReleaseConnection, input.ReleaseCommand, input.ReleaseReader, DBConnectionType.normalConnection)
+        Dim _sql_holder = GenerateSQLHolder(input.Connection, input.Command, input.Reader, input.ReleaseConnection, input.ReleaseCommand, input.ReleaseReader, DBConnectionType.Config)
 
         If _sql_holder.Command IsNot Nothing Then
             ' The command is bound to the holder's connection before any statement runs.
@@ -78,7 +78,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' <summary>
     ''' Indexed properties are read using each index parameter's default value.
     ''' </summary>
-    Friend Shared Function GetValueFromPropertyInfo(singleDK As clsDataKonfig, PropInfo As Reflection.PropertyInfo) As Object
+    Protected Friend Shared Function GetValueFromPropertyInfo(singleDK As clsDataKonfig, PropInfo As Reflection.PropertyInfo) As Object
         Dim VALUE As Object = Nothing
         Dim getindexparameters = PropInfo.GetIndexParameters()
         If getindexparameters IsNot Nothing AndAlso getindexparameters.Length > 0 Then
@@ -97,7 +97,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' An unknown value is logged and returns Nothing. The callers then skip the whole
     ''' operation.
     ''' </summary>
-    Friend Function GetListToUseByEnum(input As DBDKWriteDataInformation) As List(Of TDataKonfigColumnInfo)
+    Protected Friend Function GetListToUseByEnum(input As DBDKWriteDataInformation) As List(Of TDataKonfigColumnInfo)
         Dim listToUse As List(Of TDataKonfigColumnInfo) = Nothing
         Select Case input
             Case DBDKWriteDataInformation.full
@@ -309,7 +309,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 Return 0
             End If
             ' A null DK, which only Delete lets through, skips the type check.
-            If dk IsNot Nothing AndAlso dk.valuetyp <> clsDataKonfig.DataKonfigTyp.sonstige Then
+            If dk IsNot Nothing AndAlso dk.valuetyp <> clsDataKonfig.DataKonfigTyp._nix Then
                 Return 0
             End If
             If DataInformation <> DBDKWriteDataInformation.full AndAlso DataInformation <> DBDKWriteDataInformation.onlyLastValueAndDate Then
@@ -318,7 +318,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
             ' All release flags are True, so this holder owns and frees its own connection,
             ' independent of the caller's.
-            _sql_holder = GenerateSQLHolder(Nothing, Nothing, Nothing, True, True, True, DBConnectionType.normalConnection)
+            _sql_holder = GenerateSQLHolder(Nothing, Nothing, Nothing, True, True, True, DBConnectionType.Config)
             WriteDataKonfigs_BlobSetCommandText(dk, DBOperation, _sql_holder)
         Catch ex As Exception
             LogError(ex, True, False)
@@ -374,7 +374,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Return Retval
     End Function
 
-    Public Function UpdateLastDatabaseUpdateDate(Optional ConnType As DBConnectionType = DBConnectionType.normalConnection) As Integer Implements IDBUpdater.UpdateLastDatabaseUpdateDate
+    Public Function UpdateLastDatabaseUpdateDate(Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBHandlerXNSystem.UpdateLastDatabaseUpdateDate
         Dim Retval As Integer = 0
         Dim tmpXNSys As New clsXNSystem With {
             .BEZ = "LastDataBaseUpdate",

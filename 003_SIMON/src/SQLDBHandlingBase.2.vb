@@ -179,7 +179,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 #Region "Objects in cache"
 
-    Public Property _newDataConfigCache As clsObservableConcurrentDictionary(Of String, clsDataKonfig)
+    Public Property _newDataConfigCache As New clsObservableConcurrentDictionary(Of String, clsDataKonfig)
 
 #End Region
 
@@ -187,7 +187,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' <summary>
     ''' releases DB Object, Setze to Nothing
     ''' </summary>
-    Public Sub ReleaseDBObjects(ByRef someConnection As IDbConnection, ByRef someCommand As IDbCommand, ByRef someReader As IDataReader) Implements IDBUpdater.ReleaseDBObjects
+    Public Sub ReleaseDBObjects(ByRef someConnection As IDbConnection, ByRef someCommand As IDbCommand, ByRef someReader As IDataReader) Implements IDBHandlerConnections.ReleaseDBObjects
         ' A failure while releasing one object skips the remaining ones. The error is logged, not
         ' rethrown.
         Try
@@ -205,22 +205,22 @@ Partial Public MustInherit Class SQLDBHandlingBase
         End Try
     End Sub
 
-    Public Sub ReleaseDbConnection(ByRef connection As IDbConnection) Implements IDBUpdater.ReleaseDbConnection
+    Public Sub ReleaseDbConnection(ByRef connection As IDbConnection)
         ReleaseDBObject(connection)
     End Sub
 
-    Public Sub ReleaseDbCommand(ByRef command As IDbCommand) Implements IDBUpdater.ReleaseDbCommand
+    Public Sub ReleaseDbCommand(ByRef command As IDbCommand)
         ReleaseDBObject(command)
     End Sub
 
-    Public Sub ReleaseDbReader(ByRef dataReader As IDataReader) Implements IDBUpdater.ReleaseDbReader
+    Public Sub ReleaseDbReader(ByRef dataReader As IDataReader)
         ReleaseDBObject(dataReader)
     End Sub
 #End Region
 
 #Region "Create Tables"
 
-    Public Sub CreateAllTables()
+    Public Sub CreateAllTables() Implements IDBTableCreator.CreateAllTables
         ' Errors are logged here and not rethrown.
         Try
             AutoUpdateDatabases()
@@ -229,7 +229,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         End Try
     End Sub
 
-    Public Sub LogExOutputFromDBStackExecute(ex As Exception, sName As String, wert As Object, datum As DateTime, writeType As DbDkWriteType) Implements IDBEvents.LogExOutputFromDBStackExecute
+    Public Sub LogExOutputFromDBStackExecute(ex As Exception, sName As String, wert As Object, datum As DateTime, writeType As DbDkWriteType)
         ' wert must not be Nothing, because ToString is called on it while building the message.
         LogError(New Exception($"[DBStack] Execute {writeType.ToString} Failed for: DK -> {sName} Value -> {wert.ToString} Date -> {datum.ToString}"), True, False)
     End Sub
@@ -254,8 +254,8 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' Versions are compared as text, so "2" and "02" count as different versions.
             Dim databaseVersionHistory, databaseVersionConfig As String
 
-            databaseVersionHistory = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.HistoryAndLogging)
-            databaseVersionConfig = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.ConfigAndUsers)
+            databaseVersionHistory = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.History)
+            databaseVersionConfig = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.Config)
 
             System.Diagnostics.Trace.TraceInformation($"Current config db version: {databaseVersionConfig}")
             System.Diagnostics.Trace.TraceInformation($"Current history db version: {databaseVersionHistory}")
@@ -281,17 +281,17 @@ Partial Public MustInherit Class SQLDBHandlingBase
             For Each myDBUpdate In myDBUpdates
                 ' Reread on every pass because the previous update has just changed the stored
                 ' versions.
-                databaseVersionHistory = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.HistoryAndLogging)
-                databaseVersionConfig = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.ConfigAndUsers)
+                databaseVersionHistory = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.History)
+                databaseVersionConfig = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.Config)
                 ' The flags select the databases that are at this update's currentVersion. If
                 ' neither matches, the flags are 0, the update function still runs, and no version
                 ' is written.
                 Dim updateConnType As DBConnectionType = 0
                 If databaseVersionHistory = myDBUpdate.currentVersion Then
-                    updateConnType = updateConnType Or DBConnectionType.HistoryAndLogging
+                    updateConnType = updateConnType Or DBConnectionType.History
                 End If
                 If databaseVersionConfig = myDBUpdate.currentVersion Then
-                    updateConnType = updateConnType Or DBConnectionType.ConfigAndUsers
+                    updateConnType = updateConnType Or DBConnectionType.Config
                 End If
 
                 System.Diagnostics.Trace.TraceInformation($"Trying to apply update to version {myDBUpdate.targetVersion} for: {updateConnType}")
@@ -308,14 +308,14 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
                 Dim lastReturn1 = 0
                 Dim lastReturn2 = 0
-                If updateConnType.HasFlag(DBConnectionType.ConfigAndUsers) Then
-                    lastReturn1 = setDBVersion(myDBUpdate.targetVersion, DBConnectionType.ConfigAndUsers)
-                    UpdateLastDatabaseUpdateDate(DBConnectionType.ConfigAndUsers)
+                If updateConnType.HasFlag(DBConnectionType.Config) Then
+                    lastReturn1 = setDBVersion(myDBUpdate.targetVersion, DBConnectionType.Config)
+                    UpdateLastDatabaseUpdateDate(DBConnectionType.Config)
                 End If
 
-                If updateConnType.HasFlag(DBConnectionType.HistoryAndLogging) Then
-                    lastReturn2 = setDBVersion(myDBUpdate.targetVersion, DBConnectionType.HistoryAndLogging)
-                    UpdateLastDatabaseUpdateDate(DBConnectionType.HistoryAndLogging)
+                If updateConnType.HasFlag(DBConnectionType.History) Then
+                    lastReturn2 = setDBVersion(myDBUpdate.targetVersion, DBConnectionType.History)
+                    UpdateLastDatabaseUpdateDate(DBConnectionType.History)
                 End If
 
                 ' The setDBVersion results are summed, so a failure on either database stops the
@@ -347,7 +347,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Return myReturn
     End Function
 
-    Public Function AutoUpdateDatabases() As Integer Implements IDBTableCreator.AutoUpdateDatabases
+    Public Function AutoUpdateDatabases() As Integer Implements IDBUpdater.AutoUpdateDatabases
         Dim myReturn As Integer = 0
 
 
@@ -356,7 +356,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             Dim myHistoryDBUpdateReturn = 0
             ' DoesTableExist codes: -99 means too old, -1 means missing (all tables are created),
             ' 0 means current. Any other value is treated like too old.
-            Select Case DoesTableExist(TableNames.getXNSystemNameByConnType(DBConnectionType.HistoryAndLogging), DBConnectionType.HistoryAndLogging)
+            Select Case DoesTableExist(TableNames.getXNSystemNameByConnType(DBConnectionType.History), DBConnectionType.History)
                 Case -99
                     'database too old - exit
                     myHistoryDBUpdateReturn = -99
@@ -371,7 +371,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 
             Dim myConfigUpdateReturn = 0
-            Select Case DoesTableExist(TableNames.getXNSystemNameByConnType(DBConnectionType.ConfigAndUsers), DBConnectionType.ConfigAndUsers)
+            Select Case DoesTableExist(TableNames.getXNSystemNameByConnType(DBConnectionType.Config), DBConnectionType.Config)
                 Case -99
                     'database too old - exit
                     myConfigUpdateReturn = -99

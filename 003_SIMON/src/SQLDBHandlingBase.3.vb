@@ -267,7 +267,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' </summary>
     Private Sub GenerateWriteActionsForBool(ByRef input As clsDataKonfig)
         Dim myList As New List(Of clsDataKonfig.DelegateCheckNoType)
-        If Not input.timePeriod = timePeriodEnum.no Then
+        If Not input.timePeriod = DataKonfigTimeperiod.NoTimePeriod Then
             myList.Add(AddressOf WriteActions_CutWriteDate)
             myList.Add(AddressOf WriteActions_CutDKDate)
         End If

@@ -242,7 +242,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
   ''' </summary>
   Public Function WriteAction_Bool_CheckForOnlyOnChange(ByRef myDK As clsDataKonfig, ByRef Input As clsWriteAction_Input) As Boolean
     Try
-      If myDK.lastvaluebool(LastValueOfDKEnum.Cache) = Input.InputValueIntBool Then
+      If myDK.lastvaluebool(True) = Input.InputValueIntBool Then
         Input.IsLastValueDifferentFromNewValue = False
       End If
     Catch ex As Exception
@@ -264,22 +264,22 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Dim ret As Integer = 1
 
     ' Both connections are opened before the Try, and the Finally releases them on every path.
-    Dim connConfig As IDbConnection = Me.GetNewConnection(DBConnectionType.ConfigDB, True)
-    Dim connHistory As IDbConnection = Me.GetNewConnection(DBConnectionType.HistoryDB, True)
+    Dim connConfig As IDbConnection = Me.GetNewConnection(DBConnectionType.Config, True)
+    Dim connHistory As IDbConnection = Me.GetNewConnection(DBConnectionType.History, True)
     Try
       Dim myDbWriteArgs As New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .myType = DbDkWriteType.doLastValue}
       Select Case myDK.valuetyp
-        Case clsDataKonfig.DataKonfigTyp.bool
+        Case clsDataKonfig.DataKonfigTyp._Bool
           myDbWriteArgs.Wert = Input.InputValueIntBool
-        Case clsDataKonfig.DataKonfigTyp.boolInvers
+        Case clsDataKonfig.DataKonfigTyp._Bool
           myDbWriteArgs.Wert = Input.InputValueIntBool
-        Case clsDataKonfig.DataKonfigTyp.number
+        Case clsDataKonfig.DataKonfigTyp._Numeric
           myDbWriteArgs.Wert = Input.InputValueNumeric
-        Case clsDataKonfig.DataKonfigTyp.nText
+        Case clsDataKonfig.DataKonfigTyp._String
           myDbWriteArgs.Wert = Input.InputValueString
-        Case clsDataKonfig.DataKonfigTyp.text
+        Case clsDataKonfig.DataKonfigTyp._String
           myDbWriteArgs.Wert = Input.InputValueString
-        Case clsDataKonfig.DataKonfigTyp.zDatetime
+        Case clsDataKonfig.DataKonfigTyp._DateTime
           myDbWriteArgs.Wert = Input.InputValueDateTime
         Case Else
           ReleaseDBObject(connConfig)
@@ -309,7 +309,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
   Public Function WriteActions_CutWriteDate(ByRef myDK As clsDataKonfig, ByRef Input As clsWriteAction_Input) As Boolean
     Try
-      myDK.timePeriod.CutDate(Input.InputDate)
+      DataKonfigTimeperiodHelpers.CutDate(myDK.timePeriod, Input.InputDate)
     Catch ex As Exception
       LogError(ex)
       Return False
@@ -365,7 +365,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
       myWriteCheckList.Add(AddressOf WriteAction_DateTime_ValueChangeRange)
     End If
     ' Both dates are cut before the old-date check, so the check compares cut values.
-    If input.timePeriod <> DataKonfigTimeperiod.none Then
+    If input.timePeriod <> DataKonfigTimeperiod.NoTimePeriod Then
       myWriteCheckList.Add(AddressOf WriteActions_CutWriteDate)
       myWriteCheckList.Add(AddressOf WriteActions_CutDKDate)
     End If

@@ -64,7 +64,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = DbDkWriteType.revisionsaveWOL})
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -77,7 +77,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = DbDkWriteType.revisionsaveWOL})
 
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -88,7 +88,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             addToChangeList(myDK.sName)
             StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = DbDkWriteType.pwritewerteWOL})
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -105,7 +105,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = DbDkWriteType.doLastValue})
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -143,7 +143,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 End If
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -159,7 +159,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = DbDkWriteType.pwritewerteWOL})
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -171,7 +171,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = DbDkWriteType.revisionsave})
 
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -194,7 +194,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 End If
             Next
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -210,7 +210,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             End If
 
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -220,7 +220,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' Both the value and the date are sent as text formatted with the current culture.
             SendDK2WebsocketAsync(myDK.sName, Input.InputValueDateTime.ToString(), Input.InputDate.ToString(), myDK, Input.IsFromUDP, Input.WebsocketsToIgnore)
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -248,7 +248,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 End If
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -260,7 +260,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 Return False
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -279,7 +279,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 Input.DontTrigger = True
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -297,7 +297,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 Input.DontTrigger = True
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -314,7 +314,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 myDK.lastvaluedatetime = DateTime.MinValue
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -334,7 +334,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -364,7 +364,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         If input.valueChangeRange > 0 Then
             myList.Add(AddressOf WriteAction_Integer_ValueChangeRange)
         End If
-        If Not input.timePeriod = eTimePeriod.unset Then
+        If Not input.timePeriod = DataKonfigTimeperiod.NoTimePeriod Then
             myList.Add(AddressOf WriteActions_CutWriteDate)
             myList.Add(AddressOf WriteActions_CutDKDate)
         End If
@@ -413,7 +413,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 End If
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -427,7 +427,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueIntBool, .myType = DbDkWriteType.pwritewerteWOL})
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -440,7 +440,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueIntBool, .myType = DbDkWriteType.revisionsaveWOL})
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -459,7 +459,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueIntBool, .myType = DbDkWriteType.revisionsave})
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -484,7 +484,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 End If
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True
@@ -509,7 +509,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 End If
             End If
         Catch ex As Exception
-            SiMon_Common.modLogWrapperDB.LogError(ex)
+            modLogWrapperDB.LogError(ex)
             Return False
         End Try
         Return True

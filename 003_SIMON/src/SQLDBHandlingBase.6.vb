@@ -318,7 +318,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 		' Unterminated entries skip both date-cutting steps. The old-date check below is added for
 		' every entry.
-		If input.timePeriod <> SiMon_Classes.clsDataKonfig.eDatenbankTyp.unterminiert Then
+		If input.timePeriod <> SiMon_Classes.DataKonfigTimeperiod.NoTimePeriod Then
 			writeCheckList.Add(AddressOf WriteActions_CutWriteDate)
 			writeCheckList.Add(AddressOf WriteActions_CutDKDate)
 		End If
@@ -347,7 +347,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 			' The four flags select exactly one storage delegate. Entries with ID <= 0 get no
 			' storage step and only pass through the live push and the cache.
-			writeCheckList.Add(WriteDecisionTreeNumeric.GetCorrectDelegate(WriteHistory, WriteLastValue, input.onlyOnChange = SiMon_Classes.clsDataKonfig.eOnlyOnChange.onlyonchange, input.Revisionssicher = SiMon_Classes.clsDataKonfig.eRevisionssicher.ja))
+			writeCheckList.Add(WriteDecisionTreeNumeric.GetCorrectDelegate(WriteHistory, WriteLastValue, input.onlyOnChange = 1, input.Revisionssicher = 1))
 		End If
 
 

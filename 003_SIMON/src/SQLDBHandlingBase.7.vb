@@ -373,7 +373,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         End If
 
         'Cut dates to the given input.timePeriod
-        If input.timePeriod <> SiMon_Classes.clsDataKonfig.enuZeitZerteilung.none Then
+        If input.timePeriod <> DataKonfigTimeperiod.NoTimePeriod Then
             'And only save value to cache and only write to the db if value Is diffrent from the last value
             'Cut the date from the input value To all dates should have For now the same timePeriod!!!
             tmpCheckList.Add(AddressOf WriteActions_CutWriteDate)

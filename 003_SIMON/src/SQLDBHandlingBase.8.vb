@@ -313,7 +313,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     End Sub
     Private Sub Trace_CheckDateForOldDate(myDK As clsDataKonfig, Input As clsWriteAction_Input)
     End Sub
-    Public Function SchreibeDataWert2DB_ByDataKonfig(ByRef dk As clsDataKonfig, ByVal _wertTyp As Integer, ByVal _Datum As Date, Optional ByVal _WertInt As Integer = 0, Optional ByVal _WertBool As Integer = 0, Optional ByVal _WertNumeric As Double = 0.0, Optional ByVal _WertText As String = "", Optional ByVal isUDPReceive As Boolean = False, Optional ByVal dontTriggerNotify As Boolean = False, Optional websocketsToIgnore As List(Of WebSocketBase) = Nothing, Optional ByVal _WertDate As Date = Nothing) As Integer
+    Public Function SchreibeDataWert2DB_ByDataKonfig(ByRef dk As clsDataKonfig, ByVal _wertTyp As Integer, ByVal _Datum As Date, Optional ByVal _WertInt As Integer = 0, Optional ByVal _WertBool As Integer = 0, Optional ByVal _WertNumeric As Double = 0.0, Optional ByVal _WertText As String = "", Optional ByVal isUDPReceive As Boolean = False, Optional ByVal dontTriggerNotify As Boolean = False, Optional websocketsToIgnore As List(Of WebSocketBase) = Nothing, Optional ByVal _WertDate As Date = Nothing) As Integer Implements IDBHandlerDataKonfigs.SchreibeDataWert2DB_ByDataKonfig
         ' A missing data point fails with -1 before the semaphore is touched. Callers get 0 on
         ' success and -1 on any failure or rejection.
         If dk Is Nothing Then Return -1
@@ -330,17 +330,17 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' Only these value types get an input. Any other type leaves input as Nothing, and
             ' the write fails with -1 just below.
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.webInt
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     input = New clsWriteAction_Input(_WertInt, _Datum, isUDPReceive, dontTriggerNotify, True, websocketsToIgnore)
-                Case clsDataKonfig.DataKonfigTyp.webBool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     input = New clsWriteAction_Input(_WertBool, _Datum, isUDPReceive, dontTriggerNotify, True, websocketsToIgnore)
-                Case clsDataKonfig.DataKonfigTyp.webNumeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     input = New clsWriteAction_Input(_WertNumeric, _Datum, isUDPReceive, dontTriggerNotify, True, websocketsToIgnore)
-                Case clsDataKonfig.DataKonfigTyp.webString
+                Case clsDataKonfig.DataKonfigTyp._String
                     input = New clsWriteAction_Input(_WertText, _Datum, isUDPReceive, dontTriggerNotify, True, websocketsToIgnore)
-                Case clsDataKonfig.DataKonfigTyp.customString
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     input = New clsWriteAction_Input(_WertText, _Datum, isUDPReceive, dontTriggerNotify, True, websocketsToIgnore)
-                Case clsDataKonfig.DataKonfigTyp.webDate
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     input = New clsWriteAction_Input(_WertDate, _Datum, isUDPReceive, dontTriggerNotify, True, websocketsToIgnore)
             End Select
 
@@ -420,26 +420,26 @@ Partial Public MustInherit Class SQLDBHandlingBase
         End If
         AddToDBStack(MyItem)
     End Sub
-    Public Sub DeleteAllFromTableHistory(tablename As String) Implements IDBHandlerHistory.DeleteAllFromTableHistory
+    Public Sub DeleteAllFromTableHistory(tablename As String)
         Try
-            DeleteAllFromTable(tablename, DBConnectionType.historyyear)
+            DeleteAllFromTable(tablename, DBConnectionType.History)
         Catch ex As Exception
             LogError(ex)
         End Try
     End Sub
 
-    Public Function DoExecuteReaderHistory(_statement As String, ByRef commandobj As DbCommand) As DbDataReader Implements IDBHandlerHistory.DoExecuteReaderHistory
+    Public Function DoExecuteReaderHistory(_statement As String, ByRef commandobj As DbCommand) As DbDataReader
         Try
-            Return DoExecuteReader(_statement, commandobj, DBConnectionType.historyyear)
+            Return DoExecuteReader(_statement, commandobj, DBConnectionType.History)
         Catch ex As Exception
             LogError(ex)
         End Try
         ' On error the caller gets Nothing instead of a reader and must check for it.
         Return Nothing
     End Function
-    Public Function DoExecuteNonQueryHistory(_statement As String) As Integer Implements IDBHandlerHistory.DoExecuteNonQueryHistory
+    Public Function DoExecuteNonQueryHistory(_statement As String) As Integer
         Try
-            Return DoExecuteNonQuery(_statement, DBConnectionType.historyyear, Nothing)
+            Return DoExecuteNonQuery(_statement, DBConnectionType.History, Nothing)
         Catch ex As Exception
             LogError(ex)
         End Try
@@ -448,9 +448,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Return Nothing
     End Function
 
-    Public Function DoExecuteNonQueryHistory(ByRef commandobj As DbCommand) As Integer Implements IDBHandlerHistory.DoExecuteNonQueryHistory
+    Public Function DoExecuteNonQueryHistory(ByRef commandobj As DbCommand) As Integer
         Try
-            Return DoExecuteNonQuery(commandobj, DBConnectionType.historyyear)
+            Return DoExecuteNonQuery(commandobj, DBConnectionType.History)
         Catch ex As Exception
             LogError(ex)
         End Try

@@ -144,7 +144,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     ' Each list is matched back to its config through its first value's
                     ' DataKonfigID. A config with no values in the range therefore produces no
                     ' bracket at all.
-                    Dim FoundDK As clsDataKonfig = DKs.FirstOrDefault(Function(item) item.ID = ValueList(0).DataKonfigID)
+                    Dim FoundDK As clsDataKonfig = DKs.FirstOrDefault(Function(item) item.ID = ValueList(0).refID)
                     If FoundDK IsNot Nothing Then
                         ' Each config gives one block, and blocks follow the order of the
                         ' names in TargetDKs. For example, a numeric "Temp" with values 21.5
@@ -155,23 +155,23 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         ' Value types without a case here, such as textfile, give just
                         ' "[Name]" with no values.
                         Select Case FoundDK.valuetyp
-                            Case clsDataKonfig.DataKonfigTyp.bool
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 For Each Value As clsValueDate In ValueList
                                     Result = Result & "|" & CStr(Value.WertBool) & ";" & CStr(Value.Datum)
                                 Next
-                            Case clsDataKonfig.DataKonfigTyp.text
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 For Each Value As clsValueDate In ValueList
                                     Result = Result & "|" & Value.WertText & ";" & CStr(Value.Datum)
                                 Next
-                            Case clsDataKonfig.DataKonfigTyp.numeric
+                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                 For Each Value As clsValueDate In ValueList
                                     Result = Result & "|" & CStr(Value.WertNumeric) & ";" & CStr(Value.Datum)
                                 Next
-                            Case clsDataKonfig.DataKonfigTyp.int
+                            Case clsDataKonfig.DataKonfigTyp._Integer
                                 For Each Value As clsValueDate In ValueList
                                     Result = Result & "|" & CStr(Value.WertInt) & ";" & CStr(Value.Datum)
                                 Next
-                            Case clsDataKonfig.DataKonfigTyp.timer
+                            Case clsDataKonfig.DataKonfigTyp._DateTime
                                 For Each Value As clsValueDate In ValueList
                                     Result = Result & "|" & CStr(Value.WertDateTime) & ";" & CStr(Value.Datum)
                                 Next
@@ -258,19 +258,19 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     ' database stays in place.
                     Try
                         Select Case _item.valuetyp
-                            Case clsDataKonfig.DataKonfigTyp.bool
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 ' Convert.ToInt32 on a Double rounds half to even, so an init
                                 ' value of 2.5 gives 2 and 3.5 gives 4.
                                 _item.lastvaluebool(True) = Convert.ToInt32(_item.InitWert)
-                            Case clsDataKonfig.DataKonfigTyp.int
+                            Case clsDataKonfig.DataKonfigTyp._Integer
                                 _item.lastvalueint(True) = Convert.ToInt32(_item.InitWert)
-                            Case clsDataKonfig.DataKonfigTyp.numeric
+                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                 _item.lastvaluenumeric(True) = _item.InitWert
-                            Case clsDataKonfig.DataKonfigTyp.text
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 _item.lastvaluetext(True) = _item.InitWert.ToString()
-                            Case clsDataKonfig.DataKonfigTyp.textfile
+                            Case clsDataKonfig.DataKonfigTyp._XAML
                                 _item.lastvaluetext(True) = _item.InitWert.ToString()
-                            Case clsDataKonfig.DataKonfigTyp.timer
+                            Case clsDataKonfig.DataKonfigTyp._DateTime
                                 _item.lastvaluedatetime(True) = Convert.ToDateTime(_item.InitWert)
                         End Select
                     Catch ex As Exception

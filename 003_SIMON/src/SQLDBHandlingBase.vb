@@ -4,7 +4,7 @@ Imports Simon_MobileAppWebsocketVBHandler
 Imports SiMon_Classes
 
 Public MustInherit Partial Class SQLDBHandlingBase
-    Implements ISingleDBHandler, IDBHandlerDataVis, IDBHandlerConnections, IDBTableCreator, IDBUpdater, IDBCommonQueries, IDBEvents, IDBHandlerHistory, IDBHandlerAPI, IDBHandlerApiKeys, IDBHandlerBACNet, IDBHandlerBasicUDP, IDBHandlerBeckhoff, IDBHandlerBilder, IDBHandlerCMI, IDBHandlerDataKonfigs, IDBHandlerExport, IDBHandlerFilterIN, IDBHandlerFormel, IDBHandlerKNX, IDBHandlerLastgang, IDBHandlerMacro, IDBHandlerMailing, IDBHandlerMeldung, IDBHandlerModBus, IDBHandlerMQTT, IDBHandlerNeuralNet, IDBHandlerOPC, IDBHandlerRegel, IDBHandlerS7, IDBHandlerXAMLSchema, IDBHandlerSNMP, IDBHandlerUser, IDBHandlerWebsocketConnector, IDBHandlerWWWSchema, IDBHandlerXNSystem
+    Implements ISingleDBHandler, IDBHandlerDataVis, IDBHandlerConnections, IDBTableCreator, IDBUpdater, IDBCommonQueries, IDBEvents, IDBHandlerHistory, IDBHandlerAPI, IDBHandlerApiKeys, IDBHandlerBACNet, IDBHandlerBasicUDP, IDBHandlerBeckhoff, IDBHandlerBilder, IDBHandlerCMI, IDBHandlerDataKonfigs, IDBHandlerExport, IDBHandlerFilterIN, IDBHandlerFormel, IDBHandlerKNX, IDBHandlerLastgang, IDBHandlerMacro, IDBHandlerMailing, IDBHandlerMeldung, IDBHandlerModBus, IDBHandlerMQTT, IDBHandlerNeuralNet, IDBHandlerOPC, IDBHandlerRegel, IDBHandlerS7, IDBHandlerXAMLSchema, IDBHandlerSNMP, IDBHandlerUser, IDBHandlerWebsocketConnector, IDBHandlerWWWSchema, IDBHandlerXNSystem, IDBObjectReleaser
 
     ''' <summary>
     ''' A ReadOnly field can be assigned only in a constructor of this class, in any of its
@@ -23,48 +23,21 @@ Public MustInherit Partial Class SQLDBHandlingBase
     Protected Friend DBStackCache As IDBStackCache
     Protected Friend DKWritePipelineFactory As IDKWritePipelineFactory
 
-    ''' <summary>
-    ''' DBVersion is a String, so any ordering between versions has to be decided by the code
-    ''' that reads it, not by comparing this value.
-    ''' </summary>
-    Public Property NoHistory As Boolean
-    Public Property DBVersion As String
-    Public Property ConnectionTestSuccessful As Boolean
-    ''' <summary>
-    ''' Until it is assigned, StartUpTime holds Date's default value, 1/1/0001.
-    ''' </summary>
-    Public Property StartUpTime As Date
-    Public Property FullInitInfo As clsIniOutput
 
     Private Const ConnectionTestContextIdPrevMsgHistory As String = "prevmsghistory"
     Private Const ConnectionTestContextIdNewMsgHistory As String = "newmsghistory"
     Private Const ConnectionTestContextIdPrevMsgConfig As String = "prevmsgconfig"
     Private Const ConnectionTestContextIdNewMsgConfig As String = "newmsgconfig"
 
-    ''' <summary>
-    ''' This cache is private to this class, so engine subclasses cannot reach it and it must be
-    ''' managed from this class's own parts. Its entries are keyed by string.
-    ''' </summary>
-    Private Property _newDataConfigCache As clsObservableConcurrentDictionary(Of String, clsDataKonfig)
-    ''' <summary>
-    ''' A plain List is not thread-safe. It needs outside locking if it is filled and read from
-    ''' different threads.
-    ''' </summary>
-    Public Property DatabaseUpdates As List(Of clsDBUpdate)
 
-    Public Event ExportRequested As ExportRequestedEventHandler
-    Public Event ExportByNameRequested As ExportRequestedByNameEventHandler
+    Public Event ExportRequested As ExportRequestedEventHandler Implements IDBEvents.ExportRequested
+    Public Event ExportByNameRequested As ExportRequestedByNameEventHandler Implements IDBEvents.ExportByNameRequested
 
-    ''' <summary>
-    ''' A plain Dictionary and List are not thread-safe. If this is read while another thread
-    ''' changes it, access has to be synchronised outside this class.
-    ''' </summary>
-    Public Property CollectionOfDKWriteOperationOrderings As Dictionary(Of String, List(Of DBOperationsWriting))
 
     ''' <summary>
     ''' Nur Wert wird gelesen da im Backend die liste der nachzutragenden historywerte nur clsvaluedate enthalten darf
     ''' </summary>
-    Public MustOverride Function GetHistoryValueCount(ByVal dk As clsDataKonfig) As Integer Implements IDBUpdater.GetHistoryValueCount, IDBHandlerDataVis.GetHistoryValueCount
+    Public MustOverride Function GetHistoryValueCount(ByVal dk As clsDataKonfig) As Integer Implements IDBHandlerDataVis.GetHistoryValueCount
 
     ''' <summary>
     ''' In Visual Basic, a call that passes only dk binds to the single-argument overload above,
@@ -79,20 +52,20 @@ Public MustInherit Partial Class SQLDBHandlingBase
     ''' ExMessage is Optional and ByRef. When a caller omits it, any message the implementation
     ''' writes into it is lost. The same method satisfies both IDBHandler and ISingleDBHandler.
     ''' </summary>
-    Public MustOverride Function GetNewConnection(ConnType As DBConnectionType, Optional GenerateLogOnException As Boolean = True, Optional ByRef ExMessage As String = "") As IDbConnection Implements IDBHandler.GetNewConnection, ISingleDBHandler.GetNewConnection
+    Public MustOverride Function GetNewConnection(ConnType As DBConnectionType, Optional GenerateLogOnException As Boolean = True, Optional ByRef ExMessage As String = "") As IDbConnection Implements IDBHandlerConnections.GetNewConnection, ISingleDBHandler.GetNewConnection
 
-    Public MustOverride Function GetNewConnectionString(ConnType As DBConnectionType) As String Implements IDBHandler.GetNewConnectionString, ISingleDBHandler.GetNewConnectionString
+    Public MustOverride Function GetNewConnectionString(ConnType As DBConnectionType) As String Implements IDBHandlerConnections.GetNewConnectionString, ISingleDBHandler.GetNewConnectionString
 
     ''' <summary>
     ''' These three overloads are chosen by the declared type of the caller's variable. ByRef
     ''' lets an implementation replace or clear the caller's variable, not only the object it
     ''' points to.
     ''' </summary>
-    Public MustOverride Sub ReleaseDBObject(ByRef someConnection As IDbConnection) Implements IDBObjectReleaser.ReleaseDBObject
+    Public MustOverride Sub ReleaseDBObject(ByRef someConnection As IDbConnection) Implements IDBObjectReleaser.ReleaseDBObject, IDBHandlerConnections.ReleaseDBObject
 
-    Public MustOverride Sub ReleaseDBObject(ByRef someCommand As IDbCommand) Implements IDBObjectReleaser.ReleaseDBObject
+    Public MustOverride Sub ReleaseDBObject(ByRef someCommand As IDbCommand) Implements IDBObjectReleaser.ReleaseDBObject, IDBHandlerConnections.ReleaseDBObject
 
-    Public MustOverride Sub ReleaseDBObject(ByRef someReader As IDataReader) Implements IDBObjectReleaser.ReleaseDBObject
+    Public MustOverride Sub ReleaseDBObject(ByRef someReader As IDataReader) Implements IDBObjectReleaser.ReleaseDBObject, IDBHandlerConnections.ReleaseDBObject
 
     Public MustOverride Sub CreateAllTablesInConfigDatabase() Implements IDBTableCreator.CreateAllTablesInConfigDatabase
 
@@ -107,7 +80,7 @@ Public MustInherit Partial Class SQLDBHandlingBase
     ''' variants below exist only on this class, so callers reached through an interface cannot
     ''' batch. The ByRef GenerateExOutput flag lets the callee change the caller's own flag.
     ''' </summary>
-    Public MustOverride Function ExecuteDBStackItem(myItem As DbDkWriteArgs, connConfig As IDbConnection, connHistory As IDbConnection, ByRef GenerateExOutput As Boolean) As Integer Implements IDBHandler.ExecuteDBStackItem
+    Public MustOverride Function ExecuteDBStackItem(myItem As DbDkWriteArgs, connConfig As IDbConnection, connHistory As IDbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
     ''' <summary>
     ''' This method takes only the config connection, so a block passed here cannot write
@@ -124,105 +97,105 @@ Public MustInherit Partial Class SQLDBHandlingBase
     ''' continue the chain, and it must be added to IDBUpdater as well as here. Protected does
     ''' not hide these methods from callers that hold an IDBUpdater reference.
     ''' </summary>
-    Protected MustOverride Sub DBUpdate100_101(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate100_101
+    Protected MustOverride Sub DBUpdate100_101(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate101_102(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate101_102
+    Protected MustOverride Sub DBUpdate101_102(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate102_103(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate102_103
+    Protected MustOverride Sub DBUpdate102_103(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate103_104(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate103_104
+    Protected MustOverride Sub DBUpdate103_104(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate104_105(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate104_105
+    Protected MustOverride Sub DBUpdate104_105(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate105_106(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate105_106
+    Protected MustOverride Sub DBUpdate105_106(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate106_107(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate106_107
+    Protected MustOverride Sub DBUpdate106_107(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate107_108(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate107_108
+    Protected MustOverride Sub DBUpdate107_108(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate108_109(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate108_109
+    Protected MustOverride Sub DBUpdate108_109(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
     ''' <summary>
     ''' The version labels in these step names jump from 109 to 1010. Compared as plain strings,
     ''' 1010 would sort before 109, so the labels must not be ordered as text.
     ''' </summary>
-    Protected MustOverride Sub DBUpdate109_1010(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate109_1010
+    Protected MustOverride Sub DBUpdate109_1010(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1010_1011(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1010_1011
+    Protected MustOverride Sub DBUpdate1010_1011(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1011_1012(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1011_1012
+    Protected MustOverride Sub DBUpdate1011_1012(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1012_1013(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1012_1013
+    Protected MustOverride Sub DBUpdate1012_1013(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1013_1014(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1013_1014
+    Protected MustOverride Sub DBUpdate1013_1014(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1014_1015(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1014_1015
+    Protected MustOverride Sub DBUpdate1014_1015(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1015_1016(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1015_1016
+    Protected MustOverride Sub DBUpdate1015_1016(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1016_1017(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1016_1017
+    Protected MustOverride Sub DBUpdate1016_1017(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1017_1018(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1017_1018
+    Protected MustOverride Sub DBUpdate1017_1018(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1018_1019(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1018_1019
+    Protected MustOverride Sub DBUpdate1018_1019(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1019_1020(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1019_1020
+    Protected MustOverride Sub DBUpdate1019_1020(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1020_1021(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1020_1021
+    Protected MustOverride Sub DBUpdate1020_1021(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1021_1022(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1021_1022
+    Protected MustOverride Sub DBUpdate1021_1022(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1022_1023(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1022_1023
+    Protected MustOverride Sub DBUpdate1022_1023(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1023_1024(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1023_1024
+    Protected MustOverride Sub DBUpdate1023_1024(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1024_1025(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1024_1025
+    Protected MustOverride Sub DBUpdate1024_1025(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1025_1026(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1025_1026
+    Protected MustOverride Sub DBUpdate1025_1026(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-    Protected MustOverride Sub DBUpdate1026_1027(ByRef output As Integer, ByVal DBType As DBConnectionType) Implements IDBUpdater.DBUpdate1026_1027
+    Protected MustOverride Sub DBUpdate1026_1027(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
     ''' <summary>
     ''' These two methods return provider-specific ADO.NET objects. Update code can build
     ''' commands with them without naming the concrete provider.
     ''' </summary>
-    Public MustOverride Function GetDBCommand() As Data.Common.DbCommand Implements IDBUpdater.GetDBCommand
+    Public MustOverride Function GetDBCommand() As Data.Common.DbCommand Implements IDBCommonQueries.GetDBCommand
 
-    Public MustOverride Function GetDBParameter(name As String, value As Object) As Data.Common.DbParameter Implements IDBUpdater.GetDBParameter
+    Public MustOverride Function GetDBParameter(name As String, value As Object) As Data.Common.DbParameter Implements IDBCommonQueries.GetDBParameter
 
     ''' <summary>
     ''' ConnType defaults to Config, so clearing a history table requires passing the history
     ''' connection type.
     ''' </summary>
-    Public MustOverride Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) Implements IDBUpdater.DeleteAllFromTable
+    Public MustOverride Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) Implements IDBCommonQueries.DeleteAllFromTable
 
     ''' <summary>
     ''' The command is handed back ByRef so the caller still holds it while reading. An ADO.NET
     ''' data reader needs its connection open, so the reader and the command must stay alive
     ''' together and then go to ReleaseDBObject.
     ''' </summary>
-    Public MustOverride Function DoExecuteReader(_statement As String, ByRef commandobj As Data.Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Data.Common.DbDataReader Implements IDBUpdater.DoExecuteReader
+    Public MustOverride Function DoExecuteReader(_statement As String, ByRef commandobj As Data.Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Data.Common.DbDataReader Implements IDBCommonQueries.DoExecuteReader
 
     ''' <summary>
     ''' SQLParameters defaults to Nothing, so a caller that passes no list sends the statement
     ''' without parameters.
     ''' </summary>
-    Public MustOverride Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of Data.Common.DbParameter) = Nothing) As Integer Implements IDBUpdater.DoExecuteNonQuery
+    Public MustOverride Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of Data.Common.DbParameter) = Nothing) As Integer Implements IDBCommonQueries.DoExecuteNonQuery
 
     ''' <summary>
     ''' This overload takes a prepared command ByRef, so the implementation may hand a different
     ''' command object back to the caller.
     ''' </summary>
-    Public MustOverride Function DoExecuteNonQuery(ByRef commandobj As Data.Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBUpdater.DoExecuteNonQuery
+    Public MustOverride Function DoExecuteNonQuery(ByRef commandobj As Data.Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBCommonQueries.DoExecuteNonQuery
 
     ''' <summary>
     ''' The result type is Integer, so a scalar that is text, or a number outside the Int32
     ''' range, cannot come back through this method. Ids typed as Long elsewhere, as in
     ''' schreibeRegelDetail and UserLogin, do not fit this return.
     ''' </summary>
-    Public MustOverride Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of Data.Common.DbParameter) = Nothing) As Integer Implements IDBUpdater.DoExecuteScalar
+    Public MustOverride Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of Data.Common.DbParameter) = Nothing) As Integer Implements IDBCommonQueries.DoExecuteScalar
 
-    Public MustOverride Function DoExecuteScalar(ByRef commandobj As Data.Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBUpdater.DoExecuteScalar
+    Public MustOverride Function DoExecuteScalar(ByRef commandobj As Data.Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBCommonQueries.DoExecuteScalar
 
     ''' <summary>
     ''' This method implements no interface, so it is reachable only through this class or a
@@ -230,28 +203,28 @@ Public MustInherit Partial Class SQLDBHandlingBase
     ''' </summary>
     Public MustOverride Function HandleFormattedHistoryValueQuery(ID As Long, query As String, mode As clsLastgang.CalculationMode) As List(Of LastgangHistoryValue)
 
-    Public MustOverride Function GetDKKonfigTableValueType(myType As clsDataKonfig.DataKonfigTyp) As String Implements IDBUpdater.GetDKKonfigTableValueType
+    Public MustOverride Function GetDKKonfigTableValueType(myType As clsDataKonfig.DataKonfigTyp) As String
 
-    Protected MustOverride Function RenameBilderBinaryColumn() As Integer Implements IDBUpdater.RenameBilderBinaryColumn
+    Protected MustOverride Function RenameBilderBinaryColumn() As Integer
 
 #Region "IDBHandlerDataVis Interface"
     ''' <summary>
     ''' Upload and TOP are passed to the implementation unchanged. TOP defaults to 0, and the
     ''' value is interpreted by each engine.
     ''' </summary>
-    Public MustOverride Function LoadAllWerteByDataKonfig(ID As Long, Optional Upload As Boolean = False, Optional TOP As Long = 0) As ObservableCollection(Of clsValueDate) Implements IDBHandlerDataVis.LoadAllWerteByDataKonfig
+    Public MustOverride Function LoadAllWerteByDataKonfig(ID As Long, Optional Upload As Boolean = False, Optional TOP As Long = 0) As ObservableCollection(Of clsValueDate) Implements IDBHandlerHistory.LoadAllWerteByDataKonfig
 
-    Public MustOverride Function LoadAllWerteByDataKonfigAndREALTime(ID As Long, Von As Date, Bis As Date) As List(Of clsValueDate) Implements IDBHandlerDataVis.LoadAllWerteByDataKonfigAndREALTime
+    Public MustOverride Function LoadAllWerteByDataKonfigAndREALTime(ID As Long, Von As Date, Bis As Date) As List(Of clsValueDate) Implements IDBHandlerHistory.LoadAllWerteByDataKonfigAndREALTime
 
     ''' <summary>
     ''' There are two overloads, one for a single ID and one for an ID array. Both return a
     ''' String even though the name mentions a DataTable.
     ''' </summary>
-    Public MustOverride Function LoadAllWerteByDataKonfigAndREALTimeIntoDataTable(ID As Long, Von As Date, Bis As Date) As String Implements IDBHandlerDataVis.LoadAllWerteByDataKonfigAndREALTimeIntoDataTable
+    Public MustOverride Function LoadAllWerteByDataKonfigAndREALTimeIntoDataTable(ID As Long, Von As Date, Bis As Date) As String Implements IDBHandlerHistory.LoadAllWerteByDataKonfigAndREALTimeIntoDataTable
 
-    Public MustOverride Function LoadWerteByDataKonfigAndTop(ID As Long, Optional TOP As Long = 0) As ObservableCollection(Of clsWertMig) Implements IDBHandlerDataVis.LoadWerteByDataKonfigAndTop
+    Public MustOverride Function LoadWerteByDataKonfigAndTop(ID As Long, Optional TOP As Long = 0) As ObservableCollection(Of clsWertMig) Implements IDBHandlerHistory.LoadWerteByDataKonfigAndTop
 
-    Public MustOverride Function LoadAllWerteByDataKonfigAndREALTimeIntoDataTable(IDs() As Long, Von As Date, Bis As Date) As String Implements IDBHandlerDataVis.LoadAllWerteByDataKonfigAndREALTimeIntoDataTable
+    Public MustOverride Function LoadAllWerteByDataKonfigAndREALTimeIntoDataTable(IDs() As Long, Von As Date, Bis As Date) As String Implements IDBHandlerHistory.LoadAllWerteByDataKonfigAndREALTimeIntoDataTable
 
 #End Region 'IDBHandlerDataVis Interface
 
@@ -263,19 +236,19 @@ Public MustInherit Partial Class SQLDBHandlingBase
     Public MustOverride Function LoadFormattedHistoryByDKIDWithinTimeframe(ID As Long,
                                             Modus As clsLastgang.CalculationMode,
                                             Von As Date,
-                                            Bis As Date) As List(Of LastgangHistoryValue)
+                                            Bis As Date) As List(Of LastgangHistoryValue) Implements IDBHandlerHistory.LoadFormattedHistoryByDKIDWithinTimeframe
 
     ''' <summary>
     ''' The value table is named by the caller as a string, and valuesToKeep is a Long count.
     ''' </summary>
-    Public MustOverride Function DeleteHistoryValuesForDBCleaner(ByVal ID As Long, ByVal valueTable As String, ByVal valuesToKeep As Long) As Integer Implements IDBHandlerDataVis.DeleteHistoryValuesForDBCleaner
+    Public MustOverride Function DeleteHistoryValuesForDBCleaner(ByVal ID As Long, ByVal valueTable As String, ByVal valuesToKeep As Long) As Integer Implements IDBHandlerHistory.DeleteHistoryValuesForDBCleaner
 
 #End Region 'Lastgang
     ''' <summary>
     ''' This method returns a BlockingCollection, unlike the ObservableCollection returned by
     ''' most loaders here.
     ''' </summary>
-    Public MustOverride Function LoadDataKonfigByDatum(_datum As Date) As BlockingCollection(Of clsDataKonfig) Implements IDBHandlerDataVis.LoadDataKonfigByDatum
+    Public MustOverride Function LoadDataKonfigByDatum(_datum As Date) As BlockingCollection(Of clsDataKonfig) Implements IDBHandlerHistory.LoadDataKonfigByDatum
 
 #Region "apikeys"
 
@@ -284,13 +257,13 @@ Public MustInherit Partial Class SQLDBHandlingBase
     ''' its behaviour reaches callers of both interfaces. The same holds for the three members
     ''' that follow.
     ''' </summary>
-    Public MustOverride Function schreibeConfigApiClass(Config As clsConfigApiClass) As Integer Implements IDBHandlerAPI.schreibeConfigApiClass, IDBHandlerXAMLSchema.schreibeConfigApiClass
+    Public MustOverride Function schreibeConfigApiClass(Config As clsConfigApiClass) As Integer Implements IDBHandlerAPI.schreibeConfigApiClass
 
-    Public MustOverride Function schreibeConfigApiMethod(Config As clsConfigApiMethod) As Integer Implements IDBHandlerAPI.schreibeConfigApiMethod, IDBHandlerXAMLSchema.schreibeConfigApiMethod
+    Public MustOverride Function schreibeConfigApiMethod(Config As clsConfigApiMethod) As Integer Implements IDBHandlerAPI.schreibeConfigApiMethod
 
-    Public MustOverride Function readConfigApiClassFromDB() As ObservableCollection(Of clsConfigApiClass) Implements IDBHandlerAPI.readConfigApiClassFromDB, IDBHandlerXAMLSchema.readConfigApiClassFromDB
+    Public MustOverride Function readConfigApiClassFromDB() As ObservableCollection(Of clsConfigApiClass) Implements IDBHandlerAPI.readConfigApiClassFromDB
 
-    Public MustOverride Function readConfigApiMethodFromDB() As ObservableCollection(Of clsConfigApiMethod) Implements IDBHandlerAPI.readConfigApiMethodFromDB, IDBHandlerXAMLSchema.readConfigApiMethodFromDB
+    Public MustOverride Function readConfigApiMethodFromDB() As ObservableCollection(Of clsConfigApiMethod) Implements IDBHandlerAPI.readConfigApiMethodFromDB
 
     Public MustOverride Function DeleteSingleApiClassFromDB(ApiClass As clsConfigApiClass) As Integer Implements IDBHandlerAPI.DeleteSingleApiClassFromDB
 
@@ -416,29 +389,29 @@ Public MustInherit Partial Class SQLDBHandlingBase
     ''' This last-value write takes a caller's connection and the ByRef exception flag. The blob
     ''' variant below takes neither, so it cannot join the caller's connection.
     ''' </summary>
-    Public MustOverride Function schreibeDataKonfigLastValueBySName(ByVal sName As String, ByVal wert As Object, ByVal datum As Date, ByVal conn As IDbConnection, ByRef GenerateExOutput As Boolean) As Integer
+    Public MustOverride Function schreibeDataKonfigLastValueBySName(ByVal sName As String, ByVal wert As Object, ByVal datum As Date, ByVal conn As IDbConnection, ByRef GenerateExOutput As Boolean) As Integer Implements IDBHandlerDataKonfigs.schreibeDataKonfigLastValueBySName
 
-    Public MustOverride Function schreibeDataKonfigBlobLastValueBySName(ByVal sName As String, ByVal wert As String, ByVal datum As Date) As Integer
+    Public MustOverride Function schreibeDataKonfigBlobLastValueBySName(ByVal sName As String, ByVal wert As String, ByVal datum As Date) As Integer Implements IDBHandlerDataKonfigs.schreibeDataKonfigBlobLastValueBySName
 
     ''' <summary>
     ''' ByRef allows the implementation to replace the caller's dictionary variable as well as
     ''' return a dictionary.
     ''' </summary>
-    Public MustOverride Function LoadBlobValues(ByRef CachedDKs As ConcurrentDictionary(Of String, clsDataKonfig)) As ConcurrentDictionary(Of String, clsDataKonfig)
+    Public MustOverride Function LoadBlobValues(ByRef CachedDKs As ConcurrentDictionary(Of String, clsDataKonfig)) As ConcurrentDictionary(Of String, clsDataKonfig) Implements IDBHandlerDataKonfigs.LoadBlobValues
 
     ''' <summary>
     ''' PushChange and RefreshWriteActions both default to True. A caller that skips those side
     ''' effects must pass False explicitly. Because dkobj is ByRef, the caller's reference may
     ''' be replaced.
     ''' </summary>
-    Public MustOverride Function DKChange(ByRef dkobj As clsDataKonfig, ChangeName As clsDataKonfig.enumDKProperties, ChangeValue As Object, Optional PushChange As Boolean = True, Optional RefreshWriteActions As Boolean = True) As Boolean Implements IDBHandlerDataVis.DKChange
+    Public MustOverride Function DKChange(ByRef dkobj As clsDataKonfig, ChangeName As clsDataKonfig.enumDKProperties, ChangeValue As Object, Optional PushChange As Boolean = True, Optional RefreshWriteActions As Boolean = True) As Boolean Implements IDBHandlerDataKonfigs.DKChange
 
     ''' <summary>
     ''' This method takes Data.Common.DbConnection, while ExecuteDBStackItem takes
     ''' IDbConnection. A caller that holds only an IDbConnection needs a cast before it can call
     ''' this.
     ''' </summary>
-    Public MustOverride Function DbDkWrite(ByVal myItem As DbDkWriteArgs, ByVal connConfig As Data.Common.DbConnection, ByVal connHistory As Data.Common.DbConnection, ByRef GenerateExOutput As Boolean) As Integer
+    Public MustOverride Function DbDkWrite(ByVal myItem As DbDkWriteArgs, ByVal connConfig As Data.Common.DbConnection, ByVal connHistory As Data.Common.DbConnection, ByRef GenerateExOutput As Boolean) As Integer Implements IDBHandlerDataKonfigs.DbDkWrite
 
     Protected MustOverride Sub WriteDataKonfigs_BlobSetCommandText(ByVal dk As clsDataKonfig, ByVal DBOperation As DBOperationsWriting, ByVal _sql_holder As clsDBCommandHolder)
     ''' <summary>
@@ -690,7 +663,7 @@ Public MustInherit Partial Class SQLDBHandlingBase
 
     Public MustOverride Function schreibeS7ReadSub(ReadBase As ObservableCollection(Of clsConfigS7ReadSubConfig)) As Integer Implements IDBHandlerS7.schreibeS7ReadSub
 
-    Public MustOverride Function DeleteSchemaBySName(sName As String) As Integer Implements IDBHandlerS7.DeleteSchemaBySName
+    Public MustOverride Function DeleteSchemaBySName(sName As String) As Integer Implements IDBHandlerXAMLSchema.DeleteSchemaBySName
 
 #End Region 'S7
 
@@ -801,7 +774,7 @@ Public MustInherit Partial Class SQLDBHandlingBase
     ''' Unlike schreibeXNSystem, this method defaults to the history connection, and it also
     ''' serves IDBUpdater.
     ''' </summary>
-    Public MustOverride Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer Implements IDBHandlerXNSystem.schreibeXNSystemHistory, IDBUpdater.schreibeXNSystemHistory
+    Public MustOverride Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer Implements IDBHandlerXNSystem.schreibeXNSystemHistory
 
     Public MustOverride Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.Config) As ObservableCollection(Of clsXNSystem) Implements IDBHandlerXNSystem.LoadXNSystem
 
@@ -814,18 +787,18 @@ Public MustInherit Partial Class SQLDBHandlingBase
     ''' Both XNSystem readers default to the config database. To read the history side, ConnType
     ''' must be passed explicitly.
     ''' </summary>
-    Public MustOverride Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String Implements IDBHandlerXNSystem.ReadTableXNSystemVarTXT, IDBUpdater.ReadTableXNSystemVarTXT
+    Public MustOverride Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String Implements IDBHandlerXNSystem.ReadTableXNSystemVarTXT
 
-    Public MustOverride Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String Implements IDBHandlerXNSystem.ReadFromXNSystem, IDBUpdater.ReadFromXNSystem
+    Public MustOverride Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String Implements IDBHandlerXNSystem.ReadFromXNSystem
 
-    Public MustOverride Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBHandlerXNSystem.updatexnsystem, IDBUpdater.updatexnsystem
+    Public MustOverride Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBHandlerXNSystem.updatexnsystem
 
     ''' <summary>
     ''' setDBVersion and getDBVersion default to the config database. The history database's
     ''' version is read or written only when DBConnectionType.History is passed.
     ''' </summary>
-    Public MustOverride Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBUpdater.setDBVersion
+    Public MustOverride Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBHandlerXNSystem.setDBVersion
 
-    Public MustOverride Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.Config) As clsXNSystem Implements IDBUpdater.getDBVersion
+    Public MustOverride Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.Config) As clsXNSystem Implements IDBHandlerXNSystem.getDBVersion
 
 End Class

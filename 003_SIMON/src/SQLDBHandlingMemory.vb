@@ -11,11 +11,11 @@ Public Class SQLDBHandlingMemory
     Inherits SQLDBHandlingBase
 
     ''' <summary>
-    ''' CallBaseInit is passed on unchanged and MemoryDB is always True, so the base class is always
-    ''' told it is running on the memory variant.
+    ''' CallBaseInit is passed on unchanged and SkipConnectionTest is always True, so the base class
+    ''' never tests a connection for the memory variant.
     ''' </summary>
     Public Sub New(iniOutput As clsIniOutput, serviceManager As IDBHandlerServiceManager, Optional CallBaseInit As Boolean = True)
-        MyBase.New(iniOutput, serviceManager, CallBaseInit:=CallBaseInit, MemoryDB:=True)
+        MyBase.New(iniOutput, serviceManager, CallBaseInit:=CallBaseInit, SkipConnectionTest:=True)
     End Sub
 
 #Region "Bilder"
@@ -70,7 +70,7 @@ Public Class SQLDBHandlingMemory
     ''' <summary>
     ''' Returns 0 without storing _value.
     ''' </summary>
-    Public Overrides Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer
+    Public Overrides Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return 0
     End Function
 
@@ -120,7 +120,7 @@ Public Class SQLDBHandlingMemory
     ''' <summary>
     ''' Does nothing for any table name or connection type.
     ''' </summary>
-    Public Overrides Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.History)
+    Public Overrides Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.Config)
         Return
     End Sub
     ''' <summary>
@@ -332,14 +332,14 @@ Public Class SQLDBHandlingMemory
     ''' <summary>
     ''' Returns 0, and a later LoadXNSystem still returns an empty collection.
     ''' </summary>
-    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer
+    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return 0
     End Function
 
     ''' <summary>
     ''' Returns an empty collection for every connection type.
     ''' </summary>
-    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.History) As ObservableCollection(Of clsXNSystem)
+    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.Config) As ObservableCollection(Of clsXNSystem)
         Return New ObservableCollection(Of clsXNSystem)
     End Function
 
@@ -347,7 +347,7 @@ Public Class SQLDBHandlingMemory
     ''' Returns Nothing, not _defaultValue. A caller that relies on the default being echoed back
     ''' gets Nothing instead.
     ''' </summary>
-    Public Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.History) As String
+    Public Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String
         Return Nothing
     End Function
 
@@ -356,14 +356,14 @@ Public Class SQLDBHandlingMemory
     ''' Returns Nothing, not _defaultValue. A caller that relies on the default being echoed back
     ''' gets Nothing instead.
     ''' </summary>
-    Public Overrides Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.History) As String
+    Public Overrides Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String
         Return Nothing
     End Function
 
     ''' <summary>
     ''' Returns 0 and keeps no version, so a later getDBVersion still returns Nothing.
     ''' </summary>
-    Public Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer
+    Public Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return 0
     End Function
 
@@ -371,7 +371,7 @@ Public Class SQLDBHandlingMemory
     ''' Returns Nothing, so callers reading a version number from the result must check for Nothing
     ''' first.
     ''' </summary>
-    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.History) As clsXNSystem
+    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.Config) As clsXNSystem
         Return Nothing
     End Function
 
@@ -630,29 +630,29 @@ Public Class SQLDBHandlingMemory
     ''' Returns no reader, and commandobj is not assigned. Callers must not read from the result
     ''' without checking it.
     ''' </summary>
-    Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.History) As Common.DbDataReader
+    Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Common.DbDataReader
         Return Nothing
     End Function
 
     ''' <summary>
     ''' Returns 0 affected rows whatever the statement or parameters are.
     ''' </summary>
-    Public Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.History, Optional SQLParameters As List(Of Common.DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of Common.DbParameter) = Nothing) As Integer
         Return 0
     End Function
 
-    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer
+    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return 0
     End Function
 
     ''' <summary>
     ''' Returns 0 for every statement. A count query therefore reads as zero rows.
     ''' </summary>
-    Public Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.History, Optional SQLParameters As List(Of Common.DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of Common.DbParameter) = Nothing) As Integer
         Return 0
     End Function
 
-    Public Overrides Function DoExecuteScalar(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer
+    Public Overrides Function DoExecuteScalar(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return 0
     End Function
 
@@ -822,7 +822,7 @@ Public Class SQLDBHandlingMemory
     ''' The returned holder has no connection, command or reader. The release flags and
     ''' connectionType are ignored. Callers that use the holder's members must expect Nothing.
     ''' </summary>
-    Protected Overrides Function GenerateSQLHolder(sql_connection As Common.DbConnection, sql_command As Common.DbCommand, sql_reader As Common.DbDataReader, Optional releaseconnection As Boolean = True, Optional releasecommand As Boolean = True, Optional releasereader As Boolean = True, Optional connectionType As DBConnectionType = DBConnectionType.History) As clsDBCommandHolder
+    Protected Overrides Function GenerateSQLHolder(sql_connection As Common.DbConnection, sql_command As Common.DbCommand, sql_reader As Common.DbDataReader, Optional releaseconnection As Boolean = True, Optional releasecommand As Boolean = True, Optional releasereader As Boolean = True, Optional connectionType As DBConnectionType = DBConnectionType.Config) As clsDBCommandHolder
         Return New clsDBCommandHolder(Nothing, Nothing, Nothing)
     End Function
     ''' <summary>
@@ -1082,14 +1082,14 @@ Public Class SQLDBHandlingMemory
     ''' <summary>
     ''' Returns 0 without storing the entry.
     ''' </summary>
-    Public Overrides Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.History_w) As Integer
+    Public Overrides Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer
         Return 0
     End Function
 
     ''' <summary>
     ''' Returns Nothing, not an empty collection.
     ''' </summary>
-    Public Overrides Function LoadXNSystemHistory(Optional ConnType As DBConnectionType = DBConnectionType.History_w) As ObservableCollection(Of clsXNSystemHistory)
+    Public Overrides Function LoadXNSystemHistory(Optional ConnType As DBConnectionType = DBConnectionType.History) As ObservableCollection(Of clsXNSystemHistory)
         Return Nothing
     End Function
 

@@ -26,9 +26,7 @@ Public Class StringDKWritePipeline
     End Sub
 
     Protected Friend Overrides Sub TriggerLastValue(dk As clsDataKonfig)
-        ' CType(Nothing, String) stays Nothing, unlike the integer and numeric pipelines, which
-        ' reset to 0.
-        dk.lastvaluetext = CType(Nothing, String)
+        dk.lastvaluetext(True, Nothing) = Nothing
     End Sub
 
     Protected Friend Overrides Sub SetLastValueWithoutTrigger(dk As clsDataKonfig, Input As clsWriteAction_Input)

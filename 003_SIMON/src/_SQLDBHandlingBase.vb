@@ -17,12 +17,11 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Implements ISingleDBHandler, IDBHandlerDataVis, IDBHandlerConnections, IDBTableCreator, IDBUpdater, IDBCommonQueries, IDBEvents, IDBHandlerHistory, IDBHandlerAPI, IDBHandlerApiKeys, IDBHandlerBACNet, IDBHandlerBasicUDP, IDBHandlerBeckhoff, IDBHandlerBilder, IDBHandlerCMI, IDBHandlerDataKonfigs, IDBHandlerExport, IDBHandlerFilterIN, IDBHandlerFormel, IDBHandlerKNX, IDBHandlerLastgang, IDBHandlerMacro, IDBHandlerMailing, IDBHandlerMeldung, IDBHandlerModBus, IDBHandlerMQTT, IDBHandlerNeuralNet, IDBHandlerOPC, IDBHandlerRegel, IDBHandlerS7, IDBHandlerXAMLSchema, IDBHandlerSNMP, IDBHandlerUser, IDBHandlerWebsocketConnector, IDBHandlerWWWSchema, IDBHandlerXNSystem
 
     Public Property NoHistory As Boolean = False
-    Public Property DBVersion As String
+    Public Property DBVersion As String Implements IDBHandlerXNSystem.DBVersion
     Public Property ConnectionTestSuccessful As Boolean = False
     Public Property StartUpTime As DateTime
     Public ReadOnly Property FullInitInfo As clsIniOutput
 
-    Private _newDataConfigCache As New clsObservableConcurrentDictionary(Of String, clsDataKonfig)
 
     ''' <summary>
     ''' Each step's target version is the next step's source version, so the entries form one
@@ -148,7 +147,12 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Dim taskConfig As Task = Task.Run(
                 Sub()
-                    ConnectionOK = CheckForDataBaseConnectionOnce(msgConfig, msgHistory)
+                    ' One connection to each database must open; the retry loop logs the messages.
+                    Dim connConfig As IDbConnection = GetNewConnection(DBConnectionType.Config, False, msgConfig)
+                    Dim connHistory As IDbConnection = GetNewConnection(DBConnectionType.History, False, msgHistory)
+                    ConnectionOK = connConfig IsNot Nothing AndAlso connHistory IsNot Nothing
+                    ReleaseDBObjects(connConfig, Nothing, Nothing)
+                    ReleaseDBObjects(connHistory, Nothing, Nothing)
                 End Sub)
 
         taskConfig.Wait()

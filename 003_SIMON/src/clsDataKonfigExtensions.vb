@@ -10,17 +10,17 @@ Public Module clsDataKonfigExtensions
         End If
 
         Select Case dk.valuetyp
-            Case DataKonfigTyp.integer
+            Case DataKonfigTyp._Integer
                 Return (dk.WriteCheckList_Integer)
-            Case DataKonfigTyp.bool
+            Case DataKonfigTyp._Bool
                 Return (dk.WriteCheckList_Bool)
-            Case DataKonfigTyp.numeric
+            Case DataKonfigTyp._Numeric
                 Return (dk.WriteCheckList_Numeric)
-            Case DataKonfigTyp.string
+            Case DataKonfigTyp._String
                 Return (dk.WriteCheckList_String)
-            Case DataKonfigTyp.blob
+            Case DataKonfigTyp._XAML
                 Return (dk.WriteCheckList_Blob)
-            Case DataKonfigTyp.datetime
+            Case DataKonfigTyp._DateTime
                 Return (dk.WriteCheckList_DateTime)
             Case Else
                 Return New List(Of DelegateCheckNoType)

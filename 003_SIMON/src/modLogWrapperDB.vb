@@ -6,7 +6,7 @@ Module modLogWrapperDB
     ''' <summary>
     ''' Starts as a logger with no push action until InitialiseLogger replaces it.
     ''' </summary>
-    Private _LogWrapper As clsPushLogger = New clsPushLogger(_LoggingSystem)
+    Private _LogWrapper As clsPushLogger = New clsPushLogger(_LoggingSystem, Nothing, Nothing)
     ''' <summary>
     ''' This is a no-op default, so logging works before any callback is registered. Nothing is
     ''' ignored by InitInfoLoggingCallback, so the field stays non-null.

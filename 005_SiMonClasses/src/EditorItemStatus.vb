@@ -5,5 +5,6 @@ Public Enum EditorItemStatus
     Idle
     Hovered
     Selected
+    [ReadOnly]
 
 End Enum

@@ -12,5 +12,7 @@ Public Enum ModbusDataType
     UInt64
     Int64
     Float64
+    ''' <summary>Bools packed into registers (not coils).</summary>
+    BoolCoded
 
 End Enum

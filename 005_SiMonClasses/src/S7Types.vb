@@ -13,5 +13,6 @@ Public Enum S7Types
     _Real = 8
     _Counter = 9
     _Time = 10
+    _S5Time = 11
 
 End Enum

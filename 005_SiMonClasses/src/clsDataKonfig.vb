@@ -13,6 +13,7 @@ Imports System.Xml.Serialization
 ''' </summary>
 Public Class clsDataKonfig
     Implements INotifyPropertyChanged
+    Implements IDevOpsChangeable(Of clsDataKonfig)
 
     ''' <summary>One write check of the write pipeline; False stops the write.</summary>
     Public Delegate Function DelegateCheckNoType(ByRef dk As clsDataKonfig, ByRef input As clsWriteAction_Input) As Boolean
@@ -81,55 +82,63 @@ Public Class clsDataKonfig
 
 #Region "Configuration"
     Public Property ID As Integer
-    <clsAttDKPropType(enumDKProperties.bez, enumParseType.stringParse)>
-    Public Property bez As String
-    <clsAttDKPropType(enumDKProperties.sName, enumParseType.stringParse)>
+    <clsAttDKPropType(enumDKProperties.bez, enumParseType.stringParse), ShallowEqualProperty>
+    Public Property bez As String = ""
+    <clsAttDKPropType(enumDKProperties.sName, enumParseType.stringParse), ShallowEqualProperty>
     Public Property sName As String
-    <clsAttDKPropType(enumDKProperties.Einheit, enumParseType.stringParse)>
-    Public Property Einheit As String
-    <clsAttDKPropType(enumDKProperties.Dezimalen, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.Einheit, enumParseType.stringParse), ShallowEqualProperty>
+    Public Property Einheit As String = ""
+    <clsAttDKPropType(enumDKProperties.Dezimalen, enumParseType.intParse), ShallowEqualProperty>
     Public Property Dezimalen As Integer
-    <clsAttDKPropType(enumDKProperties.valuetyp, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.valuetyp, enumParseType.intParse), ShallowEqualProperty>
     Public Property valuetyp As DataKonfigTyp
-    <clsAttDKPropType(enumDKProperties.history, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.history, enumParseType.intParse), ShallowEqualProperty>
     Public Property history As Integer
-    <clsAttDKPropType(enumDKProperties.timePeriod, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.timePeriod, enumParseType.intParse), ShallowEqualProperty>
     Public Property timePeriod As DataKonfigTimeperiod
-    <clsAttDKPropType(enumDKProperties.FilterOUT, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.FilterOUT, enumParseType.intParse), ShallowEqualProperty>
     Public Property FilterOUT As Integer
-    <clsAttDKPropType(enumDKProperties.onlyOnChange, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.onlyOnChange, enumParseType.intParse), ShallowEqualProperty>
     Public Property onlyOnChange As Integer
-    <clsAttDKPropType(enumDKProperties.time2change, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.time2change, enumParseType.intParse), ShallowEqualProperty>
     Public Property time2change As Integer
-    <clsAttDKPropType(enumDKProperties.onlyOnChangeLevel, enumParseType.doubleParse)>
+    <clsAttDKPropType(enumDKProperties.onlyOnChangeLevel, enumParseType.doubleParse), ShallowEqualProperty>
     Public Property onlyOnChangeLevel As Double
-    <clsAttDKPropType(enumDKProperties.minValue, enumParseType.doubleParse)>
+    <clsAttDKPropType(enumDKProperties.minValue, enumParseType.doubleParse), ShallowEqualProperty>
     Public Property minValue As Double
-    <clsAttDKPropType(enumDKProperties.maxValue, enumParseType.doubleParse)>
+    <clsAttDKPropType(enumDKProperties.maxValue, enumParseType.doubleParse), ShallowEqualProperty>
     Public Property maxValue As Double
-    <clsAttDKPropType(enumDKProperties.valueChangeRange, enumParseType.doubleParse)>
+    <clsAttDKPropType(enumDKProperties.valueChangeRange, enumParseType.doubleParse), ShallowEqualProperty>
     Public Property valueChangeRange As Double
-    <clsAttDKPropType(enumDKProperties.valueChangeTimeRange, enumParseType.longParse)>
+    <clsAttDKPropType(enumDKProperties.valueChangeTimeRange, enumParseType.longParse), ShallowEqualProperty>
     Public Property valueChangeTimeRange As Long
-    <clsAttDKPropType(enumDKProperties.MaxHistoryCount, enumParseType.longParse)>
+    <clsAttDKPropType(enumDKProperties.MaxHistoryCount, enumParseType.longParse), ShallowEqualProperty>
     Public Property MaxHistoryCount As Long
-    <clsAttDKPropType(enumDKProperties.Revisionssicher, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.Revisionssicher, enumParseType.intParse), ShallowEqualProperty>
     Public Property Revisionssicher As Integer
-    <clsAttDKPropType(enumDKProperties.TimeperiodHistory, enumParseType.intParse)>
+    <clsAttDKPropType(enumDKProperties.TimeperiodHistory, enumParseType.intParse), ShallowEqualProperty>
     Public Property TimeperiodHistory As Integer
-    <clsAttDKPropType(enumDKProperties.FallBackWert, enumParseType.doubleParse)>
+    <clsAttDKPropType(enumDKProperties.FallBackWert, enumParseType.doubleParse), ShallowEqualProperty>
     Public Property FallBackWert As Double
-    <clsAttDKPropType(enumDKProperties.FallBackZeit, enumParseType.longParse)>
+    <clsAttDKPropType(enumDKProperties.FallBackZeit, enumParseType.longParse), ShallowEqualProperty>
     Public Property FallBackZeit As Long
-    <clsAttDKPropType(enumDKProperties.InitWertVerwenden)>
+    ''' <summary>True when the DK has a fallback (FallBackZeit > 0).</summary>
+    <Newtonsoft.Json.JsonIgnore>
+    <XmlIgnore>
+    Public ReadOnly Property _fallbackallowed As Boolean
+        Get
+            Return FallBackZeit > 0
+        End Get
+    End Property
+    <clsAttDKPropType(enumDKProperties.InitWertVerwenden), ShallowEqualProperty>
     Public Property InitWertVerwenden As Boolean
-    <clsAttDKPropType(enumDKProperties.InitWert, enumParseType.doubleParse)>
+    <clsAttDKPropType(enumDKProperties.InitWert, enumParseType.doubleParse), ShallowEqualProperty>
     Public Property InitWert As Double
-    <clsAttDKPropType(enumDKProperties.ViewerVariable)>
+    <clsAttDKPropType(enumDKProperties.ViewerVariable), ShallowEqualProperty>
     Public Property ViewerVariable As Boolean
-    <clsAttDKPropType(enumDKProperties.ReadOnly)>
+    <clsAttDKPropType(enumDKProperties.ReadOnly), ShallowEqualProperty>
     Public Property [ReadOnly] As Boolean
-    <clsAttDKPropType(enumDKProperties.IsConfig)>
+    <clsAttDKPropType(enumDKProperties.IsConfig), ShallowEqualProperty>
     Public Property IsConfig As Boolean
 
     ''' <summary>1 = the DK is refreshed in views.</summary>
@@ -154,7 +163,7 @@ Public Class clsDataKonfig
     End Sub
 
     ''' <summary>Values that are never written, as text separated by ";" (column IGNOREVALUES).</summary>
-    <clsAttDKPropType(enumDKProperties.IgnoreValues, enumParseType.stringParse, "IgnoreValues")>
+    <clsAttDKPropType(enumDKProperties.IgnoreValues, enumParseType.stringParse, "IgnoreValues"), ShallowEqualProperty>
     Public Property IgnoreValuesString As String
         Get
             Return String.Join(";", m_IgnoreValuesList)
@@ -168,7 +177,7 @@ Public Class clsDataKonfig
     Public m_IgnoreValuesList As New List(Of String)
 
     ''' <summary>Router networks the DK is sent to, as text separated by ";" (column ROUTERTARGETNETWORK).</summary>
-    <clsAttDKPropType(enumDKProperties.RouterTargetNetwork, enumParseType.stringParse, "RouterTargetNetwork")>
+    <clsAttDKPropType(enumDKProperties.RouterTargetNetwork, enumParseType.stringParse, "RouterTargetNetwork"), ShallowEqualProperty>
     Public Property TargetNetworksString As String
         Get
             Return String.Join(";", ListOfTargetNetworks)
@@ -233,7 +242,7 @@ Public Class clsDataKonfig
 
 #Region "Value"
     <Newtonsoft.Json.JsonProperty("LastValue")>
-    Private _LastValue As String
+    Private _LastValue As String = ""
     <Newtonsoft.Json.JsonProperty("lastvalueupdate")>
     Private _lastvalueupdate As Date
     Private _IsDirty As Boolean
@@ -387,6 +396,17 @@ Public Class clsDataKonfig
             Return New clsDataKonfig With {._LastValue = BeforeLastValue}.lastvaluenumeric(True, 0)
         End Get
     End Property
+    ''' <summary>Course of the value: "+" rising, "-" falling, "=" unchanged against the value before (numeric).</summary>
+    <Newtonsoft.Json.JsonIgnore>
+    <XmlIgnore>
+    Public ReadOnly Property course As String
+        Get
+            Dim current = lastvaluenumeric(True, 0)
+            If current > beforelastvaluenumeric Then Return "+"
+            If current < beforelastvaluenumeric Then Return "-"
+            Return "="
+        End Get
+    End Property
     Public ReadOnly Property beforelastvaluedatetime As Date
         Get
             Return New clsDataKonfig With {._LastValue = BeforeLastValue}.lastvaluedatetime(True, 0)
@@ -411,8 +431,31 @@ Public Class clsDataKonfig
         Return Nothing
     End Function
 
+    Public Function GetIdentifier() As String Implements IDevOpsChangeable.GetIdentifier
+        Return sName
+    End Function
+
+    ''' <summary>Only the first value is used; Nothing or an empty array leaves sName unchanged.</summary>
+    Public Sub SetIdentifier(ParamArray identifierValues() As String) Implements IDevOpsChangeable.SetIdentifier
+        If identifierValues Is Nothing OrElse identifierValues.Length = 0 Then Exit Sub
+        sName = identifierValues(0)
+    End Sub
+
+    ''' <summary>Compares the configuration properties (those with clsAttDKPropType), not the value.</summary>
+    Public Function ShallowEquals(other As clsDataKonfig) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsDataKonfig).ShallowEquals
+        Return ShallowCompareHelper.AreShallowEqual(Of clsDataKonfig)(Me, other)
+    End Function
+
+    Public Function GetDevOpsSaveType() As DevOpsSaveType Implements IDevOpsChangeable.GetDevOpsSaveType
+        Return DevOpsSaveType.Datakonfigs
+    End Function
+
+    Public Function GetIdentifierProperties() As IEnumerable(Of String) Implements IDevOpsChangeable.GetIdentifierProperties
+        Return New String() {"sName"}
+    End Function
+
     Public Shared Function GetPropertyInfoByName(name As String) As PropertyInfo
-        Return GetType(clsDataKonfig).GetProperties().FirstOrDefault(Function(p) String.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase) AndAlso p.GetIndexParameters().Length = 0)
+        Return GetType(clsDataKonfig).GetProperties().Where(Function(p) String.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase)).OrderBy(Function(p) p.GetIndexParameters().Length).FirstOrDefault()
     End Function
 #End Region
 

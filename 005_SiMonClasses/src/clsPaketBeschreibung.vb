@@ -44,6 +44,7 @@ Public Module PaketBeschreibungExtensions
     ''' Returns True after adding, and False for Nothing or an entry type with no branch. Duplicates
     ''' are not checked.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function AddEntry(description As clsPaketBeschreibung, entry As PMEntryBase) As Boolean
         Dim addToList As Func(Of Action, Boolean) = Function(addAction)
                                                         addAction()
@@ -83,6 +84,7 @@ Public Module PaketBeschreibungExtensions
         Return False
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetShortContentInfo(description As clsPaketBeschreibung) As String
         ' Property names appear verbatim in the output, so renaming a list changes the summary
         ' text.

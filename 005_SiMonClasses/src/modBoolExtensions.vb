@@ -2,6 +2,7 @@ Public Module modBoolExtensions
     ''' <summary>
     ''' Writes the flag as the text "1" or "0" for database values.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function BoolToDBString(ByVal input As Boolean) As String
         If input Then
             Return "1"

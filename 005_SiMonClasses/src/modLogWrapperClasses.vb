@@ -1,6 +1,6 @@
 Imports SiMon_Logging
 
-Module modLogWrapperClasses
+Public Module modLogWrapperClasses
 
 #Region "Private constants and fields"
 
@@ -68,7 +68,7 @@ Module modLogWrapperClasses
 
     End Sub
 
-    Public Sub LogError(ex As Exception, Optional pushToClients As Boolean = True)
+    Friend Sub LogError(ex As Exception, Optional pushToClients As Boolean = True)
 
         _LogWrapper.LogError(ex, pushToClients)
 
@@ -77,7 +77,7 @@ Module modLogWrapperClasses
 
     End Sub
 
-    Public Sub LogInfo(info As String, Optional pushToClients As Boolean = True)
+    Friend Sub LogInfo(info As String, Optional pushToClients As Boolean = True)
 
         _LogWrapper.LogInfo(info, pushToClients)
 

@@ -27,7 +27,7 @@ Partial Public Class SQLDBHandlingSQLite
                                                 "TCONFIGNMODBUSMASTERWRITEADDR")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", sname)
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             reader = cmd.ExecuteReader()
             While reader.Read()
                 rec = New clsConfigNModBusWriteAddr()
@@ -70,7 +70,7 @@ Partial Public Class SQLDBHandlingSQLite
                                                 "TCONFIGNMODBUSMASTERREADADDR")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", sname)
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             reader = cmd.ExecuteReader()
             While reader.Read()
                 rec = New clsConfigNModBusReadAddr()
@@ -110,7 +110,7 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             cmd.Connection = GetNewSqliteConnection()
             cmd.CommandText = String.Format("SELECT * FROM {0} ORDER BY id",
-                                                TABNAME_CONFIG_MODBUS_SLAVE)
+                                                ModbusTables.Slave)
             reader = cmd.ExecuteReader()
             While reader.Read()
                 rec = New clsConfigNModbusSlave()
@@ -148,7 +148,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim collOfDKAddrs As New ObservableCollection(Of clsConfigNModbusDKAddr)
         Dim cmd As New SqliteCommand
         Try
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = String.Format("SELECT * FROM {0} WHERE refsname = @sname",
                                                 "TCONFIGNMODBUSSLAVEDKADDR")
             cmd.Parameters.AddWithValue("@sname", refObj.SName)
@@ -167,8 +167,8 @@ Partial Public Class SQLDBHandlingSQLite
                 If Not IsDBNull(reader("faktor")) Then rec.Faktor = Convert.ToDouble(reader("faktor"))
                 ' This runs after the columns are read, so a row that stores Undefined and a row
                 ' whose column is NULL, leaving Undefined, both take the slave's default format.
-                If rec.RegDataFormat = ModbusDataFormat.Undefined Then rec.RegDataFormat = refObj.RegDataFormat
-                If rec.CrossRegDataFormat = ModbusDataFormat.Undefined Then rec.CrossRegDataFormat = refObj.CrossRegDataFormat
+                If rec.RegDataFormat = ModbusDataFormat.ConfigDefault Then rec.RegDataFormat = refObj.RegDataFormat
+                If rec.CrossRegDataFormat = ModbusDataFormat.ConfigDefault Then rec.CrossRegDataFormat = refObj.CrossRegDataFormat
                 collOfDKAddrs.Add(rec)
             End While
             answer = collOfDKAddrs
@@ -186,14 +186,14 @@ Partial Public Class SQLDBHandlingSQLite
     ''' exception. The statements run one after another on one command without a transaction, so -1
     ''' can follow a master delete that already succeeded.
     ''' </summary>
-    Public Overrides Function DeleteSingleConfigModbusMaster(ByVal modbusMaster As clsConfigNModBusMaster) As Integer
+    Public Overrides Function DeleteSingleConfigModBusMasterFromDB(ByVal modbusMaster As clsConfigNModBusMaster) As Integer
         Dim cmd As New SqliteCommand
         Dim counter As Integer = 0
         Dim tmpCounter As Integer
         Try
             cmd.CommandText = String.Format("DELETE FROM {0} WHERE SNAME = @sname",
                                                 "TCONFIGNMODBUSMASTER")
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             ' The command is reused for each statement, so its parameters are cleared to leave
             ' only the one the current statement uses.
             cmd.Parameters.Clear()
@@ -242,14 +242,14 @@ Partial Public Class SQLDBHandlingSQLite
     ''' Returns the total number of rows deleted. Returns 0 when no slave row matched and -1 on an
     ''' exception, even after the slave row was already deleted.
     ''' </summary>
-    Public Overrides Function DeleteSingleConfigModBusSlave(ByVal modbusSlave As clsConfigNModbusSlave) As Integer
+    Public Overrides Function DeleteSingleConfigModbusSlaveFromDB(ByVal modbusSlave As clsConfigNModbusSlave) As Integer
         Dim cmd As New SqliteCommand
         Dim counter As Integer = 0
         Dim tmpCounter As Integer
         Try
             cmd.CommandText = String.Format("DELETE FROM {0} WHERE SNAME = @sname",
                                                 "TCONFIGNMODBUSSLAVE")
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", modbusSlave.SName)
             tmpCounter = cmd.ExecuteNonQuery()

@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingSQLite
                                             "TConfigBeckhoffInstances")
             ' Each call opens its own connection. The Finally block releases it together with
             ' the command.
-            sql.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            sql.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sql.Parameters.Clear()
             sql.Parameters.AddWithValue("@sname", beckhoffInstance.sName)
 
@@ -83,7 +83,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         aktrows = 0
         Try
-            daTbildlist.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            daTbildlist.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             ' For ID 0 the database assigns the ID. The returned value is the row count, not
             ' that new ID.
             If Bild.ID = 0 Then 'new Image
@@ -134,7 +134,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim aktrows As Integer
 
         Try
-            daTbildlist.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            daTbildlist.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             daTbildlist.CommandText = String.Format("DELETE FROM {0} WHERE ID=@ID",
                                                 "TBILDER")
             daTbildlist.Parameters.Clear()
@@ -173,7 +173,7 @@ Partial Public Class SQLDBHandlingSQLite
             dbCMD.CommandText = dbCMD.CommandText + " ORDER BY pfad"
 
             dbCMD.Parameters.Clear()
-            dbCMD.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            dbCMD.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbRead = dbCMD.ExecuteReader
             Dim Bild As New clsBilder
 
@@ -209,7 +209,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim dbRead As SqliteDataReader = Nothing
 
         Try
-            dbCMD.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            dbCMD.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             ' _id is a Long, so only its decimal text is appended. Example: 42 gives "SELECT *
             ' FROM TBILDER WHERE id=42".
             dbCMD.CommandText = String.Format("SELECT * FROM {0} WHERE id=",
@@ -242,7 +242,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim rowCount As Integer
 
         Try
-            dbAdapt.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            dbAdapt.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbAdapt.CommandText = String.Format("UPDATE {0} SET refSName=@refSName where divtag=@divtag",
                                                 "TCONFIGCMICGIDATA")
             dbAdapt.Parameters.Clear()
@@ -278,7 +278,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim rowCount As Integer
 
         Try
-            dbAdapt.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            dbAdapt.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbAdapt.CommandText = String.Format("UPDATE {0} SET ip=@ip, cgi=@cgi, username=@username, pass=@pass, interval=@interval where bez=@bez",
                                                 "TCONFIGCMICGINET")
             dbAdapt.Parameters.Clear()
@@ -332,7 +332,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim rowCount As Integer
 
         Try
-            dbAdapt.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            dbAdapt.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbAdapt.CommandText = String.Format("INSERT INTO {0} (ip,knoten,pdo,analog_digital,refSName,raw,raw_value,aktiv,faktor) VALUES (@ip,@knoten,@pdo,@analog_digital,@refSName,@raw,@raw_value,@aktiv,@faktor)",
                                                 "TCONFIGUDPCMIWRITE")
             dbAdapt.Parameters.Clear()
@@ -377,7 +377,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim rowCount As Integer
 
         Try
-            dbAdapt.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            dbAdapt.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbAdapt.CommandText = String.Format("INSERT INTO {0} (ip,knoten,pdo,analog_digital,refSName,faktor) VALUES (@ip,@knoten,@pdo,@analog_digital,@refSName,@faktor)",
                                                 "TCONFIGUDPCMIREAD")
             dbAdapt.Parameters.Clear()
@@ -420,7 +420,7 @@ Partial Public Class SQLDBHandlingSQLite
             dbCMD.CommandText = String.Format("SELECT ID, bez, ip, cgi, username, pass, interval FROM {0}",
                                           "TCONFIGCMICGINET")
             dbCMD.Parameters.Clear()
-            dbCMD.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            dbCMD.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbRead = dbCMD.ExecuteReader
 
             While dbRead.Read
@@ -456,7 +456,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             dbCMD.CommandText = String.Format("SELECT * FROM {0}", "TCONFIGUDPCMIWRITE")
-            dbCMD.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            dbCMD.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbRead = dbCMD.ExecuteReader
 
             While dbRead.Read

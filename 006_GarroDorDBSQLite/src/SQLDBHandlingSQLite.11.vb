@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sql_command As New SqliteCommand
 
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.DBNormalConnection, True, "")
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             sql_command.CommandText = String.Format("SELECT * FROM {0}", "TCONFIGCMICGIDATA")
             sqlResultReader = sql_command.ExecuteReader()
@@ -65,7 +65,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sql_command As New SqliteCommand
 
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.DBNormalConnection, True, "")
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             sql_command.CommandText = String.Format("SELECT * FROM {0}", "TCONFIGUDPCMIREAD")
             sqlResultReader = sql_command.ExecuteReader()
@@ -79,15 +79,15 @@ Partial Public Class SQLDBHandlingSQLite
                     ' Only the exact text "a" counts as analog. Any other non-null value is
                     ' digital, and NULL leaves the default.
                     If sqlResultReader("analog_digital").ToString = "a" Then
-                        cConfig.analogdigital = clsConfigUDPCMI.CMIvalueType.CMIAnalog
+                        cConfig.analogdigital = clsConfigUDPCMI.CMIvalueType.analog
                     Else
-                        cConfig.analogdigital = clsConfigUDPCMI.CMIvalueType.CMIDigital
+                        cConfig.analogdigital = clsConfigUDPCMI.CMIvalueType.digital
                     End If
                 End If
                 If Not IsDBNull(sqlResultReader("refsName")) Then cConfig.refSName = sqlResultReader("refsName").ToString()
                 If Not IsDBNull(sqlResultReader("faktor")) Then cConfig.Faktor = sqlResultReader("faktor")
                 ' Every row from the read table is marked as a read entry.
-                cConfig.ReadOrWrite = clsConfigUDPCMI.CMIReadWrite.CMIread
+                cConfig.ReadOrWrite = clsConfigUDPCMI.CMIReadWrite.read
                 ' On a cache miss, TryGetValue writes Nothing back into DataKonfig, so an earlier
                 ' reference is cleared and not kept.
                 _newDataConfigCache.TryGetValue(cConfig.refSName, cConfig.DataKonfig)
@@ -112,7 +112,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' Every row with this knoten and pdo pair is removed. The result is the deleted row
             ' count: 0 when nothing matches, -1 on error.
             sql_command.CommandText = String.Format("DELETE FROM {0} WHERE KNOTEN = @knoten AND PDO = @pdo", "TCONFIGUDPCMIREAD")
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.DBNormalConnection, True, "")
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@knoten", udpcmi.knoten)
             sql_command.Parameters.AddWithValue("@pdo", udpcmi.pdo)
@@ -133,7 +133,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' Same rule as the read table. The result is the deleted row count: 0 when nothing
             ' matches, -1 on error.
             sql_command.CommandText = String.Format("DELETE FROM {0} WHERE KNOTEN = @knoten AND PDO = @pdo", "TCONFIGUDPCMIWRITE")
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.DBNormalConnection, True, "")
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@knoten", udpcmi.knoten)
             sql_command.Parameters.AddWithValue("@pdo", udpcmi.pdo)
@@ -147,38 +147,38 @@ Partial Public Class SQLDBHandlingSQLite
 
     End Function
 
-    Public Overrides Function DeleteSingleCMICGIDataFromDB(cmgcgidata As clsConfigCMICGIDATA) As Integer
+    Public Overrides Function DeleteSingleConfigCMICGIDataFromDB(cmgcgidata As clsConfigCMICGIDATA) As Integer
 
         Dim sql_command As New SqliteCommand
         Try
             ' All rows sharing this refsname are deleted together.
             sql_command.CommandText = String.Format("DELETE FROM {0} WHERE REFSNAME = @refsname", "TCONFIGCMICGIDATA")
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.DBNormalConnection, True, "")
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@refsname", cmgcgidata.refSName)
-            DeleteSingleCMICGIDataFromDB = sql_command.ExecuteNonQuery()
+            DeleteSingleConfigCMICGIDataFromDB = sql_command.ExecuteNonQuery()
         Catch ex As Exception
             LogError(ex, True, False)
-            DeleteSingleCMICGIDataFromDB = -1
+            DeleteSingleConfigCMICGIDataFromDB = -1
         Finally
             ReleaseDBObjects(sql_command.Connection, sql_command, Nothing)
         End Try
 
     End Function
 
-    Public Overrides Function DeleteSingleCMICGINetFromDB(cmicginet As clsConfigCMICGINET) As Integer
+    Public Overrides Function DeleteSingleConfigCMICGINETfromDB(cmicginet As clsConfigCMICGINET) As Integer
 
         Dim sql_command As New SqliteCommand
         Try
             ' All rows sharing this bez are deleted together.
             sql_command.CommandText = String.Format("DELETE FROM {0} WHERE BEZ = @bez", "TCONFIGCMICGINET")
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.DBNormalConnection, True, "")
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@bez", cmicginet.bez)
-            DeleteSingleCMICGINetFromDB = sql_command.ExecuteNonQuery()
+            DeleteSingleConfigCMICGINETfromDB = sql_command.ExecuteNonQuery()
         Catch ex As Exception
             LogError(ex, True, False)
-            DeleteSingleCMICGINetFromDB = -1
+            DeleteSingleConfigCMICGINETfromDB = -1
         Finally
             ReleaseDBObjects(sql_command.Connection, sql_command, Nothing)
         End Try
@@ -197,29 +197,29 @@ Partial Public Class SQLDBHandlingSQLite
             End If
 
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.dktBool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     sql_command.CommandText = "UPDATE TDATAKONFIG SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.dktInteger
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     sql_command.CommandText = "UPDATE TDATAKONFIG SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.dktNumeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     sql_command.CommandText = "UPDATE TDATAKONFIG SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' The decimal separator becomes a dot whatever the culture, e.g. 3,14 is
                     ' stored as "3.14".
                     wert = wert.ToString.Replace(",", ".")
-                Case clsDataKonfig.DataKonfigTyp.dktText
+                Case clsDataKonfig.DataKonfigTyp._String
                     sql_command.CommandText = "UPDATE TDATAKONFIG SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Text longer than 4000 characters is cut to its first 4000 characters before
                     ' storing.
                     If wert.ToString.Length > 4000 Then
                         wert = wert.ToString.Substring(0, 4000)
                     End If
-                Case clsDataKonfig.DataKonfigTyp.dktBlob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     ' Blob values use their own new connection, not the caller's conn, and return
                     ' that method's combined count.
                     Return schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
-                Case clsDataKonfig.DataKonfigTyp.dktDateTime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     sql_command.CommandText = "UPDATE TDATAKONFIG SET lastvaluedatetime=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.dktUndef
+                Case clsDataKonfig.DataKonfigTyp._nix
                     Return 0
             End Select
 
@@ -249,7 +249,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overloads Overrides Function schreibeDataKonfigBlobLastValueBySName(sName As String, wert As String, datum As Date) As Integer
         Dim sql_command As New SqliteCommand
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.DBNormalConnection, True, "")
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@Value", wert)
             sql_command.Parameters.AddWithValue("@Date", datum)
@@ -286,7 +286,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sql_reader As SqliteDataReader = Nothing
 
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.DBNormalConnection, True, "")
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sql_command.CommandText = "Select * FROM TDATAKONFIGBLOB"
             sql_command.Parameters.Clear()
             sql_reader = sql_command.ExecuteReader()
@@ -363,7 +363,7 @@ Partial Public Class SQLDBHandlingSQLite
                 SQLpars.Add(GetDBParameter("@sname", dkobj.sName))
                 ' The column name comes from the attribute and is placed into the SQL text. Only
                 ' the value and the sName are passed as parameters.
-                DoExecuteNonQuery($"UPDATE TDATAKONFIG SET {attTyp._SQLName}=@v1 WHERE SNAME=@sname", DBConnectionType.DBNormalConnection, SQLpars)
+                DoExecuteNonQuery($"UPDATE TDATAKONFIG SET {attTyp._SQLName}=@v1 WHERE SNAME=@sname", DBConnectionType.Config, SQLpars)
 
             End If
 
@@ -388,7 +388,7 @@ Partial Public Class SQLDBHandlingSQLite
                                                                          Optional releaseconnection As Boolean = True,
                                                                          Optional releasecommand As Boolean = True,
                                                                          Optional releasereader As Boolean = True,
-                                                                         Optional connectionType As DBConnectionType = DBConnectionType.DBNormalConnection) As clsDBCommandHolder
+                                                                         Optional connectionType As DBConnectionType = DBConnectionType.Config) As clsDBCommandHolder
 
         ' All three parts are released through the same ReleaseDBObject callback.
         Dim DBcompholder As New clsDBCommandHolder(AddressOf ReleaseDBObject, AddressOf ReleaseDBObject, AddressOf ReleaseDBObject)

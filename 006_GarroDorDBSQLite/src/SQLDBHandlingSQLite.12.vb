@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingSQLite
     Protected Overrides Function WriteDataKonfigs_Action_Upsert(input As clsDKWriteInput, dks As List(Of clsDataKonfig), _sql_holder As clsDBCommandHolder, singleOperation As DBOperationsWriting, currentResult As clsDKWriteOutput_SingleResult) As clsDBCommandHolder
 
         Dim mySB As New Text.StringBuilder
-        mySB.Append("INSERT INTO ").Append(TableNames.TDATAKONFIGDBNAME).Append(" ")
+        mySB.Append("INSERT INTO ").Append(DatakonfigTables.Config).Append(" ")
 
         Dim mylist As List(Of TDataKonfigColumnInfo) = GetListToUseByEnum(input.DataInformationUpsert)
 
@@ -122,7 +122,7 @@ Partial Public Class SQLDBHandlingSQLite
 
             Case DBOperationsWriting.Delete
 
-                _sql_holder.Command.CommandText = $"DELETE FROM {TableNames.TDATAKONFIGBLOBDBNAME}"
+                _sql_holder.Command.CommandText = $"DELETE FROM {DatakonfigTables.LastValueBlob}"
 
                 If dk IsNot Nothing Then
                     _sql_holder.Command.CommandText &= " WHERE SNAME=@SNAME"
@@ -133,14 +133,14 @@ Partial Public Class SQLDBHandlingSQLite
 
             Case DBOperationsWriting.Insert
 
-                _sql_holder.Command.CommandText = $"INSERT INTO {TableNames.TDATAKONFIGBLOBDBNAME} (SNAME, LASTVALUE) VALUES (@SNAME, @LASTVALUE)"
+                _sql_holder.Command.CommandText = $"INSERT INTO {DatakonfigTables.LastValueBlob} (SNAME, LASTVALUE) VALUES (@SNAME, @LASTVALUE)"
                 _sql_holder.Command.Parameters.Add(GetDBParameter("@SNAME", dk.sName))
                 _sql_holder.Command.Parameters.Add(GetDBParameter("@LASTVALUE", dk.lastvaluetext))
                 _sql_holder.Command.ExecuteNonQuery()
 
             Case DBOperationsWriting.Update
 
-                _sql_holder.Command.CommandText = $"UPDATE {TableNames.TDATAKONFIGBLOBDBNAME} SET LASTVALUE=@LASTVALUE WHERE SNAME=@SNAME"
+                _sql_holder.Command.CommandText = $"UPDATE {DatakonfigTables.LastValueBlob} SET LASTVALUE=@LASTVALUE WHERE SNAME=@SNAME"
                 _sql_holder.Command.Parameters.Add(GetDBParameter("@SNAME", dk.sName))
                 _sql_holder.Command.Parameters.Add(GetDBParameter("@LASTVALUE", dk.lastvaluetext))
                 _sql_holder.Command.ExecuteNonQuery()
@@ -150,13 +150,13 @@ Partial Public Class SQLDBHandlingSQLite
                 ' The parameters are bound once and shared by the update and the fallback insert.
                 _sql_holder.Command.Parameters.Add(GetDBParameter("@SNAME", dk.sName))
                 _sql_holder.Command.Parameters.Add(GetDBParameter("@LASTVALUE", dk.lastvaluetext))
-                _sql_holder.Command.CommandText = $"UPDATE {TableNames.TDATAKONFIGBLOBDBNAME} SET LASTVALUE=@LASTVALUE WHERE SNAME=@SNAME"
+                _sql_holder.Command.CommandText = $"UPDATE {DatakonfigTables.LastValueBlob} SET LASTVALUE=@LASTVALUE WHERE SNAME=@SNAME"
 
                 Dim Rows As Integer = _sql_holder.Command.ExecuteNonQuery
                 ' No row updated means no blob row exists for this name yet, so it is inserted
                 ' instead.
                 If Rows = 0 Then
-                    _sql_holder.Command.CommandText = $"INSERT INTO {TableNames.TDATAKONFIGBLOBDBNAME} (SNAME, LASTVALUE) VALUES (@SNAME, @LASTVALUE)"
+                    _sql_holder.Command.CommandText = $"INSERT INTO {DatakonfigTables.LastValueBlob} (SNAME, LASTVALUE) VALUES (@SNAME, @LASTVALUE)"
                     _sql_holder.Command.ExecuteNonQuery()
                 End If
 
@@ -182,15 +182,15 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             Select Case myItem.myType
                 ' This path receives only the config connection.
-                Case DbDkWriteType.SchreibeSafeforBool
+                Case DbDkWriteType.doLastValue
                     Return schreibeDataKonfigLastValueBySName(myItem.MyDK.sName, myItem.Wert, myItem.Datum, connConfig, GenerateExOutput)
                 Case DbDkWriteType.PWriteWerte
                     Return DbDkWritePWriteWerte(myItem, connConfig, connHistory, GenerateExOutput)
                 Case DbDkWriteType.PWriteWerteWOL
                     Return DbDkWritePWriteWerteWOL(myItem, connConfig, connHistory, GenerateExOutput)
-                Case DbDkWriteType.RevisionSafe
+                Case DbDkWriteType.revisionsave
                     Return DbDkWriteRevisionSafe(myItem, connConfig, connHistory, GenerateExOutput)
-                Case DbDkWriteType.RevisionSafeWOL
+                Case DbDkWriteType.revisionsaveWOL
                     Return DbDkWriteRevisionSafeWOL(myItem, connConfig, connHistory, GenerateExOutput)
             End Select
         Catch ex As Exception
@@ -216,7 +216,7 @@ Partial Public Class SQLDBHandlingSQLite
     Friend Function DbDkWritePWriteWerte(ByVal myItem As DbDkWriteArgs, ByVal connConfig As DbConnection, ByVal connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
         Select Case myItem.MyDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.clsXamlWpfDatatype
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 Return DbDkWritePWriteWerteForXamlType(myItem, connConfig, connHistory, GenerateExOutput)
             Case Else
                 Return DbDkWritePWriteWerteForRegularTypes(myItem, connConfig, connHistory, GenerateExOutput)
@@ -231,7 +231,7 @@ Partial Public Class SQLDBHandlingSQLite
     Friend Function DbDkWritePWriteWerteForXamlType(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
         ' Any other value type is ignored and reported as 0 rows.
-        If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp.clsXamlWpfDatatype Then
+        If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -241,7 +241,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             sqlcommand.Connection = myconn
-            sqlcommand.CommandText = $"UPDATE {TableNames.TDATAKONFIGDBNAME} set lastvalueupdate=@Datum WHERE sname=@refsname"
+            sqlcommand.CommandText = $"UPDATE {DatakonfigTables.Config} set lastvalueupdate=@Datum WHERE sname=@refsname"
             sqlcommand.Parameters.AddWithValue("@refsname", myItem.MyDK.sName)
             sqlcommand.Parameters.AddWithValue("@Datum", myItem.Datum)
 
@@ -250,7 +250,7 @@ Partial Public Class SQLDBHandlingSQLite
             sqlcommand.Parameters.Clear()
 
             sqlcommand.Connection = myconn
-            sqlcommand.CommandText = $"UPDATE {TableNames.TDATAKONFIGBLOBDBNAME} set lastvalue=@wert where sname=@refsname"
+            sqlcommand.CommandText = $"UPDATE {DatakonfigTables.LastValueBlob} set lastvalue=@wert where sname=@refsname"
 
             sqlcommand.Parameters.AddWithValue("@refsname", myItem.MyDK.sName)
             sqlcommand.Parameters.AddWithValue("@wert", myItem.Wert)
@@ -259,7 +259,7 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' When no blob row exists for the name yet, the same bindings are used to insert one.
             If RowCount = 0 Then
-                sqlcommand.CommandText = $"INSERT INTO {TableNames.TDATAKONFIGBLOBDBNAME} (sname, lastvalue) values (@refsname,@wert)"
+                sqlcommand.CommandText = $"INSERT INTO {DatakonfigTables.LastValueBlob} (sname, lastvalue) values (@refsname,@wert)"
                 RowCount = sqlcommand.ExecuteNonQuery()
             End If
 
@@ -287,7 +287,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' </summary>
     Friend Function DbDkWritePWriteWerteForRegularTypes(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
-        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.clsXamlWpfDatatype Then
+        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -301,7 +301,7 @@ Partial Public Class SQLDBHandlingSQLite
             sqlcommand.Connection = myconnCOnfig
             ' The target column depends on the value type, so the value lands in the column
             ' matching its type.
-            sqlcommand.CommandText = $"UPDATE {TableNames.TDATAKONFIGDBNAME} set {GetDKDBFieldNameByType(myItem.MyDK.valuetyp)}=@Wert,lastvalueupdate=@Datum WHERE ID=@refID"
+            sqlcommand.CommandText = $"UPDATE {DatakonfigTables.Config} set {GetDKDBFieldNameByType(myItem.MyDK.valuetyp)}=@Wert,lastvalueupdate=@Datum WHERE ID=@refID"
 
             sqlcommand.Parameters.AddWithValue("@refID", myItem.MyDK.ID)
             sqlcommand.Parameters.AddWithValue("@Wert", myItem.Wert)
@@ -355,7 +355,7 @@ Partial Public Class SQLDBHandlingSQLite
         ' Same split as the PWriteWerte dispatch: text values go to the blob path, all others to
         ' history.
         Select Case myItem.MyDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.clsXamlWpfDatatype
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 Return DbDkWritePWriteWerteWOLForXAMLType(myItem, connConfig, connHistory, GenerateExOutput)
             Case Else
                 Return DbDkWritePWriteWerteWOLForRegularTypes(myItem, connConfig, connHistory, GenerateExOutput)
@@ -369,7 +369,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' </summary>
     Friend Function DbDkWritePWriteWerteWOLForXAMLType(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
-        If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp.clsXamlWpfDatatype Then
+        If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -377,14 +377,14 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             sqlcommand.Connection = connConfig
-            sqlcommand.CommandText = $"UPDATE {TableNames.TDATAKONFIGBLOBDBNAME} set lastvalue=@Wert where sname=@refsname"
+            sqlcommand.CommandText = $"UPDATE {DatakonfigTables.LastValueBlob} set lastvalue=@Wert where sname=@refsname"
             sqlcommand.Parameters.AddWithValue("@refsname", myItem.MyDK.sName)
             sqlcommand.Parameters.AddWithValue("@Wert", myItem.Wert)
 
             Dim RowCount As Integer = sqlcommand.ExecuteNonQuery
 
             If RowCount = 0 Then
-                sqlcommand.CommandText = $"INSERT INTO {TableNames.TDATAKONFIGBLOBDBNAME} (sname, lastvalue) VALUES (@refsname, @Wert)"
+                sqlcommand.CommandText = $"INSERT INTO {DatakonfigTables.LastValueBlob} (sname, lastvalue) VALUES (@refsname, @Wert)"
                 RowCount = sqlcommand.ExecuteNonQuery
             End If
             Return RowCount
@@ -405,7 +405,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' </summary>
     Friend Function DbDkWritePWriteWerteWOLForRegularTypes(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
-        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.clsXamlWpfDatatype Then
+        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -444,7 +444,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' </summary>
     Friend Function DbDkWriteRevisionSafe(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
         Select Case myItem.MyDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.clsXamlWpfDatatype
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 Return DbDkWriteRevisionSafeForXAMLType(myItem, connConfig, connHistory, GenerateExOutput)
             Case Else
                 Return DbDkWriteRevisionSafeForRegularTypes(myItem, connConfig, connHistory, GenerateExOutput)
@@ -453,7 +453,7 @@ Partial Public Class SQLDBHandlingSQLite
 
     Friend Function DbDkWriteRevisionSafeForXAMLType(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
-        If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp.clsXamlWpfDatatype Then
+        If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -465,20 +465,20 @@ Partial Public Class SQLDBHandlingSQLite
             ' one, so an older write returns 0 and leaves the blob alone. An equal timestamp still
             ' writes. A NULL lastvalueupdate never compares true in SQLite, so such a row is never
             ' updated here.
-            sqlcommand.CommandText = $"UPDATE {TableNames.TDATAKONFIGDBNAME} set lastvalueupdate=@Datum WHERE sname=@refsname AND lastvalueupdate<=@Datum"
+            sqlcommand.CommandText = $"UPDATE {DatakonfigTables.Config} set lastvalueupdate=@Datum WHERE sname=@refsname AND lastvalueupdate<=@Datum"
             sqlcommand.Parameters.AddWithValue("@refsname", myItem.MyDK.sName)
             sqlcommand.Parameters.AddWithValue("@Datum", myItem.Datum)
             Dim RowCount As Integer = sqlcommand.ExecuteNonQuery
             ' The blob is written only when exactly one config row was moved forward. The full
             ' success result is 2: one config row plus one blob row.
             If RowCount = 1 Then
-                sqlcommand.CommandText = $"UPDATE {TableNames.TDATAKONFIGBLOBDBNAME} set lastvalue=@wert where sname=@refsname"
+                sqlcommand.CommandText = $"UPDATE {DatakonfigTables.LastValueBlob} set lastvalue=@wert where sname=@refsname"
                 ' Parameters are not cleared here because @refsname is still needed. Only @wert is
                 ' added.
                 sqlcommand.Parameters.AddWithValue("@wert", myItem.Wert)
                 Dim Rowcount1 As Integer = sqlcommand.ExecuteNonQuery()
                 If Rowcount1 = 0 Then
-                    sqlcommand.CommandText = $"INSERT INTO {TableNames.TDATAKONFIGBLOBDBNAME} (sname, lastvalue) values (@refsname, @wert)"
+                    sqlcommand.CommandText = $"INSERT INTO {DatakonfigTables.LastValueBlob} (sname, lastvalue) values (@refsname, @wert)"
                     Rowcount1 = sqlcommand.ExecuteNonQuery
                 End If
                 RowCount += Rowcount1

@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingSQLite
         'this is measured due to high database width and the necessity not a lock wider objects than single datapoints' content
         'aiming to just serialize the use case of multiple value writers
 
-        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.Err Then
+        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._nix Then
             ' Err-typed data points are never written; 0 means no rows touched, not a failure.
             Return 0
         End If
@@ -37,7 +37,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' The update only applies when the stored timestamp is not newer, so a late-arriving
             ' older value never replaces the current one; an equal timestamp does overwrite it.
             ' The target column is chosen by value type.
-            cmdUpdate.CommandText = $"UPDATE {SIMON.TableNames.tDataKonfig} set {GetDKDBFieldNameByType(myItem.MyDK.valuetyp)}=@Wert,lastvalueupdate=@Datum " &
+            cmdUpdate.CommandText = $"UPDATE {DatakonfigTables.Config} set {GetDKDBFieldNameByType(myItem.MyDK.valuetyp)}=@Wert,lastvalueupdate=@Datum " &
                                     "WHERE ID=@refID AND lastvalueupdate<=@Datum"
 
             cmdUpdate.Parameters.AddWithValue("@refID", myItem.MyDK.ID)
@@ -87,7 +87,7 @@ Partial Public Class SQLDBHandlingSQLite
         'aiming to just serialize the use case of multiple value writers
 
         Select Case myItem.MyDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Err
+            Case clsDataKonfig.DataKonfigTyp._nix
                 Return 0
 
         End Select
@@ -111,7 +111,7 @@ Partial Public Class SQLDBHandlingSQLite
         'this is measured due to high database width and the necessity not a lock wider objects than single datapoints' content
         'aiming to just serialize the use case of multiple value writers
 
-        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.Err Then
+        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._nix Then
             Return 0
         End If
 
@@ -166,9 +166,9 @@ Partial Public Class SQLDBHandlingSQLite
         Dim command As New SqliteCommand
 
         Try
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
-            command.CommandText = $"UPDATE {gNameTEXPORT} SET bis=@bis, filename=@filename, pfad=@pfad, singleFile=@singleFile, von=@von" &
+            command.CommandText = $"UPDATE {ExportTables.Config} SET bis=@bis, filename=@filename, pfad=@pfad, singleFile=@singleFile, von=@von" &
                                     ", dateityp=@dateityp, vorlage=@vorlage, exporttyp=@exporttyp" &
                                     " where sName=@sName"
             command.Parameters.Clear()
@@ -188,7 +188,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' No row matched the name, so the export is inserted and its new ID is written back to
             ' the object.
             If rowsaffected = 0 Then
-                command.CommandText = $"INSERT INTO {gNameTEXPORT} (bis,filename,pfad,singleFile,von,dateityp,vorlage,exporttyp,sName)" &
+                command.CommandText = $"INSERT INTO {ExportTables.Config} (bis,filename,pfad,singleFile,von,dateityp,vorlage,exporttyp,sName)" &
                                         " VALUES (@bis,@filename,@pfad,@singleFile,@von,@dateityp,@vorlage,@exporttyp,@sName) returning ID"
                 Dim ExportID As Long = Convert.ToInt64(command.ExecuteScalar)
                 Export.ID = ExportID
@@ -228,9 +228,9 @@ Partial Public Class SQLDBHandlingSQLite
         Dim command As New SqliteCommand
 
         Try
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
-            command.CommandText = $"UPDATE {gNameTEXPORTDATAKONFIGS} SET sName=@sName, refExport=@refExport" &
+            command.CommandText = $"UPDATE {ExportTables.Datakonfigs} SET sName=@sName, refExport=@refExport" &
                                     " where ID=@ID"
             command.Parameters.Clear()
 
@@ -243,7 +243,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' No row had this ID, for example a new item, so it is inserted and receives its
             ' generated ID.
             If rowsaffected = 0 Then
-                command.CommandText = $"INSERT INTO {gNameTEXPORTDATAKONFIGS} (sName,refExport)" &
+                command.CommandText = $"INSERT INTO {ExportTables.Datakonfigs} (sName,refExport)" &
                                         " VALUES (@sName,@refExport) returning ID"
                 Dim RID As Long = Convert.ToInt64(command.ExecuteScalar)
                 Export.ID = RID
@@ -272,12 +272,12 @@ Partial Public Class SQLDBHandlingSQLite
             ' ignored, so the export row is still deleted even if this returns -1.
             LoescheExportDataKonfigs(sName)
 
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@sName", sName)
 
-            command.CommandText = $"DELETE FROM {gNameTEXPORT} WHERE sName=@sName"
+            command.CommandText = $"DELETE FROM {ExportTables.Config} WHERE sName=@sName"
             ' Returns the number of export rows removed, 0 when no export has this name.
             Return command.ExecuteNonQuery
 
@@ -295,13 +295,13 @@ Partial Public Class SQLDBHandlingSQLite
         Dim command As New SqliteCommand
 
         Try
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@sName", sName)
 
             ' refExport holds the export's sName, not its ID.
-            command.CommandText = $"DELETE FROM {gNameTEXPORTDATAKONFIGS} WHERE refExport=@sName"
+            command.CommandText = $"DELETE FROM {ExportTables.Datakonfigs} WHERE refExport=@sName"
             Return command.ExecuteNonQuery
 
         Catch ex As Exception
@@ -321,12 +321,12 @@ Partial Public Class SQLDBHandlingSQLite
         Dim command As New SqliteCommand
 
         Try
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@ID", ID)
 
-            command.CommandText = $"DELETE FROM {gNameTEXPORTDATAKONFIGS} WHERE ID=@ID"
+            command.CommandText = $"DELETE FROM {ExportTables.Datakonfigs} WHERE ID=@ID"
             Return command.ExecuteNonQuery
 
         Catch ex As Exception
@@ -348,9 +348,9 @@ Partial Public Class SQLDBHandlingSQLite
         Dim command As New SqliteCommand
 
         Try
-            command.CommandText = $"SELECT * FROM {gNameTEXPORT}"
+            command.CommandText = $"SELECT * FROM {ExportTables.Config}"
 
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             Dim reader = command.ExecuteReader
 
@@ -394,8 +394,8 @@ Partial Public Class SQLDBHandlingSQLite
         Dim reader As SqliteDataReader = Nothing
 
         Try
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
-            command.CommandText = $"SELECT * FROM {gNameTEXPORTDATAKONFIGS} WHERE refExport=@refExport"
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
+            command.CommandText = $"SELECT * FROM {ExportTables.Datakonfigs} WHERE refExport=@refExport"
             command.Parameters.AddWithValue("@refExport", refExport)
 
             reader = command.ExecuteReader
@@ -431,8 +431,8 @@ Partial Public Class SQLDBHandlingSQLite
         Dim reader As SqliteDataReader = Nothing
         Try
             command.Parameters.Clear()
-            command.CommandText = $"SELECT * FROM {gNameTFILTERIN}"
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.CommandText = $"SELECT * FROM {FilterTables.Config}"
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             reader = command.ExecuteReader
 
@@ -462,9 +462,9 @@ Partial Public Class SQLDBHandlingSQLite
         Dim command As New SqliteCommand
 
         Try
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
-            command.CommandText = $"DELETE FROM {gNameTFILTERIN} WHERE ID=@ID"
+            command.CommandText = $"DELETE FROM {FilterTables.Config} WHERE ID=@ID"
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@ID", ID)
             command.ExecuteNonQuery()
@@ -489,9 +489,9 @@ Partial Public Class SQLDBHandlingSQLite
         Dim command As New SqliteCommand
 
         Try
-            command.Connection = GetNewSqliteConnection(DBConnectionType.configDBConnection, True, "")
+            command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
-            command.CommandText = $"UPDATE {gNameTFILTERIN} SET zielSName=@zielSName,sourceSimon=@sourceSimon,sourceSName=@sourceSName" &
+            command.CommandText = $"UPDATE {FilterTables.Config} SET zielSName=@zielSName,sourceSimon=@sourceSimon,sourceSName=@sourceSName" &
                                     " where ID=@ID"
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@ID", Filter.ID)
@@ -504,7 +504,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' No row had this ID, so a new filter is inserted. Its generated ID is not read back,
             ' so Filter.ID keeps its old value.
             If rowsaffected = 0 Then
-                command.CommandText = $"INSERT INTO {gNameTFILTERIN} (zielSName,sourceSimon,sourceSName) VALUES (@zielSName,@sourceSimon,@sourceSName)"
+                command.CommandText = $"INSERT INTO {FilterTables.Config} (zielSName,sourceSimon,sourceSName) VALUES (@zielSName,@sourceSimon,@sourceSName)"
                 rowsaffected = command.ExecuteNonQuery()
             End If
 

@@ -15,8 +15,8 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             ' The list comes back sorted by bez, not by ID or sName.
-            cmd.CommandText = String.Format("SELECT * FROM {0} ORDER BY bez", NameOf(DBTables.TFORMEL))
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.CommandText = String.Format("SELECT * FROM {0} ORDER BY bez", FormulaTables.Config)
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
 
             r = cmd.ExecuteReader()
@@ -60,11 +60,11 @@ Partial Public Class SQLDBHandlingSQLite
         Dim cmd As New SqliteCommand
 
         Try
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
 
-            cmd.CommandText = String.Format("DELETE FROM {0} WHERE sName=@sName", NameOf(DBTables.TFORMEL))
+            cmd.CommandText = String.Format("DELETE FROM {0} WHERE sName=@sName", FormulaTables.Config)
 
             Return cmd.ExecuteNonQuery
 
@@ -86,10 +86,10 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             Dim numRows As Integer
 
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             cmd.CommandText = String.Format("UPDATE {0} Set bez=@bez, formel=@formel,IstAktiv=@IstAktiv" & _
-                                            " where sName=@sName", NameOf(DBTables.TFORMEL))
+                                            " where sName=@sName", FormulaTables.Config)
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", Formel.sName)
@@ -101,7 +101,7 @@ Partial Public Class SQLDBHandlingSQLite
 
             If numRows = 0 Then
                 cmd.CommandText = String.Format("INSERT INTO {0} (sName,bez,formel,IstAktiv)" & _
-                                                " VALUES (@sName,@bez,@formel,@IstAktiv)", NameOf(DBTables.TFORMEL))
+                                                " VALUES (@sName,@bez,@formel,@IstAktiv)", FormulaTables.Config)
                 numRows = cmd.ExecuteNonQuery()
             End If
 
@@ -122,7 +122,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
 
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' An ID of 0 or less marks a formula not yet stored and selects the INSERT.
             If Formel.ID <= 0 Then
@@ -132,17 +132,17 @@ Partial Public Class SQLDBHandlingSQLite
                 If Formel.sName.StartsWith("!"c) Then
                     Formel.sName = Formel.sName.Remove(0, 1)
                     'Formel direkt in TDATAKONFIG eintragen mit DataKonfigTyp Formel
-                    WriteDataKonfigs(GetDKWriteInput(enumDKWriteType.IS_NON_VIRTUAL_KONFIG),
-                                     (New clsDataKonfig With {.sName = Formel.sName, .bez = Formel.bez, .valuetyp = clsDataKonfig.DataKonfigTyp.IS_FORMEL}).ToList)
+                    WriteDataKonfigs(GetDKWriteInput(enumDKWriteType.upsertWithoutLastValues),
+                                     (New clsDataKonfig With {.sName = Formel.sName, .bez = Formel.bez, .valuetyp = clsDataKonfig.DataKonfigTyp._String}).ToList)
                 End If
 
                 cmd.CommandText = String.Format("INSERT INTO {0} (sName,bez,formel,IstAktiv)" & _
-                                                " VALUES (@sName,@bez,@formel,@IstAktiv) returning ID", NameOf(DBTables.TFORMEL))
+                                                " VALUES (@sName,@bez,@formel,@IstAktiv) returning ID", FormulaTables.Config)
             Else
                 ' The update matches on sName, not on ID, so ID only chooses between insert and
                 ' update. If no row has this sName, 0 is returned and nothing is inserted.
                 cmd.CommandText = String.Format("UPDATE {0} SET bez=@bez, formel=@formel,IstAktiv=@IstAktiv" & _
-                                                " where sName=@sName", NameOf(DBTables.TFORMEL))
+                                                " where sName=@sName", FormulaTables.Config)
             End If
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", Formel.sName)
@@ -186,15 +186,15 @@ Partial Public Class SQLDBHandlingSQLite
             ' "Active" means interval > 0. Rows with interval 0, a negative interval or NULL are
             ' left out, because NULL > 0 is not true in SQL.
             If _onlyActive Then
-                cmd.CommandText = String.Format("SELECT * FROM {0} WHERE interval>0", NameOf(DBTables.TCONFIGKNXNET)
+                cmd.CommandText = String.Format("SELECT * FROM {0} WHERE interval>0", KNXTables.Net
                                            )
             Else
-                cmd.CommandText = String.Format("SELECT * FROM {0}", NameOf(DBTables.TCONFIGKNXNET)
+                cmd.CommandText = String.Format("SELECT * FROM {0}", KNXTables.Net
                                            )
             End If
 
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             r = cmd.ExecuteReader()
 
@@ -234,10 +234,10 @@ Partial Public Class SQLDBHandlingSQLite
         Dim r As SqliteDataReader = Nothing
 
         Try
-            cmd.CommandText = String.Format("SELECT * FROM {0}", NameOf(DBTables.TCONFIGKNXR)
+            cmd.CommandText = String.Format("SELECT * FROM {0}", KNXTables.Read
                                            )
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             r = cmd.ExecuteReader()
 
@@ -277,10 +277,10 @@ Partial Public Class SQLDBHandlingSQLite
         Dim r As SqliteDataReader = Nothing
 
         Try
-            cmd.CommandText = String.Format("SELECT * FROM {0}", NameOf(DBTables.TCONFIGKNXW)
+            cmd.CommandText = String.Format("SELECT * FROM {0}", KNXTables.Write
                                            )
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             r = cmd.ExecuteReader()
 
@@ -316,12 +316,12 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             Dim numRows As Integer
 
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' sname is the key. SNAME=@sname in SET leaves it unchanged, so renaming a network
             ' this way inserts a new row instead.
             cmd.CommandText = String.Format("UPDATE {0} SET SNAME=@sname, IP=@ip, PORT=@port, IPTYP=@iptyp, INTERVAL=@interval " &
-                                            " where SNAME=@sname", NameOf(DBTables.TCONFIGKNXNET))
+                                            " where SNAME=@sname", KNXTables.Net)
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", knxNet.sname)
@@ -336,7 +336,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' INSERT reuses the same values.
             If numRows = 0 Then
                 cmd.CommandText = String.Format("INSERT INTO {0} (SNAME, IP, PORT, IPTYP, INTERVAL)" &
-                                                " VALUES (@sname, @ip, @port, @iptyp, @interval)", NameOf(DBTables.TCONFIGKNXNET))
+                                                " VALUES (@sname, @ip, @port, @iptyp, @interval)", KNXTables.Net)
 
                 numRows = cmd.ExecuteNonQuery()
             End If
@@ -361,12 +361,12 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             Dim numRows As Integer
 
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' A read data point is keyed by the pair refNet+refDK. The same refDK under another
             ' refNet is a separate row.
             cmd.CommandText = String.Format("UPDATE {0} SET REFNET=@refnet, ADDRESS=@address, KNXTYP=@knxtyp, REFDK=@refdk, DOREQUEST=@dorequest" &
-                                            " where REFNET=@refnet and REFDK=@refdk", NameOf(DBTables.TCONFIGKNXR))
+                                            " where REFNET=@refnet and REFDK=@refdk", KNXTables.Read)
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@refnet", knxRead.refNet)
@@ -381,7 +381,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' data point.
             If numRows = 0 Then
                 cmd.CommandText = String.Format("INSERT INTO {0} (REFNET, ADDRESS, KNXTYP, REFDK, DOREQUEST)" &
-                                                " VALUES (@refnet, @address, @knxtyp, @refdk, @dorequest)", NameOf(DBTables.TCONFIGKNXR))
+                                                " VALUES (@refnet, @address, @knxtyp, @refdk, @dorequest)", KNXTables.Read)
 
                 numRows = cmd.ExecuteNonQuery()
             End If
@@ -404,12 +404,12 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             Dim numRows As Integer
 
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' Keyed by refNet+refDK like the read points, but write points carry no doRequest
             ' column.
             cmd.CommandText = String.Format("UPDATE {0} SET REFNET=@refnet, ADDRESS=@address, KNXTYP=@knxtyp, REFDK=@refdk" &
-                                            " where REFNET=@refnet and REFDK=@refdk", NameOf(DBTables.TCONFIGKNXW))
+                                            " where REFNET=@refnet and REFDK=@refdk", KNXTables.Write)
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@refnet", knxWrite.refNet)
@@ -423,7 +423,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' data point.
             If numRows = 0 Then
                 cmd.CommandText = String.Format("INSERT INTO {0} (REFNET, ADDRESS, KNXTYP, REFDK)" &
-                                                " VALUES (@refnet, @address, @knxtyp, @refdk)", NameOf(DBTables.TCONFIGKNXW))
+                                                " VALUES (@refnet, @address, @knxtyp, @refdk)", KNXTables.Write)
 
                 numRows = cmd.ExecuteNonQuery()
             End If
@@ -447,8 +447,8 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' Deletes only the network entry by sname. Read and write data points are removed by
             ' their own methods.
-            cmd.CommandText = String.Format("DELETE FROM {0} WHERE SNAME = @sname", NameOf(DBTables.TCONFIGKNXNET))
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.CommandText = String.Format("DELETE FROM {0} WHERE SNAME = @sname", KNXTables.Net)
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", knxnet.sname)
 
@@ -471,8 +471,8 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' Removes every read data point of this refNet, whatever its refDK. This is broader
             ' than the refNet+refDK key used when writing.
-            cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFNET = @refnet", NameOf(DBTables.TCONFIGKNXR))
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFNET = @refnet", KNXTables.Read)
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@refnet", knxRead.refNet)
 
@@ -494,8 +494,8 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             ' Removes every write data point of this refNet, whatever its refDK.
-            cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFNET = @refnet", NameOf(DBTables.TCONFIGKNXW))
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.IS_CONFIG_DB, True, "")
+            cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFNET = @refnet", KNXTables.Write)
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@refnet", knxWrite.refNet)
 

@@ -43,7 +43,7 @@ Partial Public Class SQLDBHandlingSQLite
 
 
         Try
-            DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Semaphore, True, "")
+            DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             If Macro.ID <= 0 Then
                 DBCommand.CommandText = String.Format("INSERT INTO {0} (sName,refMacroVorlage,istAktiv,MacroText", "TMACROS") &
@@ -182,7 +182,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' A connection passed in by the caller is used as is and is never released here (see
             ' Finally). This lets an import run many rows over one connection. Without one, a new
             ' connection is opened and released per call.
-            If DBConn Is Nothing Then DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Semaphore, True, "") Else DBCommand.Connection = DirectCast(DBConn, SqliteConnection)
+            If DBConn Is Nothing Then DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "") Else DBCommand.Connection = DirectCast(DBConn, SqliteConnection)
 
             DBCommand.CommandText = String.Format("UPDATE {0} Set refMacroVorlage=@refMacroVorlage,istAktiv=@istAktiv,MacroText=@MacroText", "TMACROS") &
                                       ",paramName01=@paramName01,paramName02=@paramName02,paramName03=@paramName03,paramName04=@paramName04,paramName05=@paramName05,paramName06=@paramName06,paramName07=@paramName07,paramName08=@paramName08,paramName09=@paramName09,paramName10=@paramName10" &
@@ -302,7 +302,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim DBCommand As New SqliteCommand
 
         Try
-            DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Semaphore, True, "")
+            DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             DBCommand.Parameters.Clear()
             DBCommand.Parameters.AddWithValue("@sName", sName)
@@ -327,7 +327,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim DBCommand As New SqliteCommand
 
         Try
-            DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Semaphore, True, "")
+            DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             If Mail.ID <= 0 Then
                 ' A leading "!" is honoured only when inserting; the update path matches such a
@@ -344,9 +344,9 @@ Partial Public Class SQLDBHandlingSQLite
                     ' entries "AlarmSender", "AlarmBetreff" and "AlarmText". "!!A!b" is stored as
                     ' "!A!b" with entries "AbSender" and so on. These entries are written before
                     ' the mail row, so they remain if the insert then fails.
-                    WriteDataKonfigs(enumDKWriteType.insertif_not_exists.GetDKWriteInput(), (New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Sender", .bez = Mail.sName.Replace("!", "") & "Sender", .valuetyp = clsDataKonfig.DataKonfigTyp.Stringliste, .history = 1}).ToList())
-                    WriteDataKonfigs(enumDKWriteType.insertif_not_exists.GetDKWriteInput(), (New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Betreff", .bez = Mail.sName.Replace("!", "") & "Betreff", .valuetyp = clsDataKonfig.DataKonfigTyp.Stringliste, .history = 1}).ToList())
-                    WriteDataKonfigs(enumDKWriteType.insertif_not_exists.GetDKWriteInput(), (New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Text", .bez = Mail.sName.Replace("!", "") & "Text", .valuetyp = clsDataKonfig.DataKonfigTyp.Stringliste, .history = 1}).ToList())
+                    WriteDataKonfigs(enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), (New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Sender", .bez = Mail.sName.Replace("!", "") & "Sender", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1}).ToList())
+                    WriteDataKonfigs(enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), (New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Betreff", .bez = Mail.sName.Replace("!", "") & "Betreff", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1}).ToList())
+                    WriteDataKonfigs(enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), (New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Text", .bez = Mail.sName.Replace("!", "") & "Text", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1}).ToList())
                 End If
                 DBCommand.CommandText = String.Format("INSERT INTO {0} (sName,Server,Username,Passwort,SSL,Port) VALUES (@sName,@Server,@Username,@Passwort,@SSL,@Port) returning ID", "TMAILING")
             Else
@@ -392,7 +392,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim DBCommand As New SqliteCommand
 
         Try
-            DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Semaphore, True, "")
+            DBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             DBCommand.CommandText = String.Format("UPDATE {0} Set Server=@Server,Username=@Username,Passwort=@Passwort,SSL=@SSL,Port=@Port where sName=@sName", "TMAILING")
 

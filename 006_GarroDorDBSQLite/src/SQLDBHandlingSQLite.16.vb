@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim SQLReader As SqliteDataReader = Nothing
 
         Try
-            TN.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            TN.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             TN.CommandText = String.Format("SELECT * FROM {0}", "TMAILING")
 
             SQLReader = TN.ExecuteReader()
@@ -64,7 +64,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             Dim ret As Integer
-            TN.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            TN.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             TN.CommandText = String.Format("UPDATE {0} SET Typ=@Typ, Ziel=@Ziel, Text1=@Text1, " &
                                     "Text2=@Text2, Text3=@Text3, Text4=@Text4, Text5=@Text5 " &
@@ -129,7 +129,7 @@ Partial Public Class SQLDBHandlingSQLite
             TN_Meldung.CommandText = String.Format("Select * FROM {0} ORDER BY sName", "TMELDUNG")
             TN_Meldung.Parameters.Clear()
 
-            TN_Meldung.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            TN_Meldung.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             SQLReader_Meldung = TN_Meldung.ExecuteReader()
 
             While SQLReader_Meldung.Read
@@ -171,7 +171,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim TN As New SqliteCommand
 
         Try
-            TN.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            TN.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             With TN.Parameters
                 .Clear()
@@ -202,7 +202,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim recs As Integer = 0
 
         Try
-            TN.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            TN.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             TN.CommandText = String.Format("UPDATE {0} SET sname=@sname, bez=@bez, port=@port, active=@active, defregdataformat=@defregdataformat, defcrossregdataformat=@defcrossregdataformat, unitids=@unitids where sname=@sname", "TCONFIGNMODBUSSLAVE")
             With TN.Parameters
                 .Clear()
@@ -276,7 +276,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
 
-            TN.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            TN.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             ' sname is only the match key here and is not updated. Renaming a master therefore
             ' inserts a new row instead.
             TN.CommandText = String.Format("UPDATE {0} SET bez=@bez, ip=@ip, port=@port, active=@active, defregdataformat=@defregdataformat, defcrossregdataformat=@defcrossregdataformat, defslaveid=@defslaveid, interval=@interval where sname=@sname", "TCONFIGNMODBUSMASTER")
@@ -388,7 +388,7 @@ Partial Public Class SQLDBHandlingSQLite
             End If
             TN_Master.Parameters.Clear()
 
-            TN_Master.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            TN_Master.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             SQLReader_Master = TN_Master.ExecuteReader()
 
             Dim NewMaster As clsConfigNModBusMaster

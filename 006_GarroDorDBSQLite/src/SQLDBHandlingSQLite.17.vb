@@ -21,9 +21,9 @@ Partial Public Class SQLDBHandlingSQLite
         Dim config As clsConfigMQTTBroker
 
         Try
-            cmd.CommandText = $"SELECT * FROM {TConfigMQTTBroker}"
+            cmd.CommandText = $"SELECT * FROM {MQTTTables.Broker}"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             r = cmd.ExecuteReader()
 
             While r.Read()
@@ -39,12 +39,12 @@ Partial Public Class SQLDBHandlingSQLite
                 If Not (IsDBNull(r.Item("pass"))) Then config.Pass = r.Item("pass").ToString()
                 If Not (IsDBNull(r.Item("tls"))) Then config.TLS = CInt(r.Item("tls"))
 
-                cmditem.CommandText = $"SELECT * FROM {TConfigMQTTRead} WHERE refsname = @sname"
+                cmditem.CommandText = $"SELECT * FROM {MQTTTables.Read} WHERE refsname = @sname"
                 cmditem.Parameters.Clear()
                 cmditem.Parameters.AddWithValue("@sname", config.SName)
                 ' Item queries run on their own connection while the broker reader is still open
                 ' on the first one.
-                cmditem.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+                cmditem.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
                 ri = cmditem.ExecuteReader()
                 While ri.Read()
                     item = New clsConfigMQTTItem
@@ -65,7 +65,7 @@ Partial Public Class SQLDBHandlingSQLite
 
                 ' The same command and its connection are reused for the write topics; only the
                 ' text and parameter change.
-                cmditem.CommandText = $"SELECT * FROM {TConfigMQTTWrite} WHERE refsname = @sname"
+                cmditem.CommandText = $"SELECT * FROM {MQTTTables.Write} WHERE refsname = @sname"
                 cmditem.Parameters.Clear()
                 cmditem.Parameters.AddWithValue("@sname", config.SName)
                 ri = cmditem.ExecuteReader()
@@ -108,10 +108,10 @@ Partial Public Class SQLDBHandlingSQLite
             '***************************************************************************************
             'TNEURALNETWORKBASE
             '***************************************************************************************
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' Ordering by id keeps the networks in the order they were created on every load.
-            cmd.CommandText = $"SELECT * FROM {TNEURALNETWORKBASE} ORDER BY id"
+            cmd.CommandText = $"SELECT * FROM {NeuralNetworkTables.Config} ORDER BY id"
             cmd.Parameters.Clear()
             r = cmd.ExecuteReader()
 
@@ -167,14 +167,14 @@ Partial Public Class SQLDBHandlingSQLite
         Dim theQuery As New SqliteCommand
 
         Try
-            theQuery.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            theQuery.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' An ID of zero or less marks a network that has no row yet, so it is inserted;
             ' otherwise the existing row is updated.
             If NeuralNet.ID <= 0 Then
-                theQuery.CommandText = $"INSERT INTO {TNEURALNETWORKBASE} (sname, bez, inputdk, inputneurons, neurontypes, hiddencount, learningrate, momentum, epochs, outputmultiplier, weights, stdmeans, stddev, stddistinct, standardize, isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate, datafunc) VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, @hiddencount, @learningrate, @momentum, @epochs, @outputmultiplier, @weights, @stdmeans, @stddev, @stddistinct, @standardize, @isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate) returning ID"
+                theQuery.CommandText = $"INSERT INTO {NeuralNetworkTables.Config} (sname, bez, inputdk, inputneurons, neurontypes, hiddencount, learningrate, momentum, epochs, outputmultiplier, weights, stdmeans, stddev, stddistinct, standardize, isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate, datafunc) VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, @hiddencount, @learningrate, @momentum, @epochs, @outputmultiplier, @weights, @stdmeans, @stddev, @stddistinct, @standardize, @isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate) returning ID"
             Else
-                theQuery.CommandText = $"UPDATE {TNEURALNETWORKBASE} SET sname=@sname, bez=@bez, inputdk=@inputdk, inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, outputmultiplier=@outputmultiplier, weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct==@stddistinct, standardize=@standardize, isactive=@isactive, trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where name=@name"
+                theQuery.CommandText = $"UPDATE {NeuralNetworkTables.Config} SET sname=@sname, bez=@bez, inputdk=@inputdk, inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, outputmultiplier=@outputmultiplier, weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct==@stddistinct, standardize=@standardize, isactive=@isactive, trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where name=@name"
             End If
 
             theQuery.Parameters.Clear()
@@ -225,11 +225,11 @@ Partial Public Class SQLDBHandlingSQLite
         Dim theQuery As New SqliteCommand
 
         Try
-            theQuery.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            theQuery.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' The row is found by sname, not by ID, so sname must be set, and every row sharing
             ' that sname gets the new date.
-            theQuery.CommandText = $"UPDATE {TNEURALNETWORKBASE} SET trainlastdate=@trainlastdate where sname=@sname"
+            theQuery.CommandText = $"UPDATE {NeuralNetworkTables.Config} SET trainlastdate=@trainlastdate where sname=@sname"
             theQuery.Parameters.Clear()
             theQuery.Parameters.AddWithValue("@sname", NeuralNet.sname)
             theQuery.Parameters.AddWithValue("@trainlastdate", NeuralNet.TrainLastDate)
@@ -252,11 +252,11 @@ Partial Public Class SQLDBHandlingSQLite
         Dim newRecord As Integer
 
         Try
-            theQuery.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            theQuery.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' Only the learned weights and the standardization values are written, so a retrain
             ' never overwrites the user's network settings.
-            theQuery.CommandText = $"UPDATE {TNEURALNETWORKBASE} SET weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct where sname=@sname"
+            theQuery.CommandText = $"UPDATE {NeuralNetworkTables.Config} SET weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct where sname=@sname"
             theQuery.Parameters.Clear()
             theQuery.Parameters.AddWithValue("@sname", NeuralNet.sname)
             theQuery.Parameters.AddWithValue("@weights", NeuralNet.WeightsAndBiases)
@@ -289,7 +289,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             objDBCommand.CommandText = "SELECT * FROM TCONFIGOPCCLIENT ORDER BY id"
-            objDBCommand.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            objDBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             objDBCommand.Parameters.Clear()
             retRead = objDBCommand.ExecuteReader()
 
@@ -333,7 +333,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             objDBCommand.CommandText = "SELECT * FROM TCONFIGOPCCLIENTREADADD WHERE refsname = @sname"
-            objDBCommand.Connection = GetNewSqliteConnection(DBConnectionType.SQLite, True, "")
+            objDBCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             objDBCommand.Parameters.Clear()
             objDBCommand.Parameters.AddWithValue("@sname", refsname)
             r = objDBCommand.ExecuteReader()

@@ -4,7 +4,7 @@ Imports SiMon_Classes
 Imports GarroDor.DB
 
 Partial Public Class SQLDBHandlingSQLite
-    Inherits GarroDor.DB.SIMON.SQLDBHandlingBase
+    Inherits SIMON.SQLDBHandlingBase
 
 #Region "OPC Client"
 
@@ -18,7 +18,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim cmd As New SqliteCommand
         Try
             cmd.CommandText = String.Format("SELECT * FROM {0} WHERE refsname = @sname", "TCONFIGOPCCLIENTWRITEADD")
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", refsname)
             dr = cmd.ExecuteReader
@@ -52,7 +52,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim nrOfWrittenLines As Integer = 0
         Dim cmd As New SqliteCommand
         Try
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             'Write to Table TCONFIGOPCCLIENT
             cmd.CommandText = String.Format("UPDATE {0} SET bez=@bez, endpoint=@endpoint, active=@active, interval=@interval where sname=@sname", "TCONFIGOPCCLIENT")
@@ -95,7 +95,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim nrOfWrittenLines As Integer = 0
         Dim cmd As New SqliteCommand
         Try
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             For Each item In items
                 ' The row key is refsname plus dk. Setting dk to the same value it is matched on
                 ' changes nothing, so a renamed dk ends up as a new row through the insert below.
@@ -131,7 +131,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim nrOfWrittenLines As Integer = 0
         Dim cmd As New SqliteCommand
         Try
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             For Each item In items
                 cmd.CommandText = String.Format("UPDATE {0} SET dk=@dk, nodeid=@nodeid, teiler=@teiler, faktor=@faktor where refsname=@refsname and dk=@dk", "TCONFIGOPCCLIENTWRITEADD")
                 cmd.Parameters.Clear()
@@ -166,7 +166,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim cmd As New SqliteCommand
         Try
             cmd.CommandText = String.Format("DELETE FROM {0} WHERE SNAME = @sname", "TCONFIGOPCCLIENT")
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", opcClient.SName)
             Dim nrOfWrittenLinesInSQL = cmd.ExecuteNonQuery
@@ -226,7 +226,7 @@ Partial Public Class SQLDBHandlingSQLite
                 cmd.CommandText = String.Format("SELECT * FROM {0} WHERE refsName=@refsName ORDER BY refsName", "TREGELDETAIL")
                 cmd.Parameters.AddWithValue("@refsName", refsName)
             End If
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             DR = cmd.ExecuteReader
             While DR.Read()
                 Dim RegelDetail As New clsRegelDetail With {
@@ -269,7 +269,7 @@ Partial Public Class SQLDBHandlingSQLite
                 cmd.CommandText = String.Format("SELECT * FROM {0} WHERE refsName=@refsName ORDER BY refsName, ErgTyp, Pos", "TREGELERG")
                 cmd.Parameters.AddWithValue("@refsName", refsName)
             End If
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             DR = cmd.ExecuteReader
             While DR.Read()
                 Dim RegelErg As New clsRegelErg With {
@@ -307,7 +307,7 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             cmd.CommandText = String.Format("SELECT * FROM {0} ORDER BY sName", "TREGEL")
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             DR = cmd.ExecuteReader
             While DR.Read()
                 Dim Regel As New clsRegel With {
@@ -352,7 +352,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function LoescheRegelDetail(ID As Long) As Integer
         Dim cmd As New SqliteCommand
         Try
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = String.Format("DELETE FROM {0} WHERE ID=@ID", "TREGELDETAIL")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
@@ -373,7 +373,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function LoescheRegelDetail(sName As String) As Integer
         Dim cmd As New SqliteCommand
         Try
-            cmd.Connection = GetNewSqliteConnection(DBConnectionType.DBINIFile, True, "")
+            cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = String.Format("DELETE FROM {0} WHERE refsName=@sName", "TREGELDETAIL")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)

@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function LoescheRegelErg(ID As Long) As Integer
         Dim sql_command = New SqliteCommand
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
 
             sql_command.CommandText = String.Format("DELETE FROM {0} WHERE ID=@ID", "TREGELERG")
 
@@ -37,7 +37,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function LoescheRegelErg(sName As String) As Integer
         Dim sql_command = New SqliteCommand
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
 
             sql_command.CommandText = String.Format("DELETE FROM {0} WHERE refsName=@sName", "TREGELERG")
 
@@ -62,7 +62,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim insertedID As Long = 0
         Dim sql_command = New SqliteCommand
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
 
             If Regel.ID <= 0 Then
                 sql_command.CommandText = String.Format("INSERT INTO {0} (refsName,Operator,refdatakonfig,ctyp,cvalue) VALUES (@refsName,@Operator,@refdatakonfig,@ctyp,@cvalue) returning ID", "TREGELDETAIL")
@@ -101,7 +101,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim insertedID As Long = 0
         Dim sql_command = New SqliteCommand
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
 
             If Regel.ID <= 0 Then
                 sql_command.CommandText = String.Format("INSERT INTO {0} (refsName,ErgTyp,ErgValue,RegTyp,TargetDataKonfig,Pos) VALUES (@refsName,@ErgTyp,@ErgValue,@RegTyp,@TargetDataKonfig,@Pos) returning ID", "TREGELERG")
@@ -141,7 +141,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function schreibeRegelErgTry(Regel As clsRegelErg) As Long
         Dim sql_command = New SqliteCommand
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
 
             sql_command.CommandText = String.Format("UPDATE {0} Set refsName=@refsName,ErgTyp=@ErgTyp,ErgValue=@ErgValue,RegTyp=@RegTyp,TargetDataKonfig=@TargetDataKonfig,Pos=@Pos where ID=@ID", "TREGELERG")
 
@@ -180,7 +180,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function schreibeRegelDetailBySName(Regel As clsRegelDetail) As Long
         Dim sql_command = New SqliteCommand
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
 
             sql_command.CommandText = String.Format("UPDATE {0} Set refsName=@refsName,Operator=@Operator,refdatakonfig=@refdatakonfig,ctyp=@ctyp,cvalue=@cvalue where ID=@ID", "TREGELDETAIL")
 
@@ -221,7 +221,7 @@ Partial Public Class SQLDBHandlingSQLite
             LoescheRegelDetail(sName)
             LoescheRegelErg(sName)
 
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@sName", sName)
             sql_command.CommandText = String.Format("DELETE FROM {0} WHERE sName=@sName", "TREGEL")
@@ -243,7 +243,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function schreibeRegelBySName(Regel As clsRegel) As Integer
         Dim sql_command = New SqliteCommand
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
             sql_command.CommandText = String.Format("UPDATE {0} SET BOperator=@BOperator,TTargetDataKonfig=@TTargetDataKonfig,TTyp=@TTyp,TValue=@TValue,FTargetDataKonfig=@FTargetDataKonfig,FTyp=@FTyp,FValue=@FValue,IstAktiv=@IstAktiv,TriggerAlways=@TriggerAlways where sName=@sName", "TREGEL")
 
             sql_command.Parameters.Clear()
@@ -291,7 +291,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sql_command As New SqliteCommand
 
         Try
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
 
             If Regel.ID <= 0 Then
                 ' A leading "!" is removed from the name before the insert, and a data config with
@@ -299,7 +299,7 @@ Partial Public Class SQLDBHandlingSQLite
                 ' drops any "!" still left in the name.
                 If Regel.sName.StartsWith("!"c) Then
                     Regel.sName = Regel.sName.Remove(0, 1)
-                    WriteDataKonfigs(Extensions.GetDKWriteInput(enumDKWriteType.Remove), Extensions.ToList(New clsDataKonfig With {.sName = Regel.sName, .bez = Regel.sName.Replace("!", ""), .valuetyp = clsDataKonfig.DataKonfigTyp.CValue, .history = 1}))
+                    WriteDataKonfigs(Extensions.GetDKWriteInput(enumDKWriteType.upsertWithoutLastValues), Extensions.ToList(New clsDataKonfig With {.sName = Regel.sName, .bez = Regel.sName.Replace("!", ""), .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1}))
 
                 End If
                 sql_command.CommandText = String.Format("INSERT INTO {0} (sName,BOperator,TTargetDataKonfig,TTyp,TValue,FTargetDataKonfig,FTyp,FValue,IstAktiv,TriggerAlways) VALUES (@sName,@BOperator,@TTargetDataKonfig,@TTyp,@TValue,@FTargetDataKonfig,@FTyp,@FValue,@IstAktiv,@TriggerAlways) returning ID", "TREGEL")
@@ -412,7 +412,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sql_reader As SqliteDataReader = Nothing
         Try
             sql_command.CommandText = String.Format("SELECT * FROM {0}", "TS7BASE")
-            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Simon, True)
+            sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True)
             sql_reader = sql_command.ExecuteReader
 
             Do While (sql_reader.Read() = True)

@@ -21,9 +21,9 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .CommandText = String.Format("SELECT * FROM {0} where refsname=@refsname", STABLENAMES.TS7WRITECONFIGS.ToString())
+                .CommandText = String.Format("SELECT * FROM {0} where refsname=@refsname", S7Tables.WriteConfigs.ToString())
                 .Parameters.AddWithValue("@refsname", refsname)
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
                 sqliteDBDataReader = .ExecuteReader()
             End With
 
@@ -65,9 +65,9 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .CommandText = String.Format("SELECT * FROM {0} where refsname=@refsname", STABLENAMES.TS7READBASE.ToString())
+                .CommandText = String.Format("SELECT * FROM {0} where refsname=@refsname", S7Tables.ReadBase.ToString())
                 .Parameters.AddWithValue("@refsname", refsname)
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
                 sqliteDBDataReader = .ExecuteReader()
             End With
 
@@ -107,10 +107,10 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .CommandText = String.Format("SELECT * FROM {0} where refsname=@refsname AND refdbnumber=@refdbnumber", STABLENAMES.TS7READCONFIGS.ToString())
+                .CommandText = String.Format("SELECT * FROM {0} where refsname=@refsname AND refdbnumber=@refdbnumber", S7Tables.ReadConfigs.ToString())
                 .Parameters.AddWithValue("@refsname", refsname)
                 .Parameters.AddWithValue("@refdbnumber", refdbnumber)
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
                 sqliteDBDataReader = .ExecuteReader()
             End With
 
@@ -151,10 +151,10 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
-                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET ip=@ip,rack=@rack,slot=@slot,readinterval=@readinterval,istaktiv=@istaktiv where sName=@sName", STABLENAMES.TS7BASE.ToString())
-                Dim strInsertCmd As String = String.Format("INSERT INTO {0} (sname, ip, rack, slot, readinterval, istaktiv) VALUES (@sName, @ip, @rack, @slot, @readinterval, @istaktiv)", STABLENAMES.TS7BASE.ToString())
+                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET ip=@ip,rack=@rack,slot=@slot,readinterval=@readinterval,istaktiv=@istaktiv where sName=@sName", S7Tables.Base.ToString())
+                Dim strInsertCmd As String = String.Format("INSERT INTO {0} (sname, ip, rack, slot, readinterval, istaktiv) VALUES (@sName, @ip, @rack, @slot, @readinterval, @istaktiv)", S7Tables.Base.ToString())
                 Dim CurrentRowCount As Integer
 
 
@@ -185,17 +185,17 @@ Partial Public Class SQLDBHandlingSQLite
                 ' inserts each item, so rows missing from WriteConfigs are gone afterwards.
                 ' The deleted count is added to rowCount too. For example, base updated (1), 3
                 ' old rows deleted, 2 new rows inserted gives 6.
-                rowCount += DoExecuteNonQuery(String.Format("DELETE FROM {0} where refsName=@refsName", STABLENAMES.TS7WRITECONFIGS.ToString()), DBConnectionType.WR, New List(Of DbParameter) From {New SqliteParameter("@refsName", S7Main.sName)})
+                rowCount += DoExecuteNonQuery(String.Format("DELETE FROM {0} where refsName=@refsName", S7Tables.WriteConfigs.ToString()), DBConnectionType.Config, New List(Of DbParameter) From {New SqliteParameter("@refsName", S7Main.sName)})
                 CurrentRowCount = schreibeS7WriteConfig(S7Main.WriteConfigs)
                 ' A child write that failed returns -1, and an empty collection returns 0.
                 ' Neither is added, so rowCount only counts rows the child call really wrote.
                 If S7Main.WriteConfigs.Count > 0 AndAlso CurrentRowCount > 0 Then rowCount += CurrentRowCount
 
-                rowCount += DoExecuteNonQuery(String.Format("DELETE FROM {0} where refsName=@refsName", STABLENAMES.TS7READBASE.ToString()), DBConnectionType.WR, New List(Of DbParameter) From {New SqliteParameter("@refsName", S7Main.sName)})
+                rowCount += DoExecuteNonQuery(String.Format("DELETE FROM {0} where refsName=@refsName", S7Tables.ReadBase.ToString()), DBConnectionType.Config, New List(Of DbParameter) From {New SqliteParameter("@refsName", S7Main.sName)})
                 ' Read sub configs are deleted by refsName alone, so this removes them for
                 ' every DB number of this sName. schreibeS7ReadBase then writes them back
                 ' through schreibeS7ReadSub.
-                rowCount += DoExecuteNonQuery(String.Format("DELETE FROM {0} where refsName=@refsName", STABLENAMES.TS7READCONFIGS.ToString()), DBConnectionType.WR, New List(Of DbParameter) From {New SqliteParameter("@refsName", S7Main.sName)})
+                rowCount += DoExecuteNonQuery(String.Format("DELETE FROM {0} where refsName=@refsName", S7Tables.ReadConfigs.ToString()), DBConnectionType.Config, New List(Of DbParameter) From {New SqliteParameter("@refsName", S7Main.sName)})
                 CurrentRowCount = schreibeS7ReadBase(S7Main.ReadConfigs)
                 If S7Main.ReadConfigs.Count > 0 AndAlso CurrentRowCount > 0 Then rowCount += CurrentRowCount
 
@@ -220,12 +220,12 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
                 ' A write config is identified by refsName together with refDK. Two items with
                 ' the same pair update the same row.
-                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET dbnumber=@dbnumber,mposition=@mposition,bitposition=@bitposition,typ=@typ,istaktiv=@istaktiv where refsName=@refsName and refDK=@refDK", STABLENAMES.TS7WRITECONFIGS.ToString())
-                Dim strInsertCmd As String = String.Format("INSERT INTO {0} (refsName,refDK,dbnumber,mposition,bitposition,typ,istaktiv) VALUES (@refsName,@refDK,@dbnumber,@mposition,@bitposition,@typ,@istaktiv)", STABLENAMES.TS7WRITECONFIGS.ToString())
+                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET dbnumber=@dbnumber,mposition=@mposition,bitposition=@bitposition,typ=@typ,istaktiv=@istaktiv where refsName=@refsName and refDK=@refDK", S7Tables.WriteConfigs.ToString())
+                Dim strInsertCmd As String = String.Format("INSERT INTO {0} (refsName,refDK,dbnumber,mposition,bitposition,typ,istaktiv) VALUES (@refsName,@refDK,@dbnumber,@mposition,@bitposition,@typ,@istaktiv)", S7Tables.WriteConfigs.ToString())
                 Dim CurrentRowCount As Integer
 
                 ' The parameters are cleared for each item, because adding the same names
@@ -271,13 +271,13 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
                 ' The UPDATE key is refsName only, with no DB number in it. Any existing row
                 ' with this refsName gets dbnumber, buffersize and istaktiv overwritten
                 ' instead of a new row being inserted.
-                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName", STABLENAMES.TS7READBASE.ToString())
-                Dim strInsertCmd As String = String.Format("INSERT INTO {0} (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)", STABLENAMES.TS7READBASE.ToString())
+                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName", S7Tables.ReadBase.ToString())
+                Dim strInsertCmd As String = String.Format("INSERT INTO {0} (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)", S7Tables.ReadBase.ToString())
                 Dim CurrentRowCount As Integer
 
                 For Each readSubConfig In ReadBase
@@ -325,12 +325,12 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
                 ' A read sub config is identified by refsName, refdbnumber and refdk. All
                 ' three must match for the update to apply.
-                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET mposition = @mposition,bitposition = @bitposition,typ = @typ,istaktiv = @istaktiv where refsName=@refsName and refdbnumber=@refdbnumber and refdk=@refdk", STABLENAMES.TS7READCONFIGS.ToString())
-                Dim strInsertCmd As String = String.Format("INSERT INTO {0} (refsName,refdbnumber,mposition,bitposition,typ,refdk,istaktiv) VALUES (@refsName,@refdbnumber,@mposition,@bitposition,@typ,@refdk,@istaktiv)", STABLENAMES.TS7READCONFIGS.ToString())
+                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET mposition = @mposition,bitposition = @bitposition,typ = @typ,istaktiv = @istaktiv where refsName=@refsName and refdbnumber=@refdbnumber and refdk=@refdk", S7Tables.ReadConfigs.ToString())
+                Dim strInsertCmd As String = String.Format("INSERT INTO {0} (refsName,refdbnumber,mposition,bitposition,typ,refdk,istaktiv) VALUES (@refsName,@refdbnumber,@mposition,@bitposition,@typ,@refdk,@istaktiv)", S7Tables.ReadConfigs.ToString())
                 Dim CurrentRowCount As Integer
 
                 For Each readSubConfig In ReadBase
@@ -379,9 +379,9 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
-                .CommandText = String.Format("DELETE FROM {0} WHERE sName=@sName", STABLENAMES.TSCHEMA.ToString())
+                .CommandText = String.Format("DELETE FROM {0} WHERE sName=@sName", SchemaTables.XAML.ToString())
                 .Parameters.Clear()
                 .Parameters.AddWithValue("@sName", sName)
 
@@ -411,9 +411,9 @@ Partial Public Class SQLDBHandlingSQLite
             With sqliteDBCommand
                 ' Schemas come back sorted by Bez. Nullable columns that are NULL leave the
                 ' matching property unset.
-                .CommandText = String.Format("Select * FROM {0} ORDER BY Bez", STABLENAMES.TSCHEMA.ToString())
+                .CommandText = String.Format("Select * FROM {0} ORDER BY Bez", SchemaTables.XAML.ToString())
                 .Parameters.Clear()
-                .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
                 sqliteDBDataReader = .ExecuteReader()
             End With
 
@@ -446,19 +446,19 @@ Partial Public Class SQLDBHandlingSQLite
         Try
 
             With sqliteDBCommand
-                .CommandText = String.Format("UPDATE {0} SET bez=@bez, bXAML=@bXAML where sName=@sName", STABLENAMES.TSCHEMA.ToString())
+                .CommandText = String.Format("UPDATE {0} SET bez=@bez, bXAML=@bXAML where sName=@sName", SchemaTables.XAML.ToString())
                 .Parameters.Clear()
                 .Parameters.AddWithValue("@bez", SchemaXAML.bez)
                 .Parameters.AddWithValue("@bXAML", SchemaXAML.bXAML)
                 .Parameters.AddWithValue("@sName", SchemaXAML.sName)
                 If DBConn Is Nothing Then
-                    .Connection = GetNewSqliteConnection(DBConnectionType.WR, True, "")
+                    .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
                 Else
                     .Connection = DirectCast(DBConn, SqliteConnection)
                 End If
                 Dim rowCount = .ExecuteNonQuery
                 If rowCount = 0 Then
-                    .CommandText = String.Format("INSERT INTO {0} (bez,bXAML,sName) VALUES (@bez,@bXAML,@sName)", STABLENAMES.TSCHEMA.ToString())
+                    .CommandText = String.Format("INSERT INTO {0} (bez,bXAML,sName) VALUES (@bez,@bXAML,@sName)", SchemaTables.XAML.ToString())
                     ' Same upsert pattern: bez, bXAML and sName are bound once and used by
                     ' both statements.
                     .ExecuteNonQuery()

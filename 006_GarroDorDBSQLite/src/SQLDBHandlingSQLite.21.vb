@@ -269,7 +269,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
 
         Try
             ' ORDER BY id keeps the managers in the order their rows were added.
-            command.CommandText = $"SELECT * FROM {TCONFIGSNMP} ORDER BY id"
+            command.CommandText = $"SELECT * FROM {SNMPTables.Config} ORDER BY id"
             command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             command.Parameters.Clear()
             sqlreadconfig = command.ExecuteReader()
@@ -311,7 +311,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
         Dim command As New SqliteCommand()
 
         Try
-            command.CommandText = $"SELECT * FROM {TCONFIGSNMPREADADDR} WHERE refsname = @sname"
+            command.CommandText = $"SELECT * FROM {SNMPTables.Read} WHERE refsname = @sname"
             command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@sname", refsname)
@@ -349,7 +349,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
         Dim command As New SqliteCommand()
 
         Try
-            command.CommandText = $"SELECT * FROM {TCONFIGSNMPWRITEADDR} WHERE refsname = @sname"
+            command.CommandText = $"SELECT * FROM {SNMPTables.Write} WHERE refsname = @sname"
             command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@sname", refsname)
@@ -387,7 +387,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
         Try
             sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
-            sql_command.CommandText = $"UPDATE {TCONFIGSNMP} SET SNAME=@sname, BEZ=@bez, IP=@ip, PORT=@port, COMMUNITY=@community, VERSION=@version, ACTIVE=@active, INTERVAL=@interval, TIMEOUT=@timeout WHERE sname=@sname"
+            sql_command.CommandText = $"UPDATE {SNMPTables.Config} SET SNAME=@sname, BEZ=@bez, IP=@ip, PORT=@port, COMMUNITY=@community, VERSION=@version, ACTIVE=@active, INTERVAL=@interval, TIMEOUT=@timeout WHERE sname=@sname"
 
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@id", 0)
@@ -405,7 +405,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
             ' Zero updated rows means no row with this sname exists yet. The same parameters
             ' are then reused for the INSERT.
             If tmp_ret_val = 0 Then
-                sql_command.CommandText = $"INSERT INTO {TCONFIGSNMP} ( SNAME, BEZ, IP, PORT, COMMUNITY, VERSION, ACTIVE, INTERVAL, TIMEOUT) VALUES (@sname, @bez, @ip, @port, @community, @version, @active, @interval, @timeout)"
+                sql_command.CommandText = $"INSERT INTO {SNMPTables.Config} ( SNAME, BEZ, IP, PORT, COMMUNITY, VERSION, ACTIVE, INTERVAL, TIMEOUT) VALUES (@sname, @bez, @ip, @port, @community, @version, @active, @interval, @timeout)"
                 tmp_ret_val = sql_command.ExecuteNonQuery()
             End If
             ret_val += tmp_ret_val
@@ -436,7 +436,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
         For Each addr As clsConfigSNMPManagerItem In addresses
             ' The WHERE clause uses the address's own RefSName, not the manager's, so that
             ' field must already hold the manager's sName.
-            sql_command.CommandText = $"UPDATE {TCONFIGSNMPREADADDR} SET DK=@dk, OID=@oid, CYCLESINTERVAL=@cyclesinterval, TEILER=@teiler, TIMEOUT=@timeout, FAKTOR=@faktor WHERE refsname = @refsname AND dk=@dk"
+            sql_command.CommandText = $"UPDATE {SNMPTables.Read} SET DK=@dk, OID=@oid, CYCLESINTERVAL=@cyclesinterval, TEILER=@teiler, TIMEOUT=@timeout, FAKTOR=@faktor WHERE refsname = @refsname AND dk=@dk"
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@id", 0)
             sql_command.Parameters.AddWithValue("@refsname", addr.RefSName)
@@ -448,7 +448,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
             sql_command.Parameters.AddWithValue("@faktor", addr.Faktor)
             tmp_ret_val = sql_command.ExecuteNonQuery()
             If tmp_ret_val = 0 Then
-                sql_command.CommandText = $"INSERT INTO {TCONFIGSNMPREADADDR} (REFSNAME, DK, OID, CYCLESINTERVAL, TEILER, TIMEOUT, FAKTOR) VALUES (@refsname, @dk, @oid, @cyclesinterval, @teiler, @timeout, @faktor)"
+                sql_command.CommandText = $"INSERT INTO {SNMPTables.Read} (REFSNAME, DK, OID, CYCLESINTERVAL, TEILER, TIMEOUT, FAKTOR) VALUES (@refsname, @dk, @oid, @cyclesinterval, @teiler, @timeout, @faktor)"
                 tmp_ret_val = sql_command.ExecuteNonQuery()
             End If
             ret_val += tmp_ret_val
@@ -467,7 +467,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
         Dim tmp_ret_val As Integer
         Dim ret_val As Integer = 0
         For Each addr As clsConfigSNMPManagerItem In addresses
-            sql_command.CommandText = $"UPDATE {TCONFIGSNMPWRITEADDR} SET DK=@dk, OID=@oid,  TEILER=@teiler, FAKTOR=@faktor WHERE refsname = @refsname AND dk=@dk"
+            sql_command.CommandText = $"UPDATE {SNMPTables.Write} SET DK=@dk, OID=@oid,  TEILER=@teiler, FAKTOR=@faktor WHERE refsname = @refsname AND dk=@dk"
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@refsname", addr.RefSName)
             sql_command.Parameters.AddWithValue("@dk", addr.DKName)
@@ -476,7 +476,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
             sql_command.Parameters.AddWithValue("@faktor", addr.Faktor)
             tmp_ret_val = sql_command.ExecuteNonQuery()
             If tmp_ret_val = 0 Then
-                sql_command.CommandText = $"INSERT INTO {TCONFIGSNMPWRITEADDR} (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@refsname, @dk, @oid, @teiler, @faktor)"
+                sql_command.CommandText = $"INSERT INTO {SNMPTables.Write} (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@refsname, @dk, @oid, @teiler, @faktor)"
                 tmp_ret_val = sql_command.ExecuteNonQuery()
             End If
             ret_val += tmp_ret_val

@@ -21,7 +21,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             dbCmd.CommandText = String.Format("DELETE FROM {0} WHERE SNAME = @sname", "TCONFIGSNMP")
-            dbCmd.Connection = GetNewSqliteConnection(DBConnectionType.GarroDor_SQLite_DB, True, "")
+            dbCmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbCmd.Parameters.Clear()
             dbCmd.Parameters.AddWithValue("@sname", snmpManager.SName)
             iRet = dbCmd.ExecuteNonQuery
@@ -78,7 +78,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sqlcmd As New SqliteCommand
 
         Try
-            sqlcmd.Connection = GetNewSqliteConnection(DBConnectionType.GarroDor_SQLite_DB, True, "")
+            sqlcmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sqlcmd.CommandText = String.Format("SELECT ID FROM {0} WHERE Benutzername=@Benutzername AND PasswortHash=@PasswortHash", "TUSER")
             sqlcmd.Parameters.Clear()
             sqlcmd.Parameters.AddWithValue("@Benutzername", USER.Benutzername)
@@ -103,7 +103,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sUser As clsUser = Nothing
 
         Try
-            sqlcmd.Connection = GetNewSqliteConnection(DBConnectionType.GarroDor_SQLite_DB, True, "")
+            sqlcmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             sqlcmd.CommandText = String.Format("SELECT * FROM {0} WHERE Benutzername=@Benutzername", "TUSER")
             sqlcmd.Parameters.Clear()
@@ -176,7 +176,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim iRetVal As Integer = 0
 
         Try
-            sQLcmd.Connection = GetNewSqliteConnection(DBConnectionType.GarroDor_SQLite_DB, True, "")
+            sQLcmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' Fall 1: User neu anlegen
             If User.ID = 0 Then
@@ -244,7 +244,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim iRetVal As Integer = 0
 
         Try
-            sQLcmd.Connection = GetNewSqliteConnection(DBConnectionType.GarroDor_SQLite_DB, True, "")
+            sQLcmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' first try update by username
             sQLcmd.CommandText = String.Format("UPDATE {0} SET startupSchema=@startupSchema, rightConfig=@rightConfig,rightUser=@rightUser,rightRegeln=@rightRegeln,rightXAML=@rightXAML,rightDK=@rightDK,rightCalc=@rightCalc,UserXamlTag=@UserXamlTag,PasswortHash=@PasswortHash,HashSalt=@HashSalt,HashIterations=@HashIterations where benutzername=@benutzername", "TUSER")
@@ -289,7 +289,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sQLcmd As New SqliteCommand
 
         Try
-            sQLcmd.Connection = GetNewSqliteConnection(DBConnectionType.GarroDor_SQLite_DB, True, "")
+            sQLcmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' Fall 1: User neu anlegen
             If User.ID = 0 Then
@@ -331,7 +331,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sqlComm As New SqliteCommand
 
         Try
-            sqlComm.Connection = GetNewSqliteConnection(DBConnectionType.GarroDor_SQLite_DB, True, "")
+            sqlComm.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sqlComm.CommandText = String.Format("DELETE FROM {0} WHERE ID=@ID", "TUSER")
             sqlComm.Parameters.Clear()
             sqlComm.Parameters.AddWithValue("@ID", ID)
@@ -354,7 +354,7 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             sqlCommand.CommandText = String.Format("SELECT * FROM {0} ORDER BY benutzername", "TUSER")
             sqlCommand.Parameters.Clear()
-            sqlCommand.Connection = GetNewSqliteConnection(DBConnectionType.GarroDor_SQLite_DB, True, "")
+            sqlCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             ' DB-Datareader öffnen
             sqlDataR = sqlCommand.ExecuteReader()

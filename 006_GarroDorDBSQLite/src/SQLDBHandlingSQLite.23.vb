@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim dbCommand As New SqliteCommand
 
         Try
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbCommand.CommandText = String.Format("UPDATE {0} set " &
                                                   "ACTIVE=@ACTIVE," &
                                                   "CHANNEL=@CHANNEL," &
@@ -98,7 +98,7 @@ Partial Public Class SQLDBHandlingSQLite
             'First delete all items for the Link
             DeleteWebsocketConnectorReads(refsname)
 
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbCommand.CommandText = String.Format("UPDATE {0} set " &
                                           "ACTIVE=@ACTIVE," &
                                           "DKNEWNAME=@DKNEWNAME WHERE REFDKSNAME=@REFDKSNAME AND REFHOST=@REFHOST",
@@ -155,7 +155,7 @@ Partial Public Class SQLDBHandlingSQLite
             'First delete all items for the Link
             DeleteWebsocketConnectorWrites(refsname)
 
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbCommand.CommandText = String.Format("UPDATE {0} set " &
                                           "ACTIVE=@ACTIVE," &
                                           "DKNEWNAME=@DKNEWNAME WHERE REFDKSNAME=@REFDKSNAME AND REFHOST=@REFHOST",
@@ -202,7 +202,7 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             ' Only the table name is formatted into the SQL; the name value is passed as a
             ' parameter.
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbCommand.CommandText = String.Format("DELETE FROM {0} WHERE SNAME=@SNAME", "TWebsocketConnector")
             dbCommand.Parameters.Clear()
             dbCommand.Parameters.AddWithValue("@SNAME", WebsocketConnector.sName)
@@ -229,7 +229,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function DeleteWebsocketConnectorReads(ByVal refsname As String) As Integer
         Dim dbCommand As New SqliteCommand
         Try
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbCommand.CommandText = String.Format("DELETE FROM {0} WHERE REFHOST=@REFHOST", "TWebsocketConnectorRead")
             dbCommand.Parameters.Clear()
             dbCommand.Parameters.AddWithValue("@REFHOST", refsname)
@@ -250,7 +250,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function DeleteWebsocketConnectorWrites(ByVal refsname As String) As Integer
         Dim dbCommand As New SqliteCommand
         Try
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbCommand.CommandText = String.Format("DELETE FROM {0} WHERE REFHOST=@REFHOST", "TWebsocketConnectorWrite")
             dbCommand.Parameters.Clear()
             dbCommand.Parameters.AddWithValue("@REFHOST", refsname)
@@ -279,7 +279,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' Columns are read by name below, so their order in the table does not matter.
             dbCommand.CommandText = String.Format("SELECT * FROM {0}", "TWebsocketConnector")
             dbCommand.Parameters.Clear()
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             dbReader = dbCommand.ExecuteReader
             Dim newAdapter As New clsHostWebsocketConnector
@@ -333,7 +333,7 @@ Partial Public Class SQLDBHandlingSQLite
             dbCommand.CommandText = String.Format("SELECT * FROM {0} WHERE REFHOST=@REFHOST", "TWebsocketConnectorRead")
             dbCommand.Parameters.Clear()
             dbCommand.Parameters.AddWithValue("@REFHOST", refsname)
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             dbReader = dbCommand.ExecuteReader
             Dim newAdapter As New clsHostWebsocketRead
@@ -374,7 +374,7 @@ Partial Public Class SQLDBHandlingSQLite
             dbCommand.Parameters.Clear()
             dbCommand.Parameters.AddWithValue("@REFHOST", refsname)
 
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             dbReader = dbCommand.ExecuteReader
             Dim newAdapter As New clsHostWebsocketWrite
@@ -410,7 +410,7 @@ Partial Public Class SQLDBHandlingSQLite
     Public Overrides Function DeleteWWWSchemaBySName(sName As String) As Integer
         Dim dbCommand As New SqliteCommand
         Try
-            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Logging, True, "")
+            dbCommand.Connection = Me.GetNewSqliteConnection(DBConnectionType.Config, True, "")
             dbCommand.CommandText = String.Format("DELETE FROM {0} WHERE sName=@sName", "TWWWSCHEMA")
             dbCommand.Parameters.Clear()
             dbCommand.Parameters.AddWithValue("@sName", sName)

@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
 
-            sqlitecommand.Connection = GetNewSqliteConnection(DBConnectionType.CurrentDBConnection, True, "")
+            sqlitecommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sqlitecommand.CommandText = String.Format("Select * FROM {0} where sName=@sName", "TWWWSCHEMA")
 
             sqlitecommand.Parameters.Clear()
@@ -54,7 +54,7 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             sqlitecommand.CommandText = String.Format("Select * FROM {0} ORDER BY Bez", "TWWWSCHEMA")
             sqlitecommand.Parameters.Clear()
-            sqlitecommand.Connection = GetNewSqliteConnection(DBConnectionType.CurrentDBConnection, True, "")
+            sqlitecommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sqlitereader = sqlitecommand.ExecuteReader
             Dim aktWWWSchema As New clsWWWSchema
 
@@ -88,7 +88,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim numRowsChanged As Integer = 0
 
         Try
-            sqlitecommand.Connection = GetNewSqliteConnection(DBConnectionType.CurrentDBConnection, True, "")
+            sqlitecommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sqlitecommand.CommandText = String.Format("UPDATE {0} SET bez=@bez, bHTML=@bHTML  where sName=@sName", "TWWWSCHEMA")
 
             sqlitecommand.Parameters.Clear()
@@ -115,7 +115,7 @@ Partial Public Class SQLDBHandlingSQLite
         End Try
     End Function
 
-    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.CurrentDBConnection) As Integer
+    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
 
         'Writes one record to the \current\ Sqlite database connection.
         'Returns the number of Rows affected
@@ -151,7 +151,7 @@ Partial Public Class SQLDBHandlingSQLite
         End Try
     End Function
 
-    Public Overrides Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.HistoryDBConnection) As Integer
+    Public Overrides Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer
 
         Dim sqlitecommand As New SqliteCommand
         Dim numRowsChanged As Integer = 0
@@ -180,7 +180,7 @@ Partial Public Class SQLDBHandlingSQLite
         End Try
     End Function
 
-    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.CurrentDBConnection) As ObservableCollection(Of clsXNSystem)
+    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.Config) As ObservableCollection(Of clsXNSystem)
         Dim XNSystemListLocal As New ObservableCollection(Of clsXNSystem)
         Dim sqlitecommand As New SqliteCommand
         Dim sqlitereader As SqliteDataReader = Nothing
@@ -219,7 +219,7 @@ Partial Public Class SQLDBHandlingSQLite
         Return XNSystemListLocal
     End Function
 
-    Public Overrides Function LoadXNSystemHistory(Optional ConnType As DBConnectionType = DBConnectionType.HistoryDBConnection) As ObservableCollection(Of clsXNSystemHistory)
+    Public Overrides Function LoadXNSystemHistory(Optional ConnType As DBConnectionType = DBConnectionType.History) As ObservableCollection(Of clsXNSystemHistory)
         Dim XNSystemListLocal As New ObservableCollection(Of clsXNSystemHistory)
         Dim sqlitecommand As New SqliteCommand
         Dim sqlitereader As SqliteDataReader = Nothing
@@ -253,7 +253,7 @@ Partial Public Class SQLDBHandlingSQLite
         Return XNSystemListLocal
     End Function
 
-    Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.CurrentDBConnection) As String
+    Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String
 
         Dim sqlitecommand As New SqliteCommand
         Dim sqlitereader As SqliteDataReader = Nothing
@@ -303,7 +303,7 @@ Partial Public Class SQLDBHandlingSQLite
 
     End Function
 
-    Overrides Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.CurrentDBConnection) As String
+    Overrides Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String
 
         Dim sqlitecommand As New SqliteCommand
         Dim sqlitereader As SqliteDataReader = Nothing
@@ -335,7 +335,7 @@ Partial Public Class SQLDBHandlingSQLite
 
     End Function
 
-    Overrides Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.CurrentDBConnection) As Integer
+    Overrides Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Try
             Dim updateParameters As New List(Of DbParameter) From {New SqliteParameter("@value", If(_value, "")), New SqliteParameter("@name", If(_name, ""))}
             Dim result As Integer = DoExecuteNonQuery($"UPDATE {getXNSystemNameByConnType(ConnType)} SET wertText=@value WHERE bez=@name", ConnType, updateParameters)
@@ -354,7 +354,7 @@ Partial Public Class SQLDBHandlingSQLite
         End Try
     End Function
 
-    Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.CurrentDBConnection) As Integer
+    Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         'Update DB-Version in XN-Value Table (TXNSYSTEM)
         Dim result As Integer = 1
         Try
@@ -372,7 +372,7 @@ Partial Public Class SQLDBHandlingSQLite
         Return result
     End Function
 
-    Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.CurrentDBConnection) As clsXNSystem
+    Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.Config) As clsXNSystem
         'returns XNValue of DB-Version in XN-Value Table (TXNSYSTEM)
 
         Dim sqlitecommand As New SqliteCommand

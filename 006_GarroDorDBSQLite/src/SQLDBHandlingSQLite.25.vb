@@ -6,7 +6,6 @@ Imports SIMON
 Imports SiMon_Classes
 
 
-Imports GarroDor.DB.SIMON
 Imports SiMon_Classes.SharedDBFunctions
 
 Partial Public Class SQLDBHandlingSQLite

@@ -12,11 +12,11 @@ Partial Public Class SQLDBHandlingSQLite
   ''' <param name="tableName">Name of the Table</param>
   ''' <param name="data">Datastring e.g.   "timestamp TEXT, temp REAL"</param>
   ''' <returns>0 falls nichts passiert, -1 im Fehlerfall, 1 im Erfolgsfall</returns>
-  Public Function CreateTable(ByVal tableName As String, ByVal data As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigDB) As Integer
+  Public Function CreateTable(ByVal tableName As String, ByVal data As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
     Dim myCMD As New SqliteCommand
     Return CreateTable(myCMD, tableName, data, ConnType)
   End Function
-  Public Function CreateTable(ByRef cmd As SqliteCommand, ByVal tableName As String, ByVal data As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigDB) As Integer
+  Public Function CreateTable(ByRef cmd As SqliteCommand, ByVal tableName As String, ByVal data As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
     Try
       If cmd.Connection Is Nothing Then cmd.Connection = GetNewSqliteConnection(ConnType, True, "")
       ' Table name and column definition are inserted as text because SQLite cannot bind
@@ -39,11 +39,11 @@ Partial Public Class SQLDBHandlingSQLite
   ''' </summary>
   ''' <param name="tableName">Name of the Table</param>
   ''' <returns>0 falls nichts passiert, -1 im Fehlerfall, 1 im Erfolgsfall</returns>
-  Public Function DropTable(ByVal tableName As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigDB) As Integer
+  Public Function DropTable(ByVal tableName As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
     Dim myCMD As New SqliteCommand
     Return DropTable(myCMD, tableName, ConnType)
   End Function
-  Public Function DropTable(ByRef cmd As SqliteCommand, ByVal tableName As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigDB) As Integer
+  Public Function DropTable(ByRef cmd As SqliteCommand, ByVal tableName As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
     Try
       If IsNothing(cmd.Connection) Then cmd.Connection = GetNewSqliteConnection(ConnType, True, "")
       cmd.CommandText = String.Format("DROP TABLE {0}", tableName)
@@ -65,7 +65,7 @@ Partial Public Class SQLDBHandlingSQLite
   ''' <param name="columnname">Name of the column</param>
   ''' <param name="columnProperties">specification of the column</param>
   ''' <returns>0 falls nichts passiert, -999 im Fehlerfall, 1 im Erfolgsfall</returns>
-  Public Function AddColumn(ByVal tablename As String, ByVal columnname As String, ByVal columnProperties As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigDB) As Integer
+  Public Function AddColumn(ByVal tablename As String, ByVal columnname As String, ByVal columnProperties As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
     Dim cmd As New SqliteCommand
     ' Names and properties go into the SQL text unparameterized, e.g. "TCONFIGAPICLASS",
     ' "minversion", "INTEGER".
@@ -91,7 +91,7 @@ Partial Public Class SQLDBHandlingSQLite
   ''' <param name="tablename">Name of the Table</param>
   ''' <param name="columnname">Name of the column</param>
   ''' <returns>0 falls nichts passiert, -999 im Fehlerfall, 1 im Erfolgsfall</returns>
-  Public Function DropColumn(ByVal tablename As String, ByVal columnname As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigDB) As Integer
+  Public Function DropColumn(ByVal tablename As String, ByVal columnname As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
     Dim reader As SqliteDataReader = Nothing
     Dim cmd As New SqliteCommand
     Dim CommandText As String = String.Format("ALTER TABLE {0} DROP COLUMN {1}", tablename, columnname)
@@ -168,8 +168,8 @@ Partial Public Class SQLDBHandlingSQLite
       For Each singleInput In myItems
         ' Unknown and Xaml_Scada values are never written to history; they are skipped before an
         ' index is used, so the numbering stays gapless.
-        If singleInput.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.Unknown Then Continue For
-        If singleInput.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.Xaml_Scada Then Continue For
+        If singleInput.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._nix Then Continue For
+        If singleInput.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML Then Continue For
 
         Dim singleStatement = GetHistoryInsertStatement(singleInput, customIndex)
 
@@ -194,7 +194,7 @@ Partial Public Class SQLDBHandlingSQLite
   ''' </summary>
   Private Function GetHistoryInsertStatement(singleinput As SIMON.DbDkWriteArgs, customIndex As Long) As SIMON.DBStackStatementAufbereitet
     'Revision Safe Insert -> No Updates
-    If singleinput.myType = SIMON.DbDkWriteType.DKText OrElse singleinput.myType = SIMON.DbDkWriteType.DKBlob Then
+    If singleinput.myType = SIMON.DbDkWriteType.revisionsave OrElse singleinput.myType = SIMON.DbDkWriteType.revisionsaveWOL Then
       Return GetHistoryInsertStatementRevisionSafe(singleinput, customIndex)
     Else
       'non revision safe -> Update values
@@ -259,7 +259,7 @@ $" WERT=excluded.WERT;{System.Environment.NewLine}"
       Dim customIndex As Long = 0
 
       For Each singleGroup In DkGroups
-        If singleGroup.Key = clsDataKonfig.DataKonfigTyp.Unknown Then Continue For
+        If singleGroup.Key = clsDataKonfig.DataKonfigTyp._nix Then Continue For
         If Not singleGroup.Any Then Continue For
 
         For Each singleDK In singleGroup
@@ -281,7 +281,7 @@ $" WERT=excluded.WERT;{System.Environment.NewLine}"
 
   Private Function GetConfigUpdateStatement(singleDK As SIMON.DbDkWriteArgs, customIndex As Long) As SIMON.DBStackStatementAufbereitet
     Select Case singleDK.MyDK.valuetyp
-      Case clsDataKonfig.DataKonfigTyp.Xaml_Scada
+      Case clsDataKonfig.DataKonfigTyp._XAML
         Return GetConfigUpdateStatementForXamlType(singleDK, customIndex)
       Case Else
         Return GetConfigUpdateStatementForRegularType(singleDK, customIndex)
@@ -300,7 +300,7 @@ $" WERT=excluded.WERT;{System.Environment.NewLine}"
 
     Dim params As New List(Of (String, Object, String)) From {
       (paramName, singleDK.MyDK.sName, TextDatatype),
-      (paramValue, singleDK.Wert, GetDKKonfigTableValueType(clsDataKonfig.DataKonfigTyp.Xaml_Scada)),
+      (paramValue, singleDK.Wert, GetDKKonfigTableValueType(clsDataKonfig.DataKonfigTyp._XAML)),
       (paramDate, singleDK.Datum, DateTimeDatatype)
     }
 
@@ -430,7 +430,7 @@ $" WERT=excluded.WERT;{System.Environment.NewLine}"
 
   Protected Overrides Sub DBUpdate100_101(ByRef output As Integer, DBType As DBConnectionType)
     Try
-      If DBType.HasFlag(DBConnectionType.ConfigDB) Then
+      If DBType.HasFlag(DBConnectionType.Config) Then
         ' output starts at the number of steps, and each step adds 1, 0 or -999. Two successful
         ' drops give 2 + 1 + 1 = 4; one failure gives a negative total.
         output = 2
@@ -444,7 +444,7 @@ $" WERT=excluded.WERT;{System.Environment.NewLine}"
 
   Protected Overrides Sub DBUpdate101_102(ByRef output As Integer, DBType As DBConnectionType)
     Try
-      If DBType.HasFlag(DBConnectionType.ConfigDB) Then
+      If DBType.HasFlag(DBConnectionType.Config) Then
         ' Four added columns succeeding give 4 + 4 × 1 = 8.
         output = 4
         output += AddColumn("TCONFIGAPICLASS", "minversion", IntegerDatatype)
@@ -458,7 +458,7 @@ $" WERT=excluded.WERT;{System.Environment.NewLine}"
   End Sub
   Protected Overrides Sub DBUpdate102_103(ByRef output As Integer, DBType As DBConnectionType)
     Try
-      If DBType.HasFlag(DBConnectionType.ConfigDB) Then
+      If DBType.HasFlag(DBConnectionType.Config) Then
         output = 2
         output += DropColumn("TCONFIGAPICLASS", "minversion")
         output += DropColumn("TCONFIGAPICLASS", "maxversion")

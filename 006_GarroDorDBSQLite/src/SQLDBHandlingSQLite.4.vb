@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' hashes the already blanked user passwords.
     ''' </summary>
     Protected Overrides Sub DBUpdate104_105(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Dim Command As SqliteCommand = Nothing
             Dim Reader As SqliteDataReader = Nothing
             Dim CommandM As SqliteCommand = Nothing
@@ -28,11 +28,11 @@ Partial Public Class SQLDBHandlingSQLite
             Try
                 output = 3
                 Dim _TableUser As String = "TUSER"
-                output += AddColumn(_TableUser, "PasswortHash", TextDatatype, DBConnectionType.XN)
-                output += AddColumn(_TableUser, "HashSalt", TextDatatype, DBConnectionType.XN)
-                output += AddColumn(_TableUser, "HashIterations", IntegerDatatype, DBConnectionType.XN)
+                output += AddColumn(_TableUser, "PasswortHash", TextDatatype, DBConnectionType.Config)
+                output += AddColumn(_TableUser, "HashSalt", TextDatatype, DBConnectionType.Config)
+                output += AddColumn(_TableUser, "HashIterations", IntegerDatatype, DBConnectionType.Config)
 
-                Reader = DoSQLExecuteReader(String.Format("SELECT ID, PASSWORT FROM {0}", _TableUser), Command, DBConnectionType.XN)
+                Reader = DoSQLExecuteReader(String.Format("SELECT ID, PASSWORT FROM {0}", _TableUser), Command, DBConnectionType.Config)
                 Dim ID As Integer
                 Dim _str As String
                 Dim HashV(-1) As Byte
@@ -63,8 +63,8 @@ Partial Public Class SQLDBHandlingSQLite
                         ' The plaintext is cleared only when the hash update reports exactly one
                         ' row. If the update fails or matches nothing, the old password stays in
                         ' place.
-                        If DoExecuteNonQuery(String.Format("UPDATE {0} SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", _TableUser), DBConnectionType.XN, lstparams) = 1 Then
-                            DoExecuteNonQuery(String.Format("UPDATE {0} SET Passwort='' where ID={1}", _TableUser, ID), DBConnectionType.XN, Nothing)
+                        If DoExecuteNonQuery(String.Format("UPDATE {0} SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", _TableUser), DBConnectionType.Config, lstparams) = 1 Then
+                            DoExecuteNonQuery(String.Format("UPDATE {0} SET Passwort='' where ID={1}", _TableUser, ID), DBConnectionType.Config, Nothing)
                         End If
                         lstparams.Clear()
                         lstparams = Nothing
@@ -72,7 +72,7 @@ Partial Public Class SQLDBHandlingSQLite
                 End While
 
                 Dim _TableMailing As String = "TMAILING"
-                ReaderM = DoSQLExecuteReader(String.Format("SELECT ID, PASSWORT FROM {0}", _TableMailing), CommandM, DBConnectionType.XN)
+                ReaderM = DoSQLExecuteReader(String.Format("SELECT ID, PASSWORT FROM {0}", _TableMailing), CommandM, DBConnectionType.Config)
                 While ReaderM.Read()
                     If Not PortingFromFramework.IsDBNull(ReaderM("id")) Then
                         Dim _ID As Integer = ReaderM("id")
@@ -87,7 +87,7 @@ Partial Public Class SQLDBHandlingSQLite
                         lstparamsM = New List(Of DbParameter)
                         lstparamsM.Add(New SqliteParameter("@Passwort", _encryptedM))
                         lstparamsM.Add(New SqliteParameter("@ID", _ID))
-                        Dim _cmdresult As Integer = DoExecuteNonQuery(String.Format("UPDATE {0} SET Passwort=@Passwort where ID=@ID", _TableMailing), DBConnectionType.XN, lstparamsM)
+                        Dim _cmdresult As Integer = DoExecuteNonQuery(String.Format("UPDATE {0} SET Passwort=@Passwort where ID=@ID", _TableMailing), DBConnectionType.Config, lstparamsM)
                         lstparamsM.Clear()
                         lstparamsM = Nothing
                     End If
@@ -96,7 +96,7 @@ Partial Public Class SQLDBHandlingSQLite
                 ' The quotes are part of each entry because the list is joined straight into the
                 ' IN clause.
                 Dim SysBezTexts As New List(Of String)({"'email_pass'", "'sms_pwd'"})
-                Reader_SysTable = DoSQLExecuteReader(String.Format("SELECT BEZ, WERTTEXT FROM {0} where bez in ({1})", TableNames.getXNSystemNameByConnType(DBConnectionType.XN), String.Join(", ", SysBezTexts)), Command_SysTable, DBConnectionType.XN)
+                Reader_SysTable = DoSQLExecuteReader(String.Format("SELECT BEZ, WERTTEXT FROM {0} where bez in ({1})", TableNames.getXNSystemNameByConnType(DBConnectionType.Config), String.Join(", ", SysBezTexts)), Command_SysTable, DBConnectionType.Config)
                 While Reader_SysTable.Read()
                     If Not PortingFromFramework.IsDBNull(Reader_SysTable("BEZ")) Then
                         Dim _sysbez As String = Reader_SysTable("BEZ").ToString
@@ -109,7 +109,7 @@ Partial Public Class SQLDBHandlingSQLite
                                 lstparamsM = New List(Of DbParameter)
                                 lstparamsM.Add(New SqliteParameter("@WERTTEXT", _encryptedvalue))
                                 lstparamsM.Add(New SqliteParameter("@BEZ", _sysbez))
-                                Dim _cmdresult As Integer = DoExecuteNonQuery(String.Format("UPDATE {0} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", TableNames.getXNSystemNameByConnType(DBConnectionType.XN)), DBConnectionType.XN, lstparamsM)
+                                Dim _cmdresult As Integer = DoExecuteNonQuery(String.Format("UPDATE {0} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", TableNames.getXNSystemNameByConnType(DBConnectionType.Config)), DBConnectionType.Config, lstparamsM)
                                 lstparamsM.Clear()
                                 lstparamsM = Nothing
                             End If
@@ -131,10 +131,10 @@ Partial Public Class SQLDBHandlingSQLite
     End Sub
 
     Protected Overrides Sub DBUpdate103_104(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
-                output += CreateTable("TCONFIGBACNETSERVERPROP", $"REFDK {TextDatatype}, BACnetKey {TextDatatype}, BACnetType {IntegerDatatype} default 0", DBConnectionType.XN)
+                output += CreateTable("TCONFIGBACNETSERVERPROP", $"REFDK {TextDatatype}, BACnetKey {TextDatatype}, BACnetType {IntegerDatatype} default 0", DBConnectionType.Config)
             Catch ex As Exception
                 modLogWrapperDB.LogError(ex, True, False)
             End Try
@@ -142,7 +142,7 @@ Partial Public Class SQLDBHandlingSQLite
     End Sub
 
     Protected Overrides Sub DBUpdate105_106(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' The sum starts at minus the number of steps, so it reaches zero exactly when
                 ' each of the five steps adds one.
@@ -150,16 +150,16 @@ Partial Public Class SQLDBHandlingSQLite
 
                 ' The old read and write tables are dropped before the per-instance tables below
                 ' replace them.
-                output += DropTable("TCONFIGBECKHOFFR", DBConnectionType.XN)
-                output += DropTable("TCONFIGBECKHOFFW", DBConnectionType.XN)
+                output += DropTable("TCONFIGBECKHOFFR", DBConnectionType.Config)
+                output += DropTable("TCONFIGBECKHOFFW", DBConnectionType.Config)
 
-                output += CreateTable("TConfigBeckhoffInstances", $"sname {TextDatatype} primary key, AMSID {TextDatatype},interval {IntegerDatatype} default 0,readcycle {IntegerDatatype} default 1, readgrp {TextDatatype} default '',readofs {TextDatatype} default '',readport {IntegerDatatype} default 301, writecycle {IntegerDatatype} default 1, writegrp {TextDatatype} default '', writeofs {TextDatatype} default '', writeport {IntegerDatatype} default 301", DBConnectionType.XN)
+                output += CreateTable("TConfigBeckhoffInstances", $"sname {TextDatatype} primary key, AMSID {TextDatatype},interval {IntegerDatatype} default 0,readcycle {IntegerDatatype} default 1, readgrp {TextDatatype} default '',readofs {TextDatatype} default '',readport {IntegerDatatype} default 301, writecycle {IntegerDatatype} default 1, writegrp {TextDatatype} default '', writeofs {TextDatatype} default '', writeport {IntegerDatatype} default 301", DBConnectionType.Config)
 
                 ' Blocks are keyed by instance name and refDK, so a data point can appear at most
                 ' once per instance in each block table.
-                output += CreateTable("TConfigBeckhoffRBlocks", $"refsname {TextDatatype}, offset {TextDatatype},refDK {TextDatatype} default '',BType {TextDatatype} default '',BDevice {IntegerDatatype} default 0, primary key (refsname, refdk)", DBConnectionType.XN)
+                output += CreateTable("TConfigBeckhoffRBlocks", $"refsname {TextDatatype}, offset {TextDatatype},refDK {TextDatatype} default '',BType {TextDatatype} default '',BDevice {IntegerDatatype} default 0, primary key (refsname, refdk)", DBConnectionType.Config)
 
-                output += CreateTable("TConfigBeckhoffWBlocks", $"refsname {TextDatatype}, offset {TextDatatype},refDK {TextDatatype} default '',BType {TextDatatype} default '',BDevice {IntegerDatatype} default 0, primary key (refsname, refdk)", DBConnectionType.XN)
+                output += CreateTable("TConfigBeckhoffWBlocks", $"refsname {TextDatatype}, offset {TextDatatype},refDK {TextDatatype} default '',BType {TextDatatype} default '',BDevice {IntegerDatatype} default 0, primary key (refsname, refdk)", DBConnectionType.Config)
 
             Catch ex As Exception
                 modLogWrapperDB.LogError(ex, True, False)
@@ -170,9 +170,9 @@ Partial Public Class SQLDBHandlingSQLite
 
     Protected Overrides Sub DBUpdate106_107(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.XN) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -1
-                output += AddColumn("TDATAKONFIG", "ViewerVariable", $"{IntegerDatatype}", DBConnectionType.XN)
+                output += AddColumn("TDATAKONFIG", "ViewerVariable", $"{IntegerDatatype}", DBConnectionType.Config)
             End If
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
@@ -181,9 +181,9 @@ Partial Public Class SQLDBHandlingSQLite
 
     Protected Overrides Sub DBUpdate107_108(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.XN) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -1
-                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.XN)
+                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.Config)
             End If
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
@@ -192,12 +192,12 @@ Partial Public Class SQLDBHandlingSQLite
 
     Protected Overrides Sub DBUpdate108_109(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.XN) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -1
-                output += AddColumn("TCONFIGNMODBUSMASTERWRITEADDR", "cyclesinterval", $"{IntegerDatatype} default 60", DBConnectionType.XN)
+                output += AddColumn("TCONFIGNMODBUSMASTERWRITEADDR", "cyclesinterval", $"{IntegerDatatype} default 60", DBConnectionType.Config)
                 ' This runs whatever AddColumn returned, and its result is not counted. On a rerun
                 ' it resets every row to 60, including values changed since.
-                DoExecuteNonQuery(String.Format("UPDATE {0} SET cyclesinterval=60", "TCONFIGNMODBUSMASTERWRITEADDR"), DBConnectionType.XN, Nothing)
+                DoExecuteNonQuery(String.Format("UPDATE {0} SET cyclesinterval=60", "TCONFIGNMODBUSMASTERWRITEADDR"), DBConnectionType.Config, Nothing)
             End If
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
@@ -206,14 +206,14 @@ Partial Public Class SQLDBHandlingSQLite
 
     Protected Overrides Sub DBUpdate109_1010(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.XN) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -2
-                output += AddColumn("TCONFIGBACNETPROP", "rw", $"{IntegerDatatype} default 0", DBConnectionType.XN)
+                output += AddColumn("TCONFIGBACNETPROP", "rw", $"{IntegerDatatype} default 0", DBConnectionType.Config)
                 ' Like the update above, these overwrite existing values on every run and are not
                 ' counted in output.
-                DoExecuteNonQuery(String.Format("UPDATE {0} SET rw=0", "TCONFIGBACNETPROP"), DBConnectionType.XN, Nothing)
-                output += AddColumn("TCONFIGBACNETTRANSPORT", "localIP", $"{TextDatatype} default ''", DBConnectionType.XN)
-                DoExecuteNonQuery(String.Format("UPDATE {0} SET localIP=''", "TCONFIGBACNETTRANSPORT"), DBConnectionType.XN, Nothing)
+                DoExecuteNonQuery(String.Format("UPDATE {0} SET rw=0", "TCONFIGBACNETPROP"), DBConnectionType.Config, Nothing)
+                output += AddColumn("TCONFIGBACNETTRANSPORT", "localIP", $"{TextDatatype} default ''", DBConnectionType.Config)
+                DoExecuteNonQuery(String.Format("UPDATE {0} SET localIP=''", "TCONFIGBACNETTRANSPORT"), DBConnectionType.Config, Nothing)
             End If
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
@@ -222,9 +222,9 @@ Partial Public Class SQLDBHandlingSQLite
 
     Protected Overrides Sub DBUpdate1010_1011(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.XN) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -1
-                output += AddColumn("TDATAKONFIG", "readonly", $"{IntegerDatatype} default 0", DBConnectionType.XN)
+                output += AddColumn("TDATAKONFIG", "readonly", $"{IntegerDatatype} default 0", DBConnectionType.Config)
             End If
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
@@ -233,7 +233,7 @@ Partial Public Class SQLDBHandlingSQLite
 
     Protected Overrides Sub DBUpdate1011_1012(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.XN) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = 1
                 output += RenameBilderBinaryColumn()
             End If
@@ -246,18 +246,18 @@ Partial Public Class SQLDBHandlingSQLite
     ''' This step has no changes.
     ''' </summary>
     Protected Overrides Sub DBUpdate1012_1013(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
         End If
     End Sub
 
     Protected Overrides Sub DBUpdate1013_1014(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -3
 
-                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_GroupData", .WERTTEXT = "0"}, DBConnectionType.XN)
-                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_WaitingForCancelDelayMS", .WERTTEXT = "1000"}, DBConnectionType.XN)
-                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_ConsumeLoopDelayMS", .WERTTEXT = "10"}, DBConnectionType.XN)
+                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_GroupData", .WERTTEXT = "0"}, DBConnectionType.Config)
+                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_WaitingForCancelDelayMS", .WERTTEXT = "1000"}, DBConnectionType.Config)
+                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_ConsumeLoopDelayMS", .WERTTEXT = "10"}, DBConnectionType.Config)
             Catch ex As Exception
                 modLogWrapperDB.LogError(ex, True, False)
             End Try
@@ -265,7 +265,7 @@ Partial Public Class SQLDBHandlingSQLite
     End Sub
 
     Protected Overrides Sub DBUpdate1014_1015(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             ' One command is shared by all three CreateTable calls and is released once in
             ' Finally.
             Dim _cmd As New SqliteCommand
@@ -281,7 +281,7 @@ Partial Public Class SQLDBHandlingSQLite
                                         $"PORT {IntegerDatatype} default 80, " &
                                         $"TARGET {TextDatatype} default NULL," &
                                         $"UNIQUE (SNAME)",
-                                       DBConnectionType.XN)
+                                       DBConnectionType.Config)
 
                 output += CreateTable(_cmd, "TWebsocketConnectorRead", $"ID {AutoIncText}, " &
                                         $"REFHOST {TextDatatype}, " &
@@ -289,7 +289,7 @@ Partial Public Class SQLDBHandlingSQLite
                                         $"REFDKSNAME {TextDatatype}, " &
                                         $"DKNEWNAME {TextDatatype}, " &
                                         $"UNIQUE (REFDKSNAME, REFHOST)",
-                                       DBConnectionType.XN)
+                                       DBConnectionType.Config)
 
                 output += CreateTable(_cmd, "TWebsocketConnectorWrite", $"ID {AutoIncText}, " &
                                         $"REFHOST {TextDatatype}, " &
@@ -297,7 +297,7 @@ Partial Public Class SQLDBHandlingSQLite
                                         $"REFDKSNAME {TextDatatype}, " &
                                         $"DKNEWNAME {TextDatatype}, " &
                                         $"UNIQUE (REFDKSNAME, REFHOST)",
-                                       DBConnectionType.XN)
+                                       DBConnectionType.Config)
             Catch ex As Exception
                 modLogWrapperDB.LogError(ex, True, False)
                 ' -999 marks a failure, which a partial sum of the three steps cannot reach.
@@ -310,10 +310,10 @@ Partial Public Class SQLDBHandlingSQLite
     End Sub
 
     Protected Overrides Sub DBUpdate1015_1016(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
-                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_UseExecuteBlocks", .WERTTEXT = "0"}, DBConnectionType.XN)
+                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_UseExecuteBlocks", .WERTTEXT = "0"}, DBConnectionType.Config)
             Catch ex As Exception
                 modLogWrapperDB.LogError(ex, True, False)
             End Try
@@ -321,14 +321,14 @@ Partial Public Class SQLDBHandlingSQLite
     End Sub
 
     Protected Overrides Sub DBUpdate1016_1017(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
-                output = -3
-                ' There is no IF NOT EXISTS, so these statements fail when the index already
-                ' exists.
-                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEMACRO"" ON ""TMACROS"" (""SNAME"")", DBConnectionType.XN, Nothing)
-                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEMACROVORLAGEN"" ON ""TMACROVORLAGEN"" (""SNAME"")", DBConnectionType.XN, Nothing)
-                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMESCHEMA"" ON ""TSCHEMA"" (""SNAME"")", DBConnectionType.XN, Nothing)
+                ' CREATE INDEX returns 0 rows and a failure -999. There is no IF NOT EXISTS, so
+                ' these statements fail when the index already exists.
+                output = 0
+                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEMACRO"" ON ""TMACROS"" (""SNAME"")", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEMACROVORLAGEN"" ON ""TMACROVORLAGEN"" (""SNAME"")", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMESCHEMA"" ON ""TSCHEMA"" (""SNAME"")", DBConnectionType.Config, Nothing)
             Catch ex As Exception
                 modLogWrapperDB.LogError(ex, True, False)
             End Try
@@ -336,7 +336,7 @@ Partial Public Class SQLDBHandlingSQLite
     End Sub
 
     Protected Overrides Sub DBUpdate1017_1018(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             ' The helper results are ignored. A failure in one table is logged and the remaining
             ' tables are still processed.
             DBUpdate1017_1018_EncryptionHelper("TFORMEL", "SNAME", "FORMEL")
@@ -349,15 +349,15 @@ Partial Public Class SQLDBHandlingSQLite
             Dim cmd As SqliteCommand = Nothing
             Dim cmdUpdate As SqliteCommand = Nothing
             Try
-                Reader = DoSQLExecuteReader(String.Format("SELECT WERTTEXT FROM {0} where bez='macrocode'", TableNames.getXNSystemNameByConnType(DBConnectionType.XN)), cmd, DBConnectionType.XN)
+                Reader = DoSQLExecuteReader(String.Format("SELECT WERTTEXT FROM {0} where bez='macrocode'", TableNames.getXNSystemNameByConnType(DBConnectionType.Config)), cmd, DBConnectionType.Config)
                 ' Only the first macrocode row is read. Blank or NULL values are left unencrypted.
                 If Reader.Read() Then
                     If Not PortingFromFramework.IsDBNull(Reader("WERTTEXT")) Then
                         Dim _macrocode As String = Reader("WERTTEXT").ToString()
                         If Not String.IsNullOrWhiteSpace(_macrocode) Then
-                            cmdUpdate = New SqliteCommand($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.XN)} SET WERTTEXT=@VALUE WHERE bez='macrocode'")
+                            cmdUpdate = New SqliteCommand($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} SET WERTTEXT=@VALUE WHERE bez='macrocode'")
                             cmdUpdate.Parameters.AddWithValue("@VALUE", BasicSiMonCrypt.EncryptWithParameters(_macrocode, FullInitInfo.CryptPW, Nothing))
-                            DoSQLExecuteNonQuery(cmdUpdate, DBConnectionType.XN)
+                            DoSQLExecuteNonQuery(cmdUpdate, DBConnectionType.Config)
                         End If
                     End If
                 End If
@@ -387,8 +387,8 @@ Partial Public Class SQLDBHandlingSQLite
             Dim doUpdate As String = $"UPDATE {TableName} SET {ValueColumnName}=@{ValueColumnName} WHERE {IdentifierColumnName}=@{IdentifierColumnName}"
             ' The updates run on a separate new connection while the reader stays open on its own
             ' command.
-            cmdUpdate = New SqliteCommand(doUpdate, GetNewSqliteConnection(DBConnectionType.XN, True, ""))
-            Reader = DoExecuteReader($"SELECT {IdentifierColumnName}, {ValueColumnName} FROM {TableName}", cmd, DBConnectionType.XN)
+            cmdUpdate = New SqliteCommand(doUpdate, GetNewSqliteConnection(DBConnectionType.Config, True, ""))
+            Reader = DoExecuteReader($"SELECT {IdentifierColumnName}, {ValueColumnName} FROM {TableName}", cmd, DBConnectionType.Config)
             Dim Identifier As String
             Dim Value As String
             While Reader.Read()
@@ -428,15 +428,15 @@ Partial Public Class SQLDBHandlingSQLite
     End Function
 
     Protected Overrides Sub DBUpdate1018_1019(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.XN) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             output = -1
             ' The output sum is reached only on XN. A LOG-only call leaves output as it was passed
             ' in.
-            output += AddColumn("TDATAKONFIG", "lastvaluedatetime", $"{DateTimeDatatype}", DBConnectionType.XN)
+            output += AddColumn("TDATAKONFIG", "lastvaluedatetime", $"{DateTimeDatatype}", DBConnectionType.Config)
         End If
 
         ' XN and LOG may both be set, and each branch runs on its own.
-        If DBType.HasFlag(DBConnectionType.LOG) Then
+        If DBType.HasFlag(DBConnectionType.History) Then
             ' This result is not added to output. The key allows one value per reference and
             ' timestamp.
             CreateTable(CType(GetDBCommand(), SqliteCommand),
@@ -445,7 +445,7 @@ Partial Public Class SQLDBHandlingSQLite
                         $"WERT {DateTimeDatatype}, " &
                         $"DATUM {DateTimeDatatype}, " &
                         $"PRIMARY KEY (REFID, DATUM)",
-                        DBConnectionType.LOG)
+                        DBConnectionType.History)
         End If
     End Sub
 

@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingSQLite
     Protected Overrides Sub DBUpdate1019_1020(ByRef output As Integer, DBType As DBConnectionType)
         ' Each update step only touches the SIMON_DB. Any other connection type leaves output
         ' unchanged.
-        If Not DBType.HasFlag(DBConnectionType.SIMON_DB) Then Return
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Return
 
         ' An exception is logged and skips the remaining steps, leaving output at the value it
         ' had reached.
@@ -32,25 +32,25 @@ Partial Public Class SQLDBHandlingSQLite
             ' if the nine calls together return 9. DoExecuteNonQuery catches its own errors,
             ' so a failed UPDATE does not stop the sequence and is not counted.
             output = -9
-            output += AddColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTOR", datentyp, DBConnectionType.Config)
             ' Existing rows get FAKTOR 1 explicitly; the column default only covers rows
             ' inserted later.
             DoExecuteNonQuery("UPDATE TCONFIGNMODBUSMASTERREADADDR SET FAKTOR=1")
-            output += AddColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTOR", datentyp, DBConnectionType.Config)
             DoExecuteNonQuery("UPDATE TCONFIGNMODBUSMASTERWRITEADDR SET FAKTOR=1")
-            output += AddColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTOR", datentyp, DBConnectionType.Config)
             DoExecuteNonQuery("UPDATE TCONFIGNMODBUSSLAVEDKADDR SET FAKTOR=1")
-            output += AddColumn("TCONFIGUDPCMIREAD", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGUDPCMIREAD", "FAKTOR", datentyp, DBConnectionType.Config)
             DoExecuteNonQuery("UPDATE TCONFIGUDPCMIREAD SET FAKTOR=1")
-            output += AddColumn("TCONFIGUDPCMIWRITE", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGUDPCMIWRITE", "FAKTOR", datentyp, DBConnectionType.Config)
             DoExecuteNonQuery("UPDATE TCONFIGUDPCMIWRITE SET FAKTOR=1")
-            output += AddColumn("TCONFIGOPCCLIENTREADADD", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGOPCCLIENTREADADD", "FAKTOR", datentyp, DBConnectionType.Config)
             DoExecuteNonQuery("UPDATE TCONFIGOPCCLIENTREADADD SET FAKTOR=1")
-            output += AddColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTOR", datentyp, DBConnectionType.Config)
             DoExecuteNonQuery("UPDATE TCONFIGOPCCLIENTWRITEADD SET FAKTOR=1")
-            output += AddColumn("TCONFIGSNMPREADADDR", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGSNMPREADADDR", "FAKTOR", datentyp, DBConnectionType.Config)
             DoExecuteNonQuery("UPDATE TCONFIGSNMPREADADDR SET FAKTOR=1")
-            output += AddColumn("TCONFIGSNMPWRITEADDR", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGSNMPWRITEADDR", "FAKTOR", datentyp, DBConnectionType.Config)
             DoExecuteNonQuery("UPDATE TCONFIGSNMPWRITEADDR SET FAKTOR=1")
 
             ' Read tables get 10^-DEZIMALEN and write tables get 10^+DEZIMALEN. For example,
@@ -92,12 +92,12 @@ Partial Public Class SQLDBHandlingSQLite
     ''' Update the database to version 21
     ''' </summary>
     Protected Overrides Sub DBUpdate1020_1021(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SIMON_DB) Then Return
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Return
 
         Try
             ' Output ends at 0 only if AddColumn returns 1.
             output = -1
-            output += AddColumn("TDATAKONFIG", "isconfig", IntegerDatatype, DBConnectionType.SIMON_DB)
+            output += AddColumn("TDATAKONFIG", "isconfig", IntegerDatatype, DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -108,7 +108,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' Update to v22
     ''' </summary>
     Protected Overrides Sub DBUpdate1021_1022(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SIMON_DB) Then Return
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Return
 
         Try
             '### Korrektur Faktor Spalte /1000
@@ -120,32 +120,32 @@ Partial Public Class SQLDBHandlingSQLite
             ' The round trip ends with the column named FAKTOR again, with the numeric type
             ' and default 1 passed both times. The second call depends on the first having
             ' produced FAKTORfix.
-            output += RenameColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
             output += 2
-            output += RenameColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
             output += 2
-            output += RenameColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
             output += 2
-            output += RenameColumn("TCONFIGUDPCMIREAD", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGUDPCMIREAD", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGUDPCMIREAD", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGUDPCMIREAD", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
             output += 2
-            output += RenameColumn("TCONFIGUDPCMIWRITE", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGUDPCMIWRITE", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGUDPCMIWRITE", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGUDPCMIWRITE", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
             output += 2
-            output += RenameColumn("TCONFIGOPCCLIENTREADADD", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGOPCCLIENTREADADD", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGOPCCLIENTREADADD", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGOPCCLIENTREADADD", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
             output += 2
-            output += RenameColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
             output += 2
-            output += RenameColumn("TCONFIGSNMPREADADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGSNMPREADADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGSNMPREADADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGSNMPREADADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
             output += 2
-            output += RenameColumn("TCONFIGSNMPWRITEADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.SIMON_DB)
-            output += RenameColumn("TCONFIGSNMPWRITEADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.SIMON_DB)
+            output += RenameColumn("TCONFIGSNMPWRITEADDR", "FAKTOR", "FAKTORfix", datentyp, DBConnectionType.Config)
+            output += RenameColumn("TCONFIGSNMPWRITEADDR", "FAKTORfix", "FAKTOR", datentyp, DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -157,11 +157,11 @@ Partial Public Class SQLDBHandlingSQLite
     ''' Update database to v 23
     ''' </summary>
     Protected Overrides Sub DBUpdate1022_1023(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SIMON_DB) Then Return
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Return
 
         Try
             output = -1
-            output += AddColumn("TCONFIGBACNETTRANSPORT", "BBMD", TextDatatype, DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGBACNETTRANSPORT", "BBMD", TextDatatype, DBConnectionType.Config)
             ' This assignment discards the AddColumn result. Output stays nonzero only when an
             ' exception skips this line.
             output = 0
@@ -175,7 +175,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' Update database to v 24
     ''' </summary>
     Protected Overrides Sub DBUpdate1023_1024(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SIMON_DB) Then Return
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Return
 
         Try
             '### Neue Tabellen für MQTT
@@ -183,9 +183,9 @@ Partial Public Class SQLDBHandlingSQLite
             output = -3
             ' Port defaults to 1883, the standard MQTT port, and tls defaults to 0, so new
             ' brokers start without TLS.
-            output += CreateTable("TConfigMQTTBroker", $"sname {TextDatatype},bez {TextDatatype},ip {TextDatatype},port {IntegerDatatype} default 1883,username {TextDatatype},pass {TextDatatype},tls {IntegerDatatype} default 0", DBConnectionType.SIMON_DB)
-            output += CreateTable("TConfigMQTTRead", $"refsname {TextDatatype},dk {TextDatatype},Topic {TextDatatype}", DBConnectionType.SIMON_DB)
-            output += CreateTable("TConfigMQTTWrite", $"refsname {TextDatatype},dk {TextDatatype},Topic {TextDatatype}", DBConnectionType.SIMON_DB)
+            output += CreateTable("TConfigMQTTBroker", $"sname {TextDatatype},bez {TextDatatype},ip {TextDatatype},port {IntegerDatatype} default 1883,username {TextDatatype},pass {TextDatatype},tls {IntegerDatatype} default 0", DBConnectionType.Config)
+            output += CreateTable("TConfigMQTTRead", $"refsname {TextDatatype},dk {TextDatatype},Topic {TextDatatype}", DBConnectionType.Config)
+            output += CreateTable("TConfigMQTTWrite", $"refsname {TextDatatype},dk {TextDatatype},Topic {TextDatatype}", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -197,7 +197,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' creates Table TAPIKEYS
     ''' </summary>
     Protected Overrides Sub DBUpdate1024_1025(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SIMON_DB) Then Return
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Return
 
         Try
             '### Neue Tabelle für API keys
@@ -206,7 +206,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' Name is unique and not null, so an insert with a duplicate or missing name is
             ' rejected. Isactive defaults to 0, which leaves new keys inactive until they are
             ' set.
-            output += CreateTable("TAPIKEYS", $"id {AutoIncText}, name {TextDatatype} not null unique,description {TextDatatype}, validfrom {DateTimeDatatype}, validto {DateTimeDatatype}, isactive {IntegerDatatype} default 0, apikey {TextDatatype}, access {IntegerDatatype}", DBConnectionType.SIMON_DB)
+            output += CreateTable("TAPIKEYS", $"id {AutoIncText}, name {TextDatatype} not null unique,description {TextDatatype}, validfrom {DateTimeDatatype}, validto {DateTimeDatatype}, isactive {IntegerDatatype} default 0, apikey {TextDatatype}, access {IntegerDatatype}", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -219,12 +219,12 @@ Partial Public Class SQLDBHandlingSQLite
     ''' Setting router_connection_is_secure to true
     ''' </summary>
     Protected Overrides Sub DBUpdate1025_1026(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SIMON_DB) Then Return
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Return
 
         Try
             ' Output ends at 0 only if schreibeXNSystem returns 1.
             output = -1
-            output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "router_connection_is_secure", .WERTTEXT = "1"}, DBConnectionType.SIMON_DB) 'setzen von router_connection_is_secure (bis v0.7.0 ist kein Benutzer vorhanden und ein Account kann nicht erstellt werden)
+            output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "router_connection_is_secure", .WERTTEXT = "1"}, DBConnectionType.Config) 'setzen von router_connection_is_secure (bis v0.7.0 ist kein Benutzer vorhanden und ein Account kann nicht erstellt werden)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -232,11 +232,11 @@ Partial Public Class SQLDBHandlingSQLite
     End Sub
 
     Protected Overrides Sub DBUpdate1026_1027(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SIMON_DB) Then Return
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Return
 
         Try
             output = -1
-            output += AddColumn("TCONFIGBACNETSERVERPROP", "BACnetOrder", $"{IntegerDatatype} default 999999", DBConnectionType.SIMON_DB)
+            output += AddColumn("TCONFIGBACNETSERVERPROP", "BACnetOrder", $"{IntegerDatatype} default 999999", DBConnectionType.Config)
             ' The column is added as BACnetOrder and updated as BACNETORDER. SQLite matches
             ' identifiers without regard to case, so both refer to the same column. Existing
             ' rows are set to 999999 explicitly, the same value new rows get by default.
@@ -272,7 +272,7 @@ Partial Public Class SQLDBHandlingSQLite
     End Function
 
 
-    Public Overrides Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.SIMON_DB)
+    Public Overrides Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.Config)
         Try
             ' SQL parameters cannot bind a table name, so tablename goes into the statement
             ' text as given.
@@ -284,7 +284,7 @@ Partial Public Class SQLDBHandlingSQLite
 
     End Sub
 
-    Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SIMON_DB) As DbDataReader
+    Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As DbDataReader
         ' The connection opened here is not released, because the returned reader still reads
         ' through it. The caller reaches it through commandobj.Connection and must release it
         ' once the reader is done.
@@ -292,7 +292,7 @@ Partial Public Class SQLDBHandlingSQLite
     End Function
 
 
-    Public Function DoSQLExecuteReader(_statement As String, ByRef commandobj As SqliteCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SIMON_DB) As SqliteDataReader
+    Public Function DoSQLExecuteReader(_statement As String, ByRef commandobj As SqliteCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As SqliteDataReader
         Dim result As SqliteDataReader = Nothing
         Dim mySqliteConnection As SqliteConnection = Nothing
 
@@ -321,7 +321,7 @@ Partial Public Class SQLDBHandlingSQLite
     End Function
 
 
-    Public Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.SIMON_DB, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim result As Integer
         Dim mySqliteConnection As SqliteConnection = Nothing
         Dim myCmd As SqliteCommand = Nothing
@@ -348,12 +348,12 @@ Partial Public Class SQLDBHandlingSQLite
     End Function
 
 
-    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.SIMON_DB) As Integer
+    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return DoSQLExecuteNonQuery(commandobj, ConnType)
     End Function
 
 
-    Public Function DoSQLExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.SIMON_DB) As Integer
+    Public Function DoSQLExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim result As Integer
         Dim mySqliteConnection As SqliteConnection = Nothing
 
@@ -379,7 +379,7 @@ Partial Public Class SQLDBHandlingSQLite
     End Function
 
 
-    Public Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.SIMON_DB, Optional SqliteParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SqliteParameters As List(Of DbParameter) = Nothing) As Integer
         Dim mySqliteConnection As SqliteConnection = Nothing
         Dim myCmd As SqliteCommand = Nothing
         Try
@@ -407,12 +407,12 @@ Partial Public Class SQLDBHandlingSQLite
     End Function
 
 
-    Public Overrides Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SIMON_DB) As Integer
+    Public Overrides Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return DoSQLExecuteScalar(commandobj, ConnType)
     End Function
 
 
-    Public Function DoSQLExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.SIMON_DB) As Integer
+    Public Function DoSQLExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim mySqliteConnection As SqliteConnection = Nothing
 
         Try
@@ -442,14 +442,14 @@ Partial Public Class SQLDBHandlingSQLite
     ''' <returns></returns>
     Public Overrides Function GetDKKonfigTableValueType(myType As clsDataKonfig.DataKonfigTyp) As String
         Select Case myType
-            ' DataKonfigTyp.NULL and any value not listed here return an empty string.
-            Case clsDataKonfig.DataKonfigTyp.NULL : Return ""
-            Case clsDataKonfig.DataKonfigTyp.INT : Return IntegerDatatype
-            Case clsDataKonfig.DataKonfigTyp.Bool : Return BooleanDatatype
-            Case clsDataKonfig.DataKonfigTyp.DEC : Return NumericDatatype
-            Case clsDataKonfig.DataKonfigTyp.STRING : Return TextDatatype
-            Case clsDataKonfig.DataKonfigTyp.BLOB : Return BlobDatatype
-            Case clsDataKonfig.DataKonfigTyp.DateTime : Return DateTimeDatatype
+            ' DataKonfigTyp._nix and any value not listed here return an empty string.
+            Case clsDataKonfig.DataKonfigTyp._nix : Return ""
+            Case clsDataKonfig.DataKonfigTyp._Integer : Return IntegerDatatype
+            Case clsDataKonfig.DataKonfigTyp._Bool : Return BooleanDatatype
+            Case clsDataKonfig.DataKonfigTyp._Numeric : Return NumericDatatype
+            Case clsDataKonfig.DataKonfigTyp._String : Return TextDatatype
+            Case clsDataKonfig.DataKonfigTyp._XAML : Return BlobDatatype
+            Case clsDataKonfig.DataKonfigTyp._DateTime : Return DateTimeDatatype
         End Select
 
         Return ""
@@ -461,7 +461,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim myReader As SqliteDataReader = Nothing
         Try
             ' History values are read from HIST_DB, not from SIMON_DB.
-            myCmd.Connection = GetNewSqliteConnection(DBConnectionType.HIST_DB, True, "")
+            myCmd.Connection = GetNewSqliteConnection(DBConnectionType.History, True, "")
             myCmd.CommandText = query
             myCmd.Parameters.Clear()
             myCmd.Parameters.AddWithValue("@ID", ID)
@@ -476,7 +476,7 @@ Partial Public Class SQLDBHandlingSQLite
                 If Not IsDBNull(myReader("Wertsumme")) Then LastgangValue.Value = Convert.ToDouble(myReader("Wertsumme"))
                 If Not IsDBNull(myReader("Stunde")) Then LastgangValue.Hour = Convert.ToInt32(myReader("Stunde"))
 
-                If mode = clsLastgang.CalculationMode.woche Then
+                If mode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
                     If Not IsDBNull(myReader("Wochentag")) Then LastgangValue.Weekday = Convert.ToInt32(myReader("Wochentag"))
                 End If
 

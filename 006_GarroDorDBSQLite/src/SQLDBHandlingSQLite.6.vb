@@ -4,7 +4,7 @@ Imports CryptoLib
 Imports Microsoft.Data.Sqlite
 Imports SiMon_Classes
 Imports GarroDor.DB
-Imports GarroDor.SIMON
+Imports SIMON
 
 Partial Public Class SQLDBHandlingSQLite
   Inherits SQLDBHandlingBase
@@ -102,7 +102,7 @@ Partial Public Class SQLDBHandlingSQLite
     Dim SQLReader As SqliteDataReader = Nothing
 
     Try
-      SQLCommand.Connection = GetNewSqliteConnection(DBConnectionType.Dat1, True, "")
+      SQLCommand.Connection = GetNewSqliteConnection(DBConnectionType.History, True, "")
       Dim DType = getValueTypDataKonfigFromID(ID)
       Dim TableName As String = TableNames.GetHistoryDBNameByType(DType)
 
@@ -132,15 +132,15 @@ Partial Public Class SQLDBHandlingSQLite
         If (Not IsDBNull(SQLReader("Wert"))) Then
           AktWert.WertAsString = Convert.ToString(SQLReader("Wert"))
           Select Case getValueTypDataKonfigFromID(ID)
-            Case clsDataKonfig.DataKonfigTyp.Integer
+            Case clsDataKonfig.DataKonfigTyp._Integer
               AktWert.WertInt = Convert.ToInt32(SQLReader("Wert"))
-            Case clsDataKonfig.DataKonfigTyp.Bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
               AktWert.WertBool = Convert.ToInt32(SQLReader("Wert"))
-            Case clsDataKonfig.DataKonfigTyp.Float
+            Case clsDataKonfig.DataKonfigTyp._Numeric
               AktWert.WertNumeric = Convert.ToDouble(SQLReader("Wert"))
-            Case clsDataKonfig.DataKonfigTyp.Text
+            Case clsDataKonfig.DataKonfigTyp._String
               AktWert.WertText = Convert.ToString(SQLReader("Wert"))
-            Case clsDataKonfig.DataKonfigTyp.Datum
+            Case clsDataKonfig.DataKonfigTyp._DateTime
               ' CStr formats the date with the current culture.
               AktWert.WertText = CStr(Convert.ToDateTime(SQLReader("Wert")))
           End Select
@@ -168,21 +168,21 @@ Partial Public Class SQLDBHandlingSQLite
       Dim sql As New System.Text.StringBuilder
       sql.Append("SELECT refID, Datum, ")
       Select Case DType
-        Case clsDataKonfig.DataKonfigTyp.Integer
+        Case clsDataKonfig.DataKonfigTyp._Integer
           ' Integer points are stored scaled by 10^getDez. Example: Wert 2345 with getDez 2 gives
           ' 23.45.
           sql.Append("CAST(Wert / POWER(10, ").Append(getDez(ID)).Append(") as ").Append(NumericDatatype).Append(")")
 
-        Case clsDataKonfig.DataKonfigTyp.Bool
+        Case clsDataKonfig.DataKonfigTyp._Bool
           sql.Append("CAST(Wert as ").Append(NumericDatatype).Append(")")
 
-        Case clsDataKonfig.DataKonfigTyp.Float
+        Case clsDataKonfig.DataKonfigTyp._Numeric
           sql.Append("Wert")
 
-        Case clsDataKonfig.DataKonfigTyp.Text
+        Case clsDataKonfig.DataKonfigTyp._String
           sql.Append("Wert")
 
-        Case clsDataKonfig.DataKonfigTyp.Datum
+        Case clsDataKonfig.DataKonfigTyp._DateTime
           sql.Append("Wert")
         Case Else
           ' Types with no case here return an empty list before any query is built.
@@ -202,7 +202,7 @@ Partial Public Class SQLDBHandlingSQLite
 
       Dim IsValueNumeric As Boolean
 
-      SQLReader = DoSQLExecuteReader(SQLCommand.CommandText, SQLCommand, DBConnectionType.Dat1)
+      SQLReader = DoSQLExecuteReader(SQLCommand.CommandText, SQLCommand, DBConnectionType.History)
 
       Dim TypeOfValue As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
       Dim AktWert As New clsValueDate
@@ -214,27 +214,27 @@ Partial Public Class SQLDBHandlingSQLite
         If (Not IsDBNull(SQLReader("Datum"))) Then AktWert.Datum = Convert.ToDateTime(SQLReader("Datum"))
         If (Not IsDBNull(SQLReader("Wert2"))) Then
           Select Case TypeOfValue
-            Case clsDataKonfig.DataKonfigTyp.Integer
+            Case clsDataKonfig.DataKonfigTyp._Integer
               AktWert.WertNumeric = Convert.ToDouble(SQLReader("Wert2"))
               ' Convert.ToInt32 rounds to the nearest integer, with halves going to even, so 23.45
               ' gives 23 and 22.5 gives 22.
               AktWert.WertInt = Convert.ToInt32(SQLReader("Wert2"))
 
-            Case clsDataKonfig.DataKonfigTyp.Bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
               AktWert.WertNumeric = Convert.ToDouble(SQLReader("Wert2"))
               ' Only a value whose text is exactly "1" counts as true; anything else gives 0.
               AktWert.WertBool = If((SQLReader("Wert2").ToString() = "1"), 1, 0)
 
-            Case clsDataKonfig.DataKonfigTyp.Float
+            Case clsDataKonfig.DataKonfigTyp._Numeric
               AktWert.WertNumeric = Convert.ToDouble(SQLReader("Wert2"))
 
-            Case clsDataKonfig.DataKonfigTyp.Text
+            Case clsDataKonfig.DataKonfigTyp._String
               ' Text that does not parse as a number leaves WertNumeric at 0, while WertText
               ' always holds the raw value.
               IsValueNumeric = Double.TryParse(SQLReader("Wert2").ToString(), AktWert.WertNumeric) ' prüfen ob Zahl oder Text ergibt
               AktWert.WertText = SQLReader("Wert2").ToString
 
-            Case clsDataKonfig.DataKonfigTyp.Datum
+            Case clsDataKonfig.DataKonfigTyp._DateTime
               Dim IsValidDate As Boolean
               Dim NewDat As Date
               ' The parse uses the current culture. When it fails, WertNumeric and WertDateTime
@@ -265,7 +265,7 @@ Partial Public Class SQLDBHandlingSQLite
     Dim SQLReader As SqliteDataReader = Nothing
 
     Try
-      SQLCommand.Connection = GetNewSqliteConnection(DBConnectionType.Dat1, True, "")
+      SQLCommand.Connection = GetNewSqliteConnection(DBConnectionType.History, True, "")
 
       ' For two IDs this yields COALESCE(Datum0,Datum1,' '), which takes the first non-null
       ' timestamp of the joined row.
@@ -291,7 +291,7 @@ Partial Public Class SQLDBHandlingSQLite
         ' The header column is the cached sName of the configuration; First throws when an ID is
         ' not in the cache, and the logged exception leaves whatever text was already appended as
         ' the result.
-        ResultString.Append(";").Append(_newDataConfigCache.Values.First(Function(k) k.DatenID = IDs(idx)).sName)
+        ResultString.Append(";").Append(_newDataConfigCache.Values.First(Function(k) k.ID = IDs(idx)).sName)
 
         ' The decimal point becomes a comma to suit the semicolon-separated format, and a missing
         ' value becomes ' ', so every line keeps one field per series. Example with two series:
@@ -347,19 +347,19 @@ Partial Public Class SQLDBHandlingSQLite
       ' produces a NULL Txt and is skipped below rather than written with an empty field.
       sql.Append("SELECT refID||';'||DATUM||';'||")
       Select Case DType
-        Case clsDataKonfig.DataKonfigTyp.Integer
+        Case clsDataKonfig.DataKonfigTyp._Integer
           sql.Append("(REPLACE(CAST(Wert / POWER(10, ").Append(getDez(ID)).Append(") as ").Append(NumericDatatype).Append("),'.',','))")
 
-        Case clsDataKonfig.DataKonfigTyp.Bool
+        Case clsDataKonfig.DataKonfigTyp._Bool
           sql.Append("(REPLACE(CAST(Wert as ").Append(NumericDatatype).Append("),'.',','))")
 
-        Case clsDataKonfig.DataKonfigTyp.Float
+        Case clsDataKonfig.DataKonfigTyp._Numeric
           sql.Append("REPLACE(Wert,'.',',')")
 
-        Case clsDataKonfig.DataKonfigTyp.Text
+        Case clsDataKonfig.DataKonfigTyp._String
           sql.Append("Wert")
 
-        Case clsDataKonfig.DataKonfigTyp.Datum
+        Case clsDataKonfig.DataKonfigTyp._DateTime
           sql.Append("Wert")
       End Select
 
@@ -378,7 +378,7 @@ Partial Public Class SQLDBHandlingSQLite
       ' line.
       resultText.Append("refID;Datum;Wert").AppendLine()
 
-      SQLReader = DoSQLExecuteReader(SQLCommand.CommandText, SQLCommand, DBConnectionType.Dat1)
+      SQLReader = DoSQLExecuteReader(SQLCommand.CommandText, SQLCommand, DBConnectionType.History)
       While (SQLReader.Read)
         If (Not IsDBNull(SQLReader("Txt"))) Then
           resultText.Append(Convert.ToString(SQLReader("Txt"))).AppendLine()
@@ -414,7 +414,7 @@ Partial Public Class SQLDBHandlingSQLite
 
       Dim DType = getValueTypDataKonfigFromID(ID)
       Dim TableName As String = TableNames.GetHistoryDBNameByType(DType)
-      SQLCommand.Connection = GetNewSqliteConnection(DBConnectionType.Dat1, True, "")
+      SQLCommand.Connection = GetNewSqliteConnection(DBConnectionType.History, True, "")
       Dim sql As New Text.StringBuilder
       sql.Append("SELECT * ")
       sql.Append("FROM ").Append(TableName).Append(" ")
@@ -438,15 +438,15 @@ Partial Public Class SQLDBHandlingSQLite
         If (Not IsDBNull(SQLReader("Datum"))) Then AktWert.Datum = Convert.ToDateTime(SQLReader("Datum"))
         If (Not IsDBNull(SQLReader("Wert"))) Then
           Select Case DType
-            Case clsDataKonfig.DataKonfigTyp.Integer
+            Case clsDataKonfig.DataKonfigTyp._Integer
               AktWert.Wert = Convert.ToInt32(SQLReader("Wert"))
-            Case clsDataKonfig.DataKonfigTyp.Bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
               AktWert.Wert = Convert.ToInt32(SQLReader("Wert"))
-            Case clsDataKonfig.DataKonfigTyp.Float
+            Case clsDataKonfig.DataKonfigTyp._Numeric
               AktWert.Wert = Convert.ToDouble(SQLReader("Wert"))
-            Case clsDataKonfig.DataKonfigTyp.Text
+            Case clsDataKonfig.DataKonfigTyp._String
               AktWert.Wert = Convert.ToString(SQLReader("Wert"))
-            Case clsDataKonfig.DataKonfigTyp.Datum
+            Case clsDataKonfig.DataKonfigTyp._DateTime
               AktWert.Wert = Convert.ToDateTime(SQLReader("Wert"))
           End Select
         End If

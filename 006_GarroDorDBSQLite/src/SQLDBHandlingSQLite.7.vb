@@ -18,13 +18,13 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             Dim valueTyp As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
 
-            If valueTyp = clsDataKonfig.DataKonfigTyp.typLevel Then
-                Dim valueTypeTable As String = SIMON.TableNames.GetHistoryDBNameByType(clsDataKonfig.DataKonfigTyp.typLevel)
+            If valueTyp = clsDataKonfig.DataKonfigTyp._Numeric Then
+                Dim valueTypeTable As String = SIMON.TableNames.GetHistoryDBNameByType(clsDataKonfig.DataKonfigTyp._Numeric)
                 Dim hourPart = GetExtractFromSqlBuilder(ExtractParameter.Hour, "Datum")
                 Dim weekdayPart = GetExtractFromSqlBuilder(ExtractParameter.Weekday, "Datum")
                 Dim sqlAddHours As New StringBuilder()
 
-                If Modus = clsLastgang.CalculationMode.Sum Then
+                If Modus = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
                     sqlAddHours.Append("SELECT SUM(Wert) as Wertsumme, ").Append(hourPart).Append(" AS Stunde, ").Append(weekdayPart).Append(" AS Wochentag ")
                     sqlAddHours.Append("FROM ").Append(valueTypeTable).Append(" "c)
                     sqlAddHours.Append("WHERE refID=@ID ")
@@ -36,7 +36,7 @@ Partial Public Class SQLDBHandlingSQLite
                     ' the query produced it.
                     Return HandleFormattedHistoryValueQuery(ID, sqlAddHours.ToString(), Modus)
 
-                ElseIf Modus = clsLastgang.CalculationMode.SumDayOfWeek Then
+                ElseIf Modus = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then
                     'Sun
                     Dim res As New List(Of LastgangHistoryValue)
                     sqlAddHours.Append("SELECT SUM(Wert) as Wertsumme, ").Append(hourPart).Append(" AS Stunde, ").Append(weekdayPart).Append(" AS Wochentag ")
@@ -102,7 +102,7 @@ Partial Public Class SQLDBHandlingSQLite
                         values.Weekday = 2
                         result.Add(values)
                     Next
-                ElseIf Modus = clsLastgang.CalculationMode.Average24 Then
+                ElseIf Modus = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then
 
                     Dim res As New List(Of LastgangHistoryValue)
 
@@ -176,8 +176,8 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' Only saldo and level configurations are kept, because only those two history
             ' tables are read below.
-            For Each value In dataKonfig.Values.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp.typSaldo _
-                OrElse x.valuetyp = clsDataKonfig.DataKonfigTyp.typLevel)
+            For Each value In dataKonfig.Values.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric _
+                OrElse x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric)
 
                 dataKonfigList.Add(value)
             Next
@@ -186,7 +186,7 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' Datum must equal _datum exactly, so rows stored at any other instant are not
             ' matched.
-            command.CommandText = String.Format("SELECT * FROM {0} WHERE Datum=@Datum", SIMON.TableNames.GetHistoryDBNameByType(clsDataKonfig.DataKonfigTyp.typLevel))
+            command.CommandText = String.Format("SELECT * FROM {0} WHERE Datum=@Datum", SIMON.TableNames.GetHistoryDBNameByType(clsDataKonfig.DataKonfigTyp._Numeric))
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@Datum", _datum)
 
@@ -200,7 +200,7 @@ Partial Public Class SQLDBHandlingSQLite
                     Continue While
                 End If
 
-                Dim item = dataKonfigList.FirstOrDefault(Function(x) x.DKID = CLng(reader.Item("refID")))
+                Dim item = dataKonfigList.FirstOrDefault(Function(x) x.ID = CLng(reader.Item("refID")))
                 If item IsNot Nothing Then
                     ' Only slot 1 of lastvaluenumeric and lastvalueupdate is written.
                     item.lastvaluenumeric(1) = CDbl(reader.Item("Wert"))
@@ -215,7 +215,7 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' Saldo rows are read after level rows, so for a refID found in both tables the
             ' saldo value wins.
-            command.CommandText = String.Format("SELECT * FROM {0} WHERE Datum=@Datum", SIMON.TableNames.GetHistoryDBNameByType(clsDataKonfig.DataKonfigTyp.typSaldo))
+            command.CommandText = String.Format("SELECT * FROM {0} WHERE Datum=@Datum", SIMON.TableNames.GetHistoryDBNameByType(clsDataKonfig.DataKonfigTyp._Numeric))
             reader = command.ExecuteReader()
 
             While reader.Read()
@@ -224,7 +224,7 @@ Partial Public Class SQLDBHandlingSQLite
                     Continue While
                 End If
 
-                Dim item = dataKonfigList.FirstOrDefault(Function(x) x.DKID = CLng(reader.Item("refID")))
+                Dim item = dataKonfigList.FirstOrDefault(Function(x) x.ID = CLng(reader.Item("refID")))
                 If item IsNot Nothing Then
                     item.lastvaluenumeric(1) = CDbl(reader.Item("Wert"))
                     item.lastvalueupdate(1) = CDate(_datum)

@@ -4,7 +4,7 @@ Imports System.Data.Common
 Imports Microsoft.Data.Sqlite
 Imports SiMon_Classes
 Imports SiMon_Common
-Imports GarroDor.DB.SIMON
+Imports SIMON
 
 Partial Public Class SQLDBHandlingSQLite
     Inherits SQLDBHandlingBase
@@ -480,7 +480,7 @@ Partial Public Class SQLDBHandlingSQLite
             LogError(ex)
             Return -1
         Finally
-            ReleaseDBObjects(sql_command.Connection, sql_command)
+            ReleaseDBObjects(sql_command.Connection, sql_command, Nothing)
         End Try
     End Function
 

@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SQLDBHandlingBase
     Public Overrides Function DeleteSingleBACnetPropFromDB(prop As clsBACnetProperty) As Integer
         Dim sqliteCmd As New SqliteCommand
         Try
-            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.SIMON, True, "")
+            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.Config, True, "")
 
             sqliteCmd.CommandText = "DELETE FROM TCONFIGBACNETPROP WHERE DEVICE = @device"
             sqliteCmd.Parameters.Clear()
@@ -43,7 +43,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SQLDBHandlingBase
     Public Overrides Function DeleteSingleBACnetTransportFromDB(transport As clsBACnetTransport) As Integer
         Dim sqliteCmd As New SqliteCommand
         Try
-            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.SIMON, True, "")
+            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.Config, True, "")
             sqliteCmd.CommandText = "DELETE FROM TCONFIGBACNETTRANSPORT WHERE SNAME = @sname"
             sqliteCmd.Parameters.Clear()
             sqliteCmd.Parameters.AddWithValue("@sname", transport.sname)
@@ -65,7 +65,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SQLDBHandlingBase
     Public Overrides Function DeleteBasicUDPBySName(sName As String) As Integer
         Dim sqliteCmd As New SqliteCommand()
         Try
-            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.SIMON, True, "")
+            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.Config, True, "")
             sqliteCmd.CommandText = "DELETE FROM TUDPRECEIVE WHERE sName=@sName"
 
             sqliteCmd.Parameters.Clear()
@@ -102,7 +102,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SQLDBHandlingBase
 
             sqliteCmd.Parameters.Clear()
 
-            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.SIMON, True, "")
+            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.Config, True, "")
 
             reader = sqliteCmd.ExecuteReader()
 
@@ -147,7 +147,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SQLDBHandlingBase
         Dim cmdtext As String
 
         Try
-            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.SIMON, True, "")
+            sqliteCmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.Config, True, "")
 
             ' The update also overwrites the row's ID with Data.ID.
             cmdtext = "UPDATE TUDPRECEIVE SET " &
@@ -202,7 +202,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SQLDBHandlingBase
         Try
             cmd.CommandText = "SELECT * FROM TConfigBeckhoffInstances"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.SIMON, True, "")
+            cmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.Config, True, "")
 
             ' Each reader on the shared command must be closed before the command runs again.
             ' The Using blocks make sure that happens before each next query.
@@ -298,7 +298,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SQLDBHandlingBase
         Dim rowsaffected As Integer = 0
 
         Try
-            cmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.SIMON, True, "")
+            cmd.Connection = GetNewSqliteConnection(SiMon_Classes.DBConnectionType.Config, True, "")
 
             ' sname is added separately from the other columns, with its own flags, unlike the
             ' plain field list.

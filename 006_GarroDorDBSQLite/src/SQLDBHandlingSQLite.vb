@@ -191,21 +191,21 @@ Partial Public Class SQLDBHandlingSQLite
             ' Any type not listed adds no FROM clause, so the statement fails, the error is
             ' logged and "" is returned.
             Select Case MyBase.getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.intValue
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Integer values are stored scaled by 10^dez: Wert 12345 with dez 2 gives
                     ' 123.45.
                     cmd.CommandText &= " " & AdditionalPriroTro & ",CAST(Wert / POWER(10, " & MyBase.getDez(ID) & ") as numeric(18,6)) AS Wert2" &
                                                                      " FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     cmd.CommandText &= " " & AdditionalPriroTro & ",CAST(Wert as numeric(18,6)) AS Wert2" &
                                                                     " FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     cmd.CommandText &= " " & AdditionalPriroTro & ",Wert as Wert2" &
                                                                     " FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.textPure
+                Case clsDataKonfig.DataKonfigTyp._String
                     cmd.CommandText &= " " & AdditionalPriroTro & ",Wert as Wert2" &
                                                                     " FROM TDataWerteText"
-                Case clsDataKonfig.DataKonfigTyp.dateTime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     cmd.CommandText &= " " & AdditionalPriroTro & ",Wert as Wert2" &
                                                                      " FROM TDataWerteDateTime"
             End Select
@@ -249,7 +249,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' Returns an open connection that the caller owns and must release. On failure it returns
     ''' Nothing and puts the message in ExMessage, so callers must check for Nothing before use.
     ''' </summary>
-    Public Function GetNewSqliteConnection(ByVal ConnType As SiMon_Classes.DBConnectionType, Optional ByVal GenerateLogOnException As Boolean = True, Optional ByRef ExMessage As String = "") As SqliteConnection
+    Public Function GetNewSqliteConnection(Optional ByVal ConnType As SiMon_Classes.DBConnectionType = SiMon_Classes.DBConnectionType.Config, Optional ByVal GenerateLogOnException As Boolean = True, Optional ByRef ExMessage As String = "") As SqliteConnection
         Try
             Dim myConnectionString As String = GetNewConnectionString(ConnType)
             Dim myConnection As New SqliteConnection(myConnectionString)
@@ -273,7 +273,7 @@ Partial Public Class SQLDBHandlingSQLite
                     DatabaseFilename = FullInitInfo.GLOBAL.DBNameC
                 Case SiMon_Classes.DBConnectionType.History
                     DatabaseFilename = FullInitInfo.GLOBAL.DBNameH
-                Case SiMon_Classes.DBConnectionType.Diagnostic
+                Case SiMon_Classes.DBConnectionType.Data
                     DatabaseFilename = FullInitInfo.GLOBAL.DBNameD
                 ' Any other connection type returns an empty connection string.
                 Case Else
@@ -313,7 +313,7 @@ Partial Public Class SQLDBHandlingSQLite
     ''' Every argument may be Nothing. Each object is released in its own Try inside
     ''' ReleaseSqliteObject, so one failure does not stop the others.
     ''' </summary>
-    Public Overloads Sub ReleaseSqliteObjects(ByRef someConnection As SqliteConnection, ByRef someCommand As SqliteCommand, ByRef someReader As SqliteDataReader)
+    Public Overloads Sub ReleaseSqliteObjects(ByRef someConnection As SqliteConnection, ByRef someCommand As SqliteCommand, Optional ByRef someReader As SqliteDataReader = Nothing)
 
         Try
             'END  "Conn" Objekt auflösen:
@@ -470,9 +470,9 @@ Partial Public Class SQLDBHandlingSQLite
     Private Function CreateConfigDbTableIndices() As Integer
         Try
 
-            ' Starts at minus the number of statements, so the check passes only if each call
-            ' adds exactly 1. Adding an index means lowering this start by one.
-            Dim myConfigIndexCreateCount As Integer = -3
+            ' CREATE INDEX returns 0 rows and a failure -999, so the sum is 0 only when every
+            ' index was created.
+            Dim myConfigIndexCreateCount As Integer = 0
             myConfigIndexCreateCount += DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATAKONFIG"" ON ""TDATAKONFIG"" (""ID"")", DBConnectionType.Config)
             myConfigIndexCreateCount += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEDATAKONFIG"" ON ""TDATAKONFIG"" (""SNAME"")", DBConnectionType.Config)
             myConfigIndexCreateCount += DoExecuteNonQuery("CREATE UNIQUE INDEX ""RDB$1"" ON ""TLASTGANG"" (""ID"")", DBConnectionType.Config)
@@ -526,9 +526,8 @@ Partial Public Class SQLDBHandlingSQLite
     Private Function CreateHistoryDbTableIndices() As Integer
         Try
 
-            ' Starts at minus the four statements below; a sum of 0 requires each call to add
-            ' 1.
-            Dim myHistoryIndexCreateCount As Integer = -4
+            ' As for the config indices: 0 rows per CREATE INDEX, -999 per failure.
+            Dim myHistoryIndexCreateCount As Integer = 0
             myHistoryIndexCreateCount += DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATUMBOOL"" ON ""TDATAWERTEBOOL"" (""REFID"", ""DATUM"")", DBConnectionType.History)
             myHistoryIndexCreateCount += DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATUMINT"" ON ""TDATAWERTEINT"" (""REFID"", ""DATUM"")", DBConnectionType.History)
             myHistoryIndexCreateCount += DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATUMNUMERIC"" ON ""TDATAWERTENUMERIC"" (""REFID"", ""DATUM"")", DBConnectionType.History)

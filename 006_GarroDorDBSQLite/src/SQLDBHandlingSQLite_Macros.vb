@@ -31,7 +31,7 @@ Partial Public Class SQLDBHandlingSQLite
             End If
 
             cmdDB.Parameters.Clear()
-            cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.MainConnection, True, "")
+            cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             readerDB = cmdDB.ExecuteReader()
 
             Do While readerDB.Read
@@ -251,7 +251,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim cmdDB As New SqliteCommand
 
         Try
-            cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.MainConnection, True, "")
+            cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmdDB.Parameters.Clear()
             ' sName is bound as a parameter, so quotes in a name do not change the statement.
             cmdDB.Parameters.AddWithValue("@sName", sName)
@@ -278,7 +278,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim cmdDB As New SqliteCommand
 
         Try
-            cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.MainConnection, True, "")
+            cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmdDB.Parameters.Clear()
             cmdDB.Parameters.AddWithValue("@sName", sName)
             cmdDB.CommandText = String.Format("DELETE FROM {0} WHERE sName=@sName", "TMACROS")
@@ -306,7 +306,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
             If DBConn Is Nothing Then
-                cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.MainConnection, True, "")
+                cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             Else
                 ' A connection that is not a SqliteConnection makes this cast throw, which is
                 ' logged and returns -1.
@@ -376,7 +376,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim cmdDB As New SqliteCommand
 
         Try
-            cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.MainConnection, True, "")
+            cmdDB.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
             If MacroVorlage.ID > 0 Then
                 cmdDB.CommandText = String.Format("UPDATE {0} Set MacroText=@MacroText,MacroXAML=@MacroXAML,paramName01=@paramName01,paramName02=@paramName02,paramName03=@paramName03,paramName04=@paramName04,paramName05=@paramName05,paramName06=@paramName06,paramName07=@paramName07,paramName08=@paramName08,paramName09=@paramName09,paramName10=@paramName10 where sName=@sName", "TMACROVORLAGEN")

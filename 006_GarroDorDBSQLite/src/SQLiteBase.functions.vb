@@ -31,7 +31,7 @@ Partial Public Class SQLDBHandlingSQLite
       Dim sqliteCommand As New SqliteCommand
 
       Try
-         sqliteCommand.Connection = GetNewSqliteConnection(DBConnectionType.Normal, True, "")
+         sqliteCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
          sqliteCommand.Parameters.Clear()
 
@@ -92,7 +92,7 @@ Partial Public Class SQLDBHandlingSQLite
       Dim sqliteDatareader As SqliteDataReader = Nothing
 
       Try
-         sqliteCommand.Connection = GetNewSqliteConnection(DBConnectionType.Normal, True, "")
+         sqliteCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
          sqliteCommand.CommandText = String.Format("SELECT * FROM {0} ORDER BY sName", "TLASTGANG")
 
@@ -141,7 +141,7 @@ Partial Public Class SQLDBHandlingSQLite
       Dim sqliteDatareader As SqliteDataReader = Nothing
 
       Try
-         sqliteCommand.Connection = GetNewSqliteConnection(DBConnectionType.Normal, True, "")
+         sqliteCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
          sqliteCommand.CommandText = String.Format("SELECT * FROM {0} WHERE sName=@sName ORDER BY sName", "TLASTGANG")
 
@@ -197,7 +197,7 @@ Partial Public Class SQLDBHandlingSQLite
          sqliteCommand.CommandText = String.Format("Select * FROM {0} ORDER BY sName", "TMACROVORLAGEN")
 
          sqliteCommand.Parameters.Clear()
-         sqliteCommand.Connection = GetNewSqliteConnection(DBConnectionType.Normal, True, "")
+         sqliteCommand.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
          ' SELECT * is read by column name below, so every paramName01 to paramName10 column
          ' must exist or the first row read throws.
          sqliteDatareader = sqliteCommand.ExecuteReader()

@@ -47,9 +47,9 @@ Public Class SqliteConnectionService
             Select Case ConnType
                 Case DBConnectionType.Config
                     pDBName = _ConnectorInfo.GLOBAL.DBNameC
-                Case DBConnectionType.Historic
+                Case DBConnectionType.History
                     pDBName = _ConnectorInfo.GLOBAL.DBNameH
-                Case DBConnectionType.Detail
+                Case DBConnectionType.Data
                     pDBName = _ConnectorInfo.GLOBAL.DBNameD
                 Case Else
                     Return pConStr

@@ -189,7 +189,7 @@ Public Class SqliteTableService
             nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATUMTEXT"" ON ""TDATAWERTETEXT"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
 
             If nIndiciesNotCreated <> 0 Then
-                LogInfo("[WARN] Not all history table indices have been created!", writeToEvlog:=False)
+                LogInfo("[WARN] Not all history table indices have been created!")
                 Return -1
             End If
             Return 1
@@ -319,7 +319,7 @@ Public Class SqliteTableService
     Public Function CreateTable(ByVal tableName As String, ByVal data As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements ISqliteTableService.CreateTable
         Return CreateTable(New SqliteCommand, tableName, data, ConnType)
     End Function
-    Public Function CreateTable(cmd As IDbCommand, tableName As String, data As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
+    Public Function CreateTable(cmd As IDbCommand, tableName As String, data As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements ISqliteTableService.CreateTable
         Try
             ' A reused command may still carry a connection released by an earlier call. Only
             ' in that case is a new connection opened for ConnType.
@@ -357,7 +357,7 @@ Public Class SqliteTableService
     Public Function DropTable(tableName As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements ISqliteTableService.DropTable
         Return DropTable(New SqliteCommand, tableName, ConnType)
     End Function
-    Public Function DropTable(cmd As IDbCommand, tableName As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
+    Public Function DropTable(cmd As IDbCommand, tableName As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements ISqliteTableService.DropTable
         Try
             If Not cmd.ConnectionIsUsable Then
                 cmd.Connection = _ConnectionService.GetNewSqliteConnection(ConnType, True)
@@ -484,7 +484,7 @@ Public Class SqliteTableService
             ' case-insensitively.
             Return colNames.Any(Function(x) x.Equals(columnName, StringComparison.InvariantCultureIgnoreCase))
         Catch ex As Exception
-            LogError(ex, writeToEvLog:=False)
+            LogError(ex)
         End Try
         Return False
     End Function
@@ -513,7 +513,7 @@ Public Class SqliteTableService
                 result.Add(colName.Trim)
             End While
         Catch ex As Exception
-            LogError(ex, writeToEvLog:=False)
+            LogError(ex)
         Finally
             _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd, reader)
         End Try
@@ -539,15 +539,15 @@ Public Class SqliteTableService
             ' checked.
             Return True
         Catch ex As Exception
-            LogInfo($"Failed to truncate table {tableName}", writeToEvLog:=False)
-            LogError(ex, writeToEvLog:=False)
+            LogInfo($"Failed to truncate table {tableName}")
+            LogError(ex)
         End Try
         Return False
     End Function
 
     Public Function TruncateAllTables(connectionType As DBConnectionType) As Boolean Implements ISqliteTableService.TruncateAllTables
         Dim tableNames As List(Of String) = SIMON.TableNames.GetTableNames(connectionType, True).ToList()
-        LogInfo($"Truncating tables ({tableNames.Count}): {String.Join(", ", tableNames)}", writeToEvLog:=False)
+        LogInfo($"Truncating tables ({tableNames.Count}): {String.Join(", ", tableNames)}")
         Dim success = True
         Dim truncatedTables = 0
         Try
@@ -563,9 +563,9 @@ Public Class SqliteTableService
             Next
 
         Catch ex As Exception
-            LogError(ex, writeToEvLog:=False)
+            LogError(ex)
         End Try
-        LogInfo($"Truncated {truncatedTables} tables", writeToEvLog:=False)
+        LogInfo($"Truncated {truncatedTables} tables")
 
         Return success
     End Function

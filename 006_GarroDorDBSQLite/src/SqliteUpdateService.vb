@@ -37,11 +37,11 @@ Public Class SqliteUpdateService
         Try
             ' The flag check sits inside Try here, but it exits before output is set, so
             ' output stays as the caller passed it.
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = 2 'Anzahl Statements
-            output += _TableService.DropColumn("TBILDER", "hoehe", DBConnectionType.SQLite)
-            output += _TableService.DropColumn("TBILDER", "breite", DBConnectionType.SQLite)
+            output += _TableService.DropColumn("TBILDER", "hoehe", DBConnectionType.Config)
+            output += _TableService.DropColumn("TBILDER", "breite", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -49,13 +49,13 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate101_102(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = 4 'Anzahl Statements
-            output += _TableService.AddColumn("TCONFIGAPICLASS", "minversion", IntegerDatatype, DBConnectionType.SQLite)
-            output += _TableService.AddColumn("TCONFIGAPICLASS", "maxversion", IntegerDatatype, DBConnectionType.SQLite)
-            output += _TableService.AddColumn("TCONFIGAPIMETHOD", "minversion", IntegerDatatype, DBConnectionType.SQLite)
-            output += _TableService.AddColumn("TCONFIGAPIMETHOD", "maxversion", IntegerDatatype, DBConnectionType.SQLite)
+            output += _TableService.AddColumn("TCONFIGAPICLASS", "minversion", IntegerDatatype, DBConnectionType.Config)
+            output += _TableService.AddColumn("TCONFIGAPICLASS", "maxversion", IntegerDatatype, DBConnectionType.Config)
+            output += _TableService.AddColumn("TCONFIGAPIMETHOD", "minversion", IntegerDatatype, DBConnectionType.Config)
+            output += _TableService.AddColumn("TCONFIGAPIMETHOD", "maxversion", IntegerDatatype, DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -63,31 +63,31 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate102_103(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = 2 'Anzahl Statements
-            output += _TableService.DropColumn("TCONFIGAPICLASS", "minversion", DBConnectionType.SQLite)
-            output += _TableService.DropColumn("TCONFIGAPICLASS", "maxversion", DBConnectionType.SQLite)
+            output += _TableService.DropColumn("TCONFIGAPICLASS", "minversion", DBConnectionType.Config)
+            output += _TableService.DropColumn("TCONFIGAPICLASS", "maxversion", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
     End Sub
 
     Protected Overrides Sub DBUpdate103_104(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SQLite) = False Then Exit Sub
+        If DBType.HasFlag(DBConnectionType.Config) = False Then Exit Sub
 
         Const TableName = "TCONFIGBACNETSERVERPROP"
         Try
             output = 1 'Anzahl Statements
             ' BACnetType defaults to 0 for rows that do not set it.
-            output += _TableService.CreateTable(TableName, $"REFDK {TextDatatype}, BACnetKey {TextDatatype}, BACnetType {IntegerDatatype} default 0", DBConnectionType.SQLite)
+            output += _TableService.CreateTable(TableName, $"REFDK {TextDatatype}, BACnetKey {TextDatatype}, BACnetType {IntegerDatatype} default 0", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
     End Sub
 
     Protected Overrides Sub DBUpdate104_105(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SQLite) = False Then Exit Sub
+        If DBType.HasFlag(DBConnectionType.Config) = False Then Exit Sub
 
         'Anzahl Updates = 3
 
@@ -101,9 +101,9 @@ Public Class SqliteUpdateService
             'User
             output = 3
             Const TableName = "TUSER"
-            output += _TableService.AddColumn(TableName, "PasswortHash", TextDatatype, DBConnectionType.SQLite)
-            output += _TableService.AddColumn(TableName, "HashSalt", TextDatatype, DBConnectionType.SQLite)
-            output += _TableService.AddColumn(TableName, "HashIterations", IntegerDatatype, DBConnectionType.SQLite)
+            output += _TableService.AddColumn(TableName, "PasswortHash", TextDatatype, DBConnectionType.Config)
+            output += _TableService.AddColumn(TableName, "HashSalt", TextDatatype, DBConnectionType.Config)
+            output += _TableService.AddColumn(TableName, "HashIterations", IntegerDatatype, DBConnectionType.Config)
             ' Each user's plaintext password is replaced by a salted hash stored in the three
             ' new columns. This depends on AddColumn having created those columns first.
             command = _QueryService.GetDBCommand($"SELECT ID, PASSWORT FROM {TableName}", DBType, Nothing)
@@ -127,11 +127,11 @@ Public Class SqliteUpdateService
                     _QueryService.GetDBParameter("@HashIterations", clsUser.BasicIterations),
                     _QueryService.GetDBParameter("@ID", ID)
                 }
-                Dim result = _QueryService.DoExecuteNonQuery($"UPDATE {TableName} SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", DBConnectionType.SQLite, para)
+                Dim result = _QueryService.DoExecuteNonQuery($"UPDATE {TableName} SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", DBConnectionType.Config, para)
                 ' The plaintext is cleared only after exactly one row took the hash, so a
                 ' failed hash write leaves the original password in place.
                 If result = 1 Then
-                    _QueryService.DoExecuteNonQuery($"UPDATE {TableName} SET Passwort='' where ID={ID}", DBConnectionType.SQLite, Nothing)
+                    _QueryService.DoExecuteNonQuery($"UPDATE {TableName} SET Passwort='' where ID={ID}", DBConnectionType.Config, Nothing)
                 End If
                 para.Clear() : para = Nothing
             End While
@@ -152,7 +152,7 @@ Public Class SqliteUpdateService
                     _QueryService.GetDBParameter("@Passwort", EncryptedPass),
                     _QueryService.GetDBParameter("@ID", ID)
                 }
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNameMailing} SET Passwort=@Passwort where ID=@ID", DBConnectionType.SQLite, para)
+                _QueryService.DoExecuteNonQuery($"UPDATE {TableNameMailing} SET Passwort=@Passwort where ID=@ID", DBConnectionType.Config, para)
                 para.Clear() : para = Nothing
             End While
 
@@ -162,7 +162,7 @@ Public Class SqliteUpdateService
             Dim lstPASSBez As New List(Of String) From {"'email_pass'", "'sms_pwd'"}
             ' The list items carry their own quotes, so the join produces: 'email_pass',
             ' 'sms_pwd'.
-            commandXNSystem = _QueryService.GetDBCommand($"SELECT BEZ, WERTTEXT FROM {TableNames.getXNSystemNameByConnType(DBConnectionType.SQLite)} where bez in ({String.Join(", ", lstPASSBez)})", DBType, Nothing)
+            commandXNSystem = _QueryService.GetDBCommand($"SELECT BEZ, WERTTEXT FROM {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} where bez in ({String.Join(", ", lstPASSBez)})", DBType, Nothing)
             readerXNSystem = _QueryService.DoExecuteReader(commandXNSystem)
             While readerXNSystem.Read
                 If IsDBNull(readerXNSystem("BEZ")) Then Continue While
@@ -178,7 +178,7 @@ Public Class SqliteUpdateService
                     _QueryService.GetDBParameter("@WERTTEXT", EncryptedPass),
                     _QueryService.GetDBParameter("@BEZ", bez)
                 }
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.SQLite)} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", DBConnectionType.SQLite, para)
+                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", DBConnectionType.Config, para)
                 para.Clear() : para = Nothing
             End While
         Catch ex As Exception
@@ -195,18 +195,18 @@ Public Class SqliteUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate105_106(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SQLite) = False Then Exit Sub
+        If DBType.HasFlag(DBConnectionType.Config) = False Then Exit Sub
         Try
             ' Five table operations follow, so five results of 1 would bring output to 0.
             output = -5
-            output += _TableService.DropTable("TCONFIGBECKHOFFR", DBConnectionType.SQLite)
-            output += _TableService.DropTable("TCONFIGBECKHOFFW", DBConnectionType.SQLite)
+            output += _TableService.DropTable("TCONFIGBECKHOFFR", DBConnectionType.Config)
+            output += _TableService.DropTable("TCONFIGBECKHOFFW", DBConnectionType.Config)
             'New Tables
-            output += _TableService.CreateTable("TConfigBeckhoffInstances", $"sname {TextDatatype} primary key, AMSID {TextDatatype},interval {IntegerDatatype} default 0,readcycle {IntegerDatatype} default 1, readgrp {TextDatatype} default '',readofs {TextDatatype} default '',readport {IntegerDatatype} default 301, writecycle {IntegerDatatype} default 1, writegrp {TextDatatype} default '', writeofs {TextDatatype} default '', writeport {IntegerDatatype} default 301", DBConnectionType.SQLite)
+            output += _TableService.CreateTable("TConfigBeckhoffInstances", $"sname {TextDatatype} primary key, AMSID {TextDatatype},interval {IntegerDatatype} default 0,readcycle {IntegerDatatype} default 1, readgrp {TextDatatype} default '',readofs {TextDatatype} default '',readport {IntegerDatatype} default 301, writecycle {IntegerDatatype} default 1, writegrp {TextDatatype} default '', writeofs {TextDatatype} default '', writeport {IntegerDatatype} default 301", DBConnectionType.Config)
             ' The key (refsname, refdk) allows each data point only once per instance. The
             ' write block table below uses the same layout.
-            output += _TableService.CreateTable("TConfigBeckhoffRBlocks", $"refsname {TextDatatype}, offset {TextDatatype},refDK {TextDatatype} default '',BType {TextDatatype} default '',BDevice {IntegerDatatype} default 0, primary key (refsname, refdk)", DBConnectionType.SQLite)
-            output += _TableService.CreateTable("TConfigBeckhoffWBlocks", $"refsname {TextDatatype}, offset {TextDatatype},refDK {TextDatatype} default '',BType {TextDatatype} default '',BDevice {IntegerDatatype} default 0, primary key (refsname, refdk)", DBConnectionType.SQLite)
+            output += _TableService.CreateTable("TConfigBeckhoffRBlocks", $"refsname {TextDatatype}, offset {TextDatatype},refDK {TextDatatype} default '',BType {TextDatatype} default '',BDevice {IntegerDatatype} default 0, primary key (refsname, refdk)", DBConnectionType.Config)
+            output += _TableService.CreateTable("TConfigBeckhoffWBlocks", $"refsname {TextDatatype}, offset {TextDatatype},refDK {TextDatatype} default '',BType {TextDatatype} default '',BDevice {IntegerDatatype} default 0, primary key (refsname, refdk)", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
             output = 1
@@ -215,10 +215,10 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate106_107(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = -1 'Anzahl Statements
-            output += _TableService.AddColumn("TDATAKONFIG", "ViewerVariable", $"{IntegerDatatype}", DBConnectionType.SQLite)
+            output += _TableService.AddColumn("TDATAKONFIG", "ViewerVariable", $"{IntegerDatatype}", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -226,10 +226,10 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate107_108(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = -1 'Anzahl Statements
-            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.SQLite)
+            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -237,13 +237,13 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate108_109(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = -1 'Anzahl Statements
-            output += _TableService.AddColumn(TableNames.TCONFIGNMODBUSMASTERWRITEADDR.ToString, "cyclesinterval", $"{IntegerDatatype} default 60", DBConnectionType.SQLite)
+            output += _TableService.AddColumn(ModbusTables.MasterWriteAddress.ToString, "cyclesinterval", $"{IntegerDatatype} default 60", DBConnectionType.Config)
             ' Sets every existing row to 60 explicitly, regardless of how AddColumn fills rows
             ' that already exist.
-            _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGNMODBUSMASTERWRITEADDR.ToString} SET cyclesinterval=60", DBConnectionType.SQLite, Nothing)
+            _QueryService.DoExecuteNonQuery($"UPDATE {ModbusTables.MasterWriteAddress.ToString} SET cyclesinterval=60", DBConnectionType.Config, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -251,14 +251,14 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate109_1010(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = -2 'Anzahl Statements
-            output += _TableService.AddColumn(TableNames.TCONFIGBACNETPROP.ToString, "rw", $"{IntegerDatatype} default 0", DBConnectionType.SQLite)
+            output += _TableService.AddColumn(BACNetTables.Properties.ToString, "rw", $"{IntegerDatatype} default 0", DBConnectionType.Config)
             ' As in step 108→109, existing rows are set explicitly to the column default.
-            _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGBACNETPROP.ToString} SET rw=0", DBConnectionType.SQLite, Nothing)
-            output += _TableService.AddColumn(TableNames.TCONFIGBACNETTRANSPORT.ToString, "localIP", $"{TextDatatype} default ''", DBConnectionType.SQLite)
-            _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGBACNETTRANSPORT.ToString} SET localIP=''", DBConnectionType.SQLite, Nothing)
+            _QueryService.DoExecuteNonQuery($"UPDATE {BACNetTables.Properties.ToString} SET rw=0", DBConnectionType.Config, Nothing)
+            output += _TableService.AddColumn(BACNetTables.Transport.ToString, "localIP", $"{TextDatatype} default ''", DBConnectionType.Config)
+            _QueryService.DoExecuteNonQuery($"UPDATE {BACNetTables.Transport.ToString} SET localIP=''", DBConnectionType.Config, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -266,10 +266,10 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate1010_1011(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = -1 'Anzahl Statements
-            output += _TableService.AddColumn(TableNames.TDATAKONFIG.ToString, "readonly", $"{IntegerDatatype} default 0", DBConnectionType.SQLite)
+            output += _TableService.AddColumn(DatakonfigTables.Config.ToString, "readonly", $"{IntegerDatatype} default 0", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -277,7 +277,7 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate1011_1012(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             'Anzahl Updates = 1
 
@@ -305,7 +305,7 @@ Public Class SqliteUpdateService
         Try
             ' _TableService must also implement IDBTableCreator. If it does not, the cast
             ' throws and the result is -99.
-            Return DirectCast(_TableService, IDBTableCreator).RenameColumn("TBILDER", columnNameOld, "binarydata", $"{BlobDatatype} default NULL", DBConnectionType.SQLite)
+            Return DirectCast(_TableService, IDBTableCreator).RenameColumn("TBILDER", columnNameOld, "binarydata", $"{BlobDatatype} default NULL", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
             Return -99
@@ -313,7 +313,7 @@ Public Class SqliteUpdateService
     End Function
 
     Friend Function GetBinaryColumnForBilderTable() As String
-        Dim listofColumns As List(Of String) = _TableService.GetColumnNamesForTable("TBILDER", DBConnectionType.SQLite)
+        Dim listofColumns As List(Of String) = _TableService.GetColumnNamesForTable("TBILDER", DBConnectionType.Config)
         If listofColumns Is Nothing OrElse listofColumns.Count = 0 Then
             ' Returns Nothing, which RenameBilderBinaryColumn turns into -99.
             LogError(New Exception($"Table '{"TBILDER"}' has no columns?"), True, False)
@@ -330,24 +330,24 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate1012_1013(ByRef output As Integer, DBType As DBConnectionType)
         ' Nothing is done for SQLite in this step, and output is left unchanged.
-        If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
     End Sub
 
     Protected Overrides Sub DBUpdate1013_1014(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = -3 'Anzahl Statements
-            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_GroupData", .WERTTEXT = "0"}, DBConnectionType.SQLite)
-            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_WaitingForCancelDelayMS", .WERTTEXT = "1000"}, DBConnectionType.SQLite)
-            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_ConsumeLoopDelayMS", .WERTTEXT = "10"}, DBConnectionType.SQLite)
+            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_GroupData", .WERTTEXT = "0"}, DBConnectionType.Config)
+            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_WaitingForCancelDelayMS", .WERTTEXT = "1000"}, DBConnectionType.Config)
+            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_ConsumeLoopDelayMS", .WERTTEXT = "10"}, DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
     End Sub
 
     Protected Overrides Sub DBUpdate1014_1015(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
         ' One SqliteCommand is shared by all three CreateTable calls and released in Finally.
         Dim commandSQLite = New Microsoft.Data.Sqlite.SqliteCommand
@@ -364,19 +364,19 @@ Public Class SqliteUpdateService
                     $"NETWORK {TextDatatype}, " &
                     $"PORT {IntegerDatatype} default 80, " &
                     $"TARGET {TextDatatype} default NULL," &
-                    "UNIQUE (SNAME)", DBConnectionType.SQLite)
+                    "UNIQUE (SNAME)", DBConnectionType.Config)
             output += _TableService.CreateTable(commandSQLite, "TWebsocketConnectorRead", $"ID {AutoIncText}, " &
                     $"REFHOST {TextDatatype}, " &
                     $"ACTIVE {BooleanDatatype}, " &
                     $"REFDKSNAME {TextDatatype}, " &
                     $"DKNEWNAME {TextDatatype}, " &
-                    "UNIQUE (REFDKSNAME, REFHOST)", DBConnectionType.SQLite)
+                    "UNIQUE (REFDKSNAME, REFHOST)", DBConnectionType.Config)
             output += _TableService.CreateTable(commandSQLite, "TWebsocketConnectorWrite", $"ID {AutoIncText}, " &
                     $"REFHOST {TextDatatype}, " &
                     $"ACTIVE {BooleanDatatype}, " &
                     $"REFDKSNAME {TextDatatype}, " &
                     $"DKNEWNAME {TextDatatype}, " &
-                    "UNIQUE (REFDKSNAME, REFHOST)", DBConnectionType.SQLite)
+                    "UNIQUE (REFDKSNAME, REFHOST)", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
             ' A failure reports -999.
@@ -387,38 +387,38 @@ Public Class SqliteUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1015_1016(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
         Try
             output = -1 'Anzahl Statements
-            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_UseExecuteBlocks", .WERTTEXT = "0"}, DBConnectionType.SQLite)
+            output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_UseExecuteBlocks", .WERTTEXT = "0"}, DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
     End Sub
 
     Protected Overrides Sub DBUpdate1016_1017(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
         Try
             output = -3 'Anzahl Statements
 
             ' These statements have no IF NOT EXISTS. If the first index already exists, the
             ' exception skips the other two.
-            output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMEMACRO"" ON ""{TableNames.TMACROS.ToString}"" (""SNAME"")", DBConnectionType.SQLite, Nothing)
-            output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMEMACROVORLAGEN"" ON ""{TableNames.TMACROVORLAGEN.ToString}"" (""SNAME"")", DBConnectionType.SQLite, Nothing)
-            output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMESCHEMA"" ON ""{TableNames.TSCHEMA.ToString}"" (""SNAME"")", DBConnectionType.SQLite, Nothing)
+            output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMEMACRO"" ON ""{MacroTables.Macros.ToString}"" (""SNAME"")", DBConnectionType.Config, Nothing)
+            output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMEMACROVORLAGEN"" ON ""{MacroTables.Templates.ToString}"" (""SNAME"")", DBConnectionType.Config, Nothing)
+            output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMESCHEMA"" ON ""{SchemaTables.XAML.ToString}"" (""SNAME"")", DBConnectionType.Config, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
     End Sub
 
     Protected Overrides Sub DBUpdate1017_1018(ByRef output As Integer, DBType As DBConnectionType)
-        Const connType = DBConnectionType.SQLite
+        Const connType = DBConnectionType.Config
         Dim TableName = TableNames.getXNSystemNameByConnType(connType)
 
         If Not DBType.HasFlag(connType) Then Exit Sub
-        If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
         ' The helpers' results are discarded and output is never set in this step.
         ' TMACROVORLAGEN is processed twice, once for each encrypted column.
@@ -445,7 +445,7 @@ Public Class SqliteUpdateService
 
             ' Only the macrocode row is rewritten, using the parameterised value.
             commandUpdate = _QueryService.GetDBCommand($"UPDATE {TableName} SET WERTTEXT=@VALUE WHERE bez='macrocode'", DBType, para)
-            _QueryService.DoExecuteNonQuery(commandUpdate, DBConnectionType.SQLite)
+            _QueryService.DoExecuteNonQuery(commandUpdate, DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
@@ -467,9 +467,9 @@ Public Class SqliteUpdateService
     Private Function DBUpdate1017_1018_EncryptionHelper(TableName As String, IdentifierColumnName As String, ValueColumnName As String) As Integer
         ' Table and column names go straight into the SQL text. This private helper is only
         ' called with the fixed names in DBUpdate1017_1018.
-        Dim cmdSelect As IDbCommand = _QueryService.GetDBCommand($"SELECT {IdentifierColumnName}, {ValueColumnName} FROM {TableName}", DBConnectionType.SQLite, Nothing)
+        Dim cmdSelect As IDbCommand = _QueryService.GetDBCommand($"SELECT {IdentifierColumnName}, {ValueColumnName} FROM {TableName}", DBConnectionType.Config, Nothing)
         ' Parameter names come from the column names, e.g. @SNAME and @FORMEL for TFORMEL.
-        Dim cmdUpdate As IDbCommand = _QueryService.GetDBCommand($"UPDATE {TableName} SET {ValueColumnName}=@{ValueColumnName} WHERE {IdentifierColumnName}=@{IdentifierColumnName}", DBConnectionType.SQLite, Nothing)
+        Dim cmdUpdate As IDbCommand = _QueryService.GetDBCommand($"UPDATE {TableName} SET {ValueColumnName}=@{ValueColumnName} WHERE {IdentifierColumnName}=@{IdentifierColumnName}", DBConnectionType.Config, Nothing)
 
         Dim reader As IDataReader = Nothing
         Try
@@ -505,14 +505,14 @@ Public Class SqliteUpdateService
     Protected Overrides Sub DBUpdate1018_1019(ByRef output As Integer, DBType As DBConnectionType)
         ' DBType is a flag set, so both blocks can run in one call. The MSSQL table creation
         ' is not counted in output.
-        If DBType.HasFlag(DBConnectionType.SQLite) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             output = -1 'Anzahl Statements
-            output += _TableService.AddColumn("TDATAKONFIG", "lastvaluedatetime", DateTimeDatatype, DBConnectionType.SQLite)
+            output += _TableService.AddColumn("TDATAKONFIG", "lastvaluedatetime", DateTimeDatatype, DBConnectionType.Config)
         End If
-        If DBType.HasFlag(DBConnectionType.MSSQL) Then
+        If DBType.HasFlag(DBConnectionType.History) Then
             Dim cmd As IDbCommand = _QueryService.GetDBCommand()
             ' The composite key allows one value per REFID per DATUM.
-            _TableService.CreateTable(cmd, "TDATAWERTEDATETIME", $"REFID {IntegerDatatype} not null, WERT {DateTimeDatatype}, DATUM {DateTimeDatatype}, PRIMARY KEY (REFID, DATUM)", DBConnectionType.MSSQL)
+            _TableService.CreateTable(cmd, "TDATAWERTEDATETIME", $"REFID {IntegerDatatype} not null, WERT {DateTimeDatatype}, DATUM {DateTimeDatatype}, PRIMARY KEY (REFID, DATUM)", DBConnectionType.History)
         End If
     End Sub
 
@@ -527,46 +527,46 @@ Public Class SqliteUpdateService
         'TCONFIGOPCCLIENTWRITEADD
         'TCONFIGSNMPREADADDR
         'TCONFIGSNMPWRITEADDR
-        If DBType.HasFlag(DBConnectionType.SQLite) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 Dim ColumnisconfigDefinition = $"{NumericDatatype} default 1"
 
                 ' Nine AddColumn results are added to -9. The UPDATE statements are not
                 ' counted.
                 output = -9
-                output += _TableService.AddColumn(TableNames.TCONFIGNMODBUSMASTERREADADDR.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
+                output += _TableService.AddColumn(ModbusTables.MasterReadAddress.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
                 ' Every row starts at 1 here, before the formula pass below overwrites it.
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGNMODBUSMASTERREADADDR.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
-                output += _TableService.AddColumn(TableNames.TCONFIGNMODBUSMASTERWRITEADDR.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGNMODBUSMASTERWRITEADDR.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
-                output += _TableService.AddColumn(TableNames.TCONFIGNMODBUSSLAVEDKADDR.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGNMODBUSSLAVEDKADDR.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
-                output += _TableService.AddColumn(TableNames.TCONFIGUDPCMIREAD.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGUDPCMIREAD.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
-                output += _TableService.AddColumn(TableNames.TCONFIGUDPCMIWRITE.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGUDPCMIWRITE.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
-                output += _TableService.AddColumn(TableNames.TCONFIGOPCCLIENTREADADD.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGOPCCLIENTREADADD.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
-                output += _TableService.AddColumn(TableNames.TCONFIGOPCCLIENTWRITEADD.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGOPCCLIENTWRITEADD.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
-                output += _TableService.AddColumn(TableNames.TCONFIGSNMPREADADDR.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGSNMPREADADDR.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
-                output += _TableService.AddColumn(TableNames.TCONFIGSNMPWRITEADDR.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.SQLite)
-                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.TCONFIGSNMPWRITEADDR.ToString} SET FAKTOR=1", DBConnectionType.SQLite, Nothing)
+                _QueryService.DoExecuteNonQuery($"UPDATE {ModbusTables.MasterReadAddress.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output += _TableService.AddColumn(ModbusTables.MasterWriteAddress.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {ModbusTables.MasterWriteAddress.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output += _TableService.AddColumn(ModbusTables.SlaveDkAddress.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {ModbusTables.SlaveDkAddress.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output += _TableService.AddColumn(CMITables.UDPRead.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {CMITables.UDPRead.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output += _TableService.AddColumn(CMITables.UDPWrite.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {CMITables.UDPWrite.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output += _TableService.AddColumn(OPCTables.ClientRead.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {OPCTables.ClientRead.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output += _TableService.AddColumn(OPCTables.ClientWrite.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {OPCTables.ClientWrite.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output += _TableService.AddColumn(SNMPTables.Read.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {SNMPTables.Read.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output += _TableService.AddColumn(SNMPTables.Write.ToString, "FAKTOR", ColumnisconfigDefinition, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {SNMPTables.Write.ToString} SET FAKTOR=1", DBConnectionType.Config, Nothing)
 
                 'Values to Factor Formula
                 Dim formulaPowerOfMinusValueRead = "POWER(CAST(10 as " & NumericDatatype & "), ({0}*-1))"
                 Dim formulaPowerOfPlusValueWrite = "POWER(CAST(10 as " & NumericDatatype & "), ({0}*1))"
                 Dim updateList As New List(Of (TableName As String, ValueColumnName As String, FormulaFormat As String)) From {
-                        (TableNames.TCONFIGNMODBUSMASTERREADADDR.ToString, "DK", formulaPowerOfMinusValueRead),
-                        (TableNames.TCONFIGNMODBUSMASTERWRITEADDR.ToString, "DK", formulaPowerOfPlusValueWrite),
-                        (TableNames.TCONFIGNMODBUSSLAVEDKADDR.ToString, "DK", formulaPowerOfMinusValueRead),
-                        (TableNames.TCONFIGUDPCMIREAD.ToString, "REFSNAME", formulaPowerOfMinusValueRead),
-                        (TableNames.TCONFIGUDPCMIWRITE.ToString, "REFSNAME", formulaPowerOfPlusValueWrite),
-                        (TableNames.TCONFIGOPCCLIENTREADADD.ToString, "REFSNAME", formulaPowerOfMinusValueRead),
-                        (TableNames.TCONFIGOPCCLIENTWRITEADD.ToString, "REFSNAME", formulaPowerOfPlusValueWrite),
-                        (TableNames.TCONFIGSNMPREADADDR.ToString, "REFSNAME", formulaPowerOfMinusValueRead),
-                        (TableNames.TCONFIGSNMPWRITEADDR.ToString, "REFSNAME", formulaPowerOfPlusValueWrite)
+                        (ModbusTables.MasterReadAddress.ToString, "DK", formulaPowerOfMinusValueRead),
+                        (ModbusTables.MasterWriteAddress.ToString, "DK", formulaPowerOfPlusValueWrite),
+                        (ModbusTables.SlaveDkAddress.ToString, "DK", formulaPowerOfMinusValueRead),
+                        (CMITables.UDPRead.ToString, "REFSNAME", formulaPowerOfMinusValueRead),
+                        (CMITables.UDPWrite.ToString, "REFSNAME", formulaPowerOfPlusValueWrite),
+                        (OPCTables.ClientRead.ToString, "REFSNAME", formulaPowerOfMinusValueRead),
+                        (OPCTables.ClientWrite.ToString, "REFSNAME", formulaPowerOfPlusValueWrite),
+                        (SNMPTables.Read.ToString, "REFSNAME", formulaPowerOfMinusValueRead),
+                        (SNMPTables.Write.ToString, "REFSNAME", formulaPowerOfPlusValueWrite)
                     }
 
                 For Each item In updateList
@@ -574,11 +574,11 @@ Public Class SqliteUpdateService
                     ' REFSNAME column. A row with no TDATAKONFIG entry of that SNAME gets NULL
                     ' from the subquery, so POWER yields NULL and FAKTOR becomes NULL,
                     ' replacing the 1 set above.
-                    Dim subSelect = $"(SELECT DEZIMALEN FROM {TableNames.TDATAKONFIG} WHERE SNAME={item.ValueColumnName})"
+                    Dim subSelect = $"(SELECT DEZIMALEN FROM {DatakonfigTables.Config} WHERE SNAME={item.ValueColumnName})"
                     Dim formula = String.Format(item.FormulaFormat, subSelect)
                     ' There is no WHERE clause, so every row of the table is recalculated.
                     Dim query = $"UPDATE {item.TableName} SET FAKTOR=({formula})"
-                    _QueryService.DoExecuteNonQuery(query, DBConnectionType.SQLite, Nothing)
+                    _QueryService.DoExecuteNonQuery(query, DBConnectionType.Config, Nothing)
                 Next
             Catch ex As Exception
                 LogError(ex, True, False)
@@ -588,17 +588,17 @@ Public Class SqliteUpdateService
 
     Protected Overrides Sub DBUpdate1020_1021(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+            If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
             output = -1 'Anzahl Statements
-            output += _TableService.AddColumn("TDATAKONFIG", "isconfig", IntegerDatatype, DBConnectionType.SQLite)
+            output += _TableService.AddColumn("TDATAKONFIG", "isconfig", IntegerDatatype, DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
     End Sub
 
     Protected Overrides Sub DBUpdate1021_1022(ByRef output As Integer, DBType As DBConnectionType)
-        If Not DBType.HasFlag(DBConnectionType.SQLite) Then Exit Sub
+        If Not DBType.HasFlag(DBConnectionType.Config) Then Exit Sub
 
         Try
             Dim columnDefinition = $"{NumericDatatype} default 1"
@@ -608,52 +608,52 @@ Public Class SqliteUpdateService
             ' Each table's FAKTOR is renamed to FAKTORfix and back, and each rename passes the
             ' definition numeric default 1. The net result is the same column name with that
             ' definition. The second call of each pair needs the first to have succeeded.
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGNMODBUSMASTERREADADDR.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGNMODBUSMASTERREADADDR.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.MasterReadAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.MasterReadAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             ' Each table adds 2 before its two renames, matching the 2 set for the first
             ' table.
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGNMODBUSMASTERWRITEADDR.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGNMODBUSMASTERWRITEADDR.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.MasterWriteAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.MasterWriteAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGNMODBUSSLAVEDKADDR.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGNMODBUSSLAVEDKADDR.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.SlaveDkAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.SlaveDkAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGUDPCMIREAD.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGUDPCMIREAD.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(CMITables.UDPRead.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(CMITables.UDPRead.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGUDPCMIWRITE.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGUDPCMIWRITE.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(CMITables.UDPWrite.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(CMITables.UDPWrite.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGOPCCLIENTREADADD.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGOPCCLIENTREADADD.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(OPCTables.ClientRead.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(OPCTables.ClientRead.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGOPCCLIENTWRITEADD.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGOPCCLIENTWRITEADD.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(OPCTables.ClientWrite.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(OPCTables.ClientWrite.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGSNMPREADADDR.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGSNMPREADADDR.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(SNMPTables.Read.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(SNMPTables.Read.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGSNMPWRITEADDR.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.SQLite)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(TableNames.TCONFIGSNMPWRITEADDR.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.SQLite)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(SNMPTables.Write.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(SNMPTables.Write.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
     End Sub
 
     Protected Overrides Sub DBUpdate1022_1023(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SQLite) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
-                output += _TableService.AddColumn(TableNames.TCONFIGBACNETTRANSPORT.ToString, "BBMD", TextDatatype, DBConnectionType.SQLite)
+                output += _TableService.AddColumn(BACNetTables.Transport.ToString, "BBMD", TextDatatype, DBConnectionType.Config)
                 ' A successful add always reports 0, whatever AddColumn returned. An exception
                 ' inside AddColumn leaves output at -1.
                 output = 0
@@ -664,13 +664,13 @@ Public Class SqliteUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1023_1024(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SQLite) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -3
                 ' 1883 is the standard MQTT port. tls defaults to 0.
-                output += _TableService.CreateTable("TConfigMQTTBroker", $"sname {TextDatatype},bez {TextDatatype},ip {TextDatatype},port {IntegerDatatype} default 1883,username {TextDatatype},pass {TextDatatype},tls {IntegerDatatype} default 0", DBConnectionType.SQLite)
-                output += _TableService.CreateTable("TConfigMQTTRead", $"refsname {TextDatatype},dk {TextDatatype},Topic {TextDatatype}", DBConnectionType.SQLite)
-                output += _TableService.CreateTable("TConfigMQTTWrite", $"refsname {TextDatatype},dk {TextDatatype},Topic {TextDatatype}", DBConnectionType.SQLite)
+                output += _TableService.CreateTable("TConfigMQTTBroker", $"sname {TextDatatype},bez {TextDatatype},ip {TextDatatype},port {IntegerDatatype} default 1883,username {TextDatatype},pass {TextDatatype},tls {IntegerDatatype} default 0", DBConnectionType.Config)
+                output += _TableService.CreateTable("TConfigMQTTRead", $"refsname {TextDatatype},dk {TextDatatype},Topic {TextDatatype}", DBConnectionType.Config)
+                output += _TableService.CreateTable("TConfigMQTTWrite", $"refsname {TextDatatype},dk {TextDatatype},Topic {TextDatatype}", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -678,24 +678,24 @@ Public Class SqliteUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1024_1025(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SQLite) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
                 ' API key names must be non-null and unique. isactive defaults to 0, so a new
                 ' key starts inactive.
-                output += _TableService.CreateTable(TableNames.TAPIKEYS.ToString, $"id {AutoIncText}, name {TextDatatype} not null unique,description {TextDatatype}, validfrom {DateTimeDatatype}, validto {DateTimeDatatype}, isactive {IntegerDatatype} default 0, apikey {TextDatatype}, access {IntegerDatatype}", DBConnectionType.SQLite)
+                output += _TableService.CreateTable(ApiKeyTables.ApiKeys.ToString, $"id {AutoIncText}, name {TextDatatype} not null unique,description {TextDatatype}, validfrom {DateTimeDatatype}, validto {DateTimeDatatype}, isactive {IntegerDatatype} default 0, apikey {TextDatatype}, access {IntegerDatatype}", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
         End If
     End Sub
     Protected Overrides Sub DBUpdate1025_1026(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SQLite) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 'Anzahl Updates = 1
                 output = -1 'Anzahl Statements
                 'ADD Websocket Security Setting
-                output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "router_connection_is_secure", .WERTTEXT = "1"}, DBConnectionType.SQLite)
+                output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {.BEZ = "router_connection_is_secure", .WERTTEXT = "1"}, DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try

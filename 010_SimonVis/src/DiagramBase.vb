@@ -253,6 +253,10 @@ Partial Public Class DiagramBase
     End Sub
     Protected Overridable Sub ChangeSeriesColor(ByVal seriesWrapper As clsDiagramSeriesWrapper, ByVal colorString As String)
     End Sub
+    ''' <summary>The wrapper's series as TSeries; Nothing when the wrapper holds none or another kind.</summary>
+    Protected Function GetSeries(Of TSeries As OxyPlot.Series.Series)(ByVal seriesWrapper As clsDiagramSeriesWrapper) As TSeries
+        Return TryCast(seriesWrapper?.Series, TSeries)
+    End Function
     Public Overridable Sub UpdateDateLimits()
     End Sub
     ''' <summary>
@@ -307,11 +311,11 @@ Partial Public Class DiagramBase
             Return Nothing
         End If
         Select Case dk.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 Return CDbl(dk.lastvaluebool(True, 1))
-            Case clsDataKonfig.DataKonfigTyp.int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Return CDbl(dk.lastvalueint(True, 1))
-            Case clsDataKonfig.DataKonfigTyp.numeric
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 Return CDbl(dk.lastvaluenumeric(True, 1))
             Case Else
                 Return Nothing

@@ -15,7 +15,7 @@ Public Module DiagramFromToParser
             Select Case dateType
                 Case DiagramFromTo.FROM
                     resultDate = ParseFromValue(value, now)
-                Case DiagramFromTo.TO
+                Case DiagramFromTo.[To]
                     resultDate = ParseToValue(value, now)
             End Select
         Catch ex As Exception

@@ -9,6 +9,7 @@ Friend Module Extensions
     ''' <param name="item"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+    <System.Runtime.CompilerServices.Extension>
     Public Function GetTag(Of Tin As FrameworkElement, Tout)(item As Tin) As Tout
         ' Returns Nothing, or the default for a value type, when the item or its Tag is missing or
         ' the Tag is not a Tout.

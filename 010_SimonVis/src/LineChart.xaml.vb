@@ -138,7 +138,7 @@ Partial Public Class LineChart
 
                         Dim LineThickness = diagdk.LineThickness
                         Dim DiagramSeriesWrapper As clsDiagramSeriesWrapper
-                        Dim mySeries As Series.Series
+                        Dim mySeries As OxyPlot.Series.Series
 
                         If DiagramSeries.ContainsKey(dk_sname) Then
                             DiagramSeriesWrapper = DiagramSeries(dk_sname)
@@ -245,7 +245,7 @@ Partial Public Class LineChart
         End If
 
         Dim wrapper As clsDiagramSeriesWrapper = DiagramSeries(dksname)
-        Dim mySeries As Series.Series = wrapper.Series
+        Dim mySeries As OxyPlot.Series.Series = wrapper.Series
 
         If TypeOf mySeries Is ItemsSeries Then
             UpdateSeries(dksname, mySeries, data)
@@ -286,7 +286,7 @@ Partial Public Class LineChart
 
                 If wrapper Is Nothing Then Continue For
 
-                Dim mySeries As Series.Series = wrapper.Series
+                Dim mySeries As OxyPlot.Series.Series = wrapper.Series
 
                 If mySeries Is Nothing Then Continue For
                 UpdateSeries(dksname, mySeries, dataList)
@@ -373,7 +373,7 @@ Partial Public Class LineChart
     ''' <param name="dksname"></param>
     ''' <param name="targetSeries"></param>
     ''' <param name="data"></param>
-    Private Sub UpdateSeries(dksname As String, targetSeries As Series.Series, data As List(Of clsValueDate))
+    Private Sub UpdateSeries(dksname As String, targetSeries As OxyPlot.Series.Series, data As List(Of clsValueDate))
         If TypeOf targetSeries Is ItemsSeries Then
             Dim myItemsSeries = CType(targetSeries, ItemsSeries)
             ' Select is deferred: the points are built when OxyPlot or the highlight code

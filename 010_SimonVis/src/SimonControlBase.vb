@@ -140,7 +140,7 @@ Public Class SimonControlBase
     End Event
 
     Public Sub RaiseAnimationEvent()
-        Dim args As RoutedEventArgs = New Windows.RoutedEventArgs(SimonControlBase.TriggerAnimationEvent)
+        Dim args As RoutedEventArgs = New System.Windows.RoutedEventArgs(SimonControlBase.TriggerAnimationEvent)
         Me.RaiseEvent(args)
     End Sub
 

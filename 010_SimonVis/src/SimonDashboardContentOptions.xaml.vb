@@ -10,7 +10,7 @@ Public Class simonDashboardContentOptions
     ''' The event is raised only when DataContext is still a simonDashboard with a schema selected.
     ''' Otherwise the click does nothing.
     ''' </summary>
-    Private Sub AddSchema_Button_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub AddSchema_Button_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         If DataContext Is Nothing OrElse TypeOf (DataContext) IsNot simonDashboard Then
             Return
         End If

@@ -333,7 +333,7 @@ Public Class ViewerControl
     ''' </summary>
     Public Sub RefreshDKValues()
         ' complete refresh with empty values and thus HOST can decide, what has to be returned
-        _WebsocketSender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.DKRefreshAllValues, "", "", "value", Nothing)
+        _WebsocketSender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.viewerrequestdkscomp, "", "", "value", Nothing)
     End Sub
 
     ''' <summary>
@@ -787,7 +787,7 @@ Public Class ViewerControl
             ' logs it, shows the failure toast and still clears the busy overlay.
             Dim targetHostId As String = _Cache.LoggedInProfile.HostIdentifier
 
-            Dim dialogResult = Await _DialogService.SendYesNoCancelRequest("Are you sure?", $"Do you really want to reload current host {targetHostId}?", label, YesNoCancelDialogButtonFocus.No, False, YesNoCancelDialogResult.No, SiMon_Common.Enums.DialogIconKind.Question)
+            Dim dialogResult = Await _DialogService.SendYesNoCancelRequest("Are you sure?", $"Do you really want to reload current host {targetHostId}?", label, YesNoCancelDialogButtonFocus.Negative, False, YesNoCancelDialogResult.No, SiMon_Common.Enums.DialogIconKind.QuestionMark)
 
             ' apply
             If Not dialogResult.Result = YesNoCancelDialogResult.Yes Then Return

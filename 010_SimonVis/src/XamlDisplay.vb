@@ -33,6 +33,11 @@ Public Class XamlDisplay
     Public Event NavigationToSchema As EventHandler(Of ChangeXamlEventArgs)
     Private Const _DefaultReplaceXamlContent As String = "<Label Content=""RefreshXAML"" />"
     Private Shared ReadOnly _XamlReader As New XamlReader()
+
+    Shared Sub New()
+        ' The template with the parts OnApplyTemplate looks for is the default style in Themes/Generic.xaml.
+        DefaultStyleKeyProperty.OverrideMetadata(GetType(XamlDisplay), New FrameworkPropertyMetadata(GetType(XamlDisplay)))
+    End Sub
     Private ReadOnly _Cache As clsCache
     Private ReadOnly _XamlSchemaProvider As XamlSchemaProvider
     Private ReadOnly _IsLazy As Boolean
@@ -303,7 +308,7 @@ Public Class XamlDisplay
             ' have a source until real data arrives. A known one is flagged for refresh. On an
             ' exception the result is Nothing.
             If retval Is Nothing Then
-                retval = _Cache.AddTempDataKonfig(sName, sName, "0", 0, 0, 0, 0, clsDataKonfig.DataKonfigTyp.String, "", 0, False, False, 0)
+                retval = _Cache.AddTempDataKonfig(sName, sName, "0", 0, 0, 0, 0, clsDataKonfig.DataKonfigTyp._String, "", 0, False, False, 0)
                 Return retval
             End If
             retval.ToRefresh = 1

@@ -139,7 +139,7 @@ Public Class clsCache
             Dim myResourceDictionary As ResourceDictionary = Nothing
 
             Try
-                Dim Obj = Windows.Markup.XamlReader.Load(stream)
+                Dim Obj = System.Windows.Markup.XamlReader.Load(stream)
                 myResourceDictionary = TryCast(Obj, ResourceDictionary)
             Catch ex As Exception
                 Logging.LogError(ex)
@@ -213,7 +213,7 @@ Public Class clsCache
                 If aDK.ID > 0 Then
                     DKCacheAdd(aDK, False)
                 Else
-                    aDK = AddTempDataKonfig(sName, sName, "0", clsDataKonfig.DataKonfigTyp.Numeric)
+                    aDK = AddTempDataKonfig(sName, sName, "0", clsDataKonfig.DataKonfigTyp._Numeric)
 
                     Return aDK
                 End If
@@ -228,7 +228,7 @@ Public Class clsCache
         Return aDK
     End Function
 
-    Public Function AddTempDataKonfig(Bez As String, sName As String, Value As String, Optional valtyp As clsDataKonfig.DataKonfigTyp = 0) As clsDataKonfig
+    Public Overloads Function AddTempDataKonfig(Bez As String, sName As String, Value As String, Optional valtyp As clsDataKonfig.DataKonfigTyp = 0) As clsDataKonfig
         Dim tempaDK As New clsDataKonfig
 
         Try
@@ -239,27 +239,27 @@ Public Class clsCache
             tempaDK.history = 0
 
             Select Case valtyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     tempaDK.lastvaluebool(True, 1) = Value
-                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp.Bool
-                Case clsDataKonfig.DataKonfigTyp.Int
+                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     tempaDK.lastvalueint(True, 1) = Value
-                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp.Int
-                Case clsDataKonfig.DataKonfigTyp.Text
+                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
+                Case clsDataKonfig.DataKonfigTyp._String
                     tempaDK.lastvaluetext(True, 1) = Value
-                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp.String
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     tempaDK.lastvaluenumeric(True, 1) = Value
-                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp.Numeric
-                Case clsDataKonfig.DataKonfigTyp.String
+                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
+                Case clsDataKonfig.DataKonfigTyp._String
                     tempaDK.lastvaluetext(True, 1) = Value
-                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp.String
-                Case clsDataKonfig.DataKonfigTyp.IoTValue
+                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._String
                     tempaDK.lastvaluetext(True, 1) = Value
-                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp.IoTValue
-                Case clsDataKonfig.DataKonfigTyp.DateTime
+                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     tempaDK.lastvaluedatetime(True, 1) = Value
-                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp.DateTime
+                    tempaDK.valuetyp = clsDataKonfig.DataKonfigTyp._DateTime
                 Case Else
             End Select
 
@@ -295,7 +295,7 @@ Public Class clsCache
                 xNetDKHostStatus.bez = "HostStatus"
                 xNetDKHostStatus.sName = "@HostStatus"
                 xNetDKHostStatus.lastvaluebool(True, 1) = Date.Now.Year
-                xNetDKHostStatus.valuetyp = clsDataKonfig.DataKonfigTyp.Bool
+                xNetDKHostStatus.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
                 DKCacheAdd(xNetDKHostStatus, False)
             End If
 
@@ -309,7 +309,7 @@ Public Class clsCache
                 xNetDKUserName.bez = "USERNAME"
                 xNetDKUserName.sName = "@USERNAME"
                 xNetDKUserName.lastvaluetext(True, 1) = UserName
-                xNetDKUserName.valuetyp = clsDataKonfig.DataKonfigTyp.String
+                xNetDKUserName.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 DKCacheAdd(xNetDKUserName, False)
             End If
 
@@ -321,7 +321,7 @@ Public Class clsCache
                 xNetDKWSConnectionInformation.bez = "WSConnectionInformation"
                 xNetDKWSConnectionInformation.sName = "@WSConnectionInformation"
                 xNetDKWSConnectionInformation.lastvaluetext(True, 1) = WebsocketHandler.GetConnectionInformation
-                xNetDKWSConnectionInformation.valuetyp = clsDataKonfig.DataKonfigTyp.String
+                xNetDKWSConnectionInformation.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 DKCacheAdd(xNetDKWSConnectionInformation, False)
             End If
 
@@ -345,7 +345,7 @@ Public Class clsCache
                 xNetDKSiMonAlert.bez = "viewer created variable"
                 xNetDKSiMonAlert.sName = "xNetDKSiMonAlert"
                 xNetDKSiMonAlert.lastvaluetext(True, 1) = ""
-                xNetDKSiMonAlert.valuetyp = clsDataKonfig.DataKonfigTyp.String
+                xNetDKSiMonAlert.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 DKCacheAdd(xNetDKSiMonAlert, False)
             End If
 

@@ -492,9 +492,9 @@ Public Class clsDiagramDataStorage
             'Get last value
             Dim lastvalue As Double = 0
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     lastvalue = dk.lastvaluebool(True, 1)
-                Case clsDataKonfig.DataKonfigTyp.intValue
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     lastvalue = dk.lastvalueint(True, 1)
                 Case Else
                     lastvalue = dk.lastvaluenumeric(True, 1)
@@ -969,7 +969,7 @@ Public Class clsDiagramDataStorage
             Dim requestTasks As New Dictionary(Of String, Task(Of List(Of clsValueDate)))
             For Each datakonfig In settings.DatakonfigCollection
                 Dim dksname = datakonfig.DKSName
-                Dim task = Task.Run(Function()
+                Dim task = System.Threading.Tasks.Task.Run(Function()
                                         Return websocketSender.
                                                    RequestDiagramDataAndWaitForResult(dksname,
                                                                                       fromDate, toDate,
@@ -1005,17 +1005,3 @@ Public Class clsDiagramDataStorage
     End Function
 End Class
 
-''' <summary>
-''' Immutable record of one DK and diagram pair and the date up to which its old data is cleared.
-''' </summary>
-Public Class clsDiagramCleanUpInformation
-    Public ReadOnly DKSName As String
-    Public ReadOnly Diagram As simonDiagramm2
-    Public ReadOnly CleanUpTo As Date
-
-    Public Sub New(dksname As String, diagram As simonDiagramm2, cleanUpTo As Date)
-        Me.DKSName = dksname
-        Me.Diagram = diagram
-        Me.CleanUpTo = cleanUpTo
-    End Sub
-End Class

@@ -403,13 +403,13 @@ Partial Public Class simonControl
     ''' </summary>
     Private Function ApplyValueStep(dk As clsDataKonfig) As String
         Select Case dk.valuetyp
-            Case DataKonfigTyp.Int32
+            Case DataKonfigTyp._Integer
                 Return ApplyValueStep(dk.lastvalueint).ToString()
-            Case DataKonfigTyp.TwoState
+            Case DataKonfigTyp._Bool
                 Return ApplyValueStep(dk.lastvaluebool).ToString()
-            Case DataKonfigTyp.Numeric
+            Case DataKonfigTyp._Numeric
                 Return ApplyValueStep(dk.lastvaluenumeric).ToWebsocketString()
-            Case DataKonfigTyp.datetime
+            Case DataKonfigTyp._DateTime
                 Return ApplyValueStep(dk.lastvaluedatetime).ToString()
         End Select
         ' Data types other than these four give Nothing, which the callers log and then skip.

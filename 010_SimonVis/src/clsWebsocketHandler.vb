@@ -28,7 +28,13 @@ Public Interface IViewerWebsocketHandler
 
 #End Region
 
+    ''' <summary>
+    ''' Text of the connection state of the socket.
+    ''' </summary>
+    Function GetConnectionInformation() As String
+
 End Interface
+
 
 Public Class clsWebsocketHandler
     Inherits clsWebsocketHandlerBase
@@ -103,7 +109,7 @@ Public Class clsWebsocketHandler
     ''' Erstellen eines Schalter mit allen Bits gesetzt, die von der Connection unterstützt werden
     ''' </summary>
     ''' <returns></returns>
-    Public Function GetConnectionInformation() As String
+    Public Function GetConnectionInformation() As String Implements IViewerWebsocketHandler.GetConnectionInformation
         'Get enabled connectionflags from the connection
         Dim sInf As String = ""
         Try
@@ -202,7 +208,7 @@ Public Class clsWebsocketHandler
         Dim jData = args.DataItem
         Dim cache = args.Cache
         'Alle Datenpunkte updaten
-        Dim dks = TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsDataKonfig))(jData)
+        Dim dks = TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsDataKonfig))(jData, "datenpunkte")
         ' Data points are only merged if at least one was read; the reconnect flag below is
         ' set in every case.
         If Not IsNothing(dks) AndAlso dks.Count > 0 Then
@@ -218,19 +224,19 @@ Public Class clsWebsocketHandler
                     ' last-value field takes item.LastValue.
                     newDK.valuetyp = item.valuetyp
                     Select Case newDK.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp.bool
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             newDK.lastvaluebool = item.LastValue
-                        Case clsDataKonfig.DataKonfigTyp.dint
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             newDK.lastvalueint = item.LastValue
-                        Case clsDataKonfig.DataKonfigTyp.numeric
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             newDK.lastvaluenumeric = item.LastValue
-                        Case clsDataKonfig.DataKonfigTyp.text
+                        Case clsDataKonfig.DataKonfigTyp._String
                             newDK.lastvaluetext = item.LastValue
-                        Case clsDataKonfig.DataKonfigTyp.zaehler
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             newDK.lastvaluetext = item.LastValue
-                        Case clsDataKonfig.DataKonfigTyp.datetime
+                        Case clsDataKonfig.DataKonfigTyp._DateTime
                             newDK.lastvaluedatetime = item.LastValue
-                        Case clsDataKonfig.DataKonfigTyp.none
+                        Case clsDataKonfig.DataKonfigTyp._nix
                             'Nichts machen...
                     End Select
                     ' The timestamp is copied for every type, including none.

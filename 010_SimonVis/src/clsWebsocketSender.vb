@@ -22,7 +22,7 @@ Public Class clsWebsocketSender
     End Sub
 
     Protected Overrides Function GetInitRequest() As clsCacheBase.WebsocketMessageType
-        Return clsCacheBase.WebsocketMessageType.requestDynamicValueViews
+        Return clsCacheBase.WebsocketMessageType.viewerrequestviewerini
 
     End Function
 
@@ -98,7 +98,7 @@ Public Class clsWebsocketSender
             AddHandler verificationTimer.Elapsed, repeatTimer
             AddHandler callBack.PropertyChanged, valueChanged
             'Now we will send the request
-            Dim request = clsCacheBase.WebsocketMessageType.Export
+            Dim request = clsCacheBase.WebsocketMessageType.viewerrequestexportbyname
             Dim requestString As String = GetEnumDescription(request)
             Dim logString = SiMon_Languages.Resources.sending_request
             If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
@@ -187,7 +187,7 @@ Public Class clsWebsocketSender
             AddHandler verificationTimer.Elapsed, repeatTimer
             AddHandler callBack.PropertyChanged, valueChanged
             'Now we will send the request
-            Dim request = clsCacheBase.WebsocketMessageType.ExportClient
+            Dim request = clsCacheBase.WebsocketMessageType.viewerrequestexport
             Dim requestString As String = GetEnumDescription(request)
             Dim logString = SiMon_Languages.Resources.sending_request
             If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
@@ -270,7 +270,7 @@ Public Class clsWebsocketSender
             AddHandler verificationTimer.Elapsed, repeatTimer
             AddHandler callBack.PropertyChanged, valueChanged
             'Now we will send the request
-            Dim request = clsCacheBase.WebsocketMessageType.requestValueList
+            Dim request = clsCacheBase.WebsocketMessageType.viewerrequestvaluelist
             Dim requestString As String = GetEnumDescription(request)
             Dim logString = SiMon_Languages.Resources.sending_request
             If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
@@ -298,7 +298,7 @@ Public Class clsWebsocketSender
     End Function
 
     'A version with respond from Host
-    Public Function RequestPWChangeLoginAndWaitForAnswer(username As String, password As String, token As CancellationToken, Optional waitingInterval As Double = 60) As Integer
+    Public Function RequestPWChangeLoginAndWaitForAnswer(username As String, password As String, token As CancellationToken, Optional waitingInterval As Double = 60) As Integer Implements IViewerWebsocketSender.RequestPWChangeLoginAndWaitForAnswer
         Dim returnValue As Integer = 0
         Dim dateQueue As New ConcurrentQueue(Of clsValueDate)
         Dim callBack As New clsCallBackHandler
@@ -352,7 +352,7 @@ Public Class clsWebsocketSender
             AddHandler verificationTimer.Elapsed, repeatTimer
             AddHandler callBack.PropertyChanged, valueChanged
             'Now we will send the request
-            Dim request = clsCacheBase.WebsocketMessageType.ChangeLogin
+            Dim request = clsCacheBase.WebsocketMessageType.viewerpwchangelogin
             Dim requestString As String = GetEnumDescription(request)
             Dim logString = SiMon_Languages.Resources.sending_request
             If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
@@ -381,7 +381,7 @@ Public Class clsWebsocketSender
     End Function
     'For tabletop just send the password change request and do not get an answer back
     Public Sub SendPasswordChange(username As String, password As String) Implements IViewerWebsocketSender.SendPasswordChange
-        Dim request = clsCacheBase.WebsocketMessageType.ChangePassword
+        Dim request = clsCacheBase.WebsocketMessageType.viewerpwchange
         Dim requestString As String = GetEnumDescription(request)
         Dim logString = SiMon_Languages.Resources.sending_request
         If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
@@ -390,7 +390,7 @@ Public Class clsWebsocketSender
     End Sub
 
     Public Sub SendViewerMacro(macro As clsMacro) Implements IViewerWebsocketSender.SendViewerMacro
-        Dim request = clsCacheBase.WebsocketMessageType.Macro
+        Dim request = clsCacheBase.WebsocketMessageType.viewerschreibemacro
         Dim requestString As String = GetEnumDescription(request)
         Dim logString = SiMon_Languages.Resources.sending_request
         If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
@@ -401,7 +401,7 @@ Public Class clsWebsocketSender
     End Sub
 
     Public Sub RequestXamls() Implements IViewerWebsocketSender.RequestXamls
-        Dim request = clsCacheBase.WebsocketMessageType.requestXamls
+        Dim request = clsCacheBase.WebsocketMessageType.viewerrequestxamlscomp
         Dim requestString As String = GetEnumDescription(request)
         Dim logString = SiMon_Languages.Resources.sending_request
         If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
@@ -410,7 +410,7 @@ Public Class clsWebsocketSender
     End Sub
 
     Public Sub RequestHostVersion() Implements IViewerWebsocketSender.RequestHostVersion
-        Dim request = clsCacheBase.WebsocketMessageType.requestHostVersion
+        Dim request = clsCacheBase.WebsocketMessageType.viewerrequesthostversion
         Dim requestString As String = GetEnumDescription(request)
         Dim logString = SiMon_Languages.Resources.sending_request
         If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
@@ -466,7 +466,7 @@ Public Class clsWebsocketSender
         Try
             AddHandler verificationTimer.Elapsed, repeatTimer
             AddHandler callBack.PropertyChanged, valueChanged
-            Dim request = clsCacheBase.WebsocketMessageType.requestExcelTemplate
+            Dim request = clsCacheBase.WebsocketMessageType.viewerexportrequest
             Dim requestString As String = GetEnumDescription(request)
             Dim logString = SiMon_Languages.Resources.sending_request
             If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))

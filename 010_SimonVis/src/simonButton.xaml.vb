@@ -281,7 +281,7 @@ Public Class simonButton
             'since handling the Shift-key is done completely by the handler the click-handler now can't stop evaluating mouse/touch combinations by the shift-key
             'Thus another way is needed to prevent the double call of the up event ...
             If IsATimeoutStillActive() Then
-                Diagnostics.Debug.WriteLine("Prevented simonButton-Click, still in timeout")
+                System.Diagnostics.Debug.WriteLine("Prevented simonButton-Click, still in timeout")
                 Exit Function
             End If
 

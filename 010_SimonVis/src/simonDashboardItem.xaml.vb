@@ -33,7 +33,7 @@ Public Class simonDashboardItem
         Me.InnerContent = content
 
         ' Margin in der Bindung oder Konstruktor setzen
-        MyBase.Margin = New Windows.Thickness(settings.PosX, settings.PosY, 0, 0)
+        MyBase.Margin = New System.Windows.Thickness(settings.PosX, settings.PosY, 0, 0)
         ' Verbindung zwischen Settings und Item herstellen, so dass sich die Eigenschaften im Designer aktualisieren (Z-Achse, Byndings etc.)
         MyBase.DataContext = settings
     End Sub

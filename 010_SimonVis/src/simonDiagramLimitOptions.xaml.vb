@@ -67,12 +67,12 @@ Public Class simonDiagramLimitOptions
 
             ' Identifiers other than From and Bis are ignored.
             Select Case identifier
-                Case DateIdentifier.From
+                Case DateIdentifier.FromDate
                     settings.FromDateString = e.NewParameterString
                     ' A blank, whitespace-only or Nothing string clears the flag, so the date
                     ' counts as unset.
                     settings.FromDateHasBeenSet = Not String.IsNullOrWhiteSpace(e.NewParameterString)
-                Case DateIdentifier.Bis
+                Case DateIdentifier.ToDate
                     settings.ToDateString = e.NewParameterString
                     settings.ToDateHasBeenSet = Not String.IsNullOrWhiteSpace(e.NewParameterString)
             End Select

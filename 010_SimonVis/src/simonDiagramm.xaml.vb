@@ -154,8 +154,8 @@ Public Class simonDiagramm
                 RefreshInactive_Grid.Visibility = Visibility.Collapsed
             End If
 
-            VonDate = ConvStringToDate(Von, SiMon_Classes.DiagramFromTo.FromToTypeVon)
-            BisDate = ConvStringToDate(Bis, SiMon_Classes.DiagramFromTo.FromToTypeBis)
+            VonDate = ConvStringToDate(Von, SiMon_Classes.DiagramFromTo.From)
+            BisDate = ConvStringToDate(Bis, SiMon_Classes.DiagramFromTo.[To])
 
             If ZoomBarVis = Visibility.Visible Then
                 ' SetZoombarLeftMargin realigns the bar from the plot area after every data
@@ -435,8 +435,8 @@ Public Class simonDiagramm
 
             ' Von and Bis are re-parsed on each tick, so relative ranges move with the current
             ' time. VonDate and BisDate stay as they are.
-            Dim currentVonDate = ConvStringToDate(Von, SiMon_Classes.DiagramFromTo.FromToTypeVon)
-            Dim currentBisDate = ConvStringToDate(Bis, SiMon_Classes.DiagramFromTo.FromToTypeBis)
+            Dim currentVonDate = ConvStringToDate(Von, SiMon_Classes.DiagramFromTo.From)
+            Dim currentBisDate = ConvStringToDate(Bis, SiMon_Classes.DiagramFromTo.[To])
 
             For Each Serie In MyModel.Series
                 If Serie.GetType() Is GetType(LineSeries) Then
@@ -589,8 +589,8 @@ Public Class simonDiagramm
 
         Try
 
-            VonDate = ConvStringToDate(Von, SiMon_Classes.DiagramFromTo.FromToTypeVon)
-            BisDate = ConvStringToDate(Bis, SiMon_Classes.DiagramFromTo.FromToTypeBis)
+            VonDate = ConvStringToDate(Von, SiMon_Classes.DiagramFromTo.From)
+            BisDate = ConvStringToDate(Bis, SiMon_Classes.DiagramFromTo.[To])
 
             'Lädt die Daten neu
             Reload()
@@ -692,7 +692,7 @@ Public Class simonDiagramm
         Dim result As String = ""
         Try
             Dim myStringBuilder As New StringBuilder
-            For Each dateValue In dataColl
+            For Each dateValue As DataPoint In dataColl
                 Dim myDate = DateTimeAxis.ToDateTime(dateValue.X).ToString
                 Dim myValue = dateValue.Y
                 Dim dateValueString = $"{myDate};{myValue}"
@@ -1590,7 +1590,7 @@ Public Class simonDiagramm
             Dim usedBisDateString As String = usedBisDate.ToWebsocketString
             ' Request text is "sName|from|to" in the websocket date format.
             Dim requestString = seriesDK & "|" & usedVonDateString & "|" & usedBisDateString
-            websocketSender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.GetValue, requestString, callbackArgs.CallBackID, "value", Nothing)
+            websocketSender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.viewerrequestdiagramm, requestString, callbackArgs.CallBackID, "value", Nothing)
             Dim requestToDKforTimeperiodText = SiMon_Languages.Resources.request_to_dk_for_timeperiod
             Dim requestToDKforTimeperiodString = String.Format(requestToDKforTimeperiodText, seriesDK, usedVonDateString, usedBisDateString, callbackArgs.CallBackID)
             If AppSettings._DebuggerVersion Then Logging.LogInfo(requestToDKforTimeperiodString)

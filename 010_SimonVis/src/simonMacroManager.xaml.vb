@@ -46,7 +46,7 @@ Public Class simonMacroManager
 						Dim context As New ParserContext()
 						context.XmlnsDictionary.Add("", "http://schemas.microsoft.com/winfx/2006/xaml/presentation")
 						context.XmlnsDictionary.Add("x", "http://schemas.microsoft.com/winfx/2006/xaml")
-						context.XmlnsDictionary.Add("SimonVis", "clr-namespace:SimonVis;assembly=SimonVis")
+						context.XmlnsDictionary.Add("SimonVis", "clr-namespace:SimonVis;assembly=SiMon_ViewerLibrary")
 
 						'Convert string to stream
 						Dim ByteArray As Byte() = System.Text.Encoding.ASCII.GetBytes(vorlage.MacroXAML)

@@ -636,9 +636,9 @@ Public Class simonRangeSlider
         ' Get the current value from the DataKonfig
         Dim valueAsDouble As Double = 0
         Select Case lowerdk.valuetyp
-            Case DataKonfigTyp.[enum]
+            Case DataKonfigTyp._Integer
                 valueAsDouble = lowerdk.lastvalueint(True, 1)
-            Case DataKonfigTyp.num
+            Case DataKonfigTyp._Numeric
                 valueAsDouble = lowerdk.lastvaluenumeric(True, 1)
             Case Else
                 ' An unsupported type on the lower DK exits before the upper handle is touched. An
@@ -655,9 +655,9 @@ Public Class simonRangeSlider
 
         ' Get the current value from the DataKonfig
         Select Case upperdk.valuetyp
-            Case DataKonfigTyp.[enum]
+            Case DataKonfigTyp._Integer
                 valueAsDouble = upperdk.lastvalueint(True, 1)
-            Case DataKonfigTyp.num
+            Case DataKonfigTyp._Numeric
                 valueAsDouble = upperdk.lastvaluenumeric(True, 1)
             Case Else
                 Exit Sub
@@ -737,9 +737,9 @@ Public Class simonRangeSlider
         ' update the according datakonfigs
         For Each dk In dkStartEnd
             Select Case dk.valuetyp
-                Case DataKonfigTyp.[enum]
+                Case DataKonfigTyp._Integer
                     Me._WebsocketSender.PostDKToWebsocket(dk, CInt(valueLower).ToString, "")
-                Case DataKonfigTyp.num
+                Case DataKonfigTyp._Numeric
                     Me._WebsocketSender.PostDKToWebsocket(dk, CDbl(valueLower), "")
                 Case Else
                     ' Should not happend as only enum and num are allowed

@@ -104,9 +104,9 @@ Public Class simonSlider : Inherits SimonControlBase
         Dim myDataKonfig = _UpdateDataKonfig
         Dim value As Double = 0.0
         Select Case myDataKonfig.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Integer
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 value = myDataKonfig.lastvalueint
-            Case clsDataKonfig.DataKonfigTyp.Double
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 value = myDataKonfig.lastvaluenumeric
             Case Else
                 Exit Sub
@@ -258,13 +258,13 @@ Public Class simonSlider : Inherits SimonControlBase
         LogControl($"Sending value: {_LatestSliderValue}")
         For Each dk In _DataKonfigs
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Integer
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' CInt rounds half to even, e.g. 2.5 sends 2 and 3.5 sends 4, and throws
                     ' OverflowException outside the Int32 range. Integer points receive the
                     ' value as text, while Double points get the raw Double.
                     Dim intValue = CInt(myValue)
                     _WebsocketSender.PostDKToWebsocket(dk, intValue.ToString(), "")
-                Case clsDataKonfig.DataKonfigTyp.Double
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     _WebsocketSender.PostDKToWebsocket(dk, myValue, "")
                 Case Else
                     Continue For
@@ -493,6 +493,21 @@ DependencyProperty.Register("ShowMinMax",
 
 
     End Sub
+
+    ''' <summary>Fill of the slider's knob (the thumb of the track).</summary>
+    Public Property KnobColor As Brush
+        Get
+            Return CType(GetValue(KnobColorProperty), Brush)
+        End Get
+        Set(value As Brush)
+            SetValue(KnobColorProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly KnobColorProperty As DependencyProperty =
+DependencyProperty.Register("KnobColor",
+    GetType(Brush), GetType(simonSlider),
+    New FrameworkPropertyMetadata(Brushes.Black, FrameworkPropertyMetadataOptions.AffectsRender))
 
     Public Property IsDirectionReversed As Boolean
         Get

@@ -35,7 +35,7 @@ Partial Public Class simonValueBar
         AddHandler Me.Unloaded, AddressOf Control_Unloaded
     End Sub
 
-    Private Sub Control_Loaded(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
+    Private Sub Control_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         If Not _DataKonfig Is Nothing Then
             UpdateControl()
             AddHandler _DataKonfig.PropertyChanged, AddressOf DataKonfigPropertyChangedHandler
@@ -97,14 +97,14 @@ Partial Public Class simonValueBar
                 Dim updateValue As Double = 0
 
                 Select Case _DataKonfig.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         ' Booleans are drawn through their integer value.
                         updateValue = _DataKonfig.lastValueInt(True)
 
                     ' A string data point leaves updateValue at 0 and is drawn as that value.
-                    Case clsDataKonfig.DataKonfigTyp.stringtyp
+                    Case clsDataKonfig.DataKonfigTyp._String
 
-                    Case clsDataKonfig.DataKonfigTyp.numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         updateValue = _DataKonfig.lastValueNumeric(True)
 
                     Case Else
@@ -132,19 +132,19 @@ Partial Public Class simonValueBar
 
         'Set the grid definitions
         Select Case currentOrientation
-            Case SiMon_Classes.Orientation.LeftToRight
+            Case SiMon_Classes.Orientation.Horizontal
                 OuterGrid.ColumnDefinitions.Add(New System.Windows.Controls.ColumnDefinition With {.Width = New GridLength(activePortion, GridUnitType.Star)})
                 OuterGrid.ColumnDefinitions.Add(New System.Windows.Controls.ColumnDefinition With {.Width = New GridLength(inactivePortion, GridUnitType.Star)})
                 Grid.SetColumn(InnerGrid, 0)
-            Case SiMon_Classes.Orientation.RightToLeft
+            Case SiMon_Classes.Orientation.HorizontalReversed
                 OuterGrid.ColumnDefinitions.Add(New System.Windows.Controls.ColumnDefinition With {.Width = New GridLength(inactivePortion, GridUnitType.Star)})
                 OuterGrid.ColumnDefinitions.Add(New System.Windows.Controls.ColumnDefinition With {.Width = New GridLength(activePortion, GridUnitType.Star)})
                 Grid.SetColumn(InnerGrid, 1)
-            Case SiMon_Classes.Orientation.BottomToTop
+            Case SiMon_Classes.Orientation.Vertical
                 OuterGrid.RowDefinitions.Add(New System.Windows.Controls.RowDefinition With {.Height = New GridLength(inactivePortion, GridUnitType.Star)})
                 OuterGrid.RowDefinitions.Add(New System.Windows.Controls.RowDefinition With {.Height = New GridLength(activePortion, GridUnitType.Star)})
                 Grid.SetRow(InnerGrid, 1)
-            Case SiMon_Classes.Orientation.TopToBottom
+            Case SiMon_Classes.Orientation.VerticalReversed
                 OuterGrid.RowDefinitions.Add(New System.Windows.Controls.RowDefinition With {.Height = New GridLength(activePortion, GridUnitType.Star)})
                 OuterGrid.RowDefinitions.Add(New System.Windows.Controls.RowDefinition With {.Height = New GridLength(inactivePortion, GridUnitType.Star)})
                 Grid.SetRow(InnerGrid, 0)
@@ -442,7 +442,7 @@ Partial Public Class simonValueBar
     GetType(SiMon_Classes.Orientation),
     GetType(simonValueBar),
     New FrameworkPropertyMetadata(
-    SiMon_Classes.Orientation.LeftToRight,
+    SiMon_Classes.Orientation.Horizontal,
     FrameworkPropertyMetadataOptions.AffectsRender,
     New PropertyChangedCallback(AddressOf OrientationChanged)))
 

@@ -90,7 +90,7 @@ Public Class simonValueList
         Return (targetDk, targetListLength)
     End Function
 
-    Private Sub userControl_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles userControl.MouseLeftButtonUp
+    Private Sub userControl_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles Me.MouseLeftButtonUp
         Try
             If Keyboard.IsKeyDown(Key.LeftCtrl) OrElse Keyboard.IsKeyDown(Key.RightCtrl) Then
                 Dim displayString As String = ""
@@ -103,7 +103,7 @@ Public Class simonValueList
         End Try
     End Sub
 
-    Private Async Sub userControl_Loaded(sender As Object, e As RoutedEventArgs) Handles userControl.Loaded
+    Private Async Sub userControl_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Try
             ' With no target there is nothing to look up or request, so the list stays unbound.
             If String.IsNullOrWhiteSpace(TargetDataKonfigs) Then Return

@@ -402,7 +402,7 @@ Public Class simonExport
                 Dim websocketSender = cache.WebsocketSender
                 ' Run off the UI thread so the control stays responsive while the request
                 ' blocks. The file is written after the Await, back on the calling context.
-                Dim exportData = Await Threading.Tasks.Task.Run(Function() websocketSender.RequestExportByNameAndWaitForAnswer(exportName, pfadString, CancellationToken.None, 60))
+                Dim exportData = Await System.Threading.Tasks.Task.Run(Function() websocketSender.RequestExportByNameAndWaitForAnswer(exportName, pfadString, CancellationToken.None, 60))
                 WriteExportDataToFile(exportData, pfadString)
             End If
 
@@ -423,7 +423,7 @@ Public Class simonExport
             Dim exportPath = targetExportItem.pfad
             Dim cache = CacheInstance
             Dim websocketSender = cache.WebsocketSender
-            Dim exportData = Await Threading.Tasks.Task.Run(Function() websocketSender.RequestExportAndWaitForAnswer(targetExportItem, exportPath, CancellationToken.None, 60))
+            Dim exportData = Await System.Threading.Tasks.Task.Run(Function() websocketSender.RequestExportAndWaitForAnswer(targetExportItem, exportPath, CancellationToken.None, 60))
             WriteExportDataToFile(exportData, exportPath)
 
         Catch ex As Exception

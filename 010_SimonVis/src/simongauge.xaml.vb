@@ -821,7 +821,7 @@ Partial Public Class simonGauge
         Else
             ' Only Integer and Numeric data points can drive the needle. Other types are reported
             ' but not blocked.
-            If Not (dataKonfig.valuetyp = clsDataKonfig.DataKonfigTyp.Integer OrElse dataKonfig.valuetyp = clsDataKonfig.DataKonfigTyp.Numeric) Then
+            If Not (dataKonfig.valuetyp = clsDataKonfig.DataKonfigTyp._Integer OrElse dataKonfig.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric) Then
                 Dim errorText = String.Format(SiMon_Languages.Resources.simon_gauge_needs_integer_numeric,
                                                             TargetDataKonfig, dataKonfig.valuetyp)
                 Logging.LogError(New Exception(errorText))

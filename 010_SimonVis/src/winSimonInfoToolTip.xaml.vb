@@ -20,7 +20,7 @@ Public Class winSimonInfoToolTip
     ''' </summary>
     Private Sub Window_MouseLeave(sender As Object, e As MouseEventArgs)
         Try
-            Me.Visibility = Windows.Visibility.Collapsed
+            Me.Visibility = System.Windows.Visibility.Collapsed
         Catch ex As Exception
 
         End Try

@@ -111,7 +111,7 @@ Public Class winSimonTextChange
     Public Shared Function GetInputInCorrectFormat(dk As clsDataKonfig, input As String) As String
         If dk Is Nothing Then Return input
         Select Case dk.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.numerisch
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 Dim d As Double = 0
                 If Double.TryParse(input, d) = False Then
                     Return input

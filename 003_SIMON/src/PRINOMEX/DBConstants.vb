@@ -1,5 +1,5 @@
 Imports SIMON
-Namespace Global.PRINOMEX
+Namespace Global.SIMON
 Public Module DBConstants
     ''' <summary>
     ''' Upper length bound for last-value text.

@@ -1,5 +1,5 @@
 Imports SIMON
-Namespace Global.PRINOMEX
+Namespace Global.SIMON
 
 Public Enum DBOrder
     ascending

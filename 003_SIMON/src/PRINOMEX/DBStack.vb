@@ -1,5 +1,5 @@
 Imports SIMON
-Namespace Global.PRINOMEX
+Namespace Global.SIMON
 Public Structure DBStackStruct
     Dim funcName As String
     Dim sName As String
@@ -16,5 +16,5 @@ End Structure
 ''' <summary>
 ''' output is ByRef, so the handler hands its result back through it.
 ''' </summary>
-Public Delegate Sub DBUpdateDelegate(ByRef output As Integer, DBType As PrinoMex_Classes.DBConnectionType)
+Public Delegate Sub DBUpdateDelegate(ByRef output As Integer, DBType As SiMon_Classes.DBConnectionType)
 End Namespace

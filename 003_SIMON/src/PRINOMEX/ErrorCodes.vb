@@ -1,5 +1,5 @@
 Imports SIMON
-Namespace Global.PRINOMEX
+Namespace Global.SIMON
 Public Module ErrorCodes
     ''' <summary>
     ''' A scalar equal to Integer.MinValue means error, so that value cannot pass as real data.

@@ -1,11 +1,11 @@
 Imports SIMON
-Imports PrinoMex_Classes
+Imports SiMon_Classes
 Imports System.Collections.Concurrent
 Imports System.Collections.ObjectModel
 Imports System.Security
 
 
-Namespace Global.PRINOMEX
+Namespace Global.SIMON
 
 ''' <summary>
 ''' Shared data-layer state. The concurrent and blocking collections let several threads use it at
@@ -15,9 +15,9 @@ Public Interface IDBCache
     Property NoHistory As Boolean
     Property BilderDestPath As String
     Property DKChangedList As ConcurrentDictionary(Of String, String)
-    Property LastgangCollection As BlockingCollection(Of PrinoMex_Classes.clsLastgang)
+    Property LastgangCollection As BlockingCollection(Of SiMon_Classes.clsLastgang)
 
-    Property CachedWebsocketConnectors As ObservableCollection(Of Prinomex_MobileAppWebsocketVBHandler.clsWebsocketConnectorMatch)
+    Property CachedWebsocketConnectors As ObservableCollection(Of Simon_MobileAppWebsocketVBHandler.clsWebsocketConnectorMatch)
     Property AES_Pass As SecureString
     Property AES_Salt As SecureString
     Property xNetAES As CryptWithSalt

@@ -1,5 +1,5 @@
 Imports SIMON
-Namespace Global.PRINOMEX
+Namespace Global.SIMON
 
 Public Module TableNames
 
@@ -7,15 +7,15 @@ Public Module TableNames
     ''' Never throws to the caller. Any type other than config or history, log included, is logged
     ''' and yields the fallback name.
     ''' </summary>
-    Public Function getXNSystemNameByConnType(ConnType As PrinoMex_Classes.DBConnectionType) As String
+    Public Function getXNSystemNameByConnType(ConnType As SiMon_Classes.DBConnectionType) As String
         ' Same value as XNSystemTables.Fallback. It stays in place whenever the type is not
         ' matched.
         Dim XNSystemName = "xnsystem"
         Try
             Select Case ConnType
-                Case PrinoMex_Classes.DBConnectionType.config
+                Case SiMon_Classes.DBConnectionType.Config
                     XNSystemName = "xnsystemconfig"
-                Case PrinoMex_Classes.DBConnectionType.history
+                Case SiMon_Classes.DBConnectionType.History
                     XNSystemName = "xnsystemhistory"
                 Case Else
                     ' Thrown only to reach the Catch below, which logs it and keeps the fallback
@@ -33,26 +33,26 @@ Public Module TableNames
     ''' Returns an empty name for unknown and for any unmapped type, so callers must check for that
     ''' before building a query. These literals must stay equal to the HistoryTables constants.
     ''' </summary>
-    Public Function GetHistoryDBNameByType(myType As PrinoMex_Classes.clsDataKonfig.DataKonfigTyp) As String
+    Public Function GetHistoryDBNameByType(myType As SiMon_Classes.clsDataKonfig.DataKonfigTyp) As String
         Try
             Select Case myType
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.unknown
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._nix
                     Return ""
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.int32
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._Integer
                     Return "TDATAWERTEINT"
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.bool
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._Bool
                     Return "TDATAWERTEBOOL"
 
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.numeric
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._Numeric
                     Return "TDATAWERTENUMERIC"
 
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.text
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._String
                     Return "TDATAWERTETEXT"
 
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.blob
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML
                     Return "TDATAWERTEBLOB"
 
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.datetime
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._DateTime
                     Return "TDATAWERTEDATETIME"
 
                 Case Else
@@ -70,19 +70,19 @@ Public Module TableNames
     ''' Unlike GetHistoryDBNameByType this has no blob case, so blob, unknown and unmapped types all
     ''' give an empty name. A Nothing dk is caught and logged, and also gives an empty name.
     ''' </summary>
-    Public Function GetHistoryValueTableName(dk As PrinoMex_Classes.clsDataKonfig) As String
+    Public Function GetHistoryValueTableName(dk As SiMon_Classes.clsDataKonfig) As String
         Dim valueTable = ""
         Try
             Select Case dk.valuetyp
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.bool
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._Bool
                     valueTable = HistoryTables.BoolHistory
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.int32
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._Integer
                     valueTable = HistoryTables.IntegerHistory
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.numeric
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._Numeric
                     valueTable = HistoryTables.NumericHistory
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.text
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._String
                     valueTable = HistoryTables.TextHistory
-                Case PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.datetime
+                Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._DateTime
                     valueTable = HistoryTables.DateTimeHistory
             End Select
         Catch ex As Exception
@@ -95,7 +95,7 @@ Public Module TableNames
     ''' Iterator: nothing here runs until the result is enumerated, so no work is done at the call
     ''' itself.
     ''' </summary>
-    Public Iterator Function GetTableNames(connType As PrinoMex_Classes.DBConnectionType,
+    Public Iterator Function GetTableNames(connType As SiMon_Classes.DBConnectionType,
                                            Optional skipXnSystem As Boolean = False) As IEnumerable(Of String)
         ' Starts empty, so log and any unmatched connection type yield no names instead of
         ' failing.
@@ -103,11 +103,11 @@ Public Module TableNames
 
         Select Case connType
 
-            Case PrinoMex_Classes.DBConnectionType.config
+            Case SiMon_Classes.DBConnectionType.Config
                 lst = GetConfigTableNames(skipXnSystem)
-            Case PrinoMex_Classes.DBConnectionType.history
+            Case SiMon_Classes.DBConnectionType.History
                 lst = GetHistoryTableNames(skipXnSystem)
-            Case PrinoMex_Classes.DBConnectionType.log
+            Case SiMon_Classes.DBConnectionType.Data
                 'nothing
                 lst = Enumerable.Empty(Of String)
         End Select
@@ -125,7 +125,7 @@ Public Module TableNames
     Public Iterator Function GetConfigTableNames(Optional skipXnSystem As Boolean = False) As IEnumerable(Of String)
 
         If Not skipXnSystem Then
-            Yield getXNSystemNameByConnType(PrinoMex_Classes.DBConnectionType.config)
+            Yield getXNSystemNameByConnType(SiMon_Classes.DBConnectionType.Config)
         End If
 
         Yield ApiKeyTables.ApiKeys
@@ -195,17 +195,17 @@ Public Module TableNames
     ''' </summary>
     Public Iterator Function GetHistoryTableNames(Optional skipXnSystem As Boolean = False) As IEnumerable(Of String)
         If Not skipXnSystem Then
-            Yield getXNSystemNameByConnType(PrinoMex_Classes.DBConnectionType.history)
+            Yield getXNSystemNameByConnType(SiMon_Classes.DBConnectionType.History)
         End If
 
         ' Every type passed below has a case in GetHistoryDBNameByType, so none of these yields an
         ' empty name.
-        Yield GetHistoryDBNameByType(PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.bool)
-        Yield GetHistoryDBNameByType(PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.int32)
-        Yield GetHistoryDBNameByType(PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.numeric)
-        Yield GetHistoryDBNameByType(PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.text)
-        Yield GetHistoryDBNameByType(PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.blob)
-        Yield GetHistoryDBNameByType(PrinoMex_Classes.clsDataKonfig.DataKonfigTyp.datetime)
+        Yield GetHistoryDBNameByType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._Bool)
+        Yield GetHistoryDBNameByType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._Integer)
+        Yield GetHistoryDBNameByType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._Numeric)
+        Yield GetHistoryDBNameByType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._String)
+        Yield GetHistoryDBNameByType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML)
+        Yield GetHistoryDBNameByType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._DateTime)
     End Function
 
 End Module

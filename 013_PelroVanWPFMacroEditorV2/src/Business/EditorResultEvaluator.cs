@@ -4,9 +4,9 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using System.Windows;
-using PrinoMex_Classes;
-using PrinoMex_Common.Extensions;
-using PrinoMex_Common.MacroEditor.Models.Instructions;
+using SiMon_Classes;
+using SiMon_Common.Extensions;
+using SiMon_Common.MacroEditor.Models.Instructions;
 using PelroVan.WPF.MacroEditorV2.Controls.Workspace;
 using PelroVan.WPF.MacroEditorV2.Enums;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
@@ -218,7 +218,7 @@ public class EditorResultEvaluator : IEditorResultEvaluator
             {
                 // Only double values are rewritten, for example "3.5" becomes "3,5". Every dot is
                 // replaced, not just the first.
-                if (dkType == clsDataKonfig.DataKonfigTyp.dkt_double)
+                if (dkType == clsDataKonfig.DataKonfigTyp._Numeric)
                 {
                     // when saving, the double value should always use a comma
                     dataKonfig.LastValue = instruction.LastValue.Replace(".", ",");
@@ -418,7 +418,7 @@ public class EditorResultEvaluator : IEditorResultEvaluator
             var dkData = dataItem.DataKonfig;
             var sName = dataItem.DataKonfigSName;
             // Keeps the default when the item has no datakonfig assigned.
-            var valueType = clsDataKonfig.DataKonfigTyp.dkt_double; // default, used when no datakonfig is set
+            var valueType = clsDataKonfig.DataKonfigTyp._Numeric; // default, used when no datakonfig is set
             if (dkData != null) valueType = dkData.valuetyp;
 
             // Items without an sName cannot be saved as datakonfigs, so they produce no
@@ -462,7 +462,7 @@ public class EditorResultEvaluator : IEditorResultEvaluator
             var multipleMacrosFound = importedMacros.Contains(macroSName);
             if (multipleMacrosFound)
             {
-                var issue = new ConfigurationIssue(ConfigurationIssueType.SNameOk, "Found multiple instance of macro " + macroSName);
+                var issue = new ConfigurationIssue(ConfigurationIssueType.SameMacroInstanceOnSamePage, "Found multiple instance of macro " + macroSName);
                 _CollectedIssues.Add(issue);
             }
             else
@@ -522,12 +522,12 @@ public class EditorResultEvaluator : IEditorResultEvaluator
             var dkSName = inputItem.IOName;
             if (string.IsNullOrWhiteSpace(dkSName)) continue;
 
-            // Placeholder inputs never create a datakonfig. Only ReplaceWithNextValueStore inputs
+            // Placeholder inputs never create a datakonfig. Only FixValue inputs
             // become a replacement with their fixed value, and a null FixValue becomes an empty
             // string.
             if (inputItem.IsPlaceholder)
             {
-                if (inputItem.MetaValueInputType == MetaValueInputType.ReplaceWithNextValueStore)
+                if (inputItem.MetaValueInputType == MetaValueInputType.FixValue)
                 {
                     var fixedValue = inputItem.FixValue;
                     // The replacement value is written directly into the macro's meta data in
@@ -626,14 +626,14 @@ public class EditorResultEvaluator : IEditorResultEvaluator
             }
 
             if (!io.IsRequired) continue;
-            // ReplaceWithNextValueStore inputs take their value from FixValue, so they need no
+            // FixValue inputs take their value from FixValue, so they need no
             // connection even when required.
-            if (io.MetaValueInputType == MetaValueInputType.ReplaceWithNextValueStore) continue;
+            if (io.MetaValueInputType == MetaValueInputType.FixValue) continue;
 
             var ioName = io.IOName;
             var macroName = macroItemData.ItemDescription;
             var description = $"Input '{ioName}' for macro '{macroName}' is set to be required, but has no connection";
-            _CollectedIssues.Add(new ConfigurationIssue(ConfigurationIssueType.Marker, description));
+            _CollectedIssues.Add(new ConfigurationIssue(ConfigurationIssueType.RequiredInputMissingConnection, description));
         }
     }
 

@@ -8,7 +8,6 @@ using PelroVan.WPF.MacroEditorV2.Controls.Base;
 using PelroVan.WPF.MacroEditorV2.Enums;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
 using PelroVan.WPF.MacroEditorV2.Messages;
-using PelroVan.WPF.MacroEditorV2.Model;
 using PelroVan.WPF.MacroEditorV2.Pathfinding;
 using System;
 using System.Windows.Media;
@@ -17,96 +16,6 @@ namespace PelroVan.WPF.MacroEditorV2.Controls
 {
     public partial class EditorWorkspace : EditorItemBase, IEditorWorkspace
     {
-        [ObservableProperty]
-        private CurrentEditorMode _CurrentMode;
-
-        [ObservableProperty]
-        private CurrentEditorAction _CurrentAction;
-
-        [ObservableProperty]
-        private double _WorkspaceHeight;
-
-        [ObservableProperty]
-        private double _WorkspaceWidth;
-
-        [ObservableProperty]
-        private double _ContentWidth;
-
-        [ObservableProperty]
-        private double _ContentHeight;
-
-        [ObservableProperty]
-        private double _ContentScale;
-
-        [ObservableProperty]
-        private double _ContentOffsetX;
-
-        [ObservableProperty]
-        private double _ContentOffsetY;
-
-        [ObservableProperty]
-        private double _HoverItemXCoordinate;
-
-        [ObservableProperty]
-        private double _HoverItemYCoordinate;
-
-        [ObservableProperty]
-        private double _ContentViewportWidth;
-
-        [ObservableProperty]
-        private double _ContentViewportHeight;
-
-        [ObservableProperty]
-        private WorkspaceDimensionMode _DimensionMode;
-
-        [ObservableProperty]
-        private WorkspaceDimensionMode _WorkspaceDimensionMode;
-
-        [ObservableProperty]
-        private bool _AlwaysDisplayToolTipForLongDataKonfigSNames = false;
-
-        [ObservableProperty]
-        private bool _EnableSnapping;
-
-        [ObservableProperty]
-        private bool _UseSmartLines;
-
-        [ObservableProperty]
-        private int _CurrentlySelectedItemCount;
-
-        [ObservableProperty]
-        private PathMode _PathMode;
-
-        [ObservableProperty]
-        private PathFindingFacade _PathFindingFacade;
-
-        [ObservableProperty]
-        private bool _ShowPathFindingRaster;
-
-        [ObservableProperty]
-        private SearchGrid _CurrentSearchGrid;
-
-        [ObservableProperty]
-        private bool _IsErasingModeSelectable;
-
-        [ObservableProperty]
-        private double _CurrentEraserDiameter;
-
-        [ObservableProperty]
-        private Brush _EraserFillBrush;
-
-        [ObservableProperty]
-        private bool _IsCurrentlyBusy;
-
-        [ObservableProperty]
-        private string _CurrentlyBusyMessage;
-
-        [ObservableProperty]
-        private bool _IsToastVisible;
-
-        [ObservableProperty]
-        private string _ToastMessage;
-
         #region EntityManager
 
         /// <summary>
@@ -181,13 +90,13 @@ namespace PelroVan.WPF.MacroEditorV2.Controls
         {
             switch (value)
             {
-                case PathMode.Off:
+                case PathMode.StraightLines:
                     // With routing off the raster is removed, and the lines are still rerouted
                     // afterwards.
                     RemovePathFindingRaster();
                     break;
-                case PathMode.StationsOnly:
-                case PathMode.StationsAndBendPoints:
+                case PathMode.PathFinding_AStar4D:
+                case PathMode.PathFinding_AStar8D:
                     // Both routing modes rebuild the search grid from the current layout before it
                     // replaces the raster.
                     var currentRaster = GetSearchGrid(false, false);

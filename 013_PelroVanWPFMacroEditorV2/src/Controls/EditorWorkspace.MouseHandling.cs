@@ -20,8 +20,8 @@ using PelroVan.WPF.MacroEditorV2.Events.Arguments;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
 using PelroVan.WPF.MacroEditorV2.Messages;
 using PelroVan.WPF.MacroEditorV2.Models;
-using PrinoMex_Classes;
-using PrinoMex_Common.Extensions;
+using SiMon_Classes;
+using SiMon_Common.Extensions;
 
 namespace PelroVan.WPF.MacroEditorV2.Controls
 {
@@ -117,7 +117,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls
 
     private async void DimensionButton_Click(object sender, RoutedEventArgs e)
     {
-      await OpenWorkspaceSettings(WorkspaceSetting.Dimensions);
+      await OpenWorkspaceSettings(WorkspaceSetting.Display);
     }
 
 
@@ -387,19 +387,19 @@ namespace PelroVan.WPF.MacroEditorV2.Controls
         {
           //Selected lines handle their hover on their own. Needed for
           //reliably changing their status after selection
-          _HoveredLine?.SetStatus(EditorItemStatus.None);
+          _HoveredLine?.SetStatus(EditorItemStatus.Idle);
           _HoveredLine = null;
         }
         else
         {
-          _HoveredLine?.SetStatus(EditorItemStatus.None);
+          _HoveredLine?.SetStatus(EditorItemStatus.Idle);
           foundEditorLine?.SetStatus(EditorItemStatus.Hovered);
           _HoveredLine = foundEditorLine;
         }
       }
       else
       {
-        _HoveredLine?.SetStatus(EditorItemStatus.None);
+        _HoveredLine?.SetStatus(EditorItemStatus.Idle);
         _HoveredLine = null;
       }
     }
@@ -415,7 +415,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls
         _HoveredLine = null;
       }
 
-      _SelectedLine?.SetStatus(EditorItemStatus.None);
+      _SelectedLine?.SetStatus(EditorItemStatus.Idle);
       // Resetting first clears any previous selection before the clicked line becomes the single
       // selected line.
       await ResetActionStatus(true, true, false);
@@ -643,7 +643,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls
     {
       foreach (var selectedItem in _CurrentlySelectedItems.Select(x => x.Key))
       {
-        selectedItem.SetStatus(EditorItemStatus.None);
+        selectedItem.SetStatus(EditorItemStatus.Idle);
       }
 
       _CurrentlySelectedItems.Clear();

@@ -8,10 +8,12 @@ using System.Windows.Media;
 using System.Windows.Shapes;
 using System.Windows.Threading;
 using CommunityToolkit.Mvvm.ComponentModel;
-using PrinoMex_Classes;
-using PrinoMex_Common.DataStructures;
-using PrinoMex_Common.Messages;
-using PrinoMex_Common.Models;
+using SiMon_Classes;
+using SiMon_Common.DataStructures;
+using SiMon_Common.Interfaces.Services;
+using SiMon_Common.Messages;
+using SiMon_Common.Models;
+using SiMon_Common.Services.Notifications;
 using PelroVan.WPF.Controls;
 using PelroVan.WPF.MacroEditorV2.Controls.Base;
 using PelroVan.WPF.MacroEditorV2.Controls.Information;
@@ -378,7 +380,7 @@ public partial class EditorWorkspace : EditorItemBase, IEditorWorkspace
     /// The current <see cref="WorkspaceDimensionMode"/>
     /// </summary>
     [ObservableProperty]
-    private WorkspaceDimensionMode _WorkspaceDimensionMode = WorkspaceDimensionMode.MinBound;
+    private WorkspaceDimensionMode _WorkspaceDimensionMode = WorkspaceDimensionMode.DynamicDinA4;
 
     /// <summary>
     /// Will be applied to all <see cref="IOElement"/> objects -> supports visibility of long names
@@ -500,7 +502,7 @@ public partial class EditorWorkspace : EditorItemBase, IEditorWorkspace
 
     #region dependency properties
 
-    public static readonly DependencyProperty DialogServiceProperty = DependencyProperty.Register(nameof(DialogService), typeof(IPrinomexDialogService), typeof(EditorWorkspace));
+    public static readonly DependencyProperty DialogServiceProperty = DependencyProperty.Register(nameof(DialogService), typeof(ISimonDialogService), typeof(EditorWorkspace));
     public static readonly DependencyProperty NotificationsProperty = DependencyProperty.Register(nameof(Notifications), typeof(INotificationManagerService), typeof(EditorWorkspace));
     /// <summary>
     /// Debug menus are hidden by default. ShowDebugMenusPropertyChanged runs on every change of the
@@ -654,10 +656,10 @@ public partial class EditorWorkspace : EditorItemBase, IEditorWorkspace
         {
             DimensionHeight = _MinWorkspaceHeight,
             DimensionWidth = _MinWorkspaceWidth,
-            DimensionMode = WorkspaceDimensionMode.MinBound,
+            DimensionMode = WorkspaceDimensionMode.DynamicDinA4,
             EnableSnapping = true,
             UseSmartLines = true,
-            PathMode = PathMode.Off,
+            PathMode = PathMode.StraightLines,
         };
     }
 

@@ -55,7 +55,7 @@ public partial class EditorWorkspace
 
         // Shows the reminder that a second connector has to be picked. ResetActionStatus turns it
         // off again.
-        SendEditorMessage(true, EditorMessageType.Reminder);
+        SendEditorMessage(true, EditorMessageType.WaitForSecondIO);
 
         // The press that selected the element would otherwise also be handled as a mouse-up on the
         // workspace.
@@ -153,7 +153,7 @@ public partial class EditorWorkspace
       title,
       message,
       messageIdentifier,
-      YesNoCancelDialogButtonFocus.No,
+      YesNoCancelDialogButtonFocus.Negative,
       true);
     return result.Result;
   }
@@ -167,7 +167,7 @@ public partial class EditorWorkspace
       title,
       message,
       messageIdentifier,
-      YesNoCancelDialogButtonFocus.No,
+      YesNoCancelDialogButtonFocus.Negative,
       true);
     return result.Result;
   }
@@ -296,9 +296,9 @@ public partial class EditorWorkspace
     {
       if (e.SavedProperties.Contains("MetaValueInputType"))
       {
-        // When the meta input type becomes Undefined, every line attached to the element is
+        // When the meta input type becomes FixValue, every line attached to the element is
         // removed.
-        if (ioElement.MetaValueInputType == MetaValueInputType.Undefined)
+        if (ioElement.MetaValueInputType == MetaValueInputType.FixValue)
         {
           List<Tuple<IOConnection, EditorLine?>> connections = GetConnectionsIfExist(ioElement);
           if (connections.Count > 0)
@@ -439,7 +439,7 @@ public partial class EditorWorkspace
     if (_SelectedLine == null)
       return;
 
-    _SelectedLine.SetStatus(EditorItemStatus.Normal);
+    _SelectedLine.SetStatus(EditorItemStatus.Idle);
     _SelectedLine = null;
   }
 
@@ -684,7 +684,7 @@ public partial class EditorWorkspace
 
     _ContentGridParent.MouseMove += EraserMouseFollower;
     _MouseFollowerIsEnabled = true;
-    TraceMessage("Eraser will now follow the mouse", MessagePriority.Verbose);
+    TraceMessage("Eraser will now follow the mouse", MessagePriority.Trace);
   }
 
   private void DisableEraserMouseFollower()
@@ -698,7 +698,7 @@ public partial class EditorWorkspace
 
     _ContentGridParent.MouseMove -= EraserMouseFollower;
     _MouseFollowerIsEnabled = false;
-    TraceMessage("Eraser will now stop following the mouse", MessagePriority.Verbose);
+    TraceMessage("Eraser will now stop following the mouse", MessagePriority.Trace);
   }
 
   private void EraserMouseFollower(object sender, MouseEventArgs e)
@@ -782,15 +782,15 @@ public partial class EditorWorkspace
     // Step 5 - expand canvas
     switch (WorkspaceDimensionMode)
     {
-      case WorkspaceDimensionMode.ExpandDynamically:
+      case WorkspaceDimensionMode.Dynamic:
         ExpandContentDynamically(contentRect);
         break;
 
-      case WorkspaceDimensionMode.FullDinA4:
+      case WorkspaceDimensionMode.DynamicDinA4:
         ExpandContentDynamicallyDinA4(contentRect);
         break;
 
-      case WorkspaceDimensionMode.NoScrollbars:
+      case WorkspaceDimensionMode.Fixed:
         ExpandContentToManualValues();
         break;
     }

@@ -33,7 +33,7 @@ namespace PelroVan.WPF.MacroEditorV2.DataTemplateSelectors
             return currentSetting switch
             {
                 WorkspaceSetting.Overview => (OverviewTemplate ?? _EmptyTemplate),
-                WorkspaceSetting.DimensionData => (DimensionDataTemplate ?? _EmptyTemplate),
+                WorkspaceSetting.Display => (DimensionDataTemplate ?? _EmptyTemplate),
                 WorkspaceSetting.Behaviour => (BehaviourDataTemplate ?? _EmptyTemplate),
                 _ => _EmptyTemplate,
             };

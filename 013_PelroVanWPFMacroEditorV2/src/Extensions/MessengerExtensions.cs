@@ -14,9 +14,9 @@ public static class MessengerExtensions
     /// Notifies all registered handlers that a message should be added to the Editor Activity Log.
     /// </summary>
     /// <param name="activityMessage">Activity message to send to activity log.</param>
-    /// <param name="priority">Priority of this message; <see cref="MessagePriority.Normal"/> by default.</param>
+    /// <param name="priority">Priority of this message; <see cref="MessagePriority.Default"/> by default.</param>
     /// <param name="timestamp">Optional timestamp for the message - if not provided, <see cref="DateTime.Now"/> is used.</param>
-    public static void AddToActivityLog(this IMessenger messenger, string activityMessage, MessagePriority priority = MessagePriority.Normal, DateTime? timestamp = null)
+    public static void AddToActivityLog(this IMessenger messenger, string activityMessage, MessagePriority priority = MessagePriority.Default, DateTime? timestamp = null)
     {
         // A null timestamp is passed through as is, and the message type decides what time is
         // used.

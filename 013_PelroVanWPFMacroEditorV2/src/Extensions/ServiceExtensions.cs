@@ -6,9 +6,9 @@ using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.ViewModels;
 using PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts;
 using PelroVan.WPF.MacroEditorV2.Services;
-using PrinoMex_Common.Interfaces.Services;
-using PrinoMex_Common.Services;
-using PrinoMex_Classes;
+using SiMon_Common.Interfaces.Services;
+using SiMon_Common.Services;
+using SiMon_Classes;
 
 namespace PelroVan.WPF.MacroEditorV2.Extensions
 {

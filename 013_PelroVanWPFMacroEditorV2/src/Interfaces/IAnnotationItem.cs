@@ -10,7 +10,7 @@ namespace PelroVan.WPF.MacroEditorV2.Interfaces
         /// <summary>
         /// Propergates change events for the dimensions of the annotation item.
         /// </summary>
-        event EventHandler<(double, double)> DimensionsChanged;
+        event EventHandler<(double width, double height)> DimensionsChanged;
 
         /// <summary>
         /// Propagates changes to the text of the annotation.

@@ -27,7 +27,7 @@ public interface IMacroEditorViewModel :
     /// Gets or sets privilege settings. This is static because the macro editor controls are used both by SiMon and the Desktop App
     /// which have different methods of authentication which means privileges need to be able to be set by the <see cref="PelroVan.WPF.DesktopAppMacroEditor"/>.
     /// </summary>
-    public static EditorPrivileges EditorPrivileges { get; set; } = EditorPrivileges.None;
+    public static EditorPrivileges EditorPrivileges { get; set; } = EditorPrivileges.Basic;
 
     /// <summary>
     /// User profile for the current user

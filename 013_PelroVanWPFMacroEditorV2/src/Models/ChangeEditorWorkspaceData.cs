@@ -1,7 +1,7 @@
 using System;
 using PelroVan.WPF.MacroEditorV2.Enums;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
-using PrinoMex_Common.Models;
+using SiMon_Common.Models;
 
 namespace PelroVan.WPF.MacroEditorV2.Models
 {
@@ -21,7 +21,7 @@ namespace PelroVan.WPF.MacroEditorV2.Models
         {
             // A page workspace cannot be shown without its page, so a missing page fails here
             // rather than at display time.
-            if (workspaceType == WorkspaceType.PageWorkspace && page == null)
+            if (workspaceType == WorkspaceType.Page && page == null)
                 throw new ArgumentNullException(nameof(page));
 
             WorkspaceType = workspaceType;

@@ -9,7 +9,6 @@ using System.Windows.Media;
 using CommunityToolkit.Mvvm.Messaging;
 using Simon_MobileAppWebsocketVBHandler;
 using SiMon_Classes;
-using SiMon_Classes.SymbolDefinition;
 using SiMon_Common.Extensions;
 using SiMon_Common.MacroEditor.Utility;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;

@@ -2,7 +2,7 @@ using System;
 using OneOf;
 using PelroVan.WPF.MacroEditorV2.Controls.IO;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
-using PrinoMex_Classes;
+using SiMon_Classes;
 
 namespace PelroVan.WPF.MacroEditorV2.Models;
 public class IOConnection : IEditorItem, IEquatable<IOConnection>

@@ -3,8 +3,8 @@
 using System.Collections.Generic;
 using System.Linq;
 
-using PrinoMex_Common.Extensions;
-using PrinoMex_Common.ReturnValues;
+using SiMon_Common.Extensions;
+using SiMon_Common.ReturnValues;
 
 namespace PelroVan.WPF.MacroEditorV2.Pathfinding;
 

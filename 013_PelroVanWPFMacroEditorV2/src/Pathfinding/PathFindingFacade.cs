@@ -1,8 +1,8 @@
 using OneOf;
 using OneOf.Types;
-using PrinoMex_Common;
-using PrinoMex_Common.Extensions;
-using PrinoMex_Common.ReturnValues;
+using SiMon_Common;
+using SiMon_Common.Extensions;
+using SiMon_Common.ReturnValues;
 using System.Diagnostics;
 using System.Windows;
 using System.Windows.Media;
@@ -27,7 +27,7 @@ public class PathFindingFacade
         // On failure the error is traced and returned as is, and no scaling is done.
         if (result.TryPickT1(out var error, out var successResult))
         {
-            Trace.TraceError(error.Value.ToDialogString(consoleOutput: true));
+            Trace.TraceError(error.Value.ToDialogString(fullException: true));
             return error;
         }
         successResult = result.AsT0;

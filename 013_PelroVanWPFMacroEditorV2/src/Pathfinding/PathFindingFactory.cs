@@ -1,5 +1,5 @@
-using PrinoMex_Common;
-using PrinoMex_Common.ReturnValues;
+using SiMon_Common;
+using SiMon_Common.ReturnValues;
 namespace PelroVan.WPF.MacroEditorV2.Pathfinding;
 public class PathFindingFactory : IPathFindingFactory
 {

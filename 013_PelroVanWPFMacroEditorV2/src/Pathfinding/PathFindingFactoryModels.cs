@@ -1,7 +1,7 @@
 using OneOf;
 using OneOf.Types;
-using PrinoMex_Common.Extensions;
-using PrinoMex_Common.ReturnValues;
+using SiMon_Common.Extensions;
+using SiMon_Common.ReturnValues;
 namespace PelroVan.WPF.MacroEditorV2.Pathfinding;
 public record PathFindingParameter(SearchGrid Grid, Coordinate2D SourceNode, Coordinate2D DestinationNode);
 

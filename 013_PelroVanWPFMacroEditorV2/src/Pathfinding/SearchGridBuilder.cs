@@ -1,7 +1,7 @@
 using CommunityToolkit.HighPerformance;
 using PelroVan.WPF.MacroEditorV2.Controls.IO;
 using PelroVan.WPF.MacroEditorV2.Controls.Workspace;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;

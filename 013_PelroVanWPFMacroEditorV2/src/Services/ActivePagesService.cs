@@ -41,8 +41,8 @@ public class ActivePagesService : IActivePagesService
     {
         // Only one Editor workspace can be open, so any active Editor wrapper counts as a match
         // regardless of its page.
-        if (wrapper.WorkspaceType == WorkspaceType.Editor)
-            return ActivePages.Any(x => x.WorkspaceType == WorkspaceType.Editor);
+        if (wrapper.WorkspaceType == WorkspaceType.GlobalConfiguration)
+            return ActivePages.Any(x => x.WorkspaceType == WorkspaceType.GlobalConfiguration);
 
         var page = wrapper.Page;
         if (page is null) return false;
@@ -59,7 +59,7 @@ public class ActivePagesService : IActivePagesService
     public void RemoveFromActivePages(EditorPageWrapper wrapper)
     {
         // The Editor workspace is never removed through this method; only Page workspaces are.
-        if (wrapper.WorkspaceType == WorkspaceType.Editor)
+        if (wrapper.WorkspaceType == WorkspaceType.GlobalConfiguration)
             return;
 
         var page = wrapper.Page;
@@ -149,7 +149,7 @@ public class ActivePagesService : IActivePagesService
 
     /// <summary>
     /// Find an existing wrapper based on the workspace type and the given page.
-    /// Page will be ignored if null or WorkspaceType is <see cref="WorkspaceType.Editor"/>
+    /// Page will be ignored if null or WorkspaceType is <see cref="WorkspaceType.GlobalConfiguration"/>
     /// </summary>
     /// <param name="workspaceType">Type of the workspace</param>
     /// <param name="page">Page to search for</param>
@@ -168,8 +168,8 @@ public class ActivePagesService : IActivePagesService
         EditorPageWrapper? result = null;
         switch (workspaceType)
         {
-            case WorkspaceType.Editor:
-                result = wrapperCollection.FirstOrDefault(x => x.WorkspaceType == WorkspaceType.Editor);
+            case WorkspaceType.GlobalConfiguration:
+                result = wrapperCollection.FirstOrDefault(x => x.WorkspaceType == WorkspaceType.GlobalConfiguration);
                 break;
             case WorkspaceType.Page:
                 result = wrapperCollection.FirstOrDefault(x => x.WorkspaceType == WorkspaceType.Page && EditorPage.AreEqual(x.Page, page));

@@ -4,7 +4,7 @@ using System.ComponentModel;
 using System.Windows.Data;
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Messaging;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Messages;
 using Trace = System.Diagnostics.Trace;
@@ -50,7 +50,7 @@ public class EditorActivityLogService : ObservableRecipient, IEditorActivityLogS
     /// </summary>
     /// <param name="message">The message to add</param>
     /// <param name="priority">The priority (sets the color also)</param>
-    public void AddActivity(string message, MessagePriority priority = MessagePriority.Normal, DateTime? timestamp = null)
+    public void AddActivity(string message, MessagePriority priority = MessagePriority.Default, DateTime? timestamp = null)
     {
         _Content.Add(message, timestamp, priority);
         CheckLimit();

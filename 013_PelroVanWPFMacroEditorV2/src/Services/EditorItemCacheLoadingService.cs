@@ -5,18 +5,18 @@ using Newtonsoft.Json;
 using PelroVan.WPF.MacroEditorV2.Extensions;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Models;
-using static PrinoMex_Classes.modStringExtensions;
+using static SiMon_Classes.modStringExtensions;
 using Trace = System.Diagnostics.Trace;
 
 namespace PelroVan.WPF.MacroEditorV2.Services;
 
 public class EditorItemCacheLoadingService : IEditorItemCacheLoadingService
 {
-    private readonly PrinoMex_Classes.clsCacheBase _Cache;
+    private readonly SiMon_Classes.clsCacheBase _Cache;
     private readonly IMessenger _Messenger;
     private EditorItemCache? _GlobalItemCache;
 
-    public EditorItemCacheLoadingService(PrinoMex_Classes.clsCacheBase cache, IMessenger messenger)
+    public EditorItemCacheLoadingService(SiMon_Classes.clsCacheBase cache, IMessenger messenger)
     {
         _Cache = cache;
         _Messenger = messenger;
@@ -31,7 +31,7 @@ public class EditorItemCacheLoadingService : IEditorItemCacheLoadingService
 
         if (!_Cache.NewDKCacheDictionary.TryGetValue("xNetMacroEditorConfig", out var configDK))
         {
-            _Messenger.AddToActivityLog("Could not load global configuration, datakonfig does not exist", PrinoMex_Classes.MessagePriority.Error);
+            _Messenger.AddToActivityLog("Could not load global configuration, datakonfig does not exist", SiMon_Classes.MessagePriority.Error);
             return null;
         }
 
@@ -65,7 +65,7 @@ public class EditorItemCacheLoadingService : IEditorItemCacheLoadingService
         return pageCache;
     }
 
-    private static async Task<EditorItemCache?> LoadEditorCache(PrinoMex_Classes.clsDataKonfig dk)
+    private static async Task<EditorItemCache?> LoadEditorCache(SiMon_Classes.clsDataKonfig dk)
     {
         EditorItemCache? itemCache = null;
         var content = dk.LastValue;

@@ -4,14 +4,14 @@ using System.Linq;
 using System.Threading.Tasks;
 using CommunityToolkit.Mvvm.Messaging;
 using CommunityToolkit.Mvvm.Messaging.Messages;
-using PrinoMex_Classes;
-using PrinoMex_Common.Messages.Async;
+using SiMon_Classes;
+using SiMon_Common.Messages.Async;
 using PelroVan.WPF.MacroEditorV2.Controls.Workspace;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Messages;
 using PelroVan.WPF.MacroEditorV2.Models;
-using Prinomex_MobileAppWebsocketVBHandler;
+using Simon_MobileAppWebsocketVBHandler;
 using Trace = System.Diagnostics.Trace;
 
 namespace PelroVan.WPF.MacroEditorV2.Services;

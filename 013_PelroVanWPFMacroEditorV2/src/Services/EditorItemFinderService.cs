@@ -1,9 +1,9 @@
-using PrinoMex_Classes;
+using SiMon_Classes;
 using PelroVan.WPF.MacroEditorV2.Business;
 using PelroVan.WPF.MacroEditorV2.Enums;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Models;
-using PrinoMex_Common.MacroEditor.Interfaces.Services;
+using SiMon_Common.MacroEditor.Interfaces.Services;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -266,11 +266,11 @@ public class EditorItemFinderService : IEditorItemFinderService
         // instead of adding to them.
         _RegularEditorMacros.Clear();
         _RegularEditorMacros.AddRange(regularEditorMacros
-            .Select(x => new EditorMacro(x, EditorMacroType.regular)));
+            .Select(x => new EditorMacro(x, EditorMacroType.Regular)));
 
         _TriggerEditorMacros.Clear();
         _TriggerEditorMacros.AddRange(triggerEditorMacros
-            .Select(x => new EditorMacro(x, EditorMacroType.trigger)));
+            .Select(x => new EditorMacro(x, EditorMacroType.Trigger)));
 
         _AllEditorMacros.Clear();
         _AllEditorMacros.AddRange(_RegularEditorMacros);

@@ -1,4 +1,4 @@
-using PrinoMex_Classes;
+using SiMon_Classes;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using System.Collections.ObjectModel;
 using System.Text.RegularExpressions;

@@ -3,8 +3,8 @@ using CommunityToolkit.Mvvm.Messaging;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Messages;
 using PelroVan.WPF.MacroEditorV2.Models.Search;
-using PrinoMex_Common.Enums;
-using PrinoMex_Common.Models;
+using SiMon_Common.Enums;
+using SiMon_Common.Models;
 
 namespace PelroVan.WPF.MacroEditorV2.Services
 {
@@ -66,7 +66,7 @@ namespace PelroVan.WPF.MacroEditorV2.Services
             options.SearchStringIsRegex = IsRegex;
 
             //VB legacy behaviour, search all pages during development
-            options.ShowRestrictedPages = _InstanceSettings.DevOpsType is DevOpsType.Development;
+            options.ShowRestrictedPages = _InstanceSettings.DevOpsType is DevOpsType.Local;
 
             return options;
         }

@@ -1,9 +1,9 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Messaging;
 using MahApps.Metro.Controls;
-using PrinoMex_Classes;
-using PrinoMex_Common;
-using PrinoMex_Common.Messages;
+using SiMon_Classes;
+using SiMon_Common;
+using SiMon_Common.Messages;
 using PelroVan.WPF.Controls;
 using PelroVan.WPF.MacroEditorV2.Controls;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;

@@ -139,7 +139,7 @@ IRecipient<RefreshItemReferencesMessage>, IRecipient<ActiveWorkspaceManagerChang
 
     public async Task<IEditorWorkspace?> LoadWorkspace(WorkspaceType type, EditorPage? page, bool forceReload = false, IProgress<clsDateString>? progress = null, bool readOnly = false)
     {
-        if (type == WorkspaceType.GLOBAL)
+        if (type == WorkspaceType.GlobalConfiguration)
         {
             return await LoadGlobalWorkspace(forceReload, progress, readOnly);
         }
@@ -497,13 +497,13 @@ IRecipient<RefreshItemReferencesMessage>, IRecipient<ActiveWorkspaceManagerChang
     {
         // Global caches come from the service's own cached entry, while page caches come from the
         // page's LoadedCache rather than _CachedWorkspaces.
-        if (type == WorkspaceType.GLOBAL) return GetGlobalItemCache();
+        if (type == WorkspaceType.GlobalConfiguration) return GetGlobalItemCache();
         else return page?.LoadedCache;
     }
 
     public EditorItemCache? GetItemCache(EditorPageWrapper wrapper)
     {
-        if (wrapper.WorkspaceType == WorkspaceType.GLOBAL) return GetGlobalItemCache();
+        if (wrapper.WorkspaceType == WorkspaceType.GlobalConfiguration) return GetGlobalItemCache();
         else return wrapper.Page?.LoadedCache;
     }
 

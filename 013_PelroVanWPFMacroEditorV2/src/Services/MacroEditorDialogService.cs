@@ -23,11 +23,11 @@ public class MacroEditorDialogService : Interfaces.Services.IMacroEditorDialogSe
         var messageResult = await _DialogService.SendYesNoCancelRequest(
             title: "Limit reached",
             message: $"Cannot create macro instance, since the limit has been reached (limit: {limit} instance(s)). {Environment.NewLine}Do you want more details about the location of the instances?",
-            key: "macroeditor_show_more_details_about_macro_occurences",
-            buttonFocus: YesNoCancelDialogButtonFocus.No,
-            checkInitialDialogResult: false,
-            initialDialogResult: YesNoCancelDialogResult.No,
-            icon: NoTasksToBeStartedIconKind);
+            messageIdentifier: "macroeditor_show_more_details_about_macro_occurences",
+            buttonFocus: YesNoCancelDialogButtonFocus.Negative,
+            dontAskMeAgain: false,
+            defaultAnswer: YesNoCancelDialogResult.No,
+            dialogIconKind: NoTasksToBeStartedIconKind);
 
         // Only the chosen button is passed on; Cancel is returned to the caller as is and must be
         // handled there.
@@ -41,11 +41,11 @@ public class MacroEditorDialogService : Interfaces.Services.IMacroEditorDialogSe
         var result = await _DialogService.SendYesNoCancelRequest(
             title: "Unsaved property changes",
             message: $"Do you want to save your unsaved property changes?",
-            key: "macroeditor_save_unsaved_page_properties",
-            buttonFocus: YesNoCancelDialogButtonFocus.No,
-            checkInitialDialogResult: false,
-            initialDialogResult: YesNoCancelDialogResult.No,
-            icon: NoTasksToBeStartedIconKind);
+            messageIdentifier: "macroeditor_save_unsaved_page_properties",
+            buttonFocus: YesNoCancelDialogButtonFocus.Negative,
+            dontAskMeAgain: false,
+            defaultAnswer: YesNoCancelDialogResult.No,
+            dialogIconKind: NoTasksToBeStartedIconKind);
 
         return result.Result;
     }

@@ -149,7 +149,7 @@ namespace PelroVan.WPF.MacroEditorV2.Services
             Trace.TraceInformation("Page dk changed its value");
         }
 
-        private void SendActivity(string text, MessagePriority priority = MessagePriority.Normal)
+        private void SendActivity(string text, MessagePriority priority = MessagePriority.Default)
         {
             var activityMessage = new AddMessageToEditorActivityMessage(text, priority: priority);
             _Messenger.Send(activityMessage);
@@ -205,7 +205,7 @@ namespace PelroVan.WPF.MacroEditorV2.Services
             string dkname = MacroPageConfigName;
             if (!_Cache.NewDKCacheDictionary.TryGetValue(dkname, out var pagesDK) || pagesDK is null)
             {
-                _ActivityLogService.AddToActivityLog("Pages datakonfig does not exist, trying to create it", addToShortTermLog: true);
+                _ActivityLogService.AddToActivityLog("Pages datakonfig does not exist, trying to create it");
                 pagesDK = CreatePagesDK();
 
                 await AddDataKonfig(pagesDK);
@@ -229,7 +229,7 @@ namespace PelroVan.WPF.MacroEditorV2.Services
             {
                 sName = dkName,
                 bez = dkName,
-                valuetyp = clsDataKonfig.DataKonfigTyp.None,
+                valuetyp = clsDataKonfig.DataKonfigTyp._nix,
                 LastValue = initDataString,
                 history = 1,
                 MaxHistoryCount = 0
@@ -273,7 +273,7 @@ namespace PelroVan.WPF.MacroEditorV2.Services
                 {
                     sName = pageDKsName,
                     bez = pageDescription ?? pageDKsName,
-                    valuetyp = clsDataKonfig.DataKonfigTyp.None,
+                    valuetyp = clsDataKonfig.DataKonfigTyp._nix,
                     LastValue = initValue
                 };
 

@@ -28,22 +28,22 @@ public static class FlyoutMenuItems
         var rootMenuItems = new Dictionary<EditorItemFlyoutMenuType, FlyoutMenuItem>();
         // Insertion order here is the order the Get methods return, since they copy dictionary
         // values and nothing is removed.
-        rootMenuItems.Add(EditorItemFlyoutMenuType.Activity, "Activity information", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Activitypub);
-        rootMenuItems.Add(EditorItemFlyoutMenuType.Annotation, "Annotations", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Pencil);
-        rootMenuItems.Add(EditorItemFlyoutMenuType.Default, "Empty", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.NewspaperO);
-        rootMenuItems.Add(EditorItemFlyoutMenuType.Function, "Functions", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Code);
-        rootMenuItems.Add(EditorItemFlyoutMenuType.Normal, "Pages", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.FileTextO);
-        rootMenuItems.Add(EditorItemFlyoutMenuType.Unlisted, "Unlisted pages", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.FileO);
-        rootMenuItems.Add(EditorItemFlyoutMenuType.Variable, "Variables", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Database);
+        rootMenuItems.Add(EditorItemFlyoutMenuType.ActivityInformation, "Activity information", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Activitypub);
+        rootMenuItems.Add(EditorItemFlyoutMenuType.Annotations, "Annotations", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Pencil);
+        rootMenuItems.Add(EditorItemFlyoutMenuType.Empty, "Empty", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.NewspaperO);
+        rootMenuItems.Add(EditorItemFlyoutMenuType.Functions, "Functions", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Code);
+        rootMenuItems.Add(EditorItemFlyoutMenuType.Pages, "Pages", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.FileTextO);
+        rootMenuItems.Add(EditorItemFlyoutMenuType.UnlistedPages, "Unlisted pages", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.FileO);
+        rootMenuItems.Add(EditorItemFlyoutMenuType.Variables, "Variables", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Database);
         RootMenuItems = rootMenuItems;
 
         var pageMenuActions = new Dictionary<PageFlyoutAction, PageFlyoutMenuOption>();
         pageMenuActions.Add(PageFlyoutAction.LoadGlobalConfiguration, "Load global configuration", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Download);
-        pageMenuActions.Add(PageFlyoutAction.Add, "Add page", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Plus);
-        pageMenuActions.Add(PageFlyoutAction.Import, "Import page", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.ArrowLeft);
-        pageMenuActions.Add(PageFlyoutAction.Export, "Export page", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.ArrowRight);
+        pageMenuActions.Add(PageFlyoutAction.AddPage, "Add page", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.Plus);
+        pageMenuActions.Add(PageFlyoutAction.ImportPage, "Import page", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.ArrowLeft);
+        pageMenuActions.Add(PageFlyoutAction.ExportPage, "Export page", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.ArrowRight);
         // Export and export-all share one icon, so only the caption tells them apart.
-        pageMenuActions.Add(PageFlyoutAction.ExportAll, "Export all pages", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.ArrowRight);
+        pageMenuActions.Add(PageFlyoutAction.ExportAllPages, "Export all pages", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.ArrowRight);
         pageMenuActions.Add(PageFlyoutAction.CheckForIssues, "Check for issues", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.SpellCheck);
         pageMenuActions.Add(PageFlyoutAction.CheckForCachesInSync, "Check for caches in sync", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.FlagCheckered);
         PageMenuActions = pageMenuActions;
@@ -53,7 +53,7 @@ public static class FlyoutMenuItems
         VariablesMenuActions = variablesMenuActions;
 
         var annotationMenuActions = new Dictionary<AnnotationFlyoutAction, AnnotationFlyoutMenuOption>();
-        annotationMenuActions.Add(AnnotationFlyoutAction.AddTextElement, "Add simple text element", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.FileTextO);
+        annotationMenuActions.Add(AnnotationFlyoutAction.SimpleText, "Add simple text element", MahApps.Metro.IconPacks.PackIconForkAwesomeKind.FileTextO);
         AnnotationMenuActions = annotationMenuActions;
     }
 

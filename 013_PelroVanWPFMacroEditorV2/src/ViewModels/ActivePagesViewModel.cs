@@ -61,7 +61,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
             var editorPage = item?.Page;
             if (editorPage is null) return;
 
-            Messenger.Send(new OpenEditorSettingsFlyoutMessage(EditorSettingsFlyoutMenuType.PageSettings, editorPage));
+            Messenger.Send(new OpenEditorSettingsFlyoutMessage(EditorSettingsFlyoutMenuType.PageProperties, editorPage));
         }
 
         [RelayCommand]
@@ -153,7 +153,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
             {
                 var selectedText = activePage.IsCurrentlySelected ? "selected" : "unselected";
 
-                if (activePage.WorkspaceType == WorkspaceType.Configuration)
+                if (activePage.WorkspaceType == WorkspaceType.GlobalConfiguration)
                 {
                     System.Diagnostics.Trace.TraceInformation($"Global configuration was {selectedText}");
                 }
@@ -220,10 +220,10 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
 
             Messenger.Send(new OpenWorkspaceForEditorPageMessage(
                 newValue));
-            SendActivity("New page: " + newValue.Header, MessagePriority.HighlightMessage);
+            SendActivity("New page: " + newValue.Header, MessagePriority.Important);
         }
 
-        public void SendActivity(string text, MessagePriority priority = MessagePriority.Normal)
+        public void SendActivity(string text, MessagePriority priority = MessagePriority.Default)
         {
             var message = new AddMessageToEditorActivityMessage(text, priority);
             Messenger.Send(message);

@@ -1,4 +1,3 @@
-using PelroVan.WPF.MacroEditorV2.Factories;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Services;
 using PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts;

@@ -34,6 +34,6 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         /// Writes an entry to the activity log at the given priority.
         /// </summary>
         void SendActivity(string text,
-            MessagePriority priority = MessagePriority.Standard);
+            MessagePriority priority = MessagePriority.Default);
     }
 }

@@ -11,7 +11,7 @@ using CommunityToolkit.Mvvm.Input;
 using CommunityToolkit.Mvvm.Messaging;
 using MahApps.Metro.Controls;
 using Newtonsoft.Json;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using PelroVan.WPF.Business;
 using PelroVan.WPF.Messages.Async;
 using PelroVan.WPF.MacroEditorV2.Controls.Workspace;
@@ -23,10 +23,10 @@ using PelroVan.WPF.MacroEditorV2.Messages;
 using PelroVan.WPF.MacroEditorV2.Models;
 using PelroVan.WPF.MacroEditorV2.Services;
 using PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts;
-using PrinoMex_Common.Interfaces.Services;
-using PrinoMex_Common.Models;
-using PrinoMex_Common.MacroEditor;
-using Prinomex_MobileAppWebsocketVBHandler;
+using SiMon_Common.Interfaces.Services;
+using SiMon_Common.Models;
+using SiMon_Common.MacroEditor;
+using Simon_MobileAppWebsocketVBHandler;
 
 namespace PelroVan.WPF.MacroEditorV2.ViewModels
 {
@@ -84,7 +84,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         /// workspace manager, so they can reach this instance before construction ends. Setting
         /// IsActive last registers the message handlers only after every field is assigned.
         /// </summary>
-        public MacroEditorViewModel(clsCacheBase cache, clsUserProfile profile, IWebsocket websocket, IPrinomexDialogService dialogService,
+        public MacroEditorViewModel(clsCacheBase cache, clsUserProfile profile, IWebsocket websocket, ISimonDialogService dialogService,
             IMessenger controlMessenger, IMacroEditorCacheService cacheService, IEditorItemFlyoutMenuViewModelFactory editorItemFlyoutMenuViewModelFactory, ISettingsFlyoutMenuViewModelFactory settingsFlyoutMenuViewModelFactory,
             IActivePagesMasterViewModel activePagesViewModel, IEditorWorkspaceService editorWorkspaceService, IActivePagesService activePagesService,
             IPreviewLayerViewModelFactory previewLayerViewModelFactory, IMacroEditorMainMenuViewModelFactory mainMenuViewModelFactory) : base(controlMessenger)
@@ -124,7 +124,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         public clsCacheBase Cache { get; }
         public clsUserProfile Profile { get; }
         public IWebsocket Websocket { get; }
-        public IPrinomexDialogService DialogService { get; }
+        public ISimonDialogService DialogService { get; }
         public IMessenger ControlMessenger { get; }
         public IMacroEditorCacheService CacheService { get; }
 
@@ -206,7 +206,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         {
             try
             {
-                Messenger.Send(new OpenEditorSettingsFlyoutMessage(EditorSettingsFlyoutMenuType.SearchBox));
+                Messenger.Send(new OpenEditorSettingsFlyoutMessage(EditorSettingsFlyoutMenuType.Search));
             }
             catch (Exception)
             {
@@ -419,10 +419,10 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         {
             EditorItemFlyoutMenuType menuType = item switch
             {
-                DataKonfigItem => EditorItemFlyoutMenuType.Datakonfig,
-                MacroItem => EditorItemFlyoutMenuType.Macros,
-                TextAnnotationItem => EditorItemFlyoutMenuType.Annotation,
-                _ => EditorItemFlyoutMenuType.Undefined
+                DataKonfigItem => EditorItemFlyoutMenuType.Variables,
+                MacroItem => EditorItemFlyoutMenuType.Functions,
+                TextAnnotationItem => EditorItemFlyoutMenuType.Annotations,
+                _ => EditorItemFlyoutMenuType.Empty
             };
             
             OpenItemSelectionFlyout(menuType); 
@@ -430,7 +430,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
 
         public void OpenItemSelectionFlyout(EditorItemFlyoutMenuType menuType)
         {
-            if (menuType == EditorItemFlyoutMenuType.Undefined) return;
+            if (menuType == EditorItemFlyoutMenuType.Empty) return;
             OpenEditorItemFlyoutMessage message = new OpenEditorItemFlyoutMessage(menuType, true);
             EditorItemFlyoutMenuViewModel.Receive(message);
         }
@@ -469,7 +469,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         /// </summary>
         public void Receive(InitialiseEditorCacheMessage message) 
         {
-            AddPageToActivePages(WorkspaceType.ActivePages);
+            AddPageToActivePages(WorkspaceType.GlobalConfiguration);
         }
 
         /// <summary>

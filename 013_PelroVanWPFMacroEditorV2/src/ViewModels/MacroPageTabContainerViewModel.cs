@@ -93,7 +93,7 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
     {
         if (item?.Page is not { } p) return;
 
-        Messenger.Send(new OpenEditorSettingsFlyoutMessage(PelroVan.WPF.MacroEditorV2.Enums.Flyout.EditorSettingsFlyoutMenuType.PagePropertiesFlyout, p));
+        Messenger.Send(new OpenEditorSettingsFlyoutMessage(PelroVan.WPF.MacroEditorV2.Enums.Flyout.EditorSettingsFlyoutMenuType.PageProperties, p));
     }
 
     [RelayCommand]
@@ -194,7 +194,7 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
         if (propertyName.Equals("IsCurrentlySelected"))
         {
             string activityMessage = wrapper.IsCurrentlySelected ? "selected" : "unselected";
-            if (wrapper.WorkspaceType == WorkspaceType.Global)
+            if (wrapper.WorkspaceType == WorkspaceType.GlobalConfiguration)
             {
                 Trace.TraceInformation("Global configuration was " + activityMessage);
 
@@ -269,7 +269,7 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
     {
         if (wrapper == null) return;
 
-        if (wrapper.WorkspaceType == WorkspaceType.Global)
+        if (wrapper.WorkspaceType == WorkspaceType.GlobalConfiguration)
         {
             CurrentPageHeader = "Global configuration";
             return;
@@ -302,7 +302,7 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
         {
             // The previous page loses its selection flag before the new page is loaded.
             oldValue.IsCurrentlySelected = false;
-            SendActivity("New page on separate Window: " + oldValue.Header, MessagePriority.Note);
+            SendActivity("New page on separate Window: " + oldValue.Header, MessagePriority.Default);
 
         }
 
@@ -316,7 +316,7 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
 
         await ActivateWorkspace(newValue, workspace!);
 
-        SendActivity("New page on separate Window: " + newValue.Header,MessagePriority.Note);
+        SendActivity("New page on separate Window: " + newValue.Header,MessagePriority.Default);
     }
 
     /// <summary>
@@ -359,11 +359,11 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
         // Item types without a case map to None, and no flyout opens for them.
         EditorItemFlyoutMenuType menuType = item switch
         {
-            DataKonfigItem => EditorItemFlyoutMenuType.VisuPropertiesFlyout,
-            MacroItem => EditorItemFlyoutMenuType.MacroFlyout,
-            CustomVisuMacroItem => EditorItemFlyoutMenuType.MacroFlyout,
-            TextAnnotationItem => EditorItemFlyoutMenuType.ErrorHandlingFlyout,
-            _ => EditorItemFlyoutMenuType.None
+            DataKonfigItem => EditorItemFlyoutMenuType.Variables,
+            MacroItem => EditorItemFlyoutMenuType.Functions,
+            CustomVisuMacroItem => EditorItemFlyoutMenuType.Functions,
+            TextAnnotationItem => EditorItemFlyoutMenuType.Annotations,
+            _ => EditorItemFlyoutMenuType.Empty
         };
         OpenItemSelectionFlyout(menuType);
     }
@@ -371,7 +371,7 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
     public void OpenItemSelectionFlyout(EditorItemFlyoutMenuType menuType)
     {
         // None means no flyout, so no message is sent.
-        if (menuType == EditorItemFlyoutMenuType.None) return;
+        if (menuType == EditorItemFlyoutMenuType.Empty) return;
 
         OpenEditorItemFlyoutMessage mes = new OpenEditorItemFlyoutMessage(menuType, true);
        EditorItemFlyoutMenuViewModel.Receive(mes);
@@ -388,7 +388,7 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
         BusyMessage = message;
     }
     
-    public void SendActivity(string text, MessagePriority priority = MessagePriority.Debug)
+    public void SendActivity(string text, MessagePriority priority = MessagePriority.Trace)
     {
         AddMessageToEditorActivityMessage message = new AddMessageToEditorActivityMessage(text, priority);
         Messenger.Send(message);

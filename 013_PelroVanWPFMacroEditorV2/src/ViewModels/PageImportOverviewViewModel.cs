@@ -1,8 +1,8 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using CommunityToolkit.Mvvm.Messaging;
-using PrinoMex_Classes;
-using PrinoMex_Common.Messages;
+using SiMon_Classes;
+using SiMon_Common.Messages;
 using PelroVan.WPF.MacroEditorV2.Models;
 using System.Collections.Generic;
 using System.ComponentModel;

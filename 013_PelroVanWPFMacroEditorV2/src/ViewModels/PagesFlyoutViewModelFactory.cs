@@ -1,7 +1,6 @@
 using CommunityToolkit.Mvvm.Messaging;
 using SiMon_Common.MacroEditor.Interfaces.Services;
 using SiMon_Common.Models;
-using PelroVan.WPF.MacroEditorV2.Factories;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts;
 

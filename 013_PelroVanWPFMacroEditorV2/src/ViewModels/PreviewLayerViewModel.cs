@@ -4,7 +4,6 @@ using CommunityToolkit.Mvvm.Messaging;
 using SiMon_Classes;
 using SiMon_Common.Models;
 using PelroVan.WPF.Business;
-using PelroVan.WPF.MacroEditorV2.Communication;
 using PelroVan.WPF.MacroEditorV2.Controls;
 using PelroVan.WPF.MacroEditorV2.Controls.Workspace;
 using PelroVan.WPF.MacroEditorV2.Enums.Flyout;
@@ -169,7 +168,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
             bool ctrlPressed = HotkeyHelper.CtrlPressed();
 
             //Open the context menu of the last added item again
-            EditorItemFlyoutMenuType flyoutMenuType = EditorItemFlyoutMenuType.DkMenu;
+            EditorItemFlyoutMenuType flyoutMenuType = EditorItemFlyoutMenuType.Variables;
 
             // Snapshot taken before ResetPreview, which clears CurrentPreviewItems; iterating the
             // live collection after the reset would place nothing.
@@ -198,7 +197,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
                         return;
 
                     clone.UpdateVisuals();
-                    editorWorkspace.AddWorkspaceItem(clone, position);
+                    editorWorkspace.AddWorkspaceItem(clone, position.ToPoint2D());
 
                     // The activity is logged from the original item; the clone carries the same
                     // list name.
@@ -206,7 +205,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
                 }
                 else
                 {
-                    editorWorkspace.AddWorkspaceItem(item, position);
+                    editorWorkspace.AddWorkspaceItem(item, position.ToPoint2D());
                     SendWorkspaceSpecificActivity(item);
                 }
 
@@ -225,23 +224,23 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         {
             if (item is MacroItem macroItem)
             {
-                SendActivity($"Add Macro to workspace {macroItem.ListName}", MessagePriority.Standard);
+                SendActivity($"Add Macro to workspace {macroItem.ListName}", MessagePriority.Default);
             }
             else if (item is CustomVisuMacroItem customVisuMacroItem)
             {
-                SendActivity($"Add Macro to workspace {customVisuMacroItem.ListName}", MessagePriority.Standard);
+                SendActivity($"Add Macro to workspace {customVisuMacroItem.ListName}", MessagePriority.Default);
             }
             else if (item is TextAnnotationItem)
             {
-                SendActivity("Add text annotation item to workspace", MessagePriority.Standard);
+                SendActivity("Add text annotation item to workspace", MessagePriority.Default);
             }
             else if (item is DataKonfigItem dkItem)
             {
-                SendActivity($"Add DataKonfig to workspace {dkItem.ListName}", MessagePriority.Standard);
+                SendActivity($"Add DataKonfig to workspace {dkItem.ListName}", MessagePriority.Default);
             }
             else
             {
-                SendActivity("Add item to workspace", MessagePriority.Standard);
+                SendActivity("Add item to workspace", MessagePriority.Default);
             }
         }
 
@@ -419,7 +418,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         private void OpenItemSelectionFlyout(EditorItemFlyoutMenuType menuType)
         {
             // None means the item type has no flyout, so nothing is opened.
-            if (menuType == EditorItemFlyoutMenuType.None)
+            if (menuType == EditorItemFlyoutMenuType.Empty)
                 return;
 
             var currentManager = _EditorWorkspaceService.ActiveWorkspaceManager;
@@ -444,11 +443,11 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
         /// </summary>
         private static EditorItemFlyoutMenuType FlyoutMenuType(IEditorWorkspaceItem item) => item switch
         {
-            DataKonfigItem => EditorItemFlyoutMenuType.DkMenu,
-            CustomVisuMacroItem => EditorItemFlyoutMenuType.Macro,
-            MacroItem => EditorItemFlyoutMenuType.Macro,
-            TextAnnotationItem => EditorItemFlyoutMenuType.TextItemMenu,
-            _ => EditorItemFlyoutMenuType.None
+            DataKonfigItem => EditorItemFlyoutMenuType.Variables,
+            CustomVisuMacroItem => EditorItemFlyoutMenuType.Functions,
+            MacroItem => EditorItemFlyoutMenuType.Functions,
+            TextAnnotationItem => EditorItemFlyoutMenuType.Annotations,
+            _ => EditorItemFlyoutMenuType.Empty
         };
 
         #endregion Helper

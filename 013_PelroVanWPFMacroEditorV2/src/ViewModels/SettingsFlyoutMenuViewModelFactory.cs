@@ -1,5 +1,4 @@
 using CommunityToolkit.Mvvm.Messaging;
-using PelroVan.WPF.MacroEditorV2.Factories;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts;
 

@@ -1,7 +1,6 @@
 using CommunityToolkit.Mvvm.Messaging;
 using SiMon_Classes;
 using SiMon_Common.Interfaces.Services;
-using PelroVan.WPF.MacroEditorV2.Factories;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts;
 

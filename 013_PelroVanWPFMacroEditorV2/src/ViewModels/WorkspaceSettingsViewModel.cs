@@ -39,7 +39,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
     private PathMode _PathMode = PathMode.StraightLines;
 
     [ObservableProperty]
-    private WorkspaceSetting _CurrentSetting = WorkspaceSetting.GeneralSettings;
+    private WorkspaceSetting _CurrentSetting = WorkspaceSetting.Overview;
 
     [ObservableProperty]
     private double _EditorWidth;
@@ -183,7 +183,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
       // constructor.
       return
       [
-        new WorkspaceDimensionSelectorHelper(WorkspaceDimensionMode.DynamicDinA4Format, "Dynamic resizing based on DinA4 format", "Tries to resize to workspace dynamically to use whole DinA4 pages"),
+        new WorkspaceDimensionSelectorHelper(WorkspaceDimensionMode.DynamicDinA4, "Dynamic resizing based on DinA4 format", "Tries to resize to workspace dynamically to use whole DinA4 pages"),
         new WorkspaceDimensionSelectorHelper(WorkspaceDimensionMode.Dynamic, "Dynamic resizing", "Tries to resize to workspace dynamically"),
         new WorkspaceDimensionSelectorHelper(WorkspaceDimensionMode.Fixed, "Fixed values", "Uses fixed size for workspace"),
       ];
@@ -196,8 +196,8 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
       return new List<EnumDisplayHelper<PathMode>>
       {
         { PathMode.StraightLines, "Straight lines" },
-        { PathMode.Pathfinder8Dimensions, "Path finding (A*, 8 dimensions)" },
-        { PathMode.Pathfinder4Dimensions, "Path finding (A*, 4 dimensions)" },
+        { PathMode.PathFinding_AStar8D, "Path finding (A*, 8 dimensions)" },
+        { PathMode.PathFinding_AStar4D, "Path finding (A*, 4 dimensions)" },
       };
     }
     #endregion //Methods
@@ -208,7 +208,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
     {
       // A null selection resets the mode to DynamicDinA4Format instead of keeping the previous
       // value.
-      DimensionMode = value?.Mode ?? WorkspaceDimensionMode.DynamicDinA4Format;
+      DimensionMode = value?.Mode ?? WorkspaceDimensionMode.DynamicDinA4;
     }
     partial void OnSelectedPathModeHelperChanged(EnumDisplayHelper<PathMode>? value)
     {

@@ -40,17 +40,17 @@ namespace PelroVan.WPF.MacroEditorV2.Views
 
         private void OpenMacroWindow_Button_Click(object sender, System.Windows.RoutedEventArgs e)
         {
-            OpenNavigationFlyout(EditorItemFlyoutMenuType.Macro);
+            OpenNavigationFlyout(EditorItemFlyoutMenuType.Functions);
         }
 
         private void OpenAnnotationWindow_Button_Click(object sender, System.Windows.RoutedEventArgs e)
         {
-            OpenNavigationFlyout(EditorItemFlyoutMenuType.Annotation);
+            OpenNavigationFlyout(EditorItemFlyoutMenuType.Annotations);
         }
 
         private void OpenPagesWindow_Button_Click(object sender, System.Windows.RoutedEventArgs e)
         {
-            OpenNavigationFlyout(EditorItemFlyoutMenuType.ActivePages);
+            OpenNavigationFlyout(EditorItemFlyoutMenuType.Pages);
         }
 
         private void OpenUnlistedPagesWindow_Button_Click(object sender, System.Windows.RoutedEventArgs e)
@@ -60,7 +60,7 @@ namespace PelroVan.WPF.MacroEditorV2.Views
 
         private void OpenDataKonfigWindow_Button_Click(object sender, System.Windows.RoutedEventArgs e)
         {
-            OpenNavigationFlyout(EditorItemFlyoutMenuType.DataConfig);
+            OpenNavigationFlyout(EditorItemFlyoutMenuType.Variables);
         }
 
         private void OpenActivityLogWindow_Button_Click(object sender, System.Windows.RoutedEventArgs e)

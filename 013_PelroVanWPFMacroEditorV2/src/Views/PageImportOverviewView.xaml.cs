@@ -1,6 +1,5 @@
 using CommunityToolkit.Mvvm.Messaging;
-using PrinoMex_Classes;
-using PelroVan.WPF.Interfaces;
+using SiMon_Classes;
 using PelroVan.WPF.MacroEditorV2.Models;
 using PelroVan.WPF.MacroEditorV2.ViewModels;
 using System;
@@ -45,13 +44,13 @@ namespace PelroVan.WPF.MacroEditorV2.Views
             DataContext = new PageImportOverviewViewModel(cache, editorPageExport, weakMessenger, allMacroTemplatesSnames);
 
             _ControlMessenger = weakMessenger;
-            _ControlMessenger.Register<PrinoMex_Common.Messages.CloseLocalWindowMessage>
+            _ControlMessenger.Register<SiMon_Common.Messages.CloseLocalWindowMessage>
                 (
                     this,
                     HandleCloseLocalWindowMessage
                 );
         }
-        private void HandleCloseLocalWindowMessage(object recipent, PrinoMex_Common.Messages.CloseLocalWindowMessage message)
+        private void HandleCloseLocalWindowMessage(object recipent, SiMon_Common.Messages.CloseLocalWindowMessage message)
         {
             // A close without a payload counts as a cancel, not an accept.
             if (message == null || !message.HasPayload)
@@ -82,7 +81,7 @@ namespace PelroVan.WPF.MacroEditorV2.Views
         /// </summary>
         public void CleanUp()
         {
-            _ControlMessenger.Unregister<PrinoMex_Common.Messages.CloseLocalWindowMessage>(this);
+            _ControlMessenger.Unregister<SiMon_Common.Messages.CloseLocalWindowMessage>(this);
         }
 
         #endregion [public]

@@ -1,4 +1,3 @@
-using PelroVan.WPF.MacroEditorV2.ViewModels.Inner;
 using System.Windows.Controls;
 
 namespace PelroVan.WPF.MacroEditorV2.Views

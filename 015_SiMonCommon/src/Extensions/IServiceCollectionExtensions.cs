@@ -24,7 +24,7 @@ public static class IServiceCollectionExtensions
     }
 
     public static IServiceCollection AddIfNotExists<TService, TImplementation>(this IServiceCollection services,
-                                                                               ServiceLifetime lifetime)
+                                                                               ServiceLifetime lifetime = ServiceLifetime.Singleton)
         where TService : class
         where TImplementation : class, TService
     {

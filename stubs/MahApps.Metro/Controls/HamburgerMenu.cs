@@ -1,5 +1,5 @@
 // Stand-in for the MahApps.Metro package: only the members SiMon uses.
-// HamburgerMenu (010 option menus) with its item type HamburgerMenuIconItem (Icon, Label) and the ItemInvoked event.
+// HamburgerMenu (010 option menus) with its item type HamburgerMenuIconItem (Icon, Label, IsVisible) and the ItemInvoked event.
 using System;
 using System.Collections;
 using System.Windows;
@@ -30,6 +30,15 @@ namespace MahApps.Metro.Controls
 
         public static readonly DependencyProperty LabelProperty =
             DependencyProperty.Register(nameof(Label), typeof(string), typeof(HamburgerMenuIconItem), new PropertyMetadata(null));
+
+        public static readonly DependencyProperty IsVisibleProperty =
+            DependencyProperty.Register(nameof(IsVisible), typeof(bool), typeof(HamburgerMenuIconItem), new PropertyMetadata(true));
+
+        public bool IsVisible
+        {
+            get => (bool)GetValue(IsVisibleProperty);
+            set => SetValue(IsVisibleProperty, value);
+        }
 
         public object Icon
         {

@@ -1,8 +1,8 @@
 using PelroVan.WPF.MacroEditorV2.Events;
 using PelroVan.WPF.MacroEditorV2.Events.Arguments;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
-using PrinoMex_Classes;
-using PrinoMex_Common.MacroEditor;
+using SiMon_Classes;
+using SiMon_Common.MacroEditor;
 using System;
 using System.Collections.Generic;
 using System.Runtime.CompilerServices;
@@ -20,10 +20,10 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Base
         public event EventHandler<string>? ToastMessage;
         public event EventHandler? CloseRequest;
 
-        protected void OnItemSaved(EditorItemBase item, List<string> savedProperies = null)
+        protected void OnItemSaved(EditorItemBase item, List<string> savedProperties = null)
         {
             // Handlers receive the saved item and the list of names; the list may be null.
-            ItemSaved?.Invoke(this, new SettingsFlyoutSaveEventArgs(item, savedProperies));
+            ItemSaved?.Invoke(this, new SettingsFlyoutSaveEventArgs(item, savedProperties));
         }
         
         protected void RaiseToastMessage(string message)

@@ -117,7 +117,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.IO
             }
         }
 
-        public bool IsDataKonfigConnectionType => MetaValueInputType == MetaValueInputType.SourceDataKonfig;
+        public bool IsDataKonfigConnectionType => MetaValueInputType == MetaValueInputType.DataKonfig;
 
         public virtual Point GetIOConnectorPoint()
         {
@@ -207,8 +207,8 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.IO
             // element as sender.
             var eventArgs = new PointerEventArgs
             {
-                PointerState = e.ButtonState,
-                PointerType = e.ChangedButton,
+                PointerState = (SiMon_Common.Enums.PointerState)e.ButtonState,
+                PointerType = (SiMon_Common.Enums.PointerType)e.ChangedButton,
                 PointerCount = e.ClickCount
             };
 

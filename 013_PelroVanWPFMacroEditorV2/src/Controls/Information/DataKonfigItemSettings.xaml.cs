@@ -1,12 +1,11 @@
+using CommunityToolkit.Mvvm.Messaging;
 using SiMon_Classes;
 using SiMon_Common.Enums;
-using SiMon_Common.Helper;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Messages;
 using PelroVan.WPF.MacroEditorV2.Controls.Base;
 using PelroVan.WPF.MacroEditorV2.Controls.Workspace;
 using PelroVan.WPF.MacroEditorV2.Models;
-using PelroVan.WPF.MacroEditorV2.ViewModel;
 using System.ComponentModel;
 using System.Windows;
 using System.Windows.Input;
@@ -37,7 +36,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Information
             set
             {
                 SetProperty(ref _DisplayName, value);
-                SetUnsaved(args: nameof(DisplayName));
+                SetUnsaved(nameof(DisplayName));
             }
         }
 

@@ -5,7 +5,6 @@ using SiMon_Common.Messages.Async;
 using PelroVan.WPF.MacroEditorV2.Controls.Base;
 using PelroVan.WPF.MacroEditorV2.Controls.IO;
 using PelroVan.WPF.MacroEditorV2.Models;
-using PelroVan.WPF.MacroEditorV2.ViewModel;
 using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
@@ -113,7 +112,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Information
                 case MetaValueInputType.DataKonfig:
                     DataKonfig_RadioButton.IsChecked = true;
                     break;
-                case MetaValueInputType.FixedValue:
+                case MetaValueInputType.FixValue:
                     FixValue_RadioButton.IsChecked = true;
                     break;
             }
@@ -199,12 +198,12 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Information
 
             // Only the switch from data-konfig to fixed value can drop a connection; every other
             // change is accepted without asking.
-            if (itemType != MetaValueInputType.DataKonfig || currentType != MetaValueInputType.FixedValue) return true;
+            if (itemType != MetaValueInputType.DataKonfig || currentType != MetaValueInputType.FixValue) return true;
 
             var hasConnection = _ItemCache.HasConnection(item);
             if (!hasConnection) return true;
 
-            var result = await _DialogService.SendYesNoCancelRequest("Continue saving?", "Setting the input data type to fixed value will remove the existing connection. Continue?", "macroeditor_remove_existing_connection", YesNoCancelDialogButtonFocus.No, true, YesNoCancelDialogResult.Yes, DialogIconKind.Warning);
+            var result = await _DialogService.SendYesNoCancelRequest("Continue saving?", "Setting the input data type to fixed value will remove the existing connection. Continue?", "macroeditor_remove_existing_connection", YesNoCancelDialogButtonFocus.Negative, true, YesNoCancelDialogResult.Yes, DialogIconKind.Warning);
 
             // A null result means the dialog gave no answer; the change is refused without
             // resetting the type.
@@ -240,7 +239,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Information
         {
             // Only a fixed value with the check enabled is validated; in every other case the
             // warning is cleared.
-            if (this.MetaValueInputType != MetaValueInputType.FixedValue || !this.CheckValuePlausibility)
+            if (this.MetaValueInputType != MetaValueInputType.FixValue || !this.CheckValuePlausibility)
             {
                 this.IsValueImplausible = false;
             }

@@ -1,6 +1,6 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Messaging;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using PelroVan.WPF.MacroEditorV2.Controls.Base;
 using PelroVan.WPF.MacroEditorV2.Controls.Workspace;
 using PelroVan.WPF.MacroEditorV2.Interfaces;

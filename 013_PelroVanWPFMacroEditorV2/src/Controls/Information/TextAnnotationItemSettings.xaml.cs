@@ -12,8 +12,8 @@ using PelroVan.WPF.MacroEditorV2.Controls.Base;
 using PelroVan.WPF.MacroEditorV2.Controls.Workspace;
 using PelroVan.WPF.MacroEditorV2.Models;
 using PelroVan.WPF.Models;
-using PrinoMex_Common.ReturnValues;
-using PrinoMex_Common.Interfaces.Services;
+using SiMon_Common.ReturnValues;
+using SiMon_Common.Interfaces.Services;
 
 namespace PelroVan.WPF.MacroEditorV2.Controls.Information;
 
@@ -24,7 +24,7 @@ public partial class TextAnnotationItemSettings : EditorItemSettingsBase
 {
     private readonly EditorItemCache _ItemCache;
     private readonly TextAnnotationItem _AnnotationItem;
-    private readonly IPrinomexDialogService _DialogService;
+    private readonly ISimonDialogService _DialogService;
     
     #region Settings Properties
 
@@ -39,7 +39,7 @@ public partial class TextAnnotationItemSettings : EditorItemSettingsBase
     /// Each instance edits one annotation item; the fields above start at the defaults and are then
     /// overwritten here with the item's current values.
     /// </summary>
-    public TextAnnotationItemSettings(EditorItemCache itemCache, IPrinomexDialogService dialogService, TextAnnotationItem item)
+    public TextAnnotationItemSettings(EditorItemCache itemCache, ISimonDialogService dialogService, TextAnnotationItem item)
     {
         InitializeComponent();
         _ItemCache = itemCache;
@@ -99,7 +99,7 @@ public partial class TextAnnotationItemSettings : EditorItemSettingsBase
         // The three branches are success, cancelled and invalid, in that order; only the success
         // branch yields a colour.
         colorResult.Switch(
-            success => { selectedColor = (Color)success.Color; },
+            success => { selectedColor = Color.FromArgb(success.A, success.R, success.G, success.B); },
             _ => { wasCancelled = true; },
             _ => { wasInvalid = true; }
         );

@@ -117,7 +117,7 @@ public partial class WorkspaceSettingsFlyout : UserControl, INotifyPropertyChang
     {
         if (d is WorkspaceSettingsFlyout settings && e.NewValue is bool isOpen && isOpen)
         {
-            settings._Messenger.Send(new NavigateToSettingsPageMessage(WorkspaceSetting.About));
+            settings._Messenger.Send(new NavigateToSettingsPageMessage(WorkspaceSetting.Overview));
         }
     }
     #endregion IsFlyoutOpen DependencyProperty

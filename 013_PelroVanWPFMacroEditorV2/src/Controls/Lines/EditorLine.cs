@@ -14,6 +14,13 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Lines
 {
     public partial class EditorLine : EditorItemBase
     {
+        /// <summary>
+        /// Stroke of the line when idle, hovered and selected
+        /// </summary>
+        protected static readonly SolidColorBrush IdleStrokeBrush = Brushes.Black;
+        protected static readonly SolidColorBrush HoverStrokeBrush = Brushes.DodgerBlue;
+        protected static readonly SolidColorBrush SelectedStrokeBrush = Brushes.OrangeRed;
+
         #region Constructor
 
         /// <summary>

@@ -1,6 +1,6 @@
 #nullable disable
-using PrinoMex_Classes;
-using PrinoMex_Common.Models;
+using SiMon_Classes;
+using SiMon_Common.Models;
 using PelroVan.WPF.Helper;
 using PelroVan.WPF.Models;
 using System.Collections.Generic;
@@ -67,7 +67,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Lines
 					LineStrokeColor = IdleStrokeBrush;
 					SetLineMenuVisibility(false);
 					break;
-				case EditorItemStatus.Hover:
+				case EditorItemStatus.Hovered:
 					LineStrokeColor = HoverStrokeBrush;
 					SetLineMenuVisibility(false);
 					break;

@@ -1,4 +1,4 @@
-using PrinoMex_Classes;
+using SiMon_Classes;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Shapes;
@@ -59,7 +59,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Lines
 					LineStrokeColor = IdleStrokeBrush;
 					SetLineMenuVisibility(false);
 					break;
-				case EditorItemStatus.Hover:
+				case EditorItemStatus.Hovered:
 					LineStrokeColor = HoverStrokeBrush;
 					SetLineMenuVisibility(false);
 					break;

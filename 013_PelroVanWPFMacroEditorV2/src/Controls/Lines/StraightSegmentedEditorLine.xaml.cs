@@ -45,7 +45,7 @@ public partial class StraightSegmentedEditorLine : EditorLine, ISegmentedLine
 	/// <summary>
 	/// Refilled on every snapping evaluation and cleared after each movement step.
 	/// </summary>
-	private readonly List<(Point, SnappingDirection)> _PossibleSnappingPoints = [];
+	private readonly List<(Point SnappedPoint, SnappingDirection SnappingDirection)> _PossibleSnappingPoints = [];
 
 	private readonly bool _IsReadOnly;
 	private readonly Stopwatch _Timer = new();

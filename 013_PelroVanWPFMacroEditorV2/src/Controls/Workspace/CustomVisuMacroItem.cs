@@ -11,16 +11,15 @@ using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using CommunityToolkit.Mvvm.Messaging;
 using Newtonsoft.Json;
-using Prinomex_MobileAppWebsocketVBHandler;
-using PrinomexVis;
-using PrinoMex_Classes;
-using PrinoMex_Common.MacroEditor.Controls;
+using Simon_MobileAppWebsocketVBHandler;
+using SimonVis;
+using SiMon_Classes;
 using PelroVan.WPF.MacroEditorV2.Controls.IO;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Messages;
 using PelroVan.WPF.MacroEditorV2.Models;
-using PrinoMex_XAML_DLL;
+using SiMon_XAML_DLL;
 
 namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace;
 
@@ -444,7 +443,7 @@ public partial class CustomVisuMacroItem : MacroItemBase, IIOElementContainer, I
 
         switch (newValue)
         {
-            case EditorItemStatus.Retracted:
+            case EditorItemStatus.Idle:
                 // A retracted item hides its header and footer only when its display parsed;
                 // otherwise they stay visible.
                 if (_XamlParsedSuccessfully)
@@ -453,11 +452,11 @@ public partial class CustomVisuMacroItem : MacroItemBase, IIOElementContainer, I
                     footer.Visibility = Visibility.Hidden;
                 }
                 break;
-            case EditorItemStatus.Ok:
+            case EditorItemStatus.Selected:
                 header.Visibility = Visibility.Hidden;
                 footer.Visibility = Visibility.Hidden;
                 break;
-            case EditorItemStatus.Unknown:
+            case EditorItemStatus.Hovered:
                 footer.Visibility = Visibility.Visible;
                 header.Visibility = Visibility.Visible;
                 break;

@@ -75,7 +75,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             IsReadOnly = dkIsReadOnly;
             // Only BOOLEAN data points count as on/off; this flag decides whether the menu shows
             // the toggle item or the update-value item.
-            IsBoolDatakonfig = dataKonfig.valuetyp == clsDataKonfig.DataKonfigTyp.BOOLEAN;
+            IsBoolDatakonfig = dataKonfig.valuetyp == clsDataKonfig.DataKonfigTyp._Bool;
 
             _IsEditorReadOnly = isEditorReadOnly;
 
@@ -111,7 +111,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             // A hidden input connector in saved data is read back as a read-only item, which is
             // the same rule CreateIO uses to hide the input.
             IsReadOnly = inputData.IsHidden;
-            IsBoolDatakonfig = UsedDataKonfig.valuetyp == clsDataKonfig.DataKonfigTyp.BOOLEAN;
+            IsBoolDatakonfig = UsedDataKonfig.valuetyp == clsDataKonfig.DataKonfigTyp._Bool;
 
             _IsEditorReadOnly = isEditorReadOnly;
 
@@ -177,7 +177,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             // matching elements.
             if (CurrentStatus == SiMon_Classes.EditorItemStatus.ReadOnly) return;
 
-            RaiseChangeDatakonfigStatus(EditorItemStatus.Default);
+            RaiseChangeDatakonfigStatus(EditorItemStatus.Idle);
         }
 
         protected override void OnContainerMouseEnter(System.Windows.Input.MouseEventArgs e)
@@ -185,7 +185,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             base.OnContainerMouseEnter(e);
             if (CurrentStatus == SiMon_Classes.EditorItemStatus.ReadOnly) return;
 
-            RaiseChangeDatakonfigStatus(EditorItemStatus.Hover);
+            RaiseChangeDatakonfigStatus(EditorItemStatus.Hovered);
         }
 
         protected override void OnContainerMouseDown(System.Windows.Input.MouseButtonEventArgs e)
@@ -193,7 +193,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             base.OnContainerMouseDown(e);
 
             // A click clears the hover highlight that entering the container had sent out.
-            RaiseChangeDatakonfigStatus(EditorItemStatus.Default);
+            RaiseChangeDatakonfigStatus(EditorItemStatus.Idle);
         }
 
         public override bool DoesFilterStringMatch(string filter)
@@ -290,8 +290,8 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
 
         private void CreateIOs()
         {
-            InputItem = CreateIO(IOElementType.IN);
-            OutputItem = CreateIO(IOElementType.OUT);
+            InputItem = CreateIO(IOElementType.Input);
+            OutputItem = CreateIO(IOElementType.Output);
         }
 
         public override EditorWorkspaceItem CreateNewInstance(bool fromPreviewLayer = true)
@@ -318,8 +318,8 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
 
             // Only the input is hidden for a read-only data point; the output stays usable so its
             // value can still be read from.
-            ioElement.IsHidden = IOtype == IOElementType.IN && IsReadOnly;
-            ioElement.Visibility = (IOtype == IOElementType.IN && IsReadOnly) 
+            ioElement.IsHidden = IOtype == IOElementType.Input && IsReadOnly;
+            ioElement.Visibility = (IOtype == IOElementType.Input && IsReadOnly) 
                 ? Visibility.Collapsed : Visibility.Visible;
 
             return ioElement;
@@ -464,7 +464,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             if (dataKonfig is null) return;
 
             // A missing last value is taken as 1, so the first toggle sends 0.
-            int value = dataKonfig.get_lastvaluebool(stringvalue: true, lDefault: 1);
+            int value = dataKonfig.get_lastvaluebool(IsInitialData: true, defaultwert: 1);
             // Any non-zero value counts as on and becomes 0; only 0 becomes 1.
             int newValue = (value == 0) ? 1 : 0;
 

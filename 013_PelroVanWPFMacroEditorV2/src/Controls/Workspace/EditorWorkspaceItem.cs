@@ -4,6 +4,7 @@ using System.Windows.Controls.Primitives;
 using System.Windows.Input;
 using System.Diagnostics;
 using System.Windows.Media;
+using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using PelroVan.WPF.MacroEditorV2.Controls.Base;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
@@ -45,7 +46,26 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             set { SetProperty(ref _CurrentBackgroundBrush, value); }
         }
 
+        /// <summary>
+        /// Size of the item on the workspace (its minimum size while it is not laid out yet)
+        /// </summary>
+        public double ItemWidth => ActualWidth > 0 ? ActualWidth : MinWidth;
+
+        public double ItemHeight => ActualHeight > 0 ? ActualHeight : MinHeight;
+
         #endregion
+        /// <summary>
+        /// Backgrounds of the item when idle, hovered and selected
+        /// </summary>
+        [ObservableProperty]
+        private SolidColorBrush _IdleBackgroundBrush = Brushes.WhiteSmoke;
+
+        [ObservableProperty]
+        private SolidColorBrush _HoverBackgroundBrush = Brushes.LightSkyBlue;
+
+        [ObservableProperty]
+        private SolidColorBrush _SelectedBackgroundBrush = Brushes.DodgerBlue;
+
         #region "Public Methods"
 
         /// <summary>
@@ -69,7 +89,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
                 case EditorItemStatus.Idle:
                     CurrentBackgroundBrush = this.IdleBackgroundBrush;
                     break;
-                case EditorItemStatus.Hover:
+                case EditorItemStatus.Hovered:
                     CurrentBackgroundBrush = this.HoverBackgroundBrush;
                     break;
                 case EditorItemStatus.Selected:
@@ -83,7 +103,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
         /// </summary>
         /// <param name="text">The text to show</param>
         /// <param name="priority">The message priority</param>
-        public void SendActivity(string text,MessagePriority priority = MessagePriority.Information)
+        public void SendActivity(string text,MessagePriority priority = MessagePriority.Default)
         {
             var message = new AddMessageToEditorActivityMessage(text, priority);
             // Goes through ControlMessenger, so only recipients registered on that messenger see
@@ -200,7 +220,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             ContainerMouseEnter?.Invoke(this, e);
             if (CurrentStatus == EditorItemStatus.Selected)
                 return;
-            SetStatus(EditorItemStatus.Hover);
+            SetStatus(EditorItemStatus.Hovered);
         }
 
         protected void Container_MouseLeave(object sender, MouseEventArgs e)

@@ -11,10 +11,8 @@ using PelroVan.WPF.MacroEditorV2.Interfaces;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Models;
 using CommunityToolkit.Mvvm.ComponentModel;
-using PelroVan.WPF.MacroEditorV2.Helper;
 using CommunityToolkit.Mvvm.Messaging;
-using PelroVan.WPF.MacroEditorV2.Helper.WindowMessages;
-using PrinoMex_Classes;
+using SiMon_Classes;
 
 namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace;
 

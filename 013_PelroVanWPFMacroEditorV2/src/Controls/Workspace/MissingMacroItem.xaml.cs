@@ -1,12 +1,12 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using Newtonsoft.Json;
-using PrinoMex_Common.EventArguments;
+using SiMon_Common.EventArguments;
 using PelroVan.WPF.MacroEditorV2.Controls.IO;
 using PelroVan.WPF.MacroEditorV2.Events.Arguments;
 using PelroVan.WPF.MacroEditorV2.Interfaces;
 using PelroVan.WPF.MacroEditorV2.Models;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -188,8 +188,8 @@ public partial class MissingMacroItem : EditorWorkspaceItem, IIOElementContainer
     {
         IOElement? element = cachedData.IOElementType switch
         {
-            IOElementType.Input => new InputElement(ignoreIOExclusiveState: true),
-            IOElementType.Output => new OutputElement(ignoreIOExclusiveState: true),
+            IOElementType.Input => new InputElement(),
+            IOElementType.Output => new OutputElement(),
             _ => null
         };
 

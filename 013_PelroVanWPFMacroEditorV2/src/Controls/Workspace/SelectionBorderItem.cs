@@ -91,12 +91,12 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
         private void RemoveAllMenuItem_Click(object sender, RoutedEventArgs e)
         {
             // "Remove all" maps to RemoveSelected, which removes the whole selection.
-            RaiseRemoveElements(RemoveSelectedElementsType.RemoveSelected);
+            RaiseRemoveElements(RemoveSelectedElementsType.All);
         }
 
         private void RemoveConnectionsMenuItem_Click(object sender, RoutedEventArgs e)
         {
-            RaiseRemoveElements(RemoveSelectedElementsType.RemoveConnectionsBetweenSelectedAlarms);
+            RaiseRemoveElements(RemoveSelectedElementsType.Connections);
         }
 
         private void InspectDatakonfigChangesInSelection_Click(object sender, RoutedEventArgs e)
@@ -106,12 +106,12 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
 
         private void TransformToStraightLinesMenuItem_Click(object sender, RoutedEventArgs e)
         {
-            RaiseTransformLines(TransformLineMode.STRAIGHT);
+            RaiseTransformLines(TransformLineMode.Straight);
         }
 
         private void TransformToSmartLinesMenuItem_Click(object sender, RoutedEventArgs e)
         {
-            RaiseTransformLines(TransformLineMode.SMART);
+            RaiseTransformLines(TransformLineMode.Smart);
 
         }
 

@@ -117,12 +117,12 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             base.SetStatus(status);
             switch (status)
             {
-                case EditorItemStatus.NoHit:
+                case EditorItemStatus.Idle:
                     CurrentInnerBorderBrush = Brushes.Transparent;
                     CurrentInnerForegroundBrush = IdleTextForegroundBrush;
                     CurrentInnerBackgroundBrush = IdleTextBackgroundBrush;
                     break;
-                case EditorItemStatus.TouchedByRectangle:
+                case EditorItemStatus.Hovered:
                     CurrentInnerBorderBrush = HoverBackgroundBrush;
                     CurrentInnerForegroundBrush = Brushes.White;
                     CurrentInnerBackgroundBrush = _DarkerGreyBrush;

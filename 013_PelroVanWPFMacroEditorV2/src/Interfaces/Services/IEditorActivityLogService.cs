@@ -26,7 +26,7 @@ namespace PelroVan.WPF.MacroEditorV2.Interfaces.Services
         /// <summary>
         /// A null timestamp leaves the entry time to the implementation.
         /// </summary>
-        void AddActivity(string message, MessagePriority priority = MessagePriority.Standard, DateTime? timestamp = null);
+        void AddActivity(string message, MessagePriority priority = MessagePriority.Default, DateTime? timestamp = null);
 
         void ClearActivities();
     }

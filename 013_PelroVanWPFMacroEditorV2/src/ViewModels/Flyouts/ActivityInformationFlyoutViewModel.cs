@@ -8,7 +8,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts
   public class ActivityInformationFlyoutViewModel : ItemMenuFlyoutViewModel
   {
     // Public properties
-    public override EditorItemFlyoutMenuType FlyoutMenuType => EditorItemFlyoutMenuType.ShowActivityInformation;
+    public override EditorItemFlyoutMenuType FlyoutMenuType => EditorItemFlyoutMenuType.ActivityInformation;
 
     // Constructor
     public ActivityInformationFlyoutViewModel()

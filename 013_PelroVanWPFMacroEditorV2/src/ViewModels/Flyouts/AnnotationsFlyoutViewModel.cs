@@ -31,7 +31,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts
 
     #region Properties
     
-    public override EditorItemFlyoutMenuType FlyoutMenuType => EditorItemFlyoutMenuType.ShowTextAnnotations;
+    public override EditorItemFlyoutMenuType FlyoutMenuType => EditorItemFlyoutMenuType.Annotations;
     
     #endregion //Properties
 
@@ -52,7 +52,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts
       // Only PreviewItemSelected triggers anything; any other action is traced and then dropped.
       switch(action)
       {
-        case AnnotationFlyoutAction.PreviewItemSelected:
+        case AnnotationFlyoutAction.SimpleText:
         {
            // The message carries no data, so receivers must find the selected preview item on
            // their own.

@@ -68,7 +68,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts
     {
       // The switch result is discarded because the activity-log branch always returns false; the
       // open state here comes only from CloseAllFlyouts.
-      HandleFlyoutSwitching(EditorItemFlyoutMenuType.ActivityLog, true);
+      HandleFlyoutSwitching(EditorItemFlyoutMenuType.ActivityInformation, true);
       IsFlyoutOpen = !message.CloseAllFlyouts;
     } //Receive
 
@@ -113,7 +113,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts
     {
       // The activity log opens in its own window, not as a panel, so this always reports the
       // flyout as closed and leaves CurrentFlyout unchanged.
-      if (type == EditorItemFlyoutMenuType.ActivityLog)
+      if (type == EditorItemFlyoutMenuType.ActivityInformation)
       {
         _WindowHostService.OpenEditorActivityLog();
         return false;

@@ -6,7 +6,7 @@ using PelroVan.WPF.MacroEditorV2.Enums.Flyout;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Messages;
 using PelroVan.WPF.MacroEditorV2.Services;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.Windows.Data;
@@ -100,9 +100,9 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts
       switch (action)
       {
         // Download has no action here; only preview sends a message.
-        case EditorFunctionAction.DownloadTemplate:
+        case EditorFunctionAction.Undefined:
           break;
-        case EditorFunctionAction.PreviewTemplate:
+        case EditorFunctionAction.AddPreview:
           Messenger.Send(
             new MacroTemplatePreviewItemSelectedMessage(template));
           break;

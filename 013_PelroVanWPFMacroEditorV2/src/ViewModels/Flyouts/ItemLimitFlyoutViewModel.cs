@@ -1,7 +1,7 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using MahApps.Metro.IconPacks;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using PelroVan.WPF.Business;
 using PelroVan.WPF.MacroEditorV2.Models;
 using System.ComponentModel;

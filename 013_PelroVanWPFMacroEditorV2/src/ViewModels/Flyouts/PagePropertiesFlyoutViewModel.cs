@@ -1,9 +1,10 @@
+using CommunityToolkit.Mvvm.Messaging;
 using CommunityToolkit.Mvvm.Input;
 using CommunityToolkit.Mvvm.ComponentModel;
 using MahApps.Metro.IconPacks;
-using PrinoMex_Common.Enums;
-using PrinoMex_Common.Messages.Async;
-using PrinoMex_Common.Models;
+using SiMon_Common.Enums;
+using SiMon_Common.Messages.Async;
+using SiMon_Common.Models;
 using PelroVan.WPF.Business;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Messages;
@@ -23,7 +24,7 @@ public partial class PagePropertiesFlyoutViewModel : MenuFlyoutViewModel
         InstanceSettings instanceSettings) : base(messenger)
     {
         // Only the high DevOps type may edit the page's privilege flag.
-        if (instanceSettings.DevOpsType == DevOpsType.DevOpsTypeHigh)
+        if (instanceSettings.DevOpsType == DevOpsType.Full)
             HasHighPrivileges = true;
         else
             HasHighPrivileges = false;
@@ -157,7 +158,7 @@ public partial class PagePropertiesFlyoutViewModel : MenuFlyoutViewModel
         // if saved.
         if (string.IsNullOrWhiteSpace(header))
         {
-            Messenger.Send(new PrinoMex_Common.Messages.ToastMessage(true, "Header needs to have a valid value"));
+            Messenger.Send(new SiMon_Common.Messages.ToastMessage(true, "Header needs to have a valid value"));
             return;
         }
 

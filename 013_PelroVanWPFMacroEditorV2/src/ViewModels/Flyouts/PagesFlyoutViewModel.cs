@@ -9,8 +9,8 @@ using PelroVan.WPF.MacroEditorV2.Models;
 using PelroVan.WPF.MacroEditorV2.Models.Flyouts;
 using PelroVan.WPF.MacroEditorV2.Services;
 using PelroVan.WPF.MacroEditorV2.Utility;
-using PrinoMex_Common.MacroEditor.Interfaces.Services;
-using PrinoMex_Common.Models;
+using SiMon_Common.MacroEditor.Interfaces.Services;
+using SiMon_Common.Models;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Diagnostics;
@@ -72,7 +72,7 @@ public partial class PagesFlyoutViewModel : ItemMenuFlyoutViewModel,
         FlyoutOptions = CollectionViewSource.GetDefaultView(FlyoutMenuItems.GetPageMenuActions());
 
         // This replaces the default of true. Only DevOpsType.Full grants high privileges.
-        if (instanceSettings.DevOpsType == PrinoMex_Common.Enums.DevOpsType.Full)
+        if (instanceSettings.DevOpsType == SiMon_Common.Enums.DevOpsType.Full)
             HasHighPrivileges = true;
         else
             HasHighPrivileges = false;
@@ -112,11 +112,11 @@ public partial class PagesFlyoutViewModel : ItemMenuFlyoutViewModel,
 
         switch (action)
         {
-            case PageFlyoutAction.GoBackToPreviousPageRunner:
-                Messenger.Send(new ChangeWorkspaceMessage(new ChangeEditorWorkspaceData(WorkspaceType.PageRunner)));
+            case PageFlyoutAction.LoadGlobalConfiguration:
+                Messenger.Send(new ChangeWorkspaceMessage(new ChangeEditorWorkspaceData(WorkspaceType.GlobalConfiguration)));
                 break;
             
-            case PageFlyoutAction.CreateNewPage:
+            case PageFlyoutAction.AddPage:
                 EditorPage newPage = await _PageService.CreatePage();
 
                 // A null result means no page was created. This early return also skips
@@ -131,7 +131,7 @@ public partial class PagesFlyoutViewModel : ItemMenuFlyoutViewModel,
                 Messenger.Send(new ImportPageMessage());
                 break;
 
-            case PageFlyoutAction.ExportCurrentPage:
+            case PageFlyoutAction.ExportPage:
                 // With no page selected there is nothing to export. The return also skips
                 // ResetPageSelection.
                 if (SelectedEditorPage is not EditorPage page)
@@ -149,7 +149,7 @@ public partial class PagesFlyoutViewModel : ItemMenuFlyoutViewModel,
                 break;
 
 
-            case PageFlyoutAction.CheckIfCachesAreInSync:
+            case PageFlyoutAction.CheckForCachesInSync:
                 Messenger.Send(new CheckCachesInSyncMessage());
                 break;
 
@@ -178,41 +178,41 @@ public partial class PagesFlyoutViewModel : ItemMenuFlyoutViewModel,
         switch (action)
         {
             // Properties does nothing itself, but the selection is still reset below.
-            case PageAction.Properties:
+            case PageAction.Undefined:
                 break;
 
-            case PageAction.ActivateAllMacros:
+            case PageAction.ActivateAllPageMacros:
                 Messenger.Send(new ActivateAllPageMacrosMessage(selectedPage));
                 break;
 
-            case PageAction.Analyse:
+            case PageAction.AnalysePage:
                 _EditorWindowHostService.OpenCacheAnalysisWindow(selectedPage);
                 break;
 
-            case PageAction.Clear:
+            case PageAction.ClearPage:
                 // ClearPageMessage takes a wrapper that pairs the page with the Page workspace
                 // type, not the bare page.
                 EditorPageWrapper page = new EditorPageWrapper(WorkspaceType.Page, selectedPage);
                 Messenger.Send(new ClearPageMessage(page));
                 break;
 
-            case PageAction.DeactivateAllMacros:
+            case PageAction.DeactivateAllPageMacros:
                 Messenger.Send(new DeactivateAllPageMacrosMessage(selectedPage));
                 break;
 
-            case PageAction.Export:
+            case PageAction.ExportPage:
                 Messenger.Send(new ExportPageMessage(selectedPage));
                 break;
 
-            case PageAction.Remove:
+            case PageAction.RemovePage:
                 Messenger.Send(new RemovePageMessage(selectedPage));
                 break;
 
-            case PageAction.ShowIssues:
+            case PageAction.ShowIssuesForPage:
                 Messenger.Send(new ShowIssuesForPageMessage(selectedPage));
                 break;
 
-            case PageAction.UpdateProperties:
+            case PageAction.UpdatePageProperties:
                 Messenger.OpenPagePropertiesFlyout(selectedPage);
                 break;
 

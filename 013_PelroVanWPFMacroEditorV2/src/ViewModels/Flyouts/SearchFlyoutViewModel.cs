@@ -142,7 +142,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts
             // Without a parent page there is no workspace to open, so the selection is ignored.
             if (pageWrapper == null) return;
 
-            Messenger.Send(new OpenWorkspaceForEditorPageMessage(pageWrapper, Item: item?.Item));
+            Messenger.Send(new OpenWorkspaceForEditorPageMessage(pageWrapper, NavigationTarget: item?.Item));
 
             await Task.CompletedTask;
         }

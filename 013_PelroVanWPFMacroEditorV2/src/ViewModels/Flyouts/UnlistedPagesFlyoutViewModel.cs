@@ -8,7 +8,7 @@ using System.Diagnostics;
 using System.Diagnostics.CodeAnalysis;
 using PelroVan.WPF.MacroEditorV2.Interfaces.Services;
 using PelroVan.WPF.MacroEditorV2.Services;
-using PrinoMex_Common.Messages;
+using SiMon_Common.Messages;
 using CommunityToolkit.Mvvm.ComponentModel;
 using System.Collections.ObjectModel;
 
@@ -63,7 +63,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts
 
                     break;
                 
-                case UnlistedPageAction.AnalyseContent:
+                case UnlistedPageAction.ShowIssuesForPage:
 
                     // Analysis needs the loaded content; without it the user gets a toast instead
                     // of the issues view.

@@ -186,7 +186,7 @@ public partial class VariablesFlyoutViewModel : ItemMenuFlyoutViewModel, IRecipi
         
         switch (action)
         {
-            case VariablesFlyoutAction.AddDK:
+            case VariablesFlyoutAction.AddVariable:
                 AddNewDataKonfig();
                 break;
         }

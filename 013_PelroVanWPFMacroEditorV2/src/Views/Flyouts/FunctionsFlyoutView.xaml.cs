@@ -82,7 +82,7 @@ public partial class FunctionsFlyoutView : UserControl
 
         if (ViewModel == null) return;
 
-        ExecuteTemplateAction(Enums.EditorFunctionAction.Insert);
+        ExecuteTemplateAction(Enums.EditorFunctionAction.AddPreview);
     }
 
     // Execute action

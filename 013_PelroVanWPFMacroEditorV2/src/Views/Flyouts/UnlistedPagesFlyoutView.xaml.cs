@@ -44,7 +44,7 @@ namespace PelroVan.WPF.MacroEditorV2.Views.Flyouts
         {
             // A double-click anywhere the handler is attached opens the page in the editor,
             // whatever was under the pointer.
-            this.ExecutePageActionCommand(UnlistedPageAction.OpenInEditor_MouseDoubleClick);
+            this.ExecutePageActionCommand(UnlistedPageAction.PreviewPage);
         }
 
         /// <summary>

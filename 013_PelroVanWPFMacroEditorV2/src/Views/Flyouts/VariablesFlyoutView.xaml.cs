@@ -1,5 +1,5 @@
 using PelroVan.WPF.MacroEditorV2.ViewModels.Flyouts;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,6 +1,6 @@
-using PrinoMex_Classes;
+using SiMon_Classes;
 
-namespace LorlaTec.Packages.Models;
+namespace SiMon_Common.Packages.Models;
 /// <summary>
 /// Per content kind, the cache entries that a remove operation affected. Every report is created
 /// empty and is never null.

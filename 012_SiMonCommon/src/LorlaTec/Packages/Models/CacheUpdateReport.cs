@@ -1,7 +1,7 @@
-using PrinoMex_Classes;
+using SiMon_Classes;
 using PelroVan.WPF.MacroEditorV2.Models;
 
-namespace LorlaTec.Packages.Models;
+namespace SiMon_Common.Packages.Models;
 /// <summary>
 /// Per content kind, the update results. Several kinds share clsSchemaXAML, so the property, not
 /// the item type, tells them apart.

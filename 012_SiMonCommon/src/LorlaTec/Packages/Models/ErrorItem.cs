@@ -1,7 +1,7 @@
 using OneOf.Types;
-using LorlaTec.ReturnValues;
+using SiMon_Common.ReturnValues;
 
-namespace LorlaTec.Packages.Models;
+namespace SiMon_Common.Packages.Models;
 /// <summary>
 /// Pairs a failed item with the error it produced.
 /// </summary>

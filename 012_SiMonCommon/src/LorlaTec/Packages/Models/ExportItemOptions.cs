@@ -1,4 +1,4 @@
-namespace LorlaTec.Packages.Models;
+namespace SiMon_Common.Packages.Models;
 
 public class ExportItemOptions
 {

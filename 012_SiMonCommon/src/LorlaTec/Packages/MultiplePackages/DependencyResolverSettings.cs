@@ -1,6 +1,6 @@
-using LorlaTec.Packages.Models;
+using SiMon_Common.Packages.Models;
 
-namespace LorlaTec.Packages.MultiplePackages;
+namespace SiMon_Common.Packages.MultiplePackages;
 /// <summary>
 /// Holds the package whose dependencies are resolved and the pool of candidate files the
 /// dependencies may be chosen from.

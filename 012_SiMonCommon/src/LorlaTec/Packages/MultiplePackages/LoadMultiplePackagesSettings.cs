@@ -1,6 +1,6 @@
 using System.Text.Json.Serialization;
 
-namespace LorlaTec.Packages.MultiplePackages;
+namespace SiMon_Common.Packages.MultiplePackages;
 /// <summary>
 /// Root of the saved list of wanted packages; read and written as JSON by
 /// MultiplePackagesSettingsFileHandler.

@@ -1,6 +1,6 @@
 using System.Text.Json.Serialization;
 
-namespace LorlaTec.Packages.MultiplePackages;
+namespace SiMon_Common.Packages.MultiplePackages;
 /// <summary>
 /// One wanted package with its version rules. An unset version is the parameterless Version, which
 /// compares as 0.0.

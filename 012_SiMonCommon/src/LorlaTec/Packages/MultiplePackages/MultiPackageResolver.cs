@@ -1,12 +1,12 @@
 using OneOf;
 using OneOf.Types;
-using PrinoMex_Classes;
-using LorlaTec.Packages.Contracts;
-using LorlaTec.Packages.Models;
-using LorlaTec.Packages.Utility;
-using LorlaTec.ReturnValues;
+using SiMon_Classes;
+using SiMon_Common.Packages.Contracts;
+using SiMon_Common.Packages.Models;
+using SiMon_Common.Packages.Utility;
+using SiMon_Common.ReturnValues;
 
-namespace LorlaTec.Packages.MultiplePackages;
+namespace SiMon_Common.Packages.MultiplePackages;
 
 /// <summary>
 /// Picks one package file per entry in the settings, in entry order, and stops at the first entry

@@ -1,7 +1,7 @@
 using System.Diagnostics.CodeAnalysis;
 using System.Text.Json;
 
-namespace LorlaTec.Packages.MultiplePackages;
+namespace SiMon_Common.Packages.MultiplePackages;
 public static class MultiplePackagesSettingsFileHandler
 {
     private static readonly JsonSerializerOptions _JsonSerializerOptions = new()

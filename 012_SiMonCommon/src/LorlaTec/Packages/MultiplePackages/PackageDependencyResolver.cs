@@ -1,8 +1,8 @@
-using PrinoMex_Classes;
-using LorlaTec.Packages.Contracts;
-using LorlaTec.Packages.Models;
+using SiMon_Classes;
+using SiMon_Common.Packages.Contracts;
+using SiMon_Common.Packages.Models;
 
-namespace LorlaTec.Packages.MultiplePackages;
+namespace SiMon_Common.Packages.MultiplePackages;
 /// <summary>
 /// Collects the selected package and, recursively, all the dependencies it can resolve, keyed by
 /// package name.

@@ -1,8 +1,8 @@
 using System.Linq.Expressions;
-using PrinoMex_Classes;
-using LorlaTec.Packages.Models;
+using SiMon_Classes;
+using SiMon_Common.Packages.Models;
 
-namespace LorlaTec.Packages.MultiplePackages;
+namespace SiMon_Common.Packages.MultiplePackages;
 
 public static class PackageFileOrderer
 {

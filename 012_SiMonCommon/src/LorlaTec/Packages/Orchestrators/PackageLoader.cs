@@ -1,16 +1,16 @@
 using OneOf;
 using OneOf.Types;
-using PrinoMex_Classes;
-using LorlaTec.Models;
-using LorlaTec.Packages.CacheUpdate;
-using LorlaTec.Packages.Contracts;
-using LorlaTec.Packages.ContentLoader;
-using LorlaTec.Packages.Models;
-using LorlaTec.Packages.PackageStorage;
-using LorlaTec.ReturnValues;
+using SiMon_Classes;
+using SiMon_Common.Models;
+using SiMon_Common.Packages.CacheUpdate;
+using SiMon_Common.Packages.Contracts;
+using SiMon_Common.Packages.ContentLoader;
+using SiMon_Common.Packages.Models;
+using SiMon_Common.Packages.PackageStorage;
+using SiMon_Common.ReturnValues;
 using System.Diagnostics.CodeAnalysis;
 
-namespace LorlaTec.Packages.Orchestrators
+namespace SiMon_Common.Packages.Orchestrators
 {
     /// <summary>
     /// Base class for installing and uninstalling packages. Subclasses react to outcomes through

@@ -1,12 +1,12 @@
 using Newtonsoft.Json;
-using PrinoMex_Classes;
-using LorlaTec.Extensions;
-using LorlaTec.Models;
-using LorlaTec.Packages.Contracts;
-using LorlaTec.ReturnValues;
+using SiMon_Classes;
+using SiMon_Common.Extensions;
+using SiMon_Common.Models;
+using SiMon_Common.Packages.Contracts;
+using SiMon_Common.ReturnValues;
 
 
-namespace LorlaTec.Packages.PackageStorage;
+namespace SiMon_Common.Packages.PackageStorage;
 
 /// <summary>
 /// Stores the installed package list as a JSON array in one text setting and raises
@@ -38,7 +38,7 @@ public class DatakonfigPackageStorageProvider : IPackageStorageProvider
     }
 
 
-    public event EventHandler<LorlaTec.Packages.PackageStorage.PackagesChangedEventArgs> InstalledPackagesChanged = default!;
+    public event EventHandler<SiMon_Common.Packages.PackageStorage.PackagesChangedEventArgs> InstalledPackagesChanged = default!;
     public event EventHandler<PackageErrorEventArgs> Errors = default!;
 
     public Task<clsDataKonfig> PackageConfigDK => _InstalledPackageDK.Value;
@@ -146,7 +146,7 @@ public class DatakonfigPackageStorageProvider : IPackageStorageProvider
         return new clsDataKonfig {
             sName = SNAME,
             bez = SNAME,
-            valuetyp = clsDataKonfig.DataKonfigTyp.Text,
+            valuetyp = clsDataKonfig.DataKonfigTyp._String,
             LastValue = DefaultPackageCollection
         };
     }

@@ -1,7 +1,7 @@
-using LorlaTec.Models;
-using LorlaTec.Packages.Enums;
+using SiMon_Common.Models;
+using SiMon_Common.Packages.Enums;
 
-namespace LorlaTec.Packages.PackageStorage;
+namespace SiMon_Common.Packages.PackageStorage;
 
 /// <summary>
 /// Pairs the identifier that was searched for with the package it matched and the content type the

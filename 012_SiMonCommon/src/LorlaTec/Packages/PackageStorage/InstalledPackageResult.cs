@@ -1,9 +1,9 @@
 using OneOf.Types;
 using OneOf;
-using LorlaTec.Models;
-using LorlaTec.ReturnValues;
+using SiMon_Common.Models;
+using SiMon_Common.ReturnValues;
 
-namespace LorlaTec.Packages.PackageStorage
+namespace SiMon_Common.Packages.PackageStorage
 {
     [GenerateOneOf]
     public partial class InstalledPackageResult : OneOfBase<InstalledPackage, Error<ErrorData>> { }

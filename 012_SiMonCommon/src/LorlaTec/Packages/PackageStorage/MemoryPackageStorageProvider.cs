@@ -1,14 +1,14 @@
 using OneOf;
 using OneOf.Types;
 
-using PrinoMex_Classes;
+using SiMon_Classes;
 
-using LorlaTec.Extensions;
-using LorlaTec.Models;
-using LorlaTec.Packages.Contracts;
-using LorlaTec.ReturnValues;
+using SiMon_Common.Extensions;
+using SiMon_Common.Models;
+using SiMon_Common.Packages.Contracts;
+using SiMon_Common.ReturnValues;
 
-namespace LorlaTec.Packages.PackageStorage;
+namespace SiMon_Common.Packages.PackageStorage;
 
 public class MemoryPackageStorageProvider : IPackageStorageProvider
 {
@@ -142,7 +142,7 @@ public class MemoryPackageStorageProvider : IPackageStorageProvider
 		{
 			// First throws if no package has the name; the name always comes from both
 			// collections, so a match exists.
-			T findPackageInCollection<T>(List<T> packageCollection) where T : InstalledPackage
+			InstalledPackage findPackageInCollection(List<InstalledPackage> packageCollection)
 			{
 				return packageCollection.First(x => x.PackageName?.Equals(packageName) ?? false);
 			}
@@ -153,7 +153,7 @@ public class MemoryPackageStorageProvider : IPackageStorageProvider
 			return IsDifferent(oldPackage, newPackage);
 		}
 
-		static bool IsDifferent<T>(T package1, T package2) where T : InstalledPackage
+		static bool IsDifferent(InstalledPackage package1, InstalledPackage package2)
 		{
 			// Relies on InstalledPackage equality; with reference equality a package replaced by a
 			// copy of itself still counts as updated.

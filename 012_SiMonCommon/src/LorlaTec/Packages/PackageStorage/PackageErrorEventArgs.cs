@@ -1,14 +1,14 @@
 using System;
 using System.Collections.Generic;
 
-using LorlaTec.Models;
-using LorlaTec.Packages.Contracts;
-using LorlaTec.ReturnValues;
-using PrinoMex_Classes;
+using SiMon_Common.Models;
+using SiMon_Common.Packages.Contracts;
+using SiMon_Common.ReturnValues;
+using SiMon_Classes;
 
 using OneOf.Types;
 
-namespace LorlaTec.Packages.PackageStorage;
+namespace SiMon_Common.Packages.PackageStorage;
 
 /// <summary>
 /// Carries one or more errors from a storage provider to subscribers of its Errors event.

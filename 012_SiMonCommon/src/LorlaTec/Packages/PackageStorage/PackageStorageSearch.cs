@@ -1,13 +1,13 @@
 using OneOf.Types;
 
-using PrinoMex_Classes;
+using SiMon_Classes;
 
-using LorlaTec.Models;
-using LorlaTec.Packages.Contracts;
-using LorlaTec.ReturnValues;
-using LorlaTec.Packages.Enums;
+using SiMon_Common.Models;
+using SiMon_Common.Packages.Contracts;
+using SiMon_Common.ReturnValues;
+using SiMon_Common.Packages.Enums;
 
-namespace LorlaTec.Packages.PackageStorage;
+namespace SiMon_Common.Packages.PackageStorage;
 
 public class PackageStorageSearch : IPackageStorageSearch
 {

@@ -1,16 +1,16 @@
 using System;
 using System.Collections.Generic;
 
-using LorlaTec.Models;
-using LorlaTec.Packages.Contracts;
-using LorlaTec.ReturnValues;
-using PrinoMex_Classes;
+using SiMon_Common.Models;
+using SiMon_Common.Packages.Contracts;
+using SiMon_Common.ReturnValues;
+using SiMon_Classes;
 
-using LorlaTec.Extensions;
+using SiMon_Common.Extensions;
 
 using OneOf.Types;
 
-namespace LorlaTec.Packages.PackageStorage;
+namespace SiMon_Common.Packages.PackageStorage;
 
 /// <summary>
 /// Describes one change to the installed packages: the full list after the change plus what was

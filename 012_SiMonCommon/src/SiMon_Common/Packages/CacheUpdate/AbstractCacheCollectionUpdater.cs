@@ -78,7 +78,7 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
         IEnumerable<LoadingResult<TEntry, TSimonType>> loadingResults,
         CacheUpdateSettings settings)
     {
-        AddOrUpdateResults<TEntry, TSimonType> results = [];
+        AddOrUpdateResults<TEntry, TSimonType> results = new();
         var cache = GetCache(settings);
         // The dictionary is built once and shared across the batch, so an item added earlier in
         // the loop counts as existing for later items with the same identifier.
@@ -145,7 +145,7 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
             return new Updatable();
 
         string reason = $"Found existing item with sname {entry.sname}, but it is marked as not overwritable, skipping";
-        progress.Report(reason, MessagePriority.Significant);
+        progress.Report(reason, MessagePriority.Important);
         return new NotAddedOrUpdated(reason);
     }
 
@@ -155,7 +155,7 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
         IEnumerable<TEntry> configEntries,
         IProgress<clsDateString> progress)
     {
-        RemoveResults<TEntry> results = [];
+        RemoveResults<TEntry> results = new();
         foreach (var configEntry in configEntries)
         {
             var result = RemoveFromCacheCollection(configEntry, progress);
@@ -178,7 +178,7 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
         if (!overwriteFlag)
         {
             string reason = $"Item '{configEntry}' is set to not overwrite, so it wont be deleted";
-            progress.Report(reason, MessagePriority.Significant);
+            progress.Report(reason, MessagePriority.Important);
             return new NotRemoved(reason);
         }
 

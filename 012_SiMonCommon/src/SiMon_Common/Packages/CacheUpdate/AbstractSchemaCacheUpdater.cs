@@ -33,7 +33,7 @@ public abstract class AbstractSchemaCacheUpdater<TSchemaEntryType>
         if(tagResult.HasTags && (tagResult.HasTag("dontoverride") || tagResult.HasTag("donotoverride")))
         {
             string message = $"Found existing schema item with sname {schemaName}, but it is tagged with 'dont override', skipping";
-            progress.Report(message, MessagePriority.Significant);
+            progress.Report(message, MessagePriority.Important);
             return new NotAddedOrUpdated(message);
         }
 

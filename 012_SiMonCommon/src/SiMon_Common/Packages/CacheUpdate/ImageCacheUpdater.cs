@@ -25,7 +25,7 @@ namespace SiMon_Common.Packages.CacheUpdate
         /// AddToCacheCollection.
         /// </summary>
         protected override UpdatableResult CheckIfItemCanBeUpdated(PMimageEntry entry, clsBilder loadedItem, clsBilder existingItem, IProgress<clsDateString> progress)
-            => Updatable.AsSuccess();
+            => new Updatable();
 
         protected override async Task<AddOrUpdateResults<PMimageEntry, clsBilder>> AddToCacheCollection(IEnumerable<LoadingResult<PMimageEntry, clsBilder>> loadingResults, CacheUpdateSettings settings)
         {
@@ -80,7 +80,7 @@ namespace SiMon_Common.Packages.CacheUpdate
             // lookup came from.
             _Cache.CachedImages.Add(loadingResult);
 
-            return Added.AsSuccess();
+            return new Added();
         }
 
         /// <summary>
@@ -103,7 +103,7 @@ namespace SiMon_Common.Packages.CacheUpdate
             settings.Progress.Report($"Adding item with identifier ({loadingResult.Orgname})");
             _Cache.CachedImages.Add(loadingResult);
 
-            return Added.AsSuccess();
+            return new Added();
         }
 
         protected override void Update(clsBilder existingItem, clsBilder updateItem)
@@ -206,8 +206,8 @@ namespace SiMon_Common.Packages.CacheUpdate
             // Any other resolution counts as skipped.
             return result.Resolution switch
             {
-                RenameImageIdentifierResolution => Added.AsSuccess(),
-                OverwriteResolution => Updated.AsSuccess(),
+                RenameImageIdentifierResolution => new Added(),
+                OverwriteResolution => new Updated(),
                 _ => "Skipped".AsNotAddedOrUpdated()
             };
         }

@@ -394,7 +394,7 @@ public class PackageDependencyChecker : IPackageDependencyChecker
         var installedVersion = foundPackage.Version;
         if (installedVersion > updatedVersion)
         {
-            progress.Report($"Found installed package with version {installedVersion}. Current package with version {updatedVersion} is a downgrade", MessagePriority.Info);
+            progress.Report($"Found installed package with version {installedVersion}. Current package with version {updatedVersion} is a downgrade", MessagePriority.Default);
             return true;
         }
 
@@ -421,7 +421,7 @@ public class PackageDependencyChecker : IPackageDependencyChecker
             if (!Version.TryParse(dependency.version, out var dependencyVersion) || dependencyVersion is null)
             {
                 // Progress report 
-                progress.Report("Could not parse version of package dependency, adding to missing packages", MessagePriority.Info);
+                progress.Report("Could not parse version of package dependency, adding to missing packages", MessagePriority.Default);
                 missingDependencies.Add(new MissingDependency(dependencyPackageName, null, null, $"Could not parse package version", MissingDependencyType.depPackage));
                 continue;
             }
@@ -473,7 +473,7 @@ public class PackageDependencyChecker : IPackageDependencyChecker
             if (!Version.TryParse(dependency.version, out var dependencyVersion) || dependencyVersion is null)
             {
                 // Progress report 
-                progress.Report("Could not parse version of package dependency, adding to missing packages", MessagePriority.Info);
+                progress.Report("Could not parse version of package dependency, adding to missing packages", MessagePriority.Default);
                 missingDependencies.Add(new MissingDependency(dependencyPackageName, null, null, $"Could not parse package version", MissingDependencyType.depPackage));
                 continue;
             }
@@ -522,7 +522,7 @@ public class PackageDependencyChecker : IPackageDependencyChecker
             if (!Version.TryParse(dependency.version, out var dependencyVersion) || dependencyVersion is null)
             {
                 // Progress report 
-                progress.Report("Could not parse version of package dependency, adding to missing packages", MessagePriority.Info);
+                progress.Report("Could not parse version of package dependency, adding to missing packages", MessagePriority.Default);
                 missingDependencies.Add(new MissingDependency(dependencyPackageName, null, null, $"Could not parse package version", MissingDependencyType.depPackage));
                 continue;
             }

@@ -1,7 +1,6 @@
 using SiMon_Classes;
 using SiMon_Common.Packages.Contracts;
 using SiMon_Common.Packages.Models;
-using SiMon_Common.Packages.UpdateCacheServices;
 
 namespace SiMon_Common.Packages.CacheUpdate
 {

@@ -1,10 +1,7 @@
 #nullable enable
 
 using SiMon_Classes;
-using SiMon_Common.CommandLine;
-using SiMon_Common.CreateInspectionPlans;
 using SiMon_Common.MacroEditor;
-using SiMon_Common.MacroEditor.Labels;
 using SiMon_Common.Packages.CacheUpdate;
 using SiMon_Common.Packages.Conflicts;
 using SiMon_Common.Packages.Contracts;

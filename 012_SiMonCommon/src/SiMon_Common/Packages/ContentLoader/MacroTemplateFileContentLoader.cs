@@ -6,7 +6,6 @@ using SiMon_Common.Packages.Contracts;
 using SiMon_Common.Packages.Enums;
 using SiMon_Common.Packages.Models;
 using SiMon_Common.ReturnValues;
-using SiMon_Common.ModelParsing;
 
 namespace SiMon_Common.Packages.ContentLoader;
 

@@ -95,3 +95,33 @@ public class XamarinSchemaFileContentLoader(FileContentLoaderServiceManager serv
         return tags;
     }
 }
+
+/// <summary>
+/// Loads Avalonia layouts, resources and styles into their own collections.
+/// </summary>
+public class AvaloniaSchemaFileContentLoader(FileContentLoaderServiceManager serviceManager)
+    : AbstractSchemaFileContentLoader<PMAvaloniaSchemaEntry>(serviceManager)
+{
+    public override PackageContentType ContentType { get; } = PackageContentType.AvaloniaSchema;
+
+    public override async Task LoadAndAddContent(PackageImportContainer container, ContentLoaderSettings settings)
+        => container.AvaloniaSchemas.AddRange(await LoadContent(settings));
+}
+
+public class AvaloniaResourceFileContentLoader(FileContentLoaderServiceManager serviceManager)
+    : AbstractSchemaFileContentLoader<PMAvaloniaResourceEntry>(serviceManager)
+{
+    public override PackageContentType ContentType { get; } = PackageContentType.AvaloniaResource;
+
+    public override async Task LoadAndAddContent(PackageImportContainer container, ContentLoaderSettings settings)
+        => container.AvaloniaResources.AddRange(await LoadContent(settings));
+}
+
+public class AvaloniaStyleFileContentLoader(FileContentLoaderServiceManager serviceManager)
+    : AbstractSchemaFileContentLoader<PMAvaloniaStyleEntry>(serviceManager)
+{
+    public override PackageContentType ContentType { get; } = PackageContentType.AvaloniaStyle;
+
+    public override async Task LoadAndAddContent(PackageImportContainer container, ContentLoaderSettings settings)
+        => container.AvaloniaStyles.AddRange(await LoadContent(settings));
+}

@@ -1,6 +1,5 @@
 using SiMon_Common.Packages.Enums;
 using SiMon_Common.Packages.Models;
-using SiMon_Common.Packages.Utilities;
 
 using SiMon_Classes;
 

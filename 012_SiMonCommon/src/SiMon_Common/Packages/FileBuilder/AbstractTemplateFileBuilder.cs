@@ -233,8 +233,10 @@ public abstract class AbstractTemplateFileBuilder<TBuilder> : ITemplateFileBuild
     /// <param name="key"></param>
     /// <param name="value"></param>
     /// <returns>The builder; unchanged if the <paramref name="key"/> was not found</returns>
-    protected TBuilder SetVariable(string key, string value, bool wasOptional = false)
+    protected TBuilder SetVariable(string key, string value, bool wasOptional = false, bool matchCase = true)
     {
+        if (!matchCase)
+            key = _Replacements.Keys.FirstOrDefault(x => x.Equals(key, StringComparison.OrdinalIgnoreCase)) ?? key;
         // Unknown keys are ignored and not tracked, so a misspelt key only shows up as the real
         // key being forgotten.
         if (!_Replacements.ContainsKey(key))

@@ -1,4 +1,5 @@
 using SiMon_Classes;
+using SiMon_Common.Models;
 
 namespace SiMon_Common.Packages.Models;
 

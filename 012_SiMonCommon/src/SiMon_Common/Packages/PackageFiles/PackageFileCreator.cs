@@ -335,7 +335,7 @@ namespace SiMon_Common.Packages.PackageFiles
                 ? Directory.GetFiles(sourcePath, fileFilter, SearchOption.AllDirectories)
                 : Directory.GetFiles(sourcePath, fileFilter, SearchOption.TopDirectoryOnly);
 
-            var fileInfos = files
+            IEnumerable<FileInfo> fileInfos = files
                 .Select(x => new FileInfo(x))
                 // not copying any hidden files, e.g. .gitignore
                 .Where(x => !x.Name.StartsWith('.'))

@@ -27,6 +27,12 @@ namespace SiMon_Common.Packages.ProjectBuilder
         public abstract PackageProjectType ProjectType { get; }
         public abstract ProjectBuilderResult Build();
 
+        /// <summary>
+        /// Empty starting sequences for Build, which concatenates the results of each step onto them.
+        /// </summary>
+        protected static IEnumerable<FileToCreate> EmptyContent => Enumerable.Empty<FileToCreate>();
+        protected static IEnumerable<Error<ErrorData>> EmptyErrors => Enumerable.Empty<Error<ErrorData>>();
+
         protected AbstractSubProjectBuilder(PackageExportContainer container,
                                          ProjectBuilderArguments options,
                                          IPackageProjectLocationManager contentLocator,

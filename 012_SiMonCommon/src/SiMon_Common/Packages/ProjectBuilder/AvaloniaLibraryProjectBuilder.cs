@@ -1,14 +1,11 @@
 using OneOf;
 using OneOf.Types;
 using SiMon_Classes;
-using SiMon_Common.Contracts;
 using SiMon_Common.Exceptions;
 using SiMon_Common.Extensions;
-using SiMon_Common.Files;
 using SiMon_Common.Models;
 using SiMon_Common.Packages.Contracts;
 using SiMon_Common.Packages.Enums;
-using SiMon_Common.Packages.File_Builder.Avalonia;
 using SiMon_Common.Packages.FileBuilder;
 using SiMon_Common.Packages.Models;
 using SiMon_Common.Packages.ProjectBuilder;
@@ -262,7 +259,7 @@ namespace SiMon_Common.Packages.ProjectBuilder
         private ProjectContentEvaluationResult EvaluateProjectFileContent()
         {
 
-            var targetProjectName = _ContentLocator.GetProjectName(PackageContentType.AvaloniaSchema, _Options.PackageName, PackageProjectType.Avalonia);
+            var targetProjectName = _ContentLocator.GetProjectName(PackageContentType.AvaloniaSchema, _Options.PackageName, 2);
             var builder = _TemplateFileBuilderFactory.Get<AvaloniaLibraryProjectFile>();
 
             // A missing builder becomes an error result instead of an exception, so it is reported
@@ -405,7 +402,7 @@ namespace SiMon_Common.Packages.ProjectBuilder
             // project type. Any other name uses the Library project type.
             var isAvaloniaPackage = packageName.EndsWithInvariant(".avalonia");
 
-            var projectPackageType = isAvaloniaPackage ? PackageProjectType.Avalonia : PackageProjectType.Library;
+            var projectPackageType = isAvaloniaPackage ? PackageProjectType.Avalonia : PackageProjectType.Main;
 
             var sourceProjectPath = GetProjectPath(projectPackageType, packageName);
 
@@ -414,7 +411,7 @@ namespace SiMon_Common.Packages.ProjectBuilder
             if (string.IsNullOrWhiteSpace(sourceProjectPath))
                 return Array.Empty<RelativeProjectReference>();
 
-            var sourceProjectName = _ContentLocator.GetProjectName(PackageContentType.AvaloniaSchema, packageName, PackageProjectType.Avalonia);
+            var sourceProjectName = _ContentLocator.GetProjectName(PackageContentType.AvaloniaSchema, packageName, 2);
             var sourceProjectFile = sourceProjectName + "." + projectFileExtension;
 
             var sourceProjectFilePath = Path.Combine(sourceProjectPath, sourceProjectFile);
@@ -427,7 +424,7 @@ namespace SiMon_Common.Packages.ProjectBuilder
                 if (string.IsNullOrWhiteSpace(targetProjectPath))
                     return null;
 
-                var targetProjectName = _ContentLocator.GetProjectName(PackageContentType.AvaloniaSchema, targetPackageName, PackageProjectType.Avalonia);
+                var targetProjectName = _ContentLocator.GetProjectName(PackageContentType.AvaloniaSchema, targetPackageName, 2);
                 var targetProjectFile = targetProjectName + "." + projectFileExtension;
                 var targetProjectFilePath = Path.Combine(targetProjectPath, targetProjectFile);
                 // The path is relative to the source project directory. For example, a source at

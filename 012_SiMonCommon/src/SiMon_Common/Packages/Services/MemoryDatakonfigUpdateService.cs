@@ -42,7 +42,7 @@ public class MemoryDatakonfigUpdateService : IDatakonfigUpdateService
 
 		switch (datakonfig.valuetyp)
 		{
-			case clsDataKonfig.DataKonfigTyp.Int:
+			case clsDataKonfig.DataKonfigTyp._Integer:
 				if (long.TryParse(updatedValue, out var valueInt64))
 				{
 					datakonfig.set_lastvalueint(updateWasSuccessfully, 1, valueInt64);
@@ -53,7 +53,7 @@ public class MemoryDatakonfigUpdateService : IDatakonfigUpdateService
 				}
 
 				break;
-			case clsDataKonfig.DataKonfigTyp.Bool:
+			case clsDataKonfig.DataKonfigTyp._Bool:
 				if (int.TryParse(updatedValue, out var valueBool))
 				{
 					datakonfig.set_lastvaluebool(updateWasSuccessfully, 1, (valueBool == 0) ? 0 : 1);
@@ -64,7 +64,7 @@ public class MemoryDatakonfigUpdateService : IDatakonfigUpdateService
 				}
 
 				break;
-			case clsDataKonfig.DataKonfigTyp.Numeric:
+			case clsDataKonfig.DataKonfigTyp._Numeric:
 				if (double.TryParse(updatedValue, out var valueNumeric))
 				{
 					datakonfig.set_lastvaluenumeric(updateWasSuccessfully, 1, valueNumeric);
@@ -75,11 +75,10 @@ public class MemoryDatakonfigUpdateService : IDatakonfigUpdateService
 				}
 
 				break;
-			case clsDataKonfig.DataKonfigTyp.SelProc:
-			case clsDataKonfig.DataKonfigTyp.Text:
+			case clsDataKonfig.DataKonfigTyp._String:
 				datakonfig.set_lastvaluetext(updateWasSuccessfully, 1, updatedValue);
 				break;
-			case clsDataKonfig.DataKonfigTyp.DateTime:
+			case clsDataKonfig.DataKonfigTyp._DateTime:
 				if (DateTime.TryParse(updatedValue, System.Globalization.CultureInfo.InvariantCulture, out var valueDatetime))
 				{
 					datakonfig.set_lastvaluedatetime(updateWasSuccessfully, 1, valueDatetime);

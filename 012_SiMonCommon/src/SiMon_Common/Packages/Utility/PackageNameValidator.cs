@@ -29,6 +29,8 @@ public static partial class PackageNameValidator
     private static partial Regex PackageNameRegex();
 }
 
+public record struct Valid;
+
 public record NotValid(string Reason);
 
 [GenerateOneOf]

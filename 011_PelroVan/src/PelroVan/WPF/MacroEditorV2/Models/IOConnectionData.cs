@@ -5,7 +5,7 @@ namespace PelroVan.WPF.MacroEditorV2.Models
     /// <summary>
     /// Groups the connections found per macro and per data configuration.
     /// </summary>
-    class IOConnectionData
+    public class IOConnectionData
     {
         public List<MacroConnections> MacroConnections { get; }
         public List<DataKonfigConnections> DataKonfigConnections { get; }

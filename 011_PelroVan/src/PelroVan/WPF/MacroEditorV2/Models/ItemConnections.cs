@@ -5,7 +5,7 @@ namespace PelroVan.WPF.MacroEditorV2.Models
     /// <summary>
     /// Pairs a data item with the connections that attach to its inputs and its outputs.
     /// </summary>
-    class ItemConnections
+    public class ItemConnections
     {
         public ItemConnections(
             DataItemBase dataItem,
@@ -25,7 +25,7 @@ namespace PelroVan.WPF.MacroEditorV2.Models
     /// <summary>
     /// Typed variant that exposes the item as MacroItemData without a cast.
     /// </summary>
-    class MacroConnections : ItemConnections
+    public class MacroConnections : ItemConnections
     {
         public MacroItemData MacroItem { get; }
 
@@ -45,7 +45,7 @@ namespace PelroVan.WPF.MacroEditorV2.Models
     /// <summary>
     /// Typed variant that exposes the item as DataKonfigItemData without a cast.
     /// </summary>
-    class DataKonfigConnections : ItemConnections
+    public class DataKonfigConnections : ItemConnections
     {
         public DataKonfigItemData DataKonfigItem { get; }
 

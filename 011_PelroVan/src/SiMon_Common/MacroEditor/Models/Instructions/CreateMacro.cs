@@ -25,5 +25,5 @@ public class CreateMacro : Instruction
     /// Keeps the full item data so later steps can reach fields not copied into the public
     /// properties.
     /// </summary>
-    internal MacroItemData DataItem { get; }
+    public MacroItemData DataItem { get; }
 }

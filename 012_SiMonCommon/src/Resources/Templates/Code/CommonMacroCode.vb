@@ -1,0 +1,4 @@
+$namespaces$
+Public Class $class-name$
+$file-content$
+End Class

@@ -1,0 +1,4 @@
+Namespace $defaultnamespace$
+    Public Class $safeitemrootname$
+    End Class
+End Namespace
