@@ -66,7 +66,7 @@ Partial Public Class DefaultXamlParserService
 
         'Attempt to parse the XAML string 
         Try
-            Using stream As New System.IO.MemoryStream(System.Text.Encoding.ASCII.GetBytes(wrappedXaml))
+            Using stream As New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(wrappedXaml))
                 ' The wrapper makes the root a ResourceDictionary, so the cast holds whenever
                 ' loading succeeds. Only XamlParseException is wrapped with the markup; any other
                 ' exception passes through unchanged.

@@ -49,7 +49,7 @@ Public Class simonMacroManager
 						context.XmlnsDictionary.Add("SimonVis", "clr-namespace:SimonVis;assembly=SiMon_ViewerLibrary")
 
 						'Convert string to stream
-						Dim ByteArray As Byte() = System.Text.Encoding.ASCII.GetBytes(vorlage.MacroXAML)
+						Dim ByteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(vorlage.MacroXAML)
 						Dim stream As System.IO.Stream = New System.IO.MemoryStream(ByteArray)
 						gdMacManMain.Children.Add(XamlReader.Load(stream, context))
 
