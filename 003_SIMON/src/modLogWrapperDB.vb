@@ -1,5 +1,5 @@
 Imports SiMon_Classes
-Module modLogWrapperDB
+Public Module modLogWrapperDB
     Private Const _LoggingSystem As String = "SiMonDB"
     Private _CanStoreStartupInfo As Boolean = False
     Private ReadOnly _StartUpInformationCollection As List(Of clsHostLogMessage) = New List(Of clsHostLogMessage)

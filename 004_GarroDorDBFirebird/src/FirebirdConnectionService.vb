@@ -78,7 +78,7 @@ Public Class FirebirdConnectionService
                         End If
                         User = .DBUserH
                         Pass = .DBPassH
-                    Case DBConnectionType.Discovery
+                    Case DBConnectionType.Data
                         DB = .DBNameD
                         Dim servtmp = ""
                         If SiMon_Classes.RegExHelper.ServerPortSplit(.DBServerD, servtmp, Port) Then

@@ -97,7 +97,7 @@ Public Class FirebirdTableService
             modLogWrapperDB.LogError(ex)
             Return -99
         Finally
-            _ConnectionService.ReleaseDbObjects(command.Connection, command)
+            _ConnectionService.ReleaseDbObjects(command.Connection, command, Nothing)
         End Try
 
     End Function
@@ -165,7 +165,7 @@ Public Class FirebirdTableService
             modLogWrapperDB.LogError(ex)
             Return -99
         Finally
-            _ConnectionService.ReleaseDbObjects(command.Connection, command)
+            _ConnectionService.ReleaseDbObjects(command.Connection, command, Nothing)
         End Try
     End Function
     Private Function InitialiseHistoryXNSystem() As Integer
@@ -399,7 +399,7 @@ Public Class FirebirdTableService
             modLogWrapperDB.LogError(ex)
             Return -1
         Finally
-            _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd)
+            _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd, Nothing)
         End Try
     End Function
 
@@ -429,7 +429,7 @@ Public Class FirebirdTableService
             modLogWrapperDB.LogError(ex)
             Return False
         Finally
-            _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd)
+            _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd, Nothing)
         End Try
     End Function
     ''' <summary>
@@ -599,7 +599,7 @@ Public Class FirebirdTableService
     ''' Gives the same results as the overload above. A connection assigned here stays on cmd for
     ''' the caller to release.
     ''' </summary>
-    Public Function DropTable(cmd As IDbCommand, tableName As String, Optional ConnType As DBConnectionType = DBConnectionType.config) As Integer
+    Public Function DropTable(cmd As IDbCommand, tableName As String, Optional ConnType As DBConnectionType = DBConnectionType.config) As Integer Implements IFirebirdTableService.DropTable
         Try
             If Not cmd.ConnectionIsUsable Then
                 cmd.Connection = _ConnectionService.GetNewFbConnection(ConnType)
@@ -635,7 +635,7 @@ Public Class FirebirdTableService
             modLogWrapperDB.LogError(ex)
             Return -999
         Finally
-            _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd)
+            _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd, Nothing)
         End Try
     End Function
 
@@ -699,7 +699,7 @@ Public Class FirebirdTableService
             modLogWrapperDB.LogError(ex)
             ret = -99
         Finally
-            _ConnectionService.ReleaseDbObjects(fbCommand.Connection, fbCommand)
+            _ConnectionService.ReleaseDbObjects(fbCommand.Connection, fbCommand, Nothing)
         End Try
         Return ret
     End Function

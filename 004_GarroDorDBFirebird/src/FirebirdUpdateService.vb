@@ -35,10 +35,10 @@ Public Class FirebirdUpdateService
     ''' </summary>
     Protected Overrides Sub DBUpdate100_101(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = 2
-                output = output + _TableService.DropColumn("TBILDER", "hoehe", DBConnectionType.sysDB)
-                output = output + _TableService.DropColumn("TBILDER", "breite", DBConnectionType.sysDB)
+                output = output + _TableService.DropColumn("TBILDER", "hoehe", DBConnectionType.Config)
+                output = output + _TableService.DropColumn("TBILDER", "breite", DBConnectionType.Config)
             End If
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
@@ -51,12 +51,12 @@ Public Class FirebirdUpdateService
 
     Protected Overrides Sub DBUpdate101_102(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = 4
-                output = output + _TableService.AddColumn("TCONFIGAPICLASS", "minversion", DBSymbols.IntegerDatatype, DBConnectionType.sysDB)
-                output = output + _TableService.AddColumn("TCONFIGAPICLASS", "maxversion", DBSymbols.IntegerDatatype, DBConnectionType.sysDB)
-                output = output + _TableService.AddColumn("TCONFIGAPIMETHOD", "minversion", DBSymbols.IntegerDatatype, DBConnectionType.sysDB)
-                output = output + _TableService.AddColumn("TCONFIGAPIMETHOD", "maxversion", DBSymbols.IntegerDatatype, DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn("TCONFIGAPICLASS", "minversion", DBSymbols.IntegerDatatype, DBConnectionType.Config)
+                output = output + _TableService.AddColumn("TCONFIGAPICLASS", "maxversion", DBSymbols.IntegerDatatype, DBConnectionType.Config)
+                output = output + _TableService.AddColumn("TCONFIGAPIMETHOD", "minversion", DBSymbols.IntegerDatatype, DBConnectionType.Config)
+                output = output + _TableService.AddColumn("TCONFIGAPIMETHOD", "maxversion", DBSymbols.IntegerDatatype, DBConnectionType.Config)
             End If
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
@@ -69,10 +69,10 @@ Public Class FirebirdUpdateService
 
     Protected Overrides Sub DBUpdate102_103(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = 2
-                output = output + _TableService.DropColumn("TCONFIGAPICLASS", "minversion", DBConnectionType.sysDB)
-                output = output + _TableService.DropColumn("TCONFIGAPICLASS", "maxversion", DBConnectionType.sysDB)
+                output = output + _TableService.DropColumn("TCONFIGAPICLASS", "minversion", DBConnectionType.Config)
+                output = output + _TableService.DropColumn("TCONFIGAPICLASS", "maxversion", DBConnectionType.Config)
             End If
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
@@ -84,10 +84,10 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate103_104(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
-                output = output + _TableService.CreateTable("TCONFIGBACNETSERVERPROP", $"REFDK {DBSymbols.Varchar255}, BACnetKey {DBSymbols.Varchar255}, BACnetType {DBSymbols.IntegerDatatype} default 0", DBConnectionType.sysDB)
+                output = output + _TableService.CreateTable("TCONFIGBACNETSERVERPROP", $"REFDK {DBSymbols.Varchar255}, BACnetKey {DBSymbols.Varchar255}, BACnetType {DBSymbols.IntegerDatatype} default 0", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then
@@ -99,7 +99,7 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate104_105(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             ' Commands and readers are declared outside the Try so the Finally can release
             ' whatever was opened.
             Dim dbCmdTUSER As IDbCommand = Nothing
@@ -117,11 +117,11 @@ Public Class FirebirdUpdateService
                 'TUSER
                 Dim tblName As String = "TUSER"
                 ' The three columns must exist before the loop below writes into them.
-                output = output + _TableService.AddColumn(tblName, "PasswortHash", DBSymbols.BlobDatatype, DBConnectionType.sysDB)
-                output = output + _TableService.AddColumn(tblName, "HashSalt", DBSymbols.BlobDatatype, DBConnectionType.sysDB)
-                output = output + _TableService.AddColumn(tblName, "HashIterations", DBSymbols.IntegerDatatype, DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn(tblName, "PasswortHash", DBSymbols.BlobDatatype, DBConnectionType.Config)
+                output = output + _TableService.AddColumn(tblName, "HashSalt", DBSymbols.BlobDatatype, DBConnectionType.Config)
+                output = output + _TableService.AddColumn(tblName, "HashIterations", DBSymbols.IntegerDatatype, DBConnectionType.Config)
 
-                dbReaderTUSER = _QueryService.DoExecuteReader($"SELECT ID, PASSWORT FROM {tblName}", dbCmdTUSER, DBConnectionType.sysDB)
+                dbReaderTUSER = _QueryService.DoExecuteReader($"SELECT ID, PASSWORT FROM {tblName}", dbCmdTUSER, DBConnectionType.Config)
                 While dbReaderTUSER.Read
                     If PortingFromFramework.IsDBNull(dbReaderTUSER("id")) = False Then
                         Dim id As Integer = DirectCast(dbReaderTUSER("id"), Integer)
@@ -143,11 +143,11 @@ Public Class FirebirdUpdateService
                             sqlParams.Add(New FbParameter("@HashSalt", slt))
                             sqlParams.Add(New FbParameter("@HashIterations", clsUser.BasicIterations))
                             sqlParams.Add(New FbParameter("@ID", id))
-                            If _QueryService.DoExecuteNonQuery($"UPDATE {tblName} SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", DBConnectionType.sysDB, sqlParams) = 1 Then
+                            If _QueryService.DoExecuteNonQuery($"UPDATE {tblName} SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", DBConnectionType.Config, sqlParams) = 1 Then
                                 ' The plaintext is cleared only when the hash write hit exactly
                                 ' one row, so a failed or ambiguous write leaves the old password
                                 ' in place.
-                                _QueryService.DoExecuteNonQuery($"UPDATE {tblName} SET Passwort='' where ID={id}", DBConnectionType.sysDB, Nothing)
+                                _QueryService.DoExecuteNonQuery($"UPDATE {tblName} SET Passwort='' where ID={id}", DBConnectionType.Config, Nothing)
                             End If
                             sqlParams.Clear()
                             sqlParams = Nothing
@@ -158,7 +158,7 @@ Public Class FirebirdUpdateService
                 'TMAILING
                 tblName = "TMAILING"
 
-                dbReaderTMAILING = _QueryService.DoExecuteReader($"SELECT ID, PASSWORT FROM {tblName}", dbCmdTMAILING, DBConnectionType.sysDB)
+                dbReaderTMAILING = _QueryService.DoExecuteReader($"SELECT ID, PASSWORT FROM {tblName}", dbCmdTMAILING, DBConnectionType.Config)
                 While dbReaderTMAILING.Read
                     If PortingFromFramework.IsDBNull(dbReaderTMAILING("id")) = False Then
                         Dim id As Integer = DirectCast(dbReaderTMAILING("id"), Integer)
@@ -173,7 +173,7 @@ Public Class FirebirdUpdateService
                             sqlParams = New List(Of DbParameter)
                             sqlParams.Add(New FbParameter("@Passwort", enc))
                             sqlParams.Add(New FbParameter("@ID", id))
-                            _QueryService.DoExecuteNonQuery($"UPDATE {tblName} SET Passwort=@Passwort where ID=@ID", DBConnectionType.sysDB, sqlParams)
+                            _QueryService.DoExecuteNonQuery($"UPDATE {tblName} SET Passwort=@Passwort where ID=@ID", DBConnectionType.Config, sqlParams)
                             sqlParams.Clear()
                             sqlParams = Nothing
                         End If
@@ -185,7 +185,7 @@ Public Class FirebirdUpdateService
                 Dim sysDBSnames As New List(Of String) From {"'email_pass'", "'sms_pwd'"}
                 'In TDBSymbolicLinks gibt es keinen Parameter
 
-                dbReaderDBSymbolicLinks = _QueryService.DoExecuteReader($"SELECT BEZ, WERTTEXT FROM {TableNames.getXNSystemNameByConnType(DBConnectionType.sysDB)} where bez in ({String.Join(", ", sysDBSnames)})", dbCmdDBSymbolicLinks, DBConnectionType.sysDB)
+                dbReaderDBSymbolicLinks = _QueryService.DoExecuteReader($"SELECT BEZ, WERTTEXT FROM {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} where bez in ({String.Join(", ", sysDBSnames)})", dbCmdDBSymbolicLinks, DBConnectionType.Config)
                 ' Only non-blank values of the two names are re-encrypted. NULL or whitespace
                 ' values stay as they are.
                 While dbReaderDBSymbolicLinks.Read
@@ -200,7 +200,7 @@ Public Class FirebirdUpdateService
                                 sqlParams = New List(Of DbParameter)
                                 sqlParams.Add(New FbParameter("@WERTTEXT", newPW))
                                 sqlParams.Add(New FbParameter("@BEZ", BEZ))
-                                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.sysDB)} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", DBConnectionType.sysDB, sqlParams)
+                                _QueryService.DoExecuteNonQuery($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", DBConnectionType.Config, sqlParams)
                                 sqlParams.Clear()
                                 sqlParams = Nothing
                             End If
@@ -228,18 +228,18 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate105_106(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -5
 
                 ' The old tables are dropped before the new ones are created, and their rows are
                 ' not carried over.
-                output = output + _TableService.DropTable("TCONFIGBECKHOFFR", DBConnectionType.sysDB)
-                output = output + _TableService.DropTable("TCONFIGBECKHOFFW", DBConnectionType.sysDB)
+                output = output + _TableService.DropTable("TCONFIGBECKHOFFR", DBConnectionType.Config)
+                output = output + _TableService.DropTable("TCONFIGBECKHOFFW", DBConnectionType.Config)
 
-                output = output + _TableService.CreateTable("TConfigBeckhoffInstances", $"sname {DBSymbols.Varchar255}, AMSID {DBSymbols.Varchar255},interval {DBSymbols.IntegerDatatype} default 0,readcycle {DBSymbols.IntegerDatatype} default 1, readgrp {DBSymbols.Varchar255} default '',readofs {DBSymbols.Varchar255} default '',readport {DBSymbols.IntegerDatatype} default 301, writecycle {DBSymbols.IntegerDatatype} default 1, writegrp {DBSymbols.Varchar255} default '', writeofs {DBSymbols.Varchar255} default '', writeport {DBSymbols.IntegerDatatype} default 301", DBConnectionType.sysDB)
-                output = output + _TableService.CreateTable("TConfigBeckhoffRBlocks", $"refsname {DBSymbols.Varchar255}, ofs {DBSymbols.Varchar10},refDK {DBSymbols.Varchar255} default '',BType {DBSymbols.Varchar255} default '',BDevice {DBSymbols.IntegerDatatype} default 0", DBConnectionType.sysDB)
-                output = output + _TableService.CreateTable("TConfigBeckhoffWBlocks", $"refsname {DBSymbols.Varchar255}, ofs {DBSymbols.Varchar10},refDK {DBSymbols.Varchar255} default '',BType {DBSymbols.Varchar255} default '',BDevice {DBSymbols.IntegerDatatype} default 0", DBConnectionType.sysDB)
+                output = output + _TableService.CreateTable("TConfigBeckhoffInstances", $"sname {DBSymbols.Varchar255}, AMSID {DBSymbols.Varchar255},interval {DBSymbols.IntegerDatatype} default 0,readcycle {DBSymbols.IntegerDatatype} default 1, readgrp {DBSymbols.Varchar255} default '',readofs {DBSymbols.Varchar255} default '',readport {DBSymbols.IntegerDatatype} default 301, writecycle {DBSymbols.IntegerDatatype} default 1, writegrp {DBSymbols.Varchar255} default '', writeofs {DBSymbols.Varchar255} default '', writeport {DBSymbols.IntegerDatatype} default 301", DBConnectionType.Config)
+                output = output + _TableService.CreateTable("TConfigBeckhoffRBlocks", $"refsname {DBSymbols.Varchar255}, ofs {DBSymbols.Varchar10},refDK {DBSymbols.Varchar255} default '',BType {DBSymbols.Varchar255} default '',BDevice {DBSymbols.IntegerDatatype} default 0", DBConnectionType.Config)
+                output = output + _TableService.CreateTable("TConfigBeckhoffWBlocks", $"refsname {DBSymbols.Varchar255}, ofs {DBSymbols.Varchar10},refDK {DBSymbols.Varchar255} default '',BType {DBSymbols.Varchar255} default '',BDevice {DBSymbols.IntegerDatatype} default 0", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
                 ' Any failure replaces the partial sum with 1.
@@ -254,9 +254,9 @@ Public Class FirebirdUpdateService
 
     Protected Overrides Sub DBUpdate106_107(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -1
-                output = output + _TableService.AddColumn("TDATAKONFIG", "ViewerVariable", $"{DBSymbols.IntegerDatatype}", DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn("TDATAKONFIG", "ViewerVariable", $"{DBSymbols.IntegerDatatype}", DBConnectionType.Config)
             End If
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
@@ -269,14 +269,14 @@ Public Class FirebirdUpdateService
 
     Protected Overrides Sub DBUpdate107_108(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -1
                 ' schreibeXNSystem writes this BEZ/WERTTEXT pair as a system setting, and its
                 ' result is added to output.
                 output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {
                     .BEZ = "AllowedCrossNetworks",
                     .WERTTEXT = "*"
-                }, DBConnectionType.sysDB)
+                }, DBConnectionType.Config)
             End If
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
@@ -289,12 +289,12 @@ Public Class FirebirdUpdateService
 
     Protected Overrides Sub DBUpdate108_109(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -1
-                output = output + _TableService.AddColumn("TCONFIGNMODBUSMASTERWRITEADDR", "cyclesinterval", $"{DBSymbols.IntegerDatatype} default 60", DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn("TCONFIGNMODBUSMASTERWRITEADDR", "cyclesinterval", $"{DBSymbols.IntegerDatatype} default 60", DBConnectionType.Config)
                 ' The UPDATE writes 60 into rows already present, so they do not depend on how the
                 ' column default treats existing rows. Its result is not added to output.
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGNMODBUSMASTERWRITEADDR"} SET cyclesinterval=60", DBConnectionType.sysDB, Nothing)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGNMODBUSMASTERWRITEADDR"} SET cyclesinterval=60", DBConnectionType.Config, Nothing)
             End If
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
@@ -307,14 +307,14 @@ Public Class FirebirdUpdateService
 
     Protected Overrides Sub DBUpdate109_1010(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -2
-                output = output + _TableService.AddColumn("TCONFIGBACNETPROP", "rw", $"{DBSymbols.IntegerDatatype} default 0", DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn("TCONFIGBACNETPROP", "rw", $"{DBSymbols.IntegerDatatype} default 0", DBConnectionType.Config)
                 ' Existing rows get 0 here and '' below explicitly, and neither UPDATE result is
                 ' counted.
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGBACNETPROP"} SET rw=0", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGBACNETTRANSPORT", "localIP", $"{DBSymbols.Varchar255} default ''", DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGBACNETTRANSPORT"} SET localIP=''", DBConnectionType.sysDB, Nothing)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGBACNETPROP"} SET rw=0", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGBACNETTRANSPORT", "localIP", $"{DBSymbols.Varchar255} default ''", DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGBACNETTRANSPORT"} SET localIP=''", DBConnectionType.Config, Nothing)
             End If
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
@@ -327,9 +327,9 @@ Public Class FirebirdUpdateService
 
     Protected Overrides Sub DBUpdate1010_1011(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = -1
-                output = output + _TableService.AddColumn("TDATAKONFIG", "readonly", $"{DBSymbols.IntegerDatatype} default 0", DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn("TDATAKONFIG", "readonly", $"{DBSymbols.IntegerDatatype} default 0", DBConnectionType.Config)
             End If
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
@@ -342,7 +342,7 @@ Public Class FirebirdUpdateService
 
     Protected Overrides Sub DBUpdate1011_1012(ByRef output As Integer, DBType As DBConnectionType)
         Try
-            If DBType.HasFlag(DBConnectionType.sysDB) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
                 output = 1
                 output = output + RenameBilderBinaryColumn()
             End If
@@ -367,7 +367,7 @@ Public Class FirebirdUpdateService
         Else
             Try
                 'Firebird Btyes als Binär Daten übergeben
-                Return _TableService.RenameColumn("TBILDER", columnName, "binarydata", $"{DBSymbols.BlobDatatype} default NULL", DBConnectionType.sysDB)
+                Return _TableService.RenameColumn("TBILDER", columnName, "binarydata", $"{DBSymbols.BlobDatatype} default NULL", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
                 Return -99
@@ -379,7 +379,7 @@ Public Class FirebirdUpdateService
     ''' "binary".
     ''' </summary>
     Friend Function GetBinaryColumnForBilderTable() As String
-        Dim columns As List(Of String) = _TableService.GetColumnNamesForTable("TBILDER", DBConnectionType.sysDB)
+        Dim columns As List(Of String) = _TableService.GetColumnNamesForTable("TBILDER", DBConnectionType.Config)
         If columns Is Nothing OrElse columns.Count = 0 Then
             LogError(New Exception($"Table '{"TBILDER"}' has no columns?"), True, False)
             Return Nothing
@@ -397,27 +397,27 @@ Public Class FirebirdUpdateService
     End Function
 
     Protected Overrides Sub DBUpdate1012_1013(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
         End If
     End Sub
 
     Protected Overrides Sub DBUpdate1013_1014(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -3
                 ' There are three settings with one call each, matching the -3 start.
                 output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {
                     .BEZ = "dbstack_GroupData",
                     .WERTTEXT = "0"
-                }, DBConnectionType.sysDB)
+                }, DBConnectionType.Config)
                 output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {
                     .BEZ = "dbstack_WaitingForCancelDelayMS",
                     .WERTTEXT = "1000"
-                }, DBConnectionType.sysDB)
+                }, DBConnectionType.Config)
                 output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {
                     .BEZ = "dbstack_ConsumeLoopDelayMS",
                     .WERTTEXT = "10"
-                }, DBConnectionType.sysDB)
+                }, DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then
@@ -429,7 +429,7 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1014_1015(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) = False Then Exit Sub
+        If DBType.HasFlag(DBConnectionType.Config) = False Then Exit Sub
 
         ' The command is fetched after the flag check, so the early Exit Sub leaves nothing to
         ' release. This one command serves all three table creations and is released in the
@@ -448,21 +448,21 @@ Public Class FirebirdUpdateService
                                           $"NETWORK {DBSymbols.Varchar255}, " &
                                           $"PORT {DBSymbols.IntegerDatatype} default 80, " &
                                           $"TARGET {DBSymbols.Varchar255} default NULL", "ID",
-                                          DBConnectionType.sysDB)
+                                          DBConnectionType.Config)
             output = output + _TableService.CreateTableWithAutoIncrement(dbCmd, "TWebsocketConnectorRead",
                                           $"ID {DBSymbols.IDColumn}, " &
                                           $"REFHOST {DBSymbols.Varchar255}, " &
                                           $"ACTIVE {DBSymbols.Char1}, " &
                                           $"REFDKSNAME {DBSymbols.Varchar255}, " &
                                           $"DKNEWNAME {DBSymbols.Varchar255}", "ID",
-                                          DBConnectionType.sysDB)
+                                          DBConnectionType.Config)
             output = output + _TableService.CreateTableWithAutoIncrement(dbCmd, "TWebsocketConnectorWrite",
                                           $"ID {DBSymbols.IDColumn}, " &
                                           $"REFHOST {DBSymbols.Varchar255}, " &
                                           $"ACTIVE {DBSymbols.Char1}, " &
                                           $"REFDKSNAME {DBSymbols.Varchar255}, " &
                                           $"DKNEWNAME {DBSymbols.Varchar255}", "ID",
-                                          DBConnectionType.sysDB)
+                                          DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
             ' Any failure replaces the partial sum with -999.
@@ -477,13 +477,13 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1015_1016(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
                 output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {
                     .BEZ = "dbstack_UseExecuteBlocks",
                     .WERTTEXT = "0"
-                }, DBConnectionType.sysDB)
+                }, DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then
@@ -495,16 +495,16 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1016_1017(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 3
                 ' Quoted identifiers are case-sensitive in Firebird, so these names stay uppercase
                 ' to match objects created without quotes. All three share one Try: if one CREATE
                 ' INDEX fails, for example because the index already exists, the ones after it are
                 ' not created.
-                output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMEMACRO"" ON ""{"TMACROS"}"" (""SNAME"")", DBConnectionType.sysDB, Nothing)
-                output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMEMACROVORLAGEN"" ON ""{"TMACROVORLAGEN"}"" (""SNAME"")", DBConnectionType.sysDB, Nothing)
-                output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMESCHEMA"" ON ""{"TSCHEMA"}"" (""SNAME"")", DBConnectionType.sysDB, Nothing)
+                output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMEMACRO"" ON ""{"TMACROS"}"" (""SNAME"")", DBConnectionType.Config, Nothing)
+                output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMEMACROVORLAGEN"" ON ""{"TMACROVORLAGEN"}"" (""SNAME"")", DBConnectionType.Config, Nothing)
+                output += _QueryService.DoExecuteNonQuery($"CREATE INDEX ""INDEXSNAMESCHEMA"" ON ""{"TSCHEMA"}"" (""SNAME"")", DBConnectionType.Config, Nothing)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then
@@ -516,7 +516,7 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1017_1018(ByRef output As Integer, DBType As DBConnectionType)
-        Dim relevantDBTypes As DBConnectionType = DBConnectionType.sysDB
+        Dim relevantDBTypes As DBConnectionType = DBConnectionType.Config
         Dim sysNameTable As String = TableNames.getXNSystemNameByConnType(relevantDBTypes)
         ' The helper catches its own errors and returns 0, so a failing table does not stop the
         ' next one. Its result is not used, and output is never set in this step.
@@ -556,7 +556,7 @@ Public Class FirebirdUpdateService
                         updateCommand = _QueryService.GetDBCommand($"UPDATE {sysNameTable} SET WERTTEXT=@VALUE WHERE bez='macrocode'", DBType, updateParams)
 
 
-                        _QueryService.DoExecuteNonQuery(updateCommand, DBConnectionType.sysDB)
+                        _QueryService.DoExecuteNonQuery(updateCommand, DBConnectionType.Config)
                     End If
                 End If
 
@@ -574,10 +574,10 @@ Public Class FirebirdUpdateService
         End If
     End Sub
     Private Function DBUpdate1017_1018_EncryptionHelper(TableName As String, IdentifierColumnName As String, ValueColumnName As String) As Integer
-        Dim readCommand As IDbCommand = _QueryService.GetDBCommand($"SELECT {IdentifierColumnName}, {ValueColumnName} FROM {TableName}", DBConnectionType.sysDB, Nothing)
+        Dim readCommand As IDbCommand = _QueryService.GetDBCommand($"SELECT {IdentifierColumnName}, {ValueColumnName} FROM {TableName}", DBConnectionType.Config, Nothing)
         ' Rows sharing the same identifier are all rewritten by each UPDATE. They end up holding
         ' the encrypted value of whichever of them was read last.
-        Dim updateCommand As IDbCommand = _QueryService.GetDBCommand($"UPDATE {TableName} SET {ValueColumnName}=@{ValueColumnName} WHERE {IdentifierColumnName}=@{IdentifierColumnName}", DBConnectionType.sysDB, Nothing)
+        Dim updateCommand As IDbCommand = _QueryService.GetDBCommand($"UPDATE {TableName} SET {ValueColumnName}=@{ValueColumnName} WHERE {IdentifierColumnName}=@{IdentifierColumnName}", DBConnectionType.Config, Nothing)
 
         Dim reader As IDataReader = Nothing
         Try
@@ -618,42 +618,42 @@ Public Class FirebirdUpdateService
     ''' There is no Try here, so a failure in either part reaches the caller even in release builds.
     ''' </summary>
     Protected Overrides Sub DBUpdate1018_1019(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             output = -1
-            output += _TableService.AddColumn("TDATAKONFIG", "lastvaluedatetime", DBSymbols.DateTimeDatatype, DBConnectionType.sysDB)
+            output += _TableService.AddColumn("TDATAKONFIG", "lastvaluedatetime", DBSymbols.DateTimeDatatype, DBConnectionType.Config)
         End If
-        If DBType.HasFlag(DBConnectionType.dataDB) Then
+        If DBType.HasFlag(DBConnectionType.History) Then
             ' This runs for the data database independently of the sysDB part, and its result is
             ' not added to output.
-            _TableService.CreateTable("TDATAWERTEDATETIME", $"REFID {DBSymbols.IDColumn}, WERT {DBSymbols.DateTimeDatatype}, DATUM {DBSymbols.DateTimeDatatype}", DBConnectionType.dataDB)
+            _TableService.CreateTable("TDATAWERTEDATETIME", $"REFID {DBSymbols.IDColumn}, WERT {DBSymbols.DateTimeDatatype}, DATUM {DBSymbols.DateTimeDatatype}", DBConnectionType.History)
         End If
     End Sub
 
     Protected Overrides Sub DBUpdate1019_1020(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 Dim faktorDatatype As String = $"{DBSymbols.Numeric18_6} default 1"
                 output = -9 '9 Befehle Spalte hinzufügen -2 updates
-                output = output + _TableService.AddColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTOR", faktorDatatype, DBConnectionType.Config)
                 ' Each UPDATE gives existing rows 1 before the formula pass below. Only AddColumn
                 ' results count toward output.
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGNMODBUSMASTERREADADDR"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGNMODBUSMASTERWRITEADDR"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGNMODBUSSLAVEDKADDR"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGUDPCMIREAD", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGUDPCMIREAD"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGUDPCMIWRITE", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGUDPCMIWRITE"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGOPCCLIENTREADADD", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGOPCCLIENTREADADD"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGOPCCLIENTWRITEADD"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGSNMPREADADDR", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGSNMPREADADDR"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
-                output = output + _TableService.AddColumn("TCONFIGSNMPWRITEADDR", "FAKTOR", faktorDatatype, DBConnectionType.sysDB)
-                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGSNMPWRITEADDR"} SET FAKTOR=1", DBConnectionType.sysDB, Nothing)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGNMODBUSMASTERREADADDR"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTOR", faktorDatatype, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGNMODBUSMASTERWRITEADDR"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTOR", faktorDatatype, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGNMODBUSSLAVEDKADDR"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGUDPCMIREAD", "FAKTOR", faktorDatatype, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGUDPCMIREAD"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGUDPCMIWRITE", "FAKTOR", faktorDatatype, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGUDPCMIWRITE"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGOPCCLIENTREADADD", "FAKTOR", faktorDatatype, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGOPCCLIENTREADADD"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTOR", faktorDatatype, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGOPCCLIENTWRITEADD"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGSNMPREADADDR", "FAKTOR", faktorDatatype, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGSNMPREADADDR"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
+                output = output + _TableService.AddColumn("TCONFIGSNMPWRITEADDR", "FAKTOR", faktorDatatype, DBConnectionType.Config)
+                _QueryService.DoExecuteNonQuery($"UPDATE {"TCONFIGSNMPWRITEADDR"} SET FAKTOR=1", DBConnectionType.Config, Nothing)
 
                 ' Read factors scale down and write factors scale up. DEZIMALEN 2 gives 10^-2 =
                 ' 0.01 for reads and 10^2 = 100 for writes.
@@ -682,7 +682,7 @@ Public Class FirebirdUpdateService
                     ' There is no WHERE clause, so every row's FAKTOR=1 written above is replaced
                     ' by the formula result.
                     Dim updateSql As String = $"UPDATE {faktorUpdate.TableName} SET FAKTOR=({faktorValue})"
-                    _QueryService.DoExecuteNonQuery(updateSql, DBConnectionType.sysDB, Nothing)
+                    _QueryService.DoExecuteNonQuery(updateSql, DBConnectionType.Config, Nothing)
                 Next
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
@@ -695,10 +695,10 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1020_1021(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
-                output = output + _TableService.AddColumn("TDATAKONFIG", "isconfig", DBSymbols.IntegerDatatype, DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn("TDATAKONFIG", "isconfig", DBSymbols.IntegerDatatype, DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then
@@ -710,7 +710,7 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1021_1022(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
@@ -723,10 +723,10 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1022_1023(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
-                output = output + _TableService.AddColumn("TCONFIGBACNETTRANSPORT", "BBMD", DBSymbols.Varchar50, DBConnectionType.sysDB)
+                output = output + _TableService.AddColumn("TCONFIGBACNETTRANSPORT", "BBMD", DBSymbols.Varchar50, DBConnectionType.Config)
                 ' output ends at 0 whatever AddColumn returned. Only an exception from AddColumn
                 ' leaves it at -1.
                 output = 0
@@ -741,12 +741,12 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1023_1024(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -3
-                output = output + _TableService.CreateTable("TConfigMQTTBroker", $"sname {DBSymbols.Varchar255},bez {DBSymbols.Varchar255},ip {DBSymbols.Varchar255},port {DBSymbols.IntegerDatatype} default 1883,username {DBSymbols.Varchar255},pass {DBSymbols.Varchar255},tls {DBSymbols.IntegerDatatype} default 0", DBConnectionType.sysDB)
-                output = output + _TableService.CreateTable("TConfigMQTTRead", $"refsname {DBSymbols.Varchar255}, dk {DBSymbols.Varchar255}, Topic {DBSymbols.Varchar255}", DBConnectionType.sysDB)
-                output = output + _TableService.CreateTable("TConfigMQTTWrite", $"refsname {DBSymbols.Varchar255}, dk {DBSymbols.Varchar255}, Topic {DBSymbols.Varchar255}", DBConnectionType.sysDB)
+                output = output + _TableService.CreateTable("TConfigMQTTBroker", $"sname {DBSymbols.Varchar255},bez {DBSymbols.Varchar255},ip {DBSymbols.Varchar255},port {DBSymbols.IntegerDatatype} default 1883,username {DBSymbols.Varchar255},pass {DBSymbols.Varchar255},tls {DBSymbols.IntegerDatatype} default 0", DBConnectionType.Config)
+                output = output + _TableService.CreateTable("TConfigMQTTRead", $"refsname {DBSymbols.Varchar255}, dk {DBSymbols.Varchar255}, Topic {DBSymbols.Varchar255}", DBConnectionType.Config)
+                output = output + _TableService.CreateTable("TConfigMQTTWrite", $"refsname {DBSymbols.Varchar255}, dk {DBSymbols.Varchar255}, Topic {DBSymbols.Varchar255}", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then
@@ -758,11 +758,11 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1024_1025(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
                 ' name is NOT NULL UNIQUE, so two keys with the same name cannot be stored.
-                output = output + _TableService.CreateTableWithAutoIncrement("TAPIKEYS", $"id {DBSymbols.IDColumn}, name {DBSymbols.Varchar255} not null unique,description {DBSymbols.Varchar255}, validfrom {DBSymbols.DateTimeDatatype}, validto {DBSymbols.DateTimeDatatype}, isactive {DBSymbols.IntegerDatatype} default 0, apikey {DBSymbols.Varchar255}, access {DBSymbols.IntegerDatatype}", "id", DBConnectionType.sysDB)
+                output = output + _TableService.CreateTableWithAutoIncrement("TAPIKEYS", $"id {DBSymbols.IDColumn}, name {DBSymbols.Varchar255} not null unique,description {DBSymbols.Varchar255}, validfrom {DBSymbols.DateTimeDatatype}, validto {DBSymbols.DateTimeDatatype}, isactive {DBSymbols.IntegerDatatype} default 0, apikey {DBSymbols.Varchar255}, access {DBSymbols.IntegerDatatype}", "id", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then
@@ -774,13 +774,13 @@ Public Class FirebirdUpdateService
     End Sub
 
     Protected Overrides Sub DBUpdate1025_1026(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.sysDB) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
                 output += _XnsystemService.schreibeXNSystem(New clsXNSystem With {
                     .BEZ = "router_connection_is_secure",
                     .WERTTEXT = "1"
-                }, DBConnectionType.sysDB)
+                }, DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then

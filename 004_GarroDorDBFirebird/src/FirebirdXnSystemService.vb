@@ -26,7 +26,7 @@ Public Class FirebirdXnSystemService
     ''' Both statements share the same named parameters, so column order does not matter.
     ''' Returns the rows affected, which is more than 1 when bez is duplicated, or -1 on error.
     ''' </summary>
-    Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.pgsql) As Integer Implements IDBHandlerXNSystem.schreibeXNSystem
+    Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBHandlerXNSystem.schreibeXNSystem
         Dim cmd As New FbCommand
         Dim Rows As Integer = 0
         Try
@@ -56,7 +56,7 @@ Public Class FirebirdXnSystemService
     ''' Same upsert as schreibeXNSystem. The table follows ConnType, with the history connection
     ''' type as the default.
     ''' </summary>
-    Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.pgsqlhistory) As Integer Implements IDBHandlerXNSystem.schreibeXNSystemHistory
+    Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer Implements IDBHandlerXNSystem.schreibeXNSystemHistory
         Dim cmd As New FbCommand
         Dim Rows As Integer = 0
         Try
@@ -85,7 +85,7 @@ Public Class FirebirdXnSystemService
     ''' caller can get a partial list. A null ID raises such an exception because
     ''' Convert.ToInt32 rejects DBNull.
     ''' </summary>
-    Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.pgsql) As ObservableCollection(Of clsXNSystem) Implements IDBHandlerXNSystem.LoadXNSystem
+    Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.Config) As ObservableCollection(Of clsXNSystem) Implements IDBHandlerXNSystem.LoadXNSystem
         Dim scriptList As New ObservableCollection(Of clsXNSystem)
         Dim da As New FbCommand
         Dim reader As FbDataReader = Nothing
@@ -125,7 +125,7 @@ Public Class FirebirdXnSystemService
         Return scriptList
     End Function
 
-    Function LoadXNSystemHistory(Optional ConnType As DBConnectionType = DBConnectionType.pgsqlhistory) As ObservableCollection(Of clsXNSystemHistory) Implements IDBHandlerXNSystem.LoadXNSystemHistory
+    Function LoadXNSystemHistory(Optional ConnType As DBConnectionType = DBConnectionType.History) As ObservableCollection(Of clsXNSystemHistory) Implements IDBHandlerXNSystem.LoadXNSystemHistory
         Dim scriptList As New ObservableCollection(Of clsXNSystemHistory)
         Dim da As New FbCommand
         Dim reader As FbDataReader = Nothing
@@ -170,7 +170,7 @@ Public Class FirebirdXnSystemService
     ''' first read of a name persists its default. A null stored text returns the default but
     ''' inserts nothing. On error the default, or the value already read, is returned.
     ''' </summary>
-    Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.pgsql) As String Implements IDBHandlerXNSystem.ReadTableXNSystemVarTXT
+    Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String Implements IDBHandlerXNSystem.ReadTableXNSystemVarTXT
         Dim da As New FbCommand
         Dim reader As FbDataReader = Nothing
         Dim retvalue As String = ""
@@ -217,7 +217,7 @@ Public Class FirebirdXnSystemService
     ''' Read only: a missing row, a null text or an empty text all yield the default, and
     ''' nothing is inserted. With duplicate names the first row returned wins.
     ''' </summary>
-    Public Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.pgsql) As String Implements IDBHandlerXNSystem.ReadFromXNSystem
+    Public Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String Implements IDBHandlerXNSystem.ReadFromXNSystem
         Dim da As New FbCommand
         Dim reader As FbDataReader = Nothing
         Dim retvalue As String = ""
@@ -248,7 +248,7 @@ Public Class FirebirdXnSystemService
     ''' <summary>
     ''' Writes only the text, so the wertnr of an existing row is kept. Returns -1 on error.
     ''' </summary>
-    Public Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.pgsql) As Integer Implements IDBHandlerXNSystem.updatexnsystem
+    Public Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBHandlerXNSystem.updatexnsystem
         Dim command As String
         Dim retval As Integer
         Try
@@ -271,7 +271,7 @@ Public Class FirebirdXnSystemService
     ''' Returns 1 minus the rows updated: one 'version' row gives 0, no row gives 1 and nothing
     ''' is inserted, two rows give -1. Any exception gives -999.
     ''' </summary>
-    Public Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.pgsql) As Integer Implements IDBHandlerXNSystem.setDBVersion
+    Public Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBHandlerXNSystem.setDBVersion
         Dim result As Integer = 1
         Try
             result -= _QueryService.DoExecuteNonQuery("UPDATE " & TableNames.getXNSystemNameByConnType(ConnType) & " SET wertText=@version WHERE bez='version'", ConnType, New List(Of DbParameter) From {New FbParameter("@version", If(_newVersion, ""))})
@@ -290,7 +290,7 @@ Public Class FirebirdXnSystemService
     ''' Returns an empty clsXNSystem when no 'version' row exists or on error. The DBVersion
     ''' property is not updated here.
     ''' </summary>
-    Public Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.pgsql) As clsXNSystem Implements IDBHandlerXNSystem.getDBVersion
+    Public Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.Config) As clsXNSystem Implements IDBHandlerXNSystem.getDBVersion
         Dim cmd As New FbCommand
         Dim reader As FbDataReader = Nothing
         Dim dbVersion As New clsXNSystem
@@ -326,7 +326,7 @@ Public Class FirebirdXnSystemService
     ''' Returns 0 when exactly one row was written, otherwise the row count from
     ''' schreibeXNSystem, so -1 means an error.
     ''' </summary>
-    Public Function UpdateLastDatabaseUpdateDate(Optional ConnType As DBConnectionType = DBConnectionType.pgsql) As Integer Implements IDBHandlerXNSystem.UpdateLastDatabaseUpdateDate
+    Public Function UpdateLastDatabaseUpdateDate(Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer Implements IDBHandlerXNSystem.UpdateLastDatabaseUpdateDate
         Dim lastUpdateInXNSystem As New clsXNSystem
         lastUpdateInXNSystem.BEZ = "LastDataBaseUpdate"
         ' CStr formats with the current culture, so the stored text depends on the host's

@@ -18,7 +18,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
 
             firebirdBeckhoffInstanceCMD.CommandText = "Delete FROM TCONFIGBECKHOFFINSTANCES WHERE SNAME = @sname"
-            firebirdBeckhoffInstanceCMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            firebirdBeckhoffInstanceCMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' One command object is reused for all three deletes, so each step clears the
             ' parameters before binding its own name.
             firebirdBeckhoffInstanceCMD.Parameters.Clear()
@@ -89,7 +89,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             If Bild.ID = 0 Then
                 CMD.CommandText = "INSERT INTO TBilder (pfad,orgname,binarydata) VALUES (@pfad,@orgname,@binary)"
@@ -135,7 +135,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim CMD As New FbCommand
         Try
 
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             CMD.CommandText = "DELETE FROM TBILDER WHERE ID=@ID"
             CMD.Parameters.Clear()
             CMD.Parameters.AddWithValue("@ID", ID)
@@ -171,7 +171,7 @@ Partial Public Class SQLDBHandlingFirebird
             End If
             CMD.CommandText += " ORDER BY pfad"
             CMD.Parameters.Clear()
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             reader = CMD.ExecuteReader()
 
             Dim helpNFBild As New clsBilder
@@ -217,7 +217,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim reader As FbDataReader = Nothing
         Try
 
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' SELECT * means the columns ID, pfad, Orgname and binarydata must exist under these
             ' names.
             CMD.CommandText = "SELECT * FROM TBilder WHERE id=@id"
@@ -264,7 +264,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim CMD As New FbCommand
         Try
 
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             CMD.CommandText = "UPDATE TCONFIGCMICGIDATA SET refSName=@refSName where divtag=@divtag"
             CMD.Parameters.Clear()
             CMD.Parameters.AddWithValue("@refSName", Config.refSName)
@@ -297,7 +297,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim CMD As New FbCommand
         Try
 
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             CMD.CommandText = "UPDATE TCONFIGCMICGINET SET ip=@ip, cgi=@cgi, username=@username, pass=@pass, interval=@interval where bez=@bez"
             CMD.Parameters.Clear()
             CMD.Parameters.AddWithValue("@ip", Config.ip)
@@ -345,7 +345,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeUDPCMIREAD(ByVal UDPCMI As clsConfigUDPCMI) As Integer
         Dim CMD As New FbCommand
         Try
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             'Immer ein neuer Add
             CMD.CommandText = "INSERT INTO TCONFIGUDPCMIREAD (ip,knoten,pdo,analog_digital,refSName,faktor) VALUES (@ip,@knoten,@pdo,@analog_digital,@refSName,@faktor)"
@@ -386,7 +386,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeUDPCMIWRITE(ByVal UDPCMI As clsConfigUDPCMI) As Integer
         Dim CMD As New FbCommand
         Try
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             'Immer ein neuer Add
             CMD.CommandText = "INSERT INTO TCONFIGUDPCMIWRITE (ip,knoten,pdo,analog_digital,refSName,raw,raw_value,aktiv,faktor) VALUES (@ip,@knoten,@pdo,@analog_digital,@refSName,@raw,@raw_value,@aktiv,@faktor)"
@@ -433,7 +433,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             CMD.CommandText = "SELECT ID, bez, ip, cgi, username, pass, interval FROM TCONFIGCMICGINET"
             CMD.Parameters.Clear()
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             reader = CMD.ExecuteReader()
 
             While reader.Read
@@ -487,7 +487,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
 
             CMD.CommandText = "SELECT * FROM TConfigUDPCMIWrite"
-            CMD.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            CMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             reader = CMD.ExecuteReader()
 
             While reader.Read

@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.KonfigDB, True, "")
+            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             sql_Cmd.CommandText = "SELECT * FROM TConfigCMICGIDATA"
 
             DBReader = sql_Cmd.ExecuteReader()
@@ -60,7 +60,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.KonfigDB, True, "")
+            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             sql_Cmd.CommandText = "SELECT * FROM TConfigUDPCMIREAD"
 
             DBReader = sql_Cmd.ExecuteReader()
@@ -81,7 +81,7 @@ Partial Public Class SQLDBHandlingFirebird
                 If Not IsDBNull(DBReader("refsName")) Then UDPCMI.refSName = DBReader("refsName").ToString()
                 If Not IsDBNull(DBReader("faktor")) Then UDPCMI.Faktor = CDbl(DBReader("faktor"))
                 ' Every row from this table is marked as a read entry.
-                UDPCMI.ReadOrWrite = clsConfigUDPCMI.CMIReadWrite.UDPCMIRead
+                UDPCMI.ReadOrWrite = clsConfigUDPCMI.CMIReadWrite.read
 
                 '//zu jeder konfig nun auch den realen konfigurationsdaten-wert von der originaly DKListe holen...damit die UI-Elemente untereinander
                 _newDataConfigCache.TryGetValue(UDPCMI.refSName, UDPCMI.DataKonfig)
@@ -107,7 +107,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Every row with this knoten and pdo pair is deleted. The ip column is not part of the
             ' match.
             sql_Cmd.CommandText = "DELETE FROM TCONFIGUDPCMIREAD WHERE KNOTEN = @knoten AND PDO = @pdo"
-            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.KonfigDB, True, "")
+            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_Cmd.Parameters.Clear()
             sql_Cmd.Parameters.AddWithValue("@knoten", udpcmi.knoten)
@@ -133,7 +133,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
 
             sql_Cmd.CommandText = "DELETE FROM TCONFIGUDPCMIWRITE WHERE KNOTEN = @knoten AND PDO = @pdo"
-            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.KonfigDB, True, "")
+            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_Cmd.Parameters.Clear()
             sql_Cmd.Parameters.AddWithValue("@knoten", udpcmi.knoten)
@@ -151,7 +151,7 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
     End Function
 
-    Public Overrides Function DeleteSingleCMICGIDataFromDB(cmgcgidata As clsConfigCMICGIDATA) As Integer
+    Public Overrides Function DeleteSingleConfigCMICGIDataFromDB(cmgcgidata As clsConfigCMICGIDATA) As Integer
         Dim sql_Cmd As New FbCommand
         Dim Ergebnis As Integer = -1
 
@@ -159,7 +159,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             ' Every row with this refSName is deleted, not only one.
             sql_Cmd.CommandText = "DELETE FROM TCONFIGCMICGIDATA WHERE REFSNAME = @refsname"
-            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.KonfigDB, True, "")
+            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_Cmd.Parameters.Clear()
             sql_Cmd.Parameters.AddWithValue("@refsname", cmgcgidata.refSName)
@@ -176,7 +176,7 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
     End Function
 
-    Public Overrides Function DeleteSingleCMICGINetFromDB(ByVal cmicginet As clsConfigCMICGINET) As Integer
+    Public Overrides Function DeleteSingleConfigCMICGINETfromDB(ByVal cmicginet As clsConfigCMICGINET) As Integer
         Dim sql_Cmd As New FbCommand
         Dim Ergebnis As Integer = -1
 
@@ -184,7 +184,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             ' Every row with this bez is deleted.
             sql_Cmd.CommandText = "DELETE FROM TCONFIGCMICGINET WHERE BEZ = @bez"
-            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.KonfigDB, True, "")
+            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_Cmd.Parameters.Clear()
             sql_Cmd.Parameters.AddWithValue("@bez", cmicginet.bez)
@@ -216,27 +216,27 @@ Partial Public Class SQLDBHandlingFirebird
 
             Select Case dkconf.valuetyp
 
-                Case (clsDataKonfig.DataKonfigTyp.Bool)
+                Case (clsDataKonfig.DataKonfigTyp._Bool)
                     sql_Cmd.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case (clsDataKonfig.DataKonfigTyp.Int)
+                Case (clsDataKonfig.DataKonfigTyp._Integer)
                     sql_Cmd.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case (clsDataKonfig.DataKonfigTyp.Numeric)
+                Case (clsDataKonfig.DataKonfigTyp._Numeric)
                     sql_Cmd.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Numeric values are sent as text with a dot decimal separator, for example
                     ' 12,5 becomes "12.5".
                     wert = wert.ToString().Replace(",", ".")
-                Case (clsDataKonfig.DataKonfigTyp.Text)
+                Case (clsDataKonfig.DataKonfigTyp._String)
                     sql_Cmd.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Text longer than 4000 characters is cut to its first 4000. A 5000-character
                     ' value keeps characters 0 to 3999.
                     If wert.ToString().Length > 4000 Then wert = wert.ToString().Substring(0, 4000)
-                Case (clsDataKonfig.DataKonfigTyp.Blob)
+                Case (clsDataKonfig.DataKonfigTyp._XAML)
                     ' Blob values ignore the caller's connection. The helper opens its own, and
                     ' its result is the upsert row count, not 1.
                     Return schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
-                Case (clsDataKonfig.DataKonfigTyp.Datum)
+                Case (clsDataKonfig.DataKonfigTyp._DateTime)
                     sql_Cmd.CommandText = "UPDATE TDataKonfig SET lastvaluedatetime=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case (clsDataKonfig.DataKonfigTyp.NONE)
+                Case (clsDataKonfig.DataKonfigTyp._nix)
                     Return 0
             End Select
 
@@ -255,7 +255,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             'Gleicher Zeitstempel ist ok...
             If GenerateExOutput Then
-                LogExOutputFromDBStackExecute(ex, sName, wert, datum, DbDkWriteType.Wert)
+                LogExOutputFromDBStackExecute(ex, sName, wert, datum, DbDkWriteType.doLastValue)
             End If
             Return -1
         Finally
@@ -272,7 +272,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.KonfigDB, True, "")
+            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_Cmd.Parameters.Clear()
 
@@ -342,7 +342,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.KonfigDB, True, "")
+            sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_Cmd.CommandText = "Select * FROM TDataKonfigBlob"
 
@@ -361,8 +361,8 @@ Partial Public Class SQLDBHandlingFirebird
 
                     Dim dkConf As clsDataKonfig = Nothing
                     If CachedDKs.TryGetValue(sname, dkConf) Then
-                        If dkConf.valuetyp = clsDataKonfig.DataKonfigTyp.Blob Then
-                            dkConf.set_LastValueText(False, clsDataKonfig.enumEventTrigger.DB_Update, Content)
+                        If dkConf.valuetyp = clsDataKonfig.DataKonfigTyp._XAML Then
+                            dkConf.lastvaluetext(False, clsDataKonfig.enumEventTrigger.DB_Update) = Content
                         End If
                     End If
                 End While
@@ -425,7 +425,7 @@ Partial Public Class SQLDBHandlingFirebird
                         listOfSqlParams.Add(GetDBParameter("@sname", dkobj.sName))
                         ' The column name comes from the attribute and is placed into the SQL
                         ' text. The value and sName are passed as parameters.
-                        DoExecuteNonQuery(String.Format("UPDATE TDATAKONFIG SET {0}=@v1 WHERE SNAME=@SNAME", attDKProp._SQLName), DBConnectionType.KonfigDB, listOfSqlParams)
+                        DoExecuteNonQuery(String.Format("UPDATE TDATAKONFIG SET {0}=@v1 WHERE SNAME=@SNAME", attDKProp._SQLName), DBConnectionType.Config, listOfSqlParams)
                     End If
                 End If
 
@@ -452,7 +452,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' <summary>
     ''' generiert SQL ProviderindependentObjects
     ''' </summary>
-    Protected Overrides Function GenerateSQLHolder(ByVal sql_connection As DbConnection, ByVal sql_command As DbCommand, ByVal sql_reader As DbDataReader, Optional ByVal releaseconnection As Boolean = True, Optional ByVal releasecommand As Boolean = True, Optional ByVal releasereader As Boolean = True, Optional connectionType As DBConnectionType = DBConnectionType.KonfigDB) As clsDBCommandHolder
+    Protected Overrides Function GenerateSQLHolder(ByVal sql_connection As DbConnection, ByVal sql_command As DbCommand, ByVal sql_reader As DbDataReader, Optional ByVal releaseconnection As Boolean = True, Optional ByVal releasecommand As Boolean = True, Optional ByVal releasereader As Boolean = True, Optional connectionType As DBConnectionType = DBConnectionType.Config) As clsDBCommandHolder
 
 
         ' The same release routine handles connection, command and reader.

@@ -56,15 +56,15 @@ Partial Public Class SQLDBHandlingFirebird
         Try
 
             Select Case myItem.myType
-                Case DbDkWriteType.Wertupdate
+                Case DbDkWriteType.doLastValue
                     Return schreibeDataKonfigLastValueBySName(myItem.MyDK.sName, myItem.Wert, myItem.Datum, connConfig, GenerateExOutput)
                 Case DbDkWriteType.PWriteWerte
                     Return DbDkWritePWriteWerte(myItem, connConfig, connHistory, GenerateExOutput)
                 Case DbDkWriteType.PWriteWerteWOL
                     Return DbDkWritePWriteWerteWOL(myItem, connConfig, connHistory, GenerateExOutput)
-                Case DbDkWriteType.RevisionSafe
+                Case DbDkWriteType.revisionsave
                     Return DbDkWriteRevisionSafe(myItem, connConfig, connHistory, GenerateExOutput)
-                Case DbDkWriteType.RevisionSafeWOL
+                Case DbDkWriteType.revisionsaveWOL
                     Return DbDkWriteRevisionSafeWOL(myItem, connConfig, connHistory, GenerateExOutput)
                 Case Else
             End Select
@@ -84,7 +84,7 @@ Partial Public Class SQLDBHandlingFirebird
     Friend Function DbDkWritePWriteWerte(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
         Select Case myItem.MyDK.valuetyp
-            Case SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik
+            Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML
                 Return DbDkWritePWriteWerteForXamlType(myItem, connConfig, connHistory, GenerateExOutput)
             Case Else
                 Return DbDkWritePWriteWerteForRegularTypes(myItem, connConfig, connHistory, GenerateExOutput)
@@ -94,7 +94,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Friend Function DbDkWritePWriteWerteForXamlType(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
-        If myItem.MyDK.valuetyp <> SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik Then
+        If myItem.MyDK.valuetyp <> SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -144,7 +144,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Friend Function DbDkWritePWriteWerteForRegularTypes(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
-        If myItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik Then
+        If myItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -191,7 +191,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Friend Function DbDkWritePWriteWerteWOL(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
         Select Case myItem.MyDK.valuetyp
-            Case SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik
+            Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML
                 Return DbDkWritePWriteWerteWOLForXAMLType(myItem, connConfig, connHistory, GenerateExOutput)
             Case Else
                 Return DbDkWritePWriteWerteWOLForRegularTypes(myItem, connConfig, connHistory, GenerateExOutput)
@@ -200,7 +200,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Friend Function DbDkWritePWriteWerteWOLForXAMLType(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
-        If myItem.MyDK.valuetyp <> SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik Then
+        If myItem.MyDK.valuetyp <> SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -230,7 +230,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Function
 
     Friend Function DbDkWritePWriteWerteWOLForRegularTypes(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
-        If myItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik Then
+        If myItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -261,7 +261,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Friend Function DbDkWriteRevisionSafe(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
         Select Case myItem.MyDK.valuetyp
-            Case SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik
+            Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML
                 Return DbDkWriteRevisionSafeForXAMLType(myItem, connConfig, connHistory, GenerateExOutput)
             Case Else
                 Return DbDkWriteRevisionSafeForRegularTypes(myItem, connConfig, connHistory, GenerateExOutput)
@@ -274,7 +274,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' </summary>
     Friend Function DbDkWriteRevisionSafeForXAMLType(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 
-        If myItem.MyDK.valuetyp <> SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik Then
+        If myItem.MyDK.valuetyp <> SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -322,7 +322,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' history keeps each timestamp once and never overwrites an existing entry.
     ''' </summary>
     Friend Function DbDkWriteRevisionSafeForRegularTypes(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
-        If myItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik Then
+        If myItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -372,7 +372,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Friend Function DbDkWriteRevisionSafeWOL(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
         Select Case myItem.MyDK.valuetyp
-            Case SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik
+            Case SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML
                 ' For graphics this write type stores nothing and reports 0.
                 Return 0
             Case Else
@@ -381,7 +381,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Function
 
     Friend Function DbDkWriteRevisionSafeWOLForRegularTypes(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
-        If myItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp.dktyp_xamlGrafik Then
+        If myItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -421,7 +421,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            _cmd.Connection = GetNewFBConnection(SiMon_Classes.DBConnectionType.configDB, True, "")
+            _cmd.Connection = GetNewFBConnection(SiMon_Classes.DBConnectionType.Config, True, "")
             ' Matched by sName; if several rows shared a name, _iRet would be above 1.
             _cmd.CommandText = "UPDATE TExport SET bis=@bis, filename=@filename, pfad=@pfad, singleFile=@singleFile, von=@von, dateityp=@dateityp, vorlage=@vorlage, exporttyp=@exporttyp where sName=@sName"
             _cmd.Parameters.Clear()
@@ -479,7 +479,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            _cmd.Connection = GetNewFBConnection(SiMon_Classes.DBConnectionType.configDB, True, "")
+            _cmd.Connection = GetNewFBConnection(SiMon_Classes.DBConnectionType.Config, True, "")
             ' Matched by ID; a link whose ID matches no row falls through to the insert.
             _cmd.CommandText = "UPDATE TExportDataKonfigs SET sName=@sName, refExport=@refExport where ID=@ID"
             _cmd.Parameters.Clear()

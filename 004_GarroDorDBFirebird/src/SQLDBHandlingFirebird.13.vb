@@ -18,7 +18,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             'Datenkonfigs löschen
             Me.LoescheExportDataKonfigs(sName)
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@sName", sName)
             myCMD.CommandText = "DELETE FROM TExport WHERE sName=@sName"
@@ -35,7 +35,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function LoescheExportDataKonfigs(ByVal sName As String) As Integer
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@sName", sName)
             ' refExport holds the export's name, so this removes every configuration of that
@@ -53,7 +53,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function LoescheExportDataKonfigsByID(ByVal ID As Long) As Integer
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@ID", ID)
             myCMD.CommandText = "DELETE FROM TExportDataKonfigs WHERE ID=@ID"
@@ -76,7 +76,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myReader As FbDataReader
         Try
             myCMD.CommandText = "SELECT * FROM TExport"
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
 
             myReader = myCMD.ExecuteReader
             Do While myReader.Read
@@ -118,7 +118,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myReader As FbDataReader = Nothing
 
         Try
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             myCMD.CommandText = "SELECT * FROM TExportDataKonfigs WHERE refExport=@refExport"
             myCMD.Parameters.AddWithValue("@refExport", refExport)
 
@@ -151,7 +151,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             myCMD.Parameters.Clear()
             myCMD.CommandText = "SELECT * FROM TFilterIN"
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
 
             myReader = myCMD.ExecuteReader
             Do While myReader.Read
@@ -172,7 +172,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function LoescheFilterIN(ByVal ID As Long) As Integer
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             myCMD.CommandText = "DELETE FROM TFilterIN WHERE ID=@ID"
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@ID", ID)
@@ -191,7 +191,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeFilterINByID(ByVal Filter As clsFilterIN) As Integer
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
 
             'zuerst updaten
             myCMD.CommandText = "UPDATE TFilterIN SET zielSName=@zielSName,sourceSimon=@sourceSimon,sourceSName=@sourceSName where ID=@ID"
@@ -231,7 +231,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myReader As FbDataReader = Nothing
         Try
             myCMD.CommandText = "SELECT * FROM TFormel ORDER BY bez"
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             myCMD.Parameters.Clear()
 
             myReader = myCMD.ExecuteReader
@@ -262,7 +262,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function LoescheFormel(ByVal sName As String) As Integer
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@sName", sName)
             myCMD.CommandText = "DELETE FROM TFormel WHERE sName=@sName"
@@ -281,7 +281,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeFormelBySName(ByVal Formel As clsFormel) As Integer
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
 
             'zuerst updaten
             myCMD.CommandText = "UPDATE TFormel Set bez=@bez, formel=@formel,IstAktiv=@IstAktiv where sName=@sName"
@@ -320,7 +320,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeFormel(ByVal Formel As clsFormel) As Integer
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
 
             If Formel.ID <= 0 Then
 
@@ -329,10 +329,10 @@ Partial Public Class SQLDBHandlingFirebird
                 ' TFormel row use the plain name, for example "!Sum" becomes "Sum".
                 If Formel.sName.StartsWith("!"c) Then
                     Formel.sName = Formel.sName.Remove(0, 1)
-                    Me.WriteDataKonfigs(enumDKWriteType.InsertIGNORE.GetDKWriteInput, (New clsDataKonfig With {
+                    Me.WriteDataKonfigs(enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput, (New clsDataKonfig With {
                                         .sName = Formel.sName,
                                         .bez = Formel.bez,
-                                        .valuetyp = clsDataKonfig.DataKonfigTyp.Formel}).ToList)
+                                        .valuetyp = clsDataKonfig.DataKonfigTyp._String}).ToList)
                 End If
 
                 myCMD.CommandText = "INSERT INTO TFormel (sName,bez,formel,IstAktiv) VALUES (@sName,@bez,@formel,@IstAktiv) returning ID"
@@ -387,7 +387,7 @@ Partial Public Class SQLDBHandlingFirebird
             End If
             myCMD.Parameters.Clear()
             Dim tmpConfig As clsConfigKNXNet
-            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             myReader = myCMD.ExecuteReader
             Do While myReader.Read
                 tmpConfig = New clsConfigKNXNet

@@ -24,7 +24,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             fbCom.CommandText = "SELECT * FROM TConfigKNXr"
             fbCom.Parameters.Clear()
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbReader = fbCom.ExecuteReader
 
             While fbReader.Read
@@ -64,7 +64,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             fbCom.CommandText = "SELECT * FROM TConfigKNXw"
             fbCom.Parameters.Clear()
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbReader = fbCom.ExecuteReader
 
             While fbReader.Read
@@ -96,7 +96,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbCom As New FbCommand
 
         Try
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' The network name is the key. Saving a network whose sname already exists replaces
             ' its IP, port, type and interval instead of adding a row.
             fbCom.CommandText = "UPDATE Or INSERT INTO TCONFIGKNXNET (SNAME, IP, PORT, IPTYP, INTERVAl) VALUES (@sname, @ip, @port ,@iptyp ,@interval) MATCHING (sname)"
@@ -120,7 +120,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbCom As New FbCommand
 
         Try
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' The row is identified by the pair REFNET and REFDK, so writing the same pair again
             ' overwrites the address, type and request flag. ID is always sent as 0 and plays no
             ' part in matching.
@@ -146,7 +146,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbCom As New FbCommand
 
         Try
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' The write table is matched on REFNET and REFDK as well. Unlike the read table it has
             ' no DOREQUEST column.
             fbCom.CommandText = "UPDATE Or INSERT INTO TCONFIGKNXW (ID, REFNET, ADDRESS, KNXTYP, REFDK) VALUES (@id, @refnet, @address, @knxtyp, @refdk) MATCHING (REFNET, REFDK)"
@@ -173,7 +173,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbCom As New FbCommand
         Try
             fbCom.CommandText = "DELETE FROM TCONFIGKNXNET WHERE SNAME = @sname"
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbCom.Parameters.Clear()
             fbCom.Parameters.AddWithValue("@sname", knxnet.sname)
             return fbCom.ExecuteNonQuery()
@@ -191,7 +191,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Every read address of the network is deleted, whatever its refDK, because only
             ' refNet is matched. The return value is the number of rows removed.
             fbCom.CommandText = "DELETE FROM TCONFIGKNXR WHERE REFNET = @refnet"
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbCom.Parameters.Clear()
             fbCom.Parameters.AddWithValue("@refnet", knxRead.refNet)
             return fbCom.ExecuteNonQuery()
@@ -209,7 +209,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Every write address of the network is deleted, whatever its refDK, because only
             ' refNet is matched.
             fbCom.CommandText = "DELETE FROM TCONFIGKNXW WHERE REFNET = @refnet"
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbCom.Parameters.Clear()
             fbCom.Parameters.AddWithValue("@refnet", knxWrite.refNet)
             return fbCom.ExecuteNonQuery()
@@ -236,7 +236,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbCom As New FbCommand
 
         Try
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbCom.Parameters.Clear()
             If Lastgang.ID <= 0 Then
                 fbCom.CommandText = "INSERT INTO TLastgang (sName,refSName,bez,calculations,lastValueUpdate,calcIntervalBegin,calcIntervalEnd,calcMode,autoCalc) VALUES (@sName,@refSName,@bez,@calculations,@lastValueUpdate,@calcIntervalBegin,@calcIntervalEnd,@calcMode,@autoCalc) returning ID"
@@ -294,7 +294,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbReader As FbDataReader = Nothing
 
         Try
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbCom.CommandText = "SELECT * FROM TLastgang ORDER BY sName"
             fbCom.Parameters.Clear()
 
@@ -351,7 +351,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbReader As FbDataReader = Nothing
 
         Try
-            fbCom.Connection = GetNewFBConnection(DBConnectionType.SiMon, True, "")
+            fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbCom.CommandText = "SELECT * FROM TLastgang WHERE sName=@sName ORDER BY sName"
             fbCom.Parameters.Clear()
 

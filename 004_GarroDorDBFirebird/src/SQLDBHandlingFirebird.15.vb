@@ -22,7 +22,7 @@ Partial Public Class SQLDBHandlingFirebird
             MainCommand.Parameters.Clear()
             ' The connection is obtained inside the Try, so a failed connect is logged and yields
             ' an empty list.
-            MainCommand.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+            MainCommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             TmpDataReader = MainCommand.ExecuteReader()
 
             Do While TmpDataReader.Read()
@@ -82,7 +82,7 @@ Partial Public Class SQLDBHandlingFirebird
             MainCommand.Parameters.Clear()
             ' The connection is obtained inside the Try, so a failed connect is logged and yields
             ' an empty list.
-            MainCommand.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+            MainCommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             TmpDataReader = MainCommand.ExecuteReader()
 
             Do While TmpDataReader.Read()
@@ -180,7 +180,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim retVal As Integer
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -205,7 +205,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim retVal As Integer
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -232,7 +232,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             If DBConn Is Nothing Then
-                cmd.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+                cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Else
                 cmd.Connection = CType(DBConn, FbConnection)
             End If

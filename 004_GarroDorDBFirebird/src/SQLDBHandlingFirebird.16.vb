@@ -16,7 +16,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             If MacroVorlage.ID <= 0 Then
                 myCMD.CommandText = "INSERT INTO TMacroVorlagen (sName,MacroText,MacroXAML,paramName01,paramName02,paramName03,paramName04,paramName05,paramName06,paramName07,paramName08,paramName09,paramName10) VALUES (@sName,@MacroText,@MacroXAML,@paramName01,@paramName02,@paramName03,@paramName04,@paramName05,@paramName06,@paramName07,@paramName08,@paramName09,@paramName10) returning ID"
@@ -73,7 +73,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             If Macro.ID <= 0 Then
                 ' Every @name in this statement needs a matching AddWithValue below. The same
@@ -174,7 +174,7 @@ Partial Public Class SQLDBHandlingFirebird
             Dim Found As Integer
 
             If DBConn Is Nothing Then
-                myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+                myCMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Else
                 ' A connection from another provider fails this cast. The exception is caught and
                 ' the method returns -1.
@@ -286,7 +286,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@sName", sName)
             myCMD.CommandText = "DELETE FROM TMailing WHERE sName=@sName"
@@ -307,7 +307,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard, True, "")
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             If Mail.ID <= 0 Then
                 ' A leading "!" on a new entry marks a system mail. Only the new-entry branch
@@ -322,30 +322,30 @@ Partial Public Class SQLDBHandlingFirebird
                     Mail.sName = Mail.sName.Remove(0, 1)
 
                     '' Datakonfig prüfen, und ggf. anlegen
-                    WriteDataKonfigs(enumDKWriteType.LOESCHEN.GetDKWriteInput(), (
+                    WriteDataKonfigs(enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), (
                                         New clsDataKonfig With {
                                             .sName = Mail.sName.Replace("!", "") & "Sender",
                                             .bez = Mail.sName.Replace("!", "") & "Sender",
-                                            .valuetyp = clsDataKonfig.DataKonfigTyp.STRING,
+                                            .valuetyp = clsDataKonfig.DataKonfigTyp._String,
                                             .history = 1}
                                         ).ToList)
                     ' This is the second entry, with the suffix "Betreff". Its sName, bez, type
                     ' and history are built exactly like the Sender entry above.
-                    WriteDataKonfigs(enumDKWriteType.LOESCHEN.GetDKWriteInput(), (
+                    WriteDataKonfigs(enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), (
                                         New clsDataKonfig With {
                                             .sName = Mail.sName.Replace("!", "") & "Betreff",
                                             .bez = Mail.sName.Replace("!", "") & "Betreff",
-                                            .valuetyp = clsDataKonfig.DataKonfigTyp.STRING,
+                                            .valuetyp = clsDataKonfig.DataKonfigTyp._String,
                                             .history = 1}
                                         ).ToList)
                     ' This is the third of three entries built the same way, differing only in the
                     ' suffix. All three are written before the mail row exists, and nothing here
                     ' removes them if the insert below fails.
-                    WriteDataKonfigs(enumDKWriteType.LOESCHEN.GetDKWriteInput(), (
+                    WriteDataKonfigs(enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), (
                                         New clsDataKonfig With {
                                             .sName = Mail.sName.Replace("!", "") & "Text",
                                             .bez = Mail.sName.Replace("!", "") & "Text",
-                                            .valuetyp = clsDataKonfig.DataKonfigTyp.STRING,
+                                            .valuetyp = clsDataKonfig.DataKonfigTyp._String,
                                             .history = 1}
                                         ).ToList)
                 End If

@@ -247,11 +247,11 @@ Partial Public Class SQLDBHandlingFirebird
                 ' A stored format of Undefined falls back to the slave's own default, so
                 ' refObj must already carry its RegDataFormat and CrossRegDataFormat when this
                 ' is called, as readConfigModBusSlave does before reading the addresses.
-                If configDKAddr.RegDataFormat = ModbusDataFormat.Undefined Then configDKAddr.RegDataFormat = refObj.RegDataFormat
+                If configDKAddr.RegDataFormat = ModbusDataFormat.ConfigDefault Then configDKAddr.RegDataFormat = refObj.RegDataFormat
                 If IsDBNull(SQLReaderMaster.Item("crossregdataformat")) = False Then configDKAddr.CrossRegDataFormat = CType(SQLReaderMaster.Item("crossregdataformat"), ModbusDataFormat)
                 ' The cross-register format falls back the same way, independently of the
                 ' register format.
-                If configDKAddr.CrossRegDataFormat = ModbusDataFormat.Undefined Then configDKAddr.CrossRegDataFormat = refObj.CrossRegDataFormat
+                If configDKAddr.CrossRegDataFormat = ModbusDataFormat.ConfigDefault Then configDKAddr.CrossRegDataFormat = refObj.CrossRegDataFormat
                 If IsDBNull(SQLReaderMaster.Item("datatype")) = False Then configDKAddr.DataType = CType(SQLReaderMaster.Item("datatype"), ModbusDataType)
                 If IsDBNull(SQLReaderMaster.Item("startaddr")) = False Then configDKAddr.StartAddress = Convert.ToInt32(SQLReaderMaster.Item("startaddr"))
                 If IsDBNull(SQLReaderMaster.Item("points")) = False Then configDKAddr.NumberOfPoints = Convert.ToInt32(SQLReaderMaster.Item("points"))
@@ -281,7 +281,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' </summary>
     ''' <param name="modbusMaster">ModbusMaster</param>
     ''' <returns>Anzahl gelöschte Datensätze / Fehlercode</returns>
-    Public Overrides Function DeleteSingleConfigModbusMaster(modbusMaster As clsConfigNModBusMaster) As Integer
+    Public Overrides Function DeleteSingleConfigModBusMasterFromDB(modbusMaster As clsConfigNModBusMaster) As Integer
 
         ' Deletes the master row first and then its read and write addresses, by name.
         Dim SQLcmd As New FbCommand
@@ -365,7 +365,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' <summary>
     ''' Deletes the slave row first and then its data-point addresses, by name.
     ''' </summary>
-    Public Overrides Function DeleteSingleConfigModBusSlave(modbusSlave As clsConfigNModbusSlave) As Integer
+    Public Overrides Function DeleteSingleConfigModbusSlaveFromDB(modbusSlave As clsConfigNModbusSlave) As Integer
 
         Dim SQLcmd As New FbCommand
 

@@ -23,7 +23,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' = 7 queries.
             objfbCMDMain.CommandText = "SELECT * FROM TConfigMQTTBroker"
             objfbCMDMain.Parameters.Clear()
-            objfbCMDMain.Connection = GetNewFBConnection(DBConnectionType.readUpdate, True, "")
+            objfbCMDMain.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' This reader stays open for the whole loop, so the topic queries run on the separate
             ' work command and its own connection rather than on this one.
             objReaderLoop = objfbCMDMain.ExecuteReader
@@ -46,7 +46,7 @@ Partial Public Class SQLDBHandlingFirebird
                 objfbCMDWork.CommandText = "SELECT * FROM TConfigMQTTRead WHERE refsname = @sname"
                 objfbCMDWork.Parameters.Clear()
                 objfbCMDWork.Parameters.AddWithValue("@sname", newConfig.SName)
-                objfbCMDWork.Connection = GetNewFBConnection(DBConnectionType.readUpdate, True, "")
+                objfbCMDWork.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
                 objReaderWork = objfbCMDWork.ExecuteReader
 
                 Do While objReaderWork.Read()
@@ -105,7 +105,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.readUpdate, True, "")
+            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             ' Ordering by id keeps the collection in the same order on every load.
             objCMDMain.CommandText = "SELECT * FROM TNeuralNetworkBase ORDER BY id"
@@ -163,7 +163,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim objCMDMain As New FbCommand
 
         Try
-            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.readUpdate, True, "")
+            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             ' An ID of zero or less marks a network that has not been stored yet. Any positive ID
             ' takes the update path.
@@ -225,7 +225,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.readUpdate, True, "")
+            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' The row is found by sname, not by ID. Every row with this sname gets the new date,
             ' and 0 is returned if none matches.
             objCMDMain.CommandText = "UPDATE TNeuralNetworkBase SET trainlastdate=@trainlastdate where sname=@sname"
@@ -251,7 +251,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.readUpdate, True, "")
+            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             ' Only the trained weights and the standardization values are written, keyed by sname.
             ' All other settings of the network stay as they are in the database.
@@ -288,7 +288,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Each client row leads to two more queries, one for read and one for write addresses,
             ' each on its own connection. With 4 clients that is 1 + 4 × 2 = 9 queries.
             objCMDMain.CommandText = "SELECT * FROM TConfigOPCClient ORDER BY id"
-            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.readUpdate, True, "")
+            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             objCMDMain.Parameters.Clear()
             objReader = objCMDMain.ExecuteReader()
@@ -346,7 +346,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             ' refsname ties an address row to the sname of its OPC client.
             objCMDMain.CommandText = "SELECT * FROM TConfigOPCClientReadAdd WHERE refsname = @sname"
-            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.readUpdate, True, "")
+            objCMDMain.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             objCMDMain.Parameters.Clear()
             objCMDMain.Parameters.AddWithValue("@sname", refsname)
 

@@ -164,7 +164,7 @@ Partial Public Class SQLDBHandlingFirebird
             LogError(ex, True, False)
             Return -1
         Finally
-            ReleaseDBObjects(DbCommand.Connection, DbCommand)
+            ReleaseDBObjects(DbCommand.Connection, DbCommand, Nothing)
         End Try
     End Function
 

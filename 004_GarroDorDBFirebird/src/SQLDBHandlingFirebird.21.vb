@@ -16,7 +16,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim Result As Long = 0
         Dim sql_command As New FbCommand
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             If Regel.ID <= 0 Then
                 sql_command.CommandText =
                     "INSERT INTO TRegelErg (refsName,ErgTyp,ErgValue,RegTyp,TargetDataKonfig,Pos) VALUES " &
@@ -67,7 +67,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim sql_command As New FbCommand
         Dim Result As Integer
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             sql_command.CommandText =
                     "UPDATE TRegelErg " &
                     "Set refsName=@refsName," &
@@ -108,7 +108,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim sql_command As New FbCommand
         Dim Result As Integer
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' The update matches on ID, not on refsName. When no row matches, a new row is
             ' inserted with an ID the database assigns, which is not returned.
             sql_command.CommandText =
@@ -157,7 +157,7 @@ Partial Public Class SQLDBHandlingFirebird
             LoescheRegelDetail(sName)
             LoescheRegelErg(sName)
 
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@sName", sName)
@@ -179,7 +179,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim sql_command As New FbCommand
         Dim lresult As Integer
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             sql_command.CommandText =
                 "UPDATE TRegel " &
                 "SET BOperator=@BOperator," &
@@ -239,17 +239,17 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeRegel(Regel As clsRegel) As Integer
         Dim sql_command As New FbCommand
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             If Regel.ID <= 0 Then
                 ' For a new rule only, a leading "!" is stripped and a Bool data config without
                 ' history is written under the stripped name. For example, "!Pump1" is stored as
                 ' "Pump1". The stripped name stays in Regel.sName for the caller.
                 If Regel.sName.StartsWith("!"c) Then
                     Regel.sName = Regel.sName.Remove(0, 1)
-                    WriteDataKonfigs(GetDKWriteInput(enumDKWriteType.Regelmotor_KQuit),
+                    WriteDataKonfigs(GetDKWriteInput(enumDKWriteType.upsertWithoutLastValues),
                                      (New clsDataKonfig With {.sName = Regel.sName,
                                                               .bez = Regel.sName.Replace("!", ""),
-                                                              .valuetyp = clsDataKonfig.DataKonfigTyp.Bool,
+                                                              .valuetyp = clsDataKonfig.DataKonfigTyp._Bool,
                                                               .history = clsDataKonfig.enumHistory.NoHistory}).ToList())
                 End If
 
@@ -371,7 +371,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             sql_command.CommandText = "SELECT * FROM TS7Base"
 
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_reader = sql_command.ExecuteReader
 
@@ -418,7 +418,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             sql_command.CommandText = "SELECT * FROM TS7WriteConfigs where refsname=@refsname"
             sql_command.Parameters.AddWithValue("@refsname", refsname)
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.ReadWrite, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_reader = sql_command.ExecuteReader
 

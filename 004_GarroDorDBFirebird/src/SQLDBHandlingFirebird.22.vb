@@ -13,7 +13,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             dbcommand.CommandText = "SELECT * FROM TS7ReadBase where refsname=@refsname"
             dbcommand.Parameters.AddWithValue("@refsname", refsname)
-            dbcommand.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            dbcommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             reader = dbcommand.ExecuteReader
             While reader.Read
                 Dim S7 As New clsConfigS7ReadMainConfig
@@ -57,7 +57,7 @@ Partial Public Class SQLDBHandlingFirebird
             dbcommand.CommandText = "SELECT * FROM TS7ReadConfigs where refsname=@refsname AND refdbnumber=@refdbnumber"
             dbcommand.Parameters.AddWithValue("@refsname", refsname)
             dbcommand.Parameters.AddWithValue("@refdbnumber", refdbnumber)
-            dbcommand.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            dbcommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             reader = dbcommand.ExecuteReader
             While reader.Read
                 Dim S7 As New clsConfigS7ReadSubConfig
@@ -93,7 +93,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim tmpres As Integer = 0
         Try
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Dim tmpsqlupdate As String = "UPDATE TS7Base SET ip=@ip,rack=@rack,slot=@slot,readinterval=@readinterval,istaktiv=@istaktiv where sName=@sName"
             Dim tmpsqlstring As String = "INSERT INTO TS7Base (sname, ip, rack, slot, readinterval, istaktiv) VALUES (@sname, @ip, @rack, @slot, @readinterval, @istaktiv)"
             cmd.CommandText = tmpsqlupdate
@@ -118,7 +118,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' The stored write configs for this name are deleted before the new ones are saved.
             ' The later upsert matches only on refsName and refDK, so without this delete, entries
             ' no longer in WriteConfigs would stay in the table.
-            tmpres = tmpres + Me.DoExecuteNonQuery("DELETE FROM TS7WriteConfigs where refsName=@refsName", DBConnectionType.Main, New List(Of DbParameter) From {New FbParameter("@refsName", S7Main.sName)})
+            tmpres = tmpres + Me.DoExecuteNonQuery("DELETE FROM TS7WriteConfigs where refsName=@refsName", DBConnectionType.Config, New List(Of DbParameter) From {New FbParameter("@refsName", S7Main.sName)})
 
             res = schreibeS7WriteConfig(S7Main.WriteConfigs)
 
@@ -130,8 +130,8 @@ Partial Public Class SQLDBHandlingFirebird
 
             ' Read bases and their sub configs are cleared the same way before they are written
             ' again. Both tables are emptied for this name before any new row goes in.
-            tmpres = tmpres + Me.DoExecuteNonQuery("DELETE FROM TS7ReadBase where refsName=@refsName", DBConnectionType.Main, New List(Of DbParameter) From {New FbParameter("@refsName", S7Main.sName)})
-            tmpres = tmpres + Me.DoExecuteNonQuery("DELETE FROM TS7ReadConfigs where refsName=@refsName", DBConnectionType.Main, New List(Of DbParameter) From {New FbParameter("@refsName", S7Main.sName)})
+            tmpres = tmpres + Me.DoExecuteNonQuery("DELETE FROM TS7ReadBase where refsName=@refsName", DBConnectionType.Config, New List(Of DbParameter) From {New FbParameter("@refsName", S7Main.sName)})
+            tmpres = tmpres + Me.DoExecuteNonQuery("DELETE FROM TS7ReadConfigs where refsName=@refsName", DBConnectionType.Config, New List(Of DbParameter) From {New FbParameter("@refsName", S7Main.sName)})
 
             res = schreibeS7ReadBase(S7Main.ReadConfigs)
 
@@ -161,7 +161,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim tmpres As Integer = 0
         Try
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Dim tmpsqlupdate As String
             Dim tmpsqlstring As String
             ' A write config is identified by refsName together with refDK.
@@ -206,7 +206,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim tmpres As Integer = 0
         Try
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Dim tmpsqlupdate As String
             Dim tmpsqlstring As String
             ' The update matches on refsName alone.
@@ -252,7 +252,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim tmpres As Integer = 0
         Try
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Dim tmpsqlupdate As String
             Dim tmpsqlstring As String
             ' A read sub config is identified by refsName, refdbnumber and refdk together.
@@ -293,7 +293,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim dbcommand As New FbCommand
         Try
 
-            dbcommand.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            dbcommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             dbcommand.CommandText = "DELETE FROM TSchema WHERE sName=@sName"
             dbcommand.Parameters.Clear()
@@ -320,7 +320,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Schemas come back sorted by their description.
             dbcommand.CommandText = dbcommand.CommandText & " ORDER BY Bez"
             dbcommand.Parameters.Clear()
-            dbcommand.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            dbcommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             reader = dbcommand.ExecuteReader
 
             While reader.Read
@@ -356,7 +356,7 @@ Partial Public Class SQLDBHandlingFirebird
             dbcommand.Parameters.AddWithValue("@sName", SchemaXAML.sName)
 
             If DBConn Is Nothing Then
-                dbcommand.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+                dbcommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Else
                 dbcommand.Connection = DBConn
             End If
@@ -398,7 +398,7 @@ Partial Public Class SQLDBHandlingFirebird
             Dbc.Parameters.Clear()
             Dbc.Parameters.AddWithValue("@sName", sName)
 
-            Dbc.Connection = GetNewFBConnection(DBConnectionType.Main, True, "")
+            Dbc.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             Dtr = Dbc.ExecuteReader
             If Dtr.Read Then

@@ -22,7 +22,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            cmdFB.Connection = GetNewFBConnection(DBConnectionType.DBCONZebra, True, "")
+            cmdFB.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             cmdFB.CommandText = "SELECT bXAML,bez FROM TSchema WHERE sname=@sName"
             cmdFB.Parameters.Clear()
@@ -160,7 +160,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            cmdFB.Connection = GetNewFBConnection(DBConnectionType.DBCONZebra, True, "")
+            cmdFB.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             cmdFB.CommandText = "SELECT sName, bXAML, bez FROM TSchema order by sName"
             cmdFB.Transaction = Nothing
@@ -216,7 +216,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             cmdFB.CommandText = "SELECT * FROM TConfigSNMP ORDER BY id"
-            cmdFB.Connection = GetNewFBConnection(DBConnectionType.DBCONZebra, True, "")
+            cmdFB.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdFB.Parameters.Clear()
 
             reader = cmdFB.ExecuteReader
@@ -272,7 +272,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             cmdFB.CommandText = "SELECT * FROM TConfigSNMPReadAddr WHERE refsname = @sname"
-            cmdFB.Connection = GetNewFBConnection(DBConnectionType.DBCONZebra, True, "")
+            cmdFB.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdFB.Parameters.Clear()
             cmdFB.Parameters.AddWithValue("@sname", refsname)
 
@@ -318,7 +318,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             cmdFB.CommandText = "SELECT * FROM TConfigSNMPWriteAddr WHERE refsname = @sname"
-            cmdFB.Connection = GetNewFBConnection(DBConnectionType.DBCONZebra, True, "")
+            cmdFB.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdFB.Parameters.Clear()
             cmdFB.Parameters.AddWithValue("@sname", refsname)
 
@@ -362,7 +362,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmdCount As Integer = 0
 
         Try
-            cmdFB.Connection = GetNewFBConnection(DBConnectionType.DBCONZebra, True, "")
+            cmdFB.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             ' MATCHING(SNAME) makes SNAME the key: an existing manager with this name is
             ' updated, otherwise a new row is inserted.
@@ -454,7 +454,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
 
             cmdFB.CommandText = "DELETE FROM TCONFIGSNMP WHERE SNAME = @sname"
-            cmdFB.Connection = GetNewFBConnection(DBConnectionType.DBCONZebra, True, "")
+            cmdFB.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdFB.Parameters.Clear()
             cmdFB.Parameters.AddWithValue("@sname", snmpManager.SName)
 
@@ -521,7 +521,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmdFB As New FbCommand
 
         Try
-            cmdFB.Connection = GetNewFBConnection(DBConnectionType.DBCONZebra, True, "")
+            cmdFB.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             ' The password is checked by comparing hashes in SQL, so PasswortHash must be
             ' computed the same way as the stored value.

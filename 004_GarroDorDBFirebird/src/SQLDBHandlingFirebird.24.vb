@@ -13,7 +13,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim Cmd As New FbCommand
         Dim Reader As FbDataReader = Nothing
         Try
-            Cmd.Connection = GetNewFBConnection(DBConnectionType.Database, True, "")
+            Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Cmd.CommandText = "SELECT * FROM TUser WHERE Benutzername=@Benutzername"
             Cmd.Parameters.Clear()
             Cmd.Parameters.AddWithValue("@Benutzername", Benutzername)
@@ -73,7 +73,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim Cmd As New FbCommand
         Dim anz = 0
         Try
-            Cmd.Connection = GetNewFBConnection(DBConnectionType.Database, True, "")
+            Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             If User.ID = 0 Then
                 ' With ID 0 the database assigns the key, and the new ID is not handed back to
                 ' the caller; use schreibeUserIDRet when the ID is needed.
@@ -142,7 +142,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim Cmd As New FbCommand
         Dim anz = 0
         Try
-            Cmd.Connection = GetNewFBConnection(DBConnectionType.Database, True, "")
+            Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' Rows are matched by user name, and the name is not in the SET list. Saving a
             ' renamed user therefore finds no row and inserts a second user instead of
             ' renaming.
@@ -197,7 +197,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeUserIDRet(User As clsUser) As Long
         Dim Cmd As New FbCommand
         Try
-            Cmd.Connection = GetNewFBConnection(DBConnectionType.Database, True, "")
+            Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             If User.ID = 0 Then
                 ' Only name, start schema, tag and hash fields are written here. The right
                 ' columns are never set by this method, so an update keeps the stored rights.
@@ -240,7 +240,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function DeleteUserByID(ID As Long) As Integer
         Dim Cmd As New FbCommand
         Try
-            Cmd.Connection = GetNewFBConnection(DBConnectionType.Database, True, "")
+            Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Cmd.CommandText = "DELETE FROM TUser WHERE ID=@ID"
             Cmd.Parameters.Clear()
             Cmd.Parameters.AddWithValue("@ID", ID)
@@ -263,7 +263,7 @@ Partial Public Class SQLDBHandlingFirebird
             Cmd.CommandText = "SELECT * FROM TUser"
             Cmd.CommandText &= " ORDER BY benutzername"
             Cmd.Parameters.Clear()
-            Cmd.Connection = GetNewFBConnection(DBConnectionType.Database, True, "")
+            Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Reader = Cmd.ExecuteReader
             Dim akt As New clsUser
             While Reader.Read()
@@ -305,7 +305,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeWebsocketConnector(WebsocketConnector As clsHostWebsocketConnector) As Integer
         Dim Cmd As New FbCommand
         Try
-            Cmd.Connection = GetNewFBConnection(DBConnectionType.Database, True, "")
+            Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' Firebird's UPDATE OR INSERT keyed on SNAME makes the connector name the
             ' identity: saving with an existing name overwrites that connector, and either
             ' path reports 1 row.
@@ -348,7 +348,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             'alle löschen...
             Me.DeleteWebsocketConnectorReads(refsname)
-            Cmd.Connection = GetNewFBConnection(DBConnectionType.Database, True, "")
+            Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             'neu schreiben...
             Cmd.CommandText = "UPDATE OR INSERT INTO TWebsocketConnectorRead " &
                     "(ACTIVE,DKNEWNAME,REFDKSNAME,REFHOST) " &

@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' REFHOST equals refsname are removed, while each item is saved with its own refHost.
             Me.DeleteWebsocketConnectorWrites(refsname)
 
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             ' MATCHING on (REFDKSNAME,REFHOST) means two items with the same pair end in one row,
             ' and the later item's values win.
             cmdDB.CommandText = "UPDATE OR INSERT INTO TWebsocketConnectorWrite " &
@@ -61,7 +61,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             ' --- Verbindung zur Datenbank wird erstellt
-            commandDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            commandDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
 
             commandDB.CommandText = "DELETE" + " " +
                         "FROM TWebsocketConnector" + " " +
@@ -98,7 +98,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmdDB As New FbCommand
 
         Try
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdDB.CommandText = "DELETE FROM TWebsocketConnectorRead WHERE REFHOST=@REFHOST"
             cmdDB.Parameters.Clear()
             cmdDB.Parameters.AddWithValue("@REFHOST", refsname)
@@ -127,7 +127,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmdDB As New FbCommand
 
         Try
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdDB.CommandText = "DELETE FROM TWebsocketConnectorWrite WHERE REFHOST=@REFHOST"
             cmdDB.Parameters.Clear()
             cmdDB.Parameters.AddWithValue("@REFHOST", refsname)
@@ -158,7 +158,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             cmdDB.CommandText = "SELECT * FROM TWebsocketConnector"
             cmdDB.Parameters.Clear()
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             readDB = cmdDB.ExecuteReader
 
             ' If a row fails, the connectors already added are still returned. Loads never signal
@@ -210,7 +210,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmdDB.Parameters.Clear()
             cmdDB.Parameters.AddWithValue("@REFHOST", refsname)
 
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             readDB = cmdDB.ExecuteReader
 
             While readDB.Read
@@ -252,7 +252,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmdDB.Parameters.Clear()
             cmdDB.Parameters.AddWithValue("@REFHOST", refsname)
 
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             readDB = cmdDB.ExecuteReader
 
             While readDB.Read
@@ -290,7 +290,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmdDB As New FbCommand
 
         Try
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdDB.CommandText = "DELETE FROM TWWWSchema WHERE sName=@sName"
             cmdDB.Parameters.Clear()
             cmdDB.Parameters.AddWithValue("@sName", sName)
@@ -317,7 +317,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim readDB As FbDataReader = Nothing
 
         Try
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdDB.CommandText = "Select * FROM TWWWSchema where sName=@sName"
             cmdDB.Parameters.Clear()
             cmdDB.Parameters.AddWithValue("@sName", sName)
@@ -355,7 +355,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmdDB.CommandText &= " ORDER BY Bez"
             cmdDB.Parameters.Clear()
 
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             readDB = cmdDB.ExecuteReader
 
             While readDB.Read
@@ -391,7 +391,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim RowsAffected As Integer = 0
 
         Try
-            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.TransDB, True, "")
+            cmdDB.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
             cmdDB.CommandText = "UPDATE TWWWSchema SET bez=@bez, bHTML=@bHTML  where sName=@sName"
             cmdDB.Parameters.Clear()
             cmdDB.Parameters.AddWithValue("@bez", Schema.bez)
@@ -422,7 +422,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' Saves a system value by bez with an update first and an insert when it is missing. Returns
     ''' the rows affected, or -1 on an error.
     ''' </summary>
-    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.TransDB) As Integer
+    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim functionReturnValue As Integer = 0
         Dim cmdDB As New FbCommand
         Dim RowsAffected As Integer = 0

@@ -51,7 +51,7 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
     End Function
 
-    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.production) As ObservableCollection(Of clsXNSystem)
+    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.Config) As ObservableCollection(Of clsXNSystem)
         Dim data_list As ObservableCollection(Of clsXNSystem) = New ObservableCollection(Of clsXNSystem)
         Dim cmd As New FbCommand
         Dim myReader As FbDataReader = Nothing
@@ -139,7 +139,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Public Overrides Function ReadTableXNSystemVarTXT(_bez As String,
                                                 Optional _defaultValue As String = "",
-                                                Optional ConnType As DBConnectionType = DBConnectionType.production) As String
+                                                Optional ConnType As DBConnectionType = DBConnectionType.Config) As String
 
         Dim cmd As New FbCommand
         Dim myReader As FbDataReader = Nothing
@@ -189,7 +189,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Public Overrides Function ReadFromXNSystem(_bez As String,
                                                Optional _defaultValue As String = "",
-                                               Optional ConnType As DBConnectionType = DBConnectionType.production) As String
+                                               Optional ConnType As DBConnectionType = DBConnectionType.Config) As String
 
         Dim cmd As New FbCommand
         Dim myReader As FbDataReader = Nothing
@@ -220,7 +220,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     Public Overrides Function updatexnsystem(_name As String,
                                              _value As String,
-                                             Optional ConnType As DBConnectionType = DBConnectionType.production) As Integer
+                                             Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
 
         Try
 
@@ -248,7 +248,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Function
 
     Public Overrides Function setDBVersion(_newVersion As String,
-                                           Optional ConnType As DBConnectionType = DBConnectionType.production) As Integer
+                                           Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
 
         Dim retVal As Integer = 1
         Try
@@ -276,7 +276,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' Returns an empty clsXNSystem when no 'version' row exists or the read fails. Callers
     ''' must check WERTTEXT rather than expect Nothing.
     ''' </summary>
-    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.production) As clsXNSystem
+    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.Config) As clsXNSystem
 
         Dim cmd As New FbCommand
         Dim myReader As FbDataReader = Nothing
@@ -326,6 +326,10 @@ Public Interface IFirebirdConnectionService
 
 End Interface
 
+Public Interface IFirebirdQueryService
+    Inherits IDBQueryService
+End Interface
+
 Public Interface IFirebirdTableService
     Inherits IDBTableService
 
@@ -336,12 +340,14 @@ Public Interface IFirebirdTableService
                                           tableName As String,
                                           data As String,
                                           autoIncrementColumn As String,
-                                          Optional ConnType As DBConnectionType = DBConnectionType.production) As Integer
+                                          Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
 
     Function CreateTableWithAutoIncrement(tableName As String,
                                                  data As String,
                                                  autoIncrementColumn As String,
-                                                 Optional ConnType As DBConnectionType = DBConnectionType.production) As Integer
+                                                 Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
+
+    Function TableExists(tableName As String, conntype As DBConnectionType) As Boolean
 
 End Interface
 

@@ -10,8 +10,6 @@ Imports DataKonfigTyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp
 Partial Public Class SQLDBHandlingFirebird
     Inherits SQLDBHandlingBase
 
-    Private Const ExecuteBlockMaxLength As Long = 10000L
-
 #Region "Utility"
 
     ''' <summary>
@@ -56,7 +54,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' <param name="data">Die Spaltennamen der neuen Tabelle, jeweils mit Datentyp und allen Zusätzen die nötig sind</param>
     ''' <returns>0 -> Tabelle erzeugt
     ''' <para>&lt; 0 Fehler bei der Erzeugung</para></returns>
-    Public Function CreateTable(tableName As String, data As String, Optional autoincrementField As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Writer) As Integer
+    Public Function CreateTable(tableName As String, data As String, Optional autoincrementField As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim cmd As New FbCommand
         Return CreateTable(cmd, tableName, data, autoincrementField, ConnType)
     End Function
@@ -69,7 +67,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' <param name="data">Die Spaltennamen der neuen Tabelle, jeweils mit Datentyp und allen Zusätzen die nötig sind</param>
     ''' <returns>0 -> Tabelle erzeugt
     ''' <para>&lt; 0 Fehler bei der Erzeugung</para></returns>
-    Public Function CreateTable(ByRef cmd As FbCommand, tableName As String, data As String, Optional autoincrementField As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Writer) As Integer
+    Public Function CreateTable(ByRef cmd As FbCommand, tableName As String, data As String, Optional autoincrementField As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Try
 
             If IsNothing(cmd.Connection) Then cmd.Connection = GetNewFBConnection(ConnType, True, "")
@@ -96,7 +94,7 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
     End Function
 
-    Private Sub DropTableIfExists(ByRef cmd As FbCommand, tableName As String, Optional connectionType As DBConnectionType = DBConnectionType.Writer)
+    Private Sub DropTableIfExists(ByRef cmd As FbCommand, tableName As String, Optional connectionType As DBConnectionType = DBConnectionType.Config)
         Try
             If Not TableExists(tableName, connectionType) Then
                 Trace.TraceInformation($"Tried to drop table '{tableName}', but table doesnt exist")
@@ -240,10 +238,10 @@ Partial Public Class SQLDBHandlingFirebird
             Dim counter As Long = 0
             For Each currentItem As DbDkWriteArgs In myItems
                 ' Unknown and blob values are never written to history.
-                If currentItem.MyDK.valuetyp = DataKonfigTyp.dktUnknown Then
+                If currentItem.MyDK.valuetyp = DataKonfigTyp._nix Then
                     Continue For
                 End If
-                If currentItem.MyDK.valuetyp = DataKonfigTyp.dktBlob Then
+                If currentItem.MyDK.valuetyp = DataKonfigTyp._XAML Then
                     Continue For
                 End If
 
@@ -253,9 +251,9 @@ Partial Public Class SQLDBHandlingFirebird
                 Dim DArg = $"D{counter}"
                 Dim IArg = $"I{counter}"
 
-                ' InsertReplaceDuplicateByTime also takes this branch, so an existing row with
+                ' Revision-safe writes take this branch, so an existing row with
                 ' the same REFID and DATUM is left unchanged.
-                If currentItem.myType = DbDkWriteType.Insert OrElse currentItem.myType = DbDkWriteType.InsertReplaceDuplicateByTime Then
+                If currentItem.myType = DbDkWriteType.revisionsave OrElse currentItem.myType = DbDkWriteType.revisionsaveWOL Then
                     'statements for insert
                     vorbereiteteStatements.Add(New DBStackStatementAufbereitet(currentItem,
                                                     $"IF (NOT EXISTS (SELECT FIRST 1 * FROM {TableNames.GetHistoryDBNameByType(currentItem.MyDK.valuetyp)} WHERE REFID=:{IArg} AND DATUM=:{DArg})) THEN{Environment.NewLine}" &
@@ -291,7 +289,7 @@ Partial Public Class SQLDBHandlingFirebird
             Dim vorbereiteteStatements As New List(Of DBStackStatementAufbereitet)
             Dim counter As Long = 0
             For Each currentItemGroup In groupedAttributes
-                If currentItemGroup.Key = DataKonfigTyp.dktUnknown Then
+                If currentItemGroup.Key = DataKonfigTyp._nix Then
                     Continue For
                 End If
                 If Not currentItemGroup.Any Then
@@ -304,13 +302,13 @@ Partial Public Class SQLDBHandlingFirebird
 
                     ' A blob value goes to TDATAKONFIGBLOB, while its timestamp still goes to
                     ' TDATAKONFIG; both statements share the same SNAME parameter.
-                    If mydKWAItem.MyDK.valuetyp = DataKonfigTyp.dktBlob Then
+                    If mydKWAItem.MyDK.valuetyp = DataKonfigTyp._XAML Then
 
                         vorbereiteteStatements.Add(New DBStackStatementAufbereitet(mydKWAItem,
                                                         $"UPDATE TDATAKONFIGBLOB SET LASTVALUE=:{VArgI} WHERE SNAME=:{SNAMEArg};" & Environment.NewLine &
                                                         $"UPDATE TDATAKONFIG SET LASTVALUEUPDATE=:{DArgI} WHERE SNAME=:{SNAMEArg};",
                                                         New List(Of (String, Object, String)) From {(SNAMEArg, mydKWAItem.MyDK.sName, _Varchar255Function),
-                                                            (VArgI, mydKWAItem.Wert, GetDKKonfigTableValueType(DataKonfigTyp.dktBlob)),
+                                                            (VArgI, mydKWAItem.Wert, GetDKKonfigTableValueType(DataKonfigTyp._XAML)),
                                                             (DArgI, mydKWAItem.Datum, "TIMESTAMP")}))
                     Else
 
@@ -444,14 +442,14 @@ Partial Public Class SQLDBHandlingFirebird
         Try
 
             ' Updates apply only to writer connections; for others output is left unchanged.
-            If DBType.HasFlag(DBConnectionType.Writer) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
 
                 ' output starts at the number of statements run below and each statement's
                 ' result is added to it.
                 output = 2
 
-                output += DoExecuteNonQuery("ALTER TABLE TBILDER DROP hoehe", DBConnectionType.Writer, Nothing)
-                output += DoExecuteNonQuery("ALTER TABLE TBILDER DROP breite", DBConnectionType.Writer, Nothing)
+                output += DoExecuteNonQuery("ALTER TABLE TBILDER DROP hoehe", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("ALTER TABLE TBILDER DROP breite", DBConnectionType.Config, Nothing)
 
             End If
 
@@ -465,13 +463,13 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            If DBType.HasFlag(DBConnectionType.Writer) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
 
                 output = 4
-                output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass ADD minversion int", DBConnectionType.Writer, Nothing)
-                output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass ADD maxversion int", DBConnectionType.Writer, Nothing)
-                output += DoExecuteNonQuery("ALTER TABLE TConfigApiMethod ADD minversion int", DBConnectionType.Writer, Nothing)
-                output += DoExecuteNonQuery("ALTER TABLE TConfigApiMethod ADD maxversion int", DBConnectionType.Writer, Nothing)
+                output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass ADD minversion int", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass ADD maxversion int", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("ALTER TABLE TConfigApiMethod ADD minversion int", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("ALTER TABLE TConfigApiMethod ADD maxversion int", DBConnectionType.Config, Nothing)
 
             End If
 
@@ -485,13 +483,13 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            If DBType.HasFlag(DBConnectionType.Writer) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
 
                 output = 2
                 ' Only the TConfigApiClass columns added in update 101_102 are dropped; those
                 ' on TConfigApiMethod stay.
-                output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass DROP minversion", DBConnectionType.Writer, Nothing)
-                output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass DROP maxversion", DBConnectionType.Writer, Nothing)
+                output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass DROP minversion", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass DROP maxversion", DBConnectionType.Config, Nothing)
 
             End If
 
@@ -505,10 +503,10 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            If DBType.HasFlag(DBConnectionType.Writer) Then
+            If DBType.HasFlag(DBConnectionType.Config) Then
 
                 output = 1
-                output += DoExecuteNonQuery($"CREATE TABLE TConfigBACnetServerProp (REFDK {_Varchar255Function}, BACnetKey {_Varchar255Function}, BACnetType integer default 0)", DBConnectionType.Writer, Nothing)
+                output += DoExecuteNonQuery($"CREATE TABLE TConfigBACnetServerProp (REFDK {_Varchar255Function}, BACnetKey {_Varchar255Function}, BACnetType integer default 0)", DBConnectionType.Config, Nothing)
 
             End If
 

@@ -13,7 +13,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' exception sets output to 1, but rows converted before it stay converted.
     ''' </summary>
     Protected Overrides Sub DBUpdate104_105(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Dim myCMD As FbCommand = Nothing, myReader As FbDataReader = Nothing
             Dim myCMD2 As FbCommand = Nothing, myReader2 As FbDataReader = Nothing
             Dim myCMD3 As FbCommand = Nothing, myReader3 As FbDataReader = Nothing
@@ -22,12 +22,12 @@ Partial Public Class SQLDBHandlingFirebird
                 ' Baseline to which each ALTER adds its result.
                 output = 3
                 'Spalten für TUser anlegen...
-                output += Me.DoExecuteNonQuery("ALTER TABLE TUser ADD PasswortHash BLOB", DBConnectionType.MainDBConnection, Nothing)
-                output += Me.DoExecuteNonQuery("ALTER TABLE TUser ADD HashSalt BLOB", DBConnectionType.MainDBConnection, Nothing)
-                output += Me.DoExecuteNonQuery("ALTER TABLE TUser ADD HashIterations int", DBConnectionType.MainDBConnection, Nothing)
+                output += Me.DoExecuteNonQuery("ALTER TABLE TUser ADD PasswortHash BLOB", DBConnectionType.Config, Nothing)
+                output += Me.DoExecuteNonQuery("ALTER TABLE TUser ADD HashSalt BLOB", DBConnectionType.Config, Nothing)
+                output += Me.DoExecuteNonQuery("ALTER TABLE TUser ADD HashIterations int", DBConnectionType.Config, Nothing)
 
                 'Users...
-                myReader = Me.DoFBExecuteReader("SELECT ID, PASSWORT FROM TUser", myCMD, DBConnectionType.MainDBConnection)
+                myReader = Me.DoFBExecuteReader("SELECT ID, PASSWORT FROM TUser", myCMD, DBConnectionType.Config)
                 ' The reader stays open on TUser while the rows are updated one by one through
                 ' separate calls.
                 Do While myReader.Read
@@ -50,13 +50,13 @@ Partial Public Class SQLDBHandlingFirebird
                             myParams.Add(New FbParameter("@HashSalt", mySaltBytes))
                             myParams.Add(New FbParameter("@HashIterations", clsUser.BasicIterations))
                             myParams.Add(New FbParameter("@ID", myID))
-                            Dim mycount As Integer = Me.DoExecuteNonQuery("UPDATE TUser SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", DBConnectionType.MainDBConnection, myParams)
+                            Dim mycount As Integer = Me.DoExecuteNonQuery("UPDATE TUser SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", DBConnectionType.Config, myParams)
                             ' The old password is cleared only when exactly one row received
                             ' the hash. On any other count the old value stays, so the user is
                             ' never left with neither credential.
                             If mycount = 1 Then
                                 'Alles ok, Passwort nullen
-                                Me.DoExecuteNonQuery($"UPDATE TUser SET Passwort='' where ID={myID}", DBConnectionType.MainDBConnection, Nothing)
+                                Me.DoExecuteNonQuery($"UPDATE TUser SET Passwort='' where ID={myID}", DBConnectionType.Config, Nothing)
                             End If
                             myParams.Clear()
                             myParams = Nothing
@@ -65,7 +65,7 @@ Partial Public Class SQLDBHandlingFirebird
                 Loop
 
                 'Mailings...
-                myReader2 = Me.DoFBExecuteReader("SELECT ID, PASSWORT FROM TMailing", myCMD2, DBConnectionType.MainDBConnection)
+                myReader2 = Me.DoFBExecuteReader("SELECT ID, PASSWORT FROM TMailing", myCMD2, DBConnectionType.Config)
                 Do While myReader2.Read
                     If Not IsDBNull(myReader2("id")) Then
                         Dim myID As Integer = DirectCast(myReader2("id"), Integer)
@@ -80,7 +80,7 @@ Partial Public Class SQLDBHandlingFirebird
                             Dim myParams As New List(Of DbParameter)
                             myParams.Add(New FbParameter("@Passwort", myPasswortBasicFullEncryption))
                             myParams.Add(New FbParameter("@ID", myID))
-                            Me.DoExecuteNonQuery("UPDATE TMailing SET Passwort=@Passwort where ID=@ID", DBConnectionType.MainDBConnection, myParams)
+                            Me.DoExecuteNonQuery("UPDATE TMailing SET Passwort=@Passwort where ID=@ID", DBConnectionType.Config, myParams)
                             myParams.Clear()
                             myParams = Nothing
                         End If
@@ -91,7 +91,7 @@ Partial Public Class SQLDBHandlingFirebird
                 Dim myListOfBez As New List(Of String) From {"'email_pass'", "'sms_pwd'"}
                 ' The names are already single-quoted literals, so the IN clause reads
                 ' ('email_pass', 'sms_pwd'). The table name depends on the connection type.
-                myReader3 = Me.DoFBExecuteReader($"SELECT BEZ, WERTTEXT FROM {TableNames.getXNSystemNameByConnType(DBConnectionType.MainDBConnection)} where bez in ({String.Join(", ", myListOfBez)})", myCMD3, DBConnectionType.MainDBConnection)
+                myReader3 = Me.DoFBExecuteReader($"SELECT BEZ, WERTTEXT FROM {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} where bez in ({String.Join(", ", myListOfBez)})", myCMD3, DBConnectionType.Config)
                 Do While myReader3.Read
                     If Not IsDBNull(myReader3("BEZ")) Then
                         Dim myBez As String = myReader3("BEZ").ToString
@@ -106,7 +106,7 @@ Partial Public Class SQLDBHandlingFirebird
                                 myParams.Add(New FbParameter("@BEZ", myBez))
                                 ' Matches on BEZ alone, so every row with that name is
                                 ' overwritten.
-                                Me.DoExecuteNonQuery($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.MainDBConnection)} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", DBConnectionType.MainDBConnection, myParams)
+                                Me.DoExecuteNonQuery($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", DBConnectionType.Config, myParams)
                                 myParams.Clear()
                                 myParams = Nothing
                             End If
@@ -132,19 +132,19 @@ Partial Public Class SQLDBHandlingFirebird
     ''' dropped tables are not carried over.
     ''' </summary>
     Protected Overrides Sub DBUpdate105_106(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' Baseline to which the two DROPs and three CREATEs add their results; an
                 ' exception sets it to 1.
                 output = 5
                 'Tabellen anlegen...
-                output += Me.DoExecuteNonQuery("DROP TABLE TConfigBeckhoffR", DBConnectionType.MainDBConnection, Nothing)
-                output += Me.DoExecuteNonQuery("DROP TABLE TConfigBeckhoffW", DBConnectionType.MainDBConnection, Nothing)
+                output += Me.DoExecuteNonQuery("DROP TABLE TConfigBeckhoffR", DBConnectionType.Config, Nothing)
+                output += Me.DoExecuteNonQuery("DROP TABLE TConfigBeckhoffW", DBConnectionType.Config, Nothing)
                 ' sname and AMSID have no default. Ports default to 301, cycles to 1 and
                 ' interval to 0.
-                output += Me.DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffInstances (sname {_Varchar255Function}, AMSID {_Varchar255Function},interval integer default 0,readcycle integer default 1, readgrp {_Varchar255Function} default '',readofs {_Varchar255Function} default '',readport integer default 301, writecycle integer default 1, writegrp {_Varchar255Function} default '', writeofs {_Varchar255Function} default '', writeport integer default 301)", DBConnectionType.MainDBConnection, Nothing)
-                output += Me.DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffRBlocks (refsname {_Varchar255Function}, ofs {_Varchar10Function} default '',refDK {_Varchar255Function} default '',BType {_Varchar255Function} default '',BDevice integer default 0)", DBConnectionType.MainDBConnection, Nothing)
-                output += Me.DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffWBlocks (refsname {_Varchar255Function}, ofs {_Varchar10Function} default '',refDK {_Varchar255Function} default '',BType {_Varchar255Function} default '',BDevice integer default 0)", DBConnectionType.MainDBConnection, Nothing)
+                output += Me.DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffInstances (sname {_Varchar255Function}, AMSID {_Varchar255Function},interval integer default 0,readcycle integer default 1, readgrp {_Varchar255Function} default '',readofs {_Varchar255Function} default '',readport integer default 301, writecycle integer default 1, writegrp {_Varchar255Function} default '', writeofs {_Varchar255Function} default '', writeport integer default 301)", DBConnectionType.Config, Nothing)
+                output += Me.DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffRBlocks (refsname {_Varchar255Function}, ofs {_Varchar10Function} default '',refDK {_Varchar255Function} default '',BType {_Varchar255Function} default '',BDevice integer default 0)", DBConnectionType.Config, Nothing)
+                output += Me.DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffWBlocks (refsname {_Varchar255Function}, ofs {_Varchar10Function} default '',refDK {_Varchar255Function} default '',BType {_Varchar255Function} default '',BDevice integer default 0)", DBConnectionType.Config, Nothing)
 
             Catch ep As Exception
                 LogError(ep, True, False)
@@ -157,10 +157,10 @@ Partial Public Class SQLDBHandlingFirebird
     ''' On an exception output keeps whatever value it had reached; the error is only logged.
     ''' </summary>
     Protected Overrides Sub DBUpdate106_107(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
-                output += Me.DoExecuteNonQuery("ALTER TABLE TDataKonfig ADD ViewerVariable int", DBConnectionType.MainDBConnection, Nothing)
+                output += Me.DoExecuteNonQuery("ALTER TABLE TDataKonfig ADD ViewerVariable int", DBConnectionType.Config, Nothing)
             Catch ep As Exception
                 LogError(ep, True, False)
             End Try
@@ -168,12 +168,12 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate107_108(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' Baseline -1, so if schreibeXNSystem returns 1 the step ends with output 0.
                 output = -1
                 ' A value of "*" is written as the default for AllowedCrossNetworks.
-                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.MainDBConnection)
+                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.Config)
             Catch ep As Exception
                 LogError(ep, True, False)
             End Try
@@ -181,13 +181,13 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate108_109(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
-                output += Me.DoExecuteNonQuery("ALTER TABLE TCONFIGNMODBUSMASTERWRITEADDR ADD cyclesinterval integer default 60", DBConnectionType.MainDBConnection, Nothing)
+                output += Me.DoExecuteNonQuery("ALTER TABLE TCONFIGNMODBUSMASTERWRITEADDR ADD cyclesinterval integer default 60", DBConnectionType.Config, Nothing)
                 ' Sets the value on rows that existed before the column was added. Its result
                 ' is not counted in output.
-                DoExecuteNonQuery("UPDATE TCONFIGNMODBUSMASTERWRITEADDR SET cyclesinterval=60", DBConnectionType.MainDBConnection, Nothing)
+                DoExecuteNonQuery("UPDATE TCONFIGNMODBUSMASTERWRITEADDR SET cyclesinterval=60", DBConnectionType.Config, Nothing)
             Catch ep As Exception
                 LogError(ep, True, False)
             End Try
@@ -195,15 +195,15 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate109_1010(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 2
-                output += Me.DoExecuteNonQuery("ALTER TABLE TCONFIGBACNETPROP ADD rw integer default 0", DBConnectionType.MainDBConnection, Nothing)
+                output += Me.DoExecuteNonQuery("ALTER TABLE TCONFIGBACNETPROP ADD rw integer default 0", DBConnectionType.Config, Nothing)
                 ' Same pattern as above: existing rows get the value explicitly, and the
                 ' result is not added to output.
-                DoExecuteNonQuery("UPDATE TCONFIGBACNETPROP SET rw=0", DBConnectionType.MainDBConnection, Nothing)
-                output += Me.DoExecuteNonQuery($"ALTER TABLE TConfigBACnetTransport ADD localIP {_Varchar255Function} default ''", DBConnectionType.MainDBConnection, Nothing)
-                DoExecuteNonQuery("UPDATE TConfigBACnetTransport SET localIP=''", DBConnectionType.MainDBConnection, Nothing)
+                DoExecuteNonQuery("UPDATE TCONFIGBACNETPROP SET rw=0", DBConnectionType.Config, Nothing)
+                output += Me.DoExecuteNonQuery($"ALTER TABLE TConfigBACnetTransport ADD localIP {_Varchar255Function} default ''", DBConnectionType.Config, Nothing)
+                DoExecuteNonQuery("UPDATE TConfigBACnetTransport SET localIP=''", DBConnectionType.Config, Nothing)
             Catch ep As Exception
                 LogError(ep, True, False)
             End Try
@@ -211,10 +211,10 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1010_1011(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
-                output += Me.DoExecuteNonQuery("ALTER TABLE TDATAKONFIG ADD readonly integer default 0", DBConnectionType.MainDBConnection, Nothing)
+                output += Me.DoExecuteNonQuery("ALTER TABLE TDATAKONFIG ADD readonly integer default 0", DBConnectionType.Config, Nothing)
             Catch ep As Exception
                 LogError(ep, True, False)
             End Try
@@ -222,7 +222,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1011_1012(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
                 ' Only the helper's result is added to output.
@@ -234,7 +234,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1012_1013(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             ' One command object is shared by all three CreateTable calls and released once in
             ' Finally.
             Dim ReturnValuesCount As New FbCommand
@@ -249,21 +249,21 @@ Partial Public Class SQLDBHandlingFirebird
                             $"FORCEROUTER CHAR(1), ISREMOTECONNECTION CHAR(1), " &
                             $"NETWORK {_Varchar255Function}, " &
                             $"PORT int default 80, " &
-                            $"TARGET {_Varchar255Function} default NULL", "ID", DBConnectionType.MainDBConnection)
+                            $"TARGET {_Varchar255Function} default NULL", "ID", DBConnectionType.Config)
 
                 CreateTable(ReturnValuesCount, "TWebsocketConnectorRead",
                             $"ID int not null, " &
                             $"REFHOST {_Varchar255Function}, " &
                             $"ACTIVE CHAR(1), " &
                             $"REFDKSNAME {_Varchar255Function}, " &
-                            $"DKNEWNAME {_Varchar255Function}", "ID", DBConnectionType.MainDBConnection)
+                            $"DKNEWNAME {_Varchar255Function}", "ID", DBConnectionType.Config)
 
                 CreateTable(ReturnValuesCount, "TWebsocketConnectorWrite",
                             $"ID int not null, " &
                             $"REFHOST {_Varchar255Function}, " &
                             $"ACTIVE CHAR(1), " &
                             $"REFDKSNAME {_Varchar255Function}, " &
-                            $"DKNEWNAME {_Varchar255Function}", "ID", DBConnectionType.MainDBConnection)
+                            $"DKNEWNAME {_Varchar255Function}", "ID", DBConnectionType.Config)
 
             Catch ex As Exception
                 LogError(ex, True, False)
@@ -275,13 +275,13 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1013_1014(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' Baseline -3 with three writes; if each write returns 1, output ends at 0.
                 output = -3
-                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_GroupData", .WERTTEXT = "0"}, DBConnectionType.MainDBConnection)
-                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_WaitingForCancelDelayMS", .WERTTEXT = "1000"}, DBConnectionType.MainDBConnection)
-                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_ConsumeLoopDelayMS", .WERTTEXT = "10"}, DBConnectionType.MainDBConnection)
+                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_GroupData", .WERTTEXT = "0"}, DBConnectionType.Config)
+                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_WaitingForCancelDelayMS", .WERTTEXT = "1000"}, DBConnectionType.Config)
+                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_ConsumeLoopDelayMS", .WERTTEXT = "10"}, DBConnectionType.Config)
             Catch ep As Exception
                 LogError(ep, True, False)
             End Try
@@ -294,10 +294,10 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1015_1016(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
-                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_UseExecuteBlocks", .WERTTEXT = "0"}, DBConnectionType.MainDBConnection)
+                output += Me.schreibeXNSystem(New clsXNSystem With {.BEZ = "dbstack_UseExecuteBlocks", .WERTTEXT = "0"}, DBConnectionType.Config)
             Catch ep As Exception
                 LogError(ep, True, False)
             End Try
@@ -305,14 +305,14 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1016_1017(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' Baseline to which each CREATE INDEX adds its result.
                 output = 3
                 ' Add the necessary indexes for speeding up Formelanalyse
-                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEMACRO"" ON ""TMACROS"" (""SNAME"")", DBConnectionType.MainDBConnection, Nothing)
-                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEMACROVORLAGEN"" ON ""TMACROVORLAGEN"" (""SNAME"")", DBConnectionType.MainDBConnection, Nothing)
-                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMESCHEMA"" ON ""TSCHEMA"" (""SNAME"")", DBConnectionType.MainDBConnection, Nothing)
+                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEMACRO"" ON ""TMACROS"" (""SNAME"")", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEMACROVORLAGEN"" ON ""TMACROVORLAGEN"" (""SNAME"")", DBConnectionType.Config, Nothing)
+                output += DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMESCHEMA"" ON ""TSCHEMA"" (""SNAME"")", DBConnectionType.Config, Nothing)
             Catch ep As Exception
                 LogError(ep, True, False)
             End Try
@@ -320,7 +320,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1017_1018(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             ' Encrypt-on-the-fly for all Formulas, Macros etc...
             DBUpdate1017_1018_EncryptionHelper("TFORMEL", "SNAME", "FORMEL")
             DBUpdate1017_1018_EncryptionHelper("TMACROS", "SNAME", "MACROTEXT")
@@ -336,7 +336,7 @@ Partial Public Class SQLDBHandlingFirebird
             Dim UpdateCMD As FbCommand = Nothing
 
             Try
-                myReader = Me.DoFBExecuteReader($"SELECT WERTTEXT FROM {TableNames.getXNSystemNameByConnType(DBConnectionType.MainDBConnection)} where bez='macrocode'", ReturnValueCMD, DBConnectionType.MainDBConnection)
+                myReader = Me.DoFBExecuteReader($"SELECT WERTTEXT FROM {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} where bez='macrocode'", ReturnValueCMD, DBConnectionType.Config)
                 ' Exit Sub inside Try still runs Finally, so the reader and command are
                 ' released.
                 If Not myReader.Read Then
@@ -348,11 +348,11 @@ Partial Public Class SQLDBHandlingFirebird
                     ' Blank macro code is left as is.
                     If Not String.IsNullOrWhiteSpace(myMacroCode) Then
                         ' Set the macro code e2 encrypted.
-                        UpdateCMD = New FbCommand($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.MainDBConnection)} SET WERTTEXT=@VALUE WHERE bez='macrocode'")
+                        UpdateCMD = New FbCommand($"UPDATE {TableNames.getXNSystemNameByConnType(DBConnectionType.Config)} SET WERTTEXT=@VALUE WHERE bez='macrocode'")
                         ' Like the other conversions in this step, a second run would encrypt
                         ' the value again.
                         UpdateCMD.Parameters.AddWithValue("@VALUE", BasicSiMonCrypt.EncryptWithParameters(myMacroCode, FullInitInfo.CryptPW, Nothing))
-                        DoFBExecuteNonQuery(UpdateCMD, DBConnectionType.MainDBConnection)
+                        DoFBExecuteNonQuery(UpdateCMD, DBConnectionType.Config)
                     End If
                 End If
             Catch ep As Exception
@@ -377,10 +377,10 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As FbCommand = Nothing
         ' Updates run on their own new connection while the reader stays open on the other
         ' one.
-        Dim UpdateCMD As New FbCommand($"UPDATE {TableName} SET {ValueColumnName}=@{ValueColumnName} WHERE {IdentifierColumnName}=@{IdentifierColumnName}", GetNewFBConnection(DBConnectionType.MainDBConnection, True, ""))
+        Dim UpdateCMD As New FbCommand($"UPDATE {TableName} SET {ValueColumnName}=@{ValueColumnName} WHERE {IdentifierColumnName}=@{IdentifierColumnName}", GetNewFBConnection(DBConnectionType.Config, True, ""))
         Dim myReader As FbDataReader = Nothing
         Try
-            myReader = Me.DoExecuteReader($"SELECT {IdentifierColumnName}, {ValueColumnName} FROM {TableName}", myCMD, DBConnectionType.MainDBConnection)
+            myReader = Me.DoExecuteReader($"SELECT {IdentifierColumnName}, {ValueColumnName} FROM {TableName}", myCMD, DBConnectionType.Config)
             Do While myReader.Read
                 ' Rows with a null identifier or a null value are left untouched.
                 If Not IsDBNull(myReader(IdentifierColumnName)) Then
@@ -414,16 +414,16 @@ Partial Public Class SQLDBHandlingFirebird
     ''' flags are set.
     ''' </summary>
     Protected Overrides Sub DBUpdate1018_1019(ByRef output As Integer, DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.MainDBConnection) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             output = 1
-            output += DoExecuteNonQuery("ALTER TABLE TDATAKONFIG ADD lastvaluedatetime timestamp", DBConnectionType.MainDBConnection, Nothing)
+            output += DoExecuteNonQuery("ALTER TABLE TDATAKONFIG ADD lastvaluedatetime timestamp", DBConnectionType.Config, Nothing)
         End If
 
         ' Only the first history database gets the new table.
-        If DBType.HasFlag(DBConnectionType.HistDBConnection1) Then
+        If DBType.HasFlag(DBConnectionType.History) Then
             Dim cmd = GetDBCommand()
             Dim myCMD = DirectCast(cmd, FbCommand)
-            CreateTable(myCMD, "TDataWerteDateTime", "REFID int not null, WERT timestamp, DATUM timestamp", "", DBConnectionType.HistDBConnection1)
+            CreateTable(myCMD, "TDataWerteDateTime", "REFID int not null, WERT timestamp, DATUM timestamp", "", DBConnectionType.History)
         End If
 
     End Sub

@@ -22,41 +22,41 @@ Partial Public Class SQLDBHandlingFirebird
     ''' </summary>
     Protected Overrides Sub DBUpdate1019_1020(ByRef output As Integer, ByVal DBType As DBConnectionType)
 
-        If DBType.HasFlag(DBConnectionType.SimOn) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 Dim dec As String = String.Format("{0} default 1", _Numeric18_6Function)
                 ' Starts at the number of ALTER statements below. Under the ADO.NET convention
                 ' each DDL statement returns -1, and a failed one returns -999, so the sum ends at
                 ' 0 only when every FAKTOR column was added.
                 output = 9
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGNMODBUSMASTERREADADDR ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGNMODBUSMASTERREADADDR ADD FAKTOR {0}", dec), DBConnectionType.Config)
                 ' The row count of this fill is not added to output, so it cannot disturb the
                 ' zero-on-success sum.
-                DoExecuteNonQuery("UPDATE TCONFIGNMODBUSMASTERREADADDR SET FAKTOR=1", DBConnectionType.SimOn)
+                DoExecuteNonQuery("UPDATE TCONFIGNMODBUSMASTERREADADDR SET FAKTOR=1", DBConnectionType.Config)
 
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGNMODBUSMASTERWRITEADDR ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGNMODBUSMASTERWRITEADDR SET FAKTOR=1", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGNMODBUSMASTERWRITEADDR ADD FAKTOR {0}", dec), DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGNMODBUSMASTERWRITEADDR SET FAKTOR=1", DBConnectionType.Config)
 
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGNMODBUSSLAVEDKADDR ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGNMODBUSSLAVEDKADDR SET FAKTOR=1", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGNMODBUSSLAVEDKADDR ADD FAKTOR {0}", dec), DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGNMODBUSSLAVEDKADDR SET FAKTOR=1", DBConnectionType.Config)
 
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGUDPCMIREAD ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGUDPCMIREAD SET FAKTOR=1", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGUDPCMIREAD ADD FAKTOR {0}", dec), DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGUDPCMIREAD SET FAKTOR=1", DBConnectionType.Config)
 
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGUDPCMIWRITE ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGUDPCMIWRITE SET FAKTOR=1", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGUDPCMIWRITE ADD FAKTOR {0}", dec), DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGUDPCMIWRITE SET FAKTOR=1", DBConnectionType.Config)
 
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGOPCCLIENTREADADD ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGOPCCLIENTREADADD SET FAKTOR=1", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGOPCCLIENTREADADD ADD FAKTOR {0}", dec), DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGOPCCLIENTREADADD SET FAKTOR=1", DBConnectionType.Config)
 
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGOPCCLIENTWRITEADD ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGOPCCLIENTWRITEADD SET FAKTOR=1", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGOPCCLIENTWRITEADD ADD FAKTOR {0}", dec), DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGOPCCLIENTWRITEADD SET FAKTOR=1", DBConnectionType.Config)
 
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGSNMPREADADDR ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGSNMPREADADDR SET FAKTOR=1", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGSNMPREADADDR ADD FAKTOR {0}", dec), DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGSNMPREADADDR SET FAKTOR=1", DBConnectionType.Config)
 
-                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGSNMPWRITEADDR ADD FAKTOR {0}", dec), DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGSNMPWRITEADDR SET FAKTOR=1", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery(String.Format("ALTER TABLE TCONFIGSNMPWRITEADDR ADD FAKTOR {0}", dec), DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGSNMPWRITEADDR SET FAKTOR=1", DBConnectionType.Config)
 
                 ' The factor is ten raised to the decimal count: negative for read tables and
                 ' positive for write tables. For example, DEZIMALEN = 2 gives 0.01 on read and 100
@@ -77,7 +77,7 @@ Partial Public Class SQLDBHandlingFirebird
                     Dim SubQuery As String = String.Format("(SELECT DEZIMALEN FROM TDATAKONFIG WHERE SNAME={0})", conf.Join)
                     Dim sqle As String = String.Format(conf.Expression, SubQuery)
                     Dim sqlf As String = String.Format("UPDATE {0} SET FAKTOR=({1})", conf.Table, sqle)
-                    DoExecuteNonQuery(sqlf, DBConnectionType.SimOn)
+                    DoExecuteNonQuery(sqlf, DBConnectionType.Config)
                 Next
             Catch ex As Exception
                 LogError(ex, True, False)
@@ -86,11 +86,11 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1020_1021(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SimOn) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
 
                 output = 1
-                output += DoExecuteNonQuery("ALTER TABLE TDATAKONFIG ADD isconfig int", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery("ALTER TABLE TDATAKONFIG ADD isconfig int", DBConnectionType.Config)
 
             Catch ex As Exception
                 LogError(ex, True, False)
@@ -105,10 +105,10 @@ Partial Public Class SQLDBHandlingFirebird
         output = 0
     End Sub
     Protected Overrides Sub DBUpdate1022_1023(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SimOn) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
-                output += DoExecuteNonQuery("ALTER TABLE TCONFIGBACNETTRANSPORT ADD BBMD varchar(50)", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery("ALTER TABLE TCONFIGBACNETTRANSPORT ADD BBMD varchar(50)", DBConnectionType.Config)
                 output = 0
             Catch ex As Exception
                 LogError(ex, True, False)
@@ -117,13 +117,13 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1023_1024(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SimOn) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 3
                 output += DoExecuteNonQuery(String.Format("CREATE TABLE TConfigMQTTBroker (sname {0},bez {1},ip {2},port integer default 1883,username {3},pass {4},tls integer default 0)",
-                                                _Varchar255Function, _Varchar255Function, _Varchar255Function, _Varchar255Function, _Varchar255Function), DBConnectionType.SimOn)
-                output += DoExecuteNonQuery(String.Format("CREATE TABLE TConfigMQTTRead (refsname {0},dk {1},Topic {2})", _Varchar255Function, _Varchar255Function, _Varchar255Function), DBConnectionType.SimOn)
-                output += DoExecuteNonQuery(String.Format("CREATE TABLE TConfigMQTTWrite (refsname {0},dk {1},Topic {2})", _Varchar255Function, _Varchar255Function, _Varchar255Function), DBConnectionType.SimOn)
+                                                _Varchar255Function, _Varchar255Function, _Varchar255Function, _Varchar255Function, _Varchar255Function), DBConnectionType.Config)
+                output += DoExecuteNonQuery(String.Format("CREATE TABLE TConfigMQTTRead (refsname {0},dk {1},Topic {2})", _Varchar255Function, _Varchar255Function, _Varchar255Function), DBConnectionType.Config)
+                output += DoExecuteNonQuery(String.Format("CREATE TABLE TConfigMQTTWrite (refsname {0},dk {1},Topic {2})", _Varchar255Function, _Varchar255Function, _Varchar255Function), DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -131,11 +131,11 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1024_1025(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SimOn) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' The result of CreateTable is offset by -1.
                 output = -1
-                output += CreateTable("TAPIKEYS", String.Format("ID int not null, name {0} not null unique, description {1}, validfrom timestamp, validto timestamp, isactive int default 0, apikey {2}, access int default 0", _Varchar255Function, _Varchar255Function, _Varchar255Function), "ID", DBConnectionType.SimOn)
+                output += CreateTable("TAPIKEYS", String.Format("ID int not null, name {0} not null unique, description {1}, validfrom timestamp, validto timestamp, isactive int default 0, apikey {2}, access int default 0", _Varchar255Function, _Varchar255Function, _Varchar255Function), "ID", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -143,10 +143,10 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1025_1026(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SimOn) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
-                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "router_connection_is_secure", .WERTTEXT = "1"}, DBConnectionType.SimOn)
+                output += schreibeXNSystem(New clsXNSystem With {.BEZ = "router_connection_is_secure", .WERTTEXT = "1"}, DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -154,13 +154,13 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Protected Overrides Sub DBUpdate1026_1027(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.SimOn) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' Only the ALTER is counted, so a -1 from it makes output 0. The UPDATE sets
                 ' existing rows to the same 999999 default.
                 output = 1
-                output += DoExecuteNonQuery("ALTER TABLE TCONFIGBACNETSERVERPROP ADD BACnetOrder int default 999999", DBConnectionType.SimOn)
-                DoExecuteNonQuery("UPDATE TCONFIGBACNETSERVERPROP SET BACNETORDER=999999", DBConnectionType.SimOn)
+                output += DoExecuteNonQuery("ALTER TABLE TCONFIGBACNETSERVERPROP ADD BACnetOrder int default 999999", DBConnectionType.Config)
+                DoExecuteNonQuery("UPDATE TCONFIGBACNETSERVERPROP SET BACNETORDER=999999", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -187,7 +187,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' <summary>
     ''' Errors are only logged. The caller gets no indication whether rows were deleted.
     ''' </summary>
-    Public Overrides Sub DeleteAllFromTable(ByVal tablename As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn)
+    Public Overrides Sub DeleteAllFromTable(ByVal tablename As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config)
         Try
             DoExecuteNonQuery("DELETE FROM " & tablename, ConnType)
         Catch ex As Exception
@@ -195,7 +195,7 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
     End Sub
 
-    Public Overrides Function DoExecuteReader(ByVal _statement As String, ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn) As DbDataReader
+    Public Overrides Function DoExecuteReader(ByVal _statement As String, ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As DbDataReader
         Return DoFBExecuteReader(_statement, CType(commandobj, FbCommand), ConnType)
     End Function
 
@@ -204,7 +204,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' command is passed in, _statement is ignored and only its own CommandText runs. A command
     ''' created here is handed back through ByRef. Returns Nothing on failure.
     ''' </summary>
-    Public Function DoFBExecuteReader(ByVal _statement As String, ByRef commandobj As FbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn) As FbDataReader
+    Public Function DoFBExecuteReader(ByVal _statement As String, ByRef commandobj As FbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As FbDataReader
         Dim Resp As FbDataReader = Nothing
         Dim conn As FbConnection = Nothing
         Try
@@ -231,7 +231,7 @@ Partial Public Class SQLDBHandlingFirebird
         Return Resp
     End Function
 
-    Public Overrides Function DoExecuteNonQuery(ByVal _statement As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteNonQuery(ByVal _statement As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim conn As FbConnection = Nothing
         Dim cmd As FbCommand = Nothing
         Try
@@ -251,11 +251,11 @@ Partial Public Class SQLDBHandlingFirebird
             ReleaseFBObjects(conn, cmd, Nothing)
         End Try
     End Function
-    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn) As Integer
+    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return DoFBExecuteNonQuery(commandobj, ConnType)
     End Function
 
-    Public Function DoFBExecuteNonQuery(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn) As Integer
+    Public Function DoFBExecuteNonQuery(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim conn As FbConnection = Nothing
         Try
             ' A Nothing command falls through to the assignment, which throws, so the catch
@@ -278,7 +278,7 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
     End Function
 
-    Public Overrides Function DoExecuteScalar(ByVal _statement As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteScalar(ByVal _statement As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim conn As FbConnection = Nothing
         Dim cmd As FbCommand = Nothing
         Try
@@ -301,11 +301,11 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
     End Function
 
-    Public Overrides Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn) As Integer
+    Public Overrides Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return DoFBExecuteScalar(commandobj, ConnType)
     End Function
 
-    Public Function DoFBExecuteScalar(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.SimOn) As Integer
+    Public Function DoFBExecuteScalar(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim conn As FbConnection = Nothing
         Try
             If commandobj?.Connection Is Nothing Then
@@ -328,19 +328,19 @@ Partial Public Class SQLDBHandlingFirebird
     ''' </summary>
     Public Overrides Function GetDKKonfigTableValueType(myType As clsDataKonfig.DataKonfigTyp) As String
         Select Case myType
-            Case clsDataKonfig.DataKonfigTyp.None
+            Case clsDataKonfig.DataKonfigTyp._nix
                 Return ""
-            Case clsDataKonfig.DataKonfigTyp.intTyp
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Return "Integer"
-            Case clsDataKonfig.DataKonfigTyp.sintTyp
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Return "smallint"
-            Case clsDataKonfig.DataKonfigTyp.dblTyp
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 Return _Numeric18_6Function
-            Case clsDataKonfig.DataKonfigTyp.stxtTyp
+            Case clsDataKonfig.DataKonfigTyp._String
                 Return _VarcharMaxFunction
-            Case clsDataKonfig.DataKonfigTyp.mtxtTyp
+            Case clsDataKonfig.DataKonfigTyp._String
                 Return "BLOB SUB_TYPE TEXT"
-            Case clsDataKonfig.DataKonfigTyp.zeitstempel
+            Case clsDataKonfig.DataKonfigTyp._DateTime
                 Return "timestamp"
             Case Else
                 Return ""
@@ -352,7 +352,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim objCommand As New FbCommand()
         Dim reader As FbDataReader = Nothing
         Try
-            objCommand.Connection = GetNewFBConnection(DBConnectionType.Log, True, "")
+            objCommand.Connection = GetNewFBConnection(DBConnectionType.History, True, "")
             ' On a new command, appending yields exactly the query text.
             objCommand.CommandText &= query
             objCommand.Parameters.Clear()
@@ -367,7 +367,7 @@ Partial Public Class SQLDBHandlingFirebird
                 If Not IsDBNull(reader("Stunde")) Then
                     historyvalue.Hour = Convert.ToInt32(reader("Stunde"))
                 End If
-                If mode = clsLastgang.CalculationMode.tag Then
+                If mode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
                     If Not IsDBNull(reader("Wochentag")) Then
                         historyvalue.Weekday = Convert.ToInt32(reader("Wochentag"))
                     End If
@@ -440,7 +440,7 @@ Partial Public Class SQLDBHandlingFirebird
         Else
             Try
 
-                Return RenameColumn("TBILDER", columnName, "binarydata", "BLOB default NULL", DBConnectionType.SimOn)
+                Return RenameColumn("TBILDER", columnName, "binarydata", "BLOB default NULL", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
                 Return -99

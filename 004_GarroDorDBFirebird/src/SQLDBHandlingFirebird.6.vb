@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _myFBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Dim _myFBDataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
-            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             _myFBCommand.CommandText = "SELECT"
             ' FIRST @TOPN and its parameter are both added only when TOP > 0; keep both checks
             ' in step or the placeholder has no value. With no ORDER BY, which N rows come
@@ -30,15 +30,15 @@ Partial Public Class SQLDBHandlingFirebird
             ' A type outside the five cases leaves the statement without a FROM clause;
             ' execution fails, is logged, and an empty list is returned.
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.Int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     _myFBCommand.CommandText &= " * FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     _myFBCommand.CommandText &= " * FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     _myFBCommand.CommandText &= " * FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     _myFBCommand.CommandText &= " * FROM TDataWerteText"
-                Case clsDataKonfig.DataKonfigTyp.DateTime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     _myFBCommand.CommandText &= " * FROM TDataWerteDateTime"
             End Select
             _myFBCommand.CommandText &= " WHERE refID=@ID"
@@ -62,24 +62,24 @@ Partial Public Class SQLDBHandlingFirebird
                 _DataWerte.WertAsString = Convert.ToString(_myFBDataReader("Wert"))
 
                 Select Case getValueTypDataKonfigFromID(ID)
-                    Case clsDataKonfig.DataKonfigTyp.Int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             _DataWerte.WertInt = Convert.ToInt32(_myFBDataReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             ' Bool values are stored as integers and kept as Int32.
                             _DataWerte.WertBool = Convert.ToInt32(_myFBDataReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             _DataWerte.WertNumeric = Convert.ToDouble(_myFBDataReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Text
+                    Case clsDataKonfig.DataKonfigTyp._String
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             _DataWerte.WertText = Convert.ToString(_myFBDataReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.DateTime
+                    Case clsDataKonfig.DataKonfigTyp._DateTime
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             ' DateTime values land in WertText as text formatted with the
                             ' current culture, not in a date field.
@@ -119,17 +119,17 @@ Partial Public Class SQLDBHandlingFirebird
             _myFBCommand.CommandText = "SELECT"
             Dim _sField As String = "refID,Datum"
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.Int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Int values are stored scaled; dividing by 10^getDez(ID) restores the
                     ' decimal value. For example, Wert 12345 with getDez 2 gives 123.45.
                     _myFBCommand.CommandText &= " " & _sField & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     _myFBCommand.CommandText &= " " & _sField & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     _myFBCommand.CommandText &= " " & _sField & ",Wert as Wert2 FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     _myFBCommand.CommandText &= " " & _sField & ",Wert as Wert2 FROM TDataWerteText"
-                Case clsDataKonfig.DataKonfigTyp.DateTime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     _myFBCommand.CommandText &= " " & _sField & ",Wert as Wert2 FROM TDataWerteDateTime"
                 ' Unknown types return an empty list before any query runs.
                 Case Else
@@ -142,7 +142,7 @@ Partial Public Class SQLDBHandlingFirebird
             _myFBCommand.Parameters.AddWithValue("@ID", ID)
             _myFBCommand.Parameters.AddWithValue("@VONDATE", Von)
             _myFBCommand.Parameters.AddWithValue("@BISDATE", Bis)
-            _myFBDataReader = DoFBExecuteReader(_myFBCommand.CommandText, _myFBCommand, DBConnectionType.Firebird)
+            _myFBDataReader = DoFBExecuteReader(_myFBCommand.CommandText, _myFBCommand, DBConnectionType.Config)
             ' The type is looked up once and reused for every row.
             Dim _WertTyp As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
             Dim _DataWerte As New clsValueDate
@@ -155,30 +155,30 @@ Partial Public Class SQLDBHandlingFirebird
                     _DataWerte.Datum = Convert.ToDateTime(_myFBDataReader("Datum"))
                 End If
                 Select Case _WertTyp
-                    Case clsDataKonfig.DataKonfigTyp.Int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         If Not IsDBNull(_myFBDataReader("Wert2")) Then
                             _DataWerte.WertNumeric = Convert.ToDouble(_myFBDataReader("Wert2"))
                             ' Convert.ToInt32 rounds to the nearest whole number, ties to
                             ' even. For example, 123.45 gives 123 and 2.5 gives 2.
                             _DataWerte.WertInt = Convert.ToInt32(_myFBDataReader("Wert2"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         If Not IsDBNull(_myFBDataReader("Wert2")) Then
                             _DataWerte.WertNumeric = Convert.ToDouble(_myFBDataReader("Wert2"))
                             _DataWerte.WertBool = If(_myFBDataReader("Wert2").ToString = "1", 1, 0)
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         If Not IsDBNull(_myFBDataReader("Wert2")) Then
                             _DataWerte.WertNumeric = Convert.ToDouble(_myFBDataReader("Wert2"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Text
+                    Case clsDataKonfig.DataKonfigTyp._String
                         If Not IsDBNull(_myFBDataReader("Wert2")) Then
                             ' TryParse sets WertNumeric to 0 when the text is not a number;
                             ' WertText always keeps the raw text.
                             Double.TryParse(_myFBDataReader("Wert2").ToString, _DataWerte.WertNumeric)
                             _DataWerte.WertText = _myFBDataReader("Wert2").ToString
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.DateTime
+                    Case clsDataKonfig.DataKonfigTyp._DateTime
                         Dim dDateVal As DateTime
                         If Not IsDBNull(_myFBDataReader("Wert2")) Then
                             ' The date goes through text with the current culture. If parsing
@@ -221,14 +221,14 @@ Partial Public Class SQLDBHandlingFirebird
             ' Only four types have a case. DateTime and other types get no FROM clause, so
             ' execution fails, is logged, and only the header line is returned.
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.Int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' The '.' of the scaled number becomes ',' in the exported text.
                     _myFBCommand.CommandText &= " " & _sField & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',') AS Wert) as Txt FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     _myFBCommand.CommandText &= " " & _sField & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',') AS Wert) as Txt  FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     _myFBCommand.CommandText &= " " & _sField & "REPLACE(Wert,'.',',') as Txt  FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     _myFBCommand.CommandText &= " " & _sField & "Wert as Txt FROM TDataWerteText"
             End Select
             _myFBCommand.CommandText &= " WHERE refID=@ID"
@@ -239,7 +239,7 @@ Partial Public Class SQLDBHandlingFirebird
             _myFBCommand.Parameters.AddWithValue("@BISDATE", Bis)
             ' The header is set before the query runs, so a failed query still returns it.
             _myDT = "refID;Datum;Wert"
-            _myFBDataReader = DoFBExecuteReader(_myFBCommand.CommandText, _myFBCommand, DBConnectionType.Firebird)
+            _myFBDataReader = DoFBExecuteReader(_myFBCommand.CommandText, _myFBCommand, DBConnectionType.Config)
             While _myFBDataReader.Read
                 If Not IsDBNull(_myFBDataReader("Txt")) Then
                     _myDT &= Environment.NewLine & Convert.ToString(_myFBDataReader("Txt"))
@@ -272,21 +272,21 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _myFBDataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
             Dim _WertTyp As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
-            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             _myFBCommand.CommandText = "SELECT"
             If TOP > 0 Then
                 _myFBCommand.CommandText &= " FIRST @TOPN"
             End If
             Select Case _WertTyp
-                Case clsDataKonfig.DataKonfigTyp.Int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     _myFBCommand.CommandText &= " * FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     _myFBCommand.CommandText &= " * FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     _myFBCommand.CommandText &= " * FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     _myFBCommand.CommandText &= " * FROM TDataWerteText"
-                Case clsDataKonfig.DataKonfigTyp.DateTime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     _myFBCommand.CommandText &= " * FROM TDataWerteDateTime"
             End Select
             _myFBCommand.CommandText &= " WHERE refID=@ID"
@@ -306,19 +306,19 @@ Partial Public Class SQLDBHandlingFirebird
                 End If
                 ' DateTime rows are read but Wert stays unset, as there is no case for them.
                 Select Case _WertTyp
-                    Case clsDataKonfig.DataKonfigTyp.Int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             _DataWerte.Wert = Convert.ToInt32(_myFBDataReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             _DataWerte.Wert = Convert.ToInt32(_myFBDataReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             _DataWerte.Wert = Convert.ToDouble(_myFBDataReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.Text
+                    Case clsDataKonfig.DataKonfigTyp._String
                         If Not IsDBNull(_myFBDataReader("Wert")) Then
                             _DataWerte.Wert = Convert.ToString(_myFBDataReader("Wert"))
                         End If
@@ -342,7 +342,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _myFBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Dim _myFBDataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
-            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             _myFBCommand.CommandText = ""
 
             Dim _SQLTEXT As String = "SELECT "
@@ -373,15 +373,15 @@ Partial Public Class SQLDBHandlingFirebird
                 _JoinCount += 1
                 Dim _Sel As String = ""
                 Select Case getValueTypDataKonfigFromID(_ID)
-                    Case clsDataKonfig.DataKonfigTyp.Int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         _Sel = "TDATAWERTEINT"
-                    Case clsDataKonfig.DataKonfigTyp.Bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         _Sel = "TDATAWERTEBOOL"
-                    Case clsDataKonfig.DataKonfigTyp.Numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         _Sel = "TDATAWERTENUMERIC"
-                    Case clsDataKonfig.DataKonfigTyp.Text
+                    Case clsDataKonfig.DataKonfigTyp._String
                         _Sel = "TDATAWERTETEXT"
-                    Case clsDataKonfig.DataKonfigTyp.DateTime
+                    Case clsDataKonfig.DataKonfigTyp._DateTime
                         _Sel = "TDATAWERTEDATETIME"
                 End Select
                 If _JoinCount <> 0 Then

@@ -25,7 +25,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' here.
             Dim Typ As clsDataKonfig.DataKonfigTyp = MyBase.getValueTypDataKonfigFromID(ID)
 
-            If Typ <> clsDataKonfig.DataKonfigTyp.numeric Then Return history
+            If Typ <> clsDataKonfig.DataKonfigTyp._Numeric Then Return history
 
             Dim CommandString As String = ""
 
@@ -37,7 +37,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Einfach: Es werden alle Durchschnittswerte für die Wochentage bestimmt und gemittelt. Aus den Mittelwerten der Wochentage
             '   wird der Durchschnitt gebildet
 
-            If Modus = clsLastgang.CalculationMode.Barometrisch Then
+            If Modus = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
 
                 ' One row per weekday and hour. Each row holds the plain sum of every value in the
                 ' range, with no averaging.
@@ -54,7 +54,7 @@ Partial Public Class SQLDBHandlingFirebird
                 ' the other modes.
                 Return HandleFormattedHistoryValueQuery(ID, CommandString, Modus)
 
-            ElseIf Modus = clsLastgang.CalculationMode.Arithmetisch Then
+            ElseIf Modus = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then
 
                 Dim tmp As New List(Of LastgangHistoryValue)
 
@@ -123,7 +123,7 @@ Partial Public Class SQLDBHandlingFirebird
                     history.Add(item)
                 Next
 
-            ElseIf Modus = clsLastgang.CalculationMode.ArithmetischMitWochentag Then
+            ElseIf Modus = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then
 
                 Dim tmp As New List(Of LastgangHistoryValue)
                 Dim item As LastgangHistoryValue
@@ -190,7 +190,7 @@ Partial Public Class SQLDBHandlingFirebird
                     If tmpResult.ContainsKey(tmpStunde) Then
                         tmpResult(tmpStunde).Value += tmpWertsumme
                     Else
-                        Dim _NewItem As New LastgangHistoryValue(tmpWertsumme, -1, tmpStunde)
+                        Dim _NewItem As New LastgangHistoryValue With {.Value = tmpWertsumme, .Weekday = -1, .Hour = tmpStunde}
                         tmpResult.TryAdd(tmpStunde, _NewItem)
                     End If
                 Next
@@ -202,7 +202,7 @@ Partial Public Class SQLDBHandlingFirebird
                     End If
                 Next
 
-            ElseIf Modus = clsLastgang.CalculationMode.ArithmetischOhneWochentag Then
+            ElseIf Modus = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then
 
                 Dim tmp As New List(Of LastgangHistoryValue)
 
@@ -245,7 +245,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Data, True, "")
+            cmd.Connection = GetNewFBConnection(DBConnectionType.History, True, "")
             ' The subquery picks the DATUM of the (valuesToKeep + 1)-th newest row of this refid.
             ' That row and everything older are deleted. Example: with valuesToKeep = 100, the
             ' newest 100 rows stay. With 100 rows or fewer the subquery is empty, the comparison
@@ -280,12 +280,12 @@ Partial Public Class SQLDBHandlingFirebird
             ' Only numeric and int items are returned; all other types are dropped.
             Dim DataKonfigs As ConcurrentDictionary(Of String, clsDataKonfig) = LoadDataKonfig(Nothing)
 
-            For Each item In DataKonfigs.Values.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp.numeric Or
-                                                                 x.valuetyp = clsDataKonfig.DataKonfigTyp.int)
+            For Each item In DataKonfigs.Values.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric Or
+                                                                 x.valuetyp = clsDataKonfig.DataKonfigTyp._Integer)
                 _dataKonfigs.Add(item)
             Next
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Data, True, "")
+            cmd.Connection = GetNewFBConnection(DBConnectionType.History, True, "")
             ' Exact timestamp match: only values stored at precisely _datum are applied. Items
             ' without such a value keep whatever last value LoadDataKonfig gave them.
             cmd.CommandText = "SELECT * FROM TDATAWERTENUMERIC WHERE Datum=@Datum"

@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingFirebird
                 ' A connection already set by the caller is used as is, but the Finally block
                 ' releases it together with the command and reader, so callers must not reuse it
                 ' afterwards.
-                .Connection = If(.Connection, GetNewFBConnection(DBConnectionType.Firebird, True, ""))
+                .Connection = If(.Connection, GetNewFBConnection(DBConnectionType.Config, True, ""))
                 rst = sql_command.ExecuteReader()
                 Do While rst.Read()
                     Dim key As New clsApiKey
@@ -53,7 +53,7 @@ Partial Public Class SQLDBHandlingFirebird
             sql_command.Parameters.AddWithValue("@apikey", key.Key)
             sql_command.Parameters.AddWithValue("@access", key.Access)
 
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' The UPDATE runs first and matches on id; a key whose ID has no row (for example a
             ' new key with ID 0) changes no rows and falls through to the INSERT.
             Dim result As Integer = sql_command.ExecuteNonQuery
@@ -85,7 +85,7 @@ Partial Public Class SQLDBHandlingFirebird
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@id", key.ID)
 
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' Returns the number of rows removed: 0 if no row had this ID, -1 on error.
             Return sql_command.ExecuteNonQuery
         Catch ex As Exception
@@ -119,7 +119,7 @@ Partial Public Class SQLDBHandlingFirebird
             sql_command.CommandText = $"SELECT * FROM TConfigBACnetProp"
             sql_command.Parameters.Clear()
 
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             rst = sql_command.ExecuteReader
 
             Do While rst.Read() = True
@@ -160,7 +160,7 @@ Partial Public Class SQLDBHandlingFirebird
             sql_command.CommandText = $"SELECT * FROM TConfigBACnetServerProp order by BACnetOrder,BACnetKey"
             sql_command.Parameters.Clear()
 
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             rst = sql_command.ExecuteReader
 
             Do While rst.Read() = True
@@ -198,7 +198,7 @@ Partial Public Class SQLDBHandlingFirebird
             sql_command.CommandText = $"SELECT * FROM TConfigBACnetTransport"
             sql_command.Parameters.Clear()
 
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             rst = sql_command.ExecuteReader
 
             Do While rst.Read() = True
@@ -229,7 +229,7 @@ Partial Public Class SQLDBHandlingFirebird
             sql_command.CommandText = $"SELECT * FROM xnSystemConfig WHERE bez='BACnetServerBBMD'"
             sql_command.Parameters.Clear()
 
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             rst = sql_command.ExecuteReader
 
             Do While rst.Read() = True
@@ -246,7 +246,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function writeConfigBACnetProptoDB(BACnetProperty As clsBACnetProperty) As Integer
         Dim sql_command As New FbCommand
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' MATCHING (DEVICE) makes DEVICE the key: a row with the same device is overwritten,
             ' including its refDK, IP, interval and rw, and otherwise a new row is added.
             sql_command.CommandText = "UPDATE Or INSERT INTO TCONFIGBACNETPROP " _
@@ -272,7 +272,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function writeConfigBACnetTransporttoDB(BACnetTransport As clsBACnetTransport) As Integer
         Dim sql_command As New FbCommand
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' SNAME is the match key, so each transport name keeps exactly one row that this call
             ' creates or replaces.
             sql_command.CommandText = "UPDATE Or INSERT INTO TCONFIGBACNETTRANSPORT " _
@@ -296,7 +296,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function writeConfigBACnetServerProptoDB(BACnetServerProperty As clsBACnetServerProperty) As Integer
         Dim sql_command As New FbCommand
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' REFDK is the match key, so each data configuration has at most one server property
             ' row; writing again replaces its key, type and order.
             sql_command.CommandText = "UPDATE Or INSERT INTO TCONFIGBACNETSERVERPROP " _
@@ -319,7 +319,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function DeleteSingleBACnetServerPropFromDB(serverProp As clsBACnetServerProperty) As Integer
         Dim sql_command As New FbCommand
         Try
-            sql_command.Connection = GetNewFBConnection(DBConnectionType.Firebird, True, "")
+            sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             ' Deletion also goes by REFDK, the same column used as the match key when writing.
             sql_command.CommandText = "DELETE FROM TCONFIGBACNETSERVERPROP WHERE " _
                   & "REFDK = @REFDK"

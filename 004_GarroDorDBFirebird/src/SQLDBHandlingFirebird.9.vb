@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.DBCONVIEW, True)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True)
 
             ' Every row with this DEVICE is deleted, so all properties of the device are removed,
             ' not only the one passed in.
@@ -56,7 +56,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.DBCONVIEW, True)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True)
 
             ' Every transport row with this SNAME is removed.
             cmd.CommandText = "DELETE FROM TCONFIGBACNETTRANSPORT " &
@@ -87,7 +87,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.DBCONVIEW, True)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True)
 
             cmd.CommandText = "DELETE FROM TUDPReceive WHERE sName=@sName"
             cmd.Parameters.Clear()
@@ -117,7 +117,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Sorting by sName gives a stable list order.
             cmd.CommandText = cmd.CommandText & " ORDER BY sName"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewFBConnection(DBConnectionType.DBCONVIEW, True)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True)
             rdr = cmd.ExecuteReader()
             Dim newUDP As New clsBasicUDP
 
@@ -174,7 +174,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Dim cmd As New FbCommand
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.DBCONVIEW, True)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True)
             ' The update is tried first. Zero affected rows means no entry with this sName exists
             ' yet.
             cmd.CommandText = "UPDATE TUDPReceive SET port=@port,ip=@ip,refsname=@refsname,crypt=@crypt,aktiv=@aktiv where sName=@sName"
@@ -221,7 +221,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.CommandText = "SELECT * FROM TConfigBeckhoffInstances"
 
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewFBConnection(DBConnectionType.DBCONVIEW, True)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True)
 
             rdr = cmd.ExecuteReader
 
@@ -347,7 +347,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim iRows As Integer = 0
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.DBCONVIEW, True)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True)
             ' Firebird updates the row with the same SNAME or inserts a new one, so saving an
             ' existing instance overwrites it.
             cmd.CommandText = "UPDATE Or INSERT INTO TCONFIGBECKHOFFINSTANCES (SNAME, AMSID, INTERVAL, READCYCLE, READGRP, READOFS, READPORT, WRITECYCLE, WRITEGRP, WRITEOFS, WRITEPORT) VALUES (@sname, @amsid, @interval, @readcycle, @readgrp, @readofs, @readport, @writecycle, @writegrp, @writeofs, @writeport) MATCHING (SNAME)"

@@ -119,7 +119,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             ' GetNewFBConnection returns Nothing instead of throwing. ExecuteScalar then fails
             ' inside the Try, so the method yields 0.
-            cmd.Connection = GetNewFBConnection(DBConnectionType.HostDB)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.History)
 
             cmd.CommandText = $"SELECT COUNT(*)"
             cmd.CommandText &= $" FROM {tablename}"
@@ -178,7 +178,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             End If
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.HostDB)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.History)
 
             cmd.CommandText = $"SELECT COUNT(*)"
             cmd.CommandText &= $" FROM {tablename}"
@@ -230,23 +230,23 @@ Partial Public Class SQLDBHandlingFirebird
 
             Select Case getValueTypDataKonfigFromID(ID)
 
-                Case clsDataKonfig.DataKonfigTyp.INT
+                Case clsDataKonfig.DataKonfigTyp._Integer
 
                     cmd.CommandText &= $" {tmpSpez},CAST(Wert / POWER(10, {getDez(ID)}) as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
 
-                Case clsDataKonfig.DataKonfigTyp.BOOL
+                Case clsDataKonfig.DataKonfigTyp._Bool
 
                     cmd.CommandText &= $" {tmpSpez},CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
 
-                Case clsDataKonfig.DataKonfigTyp.NUMERIC
+                Case clsDataKonfig.DataKonfigTyp._Numeric
 
                     cmd.CommandText &= $" {tmpSpez},Wert as Wert2 FROM TDataWerteNumeric"
 
-                Case clsDataKonfig.DataKonfigTyp.TEXT
+                Case clsDataKonfig.DataKonfigTyp._String
 
                     cmd.CommandText &= $" {tmpSpez},Wert as Wert2 FROM TDataWerteText"
 
-                Case clsDataKonfig.DataKonfigTyp.DATETIME
+                Case clsDataKonfig.DataKonfigTyp._DateTime
 
                     cmd.CommandText &= $" {tmpSpez},Wert as Wert2 FROM TDataWerteDateTime"
 
@@ -258,7 +258,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             cmd.Parameters.AddWithValue("@ID", ID)
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.HostDB)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.History)
 
             rd = cmd.ExecuteReader
             Dim typeOfVal As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
@@ -312,7 +312,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' On success the connection is already open and belongs to the caller, who must hand it to
     ''' ReleaseFBObject. On failure the result is Nothing and ExMessage carries the reason.
     ''' </summary>
-    Public Function GetNewFBConnection(ConnType As DBConnectionType, Optional GenerateLogOnException As Boolean = True, Optional ByRef ExMessage As String = "") As FbConnection
+    Public Function GetNewFBConnection(Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional GenerateLogOnException As Boolean = True, Optional ByRef ExMessage As String = "") As FbConnection
 
         Try
             Dim FBConn As New FbConnection(GetNewConnectionString(ConnType))
@@ -358,7 +358,7 @@ Partial Public Class SQLDBHandlingFirebird
 
     End Sub
 
-    Sub ReleaseFBObjects(ByRef someConnection As FbConnection, ByRef someCommand As FbCommand, ByRef someReader As FbDataReader)
+    Sub ReleaseFBObjects(ByRef someConnection As FbConnection, ByRef someCommand As FbCommand, Optional ByRef someReader As FbDataReader = Nothing)
 
         Try
 
@@ -477,7 +477,7 @@ Partial Public Class SQLDBHandlingFirebird
             'connectionstring in config.ini => fill out Hostname in config.ini
             Select Case ConnType
 
-                Case DBConnectionType.ConfigStoreDB
+                Case DBConnectionType.Config
 
                     DBName = FullInitInfo.GLOBAL.DBNameC
 
@@ -496,7 +496,7 @@ Partial Public Class SQLDBHandlingFirebird
                     DBUser = FullInitInfo.GLOBAL.DBUserC
                     DBPass = FullInitInfo.GLOBAL.DBPassC
 
-                Case DBConnectionType.HostDB
+                Case DBConnectionType.History
 
                     DBName = FullInitInfo.GLOBAL.DBNameH
 
@@ -513,7 +513,7 @@ Partial Public Class SQLDBHandlingFirebird
                     DBUser = FullInitInfo.GLOBAL.DBUserH
                     DBPass = FullInitInfo.GLOBAL.DBPassH
 
-                Case DBConnectionType.LogDB
+                Case DBConnectionType.Data
 
                     DBName = FullInitInfo.GLOBAL.DBNameD
 

@@ -9,7 +9,8 @@ Imports System.Xml.Serialization
 ''' LastValue (current culture); the lastvalue* properties convert it to their type and give
 ''' defaultwert when the text does not convert. Setting a value with IsInitialData = False marks it
 ''' changed and raises ValueChanged (while LastValueTriggerEnabled); IsInitialData = True (values loaded from the database or the
-''' cache) sets it quietly.
+''' cache) sets it quietly, and only through the property of the DK's valuetyp (a typed DK loaded from its lastvaluebool/int/numeric/text
+''' columns keeps the value of its own column).
 ''' </summary>
 Public Class clsDataKonfig
     Implements INotifyPropertyChanged
@@ -282,6 +283,11 @@ Public Class clsDataKonfig
         End If
     End Sub
 
+    ''' <summary>True for initial data of another type than valuetyp (unless valuetyp is _nix): such a write is skipped.</summary>
+    Private Function SkipInitial(IsInitialData As Boolean, ParamArray types() As DataKonfigTyp) As Boolean
+        Return IsInitialData AndAlso valuetyp <> DataKonfigTyp._nix AndAlso Array.IndexOf(types, valuetyp) < 0
+    End Function
+
     Private Shared Function ToDouble(text As String, ByRef result As Double) As Boolean
         If text Is Nothing Then Return False
         Return Double.TryParse(text, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.CurrentCulture, result) _
@@ -294,6 +300,7 @@ Public Class clsDataKonfig
             Return _LastValue
         End Get
         Set(value As String)
+            If SkipInitial(IsInitialData, DataKonfigTyp._String, DataKonfigTyp._XAML, DataKonfigTyp._DateTime) Then Exit Property
             SetValue(value, IsInitialData)
         End Set
     End Property
@@ -309,6 +316,7 @@ Public Class clsDataKonfig
             Return defaultwert
         End Get
         Set(value As Integer)
+            If SkipInitial(IsInitialData, DataKonfigTyp._Bool) Then Exit Property
             SetValue(If(value <> 0, 1, 0).ToString(), IsInitialData)
         End Set
     End Property
@@ -323,6 +331,7 @@ Public Class clsDataKonfig
             Return defaultwert
         End Get
         Set(value As Long)
+            If SkipInitial(IsInitialData, DataKonfigTyp._Integer) Then Exit Property
             SetValue(value.ToString(), IsInitialData)
         End Set
     End Property
@@ -335,6 +344,7 @@ Public Class clsDataKonfig
             Return defaultwert
         End Get
         Set(value As Double)
+            If SkipInitial(IsInitialData, DataKonfigTyp._Numeric) Then Exit Property
             SetValue(value.ToString(), IsInitialData)
         End Set
     End Property
@@ -359,6 +369,7 @@ Public Class clsDataKonfig
             Return Date.MinValue
         End Get
         Set(value As Date)
+            If SkipInitial(IsInitialData, DataKonfigTyp._DateTime) Then Exit Property
             SetValue(value.ToString(), IsInitialData)
         End Set
     End Property

@@ -27,7 +27,7 @@ Partial Public Class SQLDBHandlingSQLServer
             aSQLcmd.CommandText = "SELECT * FROM TConfigBeckhoffInstances"
             aSQLcmd.Parameters.Clear()
 
-            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.TargetConnection, True, "")
+            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Using aSQLReader As SqlDataReader = aSQLcmd.ExecuteReader
                 While aSQLReader.Read()
@@ -197,7 +197,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.TargetConnection, True, "")
+            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Dim localnumOfRows As Integer
             ' The instance is matched by sname only, so a renamed instance is inserted as a new
@@ -319,7 +319,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             aSQLcmd.CommandText = "DELETE FROM TCONFIGBECKHOFFINSTANCES WHERE SNAME = @sname"
 
-            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.TargetConnection, True, "")
+            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             aSQLcmd.Parameters.Clear()
             aSQLcmd.Parameters.AddWithValue("@sname", beckhoffInstance.sName)
@@ -368,7 +368,7 @@ Partial Public Class SQLDBHandlingSQLServer
             Call modLogWrapperDB.LogError(ex)
             Return -1
         Finally
-            ReleaseDBObjects(aSQLcmd.Connection, aSQLcmd)
+            ReleaseDBObjects(aSQLcmd.Connection, aSQLcmd, Nothing)
         End Try
 
     End Function
@@ -390,7 +390,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.TargetConnection, True, "")
+            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             'INSERT or UPDATE
             If Bild.ID = 0 Then
@@ -443,7 +443,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.TargetConnection, True, "")
+            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             'Delete
             aSQLcmd.CommandText = "DELETE FROM TBILDER WHERE ID=@ID"
@@ -491,7 +491,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             aSQLcmd.Parameters.Clear()
 
-            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.TargetConnection, True, "")
+            aSQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             aSQLReader = aSQLcmd.ExecuteReader
 

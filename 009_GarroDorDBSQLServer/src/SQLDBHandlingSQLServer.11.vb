@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim tempreader As SqlDataReader = Nothing
 
         Try
-            tempcmdDB.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            tempcmdDB.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             tempcmdDB.CommandText = "SELECT * FROM TBilder WHERE id=" & _id.ToString
 
             tempreader = tempcmdDB.ExecuteReader
@@ -54,7 +54,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeConfigCMICGIDATA(Config As clsConfigCMICGIDATA) As Integer
         Dim tempcmd As New SqlCommand
         Try
-            tempcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            tempcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             tempcmd.CommandText = "UPDATE TCONFIGCMICGIDATA SET refSName=@refSName where divtag=@divtag"
             tempcmd.Parameters.Clear()
             tempcmd.Parameters.AddWithValue("@refSName", Config.refSName)
@@ -83,7 +83,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeConfigCMICGINET(Config As clsConfigCMICGINET) As Integer
         Dim tempcmd As New SqlCommand
         Try
-            tempcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            tempcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' The ID column is not written; the entry is matched only by bez.
             tempcmd.CommandText = "UPDATE TCONFIGCMICGINET SET ip=@ip, cgi=@cgi, username=@username, pass=@pass, interval=@interval where bez=@bez"
             tempcmd.Parameters.Clear()
@@ -132,7 +132,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeUDPCMIWRITE(UDPCMI As clsConfigUDPCMI) As Integer
         Dim tempcmd As New SqlCommand
         Try
-            tempcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            tempcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' There is no prior UPDATE, so every call adds a new row.
             tempcmd.CommandText = "INSERT INTO TCONFIGUDPCMIWRITE (ip,knoten,pdo,analog_digital,refSName,raw,raw_value,aktiv,faktor) VALUES (@ip,@knoten,@pdo,@analog_digital,@refSName,@raw,@raw_value,@aktiv,@faktor)"
             tempcmd.Parameters.Clear()
@@ -165,7 +165,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeUDPCMIREAD(UDPCMI As clsConfigUDPCMI) As Integer
         Dim tempcmd As New SqlCommand
         Try
-            tempcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            tempcmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' Each call adds a new row, as in the write table.
             tempcmd.CommandText = "INSERT INTO TCONFIGUDPCMIREAD (ip,knoten,pdo,analog_digital,refSName,faktor) VALUES (@ip,@knoten,@pdo,@analog_digital,@refSName,@faktor)"
             tempcmd.Parameters.Clear()
@@ -206,7 +206,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             cmd.CommandText = "SELECT ID, bez, ip, cgi, username, pass, interval FROM TCONFIGCMICGINET"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             reader = cmd.ExecuteReader
 
             Do While reader.Read
@@ -239,7 +239,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             ' Columns are read by name, so the table must keep the names used below.
             cmd.CommandText = "SELECT * FROM TConfigUDPCMIWrite"
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             reader = cmd.ExecuteReader
 
@@ -288,7 +288,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = "SELECT * FROM TConfigCMICGIDATA"
 
             reader = cmd.ExecuteReader
@@ -324,7 +324,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' Same mapping as the write table, without the raw, raw_value and aktiv columns.
             cmd.CommandText = "SELECT * FROM TConfigUDPCMIREAD"
 
@@ -364,13 +364,13 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' <param name="cmgcgidata"></param>
     ''' <returns>0 = false, 1 = true, -1 = Exception bei der Datenbankabfrage</returns>
     ''' <remarks></remarks>
-    Public Overrides Function DeleteSingleCMICGIDataFromDB(cmgcgidata As clsConfigCMICGIDATA) As Integer
+    Public Overrides Function DeleteSingleConfigCMICGIDataFromDB(cmgcgidata As clsConfigCMICGIDATA) As Integer
         Dim cmd As New SqlCommand
         Try
             ' Matches on refSName, so every row with that name is removed, not only the passed
             ' entry. The result is the number of rows deleted, or -1 after a logged exception.
             cmd.CommandText = "DELETE FROM TCONFIGCMICGIDATA WHERE REFSNAME = @refsname"
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@refsname", cmgcgidata.refSName)
 
@@ -389,14 +389,14 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' <param name="cmicginet"></param>
     ''' <returns>0 = false, 1 = true, -1 = Exception bei der Datenbankabfrage</returns>
     ''' <remarks></remarks>
-    Public Overrides Function DeleteSingleCMICGINetFromDB(cmicginet As clsConfigCMICGINET) As Integer
+    Public Overrides Function DeleteSingleConfigCMICGINETfromDB(cmicginet As clsConfigCMICGINET) As Integer
         Dim cmd As New SqlCommand
         Try
             ' bez is the same key that schreibeConfigCMICGINET uses for its UPDATE. All rows
             ' with this bez are removed, and the result is their count, or -1 after a logged
             ' exception.
             cmd.CommandText = "DELETE FROM TCONFIGCMICGINET WHERE BEZ = @bez"
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@bez", cmicginet.bez)
 

@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sql_command As New SqlClient.SqlCommand
         Try
             sql_command.CommandText = "DELETE FROM TCONFIGUDPCMIREAD WHERE KNOTEN = @knoten AND PDO = @pdo"
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.datenbank, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@knoten", udpcmi.knoten)
@@ -41,7 +41,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sql_command As New SqlClient.SqlCommand
         Try
             sql_command.CommandText = "DELETE FROM TCONFIGUDPCMIWRITE WHERE KNOTEN = @knoten AND PDO = @pdo"
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.datenbank, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@knoten", udpcmi.knoten)
@@ -71,16 +71,16 @@ Partial Public Class SQLDBHandlingSQLServer
             End If
 
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     sql_command.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     sql_command.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     sql_command.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' The value is sent as a string with a dot separator, so a value formatted as
                     ' 3,14 is sent as 3.14.
                     wert = wert.ToString().Replace(",", ".")
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     sql_command.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Text is cut to its first 4000 characters, so a 4500-character value loses
                     ' its last 500. A Nothing value throws on ToString here and in the numeric
@@ -88,10 +88,10 @@ Partial Public Class SQLDBHandlingSQLServer
                     If wert.ToString().Length > 4000 Then
                         wert = wert.ToString().Substring(0, 4000)
                     End If
-                Case clsDataKonfig.DataKonfigTyp.Blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     ' The blob path opens its own connection and ignores conn.
                     Return schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
-                Case clsDataKonfig.DataKonfigTyp.datetime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     sql_command.CommandText = "UPDATE TDataKonfig SET lastvaluedatetime=@Value, lastvalueupdate=@Date where sName=@sName"
                 Case Else
                     Return 0
@@ -130,7 +130,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
 
             'Lade Connection aus Connectionpool
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.datenbank, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             ' All three statements share these parameters, and each one uses only the parameters
             ' it names.
@@ -170,7 +170,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sql_command As New SqlClient.SqlCommand
         Dim mySQLReader As SqlClient.SqlDataReader = Nothing
         Try
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.datenbank, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sql_command.CommandText = "Select * FROM TDataKonfigBlob"
             sql_command.Parameters.Clear()
             mySQLReader = sql_command.ExecuteReader()
@@ -237,7 +237,7 @@ Partial Public Class SQLDBHandlingSQLServer
                         sqlp.Add(GetDBParameter("@sname", dkobj.sName))
                         ' The column name comes from the attribute, while the value and sName go
                         ' in as parameters.
-                        DoExecuteNonQuery($"UPDATE TDATAKONFIG SET {att._SQLName}=@v1 WHERE SNAME=@SNAME", DBConnectionType.datenbank, sqlp)
+                        DoExecuteNonQuery($"UPDATE TDATAKONFIG SET {att._SQLName}=@v1 WHERE SNAME=@SNAME", DBConnectionType.Config, sqlp)
                     End If
                 End If
                 dkobjtype.SetValue(dkobj, newvalue)
@@ -264,7 +264,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' given, so passing True for a caller's own connection lets the holder release it. On an
     ''' exception the holder is returned partly filled.
     ''' </summary>
-    Protected Overrides Function GenerateSQLHolder(sql_connection As DbConnection, sql_command As DbCommand, sql_reader As DbDataReader, Optional releaseconnection As Boolean = True, Optional releasecommand As Boolean = True, Optional releasereader As Boolean = True, Optional connectionType As DBConnectionType = DBConnectionType.datenbank) As clsDBCommandHolder
+    Protected Overrides Function GenerateSQLHolder(sql_connection As DbConnection, sql_command As DbCommand, sql_reader As DbDataReader, Optional releaseconnection As Boolean = True, Optional releasecommand As Boolean = True, Optional releasereader As Boolean = True, Optional connectionType As DBConnectionType = DBConnectionType.Config) As clsDBCommandHolder
         Dim _sql_holder As New clsDBCommandHolder(AddressOf ReleaseDBObject, AddressOf ReleaseDBObject, AddressOf ReleaseDBObject)
         Try
 

@@ -166,8 +166,8 @@ Partial Public Class SQLDBHandlingSQLServer
 			End If
 			currentResult.ReturningValues.Add(newSingleResult)
 
-			' Delete passes None, so the blob step receives no column selection.
-			Me.WriteDataKonfigs_Blob(dk, SIMON.DBDKWriteDataInformation.None, singleOperation)
+			' Delete passes unknown, so the blob step receives no column selection.
+			Me.WriteDataKonfigs_Blob(dk, SIMON.DBDKWriteDataInformation.unknown, singleOperation)
 		Next
 
 		Return _sql_holder
@@ -182,15 +182,15 @@ Partial Public Class SQLDBHandlingSQLServer
 
 		Try
 			Select Case myItem.myType
-				Case DbDkWriteType.AlterWert
+				Case DbDkWriteType.doLastValue
 					Return schreibeDataKonfigLastValueBySName(myItem.MyDK.sName, myItem.Wert, myItem.Datum, connConfig, GenerateExOutput)
-				Case DbDkWriteType.Werte
+				Case DbDkWriteType.pwritewerte
 					Return DbDkWritePWriteWerte(myItem, connConfig, connHistory, GenerateExOutput)
-				Case DbDkWriteType.WerteWOL
+				Case DbDkWriteType.pwritewerteWOL
 					Return DbDkWritePWriteWerteWOL(myItem, connConfig, connHistory, GenerateExOutput)
-				Case DbDkWriteType.RevisionSafe
+				Case DbDkWriteType.revisionsave
 					Return DbDkWriteRevisionSafe(myItem, connConfig, connHistory, GenerateExOutput)
-				Case DbDkWriteType.RevisionSafeWOL
+				Case DbDkWriteType.revisionsaveWOL
 					Return DbDkWriteRevisionSafeWOL(myItem, connConfig, connHistory, GenerateExOutput)
 			End Select
 
@@ -210,7 +210,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 		Select Case myItem.MyDK.valuetyp
 
-			Case clsDataKonfig.DataKonfigTyp.k_Blob
+			Case clsDataKonfig.DataKonfigTyp._XAML
 				Return DbDkWritePWriteWerteForXamlType(myItem, connConfig, connHistory, GenerateExOutput)
 
 			Case Else
@@ -221,7 +221,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 	Friend Function DbDkWritePWriteWerteForXamlType(ByVal myItem As DbDkWriteArgs, ByVal connConfig As DbConnection, ByVal connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
 		' Guard for a wrong value type: returns 0 without touching the database.
-		If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp.k_Blob Then Return 0
+		If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp._XAML Then Return 0
 
 		Dim objCommand As New SqlClient.SqlCommand
 		Dim sconFullConnStringConfig As SqlClient.SqlConnection = DirectCast(connConfig, SqlClient.SqlConnection)
@@ -268,7 +268,7 @@ Partial Public Class SQLDBHandlingSQLServer
 	End Function
 
 	Friend Function DbDkWritePWriteWerteForRegularTypes(ByVal myItem As DbDkWriteArgs, ByVal connConfig As DbConnection, ByVal connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
-		If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.k_Blob Then Return 0
+		If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML Then Return 0
 
 		Dim objCommand As New SqlClient.SqlCommand
 		Dim sconFullConnStringHistory As SqlClient.SqlConnection = DirectCast(connHistory, SqlClient.SqlConnection)
@@ -317,7 +317,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 		Select Case myItem.MyDK.valuetyp
 
-			Case clsDataKonfig.DataKonfigTyp.k_Blob
+			Case clsDataKonfig.DataKonfigTyp._XAML
 				Return DbDkWritePWriteWerteWOLForXAMLType(myItem, connConfig, connHistory, GenerateExOutput)
 
 			Case Else
@@ -332,7 +332,7 @@ Partial Public Class SQLDBHandlingSQLServer
 	''' lastvalueupdate nor history.
 	''' </summary>
 	Friend Function DbDkWritePWriteWerteWOLForXAMLType(ByVal myItem As DbDkWriteArgs, ByVal connConfig As DbConnection, ByVal connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
-		If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp.k_Blob Then Return 0
+		If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp._XAML Then Return 0
 
 		Dim iReturnValue As Integer = 0
 		Dim objCommand As New SqlClient.SqlCommand
@@ -365,7 +365,7 @@ Partial Public Class SQLDBHandlingSQLServer
 	''' This path writes only the history table. The current value in TDataKonfig stays untouched.
 	''' </summary>
 	Friend Function DbDkWritePWriteWerteWOLForRegularTypes(ByVal myItem As DbDkWriteArgs, ByVal connConfig As DbConnection, ByVal connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
-		If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.k_Blob Then Return 0
+		If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML Then Return 0
 
 		Dim iReturnValue As Integer = 0
 		Dim objCommand As New SqlClient.SqlCommand
@@ -400,7 +400,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 		Select Case myItem.MyDK.valuetyp
 
-			Case clsDataKonfig.DataKonfigTyp.k_Blob
+			Case clsDataKonfig.DataKonfigTyp._XAML
 				Return DbDkWriteRevisionSafeForXAMLType(myItem, connConfig, connHistory, GenerateExOutput)
 
 			Case Else
@@ -410,7 +410,7 @@ Partial Public Class SQLDBHandlingSQLServer
 	End Function
 
 	Friend Function DbDkWriteRevisionSafeForXAMLType(ByVal myItem As DbDkWriteArgs, ByVal connConfig As DbConnection, ByVal connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
-		If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp.k_Blob Then Return 0
+		If myItem.MyDK.valuetyp <> clsDataKonfig.DataKonfigTyp._XAML Then Return 0
 
 		Dim iReturnValue As Integer = 0
 
@@ -461,7 +461,7 @@ Partial Public Class SQLDBHandlingSQLServer
 	End Function
 
 	Friend Function DbDkWriteRevisionSafeForRegularTypes(ByVal myItem As DbDkWriteArgs, ByVal connConfig As DbConnection, ByVal connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
-		If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.k_Blob Then Return 0
+		If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML Then Return 0
 
 		Dim iReturnValue As Integer = 0
 

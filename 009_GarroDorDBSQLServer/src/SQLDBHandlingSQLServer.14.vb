@@ -21,7 +21,7 @@ Public Class SQLDBHandlingSQLServer
     ''' </summary>
     Friend Function DbDkWriteRevisionSafeWOL(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
         Select Case myItem.MyDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Objekt
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 ' handled in DbDkWriteRevisionSafe(myItem, connConfig, connHistory, GenerateExOutput)
             Case Else
                 Return DbDkWriteRevisionSafeWOLForRegularTypes(myItem, connConfig, connHistory, GenerateExOutput)
@@ -33,7 +33,7 @@ Public Class SQLDBHandlingSQLServer
     Friend Function DbDkWriteRevisionSafeWOLForRegularTypes(myItem As DbDkWriteArgs, connConfig As DbConnection, connHistory As DbConnection, ByRef GenerateExOutput As Boolean) As Integer
         ' This guard also covers direct calls that bypass the dispatcher: Objekt values are
         ' never written to a history table and yield 0.
-        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp.Objekt Then
+        If myItem.MyDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML Then
             Return 0
         End If
 
@@ -95,7 +95,7 @@ Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlClient.SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = "UPDATE TExport SET bis=@bis, filename=@filename, pfad=@pfad, singleFile=@singleFile, von=@von, dateityp=@dateityp, vorlage=@vorlage, exporttyp=@exporttyp where sName=@sName"
 
             cmd.Parameters.Clear()
@@ -160,7 +160,7 @@ Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlClient.SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             ' Settings are matched by ID. An ID that matches no row, such as one not yet
             ' stored, leads to the insert below.
@@ -213,7 +213,7 @@ Public Class SQLDBHandlingSQLServer
             ' result is not checked, so the export row is deleted even when that step returned
             ' -1.
             LoescheExportDataKonfigs(sName)
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -240,7 +240,7 @@ Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlClient.SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -267,7 +267,7 @@ Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlClient.SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
@@ -297,7 +297,7 @@ Public Class SQLDBHandlingSQLServer
 
             cmd.CommandText = "SELECT * FROM TExport"
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' The reader stays open while LoadExportDataKonfigs runs once per row, each time
             ' on a separate connection.
             Dim result As SqlClient.SqlDataReader = cmd.ExecuteReader
@@ -344,7 +344,7 @@ Public Class SQLDBHandlingSQLServer
 
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = "SELECT * FROM TExportDataKonfigs WHERE refExport=@refExport"
 
             cmd.Parameters.AddWithValue("@refExport", refExport)
@@ -383,7 +383,7 @@ Public Class SQLDBHandlingSQLServer
             cmd.Parameters.Clear()
             cmd.CommandText = "SELECT * FROM TFilterIN"
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             result = cmd.ExecuteReader
 
             While result.Read
@@ -413,7 +413,7 @@ Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlClient.SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = "DELETE FROM TFilterIN WHERE ID=@ID"
 
             cmd.Parameters.Clear()
@@ -441,7 +441,7 @@ Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlClient.SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' Filters are matched by ID. When no row matches, a new filter is inserted.
             cmd.CommandText = "UPDATE TFilterIN SET zielSName=@zielSName,sourceSimon=@sourceSimon,sourceSName=@sourceSName where ID=@ID"
 
@@ -484,7 +484,7 @@ Public Class SQLDBHandlingSQLServer
             ' Sorted by bez, so callers receive the formulas in display-name order.
             cmd.CommandText = "SELECT * FROM TFormel ORDER BY bez"
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             result = cmd.ExecuteReader
 
@@ -520,7 +520,7 @@ Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlClient.SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -546,7 +546,7 @@ Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlClient.SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.GlobalBAdmin, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' Matched by sName. If several rows share that name, all are updated and the
             ' returned count is above 1.
             cmd.CommandText = "UPDATE TFormel Set bez=@bez, formel=@formel,IstAktiv=@IstAktiv where sName=@sName"

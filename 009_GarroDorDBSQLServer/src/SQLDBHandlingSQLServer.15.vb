@@ -23,7 +23,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeFormel(Formel As clsFormel) As Integer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             'Insert or Update ?
             If Formel.ID <= 0 Then
@@ -33,7 +33,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 ' for the mark.
                 If Formel.sName.StartsWith("!"c) Then
                     Formel.sName = Formel.sName.Remove(0, 1)
-                    WriteDataKonfigs(GetDKWriteInput(enumDKWriteType.Sum1Value), New clsDataKonfig With {.sName = Formel.sName, .bez = Formel.bez, .valuetyp = clsDataKonfig.DataKonfigTyp.text}.ToList)
+                    WriteDataKonfigs(GetDKWriteInput(enumDKWriteType.upsertWithoutLastValues), New clsDataKonfig With {.sName = Formel.sName, .bez = Formel.bez, .valuetyp = clsDataKonfig.DataKonfigTyp._String}.ToList)
                 End If
                 'Insert
                 cmdNew.CommandText = "INSERT INTO TFormel (sName,bez,formel,IstAktiv) OUTPUT Inserted.ID VALUES (@sName,@bez,@formel,@IstAktiv)"
@@ -94,7 +94,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 cmdNew.CommandText = "SELECT * FROM TConfigKNXNet"
             End If
             cmdNew.Parameters.Clear()
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Dim knxNetNew As clsConfigKNXNet
             dr = cmdNew.ExecuteReader
@@ -131,7 +131,7 @@ Partial Public Class SQLDBHandlingSQLServer
             'read R from db
             cmdNew.CommandText = "SELECT * FROM TConfigKNXr"
             cmdNew.Parameters.Clear()
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Dim knxDataNew As clsConfigKNXData
             dr = cmdNew.ExecuteReader
@@ -168,7 +168,7 @@ Partial Public Class SQLDBHandlingSQLServer
             'read W from db
             cmdNew.CommandText = "SELECT * FROM TConfigKNXw"
             cmdNew.Parameters.Clear()
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Dim knxDataNew As clsConfigKNXData
             dr = cmdNew.ExecuteReader
@@ -199,7 +199,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function writeConfigKNXNETtoDB(knxNet As clsConfigKNXNet) As Integer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Dim ir As Integer = 0
 
@@ -230,7 +230,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function writeConfigKNXReadtoDB(knxRead As clsConfigKNXData) As Integer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Dim ir As Integer = 0
 
@@ -265,7 +265,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function writeConfigKNXWritetoDB(knxWrite As clsConfigKNXData) As Integer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Dim ir As Integer = 0
 
@@ -300,7 +300,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
             cmdNew.CommandText = "DELETE FROM TCONFIGKNXNET WHERE SNAME = @sname"
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmdNew.Parameters.Clear()
             cmdNew.Parameters.AddWithValue("@sname", knxnet.sname)
             Return cmdNew.ExecuteNonQuery
@@ -318,7 +318,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
             cmdNew.CommandText = "DELETE FROM TCONFIGKNXR WHERE REFNET = @refnet"
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmdNew.Parameters.Clear()
             cmdNew.Parameters.AddWithValue("@refnet", knxRead.refNet)
             Return cmdNew.ExecuteNonQuery
@@ -336,7 +336,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
             cmdNew.CommandText = "DELETE FROM TCONFIGKNXW WHERE REFNET = @refnet"
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmdNew.Parameters.Clear()
             cmdNew.Parameters.AddWithValue("@refnet", knxWrite.refNet)
             Return cmdNew.ExecuteNonQuery
@@ -363,7 +363,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim cmdNew As New SqlClient.SqlCommand
         Try
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             cmdNew.Parameters.Clear()
 
@@ -416,7 +416,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdNew As New SqlClient.SqlCommand
         Dim dr As SqlClient.SqlDataReader = Nothing
         Try
-            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Live, True, "")
+            cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' Rows arrive ordered by sName.
             cmdNew.CommandText = "SELECT * FROM TLastgang ORDER BY sName"
             cmdNew.Parameters.Clear()

@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim rdr As SqlDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.MeasurementDB, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = "SELECT * FROM TLastgang WHERE sName=@sName ORDER BY sName"
 
             cmd.Parameters.Clear()
@@ -83,7 +83,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             cmd.Parameters.Clear()
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.MeasurementDB, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             rdr = cmd.ExecuteReader
 
             While rdr.Read
@@ -146,7 +146,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             cmd.Parameters.Clear()
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.MeasurementDB, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             rdr = cmd.ExecuteReader
 
             While rdr.Read
@@ -248,7 +248,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.MeasurementDB, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
 
@@ -281,7 +281,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.MeasurementDB, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
 

@@ -27,7 +27,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             ' Neue Verbindung
             If DBConn Is Nothing Then
-                cmd.Connection = GetNewSqlConnection(DBConnectionType.Normal, True, "")
+                cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Else
                 ' A passed connection must be a SqlConnection, or the cast throws and -1 is
                 ' returned. It must already be open, because nothing here opens it. It must also
@@ -152,7 +152,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand()
         Try
             ' Neue Verbindung
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Normal, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             ' ID <= 0 marks an object not stored yet, and the insert path fills in its ID. The
             ' same test is repeated at the execute step, so both places must keep the same
@@ -259,7 +259,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand()
         Try
             ' Neue Verbindung
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Normal, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             ' "Not Macro.ID > 0" is the same test as ID <= 0. It is repeated at the execute step,
             ' and both must stay alike.
@@ -554,7 +554,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             ' Neue Verbindung
             If DBConn Is Nothing Then
-                cmd.Connection = GetNewSqlConnection(DBConnectionType.Normal, True, "")
+                cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Else
                 ' The same rules apply as in schreibeMacroVorlageForImport. The connection must be
                 ' a SqlConnection, already open, and without a pending local transaction, since
@@ -846,7 +846,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function LoescheMail(sName As String) As Integer
         Dim cmd As SqlCommand = New SqlCommand()
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Normal, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             cmd.Parameters.Clear()
 

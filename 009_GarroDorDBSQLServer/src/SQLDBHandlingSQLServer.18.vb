@@ -4,7 +4,7 @@ Imports System.Data.SqlClient
 Imports SiMon_Classes
 
 Partial Public Class SQLDBHandlingSQLServer
-    Inherits GarroDor.DB.SIMON.SQLDBHandlingBase
+    Inherits SIMON.SQLDBHandlingBase
 
 #Region "Mail"
 
@@ -18,7 +18,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Ergebnis As Integer
 
         Try
-            _command.Connection = GetNewSqlConnection(DBConnectionType.DBSimon, True, "")
+            _command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             If Mail.ID <= 0L Then
                 ' A leading "!" marks a new event mail. The row is stored without it, and
                 ' three text data entries (valuetyp 4, history 1) are created for sender,
@@ -29,9 +29,9 @@ Partial Public Class SQLDBHandlingSQLServer
                     ' After the first "!" is removed, Replace strips any further "!" only from
                     ' the entry names, not from the stored sName. Example: "!A!B" is stored as
                     ' "A!B" but creates "ABSender".
-                    WriteDataKonfigs(SIMON.enumDKWriteType.EventMailNew.GetDKWriteInput(), New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Sender", .bez = Mail.sName.Replace("!", "") & "Sender", .valuetyp = 4, .history = 1}.ToList)
-                    WriteDataKonfigs(SIMON.enumDKWriteType.EventMailNew.GetDKWriteInput(), New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Betreff", .bez = Mail.sName.Replace("!", "") & "Betreff", .valuetyp = 4, .history = 1}.ToList)
-                    WriteDataKonfigs(SIMON.enumDKWriteType.EventMailNew.GetDKWriteInput(), New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Text", .bez = Mail.sName.Replace("!", "") & "Text", .valuetyp = 4, .history = 1}.ToList)
+                    WriteDataKonfigs(SIMON.enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Sender", .bez = Mail.sName.Replace("!", "") & "Sender", .valuetyp = 4, .history = 1}.ToList)
+                    WriteDataKonfigs(SIMON.enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Betreff", .bez = Mail.sName.Replace("!", "") & "Betreff", .valuetyp = 4, .history = 1}.ToList)
+                    WriteDataKonfigs(SIMON.enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput(), New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Text", .bez = Mail.sName.Replace("!", "") & "Text", .valuetyp = 4, .history = 1}.ToList)
                 End If
                 _command.CommandText = "INSERT INTO TMailing (sName," &
                                         "Server," &
@@ -93,7 +93,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Ergebnis As Integer
 
         Try
-            _command.Connection = GetNewSqlConnection(DBConnectionType.DBSimon, True, "")
+            _command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             '1. Try UPDATE (Matching by sName)
             _command.CommandText = "UPDATE TMailing Set Server=@Server,Username=@Username,Passwort=@Passwort,SSL=@SSL,Port=@Port where sName=@sName"
@@ -146,7 +146,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim _command As New SqlCommand
         Dim SQLReader As SqlDataReader = Nothing
         Try
-            _command.Connection = GetNewSqlConnection(DBConnectionType.DBSimon, True, "")
+            _command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             _command.CommandText = "SELECT * FROM TMailing"
             SQLReader = _command.ExecuteReader()
 
@@ -191,7 +191,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Ergebnis As Integer
 
         Try
-            _command.Connection = GetNewSqlConnection(DBConnectionType.DBSimon, True, "")
+            _command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
 
             _command.CommandText = "UPDATE TMeldung SET Typ=@Typ, Ziel=@Ziel, Text1=@Text1, Text2=@Text2, Text3=@Text3, Text4=@Text4, Text5=@Text5 where sName=@sName"
@@ -251,7 +251,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' Sorted by sName so callers get a stable order.
             _command.CommandText = "Select * FROM TMeldung ORDER BY sName"
             _command.Parameters.Clear()
-            _command.Connection = GetNewSqlConnection(DBConnectionType.DBSimon, True, "")
+            _command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             SQLReader = _command.ExecuteReader()
 
             While SQLReader.Read()
@@ -288,7 +288,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Ergebnis As Integer
 
         Try
-            _command.Connection = GetNewSqlConnection(DBConnectionType.DBSimon, True, "")
+            _command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             _command.Parameters.Clear()
             _command.Parameters.AddWithValue("@sName", sName)
@@ -319,7 +319,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Ergebnis As Integer = 0
 
         Try
-            _command.Connection = GetNewSqlConnection(DBConnectionType.DBSimon, True, "")
+            _command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             ' Header parameters (@sname and the rest) must stay in place until the DELETE
             ' below has run. The loop further down clears them for each address row.
@@ -391,7 +391,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Ergebnis As Integer = 0
 
         Try
-            _command.Connection = GetNewSqlConnection(DBConnectionType.DBSimon, True, "")
+            _command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             _command.CommandText = "UPDATE TConfigNModBusMaster SET bez=@bez, ip=@ip, port=@port, active=@active, defregdataformat=@defregdataformat, defcrossregdataformat=@defcrossregdataformat, defslaveid=@defslaveid, interval=@interval where sname=@sname"
             With _command

@@ -350,7 +350,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 End If
 
                 'if dataformat = 0 then use the default dataformat from mastercollector
-                If actSlave.RegDataFormat = ModbusDataFormat.DEFAULT Then
+                If actSlave.RegDataFormat = ModbusDataFormat.ConfigDefault Then
                     ' The check also runs when the column was NULL, against whatever value the
                     ' property holds at that point.
                     actSlave.RegDataFormat = refObj.RegDataFormat
@@ -362,7 +362,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
                 ' Same fallback for the cross-register format, taken from the slave's
                 ' defcrossregdataformat.
-                If actSlave.CrossRegDataFormat = ModbusDataFormat.DEFAULT Then
+                If actSlave.CrossRegDataFormat = ModbusDataFormat.ConfigDefault Then
                     actSlave.CrossRegDataFormat = refObj.CrossRegDataFormat
                 End If
 
@@ -407,7 +407,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' tables, for example 1 master + 3 read + 2 write = 6. Each DELETE stands on its own, so if a
     ''' later one throws, the master row is already gone.
     ''' </summary>
-    Public Overrides Function DeleteSingleConfigModbusMaster(modbusMaster As clsConfigNModBusMaster) As Integer
+    Public Overrides Function DeleteSingleConfigModBusMasterFromDB(modbusMaster As clsConfigNModBusMaster) As Integer
         Dim cmd As New SqlClient.SqlCommand
         Dim tmpint As Integer = 0
         Dim tmpintSingle As Integer
@@ -486,7 +486,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' Same return rules as the master delete: 0 when no slave row matched, -1 on an exception,
     ''' otherwise the total rows deleted.
     ''' </summary>
-    Public Overrides Function DeleteSingleConfigModBusSlave(modbusSlave As clsConfigNModbusSlave) As Integer
+    Public Overrides Function DeleteSingleConfigModbusSlaveFromDB(modbusSlave As clsConfigNModbusSlave) As Integer
         Dim cmd As New SqlClient.SqlCommand
         Dim tmpint As Integer = 0
         Dim tmpintSingle As Integer

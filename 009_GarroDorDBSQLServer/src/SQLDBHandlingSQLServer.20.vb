@@ -23,7 +23,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             Cmd.CommandText = "SELECT * FROM TConfigMQTTBroker"
             Cmd.Parameters.Clear()
-            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             Reader0 = Cmd.ExecuteReader
 
@@ -47,7 +47,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 Cmd0.Parameters.AddWithValue("@sname", Broker.SName)
                 ' Cmd0 needs its own connection because Reader0 is still open on Cmd's
                 ' connection. A connection carries only one open reader.
-                Cmd0.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+                Cmd0.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
                 Reader1 = Cmd0.ExecuteReader
                 Do While Reader1.Read
@@ -118,7 +118,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim RDR As SqlClient.SqlDataReader = Nothing
 
         Try
-            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Cmd.CommandText = "SELECT * FROM TNeuralNetworkBase ORDER BY id"
             Cmd.Parameters.Clear()
             RDR = Cmd.ExecuteReader
@@ -171,7 +171,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Cmd As New SqlClient.SqlCommand
 
         Try
-            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             If NeuralNet.ID <= 0 Then
                 'insert
@@ -230,7 +230,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Cmd As New SqlClient.SqlCommand
 
         Try
-            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Cmd.CommandText = "UPDATE TNeuralNetworkBase SET trainlastdate=@trainlastdate where sname=@sname"
 
             Cmd.Parameters.Clear()
@@ -259,7 +259,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Cmd As New SqlClient.SqlCommand
 
         Try
-            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            Cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Cmd.CommandText = "UPDATE TNeuralNetworkBase SET weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct where sname=@sname"
 
             Cmd.Parameters.Clear()
@@ -297,7 +297,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             Cmd.CommandText = "SELECT * FROM TConfigOPCClient ORDER BY id"
-            Cmd.Connection = Me.GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            Cmd.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
             Cmd.Parameters.Clear()
             Reader = Cmd.ExecuteReader
 
@@ -346,7 +346,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             Cmd.CommandText = "SELECT * FROM TConfigOPCClientReadAdd WHERE refsname = @sname"
-            Cmd.Connection = Me.GetNewSqlConnection(DBConnectionType.Standard, True, "")
+            Cmd.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
             Cmd.Parameters.Clear()
             Cmd.Parameters.AddWithValue("@sname", refsname)
             Reader = Cmd.ExecuteReader

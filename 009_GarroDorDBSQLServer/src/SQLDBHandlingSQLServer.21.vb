@@ -24,7 +24,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
 
             sqlcmd_getConfigWriteAdd.CommandText = "SELECT * FROM TConfigOPCClientWriteAdd WHERE refsname = @sname"
-            sqlcmd_getConfigWriteAdd.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_getConfigWriteAdd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sqlcmd_getConfigWriteAdd.Parameters.Clear()
             sqlcmd_getConfigWriteAdd.Parameters.AddWithValue("@sname", refsname)
 
@@ -80,7 +80,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            sqlcmd_opcclient.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_opcclient.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sqlcmd_opcclient.CommandText = "UPDATE TConfigOPCClient SET sname=@sname, bez=@bez, endpoint=@endpoint, " &
                                     "active=@active, interval=@interval where sname=@sname"
             sqlcmd_opcclient.Parameters.Clear()
@@ -171,7 +171,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
 
             sqlcmd_opcclient.CommandText = "DELETE FROM TCONFIGOPCCLIENT WHERE SNAME = @sname"
-            sqlcmd_opcclient.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_opcclient.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sqlcmd_opcclient.Parameters.Clear()
             sqlcmd_opcclient.Parameters.AddWithValue("@sname", opcClient.SName)
 
@@ -243,7 +243,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 sqlcmd_read_RegelDetail.Parameters.AddWithValue("@refsName", refsName)
             End If
 
-            sqlcmd_read_RegelDetail.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_read_RegelDetail.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             SQLreader = sqlcmd_read_RegelDetail.ExecuteReader
 
@@ -305,7 +305,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 sqlcmd_read_RegelErg.Parameters.AddWithValue("@refsName", refsName)
             End If
 
-            sqlcmd_read_RegelErg.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_read_RegelErg.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             SQLreader = sqlcmd_read_RegelErg.ExecuteReader
 
             Do While SQLreader.Read()
@@ -360,7 +360,7 @@ Partial Public Class SQLDBHandlingSQLServer
             sqlcmd_read_Regel.CommandText = "SELECT * FROM TRegel ORDER BY sName"
             sqlcmd_read_Regel.Parameters.Clear()
 
-            sqlcmd_read_Regel.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_read_Regel.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             SQLreader = sqlcmd_read_Regel.ExecuteReader
 
@@ -432,7 +432,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sqlcmd_del_RegelDetail As New SqlClient.SqlCommand
 
         Try
-            sqlcmd_del_RegelDetail.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_del_RegelDetail.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sqlcmd_del_RegelDetail.CommandText = "DELETE FROM TREGELDETAIL WHERE ID=@ID"
             sqlcmd_del_RegelDetail.Parameters.Clear()
             sqlcmd_del_RegelDetail.Parameters.AddWithValue("@ID", ID)
@@ -459,7 +459,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sqlcmd_del_RegelDetail As New SqlClient.SqlCommand
 
         Try
-            sqlcmd_del_RegelDetail.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_del_RegelDetail.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sqlcmd_del_RegelDetail.CommandText = "DELETE FROM TREGELDETAIL WHERE refsName=@sName"
             sqlcmd_del_RegelDetail.Parameters.Clear()
             sqlcmd_del_RegelDetail.Parameters.AddWithValue("@sName", sName)
@@ -485,7 +485,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sqlcmd_del_RegelErg As New SqlClient.SqlCommand
 
         Try
-            sqlcmd_del_RegelErg.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_del_RegelErg.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sqlcmd_del_RegelErg.CommandText = "DELETE FROM TREGELERG WHERE ID=@ID"
             sqlcmd_del_RegelErg.Parameters.Clear()
             sqlcmd_del_RegelErg.Parameters.AddWithValue("@ID", ID)
@@ -512,7 +512,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sqlcmd_del_RegelErg As New SqlClient.SqlCommand
 
         Try
-            sqlcmd_del_RegelErg.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_del_RegelErg.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sqlcmd_del_RegelErg.CommandText = "DELETE FROM TREGELERG WHERE refsName=@sName"
             sqlcmd_del_RegelErg.Parameters.Clear()
             sqlcmd_del_RegelErg.Parameters.AddWithValue("@sName", sName)
@@ -539,7 +539,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sqlcmd_save_RegelDetail As New SqlClient.SqlCommand
 
         Try
-            sqlcmd_save_RegelDetail.Connection = GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+            sqlcmd_save_RegelDetail.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             If Regel.ID <= 0 Then
                 ' OUTPUT Inserted.ID makes the INSERT return the new identity, which

@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             If Regel.ID <= 0 Then
                 sql_command.CommandText = "INSERT INTO TRegelErg (refsName,ErgTyp,ErgValue,RegTyp,TargetDataKonfig,Pos) OUTPUT Inserted.ID VALUES (@refsName,@ErgTyp,@ErgValue,@RegTyp,@TargetDataKonfig,@Pos)"
             Else
@@ -63,7 +63,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeRegelErgTry(Regel As clsRegelErg) As Long
         Dim sql_command As New SqlCommand
         Try
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sql_command.CommandText = "UPDATE TRegelErg Set refsName=@refsName,ErgTyp=@ErgTyp,ErgValue=@ErgValue,RegTyp=@RegTyp,TargetDataKonfig=@TargetDataKonfig,Pos=@Pos where ID=@ID"
             sql_command.Parameters.Clear()
 
@@ -99,7 +99,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeRegelDetailBySName(Regel As clsRegelDetail) As Long
         Dim sql_command As New SqlCommand
         Try
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sql_command.CommandText = "UPDATE TRegelDetail Set refsName=@refsName,Operator=@Operator,refdatakonfig=@refdatakonfig,ctyp=@ctyp,cvalue=@cvalue where ID=@ID"
             sql_command.Parameters.Clear()
 
@@ -139,7 +139,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             LoescheRegelErg(sName)
 
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@sName", sName)
             sql_command.CommandText = "DELETE FROM TREGEL WHERE sName=@sName"
@@ -161,7 +161,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sql_command As New SqlCommand
         Try
 
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             sql_command.CommandText = "UPDATE TRegel SET BOperator=@BOperator,TTargetDataKonfig=@TTargetDataKonfig,TTyp=@TTyp,TValue=@TValue,FTargetDataKonfig=@FTargetDataKonfig,FTyp=@FTyp,FValue=@FValue,IstAktiv=@IstAktiv,TriggerAlways=@TriggerAlways where sName=@sName"
             sql_command.Parameters.Clear()
             sql_command.Parameters.AddWithValue("@sName", Regel.sName)
@@ -209,12 +209,12 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim sql_command As New SqlCommand
         Try
 
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             If Regel.ID <= 0 Then
                 'neue Userdaten schreiben
                 If Regel.sName.StartsWith("!"c) Then
                     Regel.sName = Regel.sName.Remove(0, 1)
-                    WriteDataKonfigs(enumDKWriteType.NeuschreibeNur.GetDKWriteInput, (New clsDataKonfig With {.sName = Regel.sName, .bez = Regel.sName.Replace("!", ""), .valuetyp = clsDataKonfig.DataKonfigTyp.WStatemachine, .history = 1}).ToList)
+                    WriteDataKonfigs(enumDKWriteType.upsertWithoutLastValues.GetDKWriteInput, (New clsDataKonfig With {.sName = Regel.sName, .bez = Regel.sName.Replace("!", ""), .valuetyp = clsDataKonfig.DataKonfigTyp._Bool, .history = 1}).ToList)
                 End If
                 sql_command.CommandText = "INSERT INTO TRegel (sName,BOperator,TTargetDataKonfig,TTyp,TValue,FTargetDataKonfig,FTyp,FValue,IstAktiv,TriggerAlways) output Inserted.ID VALUES (@sName,@BOperator,@TTargetDataKonfig,@TTyp,@TValue,@FTargetDataKonfig,@FTyp,@FValue,@IstAktiv,@TriggerAlways)"
             Else
@@ -336,7 +336,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             sql_command.CommandText = "SELECT * FROM TS7Base"
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             myReader = sql_command.ExecuteReader()
 
             Dim item As clsConfigS7Base
@@ -379,7 +379,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             sql_command.CommandText = "SELECT * FROM TS7WriteConfigs where refsname=@refsname"
             sql_command.Parameters.AddWithValue("@refsname", refsname)
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             myReader = sql_command.ExecuteReader()
 
             Dim item As clsConfigS7WriteConfig
@@ -420,7 +420,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             sql_command.CommandText = "SELECT * FROM TS7ReadBase where refsname=@refsname"
             sql_command.Parameters.AddWithValue("@refsname", refsname)
-            sql_command.Connection = GetNewSqlConnection(DBConnectionType.SIMON, True, "")
+            sql_command.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             myReader = sql_command.ExecuteReader()
 
             Dim item As clsConfigS7ReadMainConfig

@@ -24,7 +24,7 @@ Partial Public Class SQLDBHandlingSQLServer
             mycommand.CommandText = "SELECT * FROM TS7ReadConfigs where refsname=@refsname AND refdbnumber=@refdbnumber"
             mycommand.Parameters.AddWithValue("@refsname", refsname)
             mycommand.Parameters.AddWithValue("@refdbnumber", refdbnumber)
-            mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             myDatareader = mycommand.ExecuteReader
             Dim ConfigReadS7Sub As clsConfigS7ReadSubConfig
             While myDatareader.Read
@@ -69,7 +69,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim iCount As Integer = 0
 
         Try
-            mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Dim sqlCMDUpdate As String = "UPDATE TS7Base SET ip=@ip,rack=@rack,slot=@slot,readinterval=@readinterval,istaktiv=@istaktiv where sName=@sName"
             Dim sqlCMDInsert As String = "INSERT INTO TS7Base (sname, ip, rack, slot, readinterval, istaktiv) VALUES (@sname, @ip, @rack, @slot, @readinterval, @istaktiv)"
             Dim iRet As Integer
@@ -106,8 +106,8 @@ Partial Public Class SQLDBHandlingSQLServer
             ' again, so entries removed from ReadConfigs also disappear from the database. The
             ' deleted row counts are included in the returned total. Write configs are only
             ' upserted, never deleted here.
-            iCount += DoExecuteNonQuery("DELETE FROM TS7ReadBase where refsName=@refsName", DBConnectionType.MngtDB, New List(Of DbParameter) From {New SqlParameter("@refsName", S7Main.sName)})
-            iCount += DoExecuteNonQuery("DELETE FROM TS7ReadConfigs where refsName=@refsName", DBConnectionType.MngtDB, New List(Of DbParameter) From {New SqlParameter("@refsName", S7Main.sName)})
+            iCount += DoExecuteNonQuery("DELETE FROM TS7ReadBase where refsName=@refsName", DBConnectionType.Config, New List(Of DbParameter) From {New SqlParameter("@refsName", S7Main.sName)})
+            iCount += DoExecuteNonQuery("DELETE FROM TS7ReadConfigs where refsName=@refsName", DBConnectionType.Config, New List(Of DbParameter) From {New SqlParameter("@refsName", S7Main.sName)})
 
             ' This must stay after the deletes. Because of them, every update in
             ' schreibeS7ReadBase and schreibeS7ReadSub matches nothing, and each entry is
@@ -138,7 +138,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim iCount As Integer = 0
 
         Try
-            mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Dim sqlCMDUpdate As String = "UPDATE TS7WriteConfigs SET dbnumber=@dbnumber,mposition=@mposition,bitposition=@bitposition,typ=@typ,istaktiv=@istaktiv where refsName=@refsName and refDK=@refDK"
             Dim sqlCMDInsert As String = "INSERT INTO TS7WriteConfigs (refsName,refDK,dbnumber,mposition,bitposition,typ,istaktiv) VALUES (@refsName,@refDK,@dbnumber,@mposition,@bitposition,@typ,@istaktiv)"
             For Each oWriteConfig In WriteConfigs
@@ -177,7 +177,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim iCount As Integer = 0
 
         Try
-            mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Dim sqlCMDUpdate As String = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName"
             Dim sqlCMDInsert As String = "INSERT INTO TS7ReadBase (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)"
             For Each oReadBase In ReadBase
@@ -220,7 +220,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim iCount As Integer = 0
 
         Try
-            mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Dim sqlCMDUpdate As String = "UPDATE TS7ReadConfigs SET mposition=@mposition,bitposition=@bitposition,typ=@typ,istaktiv=@istaktiv where refsName=@refsName and refdbnumber=@refdbnumber and refdk=@refdk"
             Dim sqlCMDInsert As String = "INSERT INTO TS7ReadConfigs (refsName,refdbnumber,mposition,bitposition,typ,refdk,istaktiv) VALUES (@refsName,@refdbnumber,@mposition,@bitposition,@typ,@refdk,@istaktiv)"
             For Each oReadBase In ReadBase
@@ -261,7 +261,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function DeleteSchemaBySName(sName As String) As Integer
         Dim oSqlClient As New SqlCommand
         Try
-            oSqlClient.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            oSqlClient.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             oSqlClient.CommandText = "DELETE FROM TSchema WHERE sName=@sName"
             oSqlClient.Parameters.Clear()
@@ -291,7 +291,7 @@ Partial Public Class SQLDBHandlingSQLServer
             mycommand.CommandText = "Select * FROM TSchema"
             mycommand.CommandText &= " ORDER BY Bez"
             mycommand.Parameters.Clear()
-            mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             myDatareader = mycommand.ExecuteReader()
             Dim oSchemaXAML As clsSchemaXAML
@@ -331,7 +331,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             Dim iRet As Integer
             If DBConn Is Nothing Then
-                mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+                mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             Else
                 mycommand.Connection = DBConn
             End If
@@ -371,7 +371,7 @@ Partial Public Class SQLDBHandlingSQLServer
             mycommand.Parameters.Clear()
 
             mycommand.Parameters.AddWithValue("@sName", sName)
-            mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             myDatareader = mycommand.ExecuteReader
 
             If myDatareader.Read Then
@@ -463,7 +463,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim mycommand As New SqlCommand()
         Dim myDatareader As SqlDataReader = Nothing
         Try
-            mycommand.Connection = GetNewSqlConnection(DBConnectionType.MngtDB, True, "")
+            mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             mycommand.CommandText = "SELECT bXAML,bez FROM TSchema WHERE sname=@sName"
             mycommand.Parameters.Clear()

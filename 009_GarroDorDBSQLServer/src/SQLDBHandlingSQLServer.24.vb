@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 		Try
 
-			oCmd.Connection = Me.GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+			oCmd.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
 			oCmd.CommandText = "SELECT sName, bXAML, bez FROM TSchema order by sName"
 			oCmd.Transaction = Nothing
 			oCmd.Parameters.Clear()
@@ -59,7 +59,7 @@ Partial Public Class SQLDBHandlingSQLServer
 		Try
 
 			oCMD.CommandText = "SELECT * FROM TConfigSNMP ORDER BY id"
-			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
 			oCMD.Parameters.Clear()
 
 			oRead = oCMD.ExecuteReader
@@ -109,7 +109,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 			' There is no ORDER BY, so item order is not fixed between calls.
 			oCMD.CommandText = "SELECT * FROM TConfigSNMPReadAddr WHERE refsname = @sname"
-			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
 			oCMD.Parameters.Clear()
 			oCMD.Parameters.AddWithValue("@sname", refsname)
 
@@ -159,7 +159,7 @@ Partial Public Class SQLDBHandlingSQLServer
 		Try
 
 			oCMD.CommandText = "SELECT * FROM TConfigSNMPWriteAddr WHERE refsname = @sname"
-			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
 			oCMD.Parameters.Clear()
 			oCMD.Parameters.AddWithValue("@sname", refsname)
 
@@ -204,7 +204,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 			' No transaction is set, so rows written before a failure stay in the tables even
 			' though -1 is returned.
-			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
 
 			'first we update/insert snmp-manager-configuration
 			oCMD.CommandText = "UPDATE TCONFIGSNMP SET SNAME=@sname, BEZ=@bez, IP=@ip, PORT=@port, COMMUNITY=@community, VERSION=@version, ACTIVE=@active, INTERVAL=@interval, TIMEOUT=@timeout WHERE sname=@sname"
@@ -293,7 +293,7 @@ Partial Public Class SQLDBHandlingSQLServer
 		Dim retVal As Integer = 0
 		Try
 			oCMD.CommandText = "DELETE FROM TCONFIGSNMP WHERE SNAME = @sname"
-			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
 			oCMD.Parameters.Clear()
 			oCMD.Parameters.AddWithValue("@sname", snmpManager.SName)
 			affectedRows = oCMD.ExecuteNonQuery
@@ -344,7 +344,7 @@ Partial Public Class SQLDBHandlingSQLServer
 		Dim oCMD As New SqlClient.SqlCommand
 
 		Try
-			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
 			' The caller must already put the hash in PasswortHash, because it is compared as-is
 			' with the stored value.
 			oCMD.CommandText = "SELECT ID FROM TUser WHERE Benutzername=@Benutzername AND PasswortHash=@PasswortHash"
@@ -376,7 +376,7 @@ Partial Public Class SQLDBHandlingSQLServer
 		Dim oRead As SqlDataReader = Nothing
 
 		Try
-			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.SQLServer, True, "")
+			oCMD.Connection = Me.GetNewSqlConnection(DBConnectionType.Config, True, "")
 			oCMD.CommandText = "SELECT * FROM TUser WHERE Benutzername=@Benutzername"
 			oCMD.Parameters.Clear()
 			oCMD.Parameters.AddWithValue("@Benutzername", Benutzername)

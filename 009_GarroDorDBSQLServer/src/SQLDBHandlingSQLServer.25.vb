@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
         Dim ret2 As Integer = 0
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             If User.ID = 0 Then
                 cmd.CommandText = "INSERT INTO TUser (benutzername,startupSchema,rightConfig,rightUser,rightRegeln,rightXAML,rightDK,rightCalc,UserXamlTag,PasswortHash,HashSalt,HashIterations) VALUES (@benutzername,@startupSchema,@rightConfig,@rightUser,@rightRegeln,@rightXAML,@rightDK,@rightCalc,@UserXamlTag,@PasswortHash,@HashSalt,@HashIterations)"
             Else
@@ -70,7 +70,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
         Dim ret2 As Integer = 0
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             cmd.CommandText = "UPDATE TUser SET startupSchema=@startupSchema, rightConfig=@rightConfig,rightUser=@rightUser,rightRegeln=@rightRegeln,rightXAML=@rightXAML,rightDK=@rightDK,rightCalc=@rightCalc,UserXamlTag=@UserXamlTag,PasswortHash=@PasswortHash,HashSalt=@HashSalt,HashIterations=@HashIterations where benutzername=@benutzername"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@startupSchema", User.startupSchema)
@@ -108,7 +108,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim ret As Long
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             If User.ID = 0 Then
                 cmd.CommandText = "INSERT INTO TUser (benutzername,startupSchema,UserXamlTag,PasswortHash,HashSalt,HashIterations) VALUES (@benutzername,@startupSchema,@UserXamlTag,@PasswortHash,@HashSalt,@HashIterations) RETURNING id"
             Else
@@ -143,7 +143,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim ret As Integer
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             cmd.CommandText = "DELETE FROM TUser WHERE ID=@ID"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
@@ -171,7 +171,7 @@ Partial Public Class SQLDBHandlingSQLServer
             DBcmd.CommandText = "SELECT * FROM TUser"
             DBcmd.CommandText = DBcmd.CommandText & " ORDER BY benutzername"
             DBcmd.Parameters.Clear()
-            DBcmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            DBcmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             DBReader = DBcmd.ExecuteReader()
             _User = New clsUser
             Do While DBReader.Read()
@@ -209,7 +209,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeWebsocketConnector(WebsocketConnector As clsHostWebsocketConnector) As Integer
         Dim DBcmd As New SqlCommand
         Try
-            DBcmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            DBcmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             ' Upsert keyed by SNAME: update first, insert if no row matched.
             DBcmd.CommandText = "UPDATE TWebsocketConnector set ACTIVE=@ACTIVE,CHANNEL=@CHANNEL,FORCEROUTER=@FORCEROUTER,ISREMOTECONNECTION=@ISREMOTECONNECTION,NETWORK=@NETWORK,PORT=@PORT,TARGET=@TARGET where SNAME=@SNAME"
             DBcmd.Parameters.Clear()
@@ -268,7 +268,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' transaction, so an exception later in the loop leaves the mappings partly
             ' written.
             DeleteWebsocketConnectorReads(refsname)
-            DBcmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            DBcmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             For Each _Read In inputReads
                 DBcmd.CommandText = "UPDATE TWebsocketConnectorRead set ACTIVE=@ACTIVE,DKNEWNAME=@DKNEWNAME WHERE REFDKSNAME=@REFDKSNAME AND REFHOST=@REFHOST"
                 DBcmd.Parameters.Clear()
@@ -305,7 +305,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' Same order as for reads: clear this connector's write mappings, then write the
             ' given list.
             DeleteWebsocketConnectorWrites(refsname)
-            DBcmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            DBcmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             For Each _Write In inputWrites
                 DBcmd.CommandText = "UPDATE TWebsocketConnectorWrite set ACTIVE=@ACTIVE,DKNEWNAME=@DKNEWNAME WHERE REFDKSNAME=@REFDKSNAME AND REFHOST=@REFHOST"
                 DBcmd.Parameters.Clear()
@@ -336,7 +336,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
         Dim ret2 As Integer = 0
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             cmd.CommandText = "DELETE FROM TWebsocketConnector WHERE SNAME=@SNAME"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@SNAME", WebsocketConnector.sName)
@@ -360,7 +360,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim ret As Integer
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             ' Mappings belong to a connector through REFHOST, which holds the connector's
             ' sName.
             cmd.CommandText = "DELETE FROM TWebsocketConnectorRead WHERE REFHOST=@REFHOST"
@@ -380,7 +380,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim ret As Integer
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.NORMAL)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             cmd.CommandText = "DELETE FROM TWebsocketConnectorWrite WHERE REFHOST=@REFHOST"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@REFHOST", refsname)

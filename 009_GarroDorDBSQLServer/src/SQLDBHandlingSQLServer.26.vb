@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             cmd.CommandText = "SELECT * FROM TWebsocketConnector"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.eConfigDBType, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             reader = cmd.ExecuteReader
             Dim DO1 As clsHostWebsocketConnector = New clsHostWebsocketConnector
             While reader.Read
@@ -64,7 +64,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.CommandText = "SELECT * FROM TWebsocketConnectorRead WHERE REFHOST=@REFHOST"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@REFHOST", refsname)
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.eConfigDBType, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             reader = cmd.ExecuteReader
             Dim DO1 As clsHostWebsocketRead = New clsHostWebsocketRead
             While reader.Read
@@ -96,7 +96,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.CommandText = "SELECT * FROM TWebsocketConnectorWrite WHERE REFHOST=@REFHOST"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@REFHOST", refsname)
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.eConfigDBType, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             reader = cmd.ExecuteReader
             Dim DO1 As clsHostWebsocketWrite = New clsHostWebsocketWrite
             While reader.Read
@@ -124,7 +124,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function DeleteWWWSchemaBySName(sName As String) As Integer
         Dim cmd As SqlCommand = New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.eConfigDBType, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = "DELETE FROM TWWWSchema WHERE sName=@sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -147,7 +147,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand
         Dim reader As SqlDataReader = Nothing
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.eConfigDBType, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = "Select * FROM TWWWSchema where sName=@sName"
 
             cmd.Parameters.Clear()
@@ -182,7 +182,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.CommandText = "Select * FROM TWWWSchema"
             cmd.CommandText = cmd.CommandText & " ORDER BY Bez"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.eConfigDBType, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             reader = cmd.ExecuteReader
             Dim DO1 As clsWWWSchema = New clsWWWSchema
@@ -212,7 +212,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand
         Dim iAsw As Integer = 0
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.eConfigDBType, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.CommandText = "UPDATE TWWWSchema SET bez=@bez, bHTML=@bHTML  where sName=@sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@bez", Schema.bez)
@@ -237,7 +237,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' Upsert of one setting keyed on bez, in the table chosen by ConnType. The return value is
     ''' the rows affected, or -1 after a logged error.
     ''' </summary>
-    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.eConfigDBType) As Integer
+    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim cmd As SqlCommand = New SqlCommand
         Dim iAsw As Integer = 0
 
@@ -270,7 +270,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' binds parameters by name, so their order here does not need to match the column order in
     ''' the SQL.
     ''' </summary>
-    Public Overrides Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.eHistoryDBType) As Integer
+    Public Overrides Function schreibeXNSystemHistory(xnSys As clsXNSystemHistory, Optional ConnType As DBConnectionType = DBConnectionType.History) As Integer
         Dim cmd As SqlCommand = New SqlCommand
         Dim iAsw As Integer = 0
 
@@ -300,7 +300,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' Loads every setting from the table for ConnType. Values are returned as stored; entries
     ''' are only flagged as encrypted here, not decrypted.
     ''' </summary>
-    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.eConfigDBType) As ObservableCollection(Of clsXNSystem)
+    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.Config) As ObservableCollection(Of clsXNSystem)
         Dim lstDOs = New ObservableCollection(Of clsXNSystem)
         Dim cmd As SqlCommand = New SqlCommand
         Dim reader As SqlDataReader = Nothing
@@ -338,7 +338,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' Same mapping and encryption flagging as LoadXNSystem, but it fills clsXNSystemHistory
     ''' and defaults to the history database.
     ''' </summary>
-    Public Overrides Function LoadXNSystemHistory(Optional ConnType As DBConnectionType = DBConnectionType.eHistoryDBType) As ObservableCollection(Of clsXNSystemHistory)
+    Public Overrides Function LoadXNSystemHistory(Optional ConnType As DBConnectionType = DBConnectionType.History) As ObservableCollection(Of clsXNSystemHistory)
         Dim lstDOs = New ObservableCollection(Of clsXNSystemHistory)
         Dim cmd As SqlCommand = New SqlCommand
         Dim reader As SqlDataReader = Nothing

@@ -8,7 +8,7 @@ Imports SIMON
 Partial Public Class SQLDBHandlingSQLServer
     Inherits SQLDBHandlingBase
 
-    Public Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Engine) As String
+    Public Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String
         Dim MyCommand As New SqlClient.SqlCommand
         Dim MyReader As SqlClient.SqlDataReader = Nothing
         ReadTableXNSystemVarTXT = ""
@@ -59,7 +59,7 @@ Partial Public Class SQLDBHandlingSQLServer
     End Function
 
 
-    Public Overrides Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Engine) As String
+    Public Overrides Function ReadFromXNSystem(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.Config) As String
         Dim MyCommand As New SqlClient.SqlCommand
         Dim MyReader As SqlClient.SqlDataReader = Nothing
 
@@ -87,7 +87,7 @@ Partial Public Class SQLDBHandlingSQLServer
         End Try
     End Function
 
-    Public Overrides Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.Engine) As Integer
+    Public Overrides Function updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Try
 
             Dim rowsAffected As Integer = DoExecuteNonQuery(String.Format("UPDATE {0} SET wertText=@wertText WHERE bez=@bez", TableNames.getXNSystemNameByConnType(ConnType)), ConnType,
@@ -108,7 +108,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return -1
     End Function
 
-    Public Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.Engine) As Integer
+    Public Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim rowsAffected As Integer = 1
         Try
             ' rowsAffected starts at 1 and the update count is subtracted. One updated row
@@ -132,7 +132,7 @@ Partial Public Class SQLDBHandlingSQLServer
     End Function
 
 
-    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.Engine) As clsXNSystem
+    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.Config) As clsXNSystem
         Dim MyCommand As New SqlClient.SqlCommand
         Dim myReader As SqlClient.SqlDataReader = Nothing
         getDBVersion = New clsXNSystem

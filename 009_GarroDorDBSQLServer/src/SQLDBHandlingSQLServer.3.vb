@@ -209,8 +209,8 @@ Partial Public Class SQLDBHandlingSQLServer
             For Each myDkWriteArgsItem As SIMON.DbDkWriteArgs In myItems
                 ' Standard and Textdatei values are never written to a history table by this
                 ' method.
-                If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp.Standard Then Continue For
-                If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp.Textdatei Then Continue For
+                If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._nix Then Continue For
+                If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._String Then Continue For
 
                 ' The index runs across the whole call rather than per block, so parameter names
                 ' never repeat within any block.
@@ -220,8 +220,8 @@ Partial Public Class SQLDBHandlingSQLServer
 
                 ' This is an upsert. IF @@rowcount must directly follow the UPDATE, because it
                 ' tests that statement's affected row count.
-                If myDkWriteArgsItem.myType = SIMON.DbDkWriteType.History_Nur_Werte_Zum_Dk OrElse
-                   myDkWriteArgsItem.myType = SIMON.DbDkWriteType.History_Nur_Werte_Zum_Dk_Und_Datum Then
+                If myDkWriteArgsItem.myType = SIMON.DbDkWriteType.pwritewerte OrElse
+                   myDkWriteArgsItem.myType = SIMON.DbDkWriteType.pwritewerteWOL Then
 
                     aufbereiteteItems.Add(New SIMON.DBStackStatementAufbereitet(
                                                        myDkWriteArgsItem,
@@ -268,7 +268,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             For Each myTyp As IGrouping(Of SiMon_Classes.clsDataKonfig.DataKonfigTyp, SIMON.DbDkWriteArgs) In myItemsGroupedByTyp
                 ' Standard-type items produce no statement at all.
-                If myTyp.Key = SiMon_Classes.clsDataKonfig.DataKonfigTyp.Standard Then Continue For
+                If myTyp.Key = SiMon_Classes.clsDataKonfig.DataKonfigTyp._nix Then Continue For
                 If Not myTyp.Any Then Continue For
 
                 For Each myDkWriteArgsItem As SIMON.DbDkWriteArgs In myTyp
@@ -278,14 +278,14 @@ Partial Public Class SQLDBHandlingSQLServer
 
                     ' Textdatei values are stored in TDATAKONFIGBLOB, while their timestamp stays
                     ' in TDATAKONFIG. Both statements match on the same name parameter.
-                    If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp.Textdatei Then
+                    If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._String Then
                         aufbereiteteItems.Add(New SIMON.DBStackStatementAufbereitet(
                                                    myDkWriteArgsItem,
                                                        $"UPDATE TDATAKONFIGBLOB SET LASTVALUE={prmvalue} WHERE SNAME={prmname};{Environment.NewLine}" &
                                                        $"UPDATE TDATAKONFIG SET LASTVALUEUPDATE={prmdate} WHERE SNAME={prmname};",
                                                        New List(Of (String, Object, String)) From {
                                                            (prmname, myDkWriteArgsItem.MyDK.sName, varchar255Function),
-                                                           (prmvalue, myDkWriteArgsItem.Wert, GetDKKonfigTableValueType(SiMon_Classes.clsDataKonfig.DataKonfigTyp.Textdatei)),
+                                                           (prmvalue, myDkWriteArgsItem.Wert, GetDKKonfigTableValueType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._String)),
                                                            (prmdate, myDkWriteArgsItem.Datum, "TIMESTAMP")
                                                            }))
                     Else
@@ -375,7 +375,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 StatementBlock.AppendLine(currentItem.statement)
                 ' Parameters are added only after the flush decision, so each block carries
                 ' exactly the parameters its own statements reference.
-                currentItem.params.ForEach(Sub(param) cmd.Parameters.Add(GetSqlParam(param.name, param.value, param.type)))
+                currentItem.params.ForEach(Sub(param) cmd.Parameters.Add(GetSqlParam(param.Item1, param.Item2, param.Item3)))
                 currentBlockDataLength += currentItem.data.GetDataLength
             Loop
 
@@ -396,6 +396,14 @@ Partial Public Class SQLDBHandlingSQLServer
             ReleaseSQLObject(cmd)
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' One parameter of an execute block. sqlType is the column type text of the statement; the
+    ''' parameter takes its type from the value, as AddWithValue does.
+    ''' </summary>
+    Private Function GetSqlParam(name As String, value As Object, sqlType As String) As SqlClient.SqlParameter
+        Return New SqlClient.SqlParameter(name, If(value, DBNull.Value))
     End Function
 
     Protected Overrides Sub DBUpdate100_101(ByRef output As Integer, DBType As SiMon_Classes.DBConnectionType)

@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingSQLServer
 #Region "Data Update Versions"
     Protected Overrides Sub DBUpdate1019_1020(ByRef output As Integer, ByVal DBType As DBConnectionType)
         ' Schema steps run only when the connection type includes the Host flag.
-        If DBType.HasFlag(DBConnectionType.Host) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' The default of 1 gives rows inserted later a neutral factor.
                 Dim numericstring As String = $"{numeric18_6Function} default 1"
@@ -82,7 +82,7 @@ Partial Public Class SQLDBHandlingSQLServer
     End Sub
 
     Protected Overrides Sub DBUpdate1020_1021(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.Host) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' One ALTER TABLE returns -1, so a successful step leaves output at 0.
                 output = 1
@@ -94,7 +94,7 @@ Partial Public Class SQLDBHandlingSQLServer
     End Sub
 
     Protected Overrides Sub DBUpdate1021_1022(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.Host) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 Dim numericstring As String = $"{numeric18_6Function} default 1"
                 ' Starts at 2, and each further table adds 2, one for each of its two RenameColumn
@@ -102,32 +102,32 @@ Partial Public Class SQLDBHandlingSQLServer
                 output = 2
                 ' The two calls must run in this order, so that the temporary FAKTORfix column
                 ' ends up named FAKTOR again.
-                output += RenameColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGNMODBUSMASTERREADADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
                 output += 2
-                output += RenameColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGNMODBUSMASTERWRITEADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
                 output += 2
-                output += RenameColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGNMODBUSSLAVEDKADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
                 output += 2
-                output += RenameColumn("TCONFIGUDPCMIREAD", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGUDPCMIREAD", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGUDPCMIREAD", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGUDPCMIREAD", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
                 output += 2
-                output += RenameColumn("TCONFIGUDPCMIWRITE", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGUDPCMIWRITE", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGUDPCMIWRITE", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGUDPCMIWRITE", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
                 output += 2
-                output += RenameColumn("TCONFIGOPCCLIENTREADADD", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGOPCCLIENTREADADD", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGOPCCLIENTREADADD", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGOPCCLIENTREADADD", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
                 output += 2
-                output += RenameColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGOPCCLIENTWRITEADD", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
                 output += 2
-                output += RenameColumn("TCONFIGSNMPREADADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGSNMPREADADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGSNMPREADADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGSNMPREADADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
                 output += 2
-                output += RenameColumn("TCONFIGSNMPWRITEADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Host)
-                output += RenameColumn("TCONFIGSNMPWRITEADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Host)
+                output += RenameColumn("TCONFIGSNMPWRITEADDR", "FAKTOR", "FAKTORfix", numericstring, DBConnectionType.Config)
+                output += RenameColumn("TCONFIGSNMPWRITEADDR", "FAKTORfix", "FAKTOR", numericstring, DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -135,7 +135,7 @@ Partial Public Class SQLDBHandlingSQLServer
     End Sub
 
     Protected Overrides Sub DBUpdate1022_1023(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.Host) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
                 output += DoExecuteNonQuery($"ALTER TABLE TCONFIGBACNETTRANSPORT ADD BBMD varchar(50)")
@@ -147,7 +147,7 @@ Partial Public Class SQLDBHandlingSQLServer
     End Sub
 
     Protected Overrides Sub DBUpdate1023_1024(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.Host) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 ' Three CREATE TABLE statements, each returning -1 on success.
                 output = 3
@@ -163,11 +163,11 @@ Partial Public Class SQLDBHandlingSQLServer
     End Sub
 
     Protected Overrides Sub DBUpdate1024_1025(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.Host) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
                 ' name is NOT NULL UNIQUE, so two API keys cannot share a name.
-                output += CreateTable("TAPIKEYS", $"ID {autoincText}, name {varchar255Function} not null unique, description {varchar255Function}, validfrom {timestampFunction}, validto {timestampFunction}, isactive int default 0, apikey {varchar255Function}, access int default 0", DBConnectionType.Host)
+                output += CreateTable("TAPIKEYS", $"ID {autoincText}, name {varchar255Function} not null unique, description {varchar255Function}, validfrom {timestampFunction}, validto {timestampFunction}, isactive int default 0, apikey {varchar255Function}, access int default 0", DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -175,11 +175,11 @@ Partial Public Class SQLDBHandlingSQLServer
     End Sub
 
     Protected Overrides Sub DBUpdate1025_1026(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.Host) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = -1
                 ' Stores the setting router_connection_is_secure with the text value "1".
-                output += schreibeXNSystem(New clsXNSystem() With {.BEZ = "router_connection_is_secure", .WERTTEXT = "1"}, DBConnectionType.Host)
+                output += schreibeXNSystem(New clsXNSystem() With {.BEZ = "router_connection_is_secure", .WERTTEXT = "1"}, DBConnectionType.Config)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -187,7 +187,7 @@ Partial Public Class SQLDBHandlingSQLServer
     End Sub
 
     Protected Overrides Sub DBUpdate1026_1027(ByRef output As Integer, ByVal DBType As DBConnectionType)
-        If DBType.HasFlag(DBConnectionType.Host) Then
+        If DBType.HasFlag(DBConnectionType.Config) Then
             Try
                 output = 1
                 output += DoExecuteNonQuery($"ALTER TABLE TCONFIGBACNETSERVERPROP ADD BACnetOrder int default 999999")
@@ -228,7 +228,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' </summary>
     ''' <param name="tablename"></param>
     ''' <param name="ConnType"></param>
-    Public Overrides Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.Host)
+    Public Overrides Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.Config)
         Try
             ' Removes every row. An empty table simply yields 0 affected rows.
             DoExecuteNonQuery($"DELETE FROM {tablename}", ConnType)
@@ -239,7 +239,7 @@ Partial Public Class SQLDBHandlingSQLServer
     End Sub
 
 #Region "Execute"
-    Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Host) As Common.DbDataReader
+    Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Common.DbDataReader
         Return DoSQLExecuteReader(_statement, DirectCast(commandobj, SqlClient.SqlCommand), ConnType)
     End Function
 
@@ -247,7 +247,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' The connection stays open because the reader needs it. The caller owns the reader, the
     ''' command and any connection attached here. On an exception, Nothing is returned.
     ''' </summary>
-    Public Function DoSQLExecuteReader(_statement As String, ByRef commandobj As SqlClient.SqlCommand, Optional ConnType As DBConnectionType = DBConnectionType.Host) As SqlClient.SqlDataReader
+    Public Function DoSQLExecuteReader(_statement As String, ByRef commandobj As SqlClient.SqlCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As SqlClient.SqlDataReader
         Dim rdr As SqlClient.SqlDataReader = Nothing
         Dim myDBConn As SqlClient.SqlConnection = Nothing
         Try
@@ -274,7 +274,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return rdr
     End Function
 
-    Public Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Host, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim anz As Integer = 0
         Dim myDBConn As SqlClient.SqlConnection = Nothing
         Dim mySQLCmd As SqlClient.SqlCommand = Nothing
@@ -300,11 +300,11 @@ Partial Public Class SQLDBHandlingSQLServer
         Return anz
     End Function
 
-    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Host) As Integer
+    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return DoSQLExecuteNonQuery(commandobj, ConnType)
     End Function
 
-    Public Function DoSQLExecuteNonQuery(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Host) As Integer
+    Public Function DoSQLExecuteNonQuery(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim anz As Integer = 0
         Dim myDBConn As SqlClient.SqlConnection = Nothing
         Try
@@ -329,7 +329,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return anz
     End Function
 
-    Public Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Host, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim ret As Integer
         Dim myDBConn As SqlClient.SqlConnection = Nothing
         Dim mySQLCmd As SqlClient.SqlCommand = Nothing
@@ -356,11 +356,11 @@ Partial Public Class SQLDBHandlingSQLServer
         Return -1
     End Function
 
-    Public Overrides Function DoExecuteScalar(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Host) As Integer
+    Public Overrides Function DoExecuteScalar(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return DoSQLExecuteScalar(commandobj, ConnType)
     End Function
 
-    Public Function DoSQLExecuteScalar(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Host) As Integer
+    Public Function DoSQLExecuteScalar(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Dim ret As Integer
         Dim myDBConn As SqlClient.SqlConnection = Nothing
         Try
@@ -390,20 +390,20 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' </summary>
     Public Overrides Function GetDKKonfigTableValueType(myType As clsDataKonfig.DataKonfigTyp) As String
         Select Case myType
-            Case clsDataKonfig.DataKonfigTyp.bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 Return ""
-            Case clsDataKonfig.DataKonfigTyp.int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Return "int"
-            Case clsDataKonfig.DataKonfigTyp.shortint
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Return "smallint"
-            Case clsDataKonfig.DataKonfigTyp.doubleint
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 ' doubleint is stored in the shared numeric type, not as an integer.
                 Return numeric18_6Function
-            Case clsDataKonfig.DataKonfigTyp.text
+            Case clsDataKonfig.DataKonfigTyp._String
                 Return varcharMaxFunction
-            Case clsDataKonfig.DataKonfigTyp.blob
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 Return "ntext"
-            Case clsDataKonfig.DataKonfigTyp.zeit
+            Case clsDataKonfig.DataKonfigTyp._DateTime
                 Return "timespan"
             Case Else
                 Return ""

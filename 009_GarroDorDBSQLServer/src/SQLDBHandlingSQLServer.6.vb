@@ -18,7 +18,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim h As LastgangHistoryValue
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.STARTUP, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.History, True, "")
             ' CommandText starts empty on a new SqlCommand, so the appended query is the whole
             ' statement.
             cmd.CommandText &= query
@@ -32,9 +32,9 @@ Partial Public Class SQLDBHandlingSQLServer
                 h = New LastgangHistoryValue
                 If Not IsDBNull(dr("Wertsumme")) Then h.Value = Convert.ToDouble(dr("Wertsumme"))
                 If Not IsDBNull(dr("Stunde")) Then h.Hour = Convert.ToInt32(dr("Stunde"))
-                ' Wochentag is read only in PeakZeiten mode, so queries for other modes need
+                ' Wochentag is read only in SevenDays24HoursPerWeek mode, so queries for other modes need
                 ' not return that column.
-                If mode = clsLastgang.CalculationMode.PeakZeiten Then
+                If mode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
                     If Not IsDBNull(dr("Wochentag")) Then h.Weekday = Convert.ToInt32(dr("Wochentag"))
                 End If
                 result.Add(h)
@@ -103,7 +103,7 @@ Partial Public Class SQLDBHandlingSQLServer
         If String.Equals(s, "binarydata", StringComparison.CurrentCultureIgnoreCase) Then result = -1 : Return result
         Try
             ' The new column is declared with BlobFunction's type and defaults to NULL.
-            result = RenameColumn("TBILDER", s, "binarydata", $"{BlobFunction} default NULL")
+            result = RenameColumn("TBILDER", s, "binarydata", $"{BlobFunction} default NULL", DBConnectionType.Config)
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True)
             result = -99
@@ -122,21 +122,21 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim dr As SqlDataReader = Nothing
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.STARTUP, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.History, True, "")
             cmd.CommandText = "SELECT"
             ' The TOP fragment and the @TOPN parameter are both gated on TOP > 0 and must stay
             ' in step; a placeholder without its parameter makes the query fail.
             If TOP > 0 Then cmd.CommandText &= " TOP(@TOPN)"
             Select Case getValueTypDataKonfigFromID(ID)
-                Case DataKonfigTyp.tInteger
+                Case DataKonfigTyp._Integer
                     cmd.CommandText &= " * FROM TDataWerteInt"
-                Case DataKonfigTyp.tBoolean
+                Case DataKonfigTyp._Bool
                     cmd.CommandText &= " * FROM TDataWerteBool"
-                Case DataKonfigTyp.tNumeric
+                Case DataKonfigTyp._Numeric
                     cmd.CommandText &= " * FROM TDataWerteNumeric"
-                Case DataKonfigTyp.tText
+                Case DataKonfigTyp._String
                     cmd.CommandText &= " * FROM TDataWerteText"
-                Case DataKonfigTyp.tDateTime
+                Case DataKonfigTyp._DateTime
                     cmd.CommandText &= " * FROM TDataWerteDateTime"
             End Select
             cmd.CommandText &= " WHERE refID=@ID"
@@ -155,16 +155,16 @@ Partial Public Class SQLDBHandlingSQLServer
                 ' even for NULL values.
                 Wert.WertAsString = Convert.ToString(dr("Wert"))
                 Select Case getValueTypDataKonfigFromID(ID)
-                    Case DataKonfigTyp.tInteger
+                    Case DataKonfigTyp._Integer
                         If Not IsDBNull(dr("Wert")) Then Wert.WertInt = Convert.ToInt32(dr("Wert"))
-                    Case DataKonfigTyp.tBoolean
+                    Case DataKonfigTyp._Bool
                         ' Boolean values are stored as integers and kept as Int32 here.
                         If Not IsDBNull(dr("Wert")) Then Wert.WertBool = Convert.ToInt32(dr("Wert"))
-                    Case DataKonfigTyp.tNumeric
+                    Case DataKonfigTyp._Numeric
                         If Not IsDBNull(dr("Wert")) Then Wert.WertNumeric = Convert.ToDouble(dr("Wert"))
-                    Case DataKonfigTyp.tText
+                    Case DataKonfigTyp._String
                         If Not IsDBNull(dr("Wert")) Then Wert.WertText = Convert.ToString(dr("Wert"))
-                    Case DataKonfigTyp.tDateTime
+                    Case DataKonfigTyp._DateTime
                         If Not IsDBNull(dr("Wert")) Then Wert.WertDateTime = Convert.ToDateTime(dr("Wert"))
                 End Select
                 result.Add(Wert)
@@ -204,18 +204,18 @@ Partial Public Class SQLDBHandlingSQLServer
             'refID,Datum,Wert as Wert2 is used instead of * to cast the columns into the right data type
             spcColums = "refID,Datum"
             Select Case getValueTypDataKonfigFromID(ID)
-                Case DataKonfigTyp.tInteger
+                Case DataKonfigTyp._Integer
                     ' Integer values are stored as scaled whole numbers and divided by
                     ' 10^getDez(ID). For example, a stored 12345 with 2 decimals becomes
                     ' 123.450000.
                     cmd.CommandText &= " " & spcColums & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
-                Case DataKonfigTyp.tBoolean
+                Case DataKonfigTyp._Bool
                     cmd.CommandText &= " " & spcColums & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
-                Case DataKonfigTyp.tNumeric
+                Case DataKonfigTyp._Numeric
                     cmd.CommandText &= " " & spcColums & ",Wert as Wert2 FROM TDataWerteNumeric"
-                Case DataKonfigTyp.tText
+                Case DataKonfigTyp._String
                     cmd.CommandText &= " " & spcColums & ",Wert as Wert2 FROM TDataWerteText"
-                Case DataKonfigTyp.tDateTime
+                Case DataKonfigTyp._DateTime
                     cmd.CommandText &= " " & spcColums & ",Wert as Wert2 FROM TDataWerteDateTime"
                 ' An unknown value type returns an empty list before any query is run.
                 Case Else
@@ -229,7 +229,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Parameters.AddWithValue("@ID", ID)
             cmd.Parameters.AddWithValue("@VONDATE", Von)
             cmd.Parameters.AddWithValue("@BISDATE", Bis)
-            dr = DoSQLExecuteReader(cmd.CommandText, cmd, DBConnectionType.STARTUP)
+            dr = DoSQLExecuteReader(cmd.CommandText, cmd, DBConnectionType.History)
             wT = getValueTypDataKonfigFromID(ID)
 
             wert = New clsValueDate
@@ -239,7 +239,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 If Not IsDBNull(dr("refID")) Then wert.refID = Convert.ToInt32(dr("refID"))
                 If Not IsDBNull(dr("Datum")) Then wert.Datum = Convert.ToDateTime(dr("Datum"))
                 Select Case wT
-                    Case DataKonfigTyp.tInteger
+                    Case DataKonfigTyp._Integer
                         If Not IsDBNull(dr("Wert2")) Then
                             wert.WertNumeric = CDbl(Convert.ToDouble(dr("Wert2")))
                             ' Convert.ToInt32 on the scaled decimal rounds to the nearest
@@ -247,14 +247,14 @@ Partial Public Class SQLDBHandlingSQLServer
                             ' 123.45 gives 123 and 2.5 gives 2.
                             wert.WertInt = CInt(Convert.ToInt32(dr("Wert2")))
                         End If
-                    Case DataKonfigTyp.tBoolean
+                    Case DataKonfigTyp._Bool
                         If Not IsDBNull(dr("Wert2")) Then
                             wert.WertNumeric = CDbl(Convert.ToDouble(dr("Wert2")))
                             wert.WertBool = If(dr("Wert2").ToString = "1", 1, 0)
                         End If
-                    Case DataKonfigTyp.tNumeric
+                    Case DataKonfigTyp._Numeric
                         If Not IsDBNull(dr("Wert2")) Then wert.WertNumeric = CDbl(Convert.ToDouble(dr("Wert2")))
-                    Case DataKonfigTyp.tText
+                    Case DataKonfigTyp._String
                         If Not IsDBNull(dr("Wert2")) Then
                             ' Text that does not parse as a number leaves WertNumeric at 0,
                             ' because TryParse sets it to 0 on failure. Parsing uses the
@@ -262,7 +262,7 @@ Partial Public Class SQLDBHandlingSQLServer
                             Double.TryParse(dr("Wert2").ToString, wert.WertNumeric)
                             wert.WertText = dr("Wert2").ToString
                         End If
-                    Case DataKonfigTyp.tDateTime
+                    Case DataKonfigTyp._DateTime
                         If Not IsDBNull(dr("Wert2")) Then
                             ' The value is parsed back from its string form with the current
                             ' culture. If parsing fails, both WertNumeric and WertDateTime
@@ -304,18 +304,18 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.CommandText = "SELECT"
             Dim spcColums As String = "refID||';'||DATUM||';'||"
             Select Case getValueTypDataKonfigFromID(ID)
-                Case DataKonfigTyp.tInteger
+                Case DataKonfigTyp._Integer
                     ' The decimal point is replaced by a comma so numbers use a comma as the
                     ' decimal separator. Because of this, the field separator must stay a
                     ' semicolon.
                     cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',') AS Wert) as Txt" & " FROM TDataWerteInt"
-                Case DataKonfigTyp.tBoolean
+                Case DataKonfigTyp._Bool
                     cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',') AS Wert) as Txt " & " FROM TDataWerteBool"
-                Case DataKonfigTyp.tNumeric
+                Case DataKonfigTyp._Numeric
                     cmd.CommandText &= " " & spcColums & "REPLACE(Wert,'.',',') as Txt " & " FROM TDataWerteNumeric"
-                Case DataKonfigTyp.tText
+                Case DataKonfigTyp._String
                     cmd.CommandText &= " " & spcColums & "Wert as Txt" & " FROM TDataWerteText"
-                Case DataKonfigTyp.tDateTime
+                Case DataKonfigTyp._DateTime
                     cmd.CommandText &= " " & spcColums & "Wert as Txt" & " FROM TDataWerteDateTime"
             End Select
             cmd.CommandText &= " WHERE refID=@ID"
@@ -328,7 +328,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' The header is set before reading, so an empty range returns only the header. An
             ' error during reading returns the header plus the lines read so far.
             result = "refID;Datum;Wert"
-            dr = DoSQLExecuteReader(cmd.CommandText, cmd, DBConnectionType.STARTUP)
+            dr = DoSQLExecuteReader(cmd.CommandText, cmd, DBConnectionType.History)
             Do While dr.Read()
                 ' Rows whose combined text is NULL are left out instead of producing an empty
                 ' line.
@@ -362,19 +362,19 @@ Partial Public Class SQLDBHandlingSQLServer
             ' each row.
             wT = getValueTypDataKonfigFromID(ID)
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.STARTUP, True, "")
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.History, True, "")
             cmd.CommandText = "SELECT"
             If TOP > 0 Then cmd.CommandText &= " TOP(@TOPN)"
             Select Case wT
-                Case DataKonfigTyp.tInteger
+                Case DataKonfigTyp._Integer
                     cmd.CommandText &= " * FROM TDataWerteInt"
-                Case DataKonfigTyp.tBoolean
+                Case DataKonfigTyp._Bool
                     cmd.CommandText &= " * FROM TDataWerteBool"
-                Case DataKonfigTyp.tNumeric
+                Case DataKonfigTyp._Numeric
                     cmd.CommandText &= " * FROM TDataWerteNumeric"
-                Case DataKonfigTyp.tText
+                Case DataKonfigTyp._String
                     cmd.CommandText &= " * FROM TDataWerteText"
-                Case DataKonfigTyp.tDateTime
+                Case DataKonfigTyp._DateTime
                     cmd.CommandText &= " * FROM TDataWerteDateTime"
             End Select
             cmd.CommandText &= " WHERE refID=@ID"
@@ -390,17 +390,17 @@ Partial Public Class SQLDBHandlingSQLServer
                 Wert = New clsWertMig
                 If Not IsDBNull(dr("Datum")) Then Wert.Datum = Convert.ToDateTime(dr("Datum"))
                 Select Case wT
-                    Case DataKonfigTyp.tInteger
+                    Case DataKonfigTyp._Integer
                         ' Wert receives a value whose type depends on the configuration:
                         ' Int32, Double, String or DateTime.
                         If Not IsDBNull(dr("Wert")) Then Wert.Wert = Convert.ToInt32(dr("Wert"))
-                    Case DataKonfigTyp.tBoolean
+                    Case DataKonfigTyp._Bool
                         If Not IsDBNull(dr("Wert")) Then Wert.Wert = Convert.ToInt32(dr("Wert"))
-                    Case DataKonfigTyp.tNumeric
+                    Case DataKonfigTyp._Numeric
                         If Not IsDBNull(dr("Wert")) Then Wert.Wert = Convert.ToDouble(dr("Wert"))
-                    Case DataKonfigTyp.tText
+                    Case DataKonfigTyp._String
                         If Not IsDBNull(dr("Wert")) Then Wert.Wert = Convert.ToString(dr("Wert"))
-                    Case DataKonfigTyp.tDateTime
+                    Case DataKonfigTyp._DateTime
                         If Not IsDBNull(dr("Wert")) Then Wert.Wert = Convert.ToDateTime(dr("Wert"))
                 End Select
                 result.Add(Wert)

@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim mySqlCommand As SqlCommand = New SqlCommand
         Dim mySqlDataReader As SqlDataReader = Nothing
         Try
-            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.DBDataCon, True, "")
+            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.History, True, "")
             mySqlCommand.CommandText = ""
 
             Dim sTmpSQL As String = "SELECT "
@@ -50,15 +50,15 @@ Partial Public Class SQLDBHandlingSQLServer
                 Dim sTableName As String = ""
                 ' A type outside these five leaves sTableName empty.
                 Select Case getValueTypDataKonfigFromID(currDKID)
-                    Case clsDataKonfig.DataKonfigTyp.int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         sTableName = "TDATAWERTEINT"
-                    Case clsDataKonfig.DataKonfigTyp.bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         sTableName = "TDATAWERTEBOOL"
-                    Case clsDataKonfig.DataKonfigTyp.num
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         sTableName = "TDATAWERTENUMERIC"
-                    Case clsDataKonfig.DataKonfigTyp.str
+                    Case clsDataKonfig.DataKonfigTyp._String
                         sTableName = "TDATAWERTETEXT"
-                    Case clsDataKonfig.DataKonfigTyp.datetime
+                    Case clsDataKonfig.DataKonfigTyp._DateTime
                         sTableName = "TDATAWERTEDATETIME"
                 End Select
 
@@ -126,12 +126,12 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim myDBConnection As SqlConnection = Nothing
         Try
             Dim typ = getValueTypDataKonfigFromID(ID)
-            If typ <> clsDataKonfig.DataKonfigTyp.num Then
+            If typ <> clsDataKonfig.DataKonfigTyp._Numeric Then
                 Return result
             End If
 
             Dim mySqlCommand = ""
-            If Modus = clsLastgang.CalculationMode.MonFr_Sat_Sun Then
+            If Modus = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
 
                 mySqlCommand &= "SELECT SUM(Wert) as Wertsumme, EXTRACT(HOUR FROM Datum) AS Stunde, EXTRACT(WEEKDAY FROM Datum) AS Wochentag "
                 mySqlCommand &= "FROM TDataWerteNumeric "
@@ -143,7 +143,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "ORDER BY Wochentag, Stunde "
 
                 Return HandleFormattedHistoryValueQuery(ID, mySqlCommand, Modus)
-            ElseIf Modus = clsLastgang.CalculationMode.Mon_Fr_Sat_Sun Then
+            ElseIf Modus = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then
                 Dim tmpList As New List(Of LastgangHistoryValue)
 
                 mySqlCommand &= "SELECT SUM(Wert) as Wertsumme, EXTRACT(HOUR FROM Datum) AS Stunde, EXTRACT(WEEKDAY FROM Datum) AS Wochentag "
@@ -205,7 +205,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     element.Weekday = 2
                     result.Add(element)
                 Next
-            ElseIf Modus = clsLastgang.CalculationMode.UnDef Then
+            ElseIf Modus = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then
                 Dim tmpList As New List(Of LastgangHistoryValue)
 
                 mySqlCommand &= "Select  SUM(Wert) As Wertsumme, EXTRACT(HOUR FROM Datum) As Stunde "
@@ -243,7 +243,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim mySqlCommand As SqlCommand = New SqlCommand
         Dim mySqlDataReader As SqlDataReader = Nothing
         Try
-            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.DBDataCon, True, "")
+            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.History, True, "")
 
             With mySqlCommand
                 .CommandText &= $"DELETE FROM {valueTable} WHERE DATUM <= ( SELECT TOP(1) SKIP @valuesToKeep DATUM FROM {valueTable} WHERE refid=@ID ORDER BY DATUM DESC ) AND refid=@ID"
@@ -275,9 +275,9 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim tmpList As New BlockingCollection(Of clsDataKonfig)
         Dim mySqlCommand As SqlCommand = New SqlCommand
         Try
-            tmpList = LoadDataKonfig(Nothing).Values.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp.int OrElse x.valuetyp = clsDataKonfig.DataKonfigTyp.num)
+            tmpList = LoadDataKonfig(Nothing).Values.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp._Integer OrElse x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric)
 
-            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.DBDataCon, True, "")
+            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.History, True, "")
             mySqlCommand.CommandText = "SELECT * FROM TDATAWERTENUMERIC WHERE Datum=@Datum AND refid in @IDS"
 
             mySqlCommand.Parameters.Clear()
@@ -324,7 +324,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeConfigApiClass(Config As clsConfigApiClass) As Integer
         Dim mySqlCommand As New SqlCommand
         Try
-            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.DBConfigCon, True, "")
+            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             mySqlCommand.CommandText = $"UPDATE TCONFIGAPICLASS set sname=@sname, class_body=@class_body where id=@id"
 
@@ -357,7 +357,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeConfigApiMethod(Config As clsConfigApiMethod) As Integer
         Dim mySqlCommand As New SqlCommand
         Try
-            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.DBConfigCon, True, "")
+            mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
             mySqlCommand.CommandText = $"UPDATE TCONFIGAPIMETHOD set sname=@sname, method_body=@method_body, returnvaluetype=@returnvaluetype, is_active=@is_active, minversion=@minversion, maxversion=@maxversion where id=@id"
 
@@ -399,7 +399,7 @@ Partial Public Class SQLDBHandlingSQLServer
             With mySqlCommand
                 .CommandText = sql
                 .Parameters.Clear()
-                .Connection = GetNewSqlConnection(DBConnectionType.DBConfigCon, True, "")
+                .Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
                 mySqlDataReader = .ExecuteReader()
 

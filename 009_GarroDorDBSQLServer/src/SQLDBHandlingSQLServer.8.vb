@@ -22,7 +22,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             DBCommand.Parameters.Clear()
 
-            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
 
             dbReader = DBCommand.ExecuteReader()
 
@@ -61,7 +61,7 @@ End Function
         Dim jobCommand As New SqlCommand
         Try
             jobCommand.CommandText = "DELETE FROM TCONFIGAPICLASS WHERE SNAME = @sname"
-            jobCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            jobCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
             jobCommand.Parameters.Clear()
             jobCommand.Parameters.AddWithValue("@sname", apiClass.ClassName)
             Return jobCommand.ExecuteNonQuery()
@@ -69,7 +69,7 @@ End Function
             LogError(ex)
             Return -1
         Finally
-            ReleaseDBObjects(jobCommand.Connection, jobCommand)
+            ReleaseDBObjects(jobCommand.Connection, jobCommand, Nothing)
         End Try
     End Function
 
@@ -80,7 +80,7 @@ End Function
         Dim jobCommand As New SqlCommand
         Try
             jobCommand.CommandText = "DELETE FROM TCONFIGAPIMETHOD WHERE SNAME = @sname"
-            jobCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            jobCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
             jobCommand.Parameters.Clear()
             jobCommand.Parameters.AddWithValue("@sname", apiMethod.MethodName)
             Return jobCommand.ExecuteNonQuery()
@@ -88,7 +88,7 @@ End Function
             LogError(ex)
             Return -1
         Finally
-            ReleaseDBObjects(jobCommand.Connection, jobCommand)
+            ReleaseDBObjects(jobCommand.Connection, jobCommand, Nothing)
         End Try
     End Function
 
@@ -123,7 +123,7 @@ End Function
             ' Reuses a connection the caller already set on the command and opens a new one only
             ' when none is set. The Finally block releases the connection in both cases, so a
             ' caller-supplied connection is released here as well.
-            sql_command.Connection = If(sql_command.Connection, GetNewSqlConnection(DBConnectionType.MasterDB, True))
+            sql_command.Connection = If(sql_command.Connection, GetNewSqlConnection(DBConnectionType.Config, True))
             dbReader = sql_command.ExecuteReader()
             Do While dbReader.Read()
 
@@ -168,7 +168,7 @@ End Function
             jobCommand.Parameters.AddWithValue("@validto", key.ValidTo)
             jobCommand.Parameters.AddWithValue("@apikey", key.Key)
             jobCommand.Parameters.AddWithValue("@access", key.Access)
-            jobCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            jobCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
 
             ' Zero affected rows means no row has this id, for example a new key whose ID is still
             ' 0. In that case the same command and parameters are reused for the INSERT below,
@@ -199,7 +199,7 @@ End Function
             jobCommand.CommandText = "DELETE FROM TAPIKEYS WHERE ID = @id"
             jobCommand.Parameters.Clear()
             jobCommand.Parameters.AddWithValue("@id", key.ID)
-            jobCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            jobCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
             Return jobCommand.ExecuteNonQuery()
         Catch ex As Exception
             LogError(ex)
@@ -231,7 +231,7 @@ End Function
         Try
             DBCommand.CommandText = "SELECT * FROM TConfigBACnetProp"
             DBCommand.Parameters.Clear()
-            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
             dbReader = DBCommand.ExecuteReader()
             ' Ausgabe
             Do While dbReader.Read()
@@ -269,7 +269,7 @@ End Function
             ' The collection order follows BACnetOrder, then BACnetKey for equal orders.
             DBCommand.CommandText = "SELECT * FROM TConfigBACnetServerProp order by BACnetOrder,BACnetKey"
             DBCommand.Parameters.Clear()
-            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
             dbReader = DBCommand.ExecuteReader()
             ' Ausgabe
             Do While dbReader.Read()
@@ -305,7 +305,7 @@ End Function
         Try
             DBCommand.CommandText = "SELECT * FROM TConfigBACnetTransport"
             DBCommand.Parameters.Clear()
-            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
             dbReader = DBCommand.ExecuteReader()
             ' Ausgabe
             Do While dbReader.Read()
@@ -338,7 +338,7 @@ End Function
             ' are skipped.
             DBCommand.CommandText = "SELECT * FROM xnSystemConfig WHERE bez='BACnetServerBBMD'"
             DBCommand.Parameters.Clear()
-            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.MasterDB, True)
+            DBCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
             dbReader = DBCommand.ExecuteReader()
             ' Ausgabe
             Do While dbReader.Read()

@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim i As Integer
 
         Try
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1, mySQLConnectionString)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1, mySQLConnectionString)
 
             'initaler Test ob objekt schon vorhanden  
             command.CommandText = "UPDATE TConfigBACnetProp SET device=@device, instance=@instance, refDK=@refDK, IP=@IP, interval=@interval, rw=@rw where device=@device"
@@ -60,7 +60,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim i As Integer
 
         Try
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1, mySQLConnectionString)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1, mySQLConnectionString)
 
             'initaler Test ob objekt schon vorhanden  
             command.CommandText = "UPDATE TConfigBACnetTransport SET sname=@sname, port=@port, transportTyp=@transportTyp, localIP=@localIP, bbmd=@bbmd where sname=@sname"
@@ -100,7 +100,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim i As Integer
 
         Try
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1, mySQLConnectionString)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1, mySQLConnectionString)
 
             'initaler Test ob objekt schon vorhanden  
             command.CommandText = "UPDATE TConfigBACnetServerProp SET refDK=@refDK, BACnetKey=@BACnetKey, BACnetType=@BACnetType, BACnetOrder=@BACNetOrder where refdk=@refdk"
@@ -139,7 +139,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             command.CommandText = "DELETE FROM TCONFIGBACNETPROP WHERE REFDK = @refdk"
 
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1)
 
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@refdk", prop.refDK)
@@ -162,7 +162,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             command.CommandText = "DELETE FROM TConfigBACnetServerProp WHERE refdk = @refdk"
 
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1)
 
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@refdk", serverProp.refDK)
@@ -185,7 +185,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             command.CommandText = "DELETE FROM TCONFIGBACNETTRANSPORT WHERE SNAME = @sname"
 
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1)
 
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@sname", transport.sname)
@@ -212,7 +212,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1)
             command.CommandText = "DELETE FROM TUDPReceive WHERE sName=@sName"
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@sName", sName)
@@ -243,7 +243,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' Sorting is done in SQL, so callers get the receivers ordered by name.
             command.CommandText = command.CommandText + " ORDER BY sName"
             command.Parameters.Clear()
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1)
             reader = command.ExecuteReader()
 
             tempBasicUDP = New SiMon_Classes.clsBasicUDP
@@ -290,7 +290,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Host, 1, mySQLConnectionString)
+            command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1, mySQLConnectionString)
 
             'initaler Test ob objekt schon vorhanden  
             command.CommandText = "UPDATE TUDPReceive SET port=@port,ip=@ip,refsname=@refsname,crypt=@crypt,aktiv=@aktiv where sName=@sName"

@@ -50,8 +50,6 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' 2100 matches the SQL Server limit on parameters in a single command.
     ''' </summary>
     Private Const ExecuteBlockGroupCount As Integer = 1000
-    Private Const ExecuteBlockMaxLength As Long = 200000L
-    Private Const ExecuteBlockMaxParams As Long = 2100L
 
 
     ''' <summary>
@@ -164,15 +162,15 @@ Partial Public Class SQLDBHandlingSQLServer
             com.CommandText = "SELECT List(datum||'$'||wert, '#') AS ResultString"
             Dim CustomDatumWert As String = ""
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.dktInt
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     com.CommandText &= " " & CustomDatumWert & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.dktBool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     com.CommandText &= " " & CustomDatumWert & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.dktNum
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     com.CommandText &= " " & CustomDatumWert & ",Wert as Wert2 FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.dktText
+                Case clsDataKonfig.DataKonfigTyp._String
                     com.CommandText &= " " & CustomDatumWert & ",Wert as Wert2 FROM TDataWerteText"
-                Case clsDataKonfig.DataKonfigTyp.dktTimestamp
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     com.CommandText &= " " & CustomDatumWert & ",Wert as Wert2 FROM TDataWerteDateTime"
             End Select
             com.CommandText &= " WHERE refID=@ID"
@@ -258,7 +256,7 @@ Partial Public Class SQLDBHandlingSQLServer
         End Try
     End Sub
 
-    Public Sub ReleaseSQLObjects(ByRef someConnection As SqlClient.SqlConnection, ByRef someCommand As SqlClient.SqlCommand, ByRef someReader As SqlClient.SqlDataReader)
+    Public Sub ReleaseSQLObjects(ByRef someConnection As SqlClient.SqlConnection, ByRef someCommand As SqlClient.SqlCommand, Optional ByRef someReader As SqlClient.SqlDataReader = Nothing)
         Try
             ' Each object is checked separately, so a call without a reader or command (passed as
             ' Nothing) still releases the rest.
@@ -317,7 +315,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     DBServer = FullInitInfo.GLOBAL.DBServerH
                     DBUser = FullInitInfo.GLOBAL.DBUserH
                     DBPass = FullInitInfo.GLOBAL.DBPassH
-                Case DBConnectionType.daten
+                Case DBConnectionType.Data
                     DB = FullInitInfo.GLOBAL.DBNameD
                     DBServer = FullInitInfo.GLOBAL.DBServerD
                     DBUser = FullInitInfo.GLOBAL.DBUserD

@@ -30,6 +30,16 @@ Public Class SiMonClassesTests
     End Sub
 
     <Fact>
+    Public Sub DataKonfig_LoadedColumnsOfOtherTypes_KeepTheValueOfValuetyp()
+        Dim dk As New clsDataKonfig With {.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric}
+        dk.lastvaluenumeric(True) = 21.5
+        dk.lastvaluetext(True) = ""
+        Assert.Equal(21.5, dk.lastvaluenumeric(True, 1))
+        dk.lastvaluetext(False) = "22"
+        Assert.Equal(22.0, dk.lastvaluenumeric(True, 1))
+    End Sub
+
+    <Fact>
     Public Sub DataKonfig_NewValue_RaisesValueChanged_InitialDataDoesNot()
         Dim dk As New clsDataKonfig
         Dim raised = 0

@@ -11,7 +11,7 @@ public class SaveHostDataArguments
     }
 
     public SaveHostDataArguments(CancellationToken? token, int waitingIntervalForSaveRequests, IProgress<string>? progress,
-        bool requestStoredConfigAfterwards, int waitingIntervalForConfigRequest)
+        bool requestStoredConfigAfterwards = false, int waitingIntervalForConfigRequest = 60)
     {
         Token = token;
         WaitingIntervalForSaveRequests = waitingIntervalForSaveRequests;

@@ -1,9 +1,11 @@
+using CommunityToolkit.Mvvm.ComponentModel;
+
 namespace SiMon_Common.Models;
 
 /// <summary>
 /// Base of every entry of a search result list.
 /// </summary>
-public abstract class SearchResultItem
+public abstract class SearchResultItem : ObservableObject
 {
 }
 

@@ -1,0 +1,87 @@
+Imports System.Reflection
+Imports System.Threading.Tasks.Dataflow
+Imports FirebirdSql.Data.FirebirdClient
+Imports Microsoft.Extensions.DependencyInjection
+Imports GarroDor.DB.Firebird
+Imports SIMON
+Imports SiMon_Classes
+Imports SiMon_Common.DependencyInjection
+Imports Simon_MobileAppWebsocketVBHandler
+Imports Xunit
+
+''' <summary>Websocket sender that sends nothing (the test has no clients).</summary>
+Public Class SilentSender
+    Inherits DispatchProxy
+    Protected Overrides Function Invoke(targetMethod As MethodInfo, args As Object()) As Object
+        Return Nothing
+    End Function
+End Class
+
+''' <summary>
+''' Runs against the Firebird 3 server that .ci/firebird.sh installs and starts; it reads
+''' SIMON_FB_DATABASE and SIMON_FB_PASSWORD (SIMON_FB_HOST, SIMON_FB_USER: 127.0.0.1, SYSDBA)
+''' and does nothing when they are unset.
+''' </summary>
+Public Class FirebirdEngineTests
+    Private ReadOnly _StackCache As New DBStackCache()
+    Private _Db As SQLDBHandlingBase
+
+    <Fact>
+    Public Sub EmptyDatabase_GetsSchema_ValueAndUserAreWrittenAndReadBack()
+        Dim dbName = Environment.GetEnvironmentVariable("SIMON_FB_DATABASE")
+        Dim pass = Environment.GetEnvironmentVariable("SIMON_FB_PASSWORD")
+        If String.IsNullOrEmpty(dbName) OrElse String.IsNullOrEmpty(pass) Then Return
+        Dim host = If(Environment.GetEnvironmentVariable("SIMON_FB_HOST"), "127.0.0.1")
+        Dim user = If(Environment.GetEnvironmentVariable("SIMON_FB_USER"), "SYSDBA")
+
+        ' An empty database on every run.
+        Dim cs = New FbConnectionStringBuilder With {.DataSource = host, .Database = dbName, .UserID = user, .Password = pass, .Pooling = False}.ToString()
+        Try
+            FbConnection.DropDatabase(cs)
+        Catch ex As FbException
+        End Try
+        FbConnection.CreateDatabase(cs, pageSize:=16384)
+
+        ' As the host does: a clsIniOutput of DB type Firebird, then New SQLDBHandlingFirebird as DBGenerationService.GetDB makes it.
+        Dim ini As New clsIniOutput()
+        ini.GLOBAL.DBType = enumDBType.firebird
+        ini.GLOBAL.DBServerC = host : ini.GLOBAL.DBNameC = dbName : ini.GLOBAL.DBUserC = user : ini.GLOBAL.DBPassC = pass
+        ini.GLOBAL.DBServerH = host : ini.GLOBAL.DBNameH = dbName : ini.GLOBAL.DBUserH = user : ini.GLOBAL.DBPassH = pass
+        ini.GLOBAL.DBServerD = host : ini.GLOBAL.DBNameD = dbName : ini.GLOBAL.DBUserD = user : ini.GLOBAL.DBPassD = pass
+        Dim sender = DispatchProxy.Create(Of IHostWebsocketSender, SilentSender)()
+        Dim dbCache As New DBCache()
+        Dim services As New ServiceCollection()
+        services.AddSingleton(Of IDBHandler)(Function(p) New SQLDBHandler(_Db))
+        Dim pipelines As New DKWritePipelineFactory(New DKWritePipelineServiceManager(_StackCache, sender, dbCache, New SimpleLazy(Of IDBHandler)(services.BuildServiceProvider())))
+        _Db = New SQLDBHandlingFirebird(ini, New DBHandlerServiceManager(sender, Nothing, _StackCache, dbCache, Nothing, pipelines))
+        Dim db = _Db
+
+        ' schema
+        Assert.True(db.ConnectionTestSuccessful)
+        Assert.Equal(0, db.DoesTableExist("TDATAKONFIG", DBConnectionType.Config))
+        Assert.Equal(0, db.DoesTableExist("TDATAWERTENUMERIC", DBConnectionType.History))
+        Assert.Equal("10.27", db.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.Config)) ' created at 10.5, then every upgrade step
+
+        ' a data point and its value
+        db.WriteDataKonfigs(enumDKWriteType.upsertFullBySName.GetDKWriteInput(),
+                            New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "T1", .bez = "Temp", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
+                                                                                    .history = clsDataKonfig.enumHistory.HistoryAndLastValue}})
+        db._newDataConfigCache = New clsObservableConcurrentDictionary(Of String, clsDataKonfig)(db.LoadDataKonfig()) ' as the host's cache does
+        Dim dk = db._newDataConfigCache("T1")
+        Dim at = New Date(2026, 1, 2, 3, 4, 5)
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at, _WertNumeric:=21.5)
+        Dim item As DbDkWriteArgs = Nothing
+        While _StackCache.DBStack.TryReceive(item)
+            db.ExecuteDBStackItem(item, db.GetNewConnection(DBConnectionType.Config), db.GetNewConnection(DBConnectionType.History), False)
+        End While
+        Assert.Equal(21.5, db.LoadDataKonfig()("T1").lastvaluenumeric)
+        Assert.Equal(21.5, Assert.Single(db.LoadAllWerteByDataKonfig(dk.ID)).WertNumeric)
+
+        ' a user, found by login
+        Dim anna As New clsUser With {.Benutzername = "anna"}
+        anna.SetPassword("secret")
+        db.schreibeUser(anna)
+        Assert.Equal("anna", db.UserLoginWithUserReturningWithDB("anna", "secret")?.Benutzername)
+        Assert.Null(db.UserLoginWithUserReturningWithDB("anna", "wrong"))
+    End Sub
+End Class
