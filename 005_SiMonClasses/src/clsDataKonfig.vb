@@ -7,10 +7,11 @@ Imports System.Xml.Serialization
 ''' <summary>
 ''' A data point ("DK"): its configuration and its last value. The value is kept once, as text in
 ''' LastValue (current culture); the lastvalue* properties convert it to their type and give
-''' defaultwert when the text does not convert. Setting a value with IsInitialData = False marks it
-''' changed and raises ValueChanged (while LastValueTriggerEnabled); IsInitialData = True (values loaded from the database or the
-''' cache) sets it quietly, and only through the property of the DK's valuetyp (a typed DK loaded from its lastvaluebool/int/numeric/text
-''' columns keeps the value of its own column).
+''' defaultwert when the text does not convert. Setting with IsInitialData = False sets the value without trigger and marks it
+''' changed (the write pipeline's SetLastValueWithoutTrigger); IsInitialData = True sets it as stored and raises ValueChanged
+''' (while LastValueTriggerEnabled), and only through the property of the DK's valuetyp (a typed DK loaded from its
+''' lastvaluebool/int/numeric/text columns keeps the value of its own column); `(True, Nothing) = Nothing` (defaultwert 0) keeps the
+''' value and only raises ValueChanged (the pipeline's TriggerLastValue).
 ''' </summary>
 Public Class clsDataKonfig
     Implements INotifyPropertyChanged
@@ -278,10 +279,17 @@ Public Class clsDataKonfig
         _LastValue = text
         _IsDirty = Not IsInitialData
         OnPropertyChanged(NameOf(LastValue))
-        If Not IsInitialData AndAlso LastValueTriggerEnabled Then
+        If IsInitialData AndAlso LastValueTriggerEnabled Then
             RaiseEvent ValueChanged(Me, New PropertyChangedEventArgs(NameOf(LastValue)))
         End If
     End Sub
+
+    ''' <summary>The trigger form (IsInitialData with defaultwert 0): raises ValueChanged, keeps the value, returns True.</summary>
+    Private Function TriggerOnly(IsInitialData As Boolean, defaultwert As Integer) As Boolean
+        If Not IsInitialData OrElse defaultwert <> 0 Then Return False
+        If LastValueTriggerEnabled Then RaiseEvent ValueChanged(Me, New PropertyChangedEventArgs(NameOf(LastValue)))
+        Return True
+    End Function
 
     ''' <summary>True for initial data of another type than valuetyp (unless valuetyp is _nix): such a write is skipped.</summary>
     Private Function SkipInitial(IsInitialData As Boolean, ParamArray types() As DataKonfigTyp) As Boolean
@@ -300,7 +308,7 @@ Public Class clsDataKonfig
             Return _LastValue
         End Get
         Set(value As String)
-            If SkipInitial(IsInitialData, DataKonfigTyp._String, DataKonfigTyp._XAML, DataKonfigTyp._DateTime) Then Exit Property
+            If TriggerOnly(IsInitialData, defaultwert) OrElse SkipInitial(IsInitialData, DataKonfigTyp._String, DataKonfigTyp._XAML, DataKonfigTyp._DateTime) Then Exit Property
             SetValue(value, IsInitialData)
         End Set
     End Property
@@ -316,7 +324,7 @@ Public Class clsDataKonfig
             Return defaultwert
         End Get
         Set(value As Integer)
-            If SkipInitial(IsInitialData, DataKonfigTyp._Bool) Then Exit Property
+            If TriggerOnly(IsInitialData, defaultwert) OrElse SkipInitial(IsInitialData, DataKonfigTyp._Bool) Then Exit Property
             SetValue(If(value <> 0, 1, 0).ToString(), IsInitialData)
         End Set
     End Property
@@ -331,7 +339,7 @@ Public Class clsDataKonfig
             Return defaultwert
         End Get
         Set(value As Long)
-            If SkipInitial(IsInitialData, DataKonfigTyp._Integer) Then Exit Property
+            If TriggerOnly(IsInitialData, defaultwert) OrElse SkipInitial(IsInitialData, DataKonfigTyp._Integer) Then Exit Property
             SetValue(value.ToString(), IsInitialData)
         End Set
     End Property
@@ -344,7 +352,7 @@ Public Class clsDataKonfig
             Return defaultwert
         End Get
         Set(value As Double)
-            If SkipInitial(IsInitialData, DataKonfigTyp._Numeric) Then Exit Property
+            If TriggerOnly(IsInitialData, defaultwert) OrElse SkipInitial(IsInitialData, DataKonfigTyp._Numeric) Then Exit Property
             SetValue(value.ToString(), IsInitialData)
         End Set
     End Property
@@ -369,7 +377,7 @@ Public Class clsDataKonfig
             Return Date.MinValue
         End Get
         Set(value As Date)
-            If SkipInitial(IsInitialData, DataKonfigTyp._DateTime) Then Exit Property
+            If TriggerOnly(IsInitialData, defaultwert) OrElse SkipInitial(IsInitialData, DataKonfigTyp._DateTime) Then Exit Property
             SetValue(value.ToString(), IsInitialData)
         End Set
     End Property

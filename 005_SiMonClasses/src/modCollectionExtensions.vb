@@ -1,6 +1,7 @@
 Imports System.Collections.ObjectModel
 
 Public Module modCollectionExtensions
+    <System.Runtime.CompilerServices.Extension()>
     Public Function IsNullOrEmpty(Of T)(ByVal itemCollection As IEnumerable(Of T)) As Boolean
         If itemCollection Is Nothing Then Return True
         ' Counting an ICollection avoids enumerating. Other sequences are probed with Any, which

@@ -8,6 +8,7 @@ Public Module modValuePlausibility
   ''' <param name="dkValueType">clsDataKonfig.DataKonfigTyp</param>
   ''' <param name="value">String</param>
   ''' <returns></returns>
+  <System.Runtime.CompilerServices.Extension()>
   Function HasDKValueCorrectFormat(dkValueType As clsDataKonfig.DataKonfigTyp, value As String) As Boolean
 
     ' Nothing fails for every type, including _String.

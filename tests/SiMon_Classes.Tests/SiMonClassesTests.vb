@@ -40,14 +40,17 @@ Public Class SiMonClassesTests
     End Sub
 
     <Fact>
-    Public Sub DataKonfig_NewValue_RaisesValueChanged_InitialDataDoesNot()
+    Public Sub DataKonfig_SetWithoutTrigger_ThenTriggerForm_RaisesOnceAndKeepsValue()
         Dim dk As New clsDataKonfig
         Dim raised = 0
         AddHandler dk.ValueChanged, Sub(s, e) raised += 1
-        dk.lastvaluenumeric(True, 1) = 1.5
         dk.lastvaluenumeric(False, 1) = 2.5
+        Assert.Equal(0, raised)
+        dk.lastvaluenumeric(True, Nothing) = Nothing
         Assert.Equal(1, raised)
         Assert.Equal(2.5, dk.lastvaluenumeric(True, 1))
+        dk.lastvaluenumeric(True, 1) = 3.5
+        Assert.Equal(2, raised)
     End Sub
 
     <Fact>

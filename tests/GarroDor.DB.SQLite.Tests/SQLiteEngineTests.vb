@@ -1,0 +1,131 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Threading.Tasks.Dataflow
+Imports Microsoft.Data.Sqlite
+Imports Microsoft.Extensions.DependencyInjection
+Imports GarroDor.DB.SQLite
+Imports SIMON
+Imports SiMon_Classes
+Imports SiMon_Common.DependencyInjection
+Imports Simon_MobileAppWebsocketVBHandler
+Imports Xunit
+
+''' <summary>Websocket sender that sends nothing (the tests have no clients).</summary>
+Public Class SilentSender
+    Inherits DispatchProxy
+    Protected Overrides Function Invoke(targetMethod As MethodInfo, args As Object()) As Object
+        Return Nothing
+    End Function
+End Class
+
+Public Class SQLiteEngineTests
+    Implements IDisposable
+
+    Private ReadOnly _Dir As String = Directory.CreateTempSubdirectory("simon-sqlite").FullName
+    Private ReadOnly _StackCache As New DBStackCache()
+    Private _Db As SQLDBHandlingBase
+
+    ''' <summary>As the host builds it: a clsIniOutput of DB type SQLite, for which 007 DBGenerationService.GetDB makes a SQLDBHandlingSQLite.</summary>
+    Private Function OpenDb() As SQLDBHandlingBase
+        Dim ini As New clsIniOutput()
+        ini.GLOBAL.DBType = enumDBType.sqlite
+        ini.GLOBAL.DBNameC = Path.Combine(_Dir, "config.db")
+        ini.GLOBAL.DBNameH = Path.Combine(_Dir, "history.db")
+        ini.GLOBAL.DBNameD = Path.Combine(_Dir, "data.db")
+        Dim sender = DispatchProxy.Create(Of IHostWebsocketSender, SilentSender)()
+        Dim dbCache As New DBCache()
+        Dim services As New ServiceCollection()
+        services.AddSingleton(Of IDBHandler)(Function(p) New SQLDBHandler(_Db))
+        Dim pipelines As New DKWritePipelineFactory(New DKWritePipelineServiceManager(_StackCache, sender, dbCache, New SimpleLazy(Of IDBHandler)(services.BuildServiceProvider())))
+        _Db = New SQLDBHandlingSQLite(ini, New DBHandlerServiceManager(sender, Nothing, _StackCache, dbCache, Nothing, pipelines))
+        Return _Db
+    End Function
+
+    ''' <summary>Does what the host's DB stack module does with the queued writes.</summary>
+    Private Sub DrainStack()
+        Dim item As DbDkWriteArgs = Nothing
+        Dim config = _Db.GetNewConnection(DBConnectionType.Config), history = _Db.GetNewConnection(DBConnectionType.History)
+        While _StackCache.DBStack.TryReceive(item)
+            _Db.ExecuteDBStackItem(item, config, history, False)
+        End While
+        _Db.ReleaseDBObjects(config, Nothing, Nothing)
+        _Db.ReleaseDBObjects(history, Nothing, Nothing)
+    End Sub
+
+    ''' <summary>Empty texts where a new object has Nothing, as the clients send them (the engine binds every field).</summary>
+    Private Shared Function Filled(Of T)(item As T) As T
+        For Each p In GetType(T).GetProperties().Where(Function(x) x.PropertyType Is GetType(String) AndAlso x.CanWrite AndAlso x.GetIndexParameters().Length = 0)
+            If p.GetValue(item) Is Nothing Then p.SetValue(item, "")
+        Next
+        Return item
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SqliteConnection.ClearAllPools()
+        Directory.Delete(_Dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub NewFileGetsSchemaAndNewestVersion_ReopenUpgradesNothing()
+        Dim db = OpenDb()
+        Dim newest = db.DatabaseUpdates.Last().targetVersion
+        Assert.True(db.ConnectionTestSuccessful)
+        Assert.Equal(newest, db.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.Config))
+        Assert.Equal(newest, db.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.History))
+        Assert.Equal(0, db.DoesTableExist(DatakonfigTables.Config, DBConnectionType.Config))
+        Dim updated = db.ReadTableXNSystemVarTXT("LastDataBaseUpdate", "", DBConnectionType.Config)
+
+        Dim again = OpenDb()
+        Assert.Equal(0, again.CheckDatabaseVersion())
+        Assert.Equal(newest, again.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.Config))
+        Assert.Equal(updated, again.ReadTableXNSystemVarTXT("LastDataBaseUpdate", "", DBConnectionType.Config))
+    End Sub
+
+    <Fact>
+    Public Sub ValueThroughWritePipeline_LandsInCacheLastValueAndHistory()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "T1", .bez = "Temp", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
+                                                                                            .history = clsDataKonfig.enumHistory.HistoryAndLastValue, .onlyOnChange = 1}})
+        Dim dk = db._newDataConfigCache("T1")
+        Dim at = New Date(2026, 1, 2, 3, 4, 5)
+
+        Assert.Equal(0, db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at, _WertNumeric:=21.5))
+        DrainStack()
+        Assert.Equal(21.5, dk.lastvaluenumeric)
+        Assert.Equal(21.5, db.LoadDataKonfig()("T1").lastvaluenumeric)
+        Assert.Equal(21.5, Assert.Single(db.LoadAllWerteByDataKonfig(dk.ID)).WertNumeric)
+
+        ' only-on-change: the same value again is refused and writes nothing
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at.AddMinutes(1), _WertNumeric:=21.5)
+        DrainStack()
+        Assert.Single(db.LoadAllWerteByDataKonfig(dk.ID))
+        Assert.Equal(at, db.LoadDataKonfig()("T1").lastvalueupdate)
+    End Sub
+
+    <Fact>
+    Public Sub UsersMacrosAndSystemValues_AreSavedAndReadBack()
+        Dim db = OpenDb()
+        Dim user = Filled(New clsUser With {.Benutzername = "anna"})
+        user.SetPassword("secret")
+        db.schreibeUser(user)
+        Assert.Equal("anna", Assert.Single(db.LoadUser()).Benutzername)
+        Assert.Equal("anna", db.UserLoginWithUserReturningWithDB("anna", "secret")?.Benutzername)
+        Assert.Null(db.UserLoginWithUserReturningWithDB("anna", "wrong"))
+
+        db.schreibeMacro(Filled(New clsMacro With {.sName = "M1", .MacroText = "Dim x = 1", .istAktiv = 1}))
+        Assert.Equal("Dim x = 1", Assert.Single(db.LoadMacros(False)).MacroText)
+
+        db.updatexnsystem("email_host", "127.0.0.1")
+        Assert.Equal("127.0.0.1", db.ReadTableXNSystemVarTXT("email_host"))
+    End Sub
+
+    <Fact>
+    Public Sub MemoryStore_AnswersAsNullStore()
+        Dim mem As New SQLDBHandlingMemory(New clsIniOutput(), New DBHandlerServiceManager(Nothing, Nothing, _StackCache, New DBCache(), Nothing, Nothing), CallBaseInit:=False)
+        Assert.Empty(mem.LoadUser())
+        Assert.Equal(0, mem.schreibeUser(New clsUser With {.Benutzername = "x"}))
+        Assert.Null(mem.GetNewConnection(DBConnectionType.Config))
+    End Sub
+End Class
