@@ -20,10 +20,7 @@ Public Class clsDKWriteInput
     Property ReturningFieldUpdate As String = ""
     Property ReturningFieldUpsert As String = ""
 
-    ''' <summary>
-    ''' Friend, so only code in this assembly can create requests.
-    ''' </summary>
-    Friend Sub New()
+    Public Sub New()
     End Sub
 
 End Class

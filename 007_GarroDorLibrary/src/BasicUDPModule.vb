@@ -88,14 +88,14 @@ Public Class BasicUDPModule
             ' it is still missing after adding it, MainDK stays Nothing and received values skip
             ' it.
             If xCache.NewDKCacheDictionary.TryGetValue(xUDPJob.sName, MyUDP.MainDK) = False Then
-                xCache.addRealDataKonfig(MyUDP.sName, MyUDP.sName, 0, 1, clsDataKonfig.DataKonfigTyp.String, "", 0)
+                xCache.addRealDataKonfig(MyUDP.sName, MyUDP.sName, 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
                 xCache.NewDKCacheDictionary.TryGetValue(xUDPJob.sName, MyUDP.MainDK)
             End If
             If Not IsNothing(MyUDP.RefstringList) Then
                 For Each refstring As String In MyUDP.RefstringList
                     Dim MyDK As clsDataKonfig = Nothing
                     If xCache.NewDKCacheDictionary.TryGetValue(refstring, MyDK) = False Then
-                        xCache.addRealDataKonfig(refstring, refstring, 0, 1, clsDataKonfig.DataKonfigTyp.String, "", 0)
+                        xCache.addRealDataKonfig(refstring, refstring, 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
                         xCache.NewDKCacheDictionary.TryGetValue(refstring, MyDK)
                     End If
                     MyUDP.RefList.Add(MyDK)

@@ -173,12 +173,13 @@ Public Class Bootstrapper
         _ServiceCollection.AddSingleton(Of IDKWritePipelineFactory, DKWritePipelineFactory)()
 
         ' Each interface has its own singleton entry, so DBHandlerFactory runs once per interface
-        ' that gets resolved, for up to 34 calls. Whether they share one object depends on GetDB.
+        ' that gets resolved, for up to 35 calls. Whether they share one object depends on GetDB.
         ' The returned SQLDBHandlingBase is converted to the requested interface when it is
         ' resolved.
         _ServiceCollection.AddSingleton(Of IDBCommonQueries)(AddressOf DBHandlerFactory)
         _ServiceCollection.AddSingleton(Of IDBEvents)(AddressOf DBHandlerFactory)
         _ServiceCollection.AddSingleton(Of IDBHandlerAPI)(AddressOf DBHandlerFactory)
+        _ServiceCollection.AddSingleton(Of IDBHandlerApiKeys)(AddressOf DBHandlerFactory)
         _ServiceCollection.AddSingleton(Of IDBHandlerBACNet)(AddressOf DBHandlerFactory)
         _ServiceCollection.AddSingleton(Of IDBHandlerBasicUDP)(AddressOf DBHandlerFactory)
         _ServiceCollection.AddSingleton(Of IDBHandlerBeckhoff)(AddressOf DBHandlerFactory)

@@ -109,40 +109,40 @@ Public Class ClsBeckhoffRuntime
                 If ConfigBlock.RefDK = DK.sName Then
                     Select Case ConfigBlock.BeckhoffDevice
 
-                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.Coil         'Write coil - Bool
+                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL2012         'Write coil - Bool
                             BeckhoffWrite2IOHelperSetBit(ConfigBlock, DK)
 
-                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.DInput         'Write digial input
+                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL2408         'Write digial input
                             BeckhoffWrite2IOHelperSetBit(ConfigBlock, DK)
 
-                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.Relay          'Write digital output - always bool
+                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL2114          'Write digital output - always bool
                             BeckhoffWrite2IOHelperSetBit(ConfigBlock, DK)
 
-                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.AOutput           'Value/10*32767   Int16  | Mapping: 0 = 0 | 100.0 = 327.670       Must start at byte number, has no bit settings |  Wert / 10*32767
+                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL4001           'Value/10*32767   Int16  | Mapping: 0 = 0 | 100.0 = 327.670       Must start at byte number, has no bit settings |  Wert / 10*32767
                             Select Case DK.valuetyp
-                                Case clsDataKonfig.DataKonfigTyp.bool
+                                Case clsDataKonfig.DataKonfigTyp._Bool
                                     Array.Copy(BitConverter.GetBytes(CInt(DK.lastvaluebool * 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)
 
-                                Case clsDataKonfig.DataKonfigTyp.int
+                                Case clsDataKonfig.DataKonfigTyp._Integer
                                     ' With value/10*32767, an input of 5 gives 16383.5, which CInt
                                     ' rounds to 16384. Only the two low-order bytes of the 32-bit
                                     ' result are copied on a little-endian host. An input of 10
                                     ' maps to 32767.
                                     Array.Copy(BitConverter.GetBytes(CInt(DK.lastvalueint / 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)
 
-                                Case clsDataKonfig.DataKonfigTyp.num
+                                Case clsDataKonfig.DataKonfigTyp._Numeric
                                     Array.Copy(BitConverter.GetBytes(CInt(DK.lastvaluenumeric / 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)
                             End Select
 
-                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.AOutput2
+                        Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL4408
                             Select Case DK.valuetyp
-                                Case clsDataKonfig.DataKonfigTyp.bool
+                                Case clsDataKonfig.DataKonfigTyp._Bool
                                     Array.Copy(BitConverter.GetBytes(CInt(DK.lastvaluebool * 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)
 
-                                Case clsDataKonfig.DataKonfigTyp.int
+                                Case clsDataKonfig.DataKonfigTyp._Integer
                                     Array.Copy(BitConverter.GetBytes(CInt(DK.lastvalueint / 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)
 
-                                Case clsDataKonfig.DataKonfigTyp.num
+                                Case clsDataKonfig.DataKonfigTyp._Numeric
                                     Array.Copy(BitConverter.GetBytes(CInt(DK.lastvaluenumeric / 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)
                             End Select
                     End Select
@@ -155,17 +155,17 @@ Public Class ClsBeckhoffRuntime
 
     Private Sub BeckhoffWrite2IOHelperSetBit(ByVal _CN As clsConfigBeckhoffBlock, ByVal _dk As clsDataKonfig)
         Select Case _dk.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 ' OffsetByte must index into the write buffer. Otherwise the exception goes up to
                 ' the caller's catch and any later blocks for the same value are skipped.
                 SetBit2Value(_WBytes(_CN.OffsetByte), _CN.OffsetBit, _dk.lastvaluebool)
 
-            Case clsDataKonfig.DataKonfigTyp.int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 ' The integer or numeric value converts to Boolean, so any non-zero value sets the
                 ' bit and zero clears it.
                 SetBit2Value(_WBytes(_CN.OffsetByte), _CN.OffsetBit, _dk.lastvalueint)
 
-            Case clsDataKonfig.DataKonfigTyp.num
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 SetBit2Value(_WBytes(_CN.OffsetByte), _CN.OffsetBit, _dk.lastvaluenumeric)
         End Select
     End Sub
@@ -404,7 +404,7 @@ Public Class ClsBeckhoffRuntime
                 Dim DeviceName = CN.BeckhoffDevice.ToString()
 
                 Select Case CN.BeckhoffDevice
-                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.DOutputEL2008          '(1003)    - Byte       01 ->0000 0001  | Mapping: 0 = 0 | 1 = 1                                               |  Base 2
+                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL1408          '(1003)    - Byte       01 ->0000 0001  | Mapping: 0 = 0 | 1 = 1                                               |  Base 2
                         ' The buffer holds two bytes but only one is copied, so the high byte
                         ' stays zero and ToInt16 yields 0 to 255. A byte of 0x05 with bit 2 gives
                         ' 1.
@@ -417,24 +417,24 @@ Public Class ClsBeckhoffRuntime
                             LogInfoAndPush($"{SystemName} {CN.OffsetByte} check in {BitConverter.ToInt16(tmpByte)} for Bit number {CN.OffsetBit} {GetBit(BitConverter.ToInt16(tmpByte), CN.OffsetBit)}")
                         End If
                         newValue = GetBit(BitConverter.ToInt16(tmpByte), CN.OffsetBit)
-                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.AOutputEL4134          '(1005)    - Int16 (short)    00 00  ->0000 0000 0000 0000 | Mapping: 00.00 V = 4 mA 7FFF = 10V |                            |                                                         |  Wert / 32767*16 + 4
+                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL3022          '(1005)    - Int16 (short)    00 00  ->0000 0000 0000 0000 | Mapping: 00.00 V = 4 mA 7FFF = 10V |                            |                                                         |  Wert / 32767*16 + 4
                         Dim tmpByte(1) As Byte
                         Array.Copy(_RBytes, CN.OffsetByte, tmpByte, 0, 2)
                         ' Maps the raw range onto 4 to 20: raw 0 gives 4.0, raw 16384 gives about
                         ' 12.0, and raw 32767 gives 20.0. The result is rounded to two decimals.
                         newValue = Math.Round((BitConverter.ToInt16(tmpByte) / 32767) * 16 + 4, 2)
-                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.AInputEL3064           '(1002)    - Int16 (short)    00 00  ->0000 0000 0000 0000 | Mapping: 0 = 0 | 0FFF = 4095 | 7FFF = fehler | 8000 = -4095 Muss mit nullbit beginnen | Not Usable !!!!
+                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL3208           '(1002)    - Int16 (short)    00 00  ->0000 0000 0000 0000 | Mapping: 0 = 0 | 0FFF = 4095 | 7FFF = fehler | 8000 = -4095 Muss mit nullbit beginnen | Not Usable !!!!
                         Dim tmpByte(1) As Byte
                         Array.Copy(_RBytes, CN.OffsetByte, tmpByte, 0, 2)
                         ' Raw 1234 becomes 12.34 and is rounded to 12.3. Math.Round uses banker's
                         ' rounding on exact halves.
                         newValue = Math.Round(BitConverter.ToInt16(tmpByte) / 100, 1)
-                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.AInputEL3314           '(1008)    - Int16 (short)    00 00  ->0000 0000 0000 0000 | Mapping: 0 = 0 | 0FFF = 4095 | 7FFF = fehler | 8000 = -4095 Muss mit nullbit beginnen | Real 3314 ME !!!!
+                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL3208notrounded           '(1008)    - Int16 (short)    00 00  ->0000 0000 0000 0000 | Mapping: 0 = 0 | 0FFF = 4095 | 7FFF = fehler | 8000 = -4095 Muss mit nullbit beginnen | Real 3314 ME !!!!
                         Dim tmpByte(1) As Byte
                         Array.Copy(_RBytes, CN.OffsetByte, tmpByte, 0, 2)
                         ' The value is not rounded, so raw -250 gives -2.5.
                         newValue = BitConverter.ToInt16(tmpByte) / 100
-                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.AInputEL3064INT           '(1004)    - Int16 (short)    00 00  ->0000 0000 0000 0000 | Mapping: 0 = 0 | 100.0 = 327.670 | Must start at byte number, has no bit settings |  Wert / 32767*10
+                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL3468           '(1004)    - Int16 (short)    00 00  ->0000 0000 0000 0000 | Mapping: 0 = 0 | 100.0 = 327.670 | Must start at byte number, has no bit settings |  Wert / 32767*10
                         Dim tmpByte(1) As Byte
                         Array.Copy(_RBytes, CN.OffsetByte, tmpByte, 0, 2)
                         Dim test = BitConverter.ToInt16(tmpByte)
@@ -444,7 +444,7 @@ Public Class ClsBeckhoffRuntime
                         If HostSettings.DebugBeckhoff Then
                             LogInfo($"{SystemName} Parsing '{DeviceName}': raw value: {test}, final value: {newValue}")
                         End If
-                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.AInputEL3064UINT         '(1007)    - UInt16 (ushort)  00 00  ->0000 0000 0000 0000 | Mapping: 0 = 0 | 100.0 = 327.670 | Must start at byte number, has no bit settings |  Wert / 32767*10
+                    Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL1501         '(1007)    - UInt16 (ushort)  00 00  ->0000 0000 0000 0000 | Mapping: 0 = 0 | 100.0 = 327.670 | Must start at byte number, has no bit settings |  Wert / 32767*10
                         Dim tmpByte(1) As Byte
                         Array.Copy(_RBytes, CN.OffsetByte, tmpByte, 0, 2)
                         ' The unsigned raw value is passed through unscaled, from 0 to 65535.
@@ -493,7 +493,7 @@ Public Class ClsBeckhoffRuntime
         End If
 
         Select Case DK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.num
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 ' A database write happens only when the value differs exactly from the last
                 ' stored value.
                 If DK.lastvaluenumeric = newValue Then Exit Sub
@@ -506,7 +506,7 @@ Public Class ClsBeckhoffRuntime
                 newValue,               'Wert als Num/ Double
                 "")                     'Wert als String
 
-            Case clsDataKonfig.DataKonfigTyp.int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 ' The implicit conversion rounds to the nearest integer, with halves going to
                 ' even, so 2.5 becomes 2 and 3.5 becomes 4.
                 Dim newValueAsInt As Integer = newValue
@@ -520,7 +520,7 @@ Public Class ClsBeckhoffRuntime
                 0,                      'Wert als Num/ Double
                 "")                     'Wert als String
 
-            Case clsDataKonfig.DataKonfigTyp.bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 ' The value is collapsed to 0 or 1 after rounding, so 0.4 counts as 0 and 0.6
                 ' counts as 1.
                 Dim newValueAsBool As Integer = newValue

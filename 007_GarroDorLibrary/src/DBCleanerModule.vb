@@ -116,17 +116,17 @@ Public Class DBCleanerModule
 			Dim TableName As String = ""
 
 			Select Case _myDK.valuetyp
-				Case clsDataKonfig.DataKonfigTyp.Bool
+				Case clsDataKonfig.DataKonfigTyp._Bool
 					TableName = "TDataWerteBool"
-				Case clsDataKonfig.DataKonfigTyp.Int
+				Case clsDataKonfig.DataKonfigTyp._Integer
 					TableName = "TDataWerteInt"
-				Case clsDataKonfig.DataKonfigTyp.Numeric
+				Case clsDataKonfig.DataKonfigTyp._Numeric
 					TableName = "TDataWerteNumeric"
-				Case clsDataKonfig.DataKonfigTyp.Text
+				Case clsDataKonfig.DataKonfigTyp._String
 					TableName = "TDataWerteText"
-				Case clsDataKonfig.DataKonfigTyp.DateTime
+				Case clsDataKonfig.DataKonfigTyp._DateTime
 					TableName = "TDataWerteDateTime"
-				Case clsDataKonfig.DataKonfigTyp.Null
+				Case clsDataKonfig.DataKonfigTyp._nix
 					Exit Sub
 				Case Else
 					Exit Sub

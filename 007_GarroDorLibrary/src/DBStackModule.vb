@@ -37,7 +37,7 @@ Public Class DBStackModule
                 .WaitingForCancelDelayMS = xCache.dbstack_WaitingForCancelDelayMS,
                 .UseExecuteBlocks = xCache.dbstack_UseExecuteBlocks
             }
-            Me.stackConnectionHistory = xCache.xNetDB.GetNewConnection(DBConnectionType.WinSimon, True, "")
+            Me.stackConnectionHistory = xCache.xNetDB.GetNewConnection(DBConnectionType.History, True, "")
             Me.stackConnectionConfig = xCache.xNetDB.GetNewConnection(DBConnectionType.Config, True, "")
             ' ConsumerExecInfo and both connections are set before the consumer starts because
             ' the consumer reads them. The handler is attached last.
@@ -195,37 +195,37 @@ Public Class DBStackModule
                 Dim lstHashCodes As New List(Of Int32)
                 Dim lstOrdered = group.OrderByDescending(Function(x) x.CreationDate)
                 'Prüfen ob Items geschreiben werden sollen (also letztes Item mit Konfigschreiben))
-                Dim op = lstOrdered.FirstOrDefault(Function(x) x.myType = SIMON.DbDkWriteType.ConfigWrite OrElse x.myType = SIMON.DbDkWriteType.HistoryConfigWrite OrElse x.myType = SIMON.DbDkWriteType.SpecialConfigWrite)
+                Dim op = lstOrdered.FirstOrDefault(Function(x) x.myType = SIMON.DbDkWriteType.doLastValue OrElse x.myType = SIMON.DbDkWriteType.pwritewerte OrElse x.myType = SIMON.DbDkWriteType.revisionsave)
                 If op IsNot Nothing Then
                     ' For Revisionssicher data points op stays in input and only a ConfigWrite
                     ' clone goes out. Without WriteHistory, op is retyped to
                     ' SpecialHistoryWrite and so is requeued.
                     If xDK.Revisionssicher = 1 Then
                         Dim writeOp = op.Clone
-                        writeOp.myType = SIMON.DbDkWriteType.ConfigWrite
+                        writeOp.myType = SIMON.DbDkWriteType.doLastValue
                         output.Add(writeOp)
-                        If Not WriteHistory Then op.myType = SIMON.DbDkWriteType.SpecialHistoryWrite
+                        If Not WriteHistory Then op.myType = SIMON.DbDkWriteType.revisionsaveWOL
                     Else
                         If WriteHistory Then
                             ' op itself writes history for its Datum. Recording that Datum and
                             ' op's hash keeps the loop below from writing a second history row
                             ' for it.
-                            If op.myType = SIMON.DbDkWriteType.HistoryConfigWrite OrElse op.myType = SIMON.DbDkWriteType.SpecialConfigWrite Then lstDatums.Add(op.Datum)
+                            If op.myType = SIMON.DbDkWriteType.pwritewerte OrElse op.myType = SIMON.DbDkWriteType.revisionsave Then lstDatums.Add(op.Datum)
                             output.Add(op)
                             input.Remove(op)
                             lstHashCodes.Add(op.GetHashCode)
                         Else
-                            If op.myType = SIMON.DbDkWriteType.ConfigWrite Then
+                            If op.myType = SIMON.DbDkWriteType.doLastValue Then
                                 output.Add(op)
                                 input.Remove(op)
                             Else
                                 Dim adjustedOp = op.Clone
-                                If op.myType = SIMON.DbDkWriteType.HistoryConfigWrite Then
-                                    op.myType = SIMON.DbDkWriteType.HistoryWrite
-                                    adjustedOp.myType = SIMON.DbDkWriteType.ConfigWrite
-                                ElseIf op.myType = SIMON.DbDkWriteType.SpecialConfigWrite Then
-                                    op.myType = SIMON.DbDkWriteType.SpecialHistoryWrite
-                                    adjustedOp.myType = SIMON.DbDkWriteType.ConfigWrite
+                                If op.myType = SIMON.DbDkWriteType.pwritewerte Then
+                                    op.myType = SIMON.DbDkWriteType.pwritewerteWOL
+                                    adjustedOp.myType = SIMON.DbDkWriteType.doLastValue
+                                ElseIf op.myType = SIMON.DbDkWriteType.revisionsave Then
+                                    op.myType = SIMON.DbDkWriteType.revisionsaveWOL
+                                    adjustedOp.myType = SIMON.DbDkWriteType.doLastValue
                                 End If
                                 output.Add(adjustedOp)
                             End If
@@ -243,7 +243,7 @@ Public Class DBStackModule
                         ' Older ConfigWrite items are superseded by op. ConfigWrite and
                         ' AntwortKommtNachSenden items are removed here without producing a
                         ' history write.
-                        If item.myType = SIMON.DbDkWriteType.ConfigWrite OrElse item.myType = SIMON.DbDkWriteType.AntwortKommtNachSenden Then
+                        If item.myType = SIMON.DbDkWriteType.doLastValue OrElse item.myType = SIMON.DbDkWriteType.unknown Then
                             input.Remove(item)
                         Else
                             'Addiertes Item wurde schon addiert
@@ -258,10 +258,10 @@ Public Class DBStackModule
                                 ' item never causes a second config write.
                                 Dim adjusted = item.Clone
                                 Select Case adjusted.myType
-                                    Case SIMON.DbDkWriteType.HistoryConfigWrite
-                                        adjusted.myType = SIMON.DbDkWriteType.HistoryWrite
-                                    Case SIMON.DbDkWriteType.SpecialConfigWrite
-                                        adjusted.myType = SIMON.DbDkWriteType.SpecialHistoryWrite
+                                    Case SIMON.DbDkWriteType.pwritewerte
+                                        adjusted.myType = SIMON.DbDkWriteType.pwritewerteWOL
+                                    Case SIMON.DbDkWriteType.revisionsave
+                                        adjusted.myType = SIMON.DbDkWriteType.revisionsaveWOL
                                 End Select
                                 output.Add(adjusted)
                                 input.Remove(item)

@@ -39,4 +39,6 @@ Public Enum DebugModule
     IO_PLACEHOLDER_E = 32768
     DBSTACK = 65536
     IO_MQTT = 131072
+    DC = 262144
+    CONSOLEONLY = 524288
 End Enum

@@ -44,7 +44,7 @@ Public Class ExportService
             _Cache.DoExport(exportItem)
 
             ' Export an Client senden
-            If exportItem.Typ = enumExportTyp.Einzelsende Then
+            If exportItem.Typ = enumExportTyp.None Then
                 If exportItem.singleFile = 0 AndAlso exportItem.Vorlage = "" Then
                     Dim fileTypeExtension As String = GetFileTypeExtension(exportItem.DateiTyp)
                     Dim multiFileAnswer As New StringBuilder()

@@ -43,8 +43,8 @@ Public Class FileHost
 
             If String.IsNullOrEmpty(StartUpSchema) Then StartUpSchema = "Main"
 
-            ' Only FILE_FLEXIBLE starts the timer; for any other type the worker never runs.
-            If .xNetDB.FullInitInfo.GLOBAL.DBType = enumDBType.FILE_FLEXIBLE Then 'INI
+            ' Only file starts the timer; for any other type the worker never runs.
+            If .xNetDB.FullInitInfo.GLOBAL.DBType = enumDBType.file Then 'INI
 
                 ' The import runs before the timer starts, so the first tick never overlaps
                 ' it.

@@ -72,7 +72,7 @@ Public Class FormelModule
 
                             ' The data point is created if missing, so the handler can attach
                             ' before any value for it arrives.
-                            Dim foundDK As clsDataKonfig = hcache.AddToDataKCollIfNotExists(dk, clsDataKonfig.DataKonfigTyp.UNDEFINED, "")
+                            Dim foundDK As clsDataKonfig = hcache.AddToDataKCollIfNotExists(dk, clsDataKonfig.DataKonfigTyp._nix, "")
                             AddHandler foundDK.ValueChanged, AddressOf FormelAuswertung
                         End If
                     Next
@@ -185,19 +185,19 @@ Public Class FormelModule
                     ' other slots get 0 or "". A type not listed here, such as UNDEFINED,
                     ' writes nothing.
                     Select Case foundDK.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp.Integer
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             ' The timestamp comes from the host's date/time data point, not
                             ' the system clock.
                             hcache.xNetDB.schreibeDataWert2DB(foundDK.sName, foundDK.valuetyp, Convert.ToDateTime(hcache.xNetDKDateTime.LastValue), 0, ValueObj, 0, "", False, False, Nothing, Date.MinValue)
-                        Case clsDataKonfig.DataKonfigTyp.BOOLEAN
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             hcache.xNetDB.schreibeDataWert2DB(foundDK.sName, foundDK.valuetyp, Convert.ToDateTime(hcache.xNetDKDateTime.LastValue), ValueObj, 0, 0, "", False, False, Nothing, Date.MinValue)
-                        Case clsDataKonfig.DataKonfigTyp.DOUBLE
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             hcache.xNetDB.schreibeDataWert2DB(foundDK.sName, foundDK.valuetyp, Convert.ToDateTime(hcache.xNetDKDateTime.LastValue), 0, 0, ValueObj, "", False, False, Nothing, Date.MinValue)
-                        Case clsDataKonfig.DataKonfigTyp.STRING
+                        Case clsDataKonfig.DataKonfigTyp._String
                             hcache.xNetDB.schreibeDataWert2DB(foundDK.sName, foundDK.valuetyp, Convert.ToDateTime(hcache.xNetDKDateTime.LastValue), 0, 0, 0, ValueObj, False, False, Nothing, Date.MinValue)
-                        Case clsDataKonfig.DataKonfigTyp.TEXT
+                        Case clsDataKonfig.DataKonfigTyp._String
                             hcache.xNetDB.schreibeDataWert2DB(foundDK.sName, foundDK.valuetyp, Convert.ToDateTime(hcache.xNetDKDateTime.LastValue), 0, 0, 0, ValueObj, False, False, Nothing, Date.MinValue)
-                        Case clsDataKonfig.DataKonfigTyp.sTimeSpan
+                        Case clsDataKonfig.DataKonfigTyp._DateTime
                             hcache.xNetDB.schreibeDataWert2DB(foundDK.sName, foundDK.valuetyp, Convert.ToDateTime(hcache.xNetDKDateTime.LastValue), 0, 0, 0, "", False, False, Nothing, CDate(ValueObj))
                     End Select
                 End If

@@ -21,7 +21,7 @@ Public Class GarroDorInstance
     Private ReadOnly _TimeService As IHostTimeService
     Private ReadOnly _WebsocketSender As IHostWebsocketSender
 
-    Private _CurrentHostStatus As HostInstanceStatus = HostInstanceStatus.NotStarted
+    Private _CurrentHostStatus As HostInstanceStatus = HostInstanceStatus.Offline
 
     Public Sub New(cache As clsCache, databaseSettings As clsIniOutput, hostStartupSettings As HostStartupSettings, webcache As IHostWebsocketCache, hostModules As IHostModuleFactory, hostStartupService As IHostStartupService, hostCultureService As IHostCultureService, reloadService As IHostReloadService, timeService As IHostTimeService, websocketSender As IHostWebsocketSender)
         _Cache = cache
@@ -140,7 +140,7 @@ Public Class GarroDorInstance
 
             Trace.TraceInformation($"Started host-thread with culture: {myThread.CurrentCulture.Name}")
 
-            ChangeHostStatus(HostInstanceStatus.LoadingHost)
+            ChangeHostStatus(HostInstanceStatus.Started)
             _HostStartupService.Start()
 
             ' This is reached only if Start returned without throwing.
@@ -148,7 +148,7 @@ Public Class GarroDorInstance
         Catch ex As Exception
             LogErrorForHostStartUp(ex, False)
             ' A startup failure runs the full shutdown on this thread and blocks until it
-            ' ends, so listeners see Stopping and then Stopped, never Running.
+            ' ends, so listeners see ShuttingDown and then Shutdown, never Running.
             StopHostAndWaitForFinish().Wait()
         End Try
 
@@ -170,12 +170,12 @@ Public Class GarroDorInstance
     End Sub
 
     ''' <summary>
-    ''' Stops triggers and modules in a fixed order and always ends with the status Stopped.
+    ''' Stops triggers and modules in a fixed order and always ends with the status Shutdown.
     ''' </summary>
     Public Async Function StopHostAndWaitForFinish() As Task Implements IHostInstance.StopHostAndWaitForFinish
-        ' This is raised before the try block, so Stopping is reported even if the first
+        ' This is raised before the try block, so ShuttingDown is reported even if the first
         ' shutdown step fails.
-        ChangeHostStatus(HostInstanceStatus.Stopping)
+        ChangeHostStatus(HostInstanceStatus.ShuttingDown)
 
         Try
 
@@ -236,8 +236,8 @@ Public Class GarroDorInstance
         End Try
 
         ' This runs even when an unload step threw, because the catch above only logs, so
-        ' every stop call ends with the status Stopped.
-        ChangeHostStatus(HostInstanceStatus.Stopped)
+        ' every stop call ends with the status Shutdown.
+        ChangeHostStatus(HostInstanceStatus.Shutdown)
 
     End Function
 

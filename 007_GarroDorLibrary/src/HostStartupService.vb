@@ -449,12 +449,12 @@ Public Class HostStartupService
         ' Environment variables are evaluated before the default-credential checks below.
         EvaluateEnvironmentVariables()
 
-        If DefaultAdminUsernameIsSet() Then
+        If DefaultAdminUsernameIsSet Then
             ' This only warns and does not stop admin creation.
             modLogWrapperHost.LogInfoForHostStartUp("[Startup] [WARNING] Default admin username is set", False)
         End If
 
-        If DefaultAdminPasswordIsSet() Then
+        If DefaultAdminPasswordIsSet Then
             modLogWrapperHost.LogInfoForHostStartUp("[Startup] [WARNING] Default admin password is set", False)
         End If
 

@@ -78,14 +78,14 @@ Public Class HostWebsocketSender
                 Try
                     ' Every attempt is written through LogError before sending, whether or not the
                     ' send then succeeds.
-                    LogError(New Exception($"Trying to send to redundanzhost: {stringToSend}"), showUIMessageBox:=False)
+                    LogError(New Exception($"Trying to send to redundanzhost: {stringToSend}"), pushToClients:=False)
                     client.SendJObjectAfterEncryption(stringToSend)
                 Catch ex As Exception
                 End Try
                 TraceWebsocketSender()
             Next
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure($"Error while sending to redundancy host", ex)
         End Try
         Return WebsocketSendingResult.AsSuccess()
@@ -112,7 +112,7 @@ Public Class HostWebsocketSender
             sw.Stop()
             If ShouldTraceWebsocketSender(websocketMethod) Then TraceWebsocketSender($"{websocketMethod}, {idForValue}: {value}", sw.ElapsedMilliseconds)
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure($"Error while sending to all", ex)
         End Try
         Return WebsocketSendingResult.AsSuccess()
@@ -147,7 +147,7 @@ Public Class HostWebsocketSender
         For Each punch In activePunchThroughs
             Try
                 Dim client = punch.PunchClient
-                If client Is Nothing OrElse Not client.connectionUseable Then Continue For
+                If client Is Nothing OrElse Not client.ConnectionUsable Then Continue For
 
                 ' Punch-through clients get no service ID and are identified by their websocket
                 ' base instead.
@@ -183,7 +183,7 @@ Public Class HostWebsocketSender
                 client.SendWebSocket(input)
             End If
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure($"Error while sending to router connection", ex)
         End Try
         Return WebsocketSendingResult.AsSuccess()
@@ -227,7 +227,7 @@ Public Class HostWebsocketSender
 
             TraceWebsocketSender($"{websocketMethod}, {idForValue}: {value}")
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure($"Error while sending websocket to single", ex)
         End Try
         Return WebsocketSendingResult.AsSuccess()
@@ -368,7 +368,7 @@ Public Class HostWebsocketSender
             Dim sIdent As String = If(input?.sName, "unknown dk")
             TraceWebsocketSender(sIdent)
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure($"Error while pushing dk to clients", ex)
         End Try
         Return WebsocketSendingResult.AsSuccess()
@@ -387,7 +387,7 @@ Public Class HostWebsocketSender
             Dim sIdent As String = String.Join(", ", input.Select(Function(x) x.sName))
             TraceWebsocketSender(sIdent)
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure($"Error while pushing some dks to clients", ex)
         End Try
         Return WebsocketSendingResult.AsSuccess()
@@ -411,7 +411,7 @@ Public Class HostWebsocketSender
             SendMessageToAllClients("requestdkscomp", compressed, "datenpunkte", skipServiceClients:=False)
             TraceWebsocketSender()
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure($"Error while pushing all dk to clients", ex)
         End Try
         Return WebsocketSendingResult.AsSuccess()
@@ -428,7 +428,7 @@ Public Class HostWebsocketSender
             Dim isOnCorrectDebugLevel = _DkNameService.ShouldDataKonfigBePushed(dksname, CInt(hostDebugLevel))
             Return isOnCorrectDebugLevel
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
         End Try
         Return False
     End Function
@@ -519,7 +519,7 @@ Public Class HostWebsocketSender
                 Return WebsocketSendingResult.AsFailure("Sending to websocket is not allowed")
             End If
             ' Only Float and Double points set checkSwapper. With no dk it is False.
-            Dim checkSwapper As Boolean = dk IsNot Nothing AndAlso (dk.valuetyp = clsDataKonfig.DataKonfigTyp.Float OrElse dk.valuetyp = clsDataKonfig.DataKonfigTyp.[Double])
+            Dim checkSwapper As Boolean = dk IsNot Nothing AndAlso (dk.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric OrElse dk.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric)
             Dim messageForClients As JObject = CreateRealTimeDKMessageForClients(dksName, dkValue, checkSwapper)
             Dim messageForHosts As JObject = CreateRealTimeDKMessageForHosts(dksName, dkValue, dkDate, checkSwapper)
             ' The sends are awaited one after another in this order: webserver, punch-through,
@@ -533,7 +533,7 @@ Public Class HostWebsocketSender
             ' This handles router target networks separately and is subject to its own checks.
             SendDKToRouterConnection(dk, dksName, dkValue, wasReceived, checkSwapper)
         Catch ex As Exception
-            LogError(ex, showUIMessageBox:=False)
+            LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure("Error while sending dk to websocket", ex)
         Finally
             sw.Stop()
@@ -580,7 +580,7 @@ Public Class HostWebsocketSender
                 ' Missing punch clients or clients without an active connection are skipped.
                 Dim activeClient As WebSocketBase = client?.activeClient
                 If activeClient Is Nothing Then Continue For
-                If Not client.connectionUseable Then Continue For
+                If Not client.ConnectionUsable Then Continue For
                 If Not activeClient.ReceiveDKs Then Continue For
                 If ShouldIgnoreClient(activeClient, clientsToIgnore) Then Continue For
                 Dim cts As New CancellationTokenSource

@@ -503,15 +503,15 @@ Partial Public Class IO_BACnetModule
                 End If
 
                 Select Case myBACNetserverDP.myDK.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.Nummeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
 
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_REAL, myBACNetserverDP.myDK.get_lastvaluenumeric(True, 1))}, True)
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_REAL, myBACNetserverDP.myDK.lastvaluenumeric(True, 1))}, True)
 
-                    Case clsDataKonfig.DataKonfigTyp.Integer
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, myBACNetserverDP.myDK.get_lastvalueint(True, 1))}, True)
-                    Case clsDataKonfig.DataKonfigTyp.Bool
+                    Case clsDataKonfig.DataKonfigTyp._Integer
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, myBACNetserverDP.myDK.lastvalueint(True, 1))}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Bool
 
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, myBACNetserverDP.myDK.get_lastvaluebool(True, 1))}, True)
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, myBACNetserverDP.myDK.lastvaluebool(True, 1))}, True)
 
                     Case Else
                         If HostSettings.DebugBACnet = True Then
@@ -525,14 +525,14 @@ Partial Public Class IO_BACnetModule
                 End If
 
                 Select Case myBACNetserverDP.myDK.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.Nummeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
 
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.get_lastvaluenumeric(True, 1) <> 0)}, True)
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.lastvaluenumeric(True, 1) <> 0)}, True)
 
-                    Case clsDataKonfig.DataKonfigTyp.Integer
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.get_lastvalueint(True, 1) <> 0)}, True)
-                    Case clsDataKonfig.DataKonfigTyp.Bool
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.get_lastvaluebool(True, 1) <> 0)}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Integer
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.lastvalueint(True, 1) <> 0)}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Bool
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.lastvaluebool(True, 1) <> 0)}, True)
                     Case Else
                         If HostSettings.DebugBACnet = True Then
                             LogInfo($"{SystemName} adding digital Prop_Present_Value failed")
@@ -664,13 +664,13 @@ Partial Public Class IO_BACnetModule
             If myBACNetserverDP.myDK.sName = myDK.sName Then
                 Dim objID As New BacnetObjectId(CType(myBACNetserverDP.ObjectType, BacnetObjectTypes), CType(myBACNetserverDP.instance, UInt32))
                 Select Case myBACNetserverDP.myDK.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.Nummeric
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_REAL, myBACNetserverDP.myDK.get_lastvaluenumeric(True, 1))}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_REAL, myBACNetserverDP.myDK.lastvaluenumeric(True, 1))}, True)
 
-                    Case clsDataKonfig.DataKonfigTyp.Integer
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, myBACNetserverDP.myDK.get_lastvalueint(True, 1))}, True)
-                    Case clsDataKonfig.DataKonfigTyp.Bool
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, myBACNetserverDP.myDK.get_lastvaluebool(True, 1))}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Integer
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, myBACNetserverDP.myDK.lastvalueint(True, 1))}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Bool
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, myBACNetserverDP.myDK.lastvaluebool(True, 1))}, True)
 
                 End Select
                 objID = Nothing
@@ -692,15 +692,15 @@ Partial Public Class IO_BACnetModule
             If myBACNetserverDP.myDK.sName = myDK.sName Then
                 Dim objID As New BacnetObjectId(CType(myBACNetserverDP.ObjectType, BacnetObjectTypes), CType(myBACNetserverDP.instance, UInt32))
                 Select Case myBACNetserverDP.myDK.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.Nummeric
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.get_lastvaluenumeric(True, 1) <> 0)}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.lastvaluenumeric(True, 1) <> 0)}, True)
 
-                    Case clsDataKonfig.DataKonfigTyp.Integer
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.get_lastvalueint(True, 1) <> 0)}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Integer
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.lastvalueint(True, 1) <> 0)}, True)
 
 
-                    Case clsDataKonfig.DataKonfigTyp.Bool
-                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.get_lastvaluebool(True, 1) <> 0)}, True)
+                    Case clsDataKonfig.DataKonfigTyp._Bool
+                        myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_PRESENT_VALUE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN, myBACNetserverDP.myDK.lastvaluebool(True, 1) <> 0)}, True)
                 End Select
                 objID = Nothing
             End If
@@ -784,7 +784,26 @@ Partial Public Class IO_BACnetModule
             LogError(ex)
         End Try
     End Sub
-    Private Sub ServerReadPropertyRequestHandler(sender As BacnetClient, adr As BacnetAddress, invokeId As Byte, objectId As BacnetObjectId, _Property As BacnetPropertyReference, maxSegments As BacnetMaxSegments)
+    ''' <summary>
+    ''' A value of the server storage changed: every COV subscriber of that object is notified.
+    ''' </summary>
+    Private Sub ServerChangeOfValueOverride(sender As DeviceStorage, object_id As BacnetObjectId, property_id As BacnetPropertyIds, array_index As UInteger, value As IList(Of BacnetValue))
+        Try
+            SyncLock myBACnetServerlockObject
+                ServerRemoveOldSubscriptions()
+                If Not myBACnetServerSubscriptions.ContainsKey(object_id) Then Return
+                Dim vals As IList(Of BacnetPropertyValue) = Nothing
+                If Not sender.ReadPropertyAll(object_id, vals) Then Return
+                For Each [sub] As ServerSubscription In myBACnetServerSubscriptions(object_id)
+                    [sub].reciever.Notify([sub].reciever_address, [sub].subscriberProcessIdentifier, sender.DeviceId, object_id, CType([sub].GetTimeRemaining, UInteger), [sub].issueConfirmedNotifications, vals)
+                Next
+            End SyncLock
+        Catch ex As Exception
+            LogError(ex)
+        End Try
+    End Sub
+
+        Private Sub ServerReadPropertyRequestHandler(sender As BacnetClient, adr As BacnetAddress, invokeId As Byte, objectId As BacnetObjectId, _Property As BacnetPropertyReference, maxSegments As BacnetMaxSegments)
         Try
             SyncLock myBACnetServerStorage
                 Try
@@ -955,12 +974,12 @@ Partial Public Class IO_BACnetModule
 
 
                             Select Case myBACnetServerProperty.myDK.valuetyp
-                                Case clsDataKonfig.DataKonfigTyp.Nummeric
+                                Case clsDataKonfig.DataKonfigTyp._Numeric
                                     myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(myBACnetServerProperty.myDK, CInt(myBACnetServerProperty.myDK.valuetyp), Date.Now(), 0, 0, CType(value.value(0).Value, Double), "", False, False, Nothing, Date.MinValue)
 
-                                Case clsDataKonfig.DataKonfigTyp.Integer
+                                Case clsDataKonfig.DataKonfigTyp._Integer
                                     myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(myBACnetServerProperty.myDK, CInt(myBACnetServerProperty.myDK.valuetyp), Date.Now(), CType(value.value(0).Value, Short), 0, 0, "", False, False, Nothing, Date.MinValue)
-                                Case clsDataKonfig.DataKonfigTyp.Bool
+                                Case clsDataKonfig.DataKonfigTyp._Bool
                                     If CType(value.value(0).Value, Integer) = 0 Then
                                         myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(myBACnetServerProperty.myDK, CInt(myBACnetServerProperty.myDK.valuetyp), Date.Now(), 0, 0, 0, "", False, False, Nothing, Date.MinValue)
                                     Else
@@ -1063,32 +1082,32 @@ Partial Public Class IO_BACnetModule
                         Try
                             For Each myBACnetClientProperty As clsBACnetProperty In From x In myCache.ConfigBACnetProperty_Collect Where x.subKey = subscription_key
                                 Select Case myBACnetClientProperty.myDK.valuetyp
-                                    Case clsDataKonfig.DataKonfigTyp.Bool
+                                    Case clsDataKonfig.DataKonfigTyp._Bool
                                         Dim val As Integer
                                         If Integer.TryParse(ConvertToText(prop.value), val) = True Then
                                             If val <> 0 Then
                                                 val = 1
                                             End If
-                                            If myBACnetClientProperty.myDK.get_lastvaluebool(True, 1) <> val Then
+                                            If myBACnetClientProperty.myDK.lastvaluebool(True, 1) <> val Then
                                                 myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(myBACnetClientProperty.myDK, CInt(myBACnetClientProperty.myDK.valuetyp), Date.Now(), 0, val, 0, "", False, False, Nothing, Date.MinValue)
                                             End If
                                         End If
-                                    Case clsDataKonfig.DataKonfigTyp.Integer
+                                    Case clsDataKonfig.DataKonfigTyp._Integer
                                         Dim val As Integer
                                         If Integer.TryParse(ConvertToText(prop.value), val) = True Then
-                                            If myBACnetClientProperty.myDK.get_lastvalueint(True, 1) <> val Then
+                                            If myBACnetClientProperty.myDK.lastvalueint(True, 1) <> val Then
                                                 myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(myBACnetClientProperty.myDK, CInt(myBACnetClientProperty.myDK.valuetyp), Date.Now(), val, 0, 0, "", False, False, Nothing, Date.MinValue)
                                             End If
                                         End If
 
-                                    Case clsDataKonfig.DataKonfigTyp.Nummeric
+                                    Case clsDataKonfig.DataKonfigTyp._Numeric
                                         Dim val As Double
                                         If Double.TryParse(ConvertToText(prop.value), val) = True Then
-                                            If myBACnetClientProperty.myDK.get_lastvaluenumeric(True, 1) <> val Then
+                                            If myBACnetClientProperty.myDK.lastvaluenumeric(True, 1) <> val Then
                                                 myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(myBACnetClientProperty.myDK, CInt(myBACnetClientProperty.myDK.valuetyp), Date.Now(), 0, 0, val, "", False, False, Nothing, Date.MinValue)
                                             End If
                                         End If
-                                    Case clsDataKonfig.DataKonfigTyp.Text
+                                    Case clsDataKonfig.DataKonfigTyp._String
                                         myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(myBACnetClientProperty.myDK, CInt(myBACnetClientProperty.myDK.valuetyp), Date.Now(), 0, 0, 0, ConvertToText(prop.value), False, False, Nothing, Date.MinValue)
 
                                     Case Else
@@ -1359,7 +1378,20 @@ Partial Public Class IO_BACnetModule
         End Try
     End Function
 
-    Private Function ReadPropertyPollingReplacementToCOV(ByVal _subscription As Subscription, ByVal period As Integer) As Object
+    ''' <summary>
+    ''' Reads one property of a remote object and adds it to values; False when the read fails.
+    ''' </summary>
+    Private Function ReadProperty(ByVal comm As BacnetClient, ByVal adr As BacnetAddress, ByVal object_id As BacnetObjectId, ByVal property_id As BacnetPropertyIds, ByRef values As IList(Of BacnetPropertyValue), ByVal array_index As UInteger) As Boolean
+        Dim _value As IList(Of BacnetValue) = Nothing
+        If Not comm.ReadPropertyRequest(adr, object_id, property_id, _value, 0, array_index) Then Return False
+        Dim pv As New BacnetPropertyValue
+        pv.property = New BacnetPropertyReference(CUInt(property_id), array_index)
+        pv.value = _value
+        values.Add(pv)
+        Return True
+    End Function
+
+        Private Function ReadPropertyPollingReplacementToCOV(ByVal _subscription As Subscription, ByVal period As Integer) As Object
         Try
 
             ' while we're still subscribed...
@@ -1580,14 +1612,14 @@ Partial Public Class IO_BACnetModule
                     myValue(0).Tag = BacnetApplicationTags.BACNET_APPLICATION_TAG_REAL
                     Select Case myBACNetServerProperty.myDK.valuetyp
 
-                        Case clsDataKonfig.DataKonfigTyp.Integer
-                            myValue(0).Value = CType(myBACNetServerProperty.myDK.get_lastvalueint(True, 1), Double)
+                        Case clsDataKonfig.DataKonfigTyp._Integer
+                            myValue(0).Value = CType(myBACNetServerProperty.myDK.lastvalueint(True, 1), Double)
 
-                        Case clsDataKonfig.DataKonfigTyp.Bool
-                            myValue(0).Value = CType(myBACNetServerProperty.myDK.get_lastvaluebool(True, 1), Double)
+                        Case clsDataKonfig.DataKonfigTyp._Bool
+                            myValue(0).Value = CType(myBACNetServerProperty.myDK.lastvaluebool(True, 1), Double)
 
-                        Case clsDataKonfig.DataKonfigTyp.Nummeric
-                            myValue(0).Value = CType(myBACNetServerProperty.myDK.get_lastvaluenumeric(True, 1), Double)
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
+                            myValue(0).Value = CType(myBACNetServerProperty.myDK.lastvaluenumeric(True, 1), Double)
 
                         Case Else
                             ' Case others cant handle
@@ -1601,14 +1633,14 @@ Partial Public Class IO_BACnetModule
                     myValue(0).Tag = BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN
                     Select Case myBACNetServerProperty.myDK.valuetyp
 
-                        Case clsDataKonfig.DataKonfigTyp.Integer
-                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.get_lastvalueint(True, 1) <> 0)
+                        Case clsDataKonfig.DataKonfigTyp._Integer
+                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.lastvalueint(True, 1) <> 0)
 
-                        Case clsDataKonfig.DataKonfigTyp.Bool
-                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.get_lastvaluebool(True, 1) <> 0)
+                        Case clsDataKonfig.DataKonfigTyp._Bool
+                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.lastvaluebool(True, 1) <> 0)
 
-                        Case clsDataKonfig.DataKonfigTyp.Nummeric
-                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.get_lastvaluenumeric(True, 1) <> 0)
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
+                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.lastvaluenumeric(True, 1) <> 0)
 
                     End Select
 

@@ -130,7 +130,7 @@ Public Class IO_BeckhoffModule
         Await Task.Run(AddressOf CopiedLoad)
 
         ' Always reports success; load errors are only logged by CopiedLoad.
-        LoadModuleAsync = SiMonModuleResult.success
+        Return SiMonModuleResult.success
 
     End Function
 
@@ -139,7 +139,7 @@ Public Class IO_BeckhoffModule
 
         Await Task.Run(AddressOf CopiedUnLoad)
 
-        UnloadModuleAsync = SiMonModuleResult.success
+        Return SiMonModuleResult.success
 
     End Function
 

@@ -103,32 +103,32 @@ Public Class IO_CMI_CGI_ReadModule
                                     End If
                                     Select Case cgiLesePoint.RealDKRef.valuetyp
 
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_INT32
+                                        Case clsDataKonfig.DataKonfigTyp._Integer
                                             Dim wertint As Integer
                                             If Integer.TryParse(currentWertValue, wertint) Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(cgiLesePoint.RealDKRef, 0, DateOfStatus,
                                                                                               wertint, 0, 0, "", False, False, Nothing, Date.MinValue)
                                             End If
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_BIT
+                                        Case clsDataKonfig.DataKonfigTyp._Bool
                                             Dim wertint As Integer
                                             If Integer.TryParse(currentWertValue, wertint) Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(cgiLesePoint.RealDKRef, 0, DateOfStatus, 0, wertint, 0, "", False, False, Nothing, Date.MinValue)
                                             End If
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_DOUBLE
+                                        Case clsDataKonfig.DataKonfigTyp._Numeric
                                             Dim wertDouble As Double
                                             If Double.TryParse(currentWertValue, wertDouble) Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(cgiLesePoint.RealDKRef, 0, DateOfStatus, 0, 0, wertDouble, "", False, False, Nothing, Date.MinValue)
                                             End If
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_TEXT
+                                        Case clsDataKonfig.DataKonfigTyp._String
                                             hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(cgiLesePoint.RealDKRef, 0, DateOfStatus, 0, 0, 0, currentWertValueSafe.Trim, False, False, Nothing, Date.MinValue)
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_FLEXIBLETEXT
+                                        Case clsDataKonfig.DataKonfigTyp._String
                                             hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(cgiLesePoint.RealDKRef, 0, DateOfStatus, 0, 0, 0, currentWertValueSafe.Trim, False, False, Nothing, Date.MinValue)
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_DATETIME
+                                        Case clsDataKonfig.DataKonfigTyp._DateTime
                                             Dim wertDate As Date
                                             If Date.TryParse(currentWertValue, wertDate) Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(cgiLesePoint.RealDKRef, 0, DateOfStatus, 0, 0, 0, "", False, False, Nothing, wertDate)
@@ -145,31 +145,31 @@ Public Class IO_CMI_CGI_ReadModule
                                 If hcach.NewDKCacheDictionary.TryGetValue(currentdivAddressTag, RealDatapoint) Then
                                     Select Case RealDatapoint.valuetyp
 
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_BIT
+                                        Case clsDataKonfig.DataKonfigTyp._Bool
                                             Dim wertint As Integer
                                             If Integer.TryParse(currentWertValue, wertint) Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(RealDatapoint, 0, DateOfStatus, 0, wertint, 0, "", False, False, Nothing, Date.MinValue)
                                             End If
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_INT32
+                                        Case clsDataKonfig.DataKonfigTyp._Integer
                                             Dim wertint As Integer
                                             If Integer.TryParse(currentWertValue, wertint) Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(RealDatapoint, 0, DateOfStatus, wertint, 0, 0, "", False, False, Nothing, Date.MinValue)
                                             End If
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_DOUBLE
+                                        Case clsDataKonfig.DataKonfigTyp._Numeric
                                             Dim wertDouble As Double
                                             If Double.TryParse(currentWertValue, wertDouble) Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(RealDatapoint, 0, DateOfStatus, 0, 0, wertDouble, "", False, False, Nothing, Date.MinValue)
                                             End If
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_TEXT
+                                        Case clsDataKonfig.DataKonfigTyp._String
                                             hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(RealDatapoint, 0, DateOfStatus, 0, 0, 0, currentWertValueSafe.Trim, False, False, Nothing, Date.MinValue)
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_FLEXIBLETEXT
+                                        Case clsDataKonfig.DataKonfigTyp._String
                                             hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(RealDatapoint, 0, DateOfStatus, 0, 0, 0, currentWertValueSafe.Trim, False, False, Nothing, Date.MinValue)
                                             Exit Select
-                                        Case clsDataKonfig.DataKonfigTyp.DKTYP_DATETIME
+                                        Case clsDataKonfig.DataKonfigTyp._DateTime
                                             Dim wertDate As Date
                                             If Date.TryParse(currentWertValue, wertDate) = True Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(RealDatapoint, 0, DateOfStatus, 0, 0, 0, "", False, False, Nothing, (wertDate))
@@ -349,7 +349,7 @@ Public Class IO_CMI_CGI_ReadModule
                         If HostSettings.DebugTA OrElse HostSettings.DebugTACGIREAD Then
                             LogInfo(String.Format("{0} preRead <{1}> {2}", Me.SystemName, DummyConfigNet.bez, myCGIretval))
                         End If
-                        hcach.xNetCGIReadxNetSiMon.set_lastvaluetext(True, 1, String.Concat(DummyConfigNet.ip, ";", myCGIretval))
+                        hcach.xNetCGIReadxNetSiMon.lastvaluetext(True, 1) = String.Concat(DummyConfigNet.ip, ";", myCGIretval)
                         Dim myCGINrListe As String() = myCGIretval.Split(";")
 
                         'CGI.2.CGI

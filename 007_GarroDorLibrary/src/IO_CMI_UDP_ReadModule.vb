@@ -237,20 +237,20 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                     'Nur bei einer Wertänderung schreiben.
 
                                     Select Case myConfUDP.DataKonfig.valuetyp
-                                        Case clsDataKonfig.DataKonfigTyp.numeric
+                                        Case clsDataKonfig.DataKonfigTyp._Numeric
                                             ' Skips the write when the change is smaller than
                                             ' onlyOnChangeLevel. For example, with a last value
                                             ' of 200, a new value of 203 and a level of 5,
                                             ' nothing is written.
                                             If Math.Abs(myConfUDP.DataKonfig.lastvalueint(True) - cmiKnoten.analog(myConfUDP.pdo - 1)) < myConfUDP.DataKonfig.onlyOnChangeLevel Then go = False
-                                        Case clsDataKonfig.DataKonfigTyp.bool
+                                        Case clsDataKonfig.DataKonfigTyp._Bool
                                             If myConfUDP.DataKonfig.lastvaluebool(True) = cmiKnoten.analog(myConfUDP.pdo - 1) Then go = False
-                                        Case clsDataKonfig.DataKonfigTyp.gaugelevel
+                                        Case clsDataKonfig.DataKonfigTyp._Numeric
                                             ' Compares the scaled value. For example, a raw 215
                                             ' with Faktor 0.1 gives 21.5. Against a last value
                                             ' of 21.0 and a level of 1, nothing is written.
                                             If Math.Abs(myConfUDP.DataKonfig.lastvaluenumeric(True) - (cmiKnoten.analog(myConfUDP.pdo - 1) * faktor)) < myConfUDP.DataKonfig.onlyOnChangeLevel Then go = False
-                                        Case clsDataKonfig.DataKonfigTyp.flow
+                                        Case clsDataKonfig.DataKonfigTyp._Numeric
                                     End Select
                                 End If
 
@@ -266,7 +266,7 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                     'Nur eintragen wenn time2change abgelaufen
                                     Select Case myConfUDP.DataKonfig.valuetyp
 
-                                        Case clsDataKonfig.DataKonfigTyp.numeric
+                                        Case clsDataKonfig.DataKonfigTyp._Numeric
                                             ' The last value and timestamp change only when the
                                             ' write returns 0. After a failed write, the next
                                             ' packet is compared against the old value again and
@@ -276,19 +276,19 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                                 myConfUDP.DataKonfig.lastvalueupdate(True) = datum
                                                 myConfUDP.DataKonfig.lastvalueint(True) = cmiKnoten.analog(myConfUDP.pdo - 1)
                                             End If
-                                        Case clsDataKonfig.DataKonfigTyp.bool
+                                        Case clsDataKonfig.DataKonfigTyp._Bool
                                             If cache.xNetDB.schreibeDataWert2DB(myConfUDP.DataKonfig.ID, 2, datum, 0, cmiKnoten.analog(myConfUDP.pdo - 1), 0, "") = 0 Then
                                                 If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPREAD Then LogInfo($"{SystemName} schreibeDB-Bool:" & myConfUDP.refSName & "," & cmiKnoten.analog(myConfUDP.pdo - 1).ToString)
                                                 myConfUDP.DataKonfig.lastvalueupdate(True) = datum
                                                 myConfUDP.DataKonfig.lastvaluebool(True) = cmiKnoten.analog(myConfUDP.pdo - 1)
                                             End If
-                                        Case clsDataKonfig.DataKonfigTyp.gaugelevel
+                                        Case clsDataKonfig.DataKonfigTyp._Numeric
                                             If cache.xNetDB.schreibeDataWert2DB(myConfUDP.DataKonfig.ID, 3, datum, 0, 0, cmiKnoten.analog(myConfUDP.pdo - 1) * faktor, "") = 0 Then
                                                 If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPREAD Then LogInfo($"{SystemName} schreibeDB-Numeric:" & myConfUDP.refSName & "," & (cmiKnoten.analog(myConfUDP.pdo - 1) * faktor).ToString)
                                                 myConfUDP.DataKonfig.lastvalueupdate(True) = datum
                                                 myConfUDP.DataKonfig.lastvaluenumeric(True) = cmiKnoten.analog(myConfUDP.pdo - 1) * faktor
                                             End If
-                                        Case clsDataKonfig.DataKonfigTyp.flow
+                                        Case clsDataKonfig.DataKonfigTyp._Numeric
                                     End Select
 
                                 End If
@@ -307,13 +307,13 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                     If myConfUDP.DataKonfig.onlyOnChange = 1 Then
 
                                         Select Case myConfUDP.DataKonfig.valuetyp
-                                            Case clsDataKonfig.DataKonfigTyp.numeric
+                                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                                 If myConfUDP.DataKonfig.lastvalueint(True) = cmiKnoten.digital(i) Then go = False
-                                            Case clsDataKonfig.DataKonfigTyp.bool
+                                            Case clsDataKonfig.DataKonfigTyp._Bool
                                                 If myConfUDP.DataKonfig.lastvaluebool(True) = cmiKnoten.digital(i) Then go = False
-                                            Case clsDataKonfig.DataKonfigTyp.gaugelevel
+                                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                                 If myConfUDP.DataKonfig.lastvaluenumeric(True) = cmiKnoten.digital(i) Then go = False
-                                            Case clsDataKonfig.DataKonfigTyp.flow
+                                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                         End Select
                                     End If
 
@@ -324,13 +324,13 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                     If go Then
                                         'Nur eintragen wenn time2change abgelaufen
                                         Select Case myConfUDP.DataKonfig.valuetyp
-                                            Case clsDataKonfig.DataKonfigTyp.numeric
+                                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                                 cache.xNetDB.schreibeDataWert2DB(myConfUDP.DataKonfig.ID, 1, datum, cmiKnoten.digital(i), 0, 0, "")
-                                            Case clsDataKonfig.DataKonfigTyp.bool
+                                            Case clsDataKonfig.DataKonfigTyp._Bool
                                                 cache.xNetDB.schreibeDataWert2DB(myConfUDP.DataKonfig.ID, 2, datum, 0, cmiKnoten.digital(i), 0, "")
-                                            Case clsDataKonfig.DataKonfigTyp.gaugelevel
+                                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                                 cache.xNetDB.schreibeDataWert2DB(myConfUDP.DataKonfig.ID, 3, datum, 0, 0, cmiKnoten.digital(i), "")
-                                            Case clsDataKonfig.DataKonfigTyp.flow
+                                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                         End Select
                                     End If
                                 End If

@@ -251,25 +251,25 @@ Public Class IO_CMI_UDP_WriteModule
                 Dim xCalcedWertInt As Integer
                 Dim xFaktor As Double
                 Select Case xcmiDatapoint.DataKonfig.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.Analog
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         xFaktor = xcmiDatapoint.Faktor
                         ' Analog values are scaled by Faktor and clamped at 0. Numeric values
                         ' below are scaled but not clamped. CInt rounds half to even, so 2.5
                         ' becomes 2.
                         xCalcedWertInt = CInt(Math.Max(xcmiDatapoint.DataKonfig.lastvalueint * xFaktor, 0))
                         xCalcedWertOK = True
-                    Case clsDataKonfig.DataKonfigTyp.Digital
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         ' The Digital value is compared and packed as 0 or 1. Only a stored 1 sets
                         ' a bit in the packet.
                         xCalcedWertInt = CInt(Math.Max(xcmiDatapoint.DataKonfig.lastvaluebool, 0))
                         xCalcedWertOK = True
-                    Case clsDataKonfig.DataKonfigTyp.Numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         xFaktor = xcmiDatapoint.Faktor
                         xCalcedWertInt = CInt(xcmiDatapoint.DataKonfig.lastvaluenumeric * xFaktor)
                         xCalcedWertOK = True
-                    Case clsDataKonfig.DataKonfigTyp.Zeichenfolge
-                    Case clsDataKonfig.DataKonfigTyp.Zeitstempel
-                    Case clsDataKonfig.DataKonfigTyp.unknown
+                    Case clsDataKonfig.DataKonfigTyp._String
+                    Case clsDataKonfig.DataKonfigTyp._DateTime
+                    Case clsDataKonfig.DataKonfigTyp._nix
 
                 End Select
 
@@ -279,14 +279,14 @@ Public Class IO_CMI_UDP_WriteModule
                 ' the stored one.
                 If xcmiDatapoint.raw = 1 Then
                     Select Case xcmiDatapoint.DataKonfig.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp.Analog
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             If xcmiDatapoint.DataKonfig.lastvalueint <> CInt(xcmiDatapoint.raw_value) Then
                                 xcmiDatapoint.DataKonfig.lastvalueint = CInt(xcmiDatapoint.raw_value)
                                 myHostCache.xNetDB.schreibeDataWert2DB(
                                     CInt(xcmiDatapoint.DataKonfig.ID), CInt(xcmiDatapoint.DataKonfig.valuetyp), Now, CInt(xcmiDatapoint.DataKonfig.lastvalueint),
                                     0, 0, "", False, False, Nothing)
                             End If
-                        Case clsDataKonfig.DataKonfigTyp.Digital
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             If xcmiDatapoint.DataKonfig.lastvaluebool <> CInt(xcmiDatapoint.raw_value) Then
                                 xcmiDatapoint.DataKonfig.lastvaluebool = CInt(xcmiDatapoint.raw_value)
                                 myHostCache.xNetDB.schreibeDataWert2DB(
@@ -294,7 +294,7 @@ Public Class IO_CMI_UDP_WriteModule
                                     0, xcmiDatapoint.DataKonfig.lastvaluebool, 0, "", False, False, Nothing)
                             End If
 
-                        Case clsDataKonfig.DataKonfigTyp.Numeric
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             If xcmiDatapoint.DataKonfig.lastvaluenumeric <> xcmiDatapoint.raw_value Then
                                 xcmiDatapoint.DataKonfig.lastvaluenumeric = xcmiDatapoint.raw_value
                                 myHostCache.xNetDB.schreibeDataWert2DB(
@@ -302,9 +302,9 @@ Public Class IO_CMI_UDP_WriteModule
                                     0, 0, xcmiDatapoint.DataKonfig.lastvaluenumeric, "", False, False, Nothing)
                             End If
 
-                        Case clsDataKonfig.DataKonfigTyp.Zeichenfolge
-                        Case clsDataKonfig.DataKonfigTyp.Zeitstempel
-                        Case clsDataKonfig.DataKonfigTyp.unknown
+                        Case clsDataKonfig.DataKonfigTyp._String
+                        Case clsDataKonfig.DataKonfigTyp._DateTime
+                        Case clsDataKonfig.DataKonfigTyp._nix
 
                     End Select
                 End If
@@ -320,7 +320,7 @@ Public Class IO_CMI_UDP_WriteModule
                     If xcmiDatapoint.pdo < 1 Then Continue For
                     If xcmiDatapoint.pdo > 32 Then Continue For
 
-                    If xcmiDatapoint.analogdigital = clsConfigUDPCMI.CMIvalueType.isanalog Then
+                    If xcmiDatapoint.analogdigital = clsConfigUDPCMI.CMIvalueType.analog Then
                         ' Four analog points share one block. Example: pdo 7 gives (6 \ 4) + 1 =
                         ' block 2, and in that block it is the third value, bytes 6 and 7.
                         Dim myAnalogBlock As Integer = (xcmiDatapoint.pdo - 1) \ 4 + 1
@@ -337,7 +337,7 @@ Public Class IO_CMI_UDP_WriteModule
                             xknoten.analogSet(xcmiDatapoint.pdo - 1) = True
                             xknoten.analog(xcmiDatapoint.pdo - 1) = xCalcedWertInt
                         End If
-                    ElseIf xcmiDatapoint.analogdigital = clsConfigUDPCMI.CMIvalueType.isdigital Then
+                    ElseIf xcmiDatapoint.analogdigital = clsConfigUDPCMI.CMIvalueType.digital Then
                         ' Digital pdo 1 to 16 goes in block 0 and pdo 17 to 32 in block 9. Each
                         ' half has its own resend timestamp.
                         If xcmiDatapoint.pdo <= 16 Then

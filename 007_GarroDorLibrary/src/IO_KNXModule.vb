@@ -223,7 +223,7 @@ Public Class IO_KNXModule
 
                     Dim writevalue As Object = Nothing
                     Select Case _DataKonfig.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp.numeric
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             ' If the value cannot be converted for this DPT, nothing is
                             ' written and nothing is logged.
                             If TryParseValue2KNX(_DataKonfig.lastvaluenumeric, _ConfigKNXData.KNXTyp_main, _ConfigKNXData.KNXTyp_sub, writevalue) Then
@@ -233,7 +233,7 @@ Public Class IO_KNXModule
                                 writevalue = Nothing
                                 Exit Sub
                             End If
-                        Case clsDataKonfig.DataKonfigTyp.Int
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             If TryParseValue2KNX(_DataKonfig.lastvalueint, _ConfigKNXData.KNXTyp_main, _ConfigKNXData.KNXTyp_sub, writevalue) Then
                                 myKNXconnection.WriteValue(Address:=New GroupAddress(_ConfigKNXData.address), value:=myDPT.ToGroupValue(writevalue), Priority:=Priority.Low)
                                 If HostSettings.DebugKNX Then LogInfo($"{SystemName} Write2IO: write int {_ConfigKNXData.address} - {_DataKonfig.lastvalueint}")
@@ -241,7 +241,7 @@ Public Class IO_KNXModule
                                 writevalue = Nothing
                                 Exit Sub
                             End If
-                        Case clsDataKonfig.DataKonfigTyp.bool
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             ' Bool values skip TryParseValue2KNX and go straight to the DPT,
                             ' so the DPT must accept a Boolean.
                             myKNXconnection.WriteValue(Address:=New GroupAddress(_ConfigKNXData.address), value:=myDPT.ToGroupValue(_DataKonfig.lastvaluebool), Priority:=Priority.Low)
@@ -356,7 +356,7 @@ Public Class IO_KNXModule
                         Dim myDPT As DptBase = myknxdp.Create(item.KNXTyp_main, item.KNXTyp_sub)
 
                         Select Case item.myDK.valuetyp
-                            Case clsDataKonfig.DataKonfigTyp.bool
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 Dim newValueBool As Integer
                                 If Integer.TryParse(myDPT.ToValue(e.Value).ToString(), newValueBool) Then
                                     ' Any nonzero value is stored as 1, e.g. 5 becomes 1.
@@ -366,13 +366,13 @@ Public Class IO_KNXModule
                                     myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(item.myDK, item.myDK.valuetyp, DateTime.Now, 0, newValueBool, 0.0, "", False)
                                     If HostSettings.DebugKNX Then LogInfo($"{SystemName} received: bool {item.myDK.sName} {newValueBool}")
                                 End If
-                            Case clsDataKonfig.DataKonfigTyp.Int
+                            Case clsDataKonfig.DataKonfigTyp._Integer
                                 Dim newValueINT As Integer
                                 If Integer.TryParse(myDPT.ToValue(e.Value).ToString(), newValueINT) Then
                                     myCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(item.myDK, item.myDK.valuetyp, DateTime.Now, newValueINT, 0, 0.0, "", False)
                                     If HostSettings.DebugKNX Then LogInfo($"{SystemName} received: int {item.myDK.sName} {newValueINT}")
                                 End If
-                            Case clsDataKonfig.DataKonfigTyp.numeric
+                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                 Dim newValueDouble As Double
                                 ' ToString and Double.TryParse both use the current culture,
                                 ' so the round trip matches, e.g. 21.5 as "21,5" on a German

@@ -49,7 +49,7 @@ Public Class IO_MQTTBroker
             Dim value As String = args.ApplicationMessage.ConvertPayloadToString
             Select Case item.DataKonfig.valuetyp
 
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     Dim newvalue As Integer = 0
                     ' Only integer payloads count for Bool. "true" fails to parse and the message
                     ' is dropped without a write.
@@ -63,14 +63,14 @@ Public Class IO_MQTTBroker
                             _Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(item.DataKonfig, item.DataKonfig.valuetyp, Date.Now, 0, newvalue, 0, "")
                         End If
                     End If
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     Dim newvalue As Integer = 0
                     If Integer.TryParse(value, CultureInfo.CreateSpecificCulture("en-US"), newvalue) Then
                         If item.DataKonfig.lastvalueint <> CInt(newvalue) Then
                             _Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(item.DataKonfig, item.DataKonfig.valuetyp, Date.Now, newvalue, 0, 0, "")
                         End If
                     End If
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     Dim newvalue As Double = 0
                     ' The en-US culture makes "21.5" read as 21.5 whatever the host's regional
                     ' settings are.
@@ -80,10 +80,10 @@ Public Class IO_MQTTBroker
                         End If
                     End If
                 ' Text and combu8 have no change check, so every message is written.
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     _Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(item.DataKonfig, item.DataKonfig.valuetyp, Date.Now, 0, 0, 0, value)
 
-                Case clsDataKonfig.DataKonfigTyp.combu8
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     _Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(item.DataKonfig, item.DataKonfig.valuetyp, Date.Now, 0, 0, 0, value)
 
 

@@ -51,7 +51,7 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
             ' Words beyond the size of the type are ignored, except for Text, which decodes
             ' all of them.
             Select Case datatype
-                Case ModbusDataType.digital
+                Case ModbusDataType.Bool
                     ' Only the first word decides; any nonzero bit pattern in it gives True.
                     result = BitConverter.ToInt16(neubyte, 0) <> 0
                 Case ModbusDataType.UInt16
@@ -65,7 +65,7 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
                 Case ModbusDataType.float
                     result = BitConverter.ToSingle(neubyte, 0)
 
-                Case ModbusDataType.Text
+                Case ModbusDataType.ASCII
                     Dim enc As New System.Text.ASCIIEncoding()
                     ' ASCII decoding turns bytes above 0x7F into '?' and keeps zero padding
                     ' bytes as NUL characters.
@@ -74,7 +74,7 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
                     result = BitConverter.ToInt64(neubyte, 0)
                 Case ModbusDataType.UInt64
                     result = BitConverter.ToUInt64(neubyte, 0)
-                Case ModbusDataType.Double
+                Case ModbusDataType.Float64
                     result = BitConverter.ToDouble(neubyte, 0)
                 Case Else
                     result = ""
@@ -100,133 +100,133 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
 
         Try
             Select Case datatype
-                Case ModbusDataType.digital
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
-                        If DK.get_lastvaluebool <> 0 Then resultByte = BitConverter.GetBytes(-1) Else resultByte = BitConverter.GetBytes(0)
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        If DK.get_lastvalueint <> 0 Then resultByte = BitConverter.GetBytes(-1) Else resultByte = BitConverter.GetBytes(0)
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
+                Case ModbusDataType.Bool
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
+                        If DK.lastvaluebool <> 0 Then resultByte = BitConverter.GetBytes(-1) Else resultByte = BitConverter.GetBytes(0)
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        If DK.lastvalueint <> 0 Then resultByte = BitConverter.GetBytes(-1) Else resultByte = BitConverter.GetBytes(0)
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
                     End If
 
 
                 Case ModbusDataType.UInt16
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
                         ' Convert rounds the scaled Double to the nearest value, halves to
                         ' even (2.5 becomes 2). It throws OverflowException outside the type
                         ' range, e.g. for a negative value here. The exception is logged and
                         ' the zero registers sized above are returned.
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt16(DK.get_lastvaluebool * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt16(DK.get_lastvalueint * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_numeric_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt16(DK.get_lastvaluenumeric * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluenumeric.ToString
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt16(DK.lastvaluebool * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt16(DK.lastvalueint * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric Then
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt16(DK.lastvaluenumeric * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluenumeric.ToString
                     End If
                 Case ModbusDataType.int16
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToInt16(DK.get_lastvaluebool * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToInt16(DK.get_lastvalueint * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
+                        resultByte = BitConverter.GetBytes(Convert.ToInt16(DK.lastvaluebool * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        resultByte = BitConverter.GetBytes(Convert.ToInt16(DK.lastvalueint * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
                     Else
                         ' Unlike UInt16, this branch and those of the wider types read
-                        ' get_lastvaluenumeric for every valuetyp other than bool and int,
+                        ' lastvaluenumeric for every valuetyp other than bool and int,
                         ' text included.
-                        resultByte = BitConverter.GetBytes(Convert.ToInt16(DK.get_lastvaluenumeric * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluenumeric.ToString
+                        resultByte = BitConverter.GetBytes(Convert.ToInt16(DK.lastvaluenumeric * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluenumeric.ToString
                     End If
 
                 Case ModbusDataType.UInt32
                     ' The register count is set before converting, so a failed conversion
                     ' still returns this many zero words.
                     result_Convert = Array.CreateInstance(GetType(UShort), 2)
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt32(DK.get_lastvaluebool * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt32(DK.get_lastvalueint * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt32(DK.lastvaluebool * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt32(DK.lastvalueint * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
                     Else
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt32(DK.get_lastvaluenumeric * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluenumeric.ToString
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt32(DK.lastvaluenumeric * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluenumeric.ToString
                     End If
 
                 Case ModbusDataType.int32
                     result_Convert = Array.CreateInstance(GetType(UShort), 2)
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToInt32(DK.get_lastvaluebool * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToInt32(DK.get_lastvalueint * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
+                        resultByte = BitConverter.GetBytes(Convert.ToInt32(DK.lastvaluebool * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        resultByte = BitConverter.GetBytes(Convert.ToInt32(DK.lastvalueint * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
                     Else
-                        resultByte = BitConverter.GetBytes(Convert.ToInt32(DK.get_lastvaluenumeric * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluenumeric.ToString
+                        resultByte = BitConverter.GetBytes(Convert.ToInt32(DK.lastvaluenumeric * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluenumeric.ToString
                     End If
 
                 Case ModbusDataType.int64
                     result_Convert = Array.CreateInstance(GetType(UShort), 4)
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToInt64(DK.get_lastvaluebool * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToInt64(DK.get_lastvalueint * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
+                        resultByte = BitConverter.GetBytes(Convert.ToInt64(DK.lastvaluebool * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        resultByte = BitConverter.GetBytes(Convert.ToInt64(DK.lastvalueint * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
                     Else
-                        resultByte = BitConverter.GetBytes(Convert.ToInt64(DK.get_lastvaluenumeric * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluenumeric.ToString
+                        resultByte = BitConverter.GetBytes(Convert.ToInt64(DK.lastvaluenumeric * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluenumeric.ToString
                     End If
 
                 Case ModbusDataType.UInt64
                     result_Convert = Array.CreateInstance(GetType(UShort), 4)
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt64(DK.get_lastvaluebool * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt64(DK.get_lastvalueint * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt64(DK.lastvaluebool * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt64(DK.lastvalueint * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
                     Else
-                        resultByte = BitConverter.GetBytes(Convert.ToUInt64(DK.get_lastvaluenumeric * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluenumeric.ToString
+                        resultByte = BitConverter.GetBytes(Convert.ToUInt64(DK.lastvaluenumeric * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluenumeric.ToString
                     End If
 
                 Case ModbusDataType.float
                     result_Convert = Array.CreateInstance(GetType(UShort), 2)
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToSingle(DK.get_lastvaluebool * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToSingle(DK.get_lastvalueint * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
+                        resultByte = BitConverter.GetBytes(Convert.ToSingle(DK.lastvaluebool * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        resultByte = BitConverter.GetBytes(Convert.ToSingle(DK.lastvalueint * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
                     Else
-                        resultByte = BitConverter.GetBytes(Convert.ToSingle(DK.get_lastvaluenumeric * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluenumeric.ToString
+                        resultByte = BitConverter.GetBytes(Convert.ToSingle(DK.lastvaluenumeric * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluenumeric.ToString
                     End If
 
-                Case ModbusDataType.Double
+                Case ModbusDataType.Float64
                     result_Convert = Array.CreateInstance(GetType(UShort), 4)
-                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_bool_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToDouble(DK.get_lastvaluebool * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluebool.ToString
-                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp.x_int_ Then
-                        resultByte = BitConverter.GetBytes(Convert.ToDouble(DK.get_lastvalueint * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvalueint.ToString
+                    If DK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool Then
+                        resultByte = BitConverter.GetBytes(Convert.ToDouble(DK.lastvaluebool * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluebool.ToString
+                    ElseIf DK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Then
+                        resultByte = BitConverter.GetBytes(Convert.ToDouble(DK.lastvalueint * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvalueint.ToString
                     Else
-                        resultByte = BitConverter.GetBytes(Convert.ToDouble(DK.get_lastvaluenumeric * Faktor))
-                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluenumeric.ToString
+                        resultByte = BitConverter.GetBytes(Convert.ToDouble(DK.lastvaluenumeric * Faktor))
+                        If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluenumeric.ToString
                     End If
 
-                Case ModbusDataType.Text
+                Case ModbusDataType.ASCII
                     '(2 chars into one register)
-                    result_Convert = Array.CreateInstance(GetType(UShort), DK.get_lastvaluetext.Length \ 2 + DK.get_lastvaluetext.Length Mod 2)
+                    result_Convert = Array.CreateInstance(GetType(UShort), DK.lastvaluetext.Length \ 2 + DK.lastvaluetext.Length Mod 2)
                     ' Non-ASCII characters become '?', so each character stays exactly one
                     ' byte.
-                    resultByte = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.ASCII, System.Text.Encoding.Unicode.GetBytes(DK.get_lastvaluetext))
-                    If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.get_lastvaluetext.ToString
+                    resultByte = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.ASCII, System.Text.Encoding.Unicode.GetBytes(DK.lastvaluetext))
+                    If HostSettings.DebugModBus Then ModbusDebugInfoString = DK.lastvaluetext.ToString
                 Case Else
                     ' An unlisted datatype makes the method return Nothing, after an error is
                     ' logged.
@@ -275,40 +275,40 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
             Dim NewBoolValue As Integer
             Dim NewNumericValue As Double
             Select Case DK.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.x_int_
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' The cast rounds the raw value to Integer before scaling, and the product
                     ' is rounded again on assignment, with halves going to even. For example,
                     ' raw 2.6 with Faktor 0.5 gives 3 * 0.5 = 1.5, which becomes 2.
                     NewIntValue = CType(_newValue, Integer) * Faktor
                     ' A write happens only when the scaled value differs from the cached one,
                     ' so repeated polls of the same value write nothing.
-                    If DK.get_lastvalueint <> NewIntValue Then
+                    If DK.lastvalueint <> NewIntValue Then
                         DBC.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, CInt(DK.valuetyp), DateTime.Now, NewIntValue, 0, 0, "", False, False, Nothing, DateTime.MinValue)
                         If HostSettings.DebugModBus Then LogInfo($"[Modbus master] Writing to DB: {DK.sName} : {NewIntValue}")
                     End If
                     NewIntValue = 0
-                Case clsDataKonfig.DataKonfigTyp.x_bool_
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     ' Faktor is not applied here, and any nonzero value counts as 1. However,
                     ' a Double such as 0.4 rounds to 0 in the cast and is stored as 0.
                     If CType(_newValue, Integer) <> 0 Then
                         NewBoolValue = 1
                     End If
-                    If DK.get_lastvaluebool <> NewBoolValue Then
+                    If DK.lastvaluebool <> NewBoolValue Then
                         DBC.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, CInt(DK.valuetyp), DateTime.Now, 0, NewBoolValue, 0, "", False, False, Nothing, DateTime.MinValue)
                         If HostSettings.DebugModBus Then LogInfo($"[Modbus master] Writing to DB: {DK.sName} : {NewBoolValue}")
                     End If
                     NewBoolValue = 0
-                Case clsDataKonfig.DataKonfigTyp.x_numeric_
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     ' Numeric values are written on every call, without the change check the
                     ' other types use.
                     NewNumericValue = CType(_newValue, Double) * Faktor
                     DBC.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, CInt(DK.valuetyp), DateTime.Now, 0, 0, NewNumericValue, "", False, False, Nothing, DateTime.MinValue)
                     If HostSettings.DebugModBus Then LogInfo($"[Modbus master] Writing to DB: {DK.sName} :{NewNumericValue}")
                     NewNumericValue = 0.0
-                Case clsDataKonfig.DataKonfigTyp.x_text_
+                Case clsDataKonfig.DataKonfigTyp._String
                     ' VB string comparison treats Nothing as empty, so a Nothing value against
                     ' empty cached text writes nothing.
-                    If DK.get_lastvaluetext <> CType(_newValue, String) Then
+                    If DK.lastvaluetext <> CType(_newValue, String) Then
                         DBC.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, CInt(DK.valuetyp), DateTime.Now, 0, 0, 0, CStr(_newValue), False, False, Nothing, DateTime.MinValue)
                         If HostSettings.DebugModBus Then LogInfo($"[Modbus master] Writing to DB:{DK.sName} : {_newValue}")
                     End If

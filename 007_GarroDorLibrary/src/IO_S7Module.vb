@@ -169,31 +169,31 @@ Public Class IO_S7Module
             ' Sharp7's Get helpers convert from the controller's big-endian layout. A Position
             ' past the buffer end throws, is logged, and leaves the data point unchanged.
             Select Case MyInfo.Typ
-                Case S7Types.BIT
+                Case S7Types._Bit
                     Dim MyBit As Boolean = Sharp7.S7.GetBitAt(readBuffer, MyInfo.Position, MyInfo.BitPosition)
                     If MyBit Then
                         MyProcessedValue = 1
                     Else
                         MyProcessedValue = 0
                     End If
-                Case S7Types.BYTE
+                Case S7Types._Byte
                     MyProcessedValue = Sharp7.S7.GetByteAt(readBuffer, MyInfo.Position)
-                Case S7Types.CHAR
-                Case S7Types.S5TIME
-                Case S7Types.DINT
+                Case S7Types._Char
+                Case S7Types._S5Time
+                Case S7Types._DInt
                     MyProcessedValue = Sharp7.S7.GetDIntAt(readBuffer, MyInfo.Position)
 
-                Case S7Types.DWORD
+                Case S7Types._DWord
                     MyProcessedValue = Sharp7.S7.GetDWordAt(readBuffer, MyInfo.Position)
 
-                Case S7Types.INT
+                Case S7Types._Int
                     MyProcessedValue = Sharp7.S7.GetIntAt(readBuffer, MyInfo.Position)
 
-                Case S7Types.REAL
+                Case S7Types._Real
                     MyProcessedValue = Sharp7.S7.GetRealAt(readBuffer, MyInfo.Position)
-                Case S7Types.TIMESPAN
+                Case S7Types._Time
                     MyProcessedValue = Sharp7.S7.GetS7TimespanAt(readBuffer, MyInfo.Position)
-                Case S7Types.WORD
+                Case S7Types._Word
                     MyProcessedValue = Sharp7.S7.GetWordAt(readBuffer, MyInfo.Position)
                 Case Else
                     ' Types not listed here leave the data point untouched.
@@ -234,7 +234,7 @@ Public Class IO_S7Module
             ' Nun zugriff serialisieren.
             SyncLock MyEnhancedObj._LockObjectWrite
                 ' Sind wir Byte alignend?
-                If MyConfig.Typ = S7Types.BIT Then
+                If MyConfig.Typ = S7Types._Bit Then
                     ' Bits are sent as a whole byte. Every write config at the same byte Position
                     ' is rebuilt from its data point, so sending one bit also resends its
                     ' neighbours. Example: bits 0 and 3 at Position 4 with values "1" and "0" give
@@ -327,40 +327,40 @@ Public Class IO_S7Module
         Dim MyReturn As Boolean = True
         Try
             Select Case MyConfig.Typ
-                Case S7Types.BIT
+                Case S7Types._Bit
                     Dim MyBit As Boolean = False
                     ' Only the exact text "1" sets the bit. Any other value clears it.
                     If MyConfig.realDKRef.LastValue = "1" Then
                         MyBit = True
                     End If
                     Sharp7.S7.SetBitAt(db1Buffer, 0, MyConfig.BitPosition, MyBit)
-                Case S7Types.BYTE
+                Case S7Types._Byte
                     ' Convert throws on text that does not parse or does not fit, for example
                     ' "300" as a byte. The error is logged and False is returned. Number parsing
                     ' uses the current culture.
                     Dim MyByte As Byte = Convert.ToByte(MyConfig.realDKRef.LastValue)
                     Sharp7.S7.SetByteAt(db1Buffer, 0, MyByte)
-                Case S7Types.CHAR
+                Case S7Types._Char
                     Dim MyChar As String = MyConfig.realDKRef.LastValue
                     Sharp7.S7.SetCharsAt(db1Buffer, 0, MyChar)
-                Case S7Types.S5TIME
+                Case S7Types._S5Time
                     Dim MyS5Time As Integer = Convert.ToInt32(MyConfig.realDKRef.LastValue)
-                Case S7Types.DINT
+                Case S7Types._DInt
                     Dim MyDINT As Integer = Convert.ToInt32(MyConfig.realDKRef.LastValue)
                     Sharp7.S7.SetDIntAt(db1Buffer, 0, MyDINT)
-                Case S7Types.DWORD
+                Case S7Types._DWord
                     Dim MyDWord As UInteger = Convert.ToUInt32(MyConfig.realDKRef.LastValue)
                     Sharp7.S7.SetDWordAt(db1Buffer, 0, MyDWord)
-                Case S7Types.INT
+                Case S7Types._Int
                     Dim MyInt16 As Short = Convert.ToInt16(MyConfig.realDKRef.LastValue)
                     Sharp7.S7.SetIntAt(db1Buffer, 0, MyInt16)
-                Case S7Types.REAL
+                Case S7Types._Real
                     Dim MyReal As Single = Convert.ToSingle(MyConfig.realDKRef.LastValue)
                     Sharp7.S7.SetRealAt(db1Buffer, 0, MyReal)
-                Case S7Types.TIMESPAN
+                Case S7Types._Time
                     Dim MyTimeSpan As TimeSpan = TimeSpan.Parse(MyConfig.realDKRef.LastValue)
                     Sharp7.S7.SetS7TimespanAt(db1Buffer, 0, MyTimeSpan)
-                Case S7Types.WORD
+                Case S7Types._Word
                     Dim MyUInt16 As UShort = Convert.ToUInt16(MyConfig.realDKRef.LastValue)
                     Sharp7.S7.SetWordAt(db1Buffer, 0, MyUInt16)
                 Case Else

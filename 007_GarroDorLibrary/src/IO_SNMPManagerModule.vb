@@ -185,16 +185,16 @@ Public Class SNMPManager
             Dim src As ISnmpData = Nothing
 
             Select Case ciWa.DK.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     ' Bool is sent as an integer scaled by Faktor. The other types are sent as raw
                     ' bytes in machine byte order, or as text.
-                    src = New Integer32(dk.get_lastvalueint(True, 1) * ciWa.Faktor)
-                Case clsDataKonfig.DataKonfigTyp.Digital
-                    src = New OctetString(BitConverter.GetBytes(dk.get_lastvaluebool(True, 1)))
-                Case clsDataKonfig.DataKonfigTyp.Numerisch
-                    src = New OctetString(BitConverter.GetBytes(dk.get_lastvaluenumeric(True, 1) * ciWa.Faktor))
-                Case clsDataKonfig.DataKonfigTyp.zeichen
-                    src = New OctetString(dk.get_lastvaluetext(True, 1))
+                    src = New Integer32(dk.lastvalueint(True, 1) * ciWa.Faktor)
+                Case clsDataKonfig.DataKonfigTyp._Bool
+                    src = New OctetString(BitConverter.GetBytes(dk.lastvaluebool(True, 1)))
+                Case clsDataKonfig.DataKonfigTyp._Numeric
+                    src = New OctetString(BitConverter.GetBytes(dk.lastvaluenumeric(True, 1) * ciWa.Faktor))
+                Case clsDataKonfig.DataKonfigTyp._String
+                    src = New OctetString(dk.lastvaluetext(True, 1))
                 Case Else
                     src = New [Null]
             End Select

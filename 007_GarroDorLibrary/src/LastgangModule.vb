@@ -69,7 +69,7 @@ Public Class LastgangModule
     Public Sub ErzeugeLastgang(lastgangSName As String,
                                refSName As String,
                                Optional bez As String = "",
-                               Optional mode As clsLastgang.CalculationMode = clsLastgang.CalculationMode.Month,
+                               Optional mode As clsLastgang.CalculationMode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek,
                                Optional von As Date = Nothing,
                                Optional bis As Date = Nothing,
                                Optional autocalc As Integer = 0)
@@ -166,13 +166,13 @@ Public Class LastgangModule
 
             'wochentag ermitteln
             'Summenwerte oder Prozentwerte sind nicht relevant fürs auslesen, die Berechnung wird ja per Array aufgebaut
-            If lastgang.CalcMode = clsLastgang.CalculationMode.Month Then 'Salden 7
+            If lastgang.CalcMode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then 'Salden 7
                 ' DayOfWeek gives 0 for Sunday up to 6 for Saturday and is used directly as the
                 ' row of the 7x24 array.
                 Dim HVDay As Integer = abfrageDatum.DayOfWeek
                 Dim HVHour As Integer = abfrageDatum.Hour
                 result = lastgang.ParsedValues(HVDay, HVHour)
-            ElseIf lastgang.CalcMode = clsLastgang.CalculationMode.Year Then 'Salden 2
+            ElseIf lastgang.CalcMode = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then 'Salden 2
                 Dim dayInArray As Integer
                 Dim HVDayValue As Integer = abfrageDatum.DayOfWeek
                 ' Year mode has three rows: 0 is Sunday, 1 is Monday to Friday, 2 is Saturday. For
@@ -187,7 +187,7 @@ Public Class LastgangModule
                 End Select
                 Dim HVHour As Integer = abfrageDatum.Hour
                 result = lastgang.ParsedValues(dayInArray, HVHour)
-            ElseIf lastgang.CalcMode = clsLastgang.CalculationMode.CorrectionDay Then 'Salden 0
+            ElseIf lastgang.CalcMode = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then 'Salden 0
                 ' hetzt normale Tage raus um diese für das Summarisch in z.b. spalte 0 zu haben
                 Dim HVHour As Integer = abfrageDatum.Hour
                 ' CorrectionDay keeps a single row, so the weekday of the query date is ignored.
@@ -210,7 +210,7 @@ Public Class LastgangModule
 
             If lastgang Is Nothing Then Exit Sub
 
-            If lastgang.CalcMode = clsLastgang.CalculationMode.Month Then ' Kalkulationsmodus 0
+            If lastgang.CalcMode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then ' Kalkulationsmodus 0
                 ' Rows follow DayOfWeek numbering, with 0 for Sunday, as the 7x24 array is filled.
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Sonntag", 0)
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Montag", 1)
@@ -219,11 +219,11 @@ Public Class LastgangModule
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Donnerstag", 4)
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Freitag", 5)
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Samstag", 6)
-            ElseIf lastgang.CalcMode = clsLastgang.CalculationMode.Year Then ' Kalkulationsmodus 1
+            ElseIf lastgang.CalcMode = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then ' Kalkulationsmodus 1
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Sonntag", 0)
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Werktage", 1)
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Samstag", 2)
-            ElseIf lastgang.CalcMode = clsLastgang.CalculationMode.CorrectionDay Then 'Kalkulationsmodus 2
+            ElseIf lastgang.CalcMode = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then 'Kalkulationsmodus 2
                 CreateHistoryValueDKForDiagram(lastgang, diagrammDKSName & "_Wochentag", 0)
             Else
                 Throw New Exception($"Mode {lastgang.CalcMode} in Lastgang {lastgang.SName} is not valid")
@@ -248,12 +248,12 @@ Public Class LastgangModule
                 dk = New clsDataKonfig With {
                     .bez = dkSName,
                     .history = 1,
-                    .valuetyp = clsDataKonfig.DataKonfigTyp.SpeicherWert,
+                    .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
                     .lastvalueupdate = Date.Now,
                     .sName = dkSName
                 }
 
-                Dim r = cache.xNetDB.WriteDataKonfigs(enumDKWriteType.SpeicherWert.GetDKWriteInput, dk.ToList)
+                Dim r = cache.xNetDB.WriteDataKonfigs(enumDKWriteType.upsertFullBySNameReturningID.GetDKWriteInput, dk.ToList)
                 ' The ID from the insert is set before the entry is cached and pushed, so clients
                 ' receive the stored ID.
                 dk.ID = r.Results(0).ReturningValues(0).ReturningValue
@@ -417,7 +417,7 @@ Public Class LastgangModule
         Try
             If values Is Nothing Then Return resultArray
 
-            If mode = clsLastgang.CalculationMode.Month Then
+            If mode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
                 ' Weekday and Hour are used directly as indexes, so they must already be 0-6 and
                 ' 0-23. A later entry for the same cell overwrites an earlier one and is not added
                 ' to it.
@@ -430,7 +430,7 @@ Public Class LastgangModule
                     resultArray(weekday, hour) = values(idx).Value
                 Next
 
-            ElseIf mode = clsLastgang.CalculationMode.Year Then
+            ElseIf mode = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then
                 ' Here Weekday must already be the row number 0-2 of Sunday, working days and
                 ' Saturday.
                 ReDim resultArray(2, 23)
@@ -442,7 +442,7 @@ Public Class LastgangModule
                     resultArray(weekday, hour) = values(idx).Value
                 Next
 
-            ElseIf mode = clsLastgang.CalculationMode.CorrectionDay Then
+            ElseIf mode = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then
                 ' Only the hour is used, so every entry falls into row 0.
                 ReDim resultArray(0, 23)
 
@@ -505,11 +505,11 @@ Public Class LastgangModule
         Dim result(0, 0) As Double
         Try
 
-            If calculationMode = clsLastgang.CalculationMode.Month Then
+            If calculationMode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
                 ReDim result(6, 23)
-            ElseIf calculationMode = clsLastgang.CalculationMode.Year Then
+            ElseIf calculationMode = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then
                 ReDim result(2, 23)
-            ElseIf calculationMode = clsLastgang.CalculationMode.CorrectionDay Then
+            ElseIf calculationMode = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then
                 ReDim result(0, 23)
             Else
                 Throw New Exception($"Mode {calculationMode} not supported.")

@@ -272,12 +272,12 @@ Public Class MacroModule
             cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(cache.xNetDKActivityLog, cache.xNetDKActivityLog.valuetyp, CDate(cache.xNetDKDateTime.LastValue), 0, 0, 0, $"CustomMacroInvoke:{invoke.GetInvokeInfo()}", False, False, Nothing, DateTime.MinValue)
 
             Dim macrosToInvoke As New List(Of clsMacro)
-            If invoke.InvokeType = ManualMacroInvokeType.singlemacro Then
+            If invoke.InvokeType = ManualMacroInvokeType.macro Then
                 Dim singleMacro = cache.CachedMacros.FirstOrDefault(Function(mac) mac.istAktiv = 1 AndAlso mac.sName = invoke.MacroSName)
                 If Not IsNothing(singleMacro) Then
                     macrosToInvoke.Add(singleMacro)
                 End If
-            ElseIf invoke.InvokeType = ManualMacroInvokeType.singletemplate Then
+            ElseIf invoke.InvokeType = ManualMacroInvokeType.macrovorlage Then
                 ' For singletemplate, MacroSName holds the template name, and every active macro
                 ' using that template is run. Any other InvokeType runs nothing.
                 Dim allByTemplate = cache.CachedMacros.Where(Function(mac) mac.istAktiv = 1 AndAlso mac.refMacroVorlage = invoke.MacroSName)
@@ -433,7 +433,7 @@ Public Class MacroModule
             Dim cache = MyBase.HostCacheInstance
             ' hier muss unterschieden werden ob das Makro-DK eine Vorlage hat (dann kompilierte Code nutzen)
 
-            If (_Macro.MacroTypeBasedOnMetaData = MetaMacroType.Simon_v3) Then
+            If (_Macro.MacroTypeBasedOnMetaData = MetaMacroType.CustomMacro) Then
                 _CodeCompiler.InvokeMacro(_Macro.ID, MacroAssembly, MacroClassObject, cache, _Macro, _Trigger, _Worker)
 
                 If HostSettings.DebugShowMacros Then
@@ -572,7 +572,7 @@ Public Class MacroModule
             For Each mDT In activeMacro.UsedInputAndTriggerDKs
                 ' This is the same replacement applied when triggers are registered, so handler
                 ' removal targets the same data points.
-                mDT.SName = _CodeCompiler.ReplaceInMacro(mDT.SName, enumMacroTextType.output)
+                mDT.SName = _CodeCompiler.ReplaceInMacro(mDT.SName, enumMacroTextType.unknown)
 
                 Dim dks = EvaluateRegexTriggerDKs(cache, mDT.SName)
                 For Each dk In dks
@@ -715,7 +715,7 @@ Public Class MacroModule
             End If
 
             For Each mDT In activeMacro.UsedInputAndTriggerDKs.Where(Function(x) x.IsTrigger AndAlso Not String.IsNullOrEmpty(x.SName))
-                mDT.SName = _CodeCompiler.ReplaceInMacro(mDT.SName, enumMacroTextType.output)
+                mDT.SName = _CodeCompiler.ReplaceInMacro(mDT.SName, enumMacroTextType.unknown)
 
                 Dim dks = EvaluateRegexTriggerDKs(cache, mDT.SName)
 
@@ -810,9 +810,9 @@ Public Class MacroModule
 
                 macro.MetaData = metaData.GetFullMetaData()
 
-                If macro.MetaData.MetaMacroType = MetaMacroType.Simon_v2 Then
+                If macro.MetaData.MetaMacroType = MetaMacroType.Templated Then
 
-                    macro.MacroTypeBasedOnMetaData = MetaMacroType.Simon_v2
+                    macro.MacroTypeBasedOnMetaData = MetaMacroType.Templated
                     macrotemplate = templates.FirstOrDefault(Function(x) x.sName = macro.MetaData.MacroTemplate)
                 End If
 
@@ -837,7 +837,7 @@ Public Class MacroModule
     End Sub
 
     Private Sub HandleMacroMetaDataTriggers(macro As clsMacro, template As clsMacroVorlage)
-        If macro.MacroTypeBasedOnMetaData = MetaMacroType.Simon_v2 Then
+        If macro.MacroTypeBasedOnMetaData = MetaMacroType.Templated Then
             ' macro is templated, add dKs from template!
             AddInputTriggerAndOutputDksForTemplatedMacros(macro, template)
 
@@ -907,7 +907,7 @@ Public Class MacroModule
                     ' metadata. Other inputs name a data point, whose real name also replaces
                     ' SName so triggers bind to it. A placeholder with no Replaces entry stays
                     ' unresolved.
-                    If metaVal.InputType = MetaValueInputType.fixed Then
+                    If metaVal.InputType = MetaValueInputType.FixValue Then
                         macro.InputDKDictionary.Add(mdtd.PName, New clsDataKonfig With {.valuetyp = metaVal.ValueType})
                         macro.InputDKDictionary(mdtd.PName).LastValue = metaVal.Value
 
@@ -943,7 +943,7 @@ Public Class MacroModule
         If template Is Nothing Then
             Exit Sub
         End If
-        macro.MacroTypeBasedOnMetaData = MetaMacroType.Simon_v2
+        macro.MacroTypeBasedOnMetaData = MetaMacroType.Templated
 
 
         ' dt: wird völlig für Legacy-DKs in Vorlage verwendet, wenn es das Metadata Event nicht gibt

@@ -152,19 +152,19 @@ Public Class NModbus_Master
                         If Await rd.myMBConnection.checkConnectionAsync Then
                             Try
                                 Select Case rd.FuncType
-                                    Case ModbusFunctionType.readCoils
+                                    Case ModbusFunctionType.Coil
                                         ' CByte and CUShort throw if SlaveId is over 255 or an
                                         ' address or count is over 65535. The catch below counts
                                         ' that as a read error.
                                         readValues = Await rd.myMBConnection.myModBusIPMaster.ReadCoilsAsync(CByte(rd.SlaveId), CUShort(rd.StartAddress), CUShort(rd.NumberOfPoints))
                                         rd.WriteValues2DB(readValues)
-                                    Case ModbusFunctionType.readInputs
+                                    Case ModbusFunctionType.DiscreteInput
                                         readValues = Await rd.myMBConnection.myModBusIPMaster.ReadInputsAsync(CByte(rd.SlaveId), CUShort(rd.StartAddress), CUShort(rd.NumberOfPoints))
                                         rd.WriteValues2DB(readValues)
-                                    Case ModbusFunctionType.ReadInputRegisters
+                                    Case ModbusFunctionType.InputRegister
                                         readValuesUint = Await rd.myMBConnection.myModBusIPMaster.ReadInputRegistersAsync(CByte(rd.SlaveId), CUShort(rd.StartAddress), CUShort(rd.NumberOfPoints))
                                         rd.WriteValues2DB(readValuesUint)
-                                    Case ModbusFunctionType.ReadHoldingRegisters
+                                    Case ModbusFunctionType.HoldingRegister
                                         readValuesUint = Await rd.myMBConnection.myModBusIPMaster.ReadHoldingRegistersAsync(CByte(rd.SlaveId), CUShort(rd.StartAddress), CUShort(rd.NumberOfPoints))
                                         rd.WriteValues2DB(readValuesUint)
                                     ' An unknown function type is only logged and does not count

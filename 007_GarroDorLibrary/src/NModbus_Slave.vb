@@ -47,7 +47,7 @@ Public Class NModbus_Slave
                 AddHandler slave.ModbusSlaveRequestReceived, AddressOf OnModbusSlaveRequestReceived
                 AddHandler slave.WriteComplete, AddressOf OnModbusSlaveWriteComplete
                 ' Start up as a seperate thread
-                Task.Run(Async Function() Await slave.ListenAsync())
+                Task.Run(Function() slave.ListenAsync())
                 If HostSettings.DebuggerVersion OrElse HostSettings.DebugModBus Then
                     LogInfoForHostStartUpAndPush($"{SystemName} started Server {config.SName} on Port {config.Port} UnitID {ID} with {config.DKAddrs.Count} datapoints")
                 End If
@@ -72,13 +72,13 @@ Public Class NModbus_Slave
 
             Select Case e.Message.FunctionCode
                 Case 1
-                    ModbusFunctionCode = ModbusFunctionType.ReadCoilStatus
+                    ModbusFunctionCode = ModbusFunctionType.Coil
                 Case 2
-                    ModbusFunctionCode = ModbusFunctionType.ReadInputStatus
+                    ModbusFunctionCode = ModbusFunctionType.DiscreteInput
                 Case 3
-                    ModbusFunctionCode = ModbusFunctionType.ReadHoldingRegister
+                    ModbusFunctionCode = ModbusFunctionType.HoldingRegister
                 Case 4
-                    ModbusFunctionCode = ModbusFunctionType.ReadInputRegister
+                    ModbusFunctionCode = ModbusFunctionType.InputRegister
                 Case Else
                     ' return Null in read requests for unsupported function codes
                     Exit Sub
@@ -93,13 +93,13 @@ Public Class NModbus_Slave
             ' Clear modbus slave values
             For Counter As Integer = ModbusStartAddress + 1 To ModbusStartAddress + ModbusDataLength
                 Select Case ModbusFunctionCode
-                    Case SiMon_Classes.ModbusFunctionType.ReadCoilStatus
+                    Case SiMon_Classes.ModbusFunctionType.Coil
                         device.DataStore.CoilDiscretes(Counter) = False
-                    Case SiMon_Classes.ModbusFunctionType.ReadInputStatus
+                    Case SiMon_Classes.ModbusFunctionType.DiscreteInput
                         device.DataStore.InputDiscretes(Counter) = False
-                    Case SiMon_Classes.ModbusFunctionType.ReadHoldingRegister
+                    Case SiMon_Classes.ModbusFunctionType.HoldingRegister
                         device.DataStore.HoldingRegisters(Counter) = Nothing
-                    Case SiMon_Classes.ModbusFunctionType.ReadInputRegister
+                    Case SiMon_Classes.ModbusFunctionType.InputRegister
                         device.DataStore.InputRegisters(Counter) = Nothing
                 End Select
             Next
@@ -120,7 +120,7 @@ Public Class NModbus_Slave
 
                     Dim clsDataKonfServer As clsDataKonfig = Nothing
                     If Not _Cache.NewDKCacheDictionary.TryGetValue(Device0.DKName, clsDataKonfServer) Then
-                        clsDataKonfServer = New clsDataKonfig With {.valuetyp = clsDataKonfig.DataKonfigTyp.dktyp_NONE}
+                        clsDataKonfServer = New clsDataKonfig With {.valuetyp = clsDataKonfig.DataKonfigTyp._nix}
                     End If
 
                     ' ... read access to Siemens DB and to convert modbus value

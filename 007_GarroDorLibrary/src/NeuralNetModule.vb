@@ -66,7 +66,7 @@ Public Class NeuralNetModule
     Private Sub OnTrainTimerEvent(ByVal source As Object, ByVal e As ElapsedEventArgs)
         Dim cache As clsCache = HostCacheInstance
 
-        For Each Net In Me._CachedNeuralNetworks
+        For Each Net As xNet_ANN In Me._CachedNeuralNetworks
             ' The config is looked up by name on every tick, so changes in the cache to the
             ' interval or the last date take effect.
             Dim NetConfig = cache.CachedNeuralNetConfig.FirstOrDefault(Function(x) x.sname = Net.Name)

@@ -74,13 +74,13 @@ Public Class OPCClient
         Dim value As DataValue = New DataValue()
 
         Select Case item.DK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.integervalue
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 value.Value = DKWrite.lastvalueint * item.Faktor
-            Case clsDataKonfig.DataKonfigTyp.boolvalue
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 value.Value = DKWrite.lastvaluebool <> 0
-            Case clsDataKonfig.DataKonfigTyp.numericvalue
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 value.Value = CDbl(DKWrite.lastvaluenumeric * item.Faktor)
-            Case clsDataKonfig.DataKonfigTyp.textvalue
+            Case clsDataKonfig.DataKonfigTyp._String
                 value.Value = DKWrite.lastvaluetext
             Case Else
                 value = Nothing

@@ -11,6 +11,7 @@ Public Module ObservableCollectionExtensions
     ''' <param name="valuesToDecrypt">List of strings, containing the strings of clsXNSystemBase.Bez which should be decrypted with the initInfo.CryptPW</param>
     ''' <param name="initInfo"></param>
     ''' <returns></returns>
+    <Runtime.CompilerServices.Extension>
     Public Function ToDecryptedClientList(input As ObservableCollection(Of clsXNSystem), valuesToDecrypt As List(Of String), initInfo As clsIniOutput) As ObservableCollection(Of clsXNSystem)
 
         ' Returns a new collection, and the input collection is never added to or removed from.

@@ -363,17 +363,17 @@ Public Class RedundanzModule
                         If success = True Then
                             'in Datenbank schreiben()
                             Select Case dk.valuetyp
-                                Case clsDataKonfig.DataKonfigTyp.onoff
+                                Case clsDataKonfig.DataKonfigTyp._Bool
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, 0, messageinhalt, 0, "", True, False, Nothing, Date.MinValue)
-                                Case clsDataKonfig.DataKonfigTyp.analog
+                                Case clsDataKonfig.DataKonfigTyp._Numeric
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, messageinhalt, 0, 0, "", True, False, Nothing, Date.MinValue)
-                                Case clsDataKonfig.DataKonfigTyp.doublewert
+                                Case clsDataKonfig.DataKonfigTyp._Numeric
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, 0, 0, messageinhalt, "", True, False, Nothing, Date.MinValue)
-                                Case clsDataKonfig.DataKonfigTyp.textnachricht
+                                Case clsDataKonfig.DataKonfigTyp._String
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, 0, 0, 0, messageinhalt, True, False, Nothing, Date.MinValue)
-                                Case clsDataKonfig.DataKonfigTyp.textnachricht_offline
+                                Case clsDataKonfig.DataKonfigTyp._String
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, 0, 0, 0, messageinhalt, True, False, Nothing, Date.MinValue)
-                                Case clsDataKonfig.DataKonfigTyp.datum_zeit
+                                Case clsDataKonfig.DataKonfigTyp._DateTime
                                     ' CDate uses the current culture, so a date text in another
                                     ' format throws and the value is not stored.
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, 0, 0, 0, "", True, False, Nothing, CDate(messageinhalt))

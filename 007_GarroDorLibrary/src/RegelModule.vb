@@ -26,7 +26,7 @@ Partial Public Class RegelModule
             LogInfoForHostStartUpAndPush($"{SystemName} init")
 
             For Each ff In _xCache.CachedFormeln
-                _xCache.AddToDataKCollIfNotExists(ff.sName, clsDataKonfig.DataKonfigTyp.InAndOut, "")
+                _xCache.AddToDataKCollIfNotExists(ff.sName, clsDataKonfig.DataKonfigTyp._String, "")
             Next
 
             ' Find must run before the IstAktiv filter because it sets IstAktiv to 0 on rules
@@ -61,14 +61,14 @@ Partial Public Class RegelModule
                 If FC.Contains(r.sName) = False Then
                     FC.Add(r.sName)
                     If _xCache.NewDKCacheDictionary.ContainsKey(r.sName) = False Then
-                        _xCache.AddToDataKCollIfNotExists(r.sName, clsDataKonfig.DataKonfigTyp.InAndOut, "")
+                        _xCache.AddToDataKCollIfNotExists(r.sName, clsDataKonfig.DataKonfigTyp._String, "")
                     End If
                 End If
                 For Each sName As String In r.UsedDKColl
                     If FC.Contains(sName) = False Then
                         FC.Add(sName)
                         If _xCache.NewDKCacheDictionary.ContainsKey(sName) = False Then
-                            _xCache.AddToDataKCollIfNotExists(sName, clsDataKonfig.DataKonfigTyp.InAndOut, "")
+                            _xCache.AddToDataKCollIfNotExists(sName, clsDataKonfig.DataKonfigTyp._String, "")
                         End If
                     End If
                 Next

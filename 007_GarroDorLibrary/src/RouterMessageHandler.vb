@@ -34,4 +34,19 @@ Partial Public Class RouterMessageHandler
             cache.RouterInfo.Client = Nothing
         End If
     End Sub
+
+    ''' <summary>
+    ''' Requests that come through the router are answered on the router socket they arrived on.
+    ''' </summary>
+    Private Sub RouterClient_TextFrameReceived(sender As Object, e As WebSockets.Events.TextFrameEventArgs)
+        Try
+            If (TypeOf sender Is WebSockets.Common.WebSocketBase) = False Then Return
+            Dim routerWS As WebSockets.Common.WebSocketBase = DirectCast(sender, WebSockets.Common.WebSocketBase)
+            Dim tmpJSONObject As Newtonsoft.Json.Linq.JObject = CalcWebsocketMessage(Newtonsoft.Json.Linq.JObject.Parse(e.Text), routerWS, True, "RouterClient_TextFrameReceived")
+            If tmpJSONObject Is Nothing OrElse tmpJSONObject.Count = 0 Then Return
+            routerWS.SendJObjectAfterEncryption(tmpJSONObject)
+        Catch ex As Exception
+            LogError(New Exception($"WebsocketData: |{e.Text}|", ex), False, False)
+        End Try
+    End Sub
 End Class

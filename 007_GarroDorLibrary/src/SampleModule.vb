@@ -13,6 +13,14 @@ Partial Public Class SampleModule
     Public Overrides Property ModuleID As SiMonModuleID = SiMonModuleID.unknown
     Public Overrides Property SystemName As String = "XXX"
 
+    Private Sub CopiedLoad()
+
+    End Sub
+
+    Private Sub CopiedUnLoad()
+
+    End Sub
+
     Public Overrides Async Function UnloadModuleAsync(ct As CancellationToken) As Task(Of SiMonModuleResult)
         ' ct is not passed on, so cancellation has no effect. The result is always success.
         Await Task.Run(AddressOf CopiedUnLoad)

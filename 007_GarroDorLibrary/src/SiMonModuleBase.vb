@@ -22,9 +22,9 @@ Public MustInherit Class SiMonModuleBase
     ''' overrides them.
     ''' </summary>
     Public Overridable Property InitOrderNumber As Long = 1
-    Public Overridable Property InitDependency As SiMonModuleDependencyMode = SiMon_Classes.SiMonModuleDependencyMode.dependent
+    Public Overridable Property InitDependency As SiMonModuleDependencyMode = SiMonModuleDependencyMode.dependent
     Public Overridable Property ShutDownOrderNumber As Long = 1
-    Public Overridable Property ShutDownDependency As SiMonModuleDependencyMode = SiMon_Classes.SiMonModuleDependencyMode.dependent
+    Public Overridable Property ShutDownDependency As SiMonModuleDependencyMode = SiMonModuleDependencyMode.dependent
     ''' <summary>
     ''' Private, so derived modules must call New(cacheinstance).
     ''' </summary>

@@ -164,7 +164,7 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
             _CancellationTokenSource = tokenSource
 
             ' There is one listener per local IPv4 address, all on the host port.
-            Dim listenOnIPs = GetLocalIPv4Addresses(Nothing)
+            Dim listenOnIPs = GetLocalIPv4Addresses()
             For Each ip In listenOnIPs
                 Dim listener = New UdpListener(ip, UDP_Host_ListenPort)
                 _UdpListener.Add(listener)
@@ -433,7 +433,7 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
 
             If messageBytes Is Array.Empty(Of Byte)() Then Return
 
-            Dim localIps = GetLocalIPv4Addresses(Nothing)
+            Dim localIps = GetLocalIPv4Addresses()
 
             For Each ip In localIps
                 Dim senderEndPoint As Net.IPEndPoint = New Net.IPEndPoint(ip, 0)

@@ -28,19 +28,19 @@ Public Class UserAuthorization
             ' The setting is re-read on each login, so a change applies to the next attempt.
             ' When the setting is unset, it falls back to DB_NoLDAP. A non-numeric value makes
             ' Convert.ToInt32 throw, which ends in the Catch and returns False.
-            Dim Authtype As SIMON.enumUserAuth = CType(System.Convert.ToInt32(_DB.XNSystem.ReadFromXNSystem(SIMON.enumXNSysCfg.userauthtype.ToString("F"), CStr(SIMON.enumUserAuth.DB_NoLDAP))), SIMON.enumUserAuth)
+            Dim Authtype As SIMON.enumUserAuth = CType(System.Convert.ToInt32(_DB.XNSystem.ReadFromXNSystem(enumXNSysCfg.userauthtype.ToString("F"), CStr(SIMON.enumUserAuth.dbAuth))), SIMON.enumUserAuth)
 
             Select Case Authtype
-                Case SIMON.enumUserAuth.DB_NoLDAP
+                Case SIMON.enumUserAuth.dbAuth
                     ' check in database
                     RetVal = AuthorizeDB(Username, Password, UserObj)
-                Case SIMON.enumUserAuth.LDAP
+                Case SIMON.enumUserAuth.ldapAuth
                     ' check in ldap
                     RetVal = AuthorizeLDAP(Username, Password)
-                Case SIMON.enumUserAuth.AzureAD
+                Case SIMON.enumUserAuth.azureAdAuth
                     ' check in azure AD
                     RetVal = AuthorizeAzureAD(Username, Password).GetAwaiter.GetResult
-                Case SIMON.enumUserAuth.None
+                Case SIMON.enumUserAuth.unknown
                     ' this should not happen
                     RetVal = False
                 Case Else
@@ -55,7 +55,7 @@ Public Class UserAuthorization
                 UserObj = New clsUser With {
                     .Benutzername = $"{Username}",
                     .Passwort = $"{Password}",
-                    .ID = Long.MaxValue,
+                    .ID = Integer.MaxValue,
                     .startupSchema = "Main",
                     .UserXamlTag = $"authtype_{Authtype}"
                 }
@@ -97,9 +97,9 @@ Public Class UserAuthorization
             If String.IsNullOrEmpty(Password) Then Return False
 
             Using LDAPConnect As New LdapConnection
-                Dim ldaphost As String = _DB.XNSystem.ReadFromXNSystem(SIMON.enumXNSysCfg.ldaphost.ToString("F"))
+                Dim ldaphost As String = _DB.XNSystem.ReadFromXNSystem(enumXNSysCfg.ldaphost.ToString("F"))
                 ' A missing or non-numeric port throws here and yields False.
-                Dim ldapport As Integer = System.Convert.ToInt32(_DB.XNSystem.ReadFromXNSystem(SIMON.enumXNSysCfg.ldapport.ToString("F")))
+                Dim ldapport As Integer = System.Convert.ToInt32(_DB.XNSystem.ReadFromXNSystem(enumXNSysCfg.ldapport.ToString("F")))
                 LDAPConnect.Connect(ldaphost, ldapport)
                 ' Bind throws on rejected credentials, so reaching the next line is the only
                 ' success condition.
@@ -129,7 +129,7 @@ Public Class UserAuthorization
                 ' azure_ad_configjson need a new instance. An empty config returns before
                 ' anything is cached, so it is read again on the next call.
                 If _AzureConfig Is Nothing Then
-                    Dim jsonstring As String = _DB.XNSystem.ReadFromXNSystem(SIMON.enumXNSysCfg.azure_ad_configjson.ToString("F"))
+                    Dim jsonstring As String = _DB.XNSystem.ReadFromXNSystem(enumXNSysCfg.azure_ad_configjson.ToString("F"))
                     If String.IsNullOrEmpty(jsonstring) Then Return False
                     _AzureConfig = JsonConvert.DeserializeObject(Of PublicClientApplicationOptions)(jsonstring)
                 End If
@@ -140,7 +140,7 @@ Public Class UserAuthorization
 
             If _AzureADScopes Is Nothing Then
                 ' Scopes are also read only once per instance.
-                _AzureADScopes = JsonConvert.DeserializeObject(Of List(Of String))(_DB.XNSystem.ReadFromXNSystem(SIMON.enumXNSysCfg.azure_ad_scopes.ToString("F")))
+                _AzureADScopes = JsonConvert.DeserializeObject(Of List(Of String))(_DB.XNSystem.ReadFromXNSystem(enumXNSysCfg.azure_ad_scopes.ToString("F")))
             End If
 
             Dim oBuilder = _AzureADClient.AcquireTokenByUsernamePassword(_AzureADScopes, Username, Password)

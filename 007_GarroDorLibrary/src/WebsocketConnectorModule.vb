@@ -172,26 +172,26 @@ Public Class WebsocketConnectorModule
                     If matchingDK Is Nothing Then Exit Sub
                     Dim DKClients As New List(Of WebSocketBase) From {wsBase.activeClient}
                     Select Case matchingDK.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp.intTyp
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             ' Parse failures throw and end up in the Catch below, so the
                             ' message is logged and the value is dropped.
                             CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, 0, Integer.Parse(dkResultValue), 0.0, "", False, False, DKClients)
 
-                        Case clsDataKonfig.DataKonfigTyp.boolTyp
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             ' Bool values arrive as integer text and go into the first numeric
                             ' argument; int values use the second, double the third, string
                             ' and CSV the text argument, dates the last one.
                             CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, Integer.Parse(dkResultValue), 0, 0.0, "", False, False, DKClients)
-                        Case clsDataKonfig.DataKonfigTyp.DoubleTyp
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             ' Doubles are parsed with _WebsocketCulture rather than the host
                             ' culture, so the decimal separator follows that fixed culture;
                             ' the date values at 165 and 233 use the current culture instead.
                             CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, 0, 0, Double.Parse(dkResultValue, _WebsocketCulture), "", False, False, DKClients)
-                        Case clsDataKonfig.DataKonfigTyp.StringTyp
+                        Case clsDataKonfig.DataKonfigTyp._String
                             CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, 0, 0, 0.0, dkResultValue, False, False, DKClients)
-                        Case clsDataKonfig.DataKonfigTyp.CSVTyp
+                        Case clsDataKonfig.DataKonfigTyp._String
                             CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, 0, 0, 0.0, dkResultValue, False, False, DKClients)
-                        Case clsDataKonfig.DataKonfigTyp.DateTyp
+                        Case clsDataKonfig.DataKonfigTyp._DateTime
                             CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, 0, 0, 0.0, "", False, False, DKClients, CDate(dkResultValue))
                     End Select
                 Case "requestdkscomp"
@@ -261,17 +261,17 @@ Public Class WebsocketConnectorModule
             If dkInstance Is Nothing Then Continue For
 
             Select Case dkInstance.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.intTyp
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, Integer.Parse(returnedDK.LastValue), 0.0, "", True)
-                Case clsDataKonfig.DataKonfigTyp.boolTyp
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), Integer.Parse(returnedDK.LastValue), 0, 0.0, "", True)
-                Case clsDataKonfig.DataKonfigTyp.DoubleTyp
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, 0, Double.Parse(returnedDK.LastValue, _WebsocketCulture), "", True)
-                Case clsDataKonfig.DataKonfigTyp.StringTyp
+                Case clsDataKonfig.DataKonfigTyp._String
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, 0, 0.0, returnedDK.LastValue, True)
-                Case clsDataKonfig.DataKonfigTyp.CSVTyp
+                Case clsDataKonfig.DataKonfigTyp._String
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, 0, 0.0, returnedDK.LastValue, True)
-                Case clsDataKonfig.DataKonfigTyp.DateTyp
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, 0, 0.0, "", True, False, Nothing, DateTime.Parse(returnedDK.LastValue))
             End Select
         Next
@@ -326,7 +326,7 @@ Public Class WebsocketConnectorModule
                 If writeAll = False Then Continue For 'Dk is not in the connector write list ,and write all is disabled
             End If
 
-            Dim writeDKMethod = SiMonWebsocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(String.Empty, "PostDK", $"{sendDKName}|{cNewDK.LastValue}", "", "d", , , True, cNewDK.valuetyp = clsDataKonfig.DataKonfigTyp.CSVTyp OrElse cNewDK.valuetyp = clsDataKonfig.DataKonfigTyp.StringTyp)
+            Dim writeDKMethod = SiMonWebsocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(String.Empty, "PostDK", $"{sendDKName}|{cNewDK.LastValue}", "", "d", , , True, cNewDK.valuetyp = clsDataKonfig.DataKonfigTyp._String OrElse cNewDK.valuetyp = clsDataKonfig.DataKonfigTyp._String)
             info.WebsocketClient.SendWebSocket(writeDKMethod)
         Next
     End Sub

@@ -206,7 +206,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         ' rather than duplicated.
         identInfo.Identifiers.Add(("sname", DK.sName))
         'Data soll upserted werden
-        upsertInput.DataInformationUpsert = DBDKWriteDataInformation.dtLastvalue
+        upsertInput.DataInformationUpsert = DBDKWriteDataInformation.onlyLastValueAndDate
         'auf identinformation schreiben für upsert
         upsertInput.IdentifierInformationUpsert = identInfo
         'Dann wird upsert ausgeführt
@@ -429,7 +429,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 #End Region
 
 #Region "Interfaces"
-    Public Function AddTempDataKonfig(Bez As String, sName As String, Value As String, maxValue As Long, minValue As Long, valueChangeRange As Long, valueChangeTimeRange As Long, Optional valtyp As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp.Unbekannt, Optional einheit As String = "") As clsDataKonfig
+    Public Function AddTempDataKonfig(Bez As String, sName As String, Value As String, maxValue As Long, minValue As Long, valueChangeRange As Long, valueChangeTimeRange As Long, Optional valtyp As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp._nix, Optional einheit As String = "") As clsDataKonfig
         Dim Ret As New clsDataKonfig
         Try
             Ret.bez = Bez
@@ -446,7 +446,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
             Ret.valueChangeTimeRange = valueChangeTimeRange
             Ret.Einheit = einheit
             Select Case valtyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     ' In VB, a Nothing string also equals "", so both empty and Nothing become
                     ' "0" for Bool, Integer, Unbekannt and number. Start, Stop and datetime
                     ' keep the value as given, even if it is empty.
@@ -455,30 +455,30 @@ Partial Public MustInherit Class WebsocketMessageHandler
                     ' "true" or "1.5" throws, the Catch returns Nothing, and nothing is added
                     ' to the cache.
                     Ret.lastvaluebool = Convert.ToInt32(Value)
-                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp.Bool
-                Case clsDataKonfig.DataKonfigTyp.Integer
+                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     If Value = "" Then Value = "0"
                     Ret.lastvalueint = Convert.ToInt32(Value)
-                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp.Integer
-                Case clsDataKonfig.DataKonfigTyp.Unbekannt
+                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
+                Case clsDataKonfig.DataKonfigTyp._nix
                     If Value = "" Then Value = "0"
                     Ret.lastvaluetext = Value
                     ' An unknown type is stored as text and marked Start, so the cached entry
                     ' never carries the Unbekannt type.
-                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp.Start
-                Case clsDataKonfig.DataKonfigTyp.number
+                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     If Value = "" Then Value = "0"
                     Ret.lastvaluenumeric = Convert.ToDouble(Value)
-                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp.number
-                Case clsDataKonfig.DataKonfigTyp.Start
+                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
+                Case clsDataKonfig.DataKonfigTyp._String
                     Ret.lastvaluetext = Value
-                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp.Start
-                Case clsDataKonfig.DataKonfigTyp.Stop
+                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._String
                     Ret.lastvaluetext = Value
-                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp.Stop
-                Case clsDataKonfig.DataKonfigTyp.datetime
+                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     Ret.lastvaluedatetime = Value
-                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp.datetime
+                    Ret.valuetyp = clsDataKonfig.DataKonfigTyp._DateTime
             End Select
             'DK adden
             DKCacheAdd(Ret)

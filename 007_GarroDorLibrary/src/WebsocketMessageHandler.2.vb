@@ -15,7 +15,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
             benchmark = False
         End If
 
-        Dim delegateRef As WebsocketHandlerDelegate = Nothing
+        Dim delegateRef As MessageHandlerMethodDelegate = Nothing
 
         ' Delegate holen
         If Not _DelegateDictionary.TryGetValue(websocketMethod.ToString.ToLower, delegateRef) Then
@@ -93,12 +93,12 @@ Partial Public MustInherit Class WebsocketMessageHandler
                 messageArgs.MyAnswer.Add("d", answer)
                 LogInfo("Userlogin erfolgreich für: " & username, False, False)
                 'Statusänderung loggen
-                _DB.DataKonfigs.schreibeDataWert2DB("@UserLogonSuccess", clsDataKonfig.DataKonfigTyp.Text, Date.Now, 0, 0, 0.0, username, False, False, Nothing, Date.MinValue)
+                _DB.DataKonfigs.schreibeDataWert2DB("@UserLogonSuccess", clsDataKonfig.DataKonfigTyp._String, Date.Now, 0, 0, 0.0, username, False, False, Nothing, Date.MinValue)
             Else
                 messageArgs.MyAnswer.Add("d", "False")
                 LogInfo("Userlogin nicht erfolgreich für: " & username, False, False)
                 'Statusänderung loggen
-                _DB.DataKonfigs.schreibeDataWert2DB("@UserLogonFailed", clsDataKonfig.DataKonfigTyp.Text, Date.Now, 0, 0, 0.0, username, False, False, Nothing, Date.MinValue)
+                _DB.DataKonfigs.schreibeDataWert2DB("@UserLogonFailed", clsDataKonfig.DataKonfigTyp._String, Date.Now, 0, 0, 0.0, username, False, False, Nothing, Date.MinValue)
             End If
 
         Else
@@ -106,7 +106,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
             messageArgs.MyAnswer.Add("d", "False")
             LogInfo("Userlogin nicht erfolgreich für: " & username, False, False)
             'Statusänderung loggen
-            _DB.DataKonfigs.schreibeDataWert2DB("@UserLogonFailed", clsDataKonfig.DataKonfigTyp.Text, Date.Now, 0, 0, 0.0, username, False, False, Nothing, Date.MinValue)
+            _DB.DataKonfigs.schreibeDataWert2DB("@UserLogonFailed", clsDataKonfig.DataKonfigTyp._String, Date.Now, 0, 0, 0.0, username, False, False, Nothing, Date.MinValue)
         End If
 
         messageArgs.MyAnswer.Add("m", messageArgs.MyMethod)
@@ -114,7 +114,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
     Private Sub PWChange(messageArgs As WebsocketMessageArgs)
         Dim USerArray As String() = messageArgs.MyData.GetValue("value").ToString.Split(New String() {"|simonsplit|"}, StringSplitOptions.RemoveEmptyEntries)
         Dim user As ObservableCollection(Of clsUser) = _DB.Users.LoadUser(False)
-        Dim gefundenerUser As clsUser = user.FirstOrDefault(Function(m) m.Name = USerArray(0))
+        Dim gefundenerUser As clsUser = user.FirstOrDefault(Function(m) m.Benutzername = USerArray(0))
 
         If IsNothing(gefundenerUser) = False Then
             gefundenerUser.SetPassword(USerArray(1))
@@ -141,7 +141,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         Dim oldName As String = valueArr(0)
         Dim newName As String = valueArr(1)
-        _DB.Queries.DoExecuteNonQuery("UPDATE TDATAKONFIG SET SNAME='" & newName.Replace("'", "''") & "' where SNAME='" & oldName.Replace("'", "''") & "'", DBConnectionType.Data, Nothing)
+        _DB.Queries.DoExecuteNonQuery("UPDATE TDATAKONFIG SET SNAME='" & newName.Replace("'", "''") & "' where SNAME='" & oldName.Replace("'", "''") & "'", DBConnectionType.Config, Nothing)
 
     End Sub
     Private Sub ChangeDKFromWS(messageArgs As WebsocketMessageArgs)
@@ -217,7 +217,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         If DKs.TryGetValue(valueArr(0), DK) = False Then
             'Platzhalter DK für den Empfang bereitstellen
-            DK = AddTempDataKonfig(valueArr(0), valueArr(0), "0", 0, 0, 0, 0, clsDataKonfig.DataKonfigTyp.Double, "")
+            DK = AddTempDataKonfig(valueArr(0), valueArr(0), "0", 0, 0, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "")
         End If
 
         Dim DKToWrite As clsDataKonfig = Nothing
@@ -227,17 +227,17 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         If WebsocketDKParser.ParseRealTimeDK(value, DKs, DKToWrite, DKValue, valueDate, Tags) = True Then
             Select Case DK.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Boolean
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, Integer.Parse(DKValue), 0.0, "", True, False, Nothing, Date.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.Integer
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, Integer.Parse(DKValue), 0, 0.0, "", True, False, Nothing, Date.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.Double
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, 0, Double.Parse(DKValue), "", True, False, Nothing, Date.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, 0, 0.0, DKValue, True, False, Nothing, Date.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.File
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, 0, 0.0, DKValue, True, False, Nothing, Date.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.DateTime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, 0, 0.0, "", True, False, Nothing, DateTime.Parse(DKValue))
             End Select
         End If
@@ -256,7 +256,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         Dim DK As clsDataKonfig = Nothing
         If DKs.TryGetValue(dkName, DK) = False Then
-            DK = AddTempDataKonfig(dkName, dkName, "0", 0, 0, 0, 0, clsDataKonfig.DataKonfigTyp.Double, "")
+            DK = AddTempDataKonfig(dkName, dkName, "0", 0, 0, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "")
         End If
 
         'Datetime
@@ -266,17 +266,17 @@ Partial Public MustInherit Class WebsocketMessageHandler
         End If
 
         Select Case DK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Boolean
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, Integer.Parse(valueString), 0.0, "", True, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Integer
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, Integer.Parse(valueString), 0, 0.0, "", True, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Double
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, 0, Double.Parse(valueString), "", True, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Text
+            Case clsDataKonfig.DataKonfigTyp._String
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, 0, 0.0, valueString, True, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.File
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, 0, 0.0, valueString, True, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.DateTime 'Keine Veränderung der Zeit
+            Case clsDataKonfig.DataKonfigTyp._DateTime 'Keine Veränderung der Zeit
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, valueDate, 0, 0, 0.0, "", True, False, Nothing, DateTime.Parse(valueString))
         End Select
     End Sub
@@ -296,17 +296,17 @@ Partial Public MustInherit Class WebsocketMessageHandler
         If filteredDK.ReadOnly = True Then Exit Sub
         'Abspeichern
         Select Case filteredDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Boolean
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, Integer.Parse(DKValue), 0.0, "", False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Integer
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, Integer.Parse(DKValue), 0, 0.0, "", False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Double
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, 0, Double.Parse(DKValue), "", False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Text
+            Case clsDataKonfig.DataKonfigTyp._String
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, 0, 0.0, DKValue, False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.File
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, 0, 0.0, DKValue, False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.DateTime
+            Case clsDataKonfig.DataKonfigTyp._DateTime
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, 0, 0.0, "", False, False, Nothing, DateTime.Parse(DKValue))
         End Select
     End Sub
@@ -336,17 +336,17 @@ Partial Public MustInherit Class WebsocketMessageHandler
         If filteredDK.ReadOnly = True Then Exit Sub
         'Abspeichern
         Select Case filteredDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Boolean
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, Integer.Parse(value), 0.0, "", False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Integer
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, Integer.Parse(value), 0, 0.0, "", False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Double
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, 0, Double.Parse(value), "", False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.Text
+            Case clsDataKonfig.DataKonfigTyp._String
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, 0, 0.0, value, False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.File
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, 0, 0.0, value, False, False, Nothing, Date.MinValue)
-            Case clsDataKonfig.DataKonfigTyp.DateTime
+            Case clsDataKonfig.DataKonfigTyp._DateTime
                 _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(filteredDK, filteredDK.valuetyp, valueDate, 0, 0, 0.0, "", False, False, Nothing, DateTime.Parse(value))
         End Select
     End Sub

@@ -17,8 +17,6 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
 #Region "Properties"
 
-    Protected ReadOnly Property DKs As clsObservableConcurrentDictionary(Of String, clsDataKonfig)
-
 #End Region
 
     ''' <summary>
@@ -352,7 +350,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
             ' The data config is loaded from the database by name, not taken from DKs. If
             ' nothing is found, First throws, the outer Catch logs it and no worker is
             ' started.
-            Dim dk As clsDataKonfig = _DB.DataKonfigs.LoadDataKonfig(Extensions.GetDKLoadInput(enumDKLoadType.DKName, dkName)).Values.First
+            Dim dk As clsDataKonfig = _DB.DataKonfigs.LoadDataKonfig(SIMON.Extensions.GetDKLoadInput(enumDKLoadType.LoadBySName, dkName)).Values.First
 
             ' The packet echoes c_id (as a string), clientID, m and the original value so the
             ' client can match the late reply to its request. The "d" field with the data is
@@ -462,7 +460,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
             ' The whole value is the config name and is not split. It is echoed back unchanged
             ' in "value".
-            Dim dk As clsDataKonfig = _DB.DataKonfigs.LoadDataKonfig(Extensions.GetDKLoadInput(enumDKLoadType.DKName, receivedValue)).Values.First
+            Dim dk As clsDataKonfig = _DB.DataKonfigs.LoadDataKonfig(SIMON.Extensions.GetDKLoadInput(enumDKLoadType.LoadBySName, receivedValue)).Values.First
             Dim value As Integer = _DB.DataVis.GetHistoryValueCount(dk)
 
             messageArgs.MyAnswer.Add("datenpunkte", value)
@@ -495,7 +493,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
             ' The defaults and parse behaviour are the same as in
             ' RequestHistoryValues_Comp_Async, with an open range when the dates are missing.
-            Dim dk As clsDataKonfig = _DB.DataKonfigs.LoadDataKonfig(Extensions.GetDKLoadInput(enumDKLoadType.DKName, dkName)).Values.First
+            Dim dk As clsDataKonfig = _DB.DataKonfigs.LoadDataKonfig(SIMON.Extensions.GetDKLoadInput(enumDKLoadType.LoadBySName, dkName)).Values.First
             Dim value As Integer = _DB.DataVis.GetHistoryValueCount(dk, fromDate, toDate)
 
             messageArgs.MyAnswer.Add("datenpunkte", value)
@@ -522,7 +520,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
             If ps.Length > 0 Then
                 ' The config is loaded before the dates are parsed. An unknown name therefore
                 ' throws, and the outer Catch logs it before any answer field is added.
-                Dim dk As clsDataKonfig = _DB.DataKonfigs.LoadDataKonfig(Extensions.GetDKLoadInput(enumDKLoadType.DKName, ps(0))).Values.First
+                Dim dk As clsDataKonfig = _DB.DataKonfigs.LoadDataKonfig(SIMON.Extensions.GetDKLoadInput(enumDKLoadType.LoadBySName, ps(0))).Values.First
 
                 Try
                     If ps.Length > 1 Then fromDate = DateTime.Parse(ps(1))

@@ -52,13 +52,13 @@ Partial Public MustInherit Class WebsocketMessageHandler
 		Dim ini = _InitInfo
 		Dim schemaxaml = _DB.XAMLSchemas.LoadSchemataXAML()
 		Dim benutzer = _DB.Users.LoadUser()
-		Dim macros = _DB.Macros.LoadMacros
+		Dim macros = _DB.Macros.LoadMacros(False)
 		Dim macrovorlagen = _DB.Macros.LoadMacroVorlagen()
 		Dim bilder = _DB.Bilder.LoadBilder(False, True)
 		' The current data point values are copied into a new collection, so the serialized list
 		' is fixed at this point.
 		Dim datenpunkte = New ObservableCollection(Of clsDataKonfig)(DKs.Values)
-		Dim e = _DB.XNSystem.LoadXNSystem(DBConnectionType.Ini)
+		Dim e = _DB.XNSystem.LoadXNSystem(DBConnectionType.Config)
 		Dim xnsystem = e _
 			.ToDecryptedClientList(modHostCrypt.XNSystemToDecryptBeforeSendToClient, ini) 'Jedes Mal frisch von der Datenbank holen und somit Vorgabewerte anzeigen, löst Probleme bei Testsystem
 
@@ -80,11 +80,11 @@ Partial Public MustInherit Class WebsocketMessageHandler
 		Dim ini = _InitInfo
 		Dim schemaxaml = _DB.XAMLSchemas.LoadSchemataXAML()
 		Dim benutzer = _DB.Users.LoadUser()
-		Dim macros = _DB.Macros.LoadMacros
+		Dim macros = _DB.Macros.LoadMacros(False)
 		Dim macrovorlagen = _DB.Macros.LoadMacroVorlagen()
 		Dim bilder = _DB.Bilder.LoadBilder(False, False) 'Bildverlinkungen nicht serialisieren, da Paket zu groß wird und es beim Client angekommen zu Problemen gibt
 		Dim datenpunkte = New ObservableCollection(Of clsDataKonfig)(DKs.Values)
-		Dim e = _DB.XNSystem.LoadXNSystem(DBConnectionType.Ini)
+		Dim e = _DB.XNSystem.LoadXNSystem(DBConnectionType.Config)
 		Dim xnsystem = e _
 			.ToDecryptedClientList(modHostCrypt.XNSystemToDecryptBeforeSendToClient, ini) 'Jedes Mal frisch von der Datenbank holen und somit Vorgabewerte anzeigen, löst Probleme bei Testsystem
 
@@ -107,11 +107,11 @@ Partial Public MustInherit Class WebsocketMessageHandler
 		Dim ini = _InitInfo
 		Dim schemaxaml = _DB.XAMLSchemas.LoadSchemataXAML()
 		Dim benutzer = _DB.Users.LoadUser()
-		Dim macros = _DB.Macros.LoadMacros
+		Dim macros = _DB.Macros.LoadMacros(False)
 		Dim macrovorlagen = _DB.Macros.LoadMacroVorlagen()
 		Dim bilder = _DB.Bilder.LoadBilder(False, True) 'Bildverlinkungen nicht serialisieren, da Paket zu groß wird und es beim Client angekommen zu Problemen gibt
 		Dim datenpunkte = New ObservableCollection(Of clsDataKonfig)(DKs.Values)
-		Dim e = _DB.XNSystem.LoadXNSystem(DBConnectionType.Ini)
+		Dim e = _DB.XNSystem.LoadXNSystem(DBConnectionType.Config)
 		Dim xnsystem = e.ToDecryptedClientList(modHostCrypt.XNSystemToDecryptBeforeSendToClient, ini) 'Jedes Mal frisch von der Datenbank holen und somit Vorgabewerte anzeigen, löst Probleme bei Testsystem
 
 		messageArgs.MyAnswer.Add("m", messageArgs.MyMethod)

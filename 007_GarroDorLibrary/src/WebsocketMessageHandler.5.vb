@@ -15,12 +15,6 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
 
 #Region "Datakonfigs"
-    ''' <summary>
-    ''' Data points come from this in-memory dictionary, not from the database like every other set
-    ''' sent with the initial configuration.
-    ''' </summary>
-    Protected ReadOnly Property DKs As clsObservableConcurrentDictionary(Of String, clsDataKonfig)
-
 #End Region
 
 #Region "Sending initial Config values (even if not observed)"
@@ -101,7 +95,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         ' System settings are read through the host connection, then passed through
         ' XNSystemToDecryptBeforeSendToClient with the init info. The "ini" entry therefore
         ' carries the decrypted values, not the stored ones.
-        Dim INI As ObservableCollection(Of clsXNSystem) = _DB.XNSystem.LoadXNSystem(DBConnectionType.Host).ToDecryptedClientList(AddressOf XNSystemToDecryptBeforeSendToClient, myINIROOT)
+        Dim INI As ObservableCollection(Of clsXNSystem) = _DB.XNSystem.LoadXNSystem(DBConnectionType.Config).ToDecryptedClientList(XNSystemToDecryptBeforeSendToClient, myINIROOT)
 
         ' Echoes the requested method under "m" next to the data keys.
         messageArgs.MyAnswer.Add("m", messageArgs.MyMethod)

@@ -61,10 +61,10 @@ Partial Public MustInherit Class WebsocketMessageHandler
 		' The system list is read from SQL and passed through ToDecryptedClientList with
 		' XNSystemToDecryptBeforeSendToClient and the init info before it is serialized under
 		' "ini".
-		Dim MyI As ObservableCollection(Of clsXNSystem) = _DB.XNSystem.LoadXNSystem(DBConnectionType.SQL).ToDecryptedClientList(XNSystemToDecryptBeforeSendToClient, MyInit)
+		Dim MyI As ObservableCollection(Of clsXNSystem) = _DB.XNSystem.LoadXNSystem(DBConnectionType.Config).ToDecryptedClientList(XNSystemToDecryptBeforeSendToClient, MyInit)
 		' History is the only section read through the InfluxDB connection type. It is sent only
 		' by this compressed variant.
-		Dim MySystemHistory As ObservableCollection(Of clsXNSystemHistory) = _DB.XNSystem.LoadXNSystemHistory(DBConnectionType.InfluxDB)
+		Dim MySystemHistory As ObservableCollection(Of clsXNSystemHistory) = _DB.XNSystem.LoadXNSystemHistory(DBConnectionType.History)
 
 		' "m" echoes the requested method and is the one key left uncompressed, so the client can
 		' tell which reply this is before decompressing anything.
@@ -153,7 +153,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 		Dim MyConfigWSC As ObservableCollection(Of clsHostWebsocketConnector) = _DB.WebsocketConnectors.LoadWebsocketConnector
 		' Same decrypt step as in the compressed variant, so both replies send "ini" in the same
 		' form.
-		Dim MyI As ObservableCollection(Of clsXNSystem) = _DB.XNSystem.LoadXNSystem(DBConnectionType.SQL).ToDecryptedClientList(XNSystemToDecryptBeforeSendToClient, MyInit)
+		Dim MyI As ObservableCollection(Of clsXNSystem) = _DB.XNSystem.LoadXNSystem(DBConnectionType.Config).ToDecryptedClientList(XNSystemToDecryptBeforeSendToClient, MyInit)
 
 		' Echoes the requested method so the client can match the reply to its request.
 		messageArgs.MyAnswer.Add("m", messageArgs.MyMethod)

@@ -56,9 +56,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         'Löschen
         Dim names As String = strangeVariableName.ToString
         If Not String.IsNullOrEmpty(names) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMAILING WHERE SNAME NOT IN ({names})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMAILING WHERE SNAME NOT IN ({names})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TMAILING", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TMAILING", DBConnectionType.Config)
         End If
     End Sub
 
@@ -78,7 +78,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         For Each ITEM In datakonfigs
             If ITEM.ID < 0 Or ITEM.sName(0) = "@" Then Continue For
-            _DB.DataKonfigs.WriteDataKonfigs(SIMON.Extensions.GetDKWriteInput(enumDKWriteType.Standard), ITEM.ToList)
+            _DB.DataKonfigs.WriteDataKonfigs(SIMON.Extensions.GetDKWriteInput(enumDKWriteType.upsertFullBySName), ITEM.ToList)
             If String.IsNullOrEmpty(strangeVariableName) Then
                 strangeVariableName = "'" & Replace(ITEM.sName, "'", "''") & "'"
             Else
@@ -87,9 +87,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TDATAKONFIG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TDATAKONFIG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TDATAKONFIG", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TDATAKONFIG", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -101,7 +101,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         For Each ITEM In datakonfigs
             If ITEM.ID < 0 Or ITEM.sName(0) = "@" Then Continue For
-            _DB.DataKonfigs.WriteDataKonfigs(SIMON.Extensions.GetDKWriteInput(enumDKWriteType.Standard), ITEM.ToList)
+            _DB.DataKonfigs.WriteDataKonfigs(SIMON.Extensions.GetDKWriteInput(enumDKWriteType.upsertFullBySName), ITEM.ToList)
             If String.IsNullOrEmpty(strangeVariableName) Then
                 strangeVariableName = "'" & Replace(ITEM.sName, "'", "''") & "'"
             Else
@@ -110,9 +110,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TDATAKONFIG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TDATAKONFIG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TDATAKONFIG", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TDATAKONFIG", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -127,7 +127,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         For Each MyItem In xnSysteme
             'Einschreiben
-            _DB.XNSystem.schreibeXNSystem(MyItem, DBConnectionType.referenceDB)
+            _DB.XNSystem.schreibeXNSystem(MyItem, DBConnectionType.Config)
         Next
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -141,7 +141,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         For Each MyItem In xnSystemHistory
             'Einschreiben
-            _DB.XNSystem.schreibeXNSystemHistory(MyItem, DBConnectionType.batchDB)
+            _DB.XNSystem.schreibeXNSystemHistory(MyItem, DBConnectionType.History)
         Next
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -156,7 +156,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         For Each MyItem In xnSysteme
             'Einschreiben
-            _DB.XNSystem.schreibeXNSystem(MyItem, DBConnectionType.referenceDB)
+            _DB.XNSystem.schreibeXNSystem(MyItem, DBConnectionType.Config)
         Next
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -164,7 +164,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveFilterIN(messageArgs As WebsocketMessageArgs)
         Dim Filters = modSerialization.Deserialize(Of ObservableCollection(Of clsFilterIN))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        _DB.Queries.DeleteAllFromTable("TFILTERIN", DBConnectionType.referenceDB)
+        _DB.Queries.DeleteAllFromTable("TFILTERIN", DBConnectionType.Config)
 
         For Each MyItem In Filters
             'Einschreiben mit neuer ID
@@ -190,9 +190,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TFORMEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TFORMEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TFORMEL", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TFORMEL", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -213,9 +213,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TFORMEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TFORMEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TFORMEL", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TFORMEL", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -236,9 +236,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMELDUNG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMELDUNG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TMELDUNG", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TMELDUNG", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -246,9 +246,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveModbusMaster(messageArgs As WebsocketMessageArgs)
         Dim modBusMasters = modSerialization.Deserialize(Of ObservableCollection(Of clsConfigNModBusMaster))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSMASTER", DBConnectionType.referenceDB)
-        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSMASTERREADADDR", DBConnectionType.referenceDB)
-        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSMASTERWRITEADDR", DBConnectionType.referenceDB)
+        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSMASTER", DBConnectionType.Config)
+        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSMASTERREADADDR", DBConnectionType.Config)
+        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSMASTERWRITEADDR", DBConnectionType.Config)
 
         For Each MyItem In modBusMasters
             _DB.ModBus.schreibeConfigNModBusMaster(MyItem)
@@ -259,8 +259,8 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveModbusSlave(messageArgs As WebsocketMessageArgs)
         Dim modBusSlaves = modSerialization.Deserialize(Of ObservableCollection(Of clsConfigNModbusSlave))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSSLAVE", DBConnectionType.referenceDB)
-        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSSLAVEDKADDR", DBConnectionType.referenceDB)
+        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSSLAVE", DBConnectionType.Config)
+        _DB.Queries.DeleteAllFromTable("TCONFIGNMODBUSSLAVEDKADDR", DBConnectionType.Config)
 
         For Each MyItem In modBusSlaves
             _DB.ModBus.schreibeConfigNModBusSlave(MyItem)
@@ -271,7 +271,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveNeuralNet(messageArgs As WebsocketMessageArgs)
         Dim NeuralNet = modSerialization.Deserialize(Of ObservableCollection(Of clsConfigNeuralNet))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        _DB.Queries.DeleteAllFromTable("TNEURALNETWORKBASE", DBConnectionType.referenceDB)
+        _DB.Queries.DeleteAllFromTable("TNEURALNETWORKBASE", DBConnectionType.Config)
 
         For Each MyItem In NeuralNet
             _DB.NeuralNet.schreibeNeuralNetwork(MyItem)
@@ -282,7 +282,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveOPCClient(messageArgs As WebsocketMessageArgs)
         Dim OPCClients = modSerialization.Deserialize(Of ObservableCollection(Of clsConfigOPCClient))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        _DB.Queries.DeleteAllFromTable("TCONFIGOPCCLIENT", DBConnectionType.referenceDB)
+        _DB.Queries.DeleteAllFromTable("TCONFIGOPCCLIENT", DBConnectionType.Config)
 
         For Each MyItem In OPCClients
             _DB.OPC.writeConfigOPCClient(MyItem)
@@ -293,9 +293,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveSNMP(messageArgs As WebsocketMessageArgs)
         Dim snmpConfig = modSerialization.Deserialize(Of ObservableCollection(Of clsConfigSNMPManager))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        _DB.Queries.DeleteAllFromTable("TCONFIGSNMP", DBConnectionType.referenceDB)
-        _DB.Queries.DeleteAllFromTable("TCONFIGSNMPREADADDR", DBConnectionType.referenceDB)
-        _DB.Queries.DeleteAllFromTable("TCONFIGSNMPWRITEADDR", DBConnectionType.referenceDB)
+        _DB.Queries.DeleteAllFromTable("TCONFIGSNMP", DBConnectionType.Config)
+        _DB.Queries.DeleteAllFromTable("TCONFIGSNMPREADADDR", DBConnectionType.Config)
+        _DB.Queries.DeleteAllFromTable("TCONFIGSNMPWRITEADDR", DBConnectionType.Config)
 
         For Each MyItem In snmpConfig
             _DB.SNMP.writeConfigSNMP(MyItem)
@@ -319,9 +319,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMELDUNG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMELDUNG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TMELDUNG", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TMELDUNG", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -341,9 +341,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
                 MyItemX.ID = 0
             Next
 
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGEL WHERE SNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.referenceDB, Nothing)
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELDETAIL WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.referenceDB, Nothing)
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELERG WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGEL WHERE SNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELDETAIL WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELERG WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.Config, Nothing)
             _DB.Regeln.schreibeRegel(MyItem)
 
             If String.IsNullOrEmpty(strangeVariableName) Then
@@ -354,13 +354,13 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELDETAIL WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELERG WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELDETAIL WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELERG WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TREGEL", DBConnectionType.referenceDB)
-            _DB.Queries.DeleteAllFromTable("TREGELDETAIL", DBConnectionType.referenceDB)
-            _DB.Queries.DeleteAllFromTable("TREGELERG", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TREGEL", DBConnectionType.Config)
+            _DB.Queries.DeleteAllFromTable("TREGELDETAIL", DBConnectionType.Config)
+            _DB.Queries.DeleteAllFromTable("TREGELERG", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -380,9 +380,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
                 MyItemX.ID = 0
             Next
 
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGEL WHERE SNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.referenceDB, Nothing)
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELDETAIL WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.referenceDB, Nothing)
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELERG WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGEL WHERE SNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELDETAIL WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELERG WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.Config, Nothing)
             _DB.Regeln.schreibeRegel(MyItem)
 
             If String.IsNullOrEmpty(strangeVariableName) Then
@@ -393,13 +393,13 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELDETAIL WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELERG WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.referenceDB, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELDETAIL WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELERG WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TREGEL", DBConnectionType.referenceDB)
-            _DB.Queries.DeleteAllFromTable("TREGELDETAIL", DBConnectionType.referenceDB)
-            _DB.Queries.DeleteAllFromTable("TREGELERG", DBConnectionType.referenceDB)
+            _DB.Queries.DeleteAllFromTable("TREGEL", DBConnectionType.Config)
+            _DB.Queries.DeleteAllFromTable("TREGELDETAIL", DBConnectionType.Config)
+            _DB.Queries.DeleteAllFromTable("TREGELERG", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)

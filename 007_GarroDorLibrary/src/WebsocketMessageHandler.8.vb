@@ -317,7 +317,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         ' One connection is shared by all writes in the loop and is released once, after the last
         ' write.
-        Dim ioTdbcon As IDbConnection = _DB.Connections.GetNewConnection()
+        Dim ioTdbcon As IDbConnection = _DB.Connections.GetNewConnection(DBConnectionType.Config)
         For Each myXAML As clsSchemaXAML In items
             _DB.XAMLSchemas.schreibeSchemaXAML(myXAML, DirectCast(ioTdbcon, DbConnection))
             QueryExtensions.AppendSNameForQuery(sListName, myXAML.sName)

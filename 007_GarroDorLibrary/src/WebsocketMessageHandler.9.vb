@@ -19,7 +19,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
     Private Sub SaveCMIUDPWrite(messageArgs As WebsocketMessageArgs)
         Dim data As ObservableCollection(Of clsConfigUDPCMI) = Deserialize(Of ObservableCollection(Of clsConfigUDPCMI))(messageArgs.MyData.GetValue("value").ToString)
 
-        _DB.Queries.DeleteAllFromTable("TCONFIGUDPCMIWRITE", DBConnectionType.DBConnection64)
+        _DB.Queries.DeleteAllFromTable("TCONFIGUDPCMIWRITE", DBConnectionType.Config)
 
         For Each Item As clsConfigUDPCMI In data
             _DB.CMI.schreibeUDPCMI(Item, clsConfigUDPCMI.CMIReadWrite.write)
@@ -31,7 +31,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
     Private Sub SaveCMIUDPReadComp(messageArgs As WebsocketMessageArgs)
         Dim data As ObservableCollection(Of clsConfigUDPCMI) = Deserialize(Of ObservableCollection(Of clsConfigUDPCMI))(DecompressString(messageArgs.MyData.GetValue("value").ToString))
 
-        _DB.Queries.DeleteAllFromTable("TCONFIGUDPCMIREAD", DBConnectionType.DBConnection64)
+        _DB.Queries.DeleteAllFromTable("TCONFIGUDPCMIREAD", DBConnectionType.Config)
 
         For Each Item As clsConfigUDPCMI In data
             _DB.CMI.schreibeUDPCMI(Item, clsConfigUDPCMI.CMIReadWrite.read)
@@ -43,7 +43,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
     Private Sub SaveCMIUDPRead(messageArgs As WebsocketMessageArgs)
         Dim data As ObservableCollection(Of clsConfigUDPCMI) = Deserialize(Of ObservableCollection(Of clsConfigUDPCMI))(messageArgs.MyData.GetValue("value").ToString)
 
-        _DB.Queries.DeleteAllFromTable("TCONFIGUDPCMIREAD", DBConnectionType.DBConnection64)
+        _DB.Queries.DeleteAllFromTable("TCONFIGUDPCMIREAD", DBConnectionType.Config)
 
         For Each Item As clsConfigUDPCMI In data
             _DB.CMI.schreibeUDPCMI(Item, clsConfigUDPCMI.CMIReadWrite.read)
@@ -61,7 +61,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
             Dim escapedName As String = If(Item.sName, "").Replace("'", "''")
 
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & escapedName & "'", DBConnectionType.DBConnection64, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & escapedName & "'", DBConnectionType.Config, Nothing)
             _DB.Exports.schreibeExport(Item)
 
             If String.IsNullOrEmpty(ExportsToKeep) Then
@@ -72,11 +72,11 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(ExportsToKeep) Then
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.DBConnection64, Nothing)
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.DBConnection64, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TEXPORT", DBConnectionType.DBConnection64)
-            _DB.Queries.DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.DBConnection64)
+            _DB.Queries.DeleteAllFromTable("TEXPORT", DBConnectionType.Config)
+            _DB.Queries.DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -91,7 +91,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
             Dim escapedName As String = If(Item.sName, "").Replace("'", "''")
 
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & escapedName & "'", DBConnectionType.DBConnection64, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & escapedName & "'", DBConnectionType.Config, Nothing)
             _DB.Exports.schreibeExport(Item)
 
             If String.IsNullOrEmpty(ExportsToKeep) Then
@@ -102,11 +102,11 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Next
 
         If Not String.IsNullOrEmpty(ExportsToKeep) Then
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.DBConnection64, Nothing)
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.DBConnection64, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TEXPORT", DBConnectionType.DBConnection64)
-            _DB.Queries.DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.DBConnection64)
+            _DB.Queries.DeleteAllFromTable("TEXPORT", DBConnectionType.Config)
+            _DB.Queries.DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.Config)
         End If
 
         SendIncreaseImportCountMessage(messageArgs)
@@ -129,7 +129,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
     Private Sub SaveMacros(items As IList(Of clsMacro), Optional deleteRemaining As Boolean = True)
         Dim sbString As New StringBuilder()
 
-        Dim conn As IDbConnection = _DB.Connections.GetNewConnection(DBConnectionType.DBConnection64, True, "")
+        Dim conn As IDbConnection = _DB.Connections.GetNewConnection(DBConnectionType.Config, True, "")
 
         For Each Item As clsMacro In items
             Item.ID = 0
@@ -146,9 +146,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Dim uniqueNameListWithQuotes As String = sbString.ToString()
 
         If Not String.IsNullOrEmpty(uniqueNameListWithQuotes) Then
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TMACROS WHERE SNAME NOT IN (" & uniqueNameListWithQuotes & ")", DBConnectionType.DBConnection64, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TMACROS WHERE SNAME NOT IN (" & uniqueNameListWithQuotes & ")", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TMACROS", DBConnectionType.DBConnection64)
+            _DB.Queries.DeleteAllFromTable("TMACROS", DBConnectionType.Config)
         End If
     End Sub
 
@@ -183,7 +183,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
     Private Sub SaveMacroVorlagen(items As IList(Of clsMacroVorlage), Optional deleteRemaining As Boolean = True)
         Dim sbString As StringBuilder = New StringBuilder()
 
-        Dim conn As IDbConnection = _DB.Connections.GetNewConnection(DBConnectionType.DBConnection64, True, "")
+        Dim conn As IDbConnection = _DB.Connections.GetNewConnection(DBConnectionType.Config, True, "")
 
         For Each Item As clsMacroVorlage In items
             Item.ID = 0
@@ -200,9 +200,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
         Dim uniqueNameListWithQuotes As String = sbString.ToString()
 
         If Not String.IsNullOrEmpty(uniqueNameListWithQuotes) Then
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TMACROVORLAGEN WHERE SNAME NOT IN (" & uniqueNameListWithQuotes & ")", DBConnectionType.DBConnection64, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TMACROVORLAGEN WHERE SNAME NOT IN (" & uniqueNameListWithQuotes & ")", DBConnectionType.Config, Nothing)
         Else
-            _DB.Queries.DeleteAllFromTable("TMACROVORLAGEN", DBConnectionType.DBConnection64)
+            _DB.Queries.DeleteAllFromTable("TMACROVORLAGEN", DBConnectionType.Config)
         End If
     End Sub
 
@@ -211,7 +211,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         If String.IsNullOrWhiteSpace(uniqueNameListWithQuotes) Then Return
 
-        _DB.Queries.DoExecuteNonQuery("DELETE FROM TMACROVORLAGEN WHERE SNAME IN (" & uniqueNameListWithQuotes & ")", DBConnectionType.DBConnection64, Nothing)
+        _DB.Queries.DoExecuteNonQuery("DELETE FROM TMACROVORLAGEN WHERE SNAME IN (" & uniqueNameListWithQuotes & ")", DBConnectionType.Config, Nothing)
     End Sub
 
     Private Sub RedundanzRequest(messageArgs As WebsocketMessageArgs)
@@ -272,7 +272,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         messageArgs.MyAnswer.Add("m", messageArgs.MyMethod)
 
         Dim values As String() = messageArgs.MyData.GetValue("value").ToString.Split(_ValueSeparator, StringSplitOptions.RemoveEmptyEntries)
-        Dim DBBildernachNamen As List(Of clsBilder) = Bilder.Where(Function(item) values.Any(Function(value) value = item.sName)).ToList
+        Dim DBBildernachNamen As List(Of clsBilder) = Bilder.Where(Function(item) values.Any(Function(value) value = item.ID.ToString)).ToList
 
         messageArgs.MyAnswer.Add("bilder", CompressString(Serialize(DBBildernachNamen)))
     End Sub
@@ -295,7 +295,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
                     Dim binary As String = ""
 
                     If Not String.IsNullOrEmpty(BildName) Then
-                        Dim TMP As clsBilder = Bilder.FirstOrDefault(Function(p) p.sName = BildName)
+                        Dim TMP As clsBilder = Bilder.FirstOrDefault(Function(p) p.Bez = BildName)
 
                         If Not IsNothing(TMP) Then
                             Try
@@ -481,7 +481,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         For Each item In itemsToModify.Items
             Select Case item.ItemType
-                Case DevOpsSaveType.tMacros
+                Case DevOpsSaveType.Macros
                     DeleteMacros(item.RemoveIdentifier)
 
                     If Not String.IsNullOrWhiteSpace(item.AddOrUpdate) Then
@@ -491,7 +491,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
                         sum += AddOrUpdateData.Count
                     End If
 
-                Case DevOpsSaveType.tMacroVorlagen
+                Case DevOpsSaveType.MacroTemplates
                     DeleteMacroVorlagen(item.RemoveIdentifier)
 
                     If Not String.IsNullOrWhiteSpace(item.AddOrUpdate) Then
@@ -501,7 +501,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
                         sum += AddOrUpdateData.Count
                     End If
 
-                Case DevOpsSaveType.tXAMLs
+                Case DevOpsSaveType.XAML
                     DeleteXAMLs(item.RemoveIdentifier)
 
                     If Not String.IsNullOrWhiteSpace(item.AddOrUpdate) Then

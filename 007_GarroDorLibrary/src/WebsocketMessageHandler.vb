@@ -72,6 +72,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
     ''' wire protocol. A duplicate key makes construction throw, because the initializer calls
     ''' Add.
     ''' </summary>
+    Private Delegate Sub MessageHandlerMethodDelegate(messageArgs As WebsocketMessageArgs)
     Private ReadOnly _DelegateDictionary As New Dictionary(Of String, MessageHandlerMethodDelegate) From {
         {"changedkname", AddressOf ChangeDKName},
         {"changeview", AddressOf ChangeView},

@@ -1,7 +1,6 @@
 Imports Newtonsoft.Json.Linq
 Imports SiMon_Classes
 Imports GarroDor.DB
-Imports SIMON = GarroDor.Instance
 
 
 Partial Public MustInherit Class WebsocketMessageHandler
@@ -40,7 +39,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
                 LogInfo($"[{NameOf(CreateDKFromWS)}] Received {incomingDKs.Count} datakonfigs, started to write them to database", False, False)
                 ' The write runs on a pool thread. Because this is an Async Sub, the caller can
                 ' neither await it nor catch its exceptions.
-                Dim solarInfo = Await Task.Run(Function() _DB.DataKonfigs.WriteDataKonfigs(SIMON.Extensions.GetDKWriteInput(SIMON.enumDKWriteType.SingleInsert), incomingDKs.ToList()))
+                Dim solarInfo = Await Task.Run(Function() _DB.DataKonfigs.WriteDataKonfigs(SIMON.Extensions.GetDKWriteInput(SIMON.enumDKWriteType.upsertFullBySNameReturningID), incomingDKs.ToList()))
                 ' Only Results(0) is read; any further result sets are ignored.
                 If solarInfo.Results.Count > 0 Then
                     For Each myDKWriteResult In solarInfo.Results(0).ReturningValues

@@ -82,15 +82,15 @@ Public Class WetterSammlerModule
             ' The stack timer below starts either way, so queued locations are still processed.
             If oCache.WetterSammeln = 1 Then
                 Dim dki As New List(Of clsDataKonfig) From {
-                    New clsDataKonfig With {.bez = oCache.TempMaxName, .Dezimalen = 2, .Einheit = "°C", .valuetyp = clsDataKonfig.DataKonfigTyp.tDouble, .sName = oCache.TempMaxName},
-                    New clsDataKonfig With {.bez = oCache.TempMinName, .Dezimalen = 2, .Einheit = "°C", .valuetyp = clsDataKonfig.DataKonfigTyp.tDouble, .sName = oCache.TempMinName},
-                    New clsDataKonfig With {.bez = oCache.HumidityName, .Dezimalen = 2, .Einheit = "%", .valuetyp = clsDataKonfig.DataKonfigTyp.tDouble, .sName = oCache.HumidityName},
-                    New clsDataKonfig With {.bez = oCache.WetterName, .Dezimalen = 0, .Einheit = "", .valuetyp = clsDataKonfig.DataKonfigTyp.tDouble, .sName = oCache.WetterName},
-                    New clsDataKonfig With {.bez = oCache.WindDirName, .Dezimalen = 0, .Einheit = "", .valuetyp = clsDataKonfig.DataKonfigTyp.tDouble, .sName = oCache.WindDirName},
-                    New clsDataKonfig With {.bez = oCache.WindSpName, .Dezimalen = 2, .Einheit = "mps", .valuetyp = clsDataKonfig.DataKonfigTyp.tDouble, .sName = oCache.WindSpName},
-                    New clsDataKonfig With {.bez = oCache.PressName, .Dezimalen = 2, .Einheit = "hPa", .valuetyp = clsDataKonfig.DataKonfigTyp.tDouble, .sName = oCache.PressName}
+                    New clsDataKonfig With {.bez = oCache.TempMaxName, .Dezimalen = 2, .Einheit = "°C", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .sName = oCache.TempMaxName},
+                    New clsDataKonfig With {.bez = oCache.TempMinName, .Dezimalen = 2, .Einheit = "°C", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .sName = oCache.TempMinName},
+                    New clsDataKonfig With {.bez = oCache.HumidityName, .Dezimalen = 2, .Einheit = "%", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .sName = oCache.HumidityName},
+                    New clsDataKonfig With {.bez = oCache.WetterName, .Dezimalen = 0, .Einheit = "", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .sName = oCache.WetterName},
+                    New clsDataKonfig With {.bez = oCache.WindDirName, .Dezimalen = 0, .Einheit = "", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .sName = oCache.WindDirName},
+                    New clsDataKonfig With {.bez = oCache.WindSpName, .Dezimalen = 2, .Einheit = "mps", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .sName = oCache.WindSpName},
+                    New clsDataKonfig With {.bez = oCache.PressName, .Dezimalen = 2, .Einheit = "hPa", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .sName = oCache.PressName}
                 }
-                oCache.xNetDB.WriteDataKonfigs(SIMON.enumDKWriteType.tDKUPDATE.GetDKWriteInput, dki.ToList)
+                oCache.xNetDB.WriteDataKonfigs(SIMON.enumDKWriteType.upsertForWeather.GetDKWriteInput, dki.ToList)
                 oCache.AddToDataKCollIfNotExists(oCache.TempMaxName)
                 oCache.AddToDataKCollIfNotExists(oCache.TempMinName)
                 oCache.AddToDataKCollIfNotExists(oCache.HumidityName)
@@ -104,7 +104,7 @@ Public Class WetterSammlerModule
                     ' A config is written only for names missing from NewDKCacheDictionary, so
                     ' repeated loads do not rewrite existing ones.
                     If oCache.NewDKCacheDictionary.ContainsKey(nam) = False Then
-                        Dim outputResult As SIMON.clsDKWriteOutput = oCache.xNetDB.WriteDataKonfigs(SIMON.enumDKWriteType.tDKONLY.GetDKWriteInput, (New clsDataKonfig With {.bez = nam, .sName = nam, .Einheit = unit, .valuetyp = clsDataKonfig.DataKonfigTyp.tDouble, .history = 0}).ToList)
+                        Dim outputResult As SIMON.clsDKWriteOutput = oCache.xNetDB.WriteDataKonfigs(SIMON.enumDKWriteType.upsertForWeather.GetDKWriteInput, (New clsDataKonfig With {.bez = nam, .sName = nam, .Einheit = unit, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .history = 0}).ToList)
                     End If
 
                 Next
@@ -241,27 +241,27 @@ Public Class WetterSammlerModule
                 ' series and to the day/hour series.
                 If Convert.ToInt32(oCache.TempMax) = 1 Then
                     dl = Convert.ToDouble(System.Text.RegularExpressions.Regex.Replace(de.MaxTemperature, "[^0-9,.-]", ""))
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, dl)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, dl)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, dl)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, dl)
                 End If
 
                 If Convert.ToInt32(oCache.TempMin) = 1 Then
                     gr = Convert.ToDouble(System.Text.RegularExpressions.Regex.Replace(de.MinTemperature, "[^0-9,.-]", ""))
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, gr)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, gr)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, gr)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, gr)
                 End If
 
                 If Convert.ToInt32(oCache.Humidity) = 1 Then
                     hr = Convert.ToDouble(System.Text.RegularExpressions.Regex.Replace(de.Humidity, "[^0-9,.-]", ""))
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, hr)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, hr)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, hr)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, hr)
                 End If
 
                 If Convert.ToInt32(oCache.Wetter) = 1 Then
                     ' The weather condition is stored as a whole number. A non-numeric Weather
                     ' value throws and ends the loop.
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
                 End If
 
                 If Convert.ToInt32(oCache.WindDir) = 1 Then
@@ -270,15 +270,15 @@ Public Class WetterSammlerModule
                 If Convert.ToInt32(oCache.WindSp) = 1 Then
                     Dim WiSp As String = Convert.ToString(System.Text.RegularExpressions.Regex.Replace(de.WindSpeed, "[^0-9,.-]", ""))
                     Dim sz As Double = Convert.ToDouble(WiSp.Replace(".", ","))
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, sz)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, sz)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, sz)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, sz)
                 End If
 
                 If Convert.ToInt32(oCache.Press) = 1 Then
                     Dim LuDr As String = Convert.ToString(System.Text.RegularExpressions.Regex.Replace(de.Pressure, "[^0-9,.-]", ""))
                     Dim ldr As Double = Convert.ToDouble(LuDr.Replace(".", ","))
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.PressName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, ldr)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.PressName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, ldr)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.PressName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, ldr)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.PressName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, ldr)
                 End If
 
             Next
@@ -327,75 +327,75 @@ Public Class WetterSammlerModule
                 If String.IsNullOrEmpty(sName) Then
                     ' Each config is registered before its value is written. The plain and
                     ' per-location series pass 1 here, while the hourly Daystamp series pass 0.
-                    oCache.addRealDataKonfig(oCache.TempMaxName, oCache.TempMaxName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "°C", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, dl)
+                    oCache.addRealDataKonfig(oCache.TempMaxName, oCache.TempMaxName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "°C", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, dl)
                 Else
-                    oCache.addRealDataKonfig(oCache.TempMaxName & "_" & sName, oCache.TempMaxName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "°C", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName & "_" & sName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, dl)
+                    oCache.addRealDataKonfig(oCache.TempMaxName & "_" & sName, oCache.TempMaxName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "°C", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName & "_" & sName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, dl)
 
 
                 End If
-                oCache.addRealDataKonfig(oCache.TempMaxName & Daystamp, oCache.TempMaxName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp.tDouble, "°C", 0)
-                oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, dl)
+                oCache.addRealDataKonfig(oCache.TempMaxName & Daystamp, oCache.TempMaxName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "°C", 0)
+                oCache.xNetDB.schreibeDataWert2DB(oCache.TempMaxName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, dl)
                 gr = Convert.ToDouble(System.Text.RegularExpressions.Regex.Replace(de.MinTemperature, "[^0-9,.-]", ""))
                 If String.IsNullOrEmpty(sName) Then
-                    oCache.addRealDataKonfig(oCache.TempMinName, oCache.TempMinName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "°C", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, gr)
+                    oCache.addRealDataKonfig(oCache.TempMinName, oCache.TempMinName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "°C", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, gr)
                 Else
-                    oCache.addRealDataKonfig(oCache.TempMinName & "_" & sName, oCache.TempMinName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "°C", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName & "_" & sName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, gr)
+                    oCache.addRealDataKonfig(oCache.TempMinName & "_" & sName, oCache.TempMinName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "°C", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName & "_" & sName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, gr)
 
                 End If
-                oCache.addRealDataKonfig(oCache.TempMinName & Daystamp, oCache.TempMinName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp.tDouble, "°C", 0)
-                oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, gr)
+                oCache.addRealDataKonfig(oCache.TempMinName & Daystamp, oCache.TempMinName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "°C", 0)
+                oCache.xNetDB.schreibeDataWert2DB(oCache.TempMinName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, gr)
 
 
                 hr = Convert.ToDouble(System.Text.RegularExpressions.Regex.Replace(de.Humidity, "[^0-9,.-]", ""))
                 If String.IsNullOrEmpty(sName) Then
-                    oCache.addRealDataKonfig(oCache.HumidityName, oCache.HumidityName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "%", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, hr)
+                    oCache.addRealDataKonfig(oCache.HumidityName, oCache.HumidityName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "%", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, hr)
                 Else
-                    oCache.addRealDataKonfig(oCache.HumidityName & "_" & sName, oCache.HumidityName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "%", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName & "_" & sName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, hr)
+                    oCache.addRealDataKonfig(oCache.HumidityName & "_" & sName, oCache.HumidityName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "%", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName & "_" & sName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, hr)
                 End If
-                oCache.addRealDataKonfig(oCache.HumidityName & Daystamp, oCache.HumidityName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp.tDouble, "%", 0)
-                oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, hr)
+                oCache.addRealDataKonfig(oCache.HumidityName & Daystamp, oCache.HumidityName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "%", 0)
+                oCache.xNetDB.schreibeDataWert2DB(oCache.HumidityName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, hr)
 
                 If String.IsNullOrEmpty(sName) Then
-                    oCache.addRealDataKonfig(oCache.WetterName, oCache.WetterName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
+                    oCache.addRealDataKonfig(oCache.WetterName, oCache.WetterName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
                 Else
-                    oCache.addRealDataKonfig(oCache.WetterName & "_" & sName, oCache.WetterName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName & "_" & sName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
+                    oCache.addRealDataKonfig(oCache.WetterName & "_" & sName, oCache.WetterName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName & "_" & sName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
 
                 End If
-                oCache.addRealDataKonfig(oCache.WetterName & Daystamp, oCache.WetterName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp.tDouble, "", 0)
-                oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
+                oCache.addRealDataKonfig(oCache.WetterName & Daystamp, oCache.WetterName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "", 0)
+                oCache.xNetDB.schreibeDataWert2DB(oCache.WetterName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, Convert.ToInt32(de.Weather))
 
                 Dim WiSp As String = Convert.ToString(System.Text.RegularExpressions.Regex.Replace(de.WindSpeed, "[^0-9,.-]", ""))
                 Dim sz As Double = Convert.ToDouble(WiSp.Replace(".", ","))
                 If String.IsNullOrEmpty(sName) Then
-                    oCache.addRealDataKonfig(oCache.WindSpName, oCache.WindSpName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "mps", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, sz)
+                    oCache.addRealDataKonfig(oCache.WindSpName, oCache.WindSpName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "mps", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, sz)
                 Else
-                    oCache.addRealDataKonfig(oCache.WindSpName & "_" & sName, oCache.WindSpName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "mps", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName & "_" & sName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, sz)
+                    oCache.addRealDataKonfig(oCache.WindSpName & "_" & sName, oCache.WindSpName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "mps", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName & "_" & sName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, sz)
                 End If
-                oCache.addRealDataKonfig(oCache.WindSpName & Daystamp, oCache.WindSpName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp.tDouble, "mps", 0)
-                oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, sz)
+                oCache.addRealDataKonfig(oCache.WindSpName & Daystamp, oCache.WindSpName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "mps", 0)
+                oCache.xNetDB.schreibeDataWert2DB(oCache.WindSpName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, sz)
 
                 Dim LuDr As String = Convert.ToString(System.Text.RegularExpressions.Regex.Replace(de.Pressure, "[^0-9,.-]", ""))
                 Dim ldr As Double = Convert.ToDouble(LuDr.Replace(".", ","))
                 If String.IsNullOrEmpty(sName) Then
-                    oCache.addRealDataKonfig(oCache.PressName, oCache.PressName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "hPa", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.PressName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, ldr)
+                    oCache.addRealDataKonfig(oCache.PressName, oCache.PressName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "hPa", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.PressName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, ldr)
                 Else
-                    oCache.addRealDataKonfig(oCache.PressName & "_" & sName, oCache.PressName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp.tDouble, "hPa", 0)
-                    oCache.xNetDB.schreibeDataWert2DB(oCache.PressName & "_" & sName, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, ldr)
+                    oCache.addRealDataKonfig(oCache.PressName & "_" & sName, oCache.PressName & "_" & sName, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "hPa", 0)
+                    oCache.xNetDB.schreibeDataWert2DB(oCache.PressName & "_" & sName, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, ldr)
 
                 End If
-                oCache.addRealDataKonfig(oCache.PressName & Daystamp, oCache.PressName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp.tDouble, "hPa", 0)
-                oCache.xNetDB.schreibeDataWert2DB(oCache.PressName & Daystamp, clsDataKonfig.DataKonfigTyp.tDouble, de.RealDate, 0, 0, ldr)
+                oCache.addRealDataKonfig(oCache.PressName & Daystamp, oCache.PressName & Daystamp, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "hPa", 0)
+                oCache.xNetDB.schreibeDataWert2DB(oCache.PressName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, ldr)
 
             Next
         Catch ex As Exception

@@ -1,7 +1,6 @@
 Imports System.Net.Http
 Imports SiMon_Classes
 Imports GarroDor.DB
-Imports SIMON = GarroDor.Instance
 
 ''' <summary>
 ''' this item contains the minimal information to identify the forecast with the correct component and system

@@ -40,8 +40,8 @@ Public Class XnSystemLoadingService
         _Cache.fehlerprot = _XnSystemDBHandler.ReadFromXNSystem(enumXNSysCfg.fehlerprotokoll.ToString("F"), "0")
         ' On a non-numeric value TryParse writes 0 back into the property, so the cleaner is off.
         Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(enumXNSysCfg.DBCleaner_istaktiv.ToString("F"), "0"), _Cache.DBCleanerIstAktiv)
-        _Cache.allgmacrocode = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.macrocode.ToString("F"))
-        _Cache.SystemUsageCPUUsageInterval = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.CPUUsageInterval.ToString("F"), defaultVal:="0")
+        _Cache.allgmacrocode = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.macrocode.ToString("F"))
+        _Cache.SystemUsageCPUUsageInterval = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.CPUUsageInterval.ToString("F"), _defaultValue:="0")
     End Sub
 
 
@@ -53,36 +53,36 @@ Public Class XnSystemLoadingService
         With _WebsocketCache
 
             .InstanceType = clsSiMonInstanz.InstanzTyp.Host
-            .InstanceName = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.iname.ToString("F"), defaultVal:="")
+            .InstanceName = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.iname.ToString("F"), _defaultValue:="")
 
             With .RedundancyInfo
-                .IPs = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.redundanz_ip.ToString("F"))
+                .IPs = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.redundanz_ip.ToString("F"))
             End With
 
             With .UDPInfo
-                .CachedIPs = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.tudp.ToString("F"))
-                .ListenIP = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.udplisten.ToString("F"), defaultVal:="0.0.0.0")
+                .CachedIPs = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.tudp.ToString("F"))
+                .ListenIP = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.udplisten.ToString("F"), _defaultValue:="0.0.0.0")
             End With
 
             'RouterInfo
             With .RouterInfo
                 ' The same value feeds both RouterInfo.TargetNetwork and _Cache.TDB; keep both
                 ' assignments together.
-                Dim _targetCrossNetwork As String = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.tdb.ToString("F"))
+                Dim _targetCrossNetwork As String = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.tdb.ToString("F"))
                 .TargetNetwork = _targetCrossNetwork
                 _Cache.TDB = _targetCrossNetwork
 
-                .AllowedCrossNetworks = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.AllowedCrossNetworks.ToString("F"))
-                .TargetRouter = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.targetrouter.ToString("F"), defaultVal:="router.example")
-                .Port = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.routerport.ToString("F"), defaultVal:="80")
-                .AllowedRouterNetworkSetting = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.router_allowednetworks.ToString("F"))
+                .AllowedCrossNetworks = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.AllowedCrossNetworks.ToString("F"))
+                .TargetRouter = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.targetrouter.ToString("F"), _defaultValue:="router.example")
+                .Port = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.routerport.ToString("F"), _defaultValue:="80")
+                .AllowedRouterNetworkSetting = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.router_allowednetworks.ToString("F"))
 
                 Dim _routerIsActive As Integer = 0
                 ' An unset value counts as active. A non-numeric value leaves RouterIsActive
                 ' unchanged. Any non-zero number is True, e.g. "2".
-                If Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.router_istaktiv.ToString("F"), defaultVal:="1"), _routerIsActive) Then .RouterIsActive = CBool(_routerIsActive)
+                If Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.router_istaktiv.ToString("F"), _defaultValue:="1"), _routerIsActive) Then .RouterIsActive = CBool(_routerIsActive)
                 Dim _connectionIsSecure As Integer = 0
-                If Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.router_connection_is_secure.ToString("F"), defaultVal:="1"), _connectionIsSecure) Then .ConnectionIsSecure = CBool(_connectionIsSecure)
+                If Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.router_connection_is_secure.ToString("F"), _defaultValue:="1"), _connectionIsSecure) Then .ConnectionIsSecure = CBool(_connectionIsSecure)
 
             End With
 
@@ -93,33 +93,33 @@ Public Class XnSystemLoadingService
     ' load sms settings to the cache
     Private Sub LoadSMSSettings()
 
-        _Cache.SMSUser = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.sms_user.ToString("F"))
-        _Cache.SMSPwd = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.sms_pwd.ToString("F"))
-        _Cache.SMSCustID = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.sms_custid.ToString("F"))
+        _Cache.SMSUser = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.sms_user.ToString("F"))
+        _Cache.SMSPwd = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.sms_pwd.ToString("F"))
+        _Cache.SMSCustID = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.sms_custid.ToString("F"))
 
     End Sub
 
     ' load email settings to the cache
     Private Sub LoadEmailSettings()
-        _Cache.email_user = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.email_user.ToString("F"))
-        _Cache.email_box = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.email_box.ToString("F"))
-        _Cache.email_host = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.email_host.ToString("F"))
-        _Cache.email_pass = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.email_pass.ToString("F"))
-        _Cache.email_port = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.email_port.ToString("F"))
-        _Cache.email_ssl = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.email_ssl.ToString("F"))
+        _Cache.email_user = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.email_user.ToString("F"))
+        _Cache.email_box = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.email_box.ToString("F"))
+        _Cache.email_host = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.email_host.ToString("F"))
+        _Cache.email_pass = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.email_pass.ToString("F"))
+        _Cache.email_port = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.email_port.ToString("F"))
+        _Cache.email_ssl = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.email_ssl.ToString("F"))
     End Sub
 
     ' load all dbstack settings to the cache
     Private Sub LoadDBStackSettings()
         ' Only the exact string "1" enables grouping; "01" or "true" count as off.
-        _Cache.dbstack_GroupData = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.dbstack_GroupData.ToString("F"), defaultVal:="0") = "1"
+        _Cache.dbstack_GroupData = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.dbstack_GroupData.ToString("F"), _defaultValue:="0") = "1"
         ' Convert.ToInt32 throws on a non-numeric value, and nothing here catches it, so all IO
         ' settings after this line are skipped.
-        _Cache.dbstack_WaitingForCancelDelayMS = System.Convert.ToInt32(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.dbstack_WaitingForCancelDelayMS.ToString("F"), defaultVal:="1000"))
-        _Cache.dbstack_ConsumeLoopDelayMS = System.Convert.ToInt32(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.dbstack_ConsumeLoopDelayMS.ToString("F"), defaultVal:="10"))
+        _Cache.dbstack_WaitingForCancelDelayMS = System.Convert.ToInt32(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.dbstack_WaitingForCancelDelayMS.ToString("F"), _defaultValue:="1000"))
+        _Cache.dbstack_ConsumeLoopDelayMS = System.Convert.ToInt32(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.dbstack_ConsumeLoopDelayMS.ToString("F"), _defaultValue:="10"))
         ' Compares numerically after parsing, so "01" enables execute blocks here, unlike
         ' dbstack_GroupData above. Non-numeric input throws.
-        _Cache.dbstack_UseExecuteBlocks = System.Convert.ToInt32(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.dbstack_UseExecuteBlocks.ToString("F"), defaultVal:="0")) = "1"
+        _Cache.dbstack_UseExecuteBlocks = System.Convert.ToInt32(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.dbstack_UseExecuteBlocks.ToString("F"), _defaultValue:="0")) = "1"
     End Sub
 
 
@@ -135,18 +135,18 @@ Public Class XnSystemLoadingService
 
     'load config regarding the weather
     Private Sub LoadWetterSettings()
-        _Cache.WetterSammeln = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.wetter_istaktiv.ToString("F"), defaultVal:="0")
-        _Cache.WetterInterval = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.wetter_interval.ToString("F"), defaultVal:="3600")
+        _Cache.WetterSammeln = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.wetter_istaktiv.ToString("F"), _defaultValue:="0")
+        _Cache.WetterInterval = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.wetter_interval.ToString("F"), _defaultValue:="3600")
     End Sub
 
     'load config regarding cmi - technisat
     Private Sub LoadCMISettings()
         Try
             'read data for config as UDP-Server
-            _Cache.ConfigUDPCMIRead_aktiv = _XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.cancmiread_aktiv.ToString("F"), defaultVal:="0")
+            _Cache.ConfigUDPCMIRead_aktiv = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.cancmiread_aktiv.ToString("F"), _defaultValue:="0")
             ' A value that fails to parse resets the port to 5441. The Catch only clears the
             ' active flag, so the port keeps whatever was set before.
-            If Not Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.cancmiread_port.ToString("F"), defaultVal:=5441), _Cache.ConfigUDPCMIRead_port) Then _Cache.ConfigUDPCMIRead_port = 5441
+            If Not Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.cancmiread_port.ToString("F"), _defaultValue:=5441), _Cache.ConfigUDPCMIRead_port) Then _Cache.ConfigUDPCMIRead_port = 5441
         Catch
             ' A failed read disables the UDP server instead of aborting startup.
             _Cache.ConfigUDPCMIRead_aktiv = 0
@@ -154,15 +154,15 @@ Public Class XnSystemLoadingService
 
         Try
             'read data for config as UDP-Client
-            _Cache.ConfigUDPCMIWrite_aktiv = CInt(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.cancmiwrite_aktiv.ToString("F"), defaultVal:="0"))
-            If Not Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.cancmiwrite_port.ToString("F"), defaultVal:=5441), _Cache.ConfigUDPCMIWrite_port) Then _Cache.ConfigUDPCMIWrite_port = 5441
+            _Cache.ConfigUDPCMIWrite_aktiv = CInt(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.cancmiwrite_aktiv.ToString("F"), _defaultValue:="0"))
+            If Not Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.cancmiwrite_port.ToString("F"), _defaultValue:=5441), _Cache.ConfigUDPCMIWrite_port) Then _Cache.ConfigUDPCMIWrite_port = 5441
         Catch
             _Cache.ConfigUDPCMIWrite_aktiv = 0
         End Try
 
         Try
             'read app settings for reachability and write
-            If Not Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.cancmiwrite_resendinterval.ToString("F"), defaultVal:=60), _Cache.ConfigUDPCMIWrite_ResendIntervalSeconds) Then _Cache.ConfigUDPCMIWrite_ResendIntervalSeconds = 60
+            If Not Integer.TryParse(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.cancmiwrite_resendinterval.ToString("F"), _defaultValue:=60), _Cache.ConfigUDPCMIWrite_ResendIntervalSeconds) Then _Cache.ConfigUDPCMIWrite_ResendIntervalSeconds = 60
         Catch
             _Cache.ConfigUDPCMIWrite_ResendIntervalSeconds = 60
         End Try
@@ -174,14 +174,14 @@ Public Class XnSystemLoadingService
         ' become 0, which means off.
         Try
             'read data as ModBusMaster
-            _Cache.ConfigNModBusMaster_aktiv = CInt(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.NModBusMaster_aktiv.ToString("F"), defaultVal:="0"))
+            _Cache.ConfigNModBusMaster_aktiv = CInt(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.NModBusMaster_aktiv.ToString("F"), _defaultValue:="0"))
         Catch
             _Cache.ConfigNModBusMaster_aktiv = 0
         End Try
 
         Try
             'read data as ModBusSlave
-            _Cache.ConfigNModBusSlave_aktiv = CInt(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.NModBusSlave_aktiv.ToString("F"), defaultVal:="0"))
+            _Cache.ConfigNModBusSlave_aktiv = CInt(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.NModBusSlave_aktiv.ToString("F"), _defaultValue:="0"))
         Catch
             _Cache.ConfigNModBusSlave_aktiv = 0
         End Try
@@ -191,7 +191,7 @@ Public Class XnSystemLoadingService
     Private Sub LoadSNMPSettings()
         Try
             'SNMPManagerConfig
-            _Cache.ConfigSNMPManager_active = CInt(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.SNMPManager_activ.ToString("F"), defaultVal:="0"))
+            _Cache.ConfigSNMPManager_active = CInt(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.SNMPManager_activ.ToString("F"), _defaultValue:="0"))
         Catch
             _Cache.ConfigSNMPManager_active = 0
         End Try
@@ -201,7 +201,7 @@ Public Class XnSystemLoadingService
     Private Sub LoadOPCSettings()
         Try
             'OPRClientConfig
-            _Cache.ConfigOPCClient_Active = CInt(_XnSystemDBHandler.ReadFromXNSystem(XNSysCfg:=enumXNSysCfg.OPCClient_activ.ToString("F"), defaultVal:="0"))
+            _Cache.ConfigOPCClient_Active = CInt(_XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.OPCClient_activ.ToString("F"), _defaultValue:="0"))
         Catch
             _Cache.ConfigOPCClient_Active = 0
         End Try

@@ -45,17 +45,17 @@ Partial Public Class clsCache
 
             If NewDKCacheDictionary.TryGetValue(sName, myDK) Then
                 Select Case myDK.valuetyp
-                    Case DataKonfigTyp.bool
+                    Case DataKonfigTyp._Bool
                         myWert = myDK.lastvaluebool
-                    Case DataKonfigTyp.int
+                    Case DataKonfigTyp._Integer
                         myWert = myDK.lastvalueint
-                    Case DataKonfigTyp.numeric
+                    Case DataKonfigTyp._Numeric
                         myWert = myDK.lastvaluenumeric
-                    Case DataKonfigTyp.text
+                    Case DataKonfigTyp._String
                         myWert = myDK.lastvaluetext
-                    Case DataKonfigTyp.longtext
+                    Case DataKonfigTyp._String
                         myWert = myDK.lastvaluetext
-                    Case DataKonfigTyp.datetime
+                    Case DataKonfigTyp._DateTime
                         myWert = myDK.lastvaluedatetime
                     Case Else
 
@@ -160,7 +160,7 @@ Partial Public Class clsCache
     Public Sub addRealDataKonfig(_sName As String, Optional _bez As String = "",
                             Optional _timePeriod As Integer = 0,
                             Optional _history As Integer = 1,
-                            Optional _valuetyp As clsDataKonfig.DataKonfigTyp = DataKonfigTyp.text,
+                            Optional _valuetyp As clsDataKonfig.DataKonfigTyp = DataKonfigTyp._String,
                             Optional _einheit As String = "",
                             Optional _MaxHistoryCount As Long = 0)
 
@@ -195,7 +195,7 @@ Partial Public Class clsCache
                 ' Without a database the ID stays -1, which MacroDataKonfig treats as not yet
                 ' stored.
                 If xNetDB IsNot Nothing Then
-                    Dim myRet As clsDKWriteOutput = xNetDB.WriteDataKonfigs(enumDKWriteType.insert.GetDKWriteInput(), .ToList)
+                    Dim myRet As clsDKWriteOutput = xNetDB.WriteDataKonfigs(enumDKWriteType.upsertFullBySNameReturningID.GetDKWriteInput(), .ToList)
                     ' The new ID is the first returned value of the first result.
                     .ID = CLng(myRet.Results(0).ReturningValues(0).ReturningValue)
                 Else
@@ -205,7 +205,7 @@ Partial Public Class clsCache
             End With
 
 
-            AddToDataKCollIfNotExists(_sName, DataKonfigTyp.notnull, _einheit)
+            AddToDataKCollIfNotExists(_sName, DataKonfigTyp._nix, _einheit)
 
         Catch ex As Exception
             LogError(ex)
@@ -296,7 +296,7 @@ Partial Public Class clsCache
                             myDK.IsConfig = IsConfigDK
                             ' The ID returned by the write replaces the local one, so the
                             ' placeholder ID is gone after this line.
-                            Dim myret As clsDKWriteOutput = xNetDB.WriteDataKonfigs(enumDKWriteType.update.GetDKWriteInput(), myDK.ToList)
+                            Dim myret As clsDKWriteOutput = xNetDB.WriteDataKonfigs(enumDKWriteType.upsertFullBySNameReturningID.GetDKWriteInput(), myDK.ToList)
                             myDK.ID = myret.Results(0).ReturningValues(0).ReturningValue
                             Call DirectCast(GetModule(SiMonModuleID.HostWebSocket), WebSocketModule).PushSingleDKToClients(myDK)
                         End SyncLock
@@ -360,7 +360,7 @@ Partial Public Class clsCache
 
                             ' The new data point is written with the update write type. Its ID is
                             ' taken from the first returned value.
-                            Dim myRet As clsDKWriteOutput = xNetDB.WriteDataKonfigs(enumDKWriteType.update.GetDKWriteInput(), myDK.ToList)
+                            Dim myRet As clsDKWriteOutput = xNetDB.WriteDataKonfigs(enumDKWriteType.upsertFullBySNameReturningID.GetDKWriteInput(), myDK.ToList)
 
                             myDK.ID = CLng(myRet.Results(0).ReturningValues(0).ReturningValue)
 
@@ -394,26 +394,26 @@ Partial Public Class clsCache
 
 
             Select Case mydk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     ' Timestamp is the local Date.Now, unlike the system time data point used
                     ' elsewhere in this class.
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(mydk, mydk.valuetyp, Date.Now, 0, myWert, 0.0, "", False, False, Nothing, Date.MinValue)
 
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(mydk, mydk.valuetyp, Date.Now, myWert, 0, 0.0, "", False, False, Nothing, Date.MinValue)
 
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(mydk, mydk.valuetyp, Date.Now, 0, 0, myWert, "", False, False, Nothing, Date.MinValue)
 
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(mydk, mydk.valuetyp, Date.Now, 0, 0, 0.0, myWert, False, False, Nothing, Date.MinValue)
 
-                Case clsDataKonfig.DataKonfigTyp.longtext
+                Case clsDataKonfig.DataKonfigTyp._String
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(mydk, mydk.valuetyp, Date.Now, 0, 0, 0.0, myWert, False, False, Nothing, Date.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.datetime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(mydk, mydk.valuetyp, Date.Now, 0, 0, 0.0, "", False, False, Nothing, myWert)
 
-                Case clsDataKonfig.DataKonfigTyp.notnull
+                Case clsDataKonfig.DataKonfigTyp._nix
                     'nichts
                 Case Else
             End Select
@@ -450,7 +450,7 @@ Partial Public Class clsCache
     ''' <remarks>Macro: wird als [MAC] in das Meldungslerweiterungsfeld geschrieben</remarks>
     Public Overrides Sub LogMacro(myS As String)
         Try
-            LogInfo(myS, False, False)
+            modLogWrapperHost.LogInfo(myS, False, False)
             ' Written to the normal log without extra flags, then pushed again tagged "[MAC]".
             PushLogCustom(myS, True, False, "[MAC]")
         Catch
@@ -508,19 +508,19 @@ Partial Public Class clsCache
 
             If NewDKCacheDictionary.TryGetValue(_sName, myDK) Then
                 Select Case myDK.valuetyp
-                    Case DataKonfigTyp.bool
+                    Case DataKonfigTyp._Bool
                         myWert = myDK.beforelastvaluebool
-                    Case DataKonfigTyp.int
+                    Case DataKonfigTyp._Integer
                         myWert = myDK.beforelastvalueint
-                    Case DataKonfigTyp.numeric
+                    Case DataKonfigTyp._Numeric
                         myWert = myDK.beforelastvaluenumeric
-                    Case DataKonfigTyp.text
+                    Case DataKonfigTyp._String
                         myWert = myDK.beforelastvaluetext
-                    Case DataKonfigTyp.longtext
+                    Case DataKonfigTyp._String
                         myWert = myDK.beforelastvaluetext
-                    Case DataKonfigTyp.datetime
+                    Case DataKonfigTyp._DateTime
                         myWert = myDK.beforelastvaluedatetime
-                    Case DataKonfigTyp.notnull
+                    Case DataKonfigTyp._nix
                         'Keine Aktion
                     Case Else
                         'Keine Aktion
@@ -555,7 +555,7 @@ Partial Public Class clsCache
     ''' <param name="ReadOnly"></param>
     ''' <param name="WriteLastValue"></param>
     ''' <value></value>
-    Public Overrides Property MacroWert(_sName As String, Optional CreateDK As Boolean = True, Optional asTemp As Boolean = True, Optional history As Boolean = True, Optional timePeriod As Integer = 0, Optional valuetyp As Integer = DataKonfigTyp.numeric, Optional einheit As String = "", Optional basicValue As String = "", Optional maxValue As Double = 0.0, Optional minValue As Double = 0.0, Optional valueChangeRange As Double = 0, Optional valueChangeTimeRange As Long = 0, Optional onlyOnChange As Boolean = True, Optional MaxHistoryCount As Long = 0, Optional bez As String = "", Optional dezimalen As Integer = 0, Optional ViewerDK As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional WriteLastValue As Boolean = True, Optional Revisionssicher As Integer = 0, Optional IsConfigDK As Boolean = False) As Object
+    Public Overrides Property MacroWert(_sName As String, Optional CreateDK As Boolean = True, Optional asTemp As Boolean = True, Optional history As Boolean = True, Optional timePeriod As Integer = 0, Optional valuetyp As Integer = DataKonfigTyp._Numeric, Optional einheit As String = "", Optional basicValue As String = "", Optional maxValue As Double = 0.0, Optional minValue As Double = 0.0, Optional valueChangeRange As Double = 0, Optional valueChangeTimeRange As Long = 0, Optional onlyOnChange As Boolean = True, Optional MaxHistoryCount As Long = 0, Optional bez As String = "", Optional dezimalen As Integer = 0, Optional ViewerDK As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional WriteLastValue As Boolean = True, Optional Revisionssicher As Integer = 0, Optional IsConfigDK As Boolean = False) As Object
         Get
             ' history and WriteLastValue are folded into the one integer MacroDataKonfig expects.
             ' Every read or write through this property may create or update the data point.
@@ -575,36 +575,6 @@ Partial Public Class clsCache
             MacroWert(myDK) = value
             myDK = Nothing
         End Set
-    End Property
-    ''' <summary>
-    ''' A Nothing input, notnull or an unknown type gives Nothing here, where Wert gives 0 for
-    ''' unknown names.
-    ''' </summary>
-    Public Overrides ReadOnly Property MacroWert(_inputDK As clsDataKonfig) As Object
-        Get
-            Dim myWert As Object = Nothing
-
-            If Not IsNothing(_inputDK) Then
-
-                Select Case _inputDK.valuetyp
-                    Case DataKonfigTyp.bool
-                        myWert = _inputDK.lastvaluebool
-                    Case DataKonfigTyp.int
-                        myWert = _inputDK.lastvalueint
-                    Case DataKonfigTyp.numeric
-                        myWert = _inputDK.lastvaluenumeric
-                    Case DataKonfigTyp.text
-                        myWert = _inputDK.lastvaluetext
-                    Case DataKonfigTyp.longtext
-                        myWert = _inputDK.lastvaluetext
-                    Case DataKonfigTyp.datetime
-                        myWert = _inputDK.lastvaluedatetime
-                    Case Else
-                        myWert = Nothing
-                End Select
-            End If
-            Return myWert
-        End Get
     End Property
 #End Region
 

@@ -40,7 +40,35 @@ Partial Public Class clsCache
     Inherits SiMon_Classes.clsCacheBase
 
 
-    Public Overrides WriteOnly Property MacroWert(_inputDK As clsDataKonfig) As Object
+    ''' <summary>
+    ''' A Nothing input, notnull or an unknown type gives Nothing here, where Wert gives 0 for
+    ''' unknown names.
+    ''' </summary>
+    Public Overrides Property MacroWert(_inputDK As clsDataKonfig) As Object
+        Get
+            Dim myWert As Object = Nothing
+
+            If Not IsNothing(_inputDK) Then
+
+                Select Case _inputDK.valuetyp
+                    Case DataKonfigTyp._Bool
+                        myWert = _inputDK.lastvaluebool
+                    Case DataKonfigTyp._Integer
+                        myWert = _inputDK.lastvalueint
+                    Case DataKonfigTyp._Numeric
+                        myWert = _inputDK.lastvaluenumeric
+                    Case DataKonfigTyp._String
+                        myWert = _inputDK.lastvaluetext
+                    Case DataKonfigTyp._String
+                        myWert = _inputDK.lastvaluetext
+                    Case DataKonfigTyp._DateTime
+                        myWert = _inputDK.lastvaluedatetime
+                    Case Else
+                        myWert = Nothing
+                End Select
+            End If
+            Return myWert
+        End Get
 
         Set(value As Object)
 
@@ -55,7 +83,7 @@ Partial Public Class clsCache
                     ' system clock.
                     Dim pk_time As Date = Convert.ToDateTime(xNetDKDateTime.LastValue)
                     Select Case _inputDK.valuetyp
-                        Case DataKonfigTyp.Bool
+                        Case DataKonfigTyp._Bool
                             ' A write happens only when the value differs from the stored last
                             ' value, so repeating a value adds no row. Each type puts its value in
                             ' a different argument slot of the write call.
@@ -63,26 +91,26 @@ Partial Public Class clsCache
                                 xNetDB.SchreibeDataWert2DB_ByDataKonfig(_inputDK, _inputDK.valuetyp, pk_time, 0, CInt(value))
                             End If
 
-                        Case DataKonfigTyp.int
+                        Case DataKonfigTyp._Integer
                             If _inputDK.lastvalueint(True, 1) <> value Then
                                 xNetDB.SchreibeDataWert2DB_ByDataKonfig(_inputDK, _inputDK.valuetyp, pk_time, CInt(value), 0, 0)
                             End If
 
-                        Case DataKonfigTyp.numeric
+                        Case DataKonfigTyp._Numeric
 
                             If _inputDK.lastvaluenumeric(True, 1) <> value Then
 
                                 xNetDB.SchreibeDataWert2DB_ByDataKonfig(_inputDK, _inputDK.valuetyp, pk_time, 0, 0, CDbl(value))
                             End If
 
-                        Case DataKonfigTyp.tacho
+                        Case DataKonfigTyp._Numeric
 
                             If _inputDK.lastvaluetext(True, 1) <> CStr(value.ToString()) Then
 
                                 xNetDB.SchreibeDataWert2DB_ByDataKonfig(_inputDK, _inputDK.valuetyp, pk_time, 0, 0, 0, CStr(value))
                             End If
 
-                        Case DataKonfigTyp.text
+                        Case DataKonfigTyp._String
                             If _inputDK.lastvaluetext(True, 1) <> CStr(value.ToString()) Then
 
 
@@ -90,7 +118,7 @@ Partial Public Class clsCache
                             End If
 
 
-                        Case DataKonfigTyp.datetime
+                        Case DataKonfigTyp._DateTime
 
                             If _inputDK.lastvaluedatetime(True, 1) <> value Then
 
@@ -109,7 +137,7 @@ Partial Public Class clsCache
 
 
     End Property
-    Public Overrides Property RegelWert(_sName As String, Optional CreateDK As Boolean = True, Optional asTemp As Boolean = True, Optional history As Boolean = True, Optional timePeriod As Integer = 0, Optional valuetyp As Integer = DataKonfigTyp.numeric, Optional einheit As String = "", Optional basicValue As String = "", Optional maxValue As Double = 0, Optional minValue As Double = 0, Optional valueChangeRange As Double = 0, Optional valueChangeTimeRange As Long = 0, Optional onlyOnChange As Boolean = True, Optional MaxHistoryCount As Long = 0, Optional bez As String = "", Optional dezimalen As Integer = 0) As Object
+    Public Overrides Property RegelWert(_sName As String, Optional CreateDK As Boolean = True, Optional asTemp As Boolean = True, Optional history As Boolean = True, Optional timePeriod As Integer = 0, Optional valuetyp As Integer = DataKonfigTyp._Numeric, Optional einheit As String = "", Optional basicValue As String = "", Optional maxValue As Double = 0, Optional minValue As Double = 0, Optional valueChangeRange As Double = 0, Optional valueChangeTimeRange As Long = 0, Optional onlyOnChange As Boolean = True, Optional MaxHistoryCount As Long = 0, Optional bez As String = "", Optional dezimalen As Integer = 0) As Object
         Get
             ' The Boolean is converted to 1 or 0 for MacroDataKonfig.
             Dim history_int = 0
@@ -123,26 +151,26 @@ Partial Public Class clsCache
 
 
             Select Case DK.valuetyp
-                Case DataKonfigTyp.Bool
+                Case DataKonfigTyp._Bool
 
                     Rc = DK.lastvaluebool(True, 1)
 
-                Case DataKonfigTyp.int
+                Case DataKonfigTyp._Integer
 
                     Rc = DK.lastvalueint(True, 1)
 
-                Case DataKonfigTyp.numeric
+                Case DataKonfigTyp._Numeric
 
                     Rc = DK.lastvaluenumeric(True, 1)
 
-                Case DataKonfigTyp.tacho
+                Case DataKonfigTyp._Numeric
 
                     Rc = DK.lastvaluetext(True, 1)
 
-                Case DataKonfigTyp.text
+                Case DataKonfigTyp._String
                     Rc = CStr(DK.lastvaluetext(True, 1))
 
-                Case DataKonfigTyp.datetime
+                Case DataKonfigTyp._DateTime
 
                     Rc = DK.lastvaluedatetime(True, 1)
 
@@ -167,23 +195,23 @@ Partial Public Class clsCache
             DK = MacroDataKonfig(_sName, CreateDK, asTemp, history_int, timePeriod, valuetyp, einheit, basicValue, maxValue, minValue, valueChangeRange, valueChangeTimeRange, True, MaxHistoryCount, bez, 0)
             If Not PortingFromFramework.IsNothing(DK) Then
                 Select Case DK.valuetyp
-                    Case DataKonfigTyp.Bool
+                    Case DataKonfigTyp._Bool
                         xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, Convert.ToDateTime(xNetDKDateTime.LastValue), 0, CInt(value))
 
-                    Case DataKonfigTyp.int
+                    Case DataKonfigTyp._Integer
                         xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, Convert.ToDateTime(xNetDKDateTime.LastValue), CInt(value), 0, 0)
 
-                    Case DataKonfigTyp.numeric
+                    Case DataKonfigTyp._Numeric
                         xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, Convert.ToDateTime(xNetDKDateTime.LastValue), 0, 0, CDbl(value))
 
-                    Case DataKonfigTyp.tacho
+                    Case DataKonfigTyp._Numeric
                         xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, Convert.ToDateTime(xNetDKDateTime.LastValue), 0, 0, 0, CStr(value))
 
 
-                    Case DataKonfigTyp.text
+                    Case DataKonfigTyp._String
                         xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, Convert.ToDateTime(xNetDKDateTime.LastValue), 0, 0, 0, CStr(value))
 
-                    Case DataKonfigTyp.datetime
+                    Case DataKonfigTyp._DateTime
                         xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, Convert.ToDateTime(xNetDKDateTime.LastValue), 0, 0, 0, "", False, False, Nothing, CDate(value))
 
 
@@ -196,6 +224,39 @@ Partial Public Class clsCache
         End Set
     End Property
 
+
+    ''' <summary>
+    ''' Writes the history of the export's data points between von and bis to pfad: one file per
+    ''' data point (filename_0, filename_1, ...), or one file for all when singleFile is set or a
+    ''' Vorlage is given. The host has no spreadsheet writer, so only csv exports are written.
+    ''' </summary>
+    Public Overrides Sub DoExport(export As clsExport)
+        Try
+            If export Is Nothing Then Exit Sub
+            If export.DateiTyp <> "csv" Then
+                LogInfo($"Export {export.sName}: file type {export.DateiTyp} is not written by the host")
+                Exit Sub
+            End If
+            Dim von, bis As Date
+            If Not Date.TryParse(export.von, von) Then von = Date.MinValue
+            If Not Date.TryParse(export.bis, bis) Then bis = Date.Now
+            System.IO.Directory.CreateDirectory(export.pfad)
+            Dim allText As New System.Text.StringBuilder()
+            For Each target As clsExportDataKonfigs In export.TargetDataKonfigs
+                Dim dk As clsDataKonfig = Nothing
+                Dim text As String = ""
+                If NewDKCacheDictionary.TryGetValue(target.sName, dk) Then text = xNetDB.GetHistoryValuesSingleString(dk.ID, von, bis)
+                If export.singleFile = 0 AndAlso export.Vorlage = "" Then
+                    System.IO.File.WriteAllText(System.IO.Path.ChangeExtension(System.IO.Path.Combine(export.pfad, export.filename & "_" & export.TargetDataKonfigs.IndexOf(target)), "csv"), text)
+                Else
+                    allText.AppendLine(text)
+                End If
+            Next
+            If export.singleFile <> 0 OrElse export.Vorlage <> "" Then System.IO.File.WriteAllText(System.IO.Path.ChangeExtension(System.IO.Path.Combine(export.pfad, export.filename), "csv"), allText.ToString())
+        Catch ex As Exception
+            LogError(ex)
+        End Try
+    End Sub
 
     Public Sub MacroExport(sName As String)
 
@@ -326,7 +387,7 @@ Partial Public Class clsCache
                     If Not PortingFromFramework.IsNothing(bbasicUDP) Then
                         ' Only active receivers (Aktiv = 1) are started in the BasicUDP module.
                         If bbasicUDP.Aktiv = 1 Then
-                            Dim _Module = CType(GetModule(SiMon_Classes.SiMonModuleID.BasicUDP), BasicUDPModule)
+                            Dim _Module = CType(GetModule(SiMonModuleID.BasicUDP), BasicUDPModule)
                             _Module.InitBasicUDP(bbasicUDP)
 
                         End If
@@ -464,11 +525,11 @@ Partial Public Class clsCache
             If Not NewDKCacheDictionary.TryGetValue(sName, _DK) Then
                 ' Without a database the name is never looked up and always becomes a temporary
                 ' data point.
-                If xNetDB Is Nothing OrElse xNetDB.FullInitInfo.GLOBAL.DBType = enumDBType.noDB Then
+                If xNetDB Is Nothing OrElse xNetDB.FullInitInfo.GLOBAL.DBType = enumDBType.memory Then
                     'do nothing
                 Else
                     Dim DKDictionary As ConcurrentDictionary(Of String, clsDataKonfig)
-                    DKDictionary = xNetDB.LoadDataKonfig(SIMON.Extensions.GetDKLoadInput(SIMON.enumDKLoadType.DK_ByName, sName))
+                    DKDictionary = xNetDB.LoadDataKonfig(SIMON.Extensions.GetDKLoadInput(SIMON.enumDKLoadType.LoadBySName, sName))
                     ' A Nothing result from the database returns Nothing at once, without creating
                     ' a temporary data point.
                     If DKDictionary Is Nothing Then Return Nothing
@@ -486,15 +547,15 @@ Partial Public Class clsCache
                     DKCacheAdd(_DK, False)
                     CType(GetModule(SiMonModuleID.HostWebSocket), WebSocketModule).PushSingleDKToClients(_DK)
                 Else
-                    ' A missing type or DataKonfigTyp.Nothing falls back to numeric.
+                    ' A missing type or DataKonfigTyp._nix falls back to numeric.
                     If PortingFromFramework.IsNothing(DKType) Then
-                        _DK = AddTempDataKonfig(sName, sName, "0", 0, 0, 0, 0, DataKonfigTyp.numeric, _Einheit)
+                        _DK = AddTempDataKonfig(sName, sName, "0", 0, 0, 0, 0, DataKonfigTyp._Numeric, _Einheit)
                         CType(GetModule(SiMonModuleID.HostWebSocket), WebSocketModule).PushSingleDKToClients(_DK)
                         ' Temporary points return here, so ToRefresh is not set for them.
                         Return _DK
                     Else
-                        If DKType = clsDataKonfig.DataKonfigTyp.Nothing Then
-                            _DK = AddTempDataKonfig(sName, sName, "0", 0, 0, 0, 0, DataKonfigTyp.numeric, _Einheit)
+                        If DKType = clsDataKonfig.DataKonfigTyp._nix Then
+                            _DK = AddTempDataKonfig(sName, sName, "0", 0, 0, 0, 0, DataKonfigTyp._Numeric, _Einheit)
                             CType(GetModule(SiMonModuleID.HostWebSocket), WebSocketModule).PushSingleDKToClients(_DK)
                             Return _DK
                         Else

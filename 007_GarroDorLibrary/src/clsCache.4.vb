@@ -11,21 +11,95 @@ Imports SIMON
 Partial Public Class clsCache
     Inherits SiMon_Classes.clsCacheBase
 
-    ' Public instance of the database handler
-    Public WithEvents xNetDB As SQLDBHandlingBase
-
     Public Overrides Function SunDirection(time As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Double
         ' timezone is forwarded unchanged, including Nothing when omitted. A failed module
         ' lookup or cast throws to the caller, because this method does not catch.
         Return CType(GetModule(SiMonModuleID.SolarInfo), SolarInfoModule).GetSunDirection(time, longitude, latitude, timezone)
     End Function
 
+    Public Overrides Function Sonnenrichtung(time As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Double
+        Return SunDirection(time, longitude, latitude, timezone)
+    End Function
+
+    Public Overrides Function SunHeight(time As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Double
+        Return CType(GetModule(SiMonModuleID.SolarInfo), SolarInfoModule).GetSunHeight(time, longitude, latitude, timezone)
+    End Function
+
+    Public Overrides Function Sonnenhoehe(time As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Double
+        Return SunHeight(time, longitude, latitude, timezone)
+    End Function
+
+    ' The module answers Nothing when a calculation fails; that gives Date's default value here.
+    Public Overrides Function Sunrise(day As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Date
+        Return CType(GetModule(SiMonModuleID.SolarInfo), SolarInfoModule).GetSunrise(day, longitude, latitude, timezone).GetValueOrDefault()
+    End Function
+
+    Public Overrides Function Sonnenaufgang(day As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Date
+        Return Sunrise(day, longitude, latitude, timezone)
+    End Function
+
+    Public Overrides Function Sunset(day As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Date
+        Return CType(GetModule(SiMonModuleID.SolarInfo), SolarInfoModule).GetSunset(day, longitude, latitude, timezone).GetValueOrDefault()
+    End Function
+
+    Public Overrides Function Sonnenuntergang(day As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Date
+        Return Sunset(day, longitude, latitude, timezone)
+    End Function
+
+    Public Overrides Function Noon(day As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Date
+        Return CType(GetModule(SiMonModuleID.SolarInfo), SolarInfoModule).GetNoon(day, longitude, latitude, timezone).GetValueOrDefault()
+    End Function
+
+    Public Overrides Function Mittagszeit(day As Date, longitude As Double, latitude As Double, Optional timezone As TimeZoneInfo = Nothing) As Date
+        Return Noon(day, longitude, latitude, timezone)
+    End Function
+
+    ''' <summary>
+    ''' Writes the text to the activity log point, stamped with _CustomDate when it parses, else
+    ''' with the host clock point.
+    ''' </summary>
+    Public Overrides Sub DoActivityLog(_Wert As String, Optional _CustomDate As String = "")
+        Try
+            If xNetDKActivityLog Is Nothing Then Exit Sub
+            Dim stamp As Date
+            If Not Date.TryParse(_CustomDate, stamp) Then stamp = CDate(xNetDKDateTime.LastValue)
+            xNetDB.SchreibeDataWert2DB_ByDataKonfig(xNetDKActivityLog, xNetDKActivityLog.valuetyp, stamp, 0, 0, 0, _Wert, False, False, Nothing, DateTime.MinValue)
+        Catch ex As Exception
+            LogError(ex)
+        End Try
+    End Sub
+
+    Public Overrides Sub DoActivityLogDKChange(_DKName As String, _fromValue As String, _toValue As String, Optional _CustomDate As String = "")
+        DoActivityLog("Dp: " & _DKName & " " & _fromValue & " -> " & _toValue, _CustomDate)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the message to the viewer logging point while its switch point reads 1.
+    ''' </summary>
+    Public Overrides Sub TryDKLog(LogMessage As String)
+        Try
+            If xNetDKLoggingViewer Is Nothing OrElse xNetDKLoggingViewerAktiv Is Nothing Then Exit Sub
+            If xNetDKLoggingViewerAktiv.LastValue = "1" Then
+                xNetDB.SchreibeDataWert2DB_ByDataKonfig(xNetDKLoggingViewer, xNetDKLoggingViewer.valuetyp, Date.Now, 0, 0, 0, LogMessage, False, False, Nothing, DateTime.MinValue)
+            End If
+        Catch ex As Exception
+            LogError(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The host keeps its images in the database and hands them out on request, so there are no
+    ''' image files to create here.
+    ''' </summary>
+    Public Overrides Sub CheckImageCreation()
+    End Sub
+
 #Region "lastgang and diagramm"
     ''' <summary>
     ''' von and bis default to the time-only literal #12:00:00 AM#, which is Date's default
     ''' value, midnight on 1 January 0001.
     ''' </summary>
-    Public Overrides Sub ErzeugeLastgang(ByVal lastgangSName As String, ByVal refSName As String, Optional ByVal bez As String = "", Optional ByVal mode As clsLastgang.CalculationMode = clsLastgang.CalculationMode.source, Optional ByVal von As Date = #12:00:00 AM#, Optional ByVal bis As Date = #12:00:00 AM#, Optional autocalc As Integer = 0)
+    Public Overrides Sub ErzeugeLastgang(ByVal lastgangSName As String, ByVal refSName As String, Optional ByVal bez As String = "", Optional ByVal mode As clsLastgang.CalculationMode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek, Optional ByVal von As Date = #12:00:00 AM#, Optional ByVal bis As Date = #12:00:00 AM#, Optional autocalc As Integer = 0)
         Try
             ' The Lastgang calls log and swallow exceptions, so a failed build or calculation
             ' gives no signal to the caller.
@@ -474,7 +548,7 @@ Partial Public Class clsCache
     ''' </summary>
     ''' <param name="tablename">the table to delete from</param>
     ''' <param name="ConnType">the type of the connection to use</param>
-    Public Overrides Sub DBWSQLDeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.MainDB)
+    Public Overrides Sub DBWSQLDeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.Config)
         xNetDB.DeleteAllFromTable(tablename, ConnType)
     End Sub
 
@@ -486,7 +560,7 @@ Partial Public Class clsCache
     ''' <param name="commandobj">the DbCommand object to be created in the DBWrapper (needed for connection handling)</param>
     ''' <param name="ConnType">the type of the connection to use</param>
     ''' <returns>a DbDataReader object with the result of the given command</returns>
-    Public Overrides Function DBWSQLExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.MainDB) As DbDataReader
+    Public Overrides Function DBWSQLExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As DbDataReader
         Return xNetDB.DoExecuteReader(_statement, commandobj, ConnType)
     End Function
 
@@ -497,7 +571,7 @@ Partial Public Class clsCache
     ''' <param name="ConnType">the type of the connection to use</param>
     ''' <param name="SQLParameters">the list of parameters as sql command</param>
     ''' <returns></returns>
-    Public Overrides Function DBWSQLExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.MainDB, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DBWSQLExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Return xNetDB.DoExecuteNonQuery(_statement, ConnType, SQLParameters)
     End Function
 
@@ -507,7 +581,7 @@ Partial Public Class clsCache
     ''' <param name="commandobj">the DbCommand object used to execute the sql command</param>
     ''' <param name="ConnType">the type of the connection to use</param>
     ''' <returns></returns>
-    Public Overrides Function DBWSQLExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.MainDB) As Integer
+    Public Overrides Function DBWSQLExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return xNetDB.DoExecuteNonQuery(commandobj, ConnType)
     End Function
 
@@ -518,7 +592,7 @@ Partial Public Class clsCache
     ''' <param name="ConnType">the type of the connection to use</param>
     ''' <param name="SQLParameters">the list of parameters as sql command</param>
     ''' <returns></returns>
-    Public Overrides Function DBWSQLExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.MainDB, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DBWSQLExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.Config, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Return xNetDB.DoExecuteScalar(_statement, ConnType, SQLParameters)
     End Function
 
@@ -529,7 +603,7 @@ Partial Public Class clsCache
     ''' <param name="commandobj">the DbCommand object used to execute the sql command</param>
     ''' <param name="ConnType">the type of the connection to use</param>
     ''' <returns></returns>
-    Public Overrides Function DBWSQLExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.MainDB) As Integer
+    Public Overrides Function DBWSQLExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
         Return xNetDB.DoExecuteScalar(commandobj, ConnType)
     End Function
 

@@ -66,7 +66,7 @@ Partial Public Class clsCache
         If Not IsNothing(usedIo) Then
             usedIo.IsTrigger = True
         Else
-            usedIo = New SiMon_Classes.clsIODKMetaData(SiMon_Classes.IOElementType.Datenkonfig)
+            usedIo = New SiMon_Classes.clsIODKMetaData(SiMon_Classes.IOElementType.Input)
             usedIo.DKType = dk.valuetyp
             usedIo.Header = "OnTheFly" & dk.sName
             usedIo.PName = "OnTheFly" & dk.sName
@@ -172,7 +172,7 @@ Partial Public Class clsCache
     Public Overrides Function DBWSendPushNotification(header As String, content As String, targets As PushTarget) As Boolean
         ' Targets are flags, so one call can notify the push service and store the value. The
         ' result is True whatever either send did.
-        If targets.HasFlag(PushTarget.OneSignal) Then
+        If targets.HasFlag(PushTarget.MobileViewers) Then
             Dim onesignal = DirectCast(Me.GetModule(SiMonModuleID.OneSignal), OneSignalModule)
             ' Header and content are sent under the "en" language key only.
             Dim dummyHeaders As New Dictionary(Of String, String) From {
@@ -183,7 +183,7 @@ Partial Public Class clsCache
             }
             onesignal.SendSimpleNotification(dummyHeaders, dummyContents)
         End If
-        If targets.HasFlag(PushTarget.DB) Then
+        If targets.HasFlag(PushTarget.DesktopViewers) Then
             ' Stored as one text value with header and content joined by a line break, stamped
             ' with the local time.
             xNetDB.SchreibeDataWert2DB_ByDataKonfig(xNetDKPush, CInt(xNetDKPush.valuetyp), Date.Now, 0, 0, 0, header & System.Environment.NewLine & content, False, False, Nothing, Date.MinValue)

@@ -138,7 +138,7 @@ Partial Public Class clsCache
 
     Private Sub FillCollectionsForDefaultDBHost()
 
-        CachedXNSystem = xNetDB.LoadXNSystem(DBConnectionType.Default)
+        CachedXNSystem = xNetDB.LoadXNSystem(DBConnectionType.Config)
 
         FillXNSystemVariables()
 
@@ -179,17 +179,17 @@ Partial Public Class clsCache
             ' and "Text". Existing ones are kept.
             If NewDKCacheDictionary.ContainsKey(_mail.sName & "Sender") = False Then
                 AddTempDataKonfig(_mail.sName & "Sender", _mail.sName & "Sender", "", 0.0, 0.0, 0, 0,
-                                  SiMon_Classes.clsDataKonfig.DataKonfigTyp.Text, "", 0, False, False, 0)
+                                  SiMon_Classes.clsDataKonfig.DataKonfigTyp._String, "", 0, False, False, 0)
             End If
 
             If NewDKCacheDictionary.ContainsKey(_mail.sName & "Betreff") = False Then
                 AddTempDataKonfig(_mail.sName & "Betreff", _mail.sName & "Betreff", "", 0.0, 0.0, 0, 0,
-                                  SiMon_Classes.clsDataKonfig.DataKonfigTyp.Text, "", 0, False, False, 0)
+                                  SiMon_Classes.clsDataKonfig.DataKonfigTyp._String, "", 0, False, False, 0)
             End If
 
             If NewDKCacheDictionary.ContainsKey(_mail.sName & "Text") = False Then
                 AddTempDataKonfig(_mail.sName & "Text", _mail.sName & "Text", "", 0.0, 0.0, 0, 0,
-                                  SiMon_Classes.clsDataKonfig.DataKonfigTyp.Text, "", 0, False, False, 0)
+                                  SiMon_Classes.clsDataKonfig.DataKonfigTyp._String, "", 0, False, False, 0)
             End If
         Next
     End Sub
@@ -201,12 +201,12 @@ Partial Public Class clsCache
             If NewDKCacheDictionary.ContainsKey(_meld.sName & "ErrorLog") = False Then
                 If fehlerprot Then
                     'zuerst Benutzereinstellungen überprüfen
-                    addRealDataKonfig(_meld.sName & "ErrorLog", "", 0, 1, SiMon_Classes.clsDataKonfig.DataKonfigTyp.Text, "", 0)
+                    addRealDataKonfig(_meld.sName & "ErrorLog", "", 0, 1, SiMon_Classes.clsDataKonfig.DataKonfigTyp._String, "", 0)
 
                 Else
                     'ansonsten Datenkonfig nur Temporär anlegen.
                     AddTempDataKonfig(_meld.sName & "ErrorLog", _meld.sName & "ErrorLog", "", 0.0, 0.0, 0, 0,
-                                  SiMon_Classes.clsDataKonfig.DataKonfigTyp.Text, "", 0, False, False, 0)
+                                  SiMon_Classes.clsDataKonfig.DataKonfigTyp._String, "", 0, False, False, 0)
                 End If
             End If
         Next
@@ -218,23 +218,24 @@ Partial Public Class clsCache
     ''' Binary the text one. For DateTime the fallback is read as ticks. None writes nothing, and
     ''' conversion errors are only logged.
     ''' </summary>
-    Private Sub Datakonfig_FallBackHit(DK As clsDataKonfig)
+    Private Sub Datakonfig_FallBackHit(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        Dim DK As clsDataKonfig = DirectCast(sender, clsDataKonfig)
 
         Try
             Select Case DK.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Number
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, xNetDKDateTime.LastValue, 0, CInt(DK.FallBackWert), 0.0, "", False, False, Nothing, DateTime.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.Integer
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, xNetDKDateTime.LastValue, CInt(DK.FallBackWert), 0, 0.0, "", False, False, Nothing, DateTime.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.Doppleword
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, xNetDKDateTime.LastValue, 0, 0, DK.FallBackWert, "", False, False, Nothing, DateTime.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, xNetDKDateTime.LastValue, 0, 0, 0.0, CStr(DK.FallBackWert), False, False, Nothing, DateTime.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.Binary
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, xNetDKDateTime.LastValue, 0, 0, 0.0, CStr(DK.FallBackWert), False, False, Nothing, DateTime.MinValue)
-                Case clsDataKonfig.DataKonfigTyp.DateTime
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, xNetDKDateTime.LastValue, 0, 0, 0.0, "", False, False, Nothing, New DateTime(CLng(DK.FallBackWert)))
-                Case clsDataKonfig.DataKonfigTyp.None
+                Case clsDataKonfig.DataKonfigTyp._nix
 
             End Select
         Catch ex As Exception

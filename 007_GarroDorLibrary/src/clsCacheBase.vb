@@ -31,7 +31,7 @@ Partial Public Class clsCache
         ' ToString with no format follows the current culture, so this text differs between hosts
         ' with different regional settings.
         xNetDKDateTime.lastvaluetext = DateTime.Now.ToString 'lastvalue" der Wert zu dem Zeitpunkt
-        xNetDKDateTime.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKDateTime.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKDateTime, False)
 
 
@@ -43,7 +43,7 @@ Partial Public Class clsCache
         xNetDKToggleWebsocketPush.sName = "@ToggleWebsocketPush"
         ' Boolean points store 1 for on and 0 for off in lastvaluebool.
         xNetDKToggleWebsocketPush.lastvaluebool = 1
-        xNetDKToggleWebsocketPush.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKToggleWebsocketPush.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
 
         DKCacheAdd(xNetDKToggleWebsocketPush, False)
 
@@ -55,7 +55,7 @@ Partial Public Class clsCache
         xNetDKJahr.Bez = "Jahr"
         xNetDKJahr.sName = "@Jahr"
         xNetDKJahr.lastvalueint = DateTime.Now.Year
-        xNetDKJahr.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKJahr.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKJahr, False)
 
 
@@ -67,7 +67,7 @@ Partial Public Class clsCache
         ' This sName has no "@" prefix, unlike most points here. Lookups must use "Push" exactly.
         xNetDKPush.sName = "Push"
         xNetDKPush.lastvalueint = DateTime.Now.Year
-        xNetDKPush.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKPush.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKPush, False)
 
 
@@ -81,7 +81,7 @@ Partial Public Class clsCache
         ' instants. A load that straddles midnight at the end of January can store Monat 1 with
         ' Tag 1.
         xNetDKMonat.lastvalueint = DateTime.Now.Month
-        xNetDKMonat.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKMonat.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKMonat, False)
 
 
@@ -92,7 +92,7 @@ Partial Public Class clsCache
         xNetDKTag.Bez = "Tag"
         xNetDKTag.sName = "@Tag"
         xNetDKTag.lastvalueint = DateTime.Now.Day
-        xNetDKTag.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKTag.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKTag, False)
 
         xNetDKStunde = New clsDataKonfig
@@ -102,7 +102,7 @@ Partial Public Class clsCache
         xNetDKStunde.Bez = "Stunde"
         xNetDKStunde.sName = "@Stunde"
         xNetDKStunde.lastvalueint = DateTime.Now.Hour
-        xNetDKStunde.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKStunde.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKStunde, False)
 
 
@@ -113,7 +113,7 @@ Partial Public Class clsCache
         xNetDKMinute.Bez = "Minute"
         xNetDKMinute.sName = "@Minute"
         xNetDKMinute.lastvalueint = DateTime.Now.Minute
-        xNetDKMinute.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKMinute.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKMinute, False)
 
 
@@ -124,7 +124,7 @@ Partial Public Class clsCache
         xNetDKSekunde.Bez = "Sekunde"
         xNetDKSekunde.sName = "@Sekunde"
         xNetDKSekunde.lastvalueint = DateTime.Now.Second
-        xNetDKSekunde.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKSekunde.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKSekunde, False)
 
 
@@ -135,7 +135,7 @@ Partial Public Class clsCache
         xNetDK100Ms.Bez = "100Ms"
         xNetDK100Ms.sName = "@100Ms"
         xNetDK100Ms.lastvalueint = DateTime.Now.Millisecond
-        xNetDK100Ms.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDK100Ms.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDK100Ms, False)
 
 
@@ -148,7 +148,7 @@ Partial Public Class clsCache
         ' Date.Now.Date has midnight as its time part. CStr on a Date whose time is zero gives
         ' only the date, in the current culture's short date format.
         xNetDKDatum.lastvaluetext = CStr(Date.Now.Date)
-        xNetDKDatum.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKDatum.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKDatum, False)
 
 
@@ -161,7 +161,7 @@ Partial Public Class clsCache
         ' The long time pattern includes seconds and the short one omits them. In a 24-hour
         ' culture, 14:05:09 is stored as "14:05:09" here and as "14:05" below.
         xNetDKUhrzeitSekunde.lastvaluetext = DateTime.Now.ToLongTimeString
-        xNetDKUhrzeitSekunde.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKUhrzeitSekunde.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKUhrzeitSekunde, False)
 
 
@@ -172,7 +172,7 @@ Partial Public Class clsCache
         xNetDKUhrzeitMinute.Bez = "UhrzeitMinute"
         xNetDKUhrzeitMinute.sName = "@UhrzeitMinute"
         xNetDKUhrzeitMinute.lastvaluetext = DateTime.Now.ToShortTimeString
-        xNetDKUhrzeitMinute.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKUhrzeitMinute.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKUhrzeitMinute, False)
 
 
@@ -186,7 +186,7 @@ Partial Public Class clsCache
         ' far beyond Integer. Under Option Strict On this line compiles only if lastvalueint is a
         ' 64-bit or wider type.
         xNetDKTicks.lastvalueint = DateTime.Now.Ticks
-        xNetDKTicks.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKTicks.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKTicks, False)
 
 
@@ -200,7 +200,7 @@ Partial Public Class clsCache
         ' gives TotalMinutes 2.5, and Fix trims that toward zero to 2. TotalMinutes is a Double,
         ' so Option Strict needs the explicit CLng.
         xNetDKTicksMinuten.lastvalueint = CLng(Fix(TimeSpan.FromTicks(DateTime.Now.Ticks).TotalMinutes))
-        xNetDKTicksMinuten.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKTicksMinuten.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKTicksMinuten, False)
 
 
@@ -212,7 +212,7 @@ Partial Public Class clsCache
         xNetDKOnStartUp.sName = "@OnStartUp"
         ' Each OnStartUp point starts at 0 on every load.
         xNetDKOnStartUp.lastvalueint = 0
-        xNetDKOnStartUp.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKOnStartUp.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKOnStartUp, False)
 
 
@@ -223,7 +223,7 @@ Partial Public Class clsCache
         xNetDKOnStartUp10.Bez = "OnStartUp+10"
         xNetDKOnStartUp10.sName = "@OnStartUp+10"
         xNetDKOnStartUp10.lastvalueint = 0
-        xNetDKOnStartUp10.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKOnStartUp10.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKOnStartUp10, False)
 
 
@@ -234,7 +234,7 @@ Partial Public Class clsCache
         xNetDKOnStartUp30.Bez = "OnStartUp+30"
         xNetDKOnStartUp30.sName = "@OnStartUp+30"
         xNetDKOnStartUp30.lastvalueint = 0
-        xNetDKOnStartUp30.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKOnStartUp30.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKOnStartUp30, False)
 
 
@@ -245,7 +245,7 @@ Partial Public Class clsCache
         xNetDKOnStartUp60.Bez = "OnStartUp+60"
         xNetDKOnStartUp60.sName = "@OnStartUp+60"
         xNetDKOnStartUp60.lastvalueint = 0
-        xNetDKOnStartUp60.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKOnStartUp60.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKOnStartUp60, False)
 
 
@@ -256,7 +256,7 @@ Partial Public Class clsCache
         xNetDKOnStartUp300.Bez = "OnStartUp+300"
         xNetDKOnStartUp300.sName = "@OnStartUp+300"
         xNetDKOnStartUp300.lastvalueint = 0
-        xNetDKOnStartUp300.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKOnStartUp300.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKOnStartUp300, False)
 
         xNetDKHostStatus = New clsDataKonfig
@@ -266,7 +266,7 @@ Partial Public Class clsCache
         xNetDKHostStatus.Bez = "HostStatus"
         xNetDKHostStatus.sName = "@HostStatus"
         xNetDKHostStatus.lastvaluebool = 1 'Service should be running without dbaccess (depending on access mode)
-        xNetDKHostStatus.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKHostStatus.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKHostStatus, False)
 
         'UserPropertyChanged
@@ -277,7 +277,7 @@ Partial Public Class clsCache
         xNetDKUserPropertyChanged.Bez = "UserPropertyChanged"
         xNetDKUserPropertyChanged.sName = "@UserPropertyChanged"
         xNetDKUserPropertyChanged.lastvaluetext = ""
-        xNetDKUserPropertyChanged.valuetyp = clsDataKonfig.DataKonfigTyp.jsonstring
+        xNetDKUserPropertyChanged.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKUserPropertyChanged, False)
 
         'xNetDKAllowIOs
@@ -288,7 +288,7 @@ Partial Public Class clsCache
         xNetDKAllowIOs.Bez = "xNetDKAllowIOs"
         xNetDKAllowIOs.sName = "@xNetDKAllowIOs"
         xNetDKAllowIOs.lastvaluebool = 1
-        xNetDKAllowIOs.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKAllowIOs.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKAllowIOs, False)
 
 
@@ -301,7 +301,7 @@ Partial Public Class clsCache
         ' All maintenance switches start at 0 on every load. Any earlier state is not carried over
         ' by this method.
         xNetDKWartungAll.lastvaluebool = 0
-        xNetDKWartungAll.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKWartungAll.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
 
         DKCacheAdd(xNetDKWartungAll, False)
 
@@ -313,7 +313,7 @@ Partial Public Class clsCache
         xNetDKWartungRegeln.Bez = "WartungRegeln"
         xNetDKWartungRegeln.sName = "@WartungRegeln"
         xNetDKWartungRegeln.lastvaluebool = 0
-        xNetDKWartungRegeln.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKWartungRegeln.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKWartungRegeln, False)
 
 
@@ -324,7 +324,7 @@ Partial Public Class clsCache
         xNetDKWartungMacros.Bez = "WartungMacros"
         xNetDKWartungMacros.sName = "@WartungMacros"
         xNetDKWartungMacros.lastvaluebool = 0
-        xNetDKWartungMacros.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKWartungMacros.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKWartungMacros, False)
 
 
@@ -335,7 +335,7 @@ Partial Public Class clsCache
         xNetDKWartungFormeln.Bez = "WartungFormeln"
         xNetDKWartungFormeln.sName = "@WartungFormeln"
         xNetDKWartungFormeln.lastvaluebool = 0
-        xNetDKWartungFormeln.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKWartungFormeln.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKWartungFormeln, False)
 
 
@@ -348,7 +348,7 @@ Partial Public Class clsCache
         xNetDKRedundanzIsMaster.Bez = "RedundanzIsMaster"
         xNetDKRedundanzIsMaster.sName = "@RedundanzIsMaster"
         xNetDKRedundanzIsMaster.lastvaluebool = 0
-        xNetDKRedundanzIsMaster.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKRedundanzIsMaster.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKRedundanzIsMaster, False)
 
         xNetDKBWCountFormeln = New clsDataKonfig
@@ -359,7 +359,7 @@ Partial Public Class clsCache
         xNetDKBWCountFormeln.sName = "@BWCountFormeln"
         ' The counters start at 0 on every load.
         xNetDKBWCountFormeln.lastvalueint = 0
-        xNetDKBWCountFormeln.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKBWCountFormeln.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKBWCountFormeln, False)
 
         xNetDKBWCountMacros = New clsDataKonfig
@@ -369,7 +369,7 @@ Partial Public Class clsCache
         xNetDKBWCountMacros.Bez = "BWCountMacros"
         xNetDKBWCountMacros.sName = "@BWCountMacros"
         xNetDKBWCountMacros.lastvalueint = 0
-        xNetDKBWCountMacros.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKBWCountMacros.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKBWCountMacros, False)
 
 
@@ -380,7 +380,7 @@ Partial Public Class clsCache
         xNetDKBWCountRegeln.Bez = "BWCountRegeln"
         xNetDKBWCountRegeln.sName = "@BWCountRegeln"
         xNetDKBWCountRegeln.lastvalueint = 0
-        xNetDKBWCountRegeln.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKBWCountRegeln.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKBWCountRegeln, False)
 
 
@@ -391,7 +391,7 @@ Partial Public Class clsCache
         xNetDKUDPListCount.Bez = "UDPListCountHost"
         xNetDKUDPListCount.sName = "@UDPListCountHost"
         xNetDKUDPListCount.lastvalueint = 0
-        xNetDKUDPListCount.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKUDPListCount.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKUDPListCount, False)
 
         xNetDKDBStackCount = New clsDataKonfig
@@ -401,7 +401,7 @@ Partial Public Class clsCache
         xNetDKDBStackCount.Bez = "DBStackCount"
         xNetDKDBStackCount.sName = "@DBStackCount"
         xNetDKDBStackCount.lastvalueint = 0
-        xNetDKDBStackCount.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKDBStackCount.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         DKCacheAdd(xNetDKDBStackCount, False)
 
         xNetDKRegelFehler = New clsDataKonfig
@@ -413,7 +413,7 @@ Partial Public Class clsCache
         ' Lookups must use the names exactly as written.
         xNetDKRegelFehler.sName = "FehlerRegel"
         xNetDKRegelFehler.lastvalueint = 0
-        xNetDKRegelFehler.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKRegelFehler.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         ' Among the points built with New here, FilterOUT is set to 1 only on the three error
         ' counters, the version point and TimerDateRun. All others keep their default.
         xNetDKRegelFehler.FilterOUT = 1
@@ -426,7 +426,7 @@ Partial Public Class clsCache
         xNetDKMacroFehler.Bez = "FehlerMacro"
         xNetDKMacroFehler.sName = "FehlerMacro"
         xNetDKMacroFehler.lastvalueint = 0
-        xNetDKMacroFehler.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKMacroFehler.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         xNetDKMacroFehler.FilterOUT = 1
         DKCacheAdd(xNetDKMacroFehler, False)
 
@@ -437,7 +437,7 @@ Partial Public Class clsCache
         xNetDKFormelFehler.Bez = "FehlerFormel"
         xNetDKFormelFehler.sName = "FehlerFormel"
         xNetDKFormelFehler.lastvalueint = 0
-        xNetDKFormelFehler.valuetyp = clsDataKonfig.DataKonfigTyp.int
+        xNetDKFormelFehler.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
         xNetDKFormelFehler.FilterOUT = 1
         DKCacheAdd(xNetDKFormelFehler, False)
 
@@ -451,7 +451,7 @@ Partial Public Class clsCache
         xNetDKHostAssemblyVersion.Bez = "HostAssemblyVersion"
         xNetDKHostAssemblyVersion.sName = "@HostAssemblyVersion"
         xNetDKHostAssemblyVersion.lastvaluetext = hostAssemblyVersion
-        xNetDKHostAssemblyVersion.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKHostAssemblyVersion.valuetyp = clsDataKonfig.DataKonfigTyp._String
         xNetDKHostAssemblyVersion.FilterOUT = 1
         DKCacheAdd(xNetDKHostAssemblyVersion, False)
 
@@ -470,7 +470,7 @@ Partial Public Class clsCache
         xNetDKDebuggerVersion.Bez = "DebuggerVersion"
         xNetDKDebuggerVersion.sName = "@DebuggerVersion"
         xNetDKDebuggerVersion.lastvaluebool = tmp1
-        xNetDKDebuggerVersion.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerVersion.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerVersion, False)
 
         Dim tmp2 As Integer
@@ -482,7 +482,7 @@ Partial Public Class clsCache
         xNetDKDebuggerShowMacros.Bez = "DebuggerShowMacros"
         xNetDKDebuggerShowMacros.sName = "@DebuggerShowMacros"
         xNetDKDebuggerShowMacros.lastvaluebool = tmp2
-        xNetDKDebuggerShowMacros.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerShowMacros.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerShowMacros, False)
 
         Dim tmp3 As Integer
@@ -494,7 +494,7 @@ Partial Public Class clsCache
         xNetDKDebuggerTA.Bez = "DebuggerTA"
         xNetDKDebuggerTA.sName = "@DebuggerTA"
         xNetDKDebuggerTA.lastvaluebool = tmp3
-        xNetDKDebuggerTA.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerTA.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerTA, False)
 
 
@@ -507,7 +507,7 @@ Partial Public Class clsCache
         xNetDKDebuggerKNX.Bez = "DebuggerKNX"
         xNetDKDebuggerKNX.sName = "@DebuggerKNX"
         xNetDKDebuggerKNX.lastvaluebool = tmp4
-        xNetDKDebuggerKNX.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerKNX.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerKNX, False)
 
         Dim tmp5 As Integer
@@ -519,7 +519,7 @@ Partial Public Class clsCache
         xNetDKDebuggerModBus.Bez = "DebuggerModBus"
         xNetDKDebuggerModBus.sName = "@DebuggerModBus"
         xNetDKDebuggerModBus.lastvaluebool = tmp5
-        xNetDKDebuggerModBus.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerModBus.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerModBus, False)
 
         Dim tmp6 As Integer
@@ -531,7 +531,7 @@ Partial Public Class clsCache
         xNetDKDebuggerDBStack.Bez = "DebuggerDBStack"
         xNetDKDebuggerDBStack.sName = "@DebuggerDBStack"
         xNetDKDebuggerDBStack.lastvaluebool = tmp6
-        xNetDKDebuggerDBStack.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerDBStack.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerDBStack, False)
 
         Dim tmp7 As Integer
@@ -543,7 +543,7 @@ Partial Public Class clsCache
         xNetDKDebuggerUDP.Bez = "DebuggerUDP"
         xNetDKDebuggerUDP.sName = "@DebuggerUDP"
         xNetDKDebuggerUDP.lastvaluebool = tmp7
-        xNetDKDebuggerUDP.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerUDP.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerUDP, False)
 
         Dim tmp8 As Integer
@@ -555,7 +555,7 @@ Partial Public Class clsCache
         xNetDKDebuggerBeckhoff.Bez = "DebuggerBeckhoff"
         xNetDKDebuggerBeckhoff.sName = "@DebuggerBeckhoff"
         xNetDKDebuggerBeckhoff.lastvaluebool = tmp8
-        xNetDKDebuggerBeckhoff.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerBeckhoff.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerBeckhoff, False)
 
         Dim tmp9 As Integer
@@ -567,7 +567,7 @@ Partial Public Class clsCache
         xNetDKDebuggerBacNet.Bez = "DebuggerBacNet"
         xNetDKDebuggerBacNet.sName = "@DebuggerBacNet"
         xNetDKDebuggerBacNet.lastvaluebool = tmp9
-        xNetDKDebuggerBacNet.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerBacNet.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerBacNet, False)
 
         Dim tmp10 As Integer
@@ -579,7 +579,7 @@ Partial Public Class clsCache
         xNetDKDebuggerMQTT.Bez = "DebuggerMQTT"
         xNetDKDebuggerMQTT.sName = "@DebuggerMQTTt"
         xNetDKDebuggerMQTT.lastvaluebool = tmp10
-        xNetDKDebuggerMQTT.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDebuggerMQTT.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerMQTT, False)
 
         '#Date-Time-Trigger 
@@ -592,7 +592,7 @@ Partial Public Class clsCache
         xNetTimerDateRun.sName = "@TimerDateRun"
         ' The timer trigger starts enabled, at 1, on every load.
         xNetTimerDateRun.lastvaluebool = 1
-        xNetTimerDateRun.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetTimerDateRun.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         xNetTimerDateRun.FilterOUT = 1
         DKCacheAdd(xNetTimerDateRun, False)
 
@@ -602,7 +602,7 @@ Partial Public Class clsCache
         ' created and looked up again. An entry already in the cache is kept as it is, with the
         ' value it already holds.
         If PortingFromFramework.IsNothing(xNetDKActivityLog) Then
-            addRealDataKonfig("@ActivityLog", "", 0, 1, clsDataKonfig.DataKonfigTyp.text, "", 0)
+            addRealDataKonfig("@ActivityLog", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
             NewDKCacheDictionary.TryGetValue("@ActivityLog", xNetDKActivityLog)
         End If
 
@@ -612,35 +612,35 @@ Partial Public Class clsCache
         ' Same lookup-then-create pattern. An existing "@PushTokens" entry is reused and not
         ' replaced.
         If PortingFromFramework.IsNothing(xNetDKPushIds) Then
-            addRealDataKonfig("@PushTokens", "PushTokens", 0, 1, clsDataKonfig.DataKonfigTyp.text, "", 0)
+            addRealDataKonfig("@PushTokens", "PushTokens", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
             NewDKCacheDictionary.TryGetValue("@PushTokens", xNetDKPushIds)
         End If
 
         'xNetDKLoggingViewer:
         NewDKCacheDictionary.TryGetValue("@LoggingViewer", xNetDKLoggingViewer)
         If PortingFromFramework.IsNothing(xNetDKLoggingViewer) Then
-            addRealDataKonfig("@LoggingViewer", "LoggingViewer", 0, 1, clsDataKonfig.DataKonfigTyp.text, "", 0)
+            addRealDataKonfig("@LoggingViewer", "LoggingViewer", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
             NewDKCacheDictionary.TryGetValue("@LoggingViewer", xNetDKLoggingViewer)
         End If
 
         'xNetDKLoggingViewerAktiv:
         NewDKCacheDictionary.TryGetValue("@LoggingViewerAktiv", xNetDKLoggingViewerAktiv)
         If PortingFromFramework.IsNothing(xNetDKLoggingViewerAktiv) Then
-            addRealDataKonfig("@LoggingViewerAktiv", "LoggingViewerAktiv", 0, 1, clsDataKonfig.DataKonfigTyp.bool, "", 0)
+            addRealDataKonfig("@LoggingViewerAktiv", "LoggingViewerAktiv", 0, 1, clsDataKonfig.DataKonfigTyp._Bool, "", 0)
             NewDKCacheDictionary.TryGetValue("@LoggingViewerAktiv", xNetDKLoggingViewerAktiv)
         End If
 
         'xNetDKLoggingConfig:
         NewDKCacheDictionary.TryGetValue("@LoggingConfig", xNetDKLoggingConfig)
         If PortingFromFramework.IsNothing(xNetDKLoggingConfig) Then
-            addRealDataKonfig("@LoggingConfig", "LoggingConfig", 0, 1, clsDataKonfig.DataKonfigTyp.text, "", 0)
+            addRealDataKonfig("@LoggingConfig", "LoggingConfig", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
             NewDKCacheDictionary.TryGetValue("@LoggingConfig", xNetDKLoggingConfig)
         End If
 
         'xNetDKLoggingConfigAktiv:
         NewDKCacheDictionary.TryGetValue("@LoggingConfigAktiv", xNetDKLoggingConfigAktiv)
         If PortingFromFramework.IsNothing(xNetDKLoggingConfigAktiv) Then
-            addRealDataKonfig("@LoggingConfigAktiv", "LoggingConfigAktiv", 0, 1, clsDataKonfig.DataKonfigTyp.bool, "", 0)
+            addRealDataKonfig("@LoggingConfigAktiv", "LoggingConfigAktiv", 0, 1, clsDataKonfig.DataKonfigTyp._Bool, "", 0)
             NewDKCacheDictionary.TryGetValue("@LoggingConfigAktiv", xNetDKLoggingConfigAktiv)
         End If
 
@@ -652,7 +652,7 @@ Partial Public Class clsCache
         xNetDKCPUUsage.Bez = "CPUUsage"
         xNetDKCPUUsage.sName = "@CPUUsage"
         xNetDKCPUUsage.lastvaluenumeric = 0
-        xNetDKCPUUsage.valuetyp = clsDataKonfig.DataKonfigTyp.numeric
+        xNetDKCPUUsage.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
         DKCacheAdd(xNetDKCPUUsage, False)
 
         xNetCGIReadxNetSiMon = New clsDataKonfig
@@ -662,7 +662,7 @@ Partial Public Class clsCache
         xNetCGIReadxNetSiMon.Bez = "xNetCGIReadxNetSiMon"
         xNetCGIReadxNetSiMon.sName = "@xNetCGIReadxNetSiMon"
         xNetCGIReadxNetSiMon.lastvaluetext = ""
-        xNetCGIReadxNetSiMon.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetCGIReadxNetSiMon.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetCGIReadxNetSiMon, False)
 
         xNetDKCompilerFlags = New clsDataKonfig
@@ -672,7 +672,7 @@ Partial Public Class clsCache
         xNetDKCompilerFlags.Bez = "xNetCompilerFlags"
         xNetDKCompilerFlags.sName = "@xNetCompilerFlags"
         xNetDKCompilerFlags.lastvaluetext = ""
-        xNetDKCompilerFlags.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKCompilerFlags.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKCompilerFlags, False)
 
         '#Triggers
@@ -683,7 +683,7 @@ Partial Public Class clsCache
         xNetDKCancelMacros.Bez = "xNetCancelMacros"
         xNetDKCancelMacros.sName = "@xNetCancelMacros"
         xNetDKCancelMacros.lastvaluebool = 0
-        xNetDKCancelMacros.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKCancelMacros.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKCancelMacros, False)
 
         xNetDKCancelSingleMacro = New clsDataKonfig
@@ -693,7 +693,7 @@ Partial Public Class clsCache
         xNetDKCancelSingleMacro.Bez = "xNetCancelSingleMacro"
         xNetDKCancelSingleMacro.sName = "@xNetCancelSingleMacro"
         xNetDKCancelSingleMacro.lastvaluetext = ""
-        xNetDKCancelSingleMacro.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKCancelSingleMacro.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKCancelSingleMacro, False)
 
         xNetDKReloadMacros = New clsDataKonfig
@@ -703,7 +703,7 @@ Partial Public Class clsCache
         xNetDKReloadMacros.Bez = "xNetReloadMacros"
         xNetDKReloadMacros.sName = "@xNetReloadMacros"
         xNetDKReloadMacros.lastvaluetext = ""
-        xNetDKReloadMacros.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKReloadMacros.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKReloadMacros, False)
 
         xNetDKManualMacroInvoke = New clsDataKonfig
@@ -713,7 +713,7 @@ Partial Public Class clsCache
         xNetDKManualMacroInvoke.Bez = "xNetManualMacroInvoke"
         xNetDKManualMacroInvoke.sName = "@xNetManualMacroInvoke"
         xNetDKManualMacroInvoke.lastvaluetext = ""
-        xNetDKManualMacroInvoke.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKManualMacroInvoke.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKManualMacroInvoke, False)
 
         xNetDKViewerDkNotFound = New clsDataKonfig
@@ -723,7 +723,7 @@ Partial Public Class clsCache
         xNetDKViewerDkNotFound.Bez = "xNetViewerDkNotFound"
         xNetDKViewerDkNotFound.sName = "@xNetViewerDkNotFound"
         xNetDKViewerDkNotFound.lastvaluetext = "DK NOT FOUND"
-        xNetDKViewerDkNotFound.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKViewerDkNotFound.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKViewerDkNotFound, False)
 
         xNetDKDBStackExecute = New clsDataKonfig
@@ -733,28 +733,28 @@ Partial Public Class clsCache
         xNetDKDBStackExecute.Bez = "xNetDBStackExecute"
         xNetDKDBStackExecute.sName = "@xNetDBStackExecute"
         xNetDKDBStackExecute.lastvaluebool = 0
-        xNetDKDBStackExecute.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+        xNetDKDBStackExecute.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDBStackExecute, False)
 
-        addRealDataKonfig("xNetMacroImports", "", 0, 1, clsDataKonfig.DataKonfigTyp.jsonstring, "", 0)
+        addRealDataKonfig("xNetMacroImports", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
         ' TryGetValue sets xNetDKMacroImports to Nothing if no entry with this key exists after
         ' the add.
         NewDKCacheDictionary.TryGetValue("xNetMacroImports", xNetDKMacroImports)
 
-        addRealDataKonfig("@UserLogonSuccess", "UserLogonSuccess", 0, 1, clsDataKonfig.DataKonfigTyp.text, "", 0)
-        addRealDataKonfig("@UserLogonFailed", "UserLogonFailed", 0, 1, clsDataKonfig.DataKonfigTyp.text, "", 0)
+        addRealDataKonfig("@UserLogonSuccess", "UserLogonSuccess", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
+        addRealDataKonfig("@UserLogonFailed", "UserLogonFailed", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
 
         ' Each Try wraps one registration. A failure is logged, and every point after it is still
         ' set up.
         Try
-            addRealDataKonfig("xSmartGrid", "", 0, 1, clsDataKonfig.DataKonfigTyp.jsonstring, "", 0)
+            addRealDataKonfig("xSmartGrid", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
         Catch ex As Exception
             LogInfo("Error on Eventregistration for xSmartGrid")
             LogError(ex)
         End Try
 
         Try
-            addRealDataKonfig("xNetCommandLineExecute", "", 0, 1, clsDataKonfig.DataKonfigTyp.text, "", 0)
+            addRealDataKonfig("xNetCommandLineExecute", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
             Dim dkCommandLineExecute As clsDataKonfig = Nothing
             ' If the entry is missing, dkCommandLineExecute stays Nothing and the AddHandler below
             ' throws. The Catch then logs the error, and the rest of the method still runs.
@@ -767,7 +767,7 @@ Partial Public Class clsCache
 
 
         Try
-            addRealDataKonfig("xNetSqlExecute", "", 0, 1, clsDataKonfig.DataKonfigTyp.text, "", 0)
+            addRealDataKonfig("xNetSqlExecute", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
             Dim dkSqlExecute As clsDataKonfig = Nothing
             ' Same as above: a missing entry makes AddHandler throw, and the Catch logs it without
             ' stopping the remaining registrations.
@@ -778,7 +778,7 @@ Partial Public Class clsCache
             LogError(ex)
         End Try
 
-        addRealDataKonfig("xNetMacroEditorConfig", "", 0, 1, clsDataKonfig.DataKonfigTyp.jsonstring, "", 0)
+        addRealDataKonfig("xNetMacroEditorConfig", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
 
         Dim dkMacroEditorConfig As clsDataKonfig = Nothing
         ' The handler and the field are set only when the entry exists. Otherwise the field keeps
@@ -790,7 +790,7 @@ Partial Public Class clsCache
             LogInfo(String.Format("Error on event registration for {0}", "xNetMacroEditorConfig"))
         End If
 
-        addRealDataKonfig("xNetPackageManagerConfig", "", 0, 1, clsDataKonfig.DataKonfigTyp.jsonstring, "", 0)
+        addRealDataKonfig("xNetPackageManagerConfig", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
 
         Dim dkPackageManagerConfig As clsDataKonfig = Nothing
         If (Me.NewDKCacheDictionary.TryGetValue("xNetPackageManagerConfig", dkPackageManagerConfig)) Then
@@ -801,7 +801,7 @@ Partial Public Class clsCache
         End If
 
 
-        addRealDataKonfig("xNetStartUpLog", "", 0, 1, clsDataKonfig.DataKonfigTyp.jsonstring, "", 0)
+        addRealDataKonfig("xNetStartUpLog", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
 
         Dim dk As clsDataKonfig = Nothing
         If (Me.NewDKCacheDictionary.TryGetValue("xNetStartUpLog", dk)) Then
@@ -811,7 +811,7 @@ Partial Public Class clsCache
             LogInfo(String.Format("Error on event registration for {0}", "xNetStartUpLog"))
         End If
 
-        addRealDataKonfig("xNetPushHostLogs", "", 0, 1, clsDataKonfig.DataKonfigTyp.bool, "", 0)
+        addRealDataKonfig("xNetPushHostLogs", "", 0, 1, clsDataKonfig.DataKonfigTyp._Bool, "", 0)
 
         Dim dk2 As clsDataKonfig = Nothing
         ' SetPushLogDK runs only when the entry was found. On a miss it is not called at all, and
@@ -824,7 +824,7 @@ Partial Public Class clsCache
             LogInfo(String.Format("Error on event registration for {0}", "xNetPushHostLogs"))
         End If
 
-        addRealDataKonfig("xNetMacroEditorPages", "", 0, 1, clsDataKonfig.DataKonfigTyp.jsonstring, "", 0)
+        addRealDataKonfig("xNetMacroEditorPages", "", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
 
         Dim dk3 As clsDataKonfig = Nothing
         If (Me.NewDKCacheDictionary.TryGetValue("xNetMacroEditorPages", dk3)) Then
@@ -837,7 +837,7 @@ Partial Public Class clsCache
         'xNetDebugLevel
         addRealDataKonfig($"@{NameOf(xNetDebugLevel)}",
                                 "DebugLevel for DK-Pushes (0 = no debug, 1 = push errors/warnings, 2 = push info, 4 = push diagnostic, flag-combinations are possible",
-                                0, 1, clsDataKonfig.DataKonfigTyp.int, "", 0
+                                0, 1, clsDataKonfig.DataKonfigTyp._Integer, "", 0
                                )
 
         ' The key comes from NameOf, so it is "@xNetDebugLevel". Renaming the field changes the
@@ -852,7 +852,7 @@ Partial Public Class clsCache
         'xNetSystemInfoMessage
         addRealDataKonfig($"@{NameOf(xNetSystemInfoMessage)}",
                                 "Contains selected system information messages",
-                                0, 1, clsDataKonfig.DataKonfigTyp.jsonstring, "", 0
+                                0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0
                                )
 
         ' The key is "@" plus the field name via NameOf, so renaming the field changes the key. On
@@ -864,7 +864,7 @@ Partial Public Class clsCache
         'xNetSystemErrorMessage
         addRealDataKonfig($"@{NameOf(xNetSystemErrorMessage)}",
                                 "Contains selected system error/warning messages",
-                                0, 1, clsDataKonfig.DataKonfigTyp.jsonstring, "", 0
+                                0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0
                                )
 
         ' Same NameOf key rule as above. A renamed field means a different key, and a miss leaves
@@ -881,10 +881,32 @@ Partial Public Class clsCache
         ' This sName has no "@" prefix. Lookups must use "xNetDKSiMonAlert" exactly.
         xNetDKSiMonAlert.sName = "xNetDKSiMonAlert"
         xNetDKSiMonAlert.lastvaluetext = ""
-        xNetDKSiMonAlert.valuetyp = clsDataKonfig.DataKonfigTyp.text
+        xNetDKSiMonAlert.valuetyp = clsDataKonfig.DataKonfigTyp._String
 
         DKCacheAdd(xNetDKSiMonAlert, False)
 
+    End Sub
+
+    ''' <summary>
+    ''' ValueChanged handler of the system points registered above; it records which point changed.
+    ''' </summary>
+    Private Sub xNetDKChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        Dim dk As clsDataKonfig = TryCast(sender, clsDataKonfig)
+        If dk IsNot Nothing Then LogInfo($"System data point {dk.sName} changed")
+    End Sub
+
+    ''' <summary>
+    ''' Logs when no XAML schema was loaded. The cache holds no Xamarin (mobile/UWP) schema
+    ''' collection, so the two Xamarin checks have nothing to look at.
+    ''' </summary>
+    Private Sub CheckForXamlMainSchema()
+        If CachedSchemaXAML.Count = 0 Then LogInfo("No XAML schema loaded")
+    End Sub
+
+    Private Sub CheckForXamarinMobileMainSchema()
+    End Sub
+
+    Private Sub CheckForXamarinUWPMainSchema()
     End Sub
 
 End Class

@@ -30,8 +30,8 @@ Public Class clsNModbusItem
         Me.FuncType = configItem.FuncType
         ' An item value of None falls back to the master's setting, so a master-wide format
         ' applies unless the item overrides it.
-        Me.RegDataFormat = If(configItem.RegDataFormat = ModbusDataFormat.None, configModbus.RegDataFormat, configItem.RegDataFormat)
-        Me.CrossRegDataFormat = If(configItem.CrossRegDataFormat = ModbusDataFormat.None, configModbus.CrossRegDataFormat, configItem.CrossRegDataFormat)
+        Me.RegDataFormat = If(configItem.RegDataFormat = ModbusDataFormat.ConfigDefault, configModbus.RegDataFormat, configItem.RegDataFormat)
+        Me.CrossRegDataFormat = If(configItem.CrossRegDataFormat = ModbusDataFormat.ConfigDefault, configModbus.CrossRegDataFormat, configItem.CrossRegDataFormat)
         ' A SlaveId of 0 means "not set" and takes the master's SlaveId.
         Me.SlaveId = If(configItem.SlaveId = 0, configModbus.SlaveId, configItem.SlaveId)
         Me.DataType = configItem.DataType
@@ -47,7 +47,7 @@ Public Class clsNModbusItem
 
         ' Only the master's CrossRegDataFormat decides the reversal; an item-level override does
         ' not.
-        If configModbus.CrossRegDataFormat = ModbusDataFormat.SwapBytes_SwapRegisters Then
+        If configModbus.CrossRegDataFormat = ModbusDataFormat.LittleEndian Then
             Array.Reverse(_DKNames)
         End If
 
@@ -71,13 +71,13 @@ Public Class clsNModbusItem
         ' Example: three names as floatSingle give NumberOfPoints 6 and NumberOfWords 2 per DK.
         ' For boolCoded, a configured NumberOfPoints of 0 falls back to one point per DK.
         Select Case configItem.DataType
-            Case ModbusDataType.floatSingle, ModbusDataType.floatAbbFormat, ModbusDataType.floatInverseAbbFormat
+            Case ModbusDataType.Float
                 Me.NumberOfPoints = 2 * DKs.Count
                 Me.NumberOfWords = 2
-            Case ModbusDataType.floatDouble, ModbusDataType.floatDoubleAbbFormat, ModbusDataType.floatDoubleInverseAbbFormat
+            Case ModbusDataType.Float64
                 Me.NumberOfPoints = 4 * DKs.Count
                 Me.NumberOfWords = 4
-            Case ModbusDataType.boolCoded
+            Case ModbusDataType.BoolCoded
                 Me.NumberOfPoints = configItem.NumberOfPoints * DKs.Count
                 If Me.NumberOfPoints = 0 Then Me.NumberOfPoints = DKs.Count
                 Me.NumberOfWords = Me.NumberOfPoints
@@ -179,7 +179,7 @@ Friend Class clsNModbusWriteItem 'für Masterklasse
                 Dim myAddress As Integer = Me.StartAddress
                 ' All DK values go out as one contiguous block from StartAddress. A DK whose
                 ' conversion returns Nothing adds no words, so later values move down.
-                If Me.FuncType = ModbusFunctionType.WriteMultipleRegisters Then
+                If Me.FuncType = ModbusFunctionType.WriteMultipleRegister Then
                     Dim myLen As Integer = 0
                     Dim tmpValues As UShort() = Nothing
                     Dim tmpValue As UShort()
@@ -222,7 +222,7 @@ Friend Class clsNModbusWriteItem 'für Masterklasse
                         Select Case Me.FuncType
                             ' Items configured with a read function code are still written as
                             ' single coils or registers here.
-                            Case ModbusFunctionType.ReadCoils, ModbusFunctionType.WriteSingleCoil
+                            Case ModbusFunctionType.Coil, ModbusFunctionType.WriteSingleCoil
                                 Try
                                     ' CByte and CUShort throw on a SlaveId above 255 or an address
                                     ' above 65535; the Catch logs it.
@@ -232,7 +232,7 @@ Friend Class clsNModbusWriteItem 'für Masterklasse
                                 End Try
                                 ' Advances even when the write failed.
                                 myAddress += Me.NumberOfWords
-                            Case ModbusFunctionType.ReadHoldingRegisters, ModbusFunctionType.WriteSingleRegister
+                            Case ModbusFunctionType.HoldingRegister, ModbusFunctionType.WriteSingleRegister
                                 Try
                                     Dim tmpValue As UShort() = DirectCast(_hostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule).DKValueToBytes(myDK, Me.RegDataFormat, Me.CrossRegDataFormat, Me.DataType, Me.Faktor, True)
                                     If tmpValue IsNot Nothing Then
