@@ -7,7 +7,7 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;
 using OneOf.Types;
 using Simon_MobileAppWebsocketVBHandler;
-using SimonLanguages;
+using SiMon_Languages;
 using SiMon_Classes;
 using SiMon_Common;
 using SiMon_Common.Interfaces;
@@ -56,6 +56,7 @@ public abstract class Bootstrapper
     private readonly IServiceCollection _ServiceCollection = new ServiceCollection();
     private readonly IMessenger _DialogMessenger = WeakReferenceMessenger.Default;
     private readonly string _LoggingSystem;
+    private DevOpsConfiguration? _DevOpsConfiguration;
     internal Bootstrapper(string loggingSystem)
     {
         _LoggingSystem = loggingSystem;
@@ -77,6 +78,7 @@ public abstract class Bootstrapper
 
         _ServiceCollection.AddSingleton<IConfiguration>(configuration);
         _ServiceCollection.AddSingleton(devOpsConfiguration);
+        _DevOpsConfiguration = devOpsConfiguration;
 
         return devOpsConfiguration;
     }
@@ -91,7 +93,9 @@ public abstract class Bootstrapper
         ICredentialHandler credentialHandler = new WindowsCredentialHandler();
         ICredentialService credentialService = new DefaultCredentialService(credentialHandler);
         ILocalStorageService localStorage = new DefaultLocalStorageService(credentialService);
-        var hostLoginService = new DefaultHostLoginService("relay.devops.example", 80, 80);
+        // The relay router is taken from the router-ip/router-port switches; without them this machine.
+        var routerIP = string.IsNullOrWhiteSpace(_DevOpsConfiguration?.RouterIP) ? "127.0.0.1" : _DevOpsConfiguration.RouterIP;
+        var hostLoginService = new DefaultHostLoginService(routerIP, _DevOpsConfiguration?.RouterPort ?? 80, 80);
 
         _ServiceCollection.AddSingleton<ICacheService>(cacheService);
         _ServiceCollection.AddSingleton<IHostLoginService>(hostLoginService);

@@ -6,7 +6,7 @@ namespace RenreNo.WPF.Business
 {
     internal class CodeElementFinder
     {
-        internal static List<FoundCodeElement> TryFindCodeElements(string code, string lineSeparator)
+        internal static List<FoundCodeElement> TryFindCodeElements(string code, string lineSeparator = "\n")
         {
             List<FoundCodeElement> foundCodeElements = new List<FoundCodeElement>();
 

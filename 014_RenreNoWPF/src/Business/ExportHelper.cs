@@ -15,33 +15,33 @@ namespace RenreNo.WPF.Business
             // in Export.
             return new List<ExportTypeHelperItem>()
             {
-                new ExportTypeHelperItem(DevOpsExportType.ExportInformation,  "Export information","Contains basic export information",true),
-                new ExportTypeHelperItem(DevOpsExportType.SystemInformation,  "System configuration","Exports the system configuration",false),
-                new ExportTypeHelperItem(DevOpsExportType.Meldungen,  "Meldungen","Exports Meldungen",false),
-                new ExportTypeHelperItem(DevOpsExportType.SystemHistoryInformation,  "System history configuration", "Exports the system history configuration",false),
-                new ExportTypeHelperItem(DevOpsExportType.Schemas, "XAML schemas","Exports xaml schemas",false),
-                new ExportTypeHelperItem(DevOpsExportType.Bilder, "Images","Exports all images",false),
-                new ExportTypeHelperItem(DevOpsExportType.Benutzer,"Users","Exports all users",false),
-                new ExportTypeHelperItem(DevOpsExportType.Filter, "FilterIN","Exports all filter in",false),
-                new ExportTypeHelperItem(DevOpsExportType.DataKonfig,"DataKonfigs","Exports all datakonfigs",false),
+                new ExportTypeHelperItem(DevOpsExportType.BaseInformation,  "Export information","Contains basic export information",true),
+                new ExportTypeHelperItem(DevOpsExportType.XNSystem,  "System configuration","Exports the system configuration",false),
+                new ExportTypeHelperItem(DevOpsExportType.Meldung,  "Meldungen","Exports Meldungen",false),
+                new ExportTypeHelperItem(DevOpsExportType.XNSystemHistory,  "System history configuration", "Exports the system history configuration",false),
+                new ExportTypeHelperItem(DevOpsExportType.XAMLSchemas, "XAML schemas","Exports xaml schemas",false),
+                new ExportTypeHelperItem(DevOpsExportType.Images, "Images","Exports all images",false),
+                new ExportTypeHelperItem(DevOpsExportType.Users,"Users","Exports all users",false),
+                new ExportTypeHelperItem(DevOpsExportType.FilterIn, "FilterIN","Exports all filter in",false),
+                new ExportTypeHelperItem(DevOpsExportType.DataKonfigs,"DataKonfigs","Exports all datakonfigs",false),
                 new ExportTypeHelperItem(DevOpsExportType.MailClients,"Mail clients","Exports all mail clients",false),
-                new ExportTypeHelperItem(DevOpsExportType.CMI_CGI_DATA,"CMI CGI Data","Exports CMI CGI Data",false),
-                new ExportTypeHelperItem(DevOpsExportType.CMI_CGI_NET,"CMI CGI Net","Exports CMI CGI Net",false),
-                new ExportTypeHelperItem(DevOpsExportType.Makros,"Macros","Exports all macros",false),
-                new ExportTypeHelperItem(DevOpsExportType.MakrosVorlagen,"Macro templates","Exports all macro templates",false),
-                new ExportTypeHelperItem(DevOpsExportType.Export,"Export","Exports all exports",false),
-                new ExportTypeHelperItem(DevOpsExportType.UDP_CMI_READ,"UDP CMI Read","Exports UDP CMI Read",false),
-                new ExportTypeHelperItem(DevOpsExportType.UDP_CMI_WRITE,"UDP CMI Write","Exports UDP CMI Write",false),
+                new ExportTypeHelperItem(DevOpsExportType.CMICGIData,"CMI CGI Data","Exports CMI CGI Data",false),
+                new ExportTypeHelperItem(DevOpsExportType.CMICGINet,"CMI CGI Net","Exports CMI CGI Net",false),
+                new ExportTypeHelperItem(DevOpsExportType.Macros,"Macros","Exports all macros",false),
+                new ExportTypeHelperItem(DevOpsExportType.MacroTemplates,"Macro templates","Exports all macro templates",false),
+                new ExportTypeHelperItem(DevOpsExportType.Exports,"Export","Exports all exports",false),
+                new ExportTypeHelperItem(DevOpsExportType.UDPCMIRead,"UDP CMI Read","Exports UDP CMI Read",false),
+                new ExportTypeHelperItem(DevOpsExportType.UDPCMIWrite,"UDP CMI Write","Exports UDP CMI Write",false),
                 new ExportTypeHelperItem(DevOpsExportType.BasicUDP,"Basic UDP","Exports all basic UDP",false),
-                new ExportTypeHelperItem(DevOpsExportType.MOD_BUS_IO,"ModBus IO","Exports ModBus IO",false),
+                new ExportTypeHelperItem(DevOpsExportType.ModBusIO,"ModBus IO","Exports ModBus IO",false),
                 new ExportTypeHelperItem(DevOpsExportType.KNX,"KNX","Exports KNX",false),
                 new ExportTypeHelperItem(DevOpsExportType.BACNet,"BACNet","Exports BACNet",false),
                 new ExportTypeHelperItem(DevOpsExportType.Beckhoff,"Beckhoff","Exports Beckhoff Instances",false),
                 new ExportTypeHelperItem(DevOpsExportType.OPC,"OPC","Exports OPC Clients",false),
                 new ExportTypeHelperItem(DevOpsExportType.API,"API","Exports API",false),
                 new ExportTypeHelperItem(DevOpsExportType.SNMP,"SNMP","Exports SNMP",false),
-                new ExportTypeHelperItem(DevOpsExportType.HostWebSocketConnector,"HostWebSocketConnectors","Exports HostWebSocketConnectors",false),
-                new ExportTypeHelperItem(DevOpsExportType.Formeln,"Formeln","Exports Formeln",false),
+                new ExportTypeHelperItem(DevOpsExportType.HostWebSocketConnectors,"HostWebSocketConnectors","Exports HostWebSocketConnectors",false),
+                new ExportTypeHelperItem(DevOpsExportType.Formel,"Formeln","Exports Formeln",false),
                 new ExportTypeHelperItem(DevOpsExportType.NeuralNet,"NeuralNet","Exports all NeuralNet's",false),
                 new ExportTypeHelperItem(DevOpsExportType.S7,"S7","Export all S7 Instances",false),
             };
@@ -62,58 +62,58 @@ namespace RenreNo.WPF.Business
             // writes nothing, but progress still reports it as exported.
             switch (itemType)
             {
-                case DevOpsExportType.ExportInformation:
+                case DevOpsExportType.BaseInformation:
                     // The base information does not use the crypter, unlike every other area.
                     ExportBaseInformation(cache, exportPath);
                     break;
-                case DevOpsExportType.SystemInformation:
+                case DevOpsExportType.XNSystem:
                     // The false argument here and for schemas and macro templates selects the full
                     // export; ExportSelectedSchemas passes true together with a chosen subset.
                     cache.ExportXNSYSTEM(exportPath, false, ref crypter);
                     break;
-                case DevOpsExportType.SystemHistoryInformation:
+                case DevOpsExportType.XNSystemHistory:
                     cache.ExportXNSYSTEMHistory(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.Schemas:
+                case DevOpsExportType.XAMLSchemas:
                     cache.ExportSchemas(exportPath, false, ref crypter);
                     break;
-                case DevOpsExportType.Bilder:
+                case DevOpsExportType.Images:
                     cache.ExportBilder(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.Benutzer:
+                case DevOpsExportType.Users:
                     cache.ExportUsers(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.Filter:
+                case DevOpsExportType.FilterIn:
                     cache.ExportFilterIN(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.DataKonfig:
+                case DevOpsExportType.DataKonfigs:
                     cache.ExportDataKonfigs(exportPath, ref crypter);
                     break;
                 case DevOpsExportType.MailClients:
                     cache.ExportMailClients(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.Makros:
+                case DevOpsExportType.Macros:
                     cache.ExportMacros(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.MakrosVorlagen:
+                case DevOpsExportType.MacroTemplates:
                     cache.ExportMacroVorlagen(exportPath, false, ref crypter);
                     break;
-                case DevOpsExportType.Export:
+                case DevOpsExportType.Exports:
                     cache.ExportExport(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.UDP_CMI_WRITE:
+                case DevOpsExportType.UDPCMIWrite:
                     cache.ExportConfigUDPCMIWrite(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.UDP_CMI_READ:
+                case DevOpsExportType.UDPCMIRead:
                     cache.ExportConfigUDPCMIRead(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.CMI_CGI_DATA:
+                case DevOpsExportType.CMICGIData:
                     cache.ExportConfigCMICGIDATA(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.CMI_CGI_NET:
+                case DevOpsExportType.CMICGINet:
                     cache.ExportConfigCMICGINET(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.MOD_BUS_IO:
+                case DevOpsExportType.ModBusIO:
                     cache.ExportModBus(exportPath, ref crypter);
                     cache.ExportModBusMaster(exportPath, ref crypter);
                     cache.ExportModBusSlave(exportPath, ref crypter);
@@ -144,16 +144,16 @@ namespace RenreNo.WPF.Business
                     cache.ExportConfigAPIClasses(exportPath, ref crypter);
                     cache.ExportConfigAPIMethods(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.HostWebSocketConnector:
+                case DevOpsExportType.HostWebSocketConnectors:
                     cache.ExportHostWebsocketConnector(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.Meldungen:
+                case DevOpsExportType.Meldung:
                     cache.ExportMeldungen(exportPath, ref crypter);
                     break;
                 case DevOpsExportType.NeuralNet:
                     cache.ExportNeuralNets(exportPath, ref crypter);
                     break;
-                case DevOpsExportType.Formeln:
+                case DevOpsExportType.Formel:
                     cache.ExportFormeln(exportPath, ref crypter);
                     break;
                 case DevOpsExportType.S7:

@@ -56,11 +56,11 @@ namespace RenreNo.WPF.Business
         /// </summary>
         private static readonly List<MacroToolboxHelperItem> _DatakonfigItems = new()
         {
-            new (MacroToolboxHelperType.CreateDatakonfigAllProperties, "Create new datakonfig (showing all properties)", _CreateDatakonfigText_AllProperties),
-            new (MacroToolboxHelperType.CreateDatakonfigShortProperties, "Create new datakonfig (only important properties)", _CreateDatakonfigText_Short),
+            new (MacroToolboxHelperType.CreateDatakonfig_AllProperties, "Create new datakonfig (showing all properties)", _CreateDatakonfigText_AllProperties),
+            new (MacroToolboxHelperType.CreateDatakonfig_Short, "Create new datakonfig (only important properties)", _CreateDatakonfigText_Short),
             new (MacroToolboxHelperType.GetDatakonfigValue, "Get datakonfig value", _GetDataGetDatakonfigValue),
             new (MacroToolboxHelperType.SetDatakonfigValue, "Set datakonfig value", _SetDataGetDatakonfigValue),
-            new (MacroToolboxHelperType.GetBeforeLastDKValue, "Get last datakonfig value before the current value", _GetDatakonfigBeforeLastValue),
+            new (MacroToolboxHelperType.GetDatakonfigBeforeLastValue, "Get last datakonfig value before the current value", _GetDatakonfigBeforeLastValue),
             new (MacroToolboxHelperType.GetDatakonfigCourse, "Get datakonfig course", _GetDatakonfigCourse),
         };
 
@@ -88,9 +88,9 @@ namespace RenreNo.WPF.Business
         /// </summary>
         private static readonly List<MacroToolboxHelperItem> _ExportItems = new()
         {
-            new (MacroToolboxHelperType.CreateExportUndefined, "Create undefined export", _UndefinedExport),
-            new (MacroToolboxHelperType.CreateExport, "Create saved export", _DefinedExport),
-            new (MacroToolboxHelperType.WriteValueToFile, "Write value to file", _WriteToFile),
+            new (MacroToolboxHelperType.UndefinedExport, "Create undefined export", _UndefinedExport),
+            new (MacroToolboxHelperType.DefinedExport, "Create saved export", _DefinedExport),
+            new (MacroToolboxHelperType.WriteToFile, "Write value to file", _WriteToFile),
             new (MacroToolboxHelperType.SendEmail, "Send email", _SendEmail),
         };
 
@@ -129,8 +129,8 @@ namespace RenreNo.WPF.Business
         private static readonly List<MacroToolboxHelperItem> _UDPItems = new()
         {
             new (MacroToolboxHelperType.CreateUDPReceiver, "Create udp receiver", _CreateUDPReceiver),
-            new (MacroToolboxHelperType.SendUDPMessageUsingDB, "Send UDP message using DB", _SendUDPUsingDB),
-            new (MacroToolboxHelperType.SendUDPMessageWithoutUsingDB, "Send UDP message without using DB", _SendUDPWithoutUsingDB),
+            new (MacroToolboxHelperType.SendUDPUsingDB, "Send UDP message using DB", _SendUDPUsingDB),
+            new (MacroToolboxHelperType.SendUDPWithoutUsingDB, "Send UDP message without using DB", _SendUDPWithoutUsingDB),
         };
 
         // Solar values
@@ -158,11 +158,11 @@ namespace RenreNo.WPF.Business
         /// </summary>
         private static readonly List<MacroToolboxHelperItem> _SolarItems = new()
         {
-            new (MacroToolboxHelperType.GetSunrise, "Get datetime of sunrise", _SolarSunrise),
-            new (MacroToolboxHelperType.GetSunset, "Get datetime of sunset", _SolarSunset),
-            new (MacroToolboxHelperType.GetSunnoon, "Get datetime of solar noon (sun at highest point)", _SolarNoon),
-            new (MacroToolboxHelperType.GetSolarDirectionAngle, "Get solar direction angle", _SolarDirectionAngle),
-            new (MacroToolboxHelperType.GetSolarHeightAngle, "Get solar height angle", _SolarHeightAngle),
+            new (MacroToolboxHelperType.SolarSunrise, "Get datetime of sunrise", _SolarSunrise),
+            new (MacroToolboxHelperType.SolarSunset, "Get datetime of sunset", _SolarSunset),
+            new (MacroToolboxHelperType.SolarNoon, "Get datetime of solar noon (sun at highest point)", _SolarNoon),
+            new (MacroToolboxHelperType.SolarDirectionAngle, "Get solar direction angle", _SolarDirectionAngle),
+            new (MacroToolboxHelperType.SolarHeightAngle, "Get solar height angle", _SolarHeightAngle),
         };
 
         // Load profile
@@ -194,12 +194,12 @@ namespace RenreNo.WPF.Business
         /// </summary>
         private static readonly List<MacroToolboxHelperItem> _LoadProfileItems = new()
         {
-            new (MacroToolboxHelperType.LoadProfileReCalculate, "(Re-)Calculate load profile", _LoadProfileCalculate),
-            new (MacroToolboxHelperType.LoadProfile241, "Create weekly load profile - 24 hours in one day", _LoadProfileCreate241),
-            new (MacroToolboxHelperType.LoadProfile243, "Create weekly load profile - 24 hours in three days (weekdays + saturday + sunday)", _LoadProfileCreate243),
-            new (MacroToolboxHelperType.LoadProfile247, "Create weekly load profile - 24 hours, each day on its own", _LoadProfileCreate247),
+            new (MacroToolboxHelperType.LoadProfileCalculate, "(Re-)Calculate load profile", _LoadProfileCalculate),
+            new (MacroToolboxHelperType.LoadProfileCreate241, "Create weekly load profile - 24 hours in one day", _LoadProfileCreate241),
+            new (MacroToolboxHelperType.LoadProfileCreate243, "Create weekly load profile - 24 hours in three days (weekdays + saturday + sunday)", _LoadProfileCreate243),
+            new (MacroToolboxHelperType.LoadProfileCreate247, "Create weekly load profile - 24 hours, each day on its own", _LoadProfileCreate247),
             new (MacroToolboxHelperType.LoadProfileSingleValue, "Get single value from load profile", _LoadProfileSingleValue),
-            new (MacroToolboxHelperType.LoadProfileDiagram, "Create diagram datakonfig for load profile", _LoadProfileCreateDiagramDK),
+            new (MacroToolboxHelperType.LoadProfileCreateDiagramDK, "Create diagram datakonfig for load profile", _LoadProfileCreateDiagramDK),
         };
 
         // Trigger DKs
@@ -238,18 +238,18 @@ namespace RenreNo.WPF.Business
         /// </summary>
         private static readonly List<MacroToolboxHelperItem> _TriggerDKItems = new()
         {
-            new (MacroToolboxHelperType.TriggerDKHeader, "Header to set trigger dks for macros (needs to be in the first line)", _TriggerDK_Header),
-            new (MacroToolboxHelperType.TriggerDKEvaluate, "Condition to evaluate if a certain trigger dk has triggered the macro", _TriggerDK_Eval),
+            new (MacroToolboxHelperType.TriggerDK_Header, "Header to set trigger dks for macros (needs to be in the first line)", _TriggerDK_Header),
+            new (MacroToolboxHelperType.TriggerDK_Eval, "Condition to evaluate if a certain trigger dk has triggered the macro", _TriggerDK_Eval),
 
             // StartUp dks
-            new (MacroToolboxHelperType.TriggerDKOnStartUp_0, "Triggers at host startup and reload", _TriggerDK_OnStartUp),
-            new (MacroToolboxHelperType.TriggerDKOnStartUpPlus_10, "Triggers at host startup and reload + 10 seconds", _TriggerDK_OnStartUp10),
-            new (MacroToolboxHelperType.TriggerDKOnStartUpPlus_30, "Triggers at host startup and reload + 30 seconds", _TriggerDK_OnStartUp30),
-            new (MacroToolboxHelperType.TriggerDKOnStartUpPlus_60, "Triggers at host startup and reload + 1 minute", _TriggerDK_OnStartUp60),
-            new (MacroToolboxHelperType.TriggerDKOnStartUpPlus_300, "Triggers at host startup and reload + 5 minutes", _TriggerDK_OnStartUp300),
+            new (MacroToolboxHelperType.TriggerDK_OnStartUp, "Triggers at host startup and reload", _TriggerDK_OnStartUp),
+            new (MacroToolboxHelperType.TriggerDK_OnStartUp10, "Triggers at host startup and reload + 10 seconds", _TriggerDK_OnStartUp10),
+            new (MacroToolboxHelperType.TriggerDK_OnStartUp30, "Triggers at host startup and reload + 30 seconds", _TriggerDK_OnStartUp30),
+            new (MacroToolboxHelperType.TriggerDK_OnStartUp60, "Triggers at host startup and reload + 1 minute", _TriggerDK_OnStartUp60),
+            new (MacroToolboxHelperType.TriggerDK_OnStartUp300, "Triggers at host startup and reload + 5 minutes", _TriggerDK_OnStartUp300),
 
             // Fixed cyclic dks
-            new (MacroToolboxHelperType.TriggerDK_100Ms, "Triggers every 100 milliseconds", _TriggerDK_100MS),
+            new (MacroToolboxHelperType.TriggerDK_100MS, "Triggers every 100 milliseconds", _TriggerDK_100MS),
             new (MacroToolboxHelperType.TriggerDK_1s, "Triggers every second", _TriggerDK_1s),
             new (MacroToolboxHelperType.TriggerDK_1min, "Triggers every minute", _TriggerDK_1min),
             new (MacroToolboxHelperType.TriggerDK_1h, "Triggers every hour", _TriggerDK_1h),
@@ -272,7 +272,7 @@ namespace RenreNo.WPF.Business
         private static readonly List<MacroToolboxHelperItem> _MacroNameItems = new()
         {
             new (MacroToolboxHelperType.CurrentMacroName, "Expression that will be replaced with the name of the macro", _CurrentMacroName),
-            new (MacroToolboxHelperType.CreateDataKonfigWithMacroNames, "Using a datakonfig that has the name of the current macro in the identifier (e.g. when creating datakonfigs specific to a certain macro)", _DataKonfigUsingMacroName),
+            new (MacroToolboxHelperType.DataKonfigUsingMacroName, "Using a datakonfig that has the name of the current macro in the identifier (e.g. when creating datakonfigs specific to a certain macro)", _DataKonfigUsingMacroName),
         };
 
         // DBW
@@ -291,12 +291,12 @@ namespace RenreNo.WPF.Business
             // for every later call.
             return category switch
             {
-                MacroToolboxHelperCategory.DataKonfigs => _DatakonfigItems,
-                MacroToolboxHelperCategory.Export => _ExportItems,
+                MacroToolboxHelperCategory.Datakonfig => _DatakonfigItems,
+                MacroToolboxHelperCategory.Exports => _ExportItems,
                 MacroToolboxHelperCategory.UDP => _UDPItems,
                 MacroToolboxHelperCategory.Logging => _LoggingItems,
                 MacroToolboxHelperCategory.Solar => _SolarItems,
-                MacroToolboxHelperCategory.LoadProfile => _LoadProfileItems,
+                MacroToolboxHelperCategory.LoadProfiles => _LoadProfileItems,
                 MacroToolboxHelperCategory.TriggerDKs => _TriggerDKItems,
                 MacroToolboxHelperCategory.MacroName => _MacroNameItems,
                 MacroToolboxHelperCategory.DBW => _DBWItems,

@@ -442,7 +442,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperComboBox = new XamlToolboxControlItem(
-                XamlControlType.DataKonfigCombobox,
+                XamlControlType.ComboBox,
                 "Datakonfig combobox",
                 _ComboBoxDetailDescription,
                 _ComboBoxDocumentationURI,
@@ -484,7 +484,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperContainer = new XamlToolboxControlItem(
-                XamlControlType.VisibilityContainer,
+                XamlControlType.Container,
                 "Visibility container",
                 _VisibilityContainerDetailDescription,
                 _VisibilityContainerDocumentationURI,
@@ -547,7 +547,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperValueControl = new XamlToolboxControlItem(
-                XamlControlType.ValueControl,
+                XamlControlType.Control,
                 "Datakonfig value setter",
                 _ValueControlDetailDescription,
                 _ValueControlDocumentationURI,
@@ -574,7 +574,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperValueToggle = new XamlToolboxControlItem(
-                XamlControlType.ValueToggleControl,
+                XamlControlType.Toggle,
                 "Datakonfig value toggle",
                 _ValueToggleControlDetailDescription,
                 _ValueToggleControlDocumentationURI,
@@ -628,7 +628,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperDataDisplay = new XamlToolboxControlItem(
-                XamlControlType.DataDisplayControl,
+                XamlControlType.DataDisplay,
                 "Data display control",
                 _DataDisplayControlDetailDescription,
                 _DataDisplayControlDocumentationURI,
@@ -719,7 +719,7 @@ namespace RenreNo.WPF.Business
             // This reuses the plain diagram's description and documentation link, and differs only
             // in its template and style list.
             XamlToolboxControlItem controlHelperDiagram2WithStyle = new XamlToolboxControlItem(
-                XamlControlType.DiagramWithStyle,
+                XamlControlType.Diagram2WithStyle,
                 "Diagramm (Style)",
                 _Diagramm2DetailDescription,
                 _Diagramm2DocumentationURI,
@@ -1008,7 +1008,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperLabelWithStyle = new XamlToolboxControlItem(
-                XamlControlType.LabelWithStylesBase09,
+                XamlControlType.LabelWithStyles,
                 "Datakonfig label (Style)",
                 _LabelDetailDescription,
                 _LabelDocumentationURI,
@@ -1203,7 +1203,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperHorizontalRangeSlider = new XamlToolboxControlItem(
-                XamlControlType.HorizontalRangeSlider,
+                XamlControlType.RangeSliderHorizontal,
                 "Range Slider (Horizontal)",
                 _HRangeSliderTDetailDescription,
                 _HRangeSliderDocumentationURI,
@@ -1251,7 +1251,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperVerticalRangeSlider = new XamlToolboxControlItem(
-                XamlControlType.VerticalRangeSlider,
+                XamlControlType.RangeSliderVertical,
                 "Range Slider (Vertical)",
                 _VRangeSliderTDetailDescription,
                 _VRangeSliderDocumentationURI,
@@ -1322,7 +1322,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperTextControl = new XamlToolboxControlItem(
-                XamlControlType.TextControl,
+                XamlControlType.Text,
                 "Datakonfig text input",
                 _TextControlDetailDescription,
                 _TextControlDocumentationURI,
@@ -1349,7 +1349,7 @@ namespace RenreNo.WPF.Business
             };
 
             XamlToolboxControlItem controlHelperTimeoutControl = new XamlToolboxControlItem(
-                XamlControlType.TimeoutControl,
+                XamlControlType.Timeout,
                 "Timeout/Reset schema control",
                 _TimeoutControlDetailDescription,
                 _TimeoutControlDocumentationURI,
@@ -1400,7 +1400,7 @@ namespace RenreNo.WPF.Business
             // There are no inputs, and null is passed instead of an empty list. The cast picks the
             // constructor overload that takes an input list.
             XamlToolboxControlItem controlHelperZoom = new XamlToolboxControlItem(
-                XamlControlType.Zoom,
+                XamlControlType.ZoomBox,
                 "Zoom and Pan",
                 _ZoomDetailDescription,
                 _ZoomDocumentationURI,

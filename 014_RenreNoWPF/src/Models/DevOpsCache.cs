@@ -1,6 +1,5 @@
 using HandyControl.Tools.Extension;
 using Microsoft.CodeAnalysis;
-using SiMon.ViewerLibrary;
 using SiMon_Classes;
 using RenreNo.WPF.Enums;
 using RenreNo.WPF.Miscellaneous;
@@ -23,7 +22,7 @@ namespace RenreNo.WPF.Models;
 /// Cache for the configuration tool, holding activity and host logs, system data points and data
 /// points queued for creation.
 /// </summary>
-public class DevOpsCache : clsCacheBase
+public class DevOpsCache : PelroVan.WPF.MacroEditorV2.Models.DummyCache
 {
     #region Private fields
 
@@ -43,7 +42,7 @@ public class DevOpsCache : clsCacheBase
 
     #region Public methods
 
-    public void AddToActivityLog(string activityMessage, MessagePriority priority = MessagePriority.Information, bool refreshView = true)
+    public void AddToActivityLog(string activityMessage, MessagePriority priority = MessagePriority.Default, bool refreshView = true)
     {
         // Wraps the text in a timestamped entry and passes it on.
         AddToActivityLog(new clsDateString(activityMessage, priority: priority), refreshView);

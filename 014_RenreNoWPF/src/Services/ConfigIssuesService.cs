@@ -76,34 +76,34 @@ public class ConfigIssuesService : IConfigIssuesService
 
       await Task.Run(() =>
       {
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Xaml, cache.CachedSchemaXAML);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ImageSource, cache.CachedImages);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Regeln, cache.CachedRegeln);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Meldungen, cache.CachedMeldungen);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Formel, cache.CachedFormeln);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.User, cache.CachedUser);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Datenexport, cache.CachedExports);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Macro, cache.CachedMacros);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Makrovorlage, cache.CachedMacroVorlagen);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Mailclient, cache.CachedMailClients);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Filter, cache.CachedFilterIN);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.SystemXN, cache.CachedXNSystem);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.UDPBasic, cache.CachedBasicUDP);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.CGIREAD_Collect_Data, cache.ConfigCGIRead_Collect_Data);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.CGIREAD_Collect_Net, cache.ConfigCGIRead_Collect_Net);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigUDPCMIRead_Collect, cache.ConfigUDPCMIRead_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigUDPCMIWrite_Collect, cache.ConfigUDPCMIWrite_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigKNXNet_Collect, cache.ConfigKNXNet_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigKNXDataR_Collect, cache.ConfigKNXDataR_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigKNXDataR_Collect, cache.ConfigKNXDataW_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigBACnetProperty_Collect, cache.ConfigBACnetProperty_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigBACnetTransport_Collect, cache.ConfigBACnetTransport_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigBACnetDevice_Collect, cache.ConfigBACnetProperty_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigMODBusCient_Collect, cache.ConfigNModBusMaster_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigMODBusServer_Collect, cache.ConfigNModBusSlave_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigWebClass_Collect, cache.ConfigApiClass_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigWebMethods_Collect, cache.ConfigApiMethod_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ConfigBeckhoff_Collect, cache.ConfigBeckhoff_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.XAML, cache.CachedSchemaXAML);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Images, cache.CachedImages);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Rule, cache.CachedRegeln);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Notification, cache.CachedMeldungen);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Formulas, cache.CachedFormeln);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Users, cache.CachedUser);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Exports, cache.CachedExports);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Macros, cache.CachedMacros);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.MacroTemplates, cache.CachedMacroVorlagen);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.Mail, cache.CachedMailClients);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.FilterIN, cache.CachedFilterIN);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.XNSystem, cache.CachedXNSystem);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BasicUDP, cache.CachedBasicUDP);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.CMICGIData, cache.ConfigCGIRead_Collect_Data);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.CMICGINet, cache.ConfigCGIRead_Collect_Net);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.CMIUDPRead, cache.ConfigUDPCMIRead_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.CMIUDPWrite, cache.ConfigUDPCMIWrite_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.KNXNet, cache.ConfigKNXNet_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.KNXData, cache.ConfigKNXDataR_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.KNXData, cache.ConfigKNXDataW_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BACNetProperty, cache.ConfigBACnetProperty_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BACNetTransport, cache.ConfigBACnetTransport_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BACNetServerProperty, cache.ConfigBACnetProperty_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ModbusMaster, cache.ConfigNModBusMaster_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ModbusSlave, cache.ConfigNModBusSlave_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.REST_API_Classes, cache.ConfigApiClass_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.REST_API_Methods, cache.ConfigApiMethod_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BeckhoffNet, cache.ConfigBeckhoff_Collect);
       });
       
       // Clear and refill happen after the await, so they run on the caller's context, not the pool

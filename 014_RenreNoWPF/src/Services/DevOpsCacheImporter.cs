@@ -59,7 +59,7 @@ public class DevOpsCacheImporter : CacheImporter
           value.valueChangeTimeRange = item.valueChangeTimeRange;
           value.valuetyp = item.valuetyp;
           value.SetDezLoLaÄnderung(true, item.GetDezLoLaÄnderung(true));
-          if (item.valuetyp == clsDataKonfig.DataKonfigTyp.KonfigTypDecimalList)
+          if (item.valuetyp == clsDataKonfig.DataKonfigTyp._Numeric)
           {
             // Decimal-list values are round-tripped through double so the stored string has one
             // normalized format regardless of the culture it came in.

@@ -146,7 +146,7 @@ public class DevOpsPackageLoader : PackageLoader
     // The common macro code message is awaited before the resource messages are sent, so its
     // handlers finish first.
     if (report.CommonMacroCode.AddedOrUpdated.Any())
-      await messenger.SendAsyncAndDontCareForExceptions(CommonMacroCodeHasBeenUpdatedMessage.Default);
+      await messenger.SendAsyncAndDontCareForExceptions<CommonMacroCodeHasBeenUpdatedMessage, bool>(CommonMacroCodeHasBeenUpdatedMessage.Default);
     if (report.WpfResources.AddedOrUpdated.Any())
       messenger.SendAndDontCareForExceptions(XamlResourcesHaveBeenUpdatedMessage.Default);
     if (report.AvaloniaResources.AddedOrUpdated.Any())
@@ -161,7 +161,7 @@ public class DevOpsPackageLoader : PackageLoader
   {
     var messenger = _MessageService.GetMessenger();
     if (report.CommonMacroCode.Removed.Count != 0)
-      await messenger.SendAsyncAndDontCareForExceptions(CommonMacroCodeHasBeenUpdatedMessage.Default);
+      await messenger.SendAsyncAndDontCareForExceptions<CommonMacroCodeHasBeenUpdatedMessage, bool>(CommonMacroCodeHasBeenUpdatedMessage.Default);
     if (report.WpfResources.Removed.Count != 0)
       messenger.SendAndDontCareForExceptions(XamlResourcesHaveBeenUpdatedMessage.Default);
     if (report.AvaloniaResources.Removed.Count != 0)
@@ -181,7 +181,7 @@ public class DevOpsPackageLoader : PackageLoader
   private async Task<bool> AskUserIfMacroShouldBeActivated()
   {
     var answer = await _MessageService.SendYesNoCancelRequest("Activate macros?", "Should the contained macros be activated?", "activate_macros_when_installing_package",
-      YesNoCancelDialogButtonFocus.No, false, YesNoCancelDialogResult.None);
+      YesNoCancelDialogButtonFocus.Negative, false, YesNoCancelDialogResult.Cancel);
 
     var activateMacros = answer.Result == YesNoCancelDialogResult.Yes;
 

@@ -56,7 +56,7 @@ namespace RenreNo.WPF.Services
                 return;
             // The push is synchronous, so the returned task is already complete when the request
             // has been handed over.
-            PushExecution(templateSName, trigger, ManualMacroInvokeType.ALL);
+            PushExecution(templateSName, trigger, ManualMacroInvokeType.macrovorlage);
             await Task.CompletedTask;
         }
 
@@ -71,7 +71,7 @@ namespace RenreNo.WPF.Services
                 return;
             if (trigger is null)
                 return;
-            PushExecution(macroSName, trigger, ManualMacroInvokeType.MACRO);
+            PushExecution(macroSName, trigger, ManualMacroInvokeType.macro);
             await Task.CompletedTask;
         }
 

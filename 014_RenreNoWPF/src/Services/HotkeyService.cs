@@ -128,7 +128,7 @@ public class HotkeyService
 			return;
 		}
 
-		await _MessageService.SendHostReloadMessage(_Cache.Identifier, true, source: "hotkey");
+		await _MessageService.SendHostReloadMessage(_Cache.Identifier, true, reason: "hotkey");
 	}
 
 	private async Task CallSaveCurrentItemForViewModel(DevOpsViewModelBase vm)

@@ -84,7 +84,7 @@ public class MessageService : IMessageService
 
             // The "don't ask again" option is offered with Yes as the remembered answer, so a
             // suppressed prompt still lets the close go ahead.
-            var resultAnswer = await SendYesNoCancelRequest("Are you sure?", questionText, messageIdentifier, YesNoCancelDialogButtonFocus.Yes, true, YesNoCancelDialogResult.Yes);
+            var resultAnswer = await SendYesNoCancelRequest("Are you sure?", questionText, messageIdentifier, YesNoCancelDialogButtonFocus.Positive, true, YesNoCancelDialogResult.Yes);
             var result = resultAnswer.Result;
 
             // No and Cancel both abort; the close message is sent only on Yes.
@@ -110,7 +110,7 @@ public class MessageService : IMessageService
             const string messageIdentifier = "reload_remote_host";
 
             // Same confirmation pattern as closing: only Yes lets the reload message through.
-            var resultAnswer = await SendYesNoCancelRequest("Are you sure?", questionText, messageIdentifier, YesNoCancelDialogButtonFocus.Yes, true, YesNoCancelDialogResult.Yes);
+            var resultAnswer = await SendYesNoCancelRequest("Are you sure?", questionText, messageIdentifier, YesNoCancelDialogButtonFocus.Positive, true, YesNoCancelDialogResult.Yes);
             var result = resultAnswer.Result;
 
             if (result != YesNoCancelDialogResult.Yes)
@@ -200,12 +200,12 @@ public class MessageService : IMessageService
         string title,
         string message,
         string messageIdentifier,
-        YesNoCancelDialogButtonFocus buttonFocus = YesNoCancelDialogButtonFocus.None,
+        YesNoCancelDialogButtonFocus buttonFocus = YesNoCancelDialogButtonFocus.Negative,
         bool dontAskMeAgain = false,
-        YesNoCancelDialogResult defaultAnswer = YesNoCancelDialogResult.None
+        YesNoCancelDialogResult defaultAnswer = YesNoCancelDialogResult.Cancel
     )
     {
-        var resultAnswer = await _DialogService.SendYesNoCancelRequest(title, message, messageIdentifier, dialogIconKind: DialogIconKind.Question, defaultAnswer: defaultAnswer, dontAskMeAgain: dontAskMeAgain, buttonFocus: buttonFocus);
+        var resultAnswer = await _DialogService.SendYesNoCancelRequest(title, message, messageIdentifier, dialogIconKind: DialogIconKind.QuestionMark, defaultAnswer: defaultAnswer, dontAskMeAgain: dontAskMeAgain, buttonFocus: buttonFocus);
 
         return resultAnswer;
     }
@@ -280,7 +280,7 @@ public class MessageService : IMessageService
     }
 
     public async Task SendItemsHaveBeenSavedMessage(
-        SavableContent itemType = SavableContent.None,
+        SavableContent itemType = SavableContent.Unspecified,
         object? additionalInfo = null,
         bool isInformationOnly = false
     )
@@ -299,7 +299,7 @@ public class MessageService : IMessageService
         await Task.CompletedTask;
     }
 
-    public async Task SendOpenDataKonfigEditWindowMessage(clsCacheBase cache, DataKonfigEditMode mode, clsDataKonfig datakonfig)
+    public async Task SendOpenDataKonfigEditWindowMessage(clsCacheBase cache, DataKonfigEditMode mode, clsDataKonfig datakonfig = null)
     {
         var requestMessage = new OpenDataKonfigEditWindowMessage(cache, mode, datakonfig);
         _Messenger.Send(requestMessage);

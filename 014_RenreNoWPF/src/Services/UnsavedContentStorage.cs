@@ -255,10 +255,51 @@ public class UnsavedContentStorage : IUnsavedContentStorage
     }
 
     /// <summary>
+    /// Keeps the edit of one key in the store for TValueType, replacing an earlier edit of that key,
+    /// and flags the item as having unsaved changes. Returns false for a null item or a value type
+    /// no store exists for.
+    /// </summary>
+    public bool StoreUnsavedContent<TValueType, TSaveableObject>(TValueType value, TSaveableObject saveableObject, string key)
+        where TSaveableObject : ISavable, IDevOpsChangeable
+    {
+        if (saveableObject is null) return false;
+        var stored = value switch
+        {
+            string stringValue => Store(_UnsavedStringStorages, saveableObject, key, stringValue, x => new StringStorage(x)),
+            bool boolValue => Store(_UnsavedBoolStorages, saveableObject, key, boolValue, x => new BoolStorage(x)),
+            Dictionary<int, string> dicValue => Store(_UnsavedDicOfIntStringStorages, saveableObject, key, dicValue, x => new DicOfIntStringStorage(x)),
+            clsSchemaXAML schemaValue => Store(_UnsavedClsSchemaXAMLStorages, saveableObject, key, schemaValue, x => new ClsSchemaXAMLStorage(x)),
+            clsMacroVorlage templateValue => Store(_UnsavedClsMacroVorlageStorages, saveableObject, key, templateValue, x => new ClsMacroVorlageStorage(x)),
+            UserTyp userTypValue => Store(_UnsavedUserTypStorages, saveableObject, key, userTypValue, x => new UserTypStorage(x)),
+            // a null string is kept as "no edit" in the string store, as GetUnsavedContent reads it
+            null when typeof(TValueType) == typeof(string) => Store<string, StringStorage>(_UnsavedStringStorages, saveableObject, key, null!, x => new StringStorage(x)),
+            _ => false,
+        };
+        if (stored) saveableObject.HasUnsavedChanges = true;
+        return stored;
+    }
+
+    private static bool Store<TValue, TStorage>(Dictionary<IDevOpsChangeable, Dictionary<string, TStorage>> storages, IDevOpsChangeable item, string key, TValue value, Func<TValue, TStorage> create)
+        where TStorage : Storage<TValue>
+    {
+        if (!storages.TryGetValue(item, out var storage))
+        {
+            storage = [];
+            storages[item] = storage;
+        }
+
+        if (storage.TryGetValue(key, out var existing))
+            existing.SetValue(value);
+        else
+            storage[key] = create(value);
+        return true;
+    }
+
+    /// <summary>
     /// Drops the pending edit for one key in the store for TValueType. The item's own entry in the
     /// outer dictionary stays, even when its last key is removed.
     /// </summary>
-    public void RevertUnsavedContent<TSaveableObject, TValueType>(TSaveableObject item, string key, bool removeUnsavedChangesFlag)
+    public void RevertUnsavedContent<TSaveableObject, TValueType>(TSaveableObject item, string key, bool removeUnsavedChangesFlag = false)
         where TSaveableObject : ISavable, IDevOpsChangeable
     {
         // A null item would make the outer dictionary lookup throw, so it is ignored here.

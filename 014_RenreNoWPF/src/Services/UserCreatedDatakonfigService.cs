@@ -227,7 +227,7 @@ public class UserCreatedDatakonfigService : ObservableRecipient, IUserCreatedDat
 
     private static clsDataKonfig CreateStorageDK()
     {
-        const clsDataKonfig.DataKonfigTyp typ = clsDataKonfig.DataKonfigTyp.x;
+        const clsDataKonfig.DataKonfigTyp typ = clsDataKonfig.DataKonfigTyp._String;
         // Starts with "[]", the JSON of an empty list, so the first read finds a valid, empty name
         // list.
         var value = JsonConvert.SerializeObject(new List<string>());
@@ -239,7 +239,7 @@ public class UserCreatedDatakonfigService : ObservableRecipient, IUserCreatedDat
             valuetyp = typ,
         };
 
-        dk.set_lastvaluetext(0,1, value);
+        dk.set_lastvaluetext(false, 1, value);
 
         return dk;
     }

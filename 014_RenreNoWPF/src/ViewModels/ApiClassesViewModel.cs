@@ -55,7 +55,7 @@ namespace RenreNo.WPF.ViewModels
         {
             List<DevOpsSaveType> saveTypes = new()
             {
-                DevOpsSaveType.clsConfigApiClass
+                DevOpsSaveType.REST_API_Classes
             };
 
             SaveHostDataArguments args = new();
@@ -105,7 +105,7 @@ namespace RenreNo.WPF.ViewModels
 
         protected override SavableContent GetContentType()
         {
-            return SavableContent.ApiClasses;
+            return SavableContent.IO_APIClasses;
         }
 
         #endregion
@@ -137,7 +137,7 @@ namespace RenreNo.WPF.ViewModels
         protected override async Task RevertItemChanges(clsConfigApiClass item)
         {
             // Only the unsaved "Text" entry is dropped; the editor text itself is not reset here.
-            _ContentStorage.RevertUnsavedContent(item, "Text");
+            _ContentStorage.RevertUnsavedContent<clsConfigApiClass, string>(item, "Text");
 
             await Task.CompletedTask;
         }

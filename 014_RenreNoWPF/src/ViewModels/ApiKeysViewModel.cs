@@ -5,7 +5,6 @@ using SiMon_Classes;
 using RenreNo.WPF.Interfaces;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
-using GarroDor.Library.Manager;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -111,7 +110,7 @@ public partial class ApiKeysViewModel : DevOpsCollectionViewModel<clsApiKey>, IC
         {
             if (!this._CurrentlyChangingItem && this.CurrentItem != null )
             {
-                this._ContentStorage.StoreUnsavedContent<bool, clsApiKey>( value, this.CurrentItem, nameof(clsApiKey.IsKeyActive) );
+                this._ContentStorage.StoreUnsavedContent<bool, clsApiKey>( value, this.CurrentItem, "IsKeyActive" );
                 this.IsKeyActiveIsUnsaved = true;
             }
 
@@ -212,7 +211,7 @@ public partial class ApiKeysViewModel : DevOpsCollectionViewModel<clsApiKey>, IC
     private async Task SetIsKeyActive( clsApiKey item )
     {
         bool accessIsActive = item.IsActive;
-        if ( this._ContentStorage.TryGetUnsavedContent(item, nameof(clsApiKey.IsKeyActive), out bool? unsavedContent) && unsavedContent.HasValue )
+        if ( this._ContentStorage.TryGetUnsavedContent(item, "IsKeyActive", out bool? unsavedContent) && unsavedContent.HasValue )
         {
             accessIsActive = unsavedContent.Value;
             this.IsKeyActiveIsUnsaved = true;
@@ -261,7 +260,7 @@ public partial class ApiKeysViewModel : DevOpsCollectionViewModel<clsApiKey>, IC
         if (!hasUnsavedContent)
             hasUnsavedContent = this._ContentStorage.HasUnsavedChange<clsApiKey, string>( this.CurrentItem, nameof(clsApiKey.Key) );
         if (!hasUnsavedContent)
-            hasUnsavedContent = this._ContentStorage.HasUnsavedChange<clsApiKey, bool>( this.CurrentItem, nameof(clsApiKey.IsKeyActive) );
+            hasUnsavedContent = this._ContentStorage.HasUnsavedChange<clsApiKey, bool>( this.CurrentItem, "IsKeyActive" );
         if (!hasUnsavedContent)
             hasUnsavedContent = this._ContentStorage.HasUnsavedChange<clsApiKey, int>( this.CurrentItem, nameof(clsApiKey.Access) );
         if (!hasUnsavedContent)
@@ -303,7 +302,7 @@ public partial class ApiKeysViewModel : DevOpsCollectionViewModel<clsApiKey>, IC
         List<clsApiKey> validFromUnsavedItems = this._ContentStorage.GetUnsavedItems<DateTime, clsApiKey>( nameof(clsApiKey.ValidFrom) );
         // The variable names do not match the fields: this list holds IsKeyActive items and the
         // next one holds Access items.
-        List<clsApiKey> accessUnsavedItems = this._ContentStorage.GetUnsavedItems<bool, clsApiKey>( nameof(clsApiKey.IsKeyActive) );
+        List<clsApiKey> accessUnsavedItems = this._ContentStorage.GetUnsavedItems<bool, clsApiKey>( "IsKeyActive" );
         List<clsApiKey> activeUnsavedItems = this._ContentStorage.GetUnsavedItems<int, clsApiKey>( nameof(clsApiKey.Access) );
 
         List<clsApiKey> unsavedItems = new();
@@ -331,13 +330,13 @@ public partial class ApiKeysViewModel : DevOpsCollectionViewModel<clsApiKey>, IC
     {
         if ( item == null ) return;
 
-        this.SetValueFromContentStorageAndRevert<string>( item, x => item.Key = x, nameof(clsApiKey.Key), revert: false);
-        this.SetValueFromContentStorageAndRevert<string>( item, x => item.Description = x, nameof(clsApiKey.Description), revert: false);
-        this.SetValueFromContentStorageAndRevert<DateTime>( item, x => item.ValidTo = x, nameof(clsApiKey.ValidTo), revert: false);
-        this.SetValueFromContentStorageAndRevert<DateTime>( item, x => item.ValidFrom = x, nameof(clsApiKey.ValidFrom), revert: false);
+        this.SetValueFromContentStorageAndRevert<string>( item, x => item.Key = x, nameof(clsApiKey.Key), removeUnsavedChangesFlag: false);
+        this.SetValueFromContentStorageAndRevert<string>( item, x => item.Description = x, nameof(clsApiKey.Description), removeUnsavedChangesFlag: false);
+        this.SetValueFromContentStorageAndRevert<DateTime>( item, x => item.ValidTo = x, nameof(clsApiKey.ValidTo), removeUnsavedChangesFlag: false);
+        this.SetValueFromContentStorageAndRevert<DateTime>( item, x => item.ValidFrom = x, nameof(clsApiKey.ValidFrom), removeUnsavedChangesFlag: false);
         // The IsKeyActive entry is written to the item's IsActive property.
-        this.SetValueFromContentStorageAndRevert<bool>( item, x => item.IsActive = x, nameof(clsApiKey.IsKeyActive), revert: false);
-        this.SetValueFromContentStorageAndRevert<int>( item, x => item.Access = x, nameof(clsApiKey.Access), revert: false);
+        this.SetValueFromContentStorageAndRevert<bool>( item, x => item.IsActive = x, "IsKeyActive", removeUnsavedChangesFlag: false);
+        this.SetValueFromContentStorageAndRevert<int>( item, x => item.Access = x, nameof(clsApiKey.Access), removeUnsavedChangesFlag: false);
         // These flags belong to the edit view rather than to the item, so saving any item also
         // clears the flags shown for the current selection.
         await this.ResetUnsavedFlags();
@@ -357,12 +356,12 @@ public partial class ApiKeysViewModel : DevOpsCollectionViewModel<clsApiKey>, IC
     {
         if ( item == null ) return;
 
-        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.Description), notifyObservers: false );
-        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.ValidTo), notifyObservers: false );
-        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.ValidFrom), notifyObservers: false );
-        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.Key), notifyObservers: false );
-        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.Access), notifyObservers: false );
-        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.IsKeyActive), notifyObservers: false );
+        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.Description), removeUnsavedChangesFlag: false );
+        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.ValidTo), removeUnsavedChangesFlag: false );
+        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.ValidFrom), removeUnsavedChangesFlag: false );
+        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.Key), removeUnsavedChangesFlag: false );
+        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, nameof(clsApiKey.Access), removeUnsavedChangesFlag: false );
+        this._ContentStorage.RevertUnsavedContent<clsApiKey,string>( item, "IsKeyActive", removeUnsavedChangesFlag: false );
         
         await Task.CompletedTask;
     }

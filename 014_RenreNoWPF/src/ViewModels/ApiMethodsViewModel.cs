@@ -49,7 +49,7 @@ namespace RenreNo.WPF.ViewModels
         {
             List<DevOpsSaveType> saveTypes = new()
             {
-                DevOpsSaveType.clsConfigApiMethod
+                DevOpsSaveType.REST_API_Methods
             };
 
             SaveHostDataArguments args = new();
@@ -99,7 +99,7 @@ namespace RenreNo.WPF.ViewModels
 
         protected override SavableContent GetContentType()
         {
-            return SavableContent.ApiMethods;
+            return SavableContent.IO_APIMethods;
         }
         #endregion
         #region ModelHelperBase impl

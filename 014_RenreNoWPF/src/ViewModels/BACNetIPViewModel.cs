@@ -1,7 +1,7 @@
 using RenreNo.WPF.Interfaces;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
-using WPF_SiMon_Classes;
+using SiMon_Classes;
 
 namespace RenreNo.WPF.ViewModels
 {

@@ -4,7 +4,7 @@ using RenreNo.WPF.Enums;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
 using SiMon_Classes;
-using PelroVan.WPF.Interfaces;
+using PelroVan.WPF;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -188,7 +188,7 @@ namespace RenreNo.WPF.ViewModels
             // address type was selected.
             var currentAddresses = AddressType switch
             {
-                BeckhoffAddressType.Read => instance.ReadBlock,
+                BeckhoffAddressType.Read => (IEnumerable<clsConfigBeckhoffBlock>)instance.ReadBlock,
                 BeckhoffAddressType.Write => instance.WriteBlock,
                 _ => Array.Empty<clsConfigBeckhoffBlock>()
             };

@@ -320,5 +320,12 @@ namespace RenreNo.WPF.ViewModels
         {
             _Cache.ConfigBeckhoff_Collect.Remove(item);
         }
+
+        protected override async Task<clsConfigBeckhoffNet> AddNewItemToCache(string identifier)
+        {
+            var item = new clsConfigBeckhoffNet();
+            item.SetIdentifier(identifier);
+            return await AddNewItemToCache(item) ? item : null;
+        }
     }
 }

@@ -59,7 +59,7 @@ namespace RenreNo.WPF.ViewModels
             // than through PropertyChanged.
             CheckPlausibility();
 
-            if (datakonfig.valuetyp == clsDataKonfig.DataKonfigTyp.double_value)
+            if (datakonfig.valuetyp == clsDataKonfig.DataKonfigTyp._Numeric)
             {
                 ShowResultValuePreview = true;
             }

@@ -553,7 +553,7 @@ namespace RenreNo.WPF.ViewModels
 
         private async Task<YesNoCancelDialogResult> AskUserIfHeWantsToApplyPartialChangesToFullCode()
         {
-            YesNoCancelMessageResults messageResult = await _MessageService.SendYesNoCancelRequest("Apply changes to full code?", "Do you want to apply changes to the full code?", "apply_package_changes_to_full_code", YesNoCancelDialogButtonFocus.Yes, cancelButtonIsVisible: true, defaultResult: YesNoCancelDialogResult.Yes);
+            YesNoCancelMessageResults messageResult = await _MessageService.SendYesNoCancelRequest("Apply changes to full code?", "Do you want to apply changes to the full code?", "apply_package_changes_to_full_code", YesNoCancelDialogButtonFocus.Positive, defaultAnswer: YesNoCancelDialogResult.Yes);
 
             // A missing dialog result is treated as Cancel, so nothing is applied or discarded
             // without an answer.
@@ -600,7 +600,7 @@ namespace RenreNo.WPF.ViewModels
 
                 await _MessageService.SendToastMessage("Common macro code has been saved");
 
-                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroCode);
+                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.CommonMacroCode);
             }
 
             OnPropertyChanged(nameof(HasUnsavedCode));

@@ -251,8 +251,8 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
         // the lookup or quick save continues.
         var specialTypeTask = changeType switch
         {
-            SavableContent.Datakonfig => Task.Run(() => Cache.SetMacroTemplateMetaData()),
-            SavableContent.Scripts => Task.Run(() => Cache.SetMacroTemplateMetaData()),
+            SavableContent.DK => Task.Run(() => Cache.SetMacroTemplateMetaData()),
+            SavableContent.MacroTemplate => Task.Run(() => Cache.SetMacroTemplateMetaData()),
             _ => Task.CompletedTask,
         };
         await specialTypeTask;
@@ -273,14 +273,14 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
         var result =
             await _MessageService.SendYesNoCancelRequest("Transfer to host directly?",
                 "Do you want to transfer the saved data to host directly?", "transfer_data_when_saving",
-                YesNoCancelDialogButtonFocus.YesButton, alwaysDisplayMessage: true);
+                YesNoCancelDialogButtonFocus.Positive, dontAskMeAgain: false);
         // A null dialog result ends here, without even a lookup.
         if (result == null)
             return;
 
         var dialogResult = result.Result;
         // Any answer other than Yes only refreshes the change list, without transferring.
-        if (dialogResult != YesNoCancelDialogResult.YesButton)
+        if (dialogResult != YesNoCancelDialogResult.Yes)
         {
             await LookUpChanges();
             return;
@@ -400,7 +400,7 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
             await _TokenSource.CancelAsync();
 
         // The log entry and the finished state are set even when no token source exists yet.
-        AddToActivityLog("Current operation has been cancelled", MessagePriority.Medium);
+        AddToActivityLog("Current operation has been cancelled", MessagePriority.Default);
         SavingCanBeCancelled = false;
         WasSyncSuccessful = false;
         IsSyncActive = false;
@@ -505,11 +505,11 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
             var hasAnyUpdates = hasDataKonfigUpdates || hasConfigChanges;
             if (hasAnyUpdates)
             {
-                AddToActivityLog("There are some updated changes.", MessagePriority.Low);
+                AddToActivityLog("There are some updated changes.", MessagePriority.Default);
             }
             else
             {
-                AddToActivityLog("No changes detected.", MessagePriority.Low);
+                AddToActivityLog("No changes detected.", MessagePriority.Default);
             }
 
             UpdateChangedItems();
@@ -789,7 +789,7 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
                 }
             }
 
-            AddToActivityLog("Finished transferring changes to host.", MessagePriority.Low);
+            AddToActivityLog("Finished transferring changes to host.", MessagePriority.Default);
             return transferSuccessful ? TransferResult.Success : TransferResult.Failure;
         }
         catch (TaskCanceledException)
@@ -873,7 +873,7 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
 
         if (hasDKsToPush)
         {
-            AddToActivityLog("Pushing datakonfigs", MessagePriority.Low);
+            AddToActivityLog("Pushing datakonfigs", MessagePriority.Default);
             await PushQueuedDataKonfigValues(token);
             if (token.IsCancellationRequested)
                 return TransferResult.Cancelled;
@@ -881,7 +881,7 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
             if (insertStepDelays)
                 await Task.Delay(2500, token);
 
-            AddToActivityLog("Pushed datakonfigs", MessagePriority.Low);
+            AddToActivityLog("Pushed datakonfigs", MessagePriority.Default);
 
             if (insertStepDelays)
                 await Task.Delay(1000, token);
@@ -902,13 +902,13 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
     private async Task UpdateDataKonfigs(ConfigurationChange changes)
     {
         // Only runs when datakonfigs are among the changed save types.
-        if (!changes.ChangedSaveTypes.ContainsKey(DevOpsSaveType.Datakonfig))
+        if (!changes.ChangedSaveTypes.ContainsKey(DevOpsSaveType.Datakonfigs))
             return;
 
         Trace.TraceInformation("Found changed datakonfigs");
         var cachedDataKonfigs = _Cache.NewDKCacheDictionary;
         var updatedDataKonfigChanges = changes.UpdatedItems.Where(x =>
-            x.ChangeType == ChangeType.Updated && x.SaveType == DevOpsSaveType.Datakonfig);
+            x.ChangeType == ChangeType.Updated && x.SaveType == DevOpsSaveType.Datakonfigs);
         foreach (var updatedDataKonfigChange in updatedDataKonfigChanges)
         {
             // UpdatedItem is the target and OldItem is the source, so property values are copied
@@ -981,7 +981,7 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
 
         var resultString = "Operation was " + (!result ? "not " : "") + "successful";
         // A failed transfer is logged at high priority.
-        AddToActivityLog(resultString, result ? MessagePriority.BelowMedium : MessagePriority.High);
+        AddToActivityLog(resultString, result ? MessagePriority.Default : MessagePriority.Important);
         return result ? TransferResult.Success : TransferResult.Failure;
     }
 

@@ -182,13 +182,13 @@ public partial class DataKonfigsViewModel : DevOpsViewModelCacheBase
         // The list starts with kUndefined on purpose. Only the typed categories can be switched
         // off by the checkboxes.
         List<clsDataKonfig.DataKonfigTyp> types = new List<clsDataKonfig.DataKonfigTyp>
-            { clsDataKonfig.DataKonfigTyp.kUndefined };
-        if (ShowBoolDKs) types.Add(clsDataKonfig.DataKonfigTyp.kBool);
-        if (ShowIntDKs) types.Add(clsDataKonfig.DataKonfigTyp.kInteger);
-        if (ShowNumericDKs) types.Add(clsDataKonfig.DataKonfigTyp.kNumeric);
-        if (ShowTextDKs) types.Add(clsDataKonfig.DataKonfigTyp.kText);
-        if (ShowXAMLDKs) types.Add(clsDataKonfig.DataKonfigTyp.kXAML);
-        if (ShowDateTimeDKs) types.Add(clsDataKonfig.DataKonfigTyp.kDateTime);
+            { clsDataKonfig.DataKonfigTyp._nix };
+        if (ShowBoolDKs) types.Add(clsDataKonfig.DataKonfigTyp._Bool);
+        if (ShowIntDKs) types.Add(clsDataKonfig.DataKonfigTyp._Integer);
+        if (ShowNumericDKs) types.Add(clsDataKonfig.DataKonfigTyp._Numeric);
+        if (ShowTextDKs) types.Add(clsDataKonfig.DataKonfigTyp._String);
+        if (ShowXAMLDKs) types.Add(clsDataKonfig.DataKonfigTyp._XAML);
+        if (ShowDateTimeDKs) types.Add(clsDataKonfig.DataKonfigTyp._DateTime);
         _ActiveDataKonfigTypes.Clear();
         _ActiveDataKonfigTypes.AddRange(types);
     }
@@ -366,7 +366,7 @@ public partial class DataKonfigsViewModel : DevOpsViewModelCacheBase
         await _MessageService.SendOpenDataKonfigEditWindowMessage(_Cache, SiMon_Common.Enums.DataKonfigEditMode.AddNewByTemplate);
         // Runs after the edit-window message has been awaited, and the view is refreshed
         // afterwards so a newly added item can appear.
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.DataKonfig);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.DK);
         DKView?.Refresh();
     }
     
@@ -428,8 +428,6 @@ public partial class DataKonfigsViewModel : DevOpsViewModelCacheBase
                 await MessageService.SendToastMessage("Cancelled");
                 break;
 
-            case SiMon_Common.Messages.Async.YesNoCancelDialogResult.Timeout:
-            case SiMon_Common.Messages.Async.YesNoCancelDialogResult.Unknown:
             default:
                 break;
         }
@@ -455,8 +453,6 @@ public partial class DataKonfigsViewModel : DevOpsViewModelCacheBase
                 break;
             
             case SiMon_Common.Messages.Async.YesNoCancelDialogResult.Cancel:
-            case SiMon_Common.Messages.Async.YesNoCancelDialogResult.Timeout:
-            case SiMon_Common.Messages.Async.YesNoCancelDialogResult.Unknown:
             default:
                 break;
         }

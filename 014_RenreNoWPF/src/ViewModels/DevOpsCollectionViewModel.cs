@@ -3,7 +3,6 @@ using CommunityToolkit.Mvvm.Input;
 using Newtonsoft.Json;
 using OneOf;
 using SiMon_Classes;
-using SiMon_Classes.CSharp;
 using SiMon_Common.Messages.Async;
 using SiMon_Common.Models;
 using SiMon_Common.ReturnValues;
@@ -632,7 +631,7 @@ public abstract partial class DevOpsCollectionViewModel<T> : DevOpsViewModelCach
             // included.
             if (CurrentItem is T currentItem && PackageChangesContainCurrentItem(package))
             {
-                AddToActivityLog($"[{ViewModelName()}]: Currently loaded item was updated by package install. Reloading the item.", MessagePriority.Info, true);
+                AddToActivityLog($"[{ViewModelName()}]: Currently loaded item was updated by package install. Reloading the item.", MessagePriority.Default, true);
                 await RevertAndReloadItem(currentItem);
             }
 
@@ -700,7 +699,7 @@ public abstract partial class DevOpsCollectionViewModel<T> : DevOpsViewModelCach
                 continue;
             }
 
-            AddToActivityLog($"[{ViewModelName()}]: Item {currentItemIdentifier} was updated by package install. Reverting changes.", MessagePriority.Info, true);
+            AddToActivityLog($"[{ViewModelName()}]: Item {currentItemIdentifier} was updated by package install. Reverting changes.", MessagePriority.Default, true);
             await RevertItemChanges(foundItem);
 
             foundItem = default!;
@@ -719,7 +718,7 @@ public abstract partial class DevOpsCollectionViewModel<T> : DevOpsViewModelCach
 
     protected virtual async Task SendItemsHaveBeenSavedMessage()
     {
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.None);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Unspecified);
     }
 
     private async Task PasteItemFromClipboard()
@@ -800,18 +799,18 @@ public abstract partial class DevOpsCollectionViewModel<T> : DevOpsViewModelCach
 
     protected async Task<bool> AskIfItemShouldBeRemoved(bool checkModifier = true)
     {
-        var result = YesNoCancelDialogResult.Accepted;
+        var result = YesNoCancelDialogResult.Yes;
         // The modifier is read when the method runs, so holding Ctrl removes without asking unless
         // checkModifier is false.
         var modifierIsSet = Keyboard.IsKeyDown(Key.LeftCtrl) || Keyboard.IsKeyDown(Key.RightCtrl);
 
         if (!checkModifier || !modifierIsSet)
         {
-            var dialogResult = await _MessageService.SendYesNoCancelRequest("Are you sure?", "Do you really want to remove the selected item?", "remove_selected_collection_item", YesNoCancelDialogButtonFocus.No);
+            var dialogResult = await _MessageService.SendYesNoCancelRequest("Are you sure?", "Do you really want to remove the selected item?", "remove_selected_collection_item", YesNoCancelDialogButtonFocus.Negative);
             result = dialogResult.Result;
         }
 
-        return result == YesNoCancelDialogResult.Accepted;
+        return result == YesNoCancelDialogResult.Yes;
     }
 
     /// <summary>

@@ -331,7 +331,7 @@ public partial class DevOpsViewModelBase : BaseViewModel, ICanLogActivity
         }
     }
 
-    public void AddToActivityLog(string activityMessage, MessagePriority priority = MessagePriority.Normal, bool refreshView = true)
+    public void AddToActivityLog(string activityMessage, MessagePriority priority = MessagePriority.Default, bool refreshView = true)
     {
         AddToActivityLog(new clsDateString(activityMessage, null, priority), refreshView);
     }

@@ -1,7 +1,6 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using SiMon_Classes;
-using SiMon_Classes.CSharp;
 using SiMon_Common.Enums;
 using SiMon_Common.Models;
 using SiMon_Common.Utility;
@@ -106,7 +105,7 @@ namespace RenreNo.WPF.ViewModels
 		{
 			if (sender is not ExportTypeHelperItem item) return;
 
-			if (item.ItemType == DevOpsExportType.XAML)
+			if (item.ItemType == DevOpsExportType.XAMLSchemas)
 			{
 				bool xamlSelected = item.IsSelected;
 				if (xamlSelected)
@@ -264,7 +263,7 @@ namespace RenreNo.WPF.ViewModels
 			HasAnyExportFinished = true;
 			LastExportFinished = DateTime.Now;
 
-			AddToActivityLog($"Finished export to location: '{exportPath}'", MessagePriority.Finished);
+			AddToActivityLog($"Finished export to location: '{exportPath}'", MessagePriority.Success);
             await ShowToast($"Export has finished: {exportPath}");
 		}
 
@@ -285,10 +284,10 @@ namespace RenreNo.WPF.ViewModels
 			// generic per-type export, so no per-schema pass runs.
 			if (ExportAllXamls) return;
 
-			bool anyXamls = itemsToExport.Any(x => x == DevOpsExportType.XAML);
+			bool anyXamls = itemsToExport.Any(x => x == DevOpsExportType.XAMLSchemas);
 			if (!anyXamls) return;
 
-			DevOpsExportType xamlExportItem = itemsToExport.FirstOrDefault(x => x == DevOpsExportType.XAML);
+			DevOpsExportType xamlExportItem = itemsToExport.FirstOrDefault(x => x == DevOpsExportType.XAMLSchemas);
 			// Removing XAML here mutates the caller's list, so the later per-type export does not
 			// export every layout again. This is why this step must run before
 			// ExportSelectedItems.

@@ -34,7 +34,7 @@ public class FormulaViewModel : DevOpsCollectionViewModel<clsFormel>, ICanSaveCu
     private const string FormulaCodeKey = "Text";
 
     public FormulaViewModel(DevOpsCache cache, IMessageService messageService, ILogger logger, IValidItemNameService validItemNameService, IUnsavedContentStorage contentStorage)
-        : base(cache, messageService, logger, contentStorage, includeSaveAll: true)
+        : base(cache, messageService, logger, contentStorage)
     {
         _ValidItemNameService = validItemNameService;
         TypeDescription = "formula";
@@ -51,7 +51,7 @@ public class FormulaViewModel : DevOpsCollectionViewModel<clsFormel>, ICanSaveCu
 
     protected override SavableContent GetContentType()
     {
-        return SavableContent.Formulas;
+        return SavableContent.Formula;
     }
 
     protected override bool CanChangeDescriptionExecute(clsFormel item)
@@ -230,7 +230,7 @@ public class FormulaViewModel : DevOpsCollectionViewModel<clsFormel>, ICanSaveCu
         if (notify)
         {
             await _MessageService.SendToastMessage(OutputStringHelper.SingleItemSavedMessage(TypeDescription));
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Formulas, item, false);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Formula, item, false);
         }
     }
 
@@ -249,7 +249,7 @@ public class FormulaViewModel : DevOpsCollectionViewModel<clsFormel>, ICanSaveCu
         // One toast and one saved message are sent for the whole batch, even when nothing was
         // unsaved. A null item means that several items are affected.
         await _MessageService.SendToastMessage(OutputStringHelper.SingleItemSavedMessage(TypeDescription));
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Formulas, null, false);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Formula, null, false);
     }
 
     /// <summary>
@@ -313,7 +313,7 @@ public class FormulaViewModel : DevOpsCollectionViewModel<clsFormel>, ICanSaveCu
 
     protected override async Task SendItemsHaveBeenSavedMessage()
     {
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Formulas, null, false);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Formula, null, false);
     }
 
     protected override void RemoveItemFromCache(clsFormel item)

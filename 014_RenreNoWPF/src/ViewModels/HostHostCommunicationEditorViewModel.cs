@@ -4,7 +4,6 @@ using CommunityToolkit.Mvvm.Input;
 using SiMon_Classes;
 using SiMon_Common.Messages.Async;
 using SiMon_Common.ReturnValues;
-using SiMon_Common.WPF.Misc;
 using RenreNo.WPF.Factories;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
@@ -185,7 +184,7 @@ namespace RenreNo.WPF.ViewModels
             // keep sharing one list.
             _cache.CachedHostWebsocketConnectors = Connectors;
             // The saved message is sent every time, whether or not anything changed.
-            _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.HostWebsocketEditor);
+            _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.IO_HostWebsocketConnector);
             return Task.CompletedTask;
         }
     }

@@ -22,7 +22,7 @@ public class HtmlSchemasViewModel : DevOpsCollectionViewModel<clsWWWSchema>
     
     protected override IEnumerable<clsWWWSchema> GetCollection() => _Cache.CachedSchemaHTML;
     
-    protected override SavableContent GetContentType() => SavableContent.WWWSchema;
+    protected override SavableContent GetContentType() => SavableContent.HtmlSchema;
 
     public string CurrentEditorText
     {
@@ -47,4 +47,19 @@ public class HtmlSchemasViewModel : DevOpsCollectionViewModel<clsWWWSchema>
     protected override bool CanAddNewItemExecute() => false;
     
     protected override bool CanRemoveItemExecute(clsWWWSchema item) => false;
+
+    protected override async Task<clsWWWSchema> AddNewItemToCache(string identifier)
+    {
+        var item = new clsWWWSchema();
+        item.SetIdentifier(identifier);
+        return await AddNewItemToCache(item) ? item : null;
+    }
+
+    protected override Task<bool> AddNewItemToCache(clsWWWSchema item)
+    {
+        _Cache.CachedSchemaHTML.Add(item);
+        return Task.FromResult(true);
+    }
+
+    protected override void RemoveItemFromCache(clsWWWSchema item) => _Cache.CachedSchemaHTML.Remove(item);
 }

@@ -56,7 +56,7 @@ public partial class ImagesViewModel : DevOpsCollectionViewModel<clsBilder>, ICa
     
     protected override bool CanSaveItemExecute(clsBilder item) => true;
     
-    protected override SavableContent GetContentType() => SavableContent.Images;
+    protected override SavableContent GetContentType() => SavableContent.Image;
 
     protected override bool UpdateCollectionViewOnPackageInstall() => true;
 
@@ -120,7 +120,7 @@ public partial class ImagesViewModel : DevOpsCollectionViewModel<clsBilder>, ICa
         }
         
         await _MessageService.SendToastMessage(OutputStringHelper.AllItemsSavedMessage(TypeDescription));
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Images, notify: false);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Image);
     }
 
     /// <summary>
@@ -175,7 +175,7 @@ public partial class ImagesViewModel : DevOpsCollectionViewModel<clsBilder>, ICa
         if (notify)
         {
             await _MessageService.SendToastMessage(OutputStringHelper.SingleItemSavedMessage(TypeDescription));
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Images, notify: false);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Image);
         }
     }
 
@@ -270,7 +270,7 @@ public partial class ImagesViewModel : DevOpsCollectionViewModel<clsBilder>, ICa
             string? cachedTDB = _Cache.TDB;
             // A missing or blank network name becomes an empty string.
             string networkname = string.IsNullOrWhiteSpace(cachedTDB) ? "" : cachedTDB;
-            _MessageService.SendBusyMessage(true, "Uploading images", identifier: _Cache.Identifier);
+            _MessageService.SendBusyMessage(true, "Uploading images", localID: _Cache.Identifier);
         
             List<string> filesToUpload = await GetFilePathInput("Image Files (*.jpg, *.jpeg, *.jpe, *.jfif, *.png) | *.jpg; *.jpeg; *.jpe; *.jfif; *.png");
         
@@ -290,7 +290,7 @@ public partial class ImagesViewModel : DevOpsCollectionViewModel<clsBilder>, ICa
         }
         finally
         {
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Images, notify: false);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Image);
             _MessageService.SendBusyMessage(false);
         }
     }

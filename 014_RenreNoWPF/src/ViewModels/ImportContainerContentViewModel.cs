@@ -1,11 +1,11 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Messages;
-using PrinoMex_Common.Interfaces;
-using PrinoMex_Common.Messages.Async;
-using PrinoMex_Common.Packages.Models;
+using SiMon_Common.Interfaces;
+using SiMon_Common.Messages.Async;
+using SiMon_Common.Packages.Models;
 using System.ComponentModel;
 using System.Threading.Tasks;
 using System.Windows.Data;
@@ -350,7 +350,7 @@ namespace RenreNo.WPF.ViewModels
             });
         }
 
-        private void ShowDetailView(PrinoMex_Common.Models.MarkdownEntry? item)
+        private void ShowDetailView(SiMon_Common.Models.MarkdownEntry? item)
         {
             if (item is null)
                 return;

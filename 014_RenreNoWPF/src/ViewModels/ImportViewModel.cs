@@ -8,7 +8,7 @@ using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Messages;
 using RenreNo.WPF.Models;
 using RenreNo.WPF.Services;
-using WPF_SiMon_Classes;
+using SiMon_Classes;
 
 namespace RenreNo.WPF.ViewModels
 {
@@ -98,7 +98,7 @@ namespace RenreNo.WPF.ViewModels
             {
                 _MessageService.SendBusyMessage(true, "Importing", true, _Cache.Identifier);
                 LastImportStarted = DateTime.Now;
-                AddToActivityLog("Import has started from " + selectedPath, MessagePriority.StartEvent, true);
+                AddToActivityLog("Import has started from " + selectedPath, MessagePriority.Success, true);
 
                 // Captured here, while still on the GUI thread, so the importer can post back to
                 // it from the background thread started below.
@@ -129,7 +129,7 @@ namespace RenreNo.WPF.ViewModels
                     await _MessageService.SendToastMessage("There have been issues during import" + moduleID + ". Wrong password?");
                 }
                 string readableResult = wasSuccessful ? " and was successful." : ", but there have been issues.";
-                AddToActivityLog("Import has finished" + readableResult, MessagePriority.Message, true);
+                AddToActivityLog("Import has finished" + readableResult, MessagePriority.Default, true);
                 LastImportFinished = DateTime.Now;
 
                 // Send a message that items have been saved (it means the new data) so that other DevOps windows can update their underlying data.
@@ -139,7 +139,7 @@ namespace RenreNo.WPF.ViewModels
                 //       Triggers pop-up that there are unsaved changes. Press cancel and press the import button.
                 //       After successful import, we don't want to have any unsaved content changes.
                 //       Consequence: After import was done, there is no pop-up asking the user to save his changes in unsaved content when switching page AFTER an import was done.
-                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.All, null, false);
+                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Unspecified, null, false);
             }
             finally
             {

@@ -80,8 +80,8 @@ public partial class KNXIPViewModel : DevOpsViewModelCacheBase
         // KNXItems are not part of this selection.
         var saveTypes = new List<DevOpsSaveType>()
         {
-            DevOpsSaveType.KNXDataW,
-            DevOpsSaveType.KNXDataR
+            DevOpsSaveType.KNXData,
+            DevOpsSaveType.KNXData
         };
         // Default arguments are used, so nothing from the selection on screen is passed to the
         // save.

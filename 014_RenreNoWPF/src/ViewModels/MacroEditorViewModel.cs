@@ -60,9 +60,9 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
 
     private static readonly List<SavableContent> _RelevantSaveTypesForRefresh =
     [
-        SavableContent.MacroVorlage,
-        SavableContent.Datakonfig,
-        SavableContent.All
+        SavableContent.MacroTemplate,
+        SavableContent.DK,
+        SavableContent.Unspecified
     ];
 
     #endregion
@@ -100,7 +100,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
     {
         // Basic instances get reduced editor privileges; all other instance types get admin
         // privileges.
-        Privileges = instanceSettings.DevOpsType.IsBasicDevOps() ? EditorPrivileges.Basic : EditorPrivileges.Admin;
+        Privileges = instanceSettings.DevOpsType.IsBasicDevOps() ? EditorPrivileges.Basic : EditorPrivileges.High;
 
         Socket = socket;
         _WebsocketSender = websocketSender;
@@ -206,7 +206,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
 
         switch (changeType)
         {
-            case WorkspaceType.GlobalConfig:
+            case WorkspaceType.GlobalConfiguration:
             {
                 // On failure the title and log are left as they were.
                 var loadResult = LoadGlobalConfiguration();
@@ -246,7 +246,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
     {
         switch (type)
         {
-            case WorkspaceType.GlobalConfig:
+            case WorkspaceType.GlobalConfiguration:
                 ReadableWorkspaceContext = "Global configuration";
                 break;
             case WorkspaceType.Page:
@@ -265,7 +265,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         EditorHasUnsavedContent = true;
         switch (CurrentWorkspaceContext)
         {
-            case WorkspaceType.GlobalConfig:
+            case WorkspaceType.GlobalConfiguration:
                 GlobalConfigIsUnsaved = true;
                 break;
             case WorkspaceType.Page:
@@ -486,10 +486,10 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         if (doesAnyFileAlreadyExist)
         {
             var userInput = await DialogService.SendYesNoCancelRequest("A file already exists",
-                "Overwrite the already existing file ?", "", YesNoCancelDialogButtonFocus.No);
+                "Overwrite the already existing file ?", "", YesNoCancelDialogButtonFocus.Negative);
             // Both No and Cancel abort the single-page export; only Yes sets overwrite.
             if (userInput.Result == YesNoCancelDialogResult.No) return;
-            if (userInput.Result == YesNoCancelDialogResult.Cancelled) return;
+            if (userInput.Result == YesNoCancelDialogResult.Cancel) return;
             shouldOverwrite = userInput.Result == YesNoCancelDialogResult.Yes;
         }
 
@@ -523,7 +523,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         if (doesAnyFileAlreadyExist)
         {
             var userInput = await DialogService.SendYesNoCancelRequest("A file already exists",
-                "Overwrite the already existing file ?", "", YesNoCancelDialogButtonFocus.No);
+                "Overwrite the already existing file ?", "", YesNoCancelDialogButtonFocus.Negative);
             // Unlike the single-page export, Cancel is not checked here, so it continues with
             // overwrite off.
             if (userInput.Result == YesNoCancelDialogResult.No) return;
@@ -598,7 +598,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
             AddToActivityLog("Pages datakonfig does not exist, trying to create it", MessagePriority.Warning);
             pagesDK = CreatePagesDK();
             _Cache.AddNewDataKonfig(pagesDK);
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Datakonfig);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.DK);
         }
 
         return pagesDK;
@@ -614,7 +614,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         {
             sName = pagesDKSName,
             bez = pagesDKSName,
-            valuetyp = clsDataKonfig.DataKonfigTyp.JsonConfiguration,
+            valuetyp = clsDataKonfig.DataKonfigTyp._String,
             LastValue = emptyJSON,
             history = 1,
             MaxHistoryCount = 0
@@ -628,10 +628,10 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         var saveType = message.ItemType;
         switch (saveType)
         {
-            case SavableContent.Datakonfig:
+            case SavableContent.DK:
                 await UpdateEditorItemCollection(true, false, true);
                 break;
-            case SavableContent.MacroVorlage:
+            case SavableContent.MacroTemplate:
                 await UpdateEditorItemCollection(false, true, false);
                 break;
         }
@@ -927,7 +927,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
 
         switch (message.MacroType)
         {
-            case ManualMacroInvokeType.Macro:
+            case ManualMacroInvokeType.macro:
                 // A full macro object takes precedence; names are used only when the message says
                 // only names are set.
                 if (!message.OnlyNamesAreSet && message.Macro != null)
@@ -944,7 +944,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
                 }
 
                 break;
-            case ManualMacroInvokeType.MacroVorlage:
+            case ManualMacroInvokeType.macrovorlage:
                 if (!message.OnlyNamesAreSet && message.Template != null)
                 {
                     await _ExecuteMacroService.ExecuteAllMacros(message.Template, trigger);
@@ -977,7 +977,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
             List<string> triggers;
             switch (message.MacroType)
             {
-                case ManualMacroInvokeType.Macro:
+                case ManualMacroInvokeType.macro:
                     if (!message.OnlyNamesAreSet && message.Macro != null)
                     {
                         triggers = _MacroTriggerParserService.GetTriggers(message.Macro);
@@ -986,13 +986,13 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
                     
                     if (message.OnlyNamesAreSet && message.MacroName != null)
                     {
-                        triggers = _MacroTriggerParserService.GetTriggers(message.MacroName, ManualMacroInvokeType.Macro);
+                        triggers = _MacroTriggerParserService.GetTriggers(message.MacroName, ManualMacroInvokeType.macro);
                         break;
                     }
                     
                     triggers = [];
                     break;
-                case ManualMacroInvokeType.MacroVorlage:
+                case ManualMacroInvokeType.macrovorlage:
                     if (!message.OnlyNamesAreSet && message.Template != null)
                     {
                         triggers = _MacroTriggerParserService.GetTriggers(message.Template);
@@ -1002,7 +1002,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
                     if (message.OnlyNamesAreSet && message.TemplateName != null)
                     {
                         triggers = _MacroTriggerParserService.GetTriggers(message.TemplateName,
-                            ManualMacroInvokeType.MacroVorlage);
+                            ManualMacroInvokeType.macrovorlage);
                         break;
                     }
                     
@@ -1043,7 +1043,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         var macroFutureActive = !macroCurrentlyActive;
         if (hasFixedValue) macroFutureActive = fixValue;
         foundMacro.istAktiv = macroFutureActive ? 1 : 0;
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroActiveState);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Macro);
         return ToggleMacroIsActiveResult.Success(macroFutureActive);
     }
 
@@ -1074,7 +1074,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         if (mainPageMacros != null && mainPageMacros.Count > 0)
         {
             var mainPage =
-                new EditorPageWrapper(WorkspaceType.GlobalConfig);
+                new EditorPageWrapper(WorkspaceType.GlobalConfiguration);
             occurences.Add(mainPage, mainPageMacros.Count);
         }
 
@@ -1126,7 +1126,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
     {
         var activityLogProgress = GetActivityLogProgress();
 
-        var message = new OpenWorkspaceForEditorPageMessage(new EditorPageWrapper(WorkspaceType.GlobalConfig),
+        var message = new OpenWorkspaceForEditorPageMessage(new EditorPageWrapper(WorkspaceType.GlobalConfiguration),
             null, activityLogProgress);
         ControlMessenger.Send(message);
         return true;
@@ -1138,7 +1138,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
 
         var dialog = await _MessageService.SendYesNoCancelRequest("Are you sure?",
             "Do you really want to delete this page?",
-            "remove_page", YesNoCancelDialogButtonFocus.No, showImmediateDialog: true);
+            "remove_page", YesNoCancelDialogButtonFocus.Negative, dontAskMeAgain: true);
 
         if (dialog == null || dialog.Result != YesNoCancelDialogResult.Yes) return;
         // Dropped from the unsaved set first so HasUnsavedContent does not report a removed page.
@@ -1166,7 +1166,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
 
         // The saved message is sent even after a partial failure, so listeners see the states that
         // were changed.
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroActiveState);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Macro);
     }
 
     private bool TogglePageMacroInstances(EditorItemCache itemCache, bool isEnabled)
@@ -1186,7 +1186,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
                 continue;
             }
 
-            foundMacro.SetActiveState(isEnabled);
+            foundMacro.istAktiv = isEnabled ? 1 : 0;
         }
 
         return successFul;
@@ -1208,7 +1208,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
                 continue;
             }
 
-            foundMacro.SetActiveState(isEnabled);
+            foundMacro.istAktiv = isEnabled ? 1 : 0;
         }
 
         return successFul;
@@ -1221,8 +1221,8 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         var pageNeedsToBeReloaded = false;
         switch (workspaceType)
         {
-            case WorkspaceType.GlobalConfig:
-                if (CurrentWorkspaceContext == WorkspaceType.GlobalConfig) pageNeedsToBeReloaded = true;
+            case WorkspaceType.GlobalConfiguration:
+                if (CurrentWorkspaceContext == WorkspaceType.GlobalConfiguration) pageNeedsToBeReloaded = true;
                 break;
             case WorkspaceType.Page:
                 var page = pageWrapper.Page;
@@ -1239,7 +1239,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
 
     private async Task ReloadCurrentPage()
     {
-        if (CurrentWorkspaceContext == WorkspaceType.GlobalConfig)
+        if (CurrentWorkspaceContext == WorkspaceType.GlobalConfiguration)
         {
             LoadGlobalConfiguration();
         }
@@ -1260,17 +1260,17 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         YesNoCancelMessageResults? dialogResult = null;
         switch (workspaceType)
         {
-            case WorkspaceType.GlobalConfig:
+            case WorkspaceType.GlobalConfiguration:
                 dialogResult = await DialogService.SendYesNoCancelRequest("Clear global workspace?",
                     "Are you sure you want to clear all elements on the global workspace?",
-                    "macroeditor_clear_all_elements_on_current_page", YesNoCancelDialogButtonFocus.No);
+                    "macroeditor_clear_all_elements_on_current_page", YesNoCancelDialogButtonFocus.Negative);
                 itemCache = GetGlobalItemCache();
 
                 break;
             case WorkspaceType.Page:
                 dialogResult = await DialogService.SendYesNoCancelRequest("Clear page?",
                     "Are you sure you want to clear all elements on the current page?",
-                    "macroeditor_clear_all_elements_on_current_page", YesNoCancelDialogButtonFocus.No);
+                    "macroeditor_clear_all_elements_on_current_page", YesNoCancelDialogButtonFocus.Negative);
                 var page = pageWrapper.Page;
                 itemCache = GetItemCache(page);
 
@@ -1300,7 +1300,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         clsDataKonfig? configDK = null;
         switch (workspaceType)
         {
-            case WorkspaceType.GlobalConfig:
+            case WorkspaceType.GlobalConfiguration:
                 configDK = _EditorConfigDK;
                 break;
             case WorkspaceType.Page:
@@ -1410,7 +1410,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
                 macro.Value.CopiedFrom = null; //Because we have already copied the information for later use
 
             var storageSuccess =
-                await StoreCurrentEditorConfiguration(simonCache, globalCache, WorkspaceType.GlobalConfig);
+                await StoreCurrentEditorConfiguration(simonCache, globalCache, WorkspaceType.GlobalConfiguration);
             // A failed store stops the whole save before pages are written and before the unsaved
             // flags are reset, so the editor still reports unsaved content.
             if (!storageSuccess) return;
@@ -1473,7 +1473,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         var serialisedItemCache = JsonConvert.SerializeObject(itemCache);
 
         clsDataKonfig? configDK = null;
-        if (type == WorkspaceType.GlobalConfig)
+        if (type == WorkspaceType.GlobalConfiguration)
         {
             configDK = simonCache.xNetMacroEditorConfig;
         }
@@ -1557,25 +1557,25 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
             {
                 sName = sNameOfDK + "_AutoJobToggle",
                 history = 0,
-                valuetyp = clsDataKonfig.DataKonfigTyp.Toggle
+                valuetyp = clsDataKonfig.DataKonfigTyp._Bool
             };
             var autoJobStartValue = new clsDataKonfig
             {
                 sName = sNameOfDK + "_AutoJobStartValue",
                 history = 0,
-                valuetyp = clsDataKonfig.DataKonfigTyp.Nummer
+                valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
             };
             var autoJobEndValue = new clsDataKonfig
             {
                 sName = sNameOfDK + "_AutoJobEndValue",
                 history = 0,
-                valuetyp = clsDataKonfig.DataKonfigTyp.Nummer
+                valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
             };
             var autoJobResultValue = new clsDataKonfig
             {
                 sName = sNameOfDK + "_AutoJobResultToggle",
                 history = 0,
-                valuetyp = clsDataKonfig.DataKonfigTyp.Toggle
+                valuetyp = clsDataKonfig.DataKonfigTyp._Bool
             };
 
             _Cache.AddNewDataKonfig(autoJobResultValue);
@@ -1606,7 +1606,7 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
         var result = await _SaveDataService.SaveSpecificListOfDataKonfigs(dksToCreate, saveOptions);
 
         var resultString = $"Operation was {(!result ? "not " : "")}successful";
-        AddToActivityLog(resultString, result ? MessagePriority.Information : MessagePriority.Error);
+        AddToActivityLog(resultString, result ? MessagePriority.Default : MessagePriority.Error);
     }
 
     private List<clsMacro> CreateMacros(clsCacheBase simonCache, IEditorResultEvaluator evaluator)

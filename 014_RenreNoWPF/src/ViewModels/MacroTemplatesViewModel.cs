@@ -44,8 +44,7 @@ namespace RenreNo.WPF.ViewModels
     using RenreNo.WPF.Validation;
     using SiMon_Logging;
     using SiMon_ViewerLibrary;
-    using SiMonVis;
-    using SimonVis.Class;
+    using SimonVis;
     using SiMon_Languages;
     using System.ComponentModel.DataAnnotations;
     using System.Runtime.InteropServices;
@@ -56,9 +55,7 @@ namespace RenreNo.WPF.ViewModels
     using System.Windows.Input;
     using SiMon_Compilation.ExceptionHandling;
     using CharSet = System.Runtime.InteropServices.CharSet;
-    using Constants = RenreNo.WPF.Constants.Constants;
     using Convert = System.Convert;
-    using CsvFile = RenreNo.WPF.Models.FileManagement.CsvFile;
     using DataTable = System.Data.DataTable;
     using Timer = System.Timers.Timer;
     using OneOf;
@@ -202,7 +199,7 @@ namespace RenreNo.WPF.ViewModels
 
         protected override SavableContent GetContentType()
         {
-            return SavableContent.MacroTemplates;
+            return SavableContent.MacroTemplate;
         }
 
         #region Commands
@@ -392,7 +389,7 @@ namespace RenreNo.WPF.ViewModels
         private ICollectionView _IOTypesView;
 
         [ObservableProperty]
-        private IOElementType _SelectedIOType = IOElementType.Unknown;
+        private IOElementType _SelectedIOType = IOElementType.Undefined;
 
         [ObservableProperty]
         private List<string> _AvailableTriggerParams;
@@ -447,7 +444,7 @@ namespace RenreNo.WPF.ViewModels
 
         protected override async Task SendItemsHaveBeenSavedMessage()
         {
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroTemplates);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroTemplate);
         }
         protected override void RemoveItemFromCache(clsMacroVorlage item)
         {
@@ -972,7 +969,7 @@ namespace RenreNo.WPF.ViewModels
             {
                 _Cache.CachedMacros.Add(macroInstance);
             }
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Macros);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Macro);
         }
 
         private async Task ExecuteAllMacros(clsMacroVorlage? item)
@@ -1060,7 +1057,7 @@ namespace RenreNo.WPF.ViewModels
             string? content = null;
             // The code is regenerated from the unsaved text when one exists, so edits made before
             // the metadata dialog are kept.
-            if (_ContentStorage.TryGetUnsavedContent(template, "MacroTemplateCode", ref content) && content != null)
+            if (_ContentStorage.TryGetUnsavedContent(template, "MacroTemplateCode", out content) && content != null)
             {
                 macrocode = content;
             }
@@ -1118,7 +1115,7 @@ namespace RenreNo.WPF.ViewModels
             base.HandlePackageHasBeenUninstalledMessage(recipient, message);
             IsAdvancedFilterVisible = false;
         }
-        protected override List<PMEntryBase>? GetPackageCollection(InstalledPackage? package)
+        protected override List<PMEntryBase>? GetPackageCollection(SiMon_Common.Models.InstalledPackage? package)
         {
             return package?.InstallInfo?.MacroTemplates?.OfType<PMEntryBase>()?.ToList();
         }
@@ -1183,7 +1180,7 @@ namespace RenreNo.WPF.ViewModels
 
 
             string? content = null;
-            if (_ContentStorage.TryGetUnsavedContent(item, "MacroTemplateCode", ref content) && content != null)
+            if (_ContentStorage.TryGetUnsavedContent(item, "MacroTemplateCode", out content) && content != null)
             {
                 templateText = content;
                 MacroCodeIsUnsaved = true;
@@ -1221,7 +1218,7 @@ namespace RenreNo.WPF.ViewModels
                 {
                     iosXaml = schemaXaml.bXAML;
 
-                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml, "XAML", ref content) && content != null)
+                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml, "XAML", out content) && content != null)
                     {
                         iosXaml = content;
                         IOsXAMLIsUnsaved = true;
@@ -1238,7 +1235,7 @@ namespace RenreNo.WPF.ViewModels
                 {
                     descriptionXaml = schemaXaml2.bXAML;
 
-                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml2, "XAML", ref content) && content != null)
+                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml2, "XAML", out content) && content != null)
                     {
                         descriptionXaml = content;
                         DescriptionXAMLIsUnsaved = true;
@@ -1256,7 +1253,7 @@ namespace RenreNo.WPF.ViewModels
                 {
                     tooltipXaml = schemaXaml3.bXAML;
 
-                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml3, "XAML", ref content) && content != null)
+                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml3, "XAML", out content) && content != null)
                     {
                         tooltipXaml = content;
                         TooltipXAMLIsUnsaved = true;
@@ -1336,7 +1333,7 @@ namespace RenreNo.WPF.ViewModels
             _ParamHelper.SetMenuItemValuesFromItemParamValues(item);
             Dictionary<int, string?>? unsavedDic = null;
 
-            if (_ContentStorage.TryGetUnsavedContent(item, "ParamValues", ref unsavedDic) && unsavedDic != null)
+            if (_ContentStorage.TryGetUnsavedContent(item, "ParamValues", out unsavedDic) && unsavedDic != null)
             {
                 _ParamHelper.OverwriteMenuItemValues(unsavedDic);
                 TriggerParamsAreUnsaved = true;
@@ -1369,14 +1366,14 @@ namespace RenreNo.WPF.ViewModels
         {
             if (item == null) { return; }
             string? unsavedString = null;
-            if (_ContentStorage.TryGetUnsavedContent(item, "MacroTemplateCode", ref unsavedString) && unsavedString != null)
+            if (_ContentStorage.TryGetUnsavedContent(item, "MacroTemplateCode", out unsavedString) && unsavedString != null)
             {
                 item.MacroText = unsavedString;
                 _ContentStorage.RevertUnsavedContent<clsMacroVorlage, String>(item, "MacroTemplateCode");
             }
 
             Dictionary<int, string?>? unsavedDic = null;
-            if (_ContentStorage.TryGetUnsavedContent(item, "ParamValues", ref unsavedDic) && unsavedDic != null)
+            if (_ContentStorage.TryGetUnsavedContent(item, "ParamValues", out unsavedDic) && unsavedDic != null)
             {
                 foreach (var paramKeyVal in unsavedDic)
                 {
@@ -1395,7 +1392,7 @@ namespace RenreNo.WPF.ViewModels
                 {
                     // Unlike the code and parameter branches, this does not check the content for
                     // null, so a stored null would be written into bXAML.
-                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml, "XAML", ref unsavedString))
+                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml, "XAML", out unsavedString))
                     {
                         schemaXaml.bXAML = unsavedString;
                         _ContentStorage.RevertUnsavedContent<clsSchemaXAML, String>(schemaXaml, "XAML", true);
@@ -1405,7 +1402,7 @@ namespace RenreNo.WPF.ViewModels
                 var schemaXaml2 = Cache.CachedSchemaXAML.Where(x => x.sName == item.MetaData.DescriptionSchema).FirstOrDefault();
                 if (schemaXaml2 != null)
                 {
-                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml2, "XAML", ref unsavedString))
+                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml2, "XAML", out unsavedString))
                     {
                         schemaXaml2.bXAML = unsavedString;
                         _ContentStorage.RevertUnsavedContent<clsSchemaXAML, String>(schemaXaml2, "XAML", true);
@@ -1415,7 +1412,7 @@ namespace RenreNo.WPF.ViewModels
                 var schemaXaml3 = Cache.CachedSchemaXAML.Where(x => x.sName == item.MetaData.ToolTipSchema).FirstOrDefault();
                 if (schemaXaml3 != null)
                 {
-                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml3, "XAML", ref unsavedString))
+                    if (_ContentStorage.TryGetUnsavedContent(schemaXaml3, "XAML", out unsavedString))
                     {
                         schemaXaml3.bXAML = unsavedString;
                         _ContentStorage.RevertUnsavedContent<clsSchemaXAML, String>(schemaXaml3, "XAML", true);
@@ -1435,8 +1432,8 @@ namespace RenreNo.WPF.ViewModels
             if (notify)
             {
                 await _MessageService.SendToastMessage(OutputStringHelper.SingleItemSavedMessage(TypeDescription));
-                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroTemplates, item, false);
-                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.SchemaXAMLs, item, false);
+                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroTemplate, item, false);
+                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchema, item, false);
             }
         }
 
@@ -1461,7 +1458,7 @@ namespace RenreNo.WPF.ViewModels
             }
 
             await _MessageService.SendToastMessage(OutputStringHelper.AllItemsSavedMessage(TypeDescription));
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroTemplates);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.MacroTemplate);
         }
 
         public async Task SaveCurrent()

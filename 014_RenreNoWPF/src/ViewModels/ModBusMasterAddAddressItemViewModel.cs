@@ -9,7 +9,7 @@ namespace RenreNo.WPF.ViewModels
     using CommunityToolkit.Mvvm.ComponentModel;
     using CommunityToolkit.Mvvm.Input;
 
-    using PelroVan.WPF.Interfaces;
+    using PelroVan.WPF;
     using SiMon_Classes;
     using RenreNo.WPF.Interfaces.Services;
     using RenreNo.WPF.Models;
@@ -40,7 +40,7 @@ namespace RenreNo.WPF.ViewModels
         private string _DKName = string.Empty;
 
         [ObservableProperty]
-        private ModbusFunctionType _FuncType = ModbusFunctionType.SL_READ_ANALOG_OUT_REGISTER;
+        private ModbusFunctionType _FuncType = ModbusFunctionType.HoldingRegister;
 
         [ObservableProperty]
         private ModbusDataType _DataType = ModbusDataType.Float;
@@ -350,7 +350,7 @@ namespace RenreNo.WPF.ViewModels
             // method to set the initial state.
             AddressType = Enums.ModbusAddressType.Read;
             DKName = string.Empty;
-            FuncType = ModbusFunctionType.SL_READ_ANALOG_OUT_REGISTER;
+            FuncType = ModbusFunctionType.HoldingRegister;
             DataType = ModbusDataType.Float;
             RegDataFormat = default;
             CrossRegDataFormat = default;

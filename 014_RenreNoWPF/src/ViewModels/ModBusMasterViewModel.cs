@@ -381,7 +381,7 @@ public partial class ModBusMasterViewModel : DevOpsCollectionViewModel<clsConfig
 
     protected override SavableContent GetContentType()
     {
-        return SavableContent.DEVOPS_MODBUS_MASTER;
+        return SavableContent.IO_ModBusMaster;
     }
 
     protected override void RemoveItemFromCache(clsConfigNModBusMaster item)

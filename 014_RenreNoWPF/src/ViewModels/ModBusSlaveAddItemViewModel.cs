@@ -1,7 +1,7 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
-using PrinoMex_Classes;
-using PrinoMex_Common.Interfaces;
+using SiMon_Classes;
+using SiMon_Common.Interfaces;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
 using System.CodeDom.Compiler;

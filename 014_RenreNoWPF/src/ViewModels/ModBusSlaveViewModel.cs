@@ -1,8 +1,8 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using CommunityToolkit.Mvvm.Messaging;
-using PrinoMex_Classes;
-using PrinoMex_Common.Models;
+using SiMon_Classes;
+using SiMon_Common.Models;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
 using RenreNo.WPF.Services;
@@ -30,7 +30,7 @@ public partial class ModBusSlaveViewModel
     {
         var saveTypes = new List<DevOpsSaveType>()
         {
-            DevOpsSaveType.ModBusSlave
+            DevOpsSaveType.ModbusSlave
         };
 
         var saveArgs = new SaveHostDataArguments();
@@ -164,11 +164,24 @@ public partial class MQTTBrokerViewModel
 
     protected override SavableContent GetContentType()
     {
-        return SavableContent.ConfigMQTT;
+        return SavableContent.IO_MQTT;
     }
 
     protected override void RemoveItemFromCache(clsConfigMQTTBroker item)
     {
         _Cache.ConfigMQTT_Collect.Remove(item);
+    }
+
+    protected override async Task<clsConfigMQTTBroker> AddNewItemToCache(string identifier)
+    {
+        var item = new clsConfigMQTTBroker();
+        item.SetIdentifier(identifier);
+        return await AddNewItemToCache(item) ? item : null;
+    }
+
+    protected override Task<bool> AddNewItemToCache(clsConfigMQTTBroker item)
+    {
+        _Cache.ConfigMQTT_Collect.Add(item);
+        return Task.FromResult(true);
     }
 }

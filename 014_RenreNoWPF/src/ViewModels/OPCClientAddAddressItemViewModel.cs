@@ -6,7 +6,7 @@ using System.Windows.Data;
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 
-using PelroVan.WPF.Interfaces;
+using PelroVan.WPF;
 
 using SiMon_Classes;
 

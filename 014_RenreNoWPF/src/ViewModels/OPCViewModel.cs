@@ -352,12 +352,19 @@ namespace RenreNo.WPF.ViewModels
 
         protected override SavableContent GetContentType()
         {
-            return SavableContent.OPCSettings;
+            return SavableContent.OPCClients;
         }
 
         protected override void RemoveItemFromCache(clsConfigOPCClient item)
         {
             _Cache.ConfigOPCClient_Collect.Remove(item);
+        }
+
+        protected override async Task<clsConfigOPCClient> AddNewItemToCache(string identifier)
+        {
+            var item = new clsConfigOPCClient();
+            item.SetIdentifier(identifier);
+            return await AddNewItemToCache(item) ? item : null;
         }
     }
 }

@@ -11,7 +11,6 @@ using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using OneOf.Types;
 using SiMon_Classes;
-using SiMon_Common.Data;
 using SiMon_Common.Models;
 using SiMon_Common.Packages;
 using SiMon_Common.Packages.Contracts;
@@ -25,7 +24,6 @@ using SiMon_Common.Utility;
 using RenreNo.WPF.Enums;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
-using GarroDor.Packages.Models;
 using SiMon_Logging;
 
 namespace RenreNo.WPF.ViewModels;
@@ -696,19 +694,19 @@ public partial class PackageBuilderViewModel : DevOpsViewModelCacheBase
         // their entries to it.
         ResetInvalidNameCollection();
         
-        IEnumerable<SelectionHelper> filteredMacros = macros.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.Macro));
-        IEnumerable<SelectionHelper> filteredMacroTemplates = templates.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.MacroVorlage));
+        IEnumerable<SelectionHelper> filteredMacros = macros.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.Macros));
+        IEnumerable<SelectionHelper> filteredMacroTemplates = templates.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.MacroTemplates));
 
-        IEnumerable<SelectionHelper> filteredWpfXamls = wpfXamls.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.SchemaXAML));
-        IEnumerable<SelectionHelper> filteredXamarinXamls = xamarinXamls.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.SchemaXAML));
-        IEnumerable<SelectionHelper> filteredAvaloniaXamls = avaloniaXamls.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.SchemaXAML));
+        IEnumerable<SelectionHelper> filteredWpfXamls = wpfXamls.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.XAML));
+        IEnumerable<SelectionHelper> filteredXamarinXamls = xamarinXamls.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.XAML));
+        IEnumerable<SelectionHelper> filteredAvaloniaXamls = avaloniaXamls.Where(x => IsIdentifierValidClassAndFileName(x.Item, DevOpsSaveType.XAML));
         
         if (IgnoreItemsFromOtherPackages)
         {
             filteredMacros = await FilterOutPackageItems(filteredMacros, PackageContentType.Macro);
             filteredMacroTemplates = await FilterOutPackageItems(filteredMacroTemplates, PackageContentType.MacroTemplate);
         
-            filteredWpfXamls = await FilterOutPackageItems(filteredWpfXamls, PackageContentType.XamlSchema);
+            filteredWpfXamls = await FilterOutPackageItems(filteredWpfXamls, PackageContentType.WpfSchema);
             filteredXamarinXamls = await FilterOutPackageItems(filteredXamarinXamls, PackageContentType.XamarinSchema);
             filteredAvaloniaXamls = await FilterOutPackageItems(filteredAvaloniaXamls, PackageContentType.AvaloniaSchema);
         }

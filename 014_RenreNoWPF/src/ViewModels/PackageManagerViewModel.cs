@@ -171,7 +171,7 @@ public partial class PackageManagerViewModel : DevOpsViewModelCacheBase
         if (!contentLoaderResult.TryPickT0(out PackageImportContainer importContainer, out Error<ErrorData> error))
         {
             await _MessageService.SendNotification("Failed to load content", $"Failure details: {error.Value.ToDialogString(false)}. See log for more information.");
-            AddToActivityLog($"Failed to log package content: {error.Value.ToDialogString()}", MessagePriority.Debug);
+            AddToActivityLog($"Failed to log package content: {error.Value.ToDialogString()}", MessagePriority.Trace);
             return;
         }
         YesNoCancelDialogResult result = await _MessageService.GetMessenger().Send(new AcceptImportContainerMessageAsync(importContainer));
@@ -179,7 +179,7 @@ public partial class PackageManagerViewModel : DevOpsViewModelCacheBase
         if(result != YesNoCancelDialogResult.Yes) return;
         
         await _PackageManagerService.InstallPackage(importContainer, progress);
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Everything);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Unspecified);
         // Remembered only after a confirmed install, so the next file picker starts from the last
         // package that was actually installed.
         SetLastPackagePath(packagePath);
@@ -233,7 +233,7 @@ public partial class PackageManagerViewModel : DevOpsViewModelCacheBase
         YesNoCancelDialogResult result = await _MessageService.GetMessenger().Send(new AcceptImportContainerMessageAsync(importContainers));
         if(result != YesNoCancelDialogResult.Yes) return;
         await _PackageManagerService.InstallPackages(importContainers, progress);
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Everything);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Unspecified);
         // For a batch the last path in the list is remembered as the starting point for the next
         // picker.
         SetLastPackagePath(paths.Last());
@@ -252,7 +252,7 @@ public partial class PackageManagerViewModel : DevOpsViewModelCacheBase
             if (!contentLoaderResult.TryPickT0(out PackageImportContainer? importContainer, out Error<ErrorData> error))
             {
                 await _MessageService.SendNotification("Failed to load content", $"Failure details: {error.Value.ToDialogString(false)}. See log for more information.");
-                AddToActivityLog($"Failed to log package content: {error.Value.ToDialogString()}", MessagePriority.Debug);
+                AddToActivityLog($"Failed to log package content: {error.Value.ToDialogString()}", MessagePriority.Trace);
                 // Stops at the first failing file; containers loaded so far are dropped and the
                 // caller installs none of them.
                 return error;
@@ -299,13 +299,13 @@ public partial class PackageManagerViewModel : DevOpsViewModelCacheBase
         if(package is null) return;
         // The dialog focuses No by default, so an accidental Enter does not remove the package.
         YesNoCancelMessageResults result = await _MessageService.SendYesNoCancelRequest("Are you sure?",
-            $"Are you sure you want to remove the selected package {package.PackageName}?", "uninstall_package", YesNoCancelDialogButtonFocus.No,true, YesNoCancelDialogResult.Yes);
+            $"Are you sure you want to remove the selected package {package.PackageName}?", "uninstall_package", YesNoCancelDialogButtonFocus.Negative,true, YesNoCancelDialogResult.Yes);
         if (result.Result != YesNoCancelDialogResult.Yes) return;
         IProgress<clsDateString> progress = GetActivityLogProgress();
         bool allItemsRemoved = await _PackageManagerService.UninstallPackage(package, progress);
         // Saved even when not all items were removed, so the partial removal is persisted before
         // the warning toast.
-        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Everything, null, true);
+        await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.Unspecified, null, true);
         if (!allItemsRemoved)
         {
             await ShowToast("Not all items for given package could be removed. See info messages for more detail.");

@@ -123,7 +123,7 @@ namespace RenreNo.WPF.ViewModels
                 return;
 
             _Cache.CachedSchemaXAML.Add(_ResourceSchema);
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.GlobalResources, null, false);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchema, null, false);
 
             Trace.TraceInformation(SiMon_Languages.Resources.added_global_resources_schema);
         }
@@ -143,7 +143,7 @@ namespace RenreNo.WPF.ViewModels
                 await _MessageService.SendToastMessage(SiMon_Languages.Resources.resources_saved);
 
                 Messenger.Send(new ResourcesHaveBeenSavedMessage());
-                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.GlobalResources, null, false);
+                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchema, null, false);
             }
 
             await Task.CompletedTask;

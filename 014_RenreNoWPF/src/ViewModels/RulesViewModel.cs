@@ -48,7 +48,7 @@ public class RulesViewModel : DevOpsCollectionViewModel<clsRegel>, IHaveDebugCom
     
     protected override IEnumerable<clsRegel> GetCollection() => _Cache.CachedRegeln;
     
-    protected override SavableContent GetContentType() => SavableContent.Regeln;
+    protected override SavableContent GetContentType() => SavableContent.Rule;
 
     /// <summary>
     /// A new command instance is created on every read of this property.
@@ -108,4 +108,19 @@ public class RulesViewModel : DevOpsCollectionViewModel<clsRegel>, IHaveDebugCom
             {DebugCommandType.AddItem, AddDebugItemCommand!}
         };
     }
+
+    protected override async Task<clsRegel> AddNewItemToCache(string identifier)
+    {
+        var item = new clsRegel();
+        item.SetIdentifier(identifier);
+        return await AddNewItemToCache(item) ? item : null;
+    }
+
+    protected override Task<bool> AddNewItemToCache(clsRegel item)
+    {
+        _Cache.CachedRegeln.Add(item);
+        return Task.FromResult(true);
+    }
+
+    protected override void RemoveItemFromCache(clsRegel item) => _Cache.CachedRegeln.Remove(item);
 }

@@ -273,11 +273,11 @@ namespace RenreNo.WPF.ViewModels
 				CaseSensitive = this.IsCaseSensitive,
 				SearchStringIsRegex = this.IsRegex,
 				OnlyIdentifiers = this.SearchOnlyInIdentifier,
-				SearchDatakonfigs = IsPageFilterSelected(SearchablePageType.DataKonfig),
-				SearchAnnotations = IsPageFilterSelected(SearchablePageType.Annotation),
+				SearchDatakonfigs = IsPageFilterSelected(SearchablePageType.Datakonfigs),
+				SearchAnnotations = IsPageFilterSelected(SearchablePageType.Annotations),
 				SearchMacros =
-				IsPageFilterSelected(SearchablePageType.Macro),
-				ShowRestrictedPages = _InstanceSettings.DevOpsType == DevOpsType.DevOps4,
+				IsPageFilterSelected(SearchablePageType.Macros),
+				ShowRestrictedPages = _InstanceSettings.DevOpsType == DevOpsType.Full,
 			};
 
 			// Return Parameter
@@ -350,7 +350,7 @@ namespace RenreNo.WPF.ViewModels
 			await NavigateToMacroEditor();
 			// Global configuration pages open in the global workspace, and all others open in the
 			// change workspace.
-			WorkspaceType workspaceType = resultItem.GlobalConfiguration ? WorkspaceType.Global : WorkspaceType.Change;
+			WorkspaceType workspaceType = resultItem.GlobalConfiguration ? WorkspaceType.GlobalConfiguration : WorkspaceType.Page;
 			EditorPageWrapper pageWrapper = new EditorPageWrapper(workspaceType, resultItem.Page);
 			OpenWorkspaceForEditorPageMessage openMessage = new OpenWorkspaceForEditorPageMessage(pageWrapper, null, null, null);
 			_Messenger.Send(openMessage);
@@ -358,7 +358,7 @@ namespace RenreNo.WPF.ViewModels
 			PageSearchOptions? options = resultItem.Options;
 			if (options != null)
 			{
-				OpenEditorSettingsFlyoutMessage openSettings = new OpenEditorSettingsFlyoutMessage(EditorSettingsFlyoutMenuType.PageSearchResult, null);
+				OpenEditorSettingsFlyoutMessage openSettings = new OpenEditorSettingsFlyoutMessage(EditorSettingsFlyoutMenuType.Search, null);
 				ActivatePageSearchMessage activateSearch = new ActivatePageSearchMessage(options);
 				_Messenger.Send(openSettings);
 				_Messenger.Send(activateSearch);
@@ -380,7 +380,7 @@ namespace RenreNo.WPF.ViewModels
 			PageSearchOptions? options = resultItem.Options;
 			if (options != null)
 			{
-				OpenEditorSettingsFlyoutMessage openSettings = new OpenEditorSettingsFlyoutMessage(EditorSettingsFlyoutMenuType.PageSearchResult, null);
+				OpenEditorSettingsFlyoutMessage openSettings = new OpenEditorSettingsFlyoutMessage(EditorSettingsFlyoutMenuType.Search, null);
 				ActivatePageSearchMessage activateSearch = new ActivatePageSearchMessage(options);
 				_Messenger.Send(openSettings);
 				_Messenger.Send(activateSearch);
@@ -487,9 +487,9 @@ namespace RenreNo.WPF.ViewModels
 			// and annotations.
 			return new List<PageSearchTypeFilterHelper>()
 			{
-				new PageSearchTypeFilterHelper(SearchablePageType.Macro, null, true),
-				new PageSearchTypeFilterHelper(SearchablePageType.DataKonfig, null, true),
-				new PageSearchTypeFilterHelper(SearchablePageType.Annotation, null, true)
+				new PageSearchTypeFilterHelper(SearchablePageType.Macros, null, true),
+				new PageSearchTypeFilterHelper(SearchablePageType.Datakonfigs, null, true),
+				new PageSearchTypeFilterHelper(SearchablePageType.Annotations, null, true)
 			};
 		}
 
@@ -498,7 +498,7 @@ namespace RenreNo.WPF.ViewModels
 			InstanceSettings instanceSetting = _InstanceSettings;
 			// DevOps4 instances can filter on every cache type. Other instances only get
 			// DataKonfigs and Pages.
-			return instanceSetting.DevOpsType == DevOpsType.DevOps4 ?
+			return instanceSetting.DevOpsType == DevOpsType.Full ?
 				GetAllFilterHelperItems() :
 				GetBasicFilterHelperItems();
 		}

@@ -2,7 +2,7 @@ using System;
 using SiMon_Classes;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
-using WPF_SiMon_Classes;
+using SiMon_Classes;
 
 namespace RenreNo.WPF.ViewModels
 {
@@ -12,6 +12,10 @@ namespace RenreNo.WPF.ViewModels
     /// </summary>
     public class SystemSettingsViewModel: DevOpsViewModelCacheBase
     {
+        public SystemSettingsViewModel(DevOpsCache cache, IMessageService messageService, ILogger logger) : base(cache, messageService, logger)
+        {
+        }
+
         private string _FilterText;
         private string _InstanceName;
         private string _TDB;

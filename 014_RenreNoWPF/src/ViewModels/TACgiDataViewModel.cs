@@ -185,7 +185,7 @@ namespace RenreNo.WPF.ViewModels
 
         protected override SavableContent GetContentType()
         {
-            return SavableContent.CmiCgiData;
+            return SavableContent.CMICGIDATA;
         }
 
         protected override void RemoveItemFromCache(clsConfigCMICGIDATA item)

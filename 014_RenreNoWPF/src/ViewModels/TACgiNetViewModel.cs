@@ -182,7 +182,7 @@ namespace RenreNo.WPF.ViewModels
 
         protected override SavableContent GetContentType()
         {
-            return SavableContent.CmiCgiNet;
+            return SavableContent.CMICGINET;
         }
 
         protected override void RemoveItemFromCache(clsConfigCMICGINET item)

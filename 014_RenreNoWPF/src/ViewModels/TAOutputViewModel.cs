@@ -131,11 +131,11 @@ public partial class TAOutputViewModel : DevOpsCollectionViewModel<clsConfigUDPC
     /// </summary>
     protected override async Task SaveCurrentItem(clsConfigUDPCMI item)
     {
-        await _MessageService.SendItemsHaveBeenSavedMessage(GetContentType(), isFromDataBase: false);
+        await _MessageService.SendItemsHaveBeenSavedMessage(GetContentType());
     }
     protected override async Task SaveAllItems()
     {
-        await _MessageService.SendItemsHaveBeenSavedMessage(GetContentType(), isFromDataBase: false);
+        await _MessageService.SendItemsHaveBeenSavedMessage(GetContentType());
     }
     protected override bool CanAddNewItemExecute()
     {
@@ -151,7 +151,7 @@ public partial class TAOutputViewModel : DevOpsCollectionViewModel<clsConfigUDPC
     }
     protected override SavableContent GetContentType()
     {
-        return SavableContent.CMI_UDP;
+        return SavableContent.CMIUDP;
     }
     protected override void RemoveItemFromCache(clsConfigUDPCMI item)
     {

@@ -132,11 +132,11 @@ public partial class TAUdpReadViewModel : DevOpsCollectionViewModel<clsConfigUDP
     /// </summary>
     protected override async Task SaveCurrentItem(clsConfigUDPCMI item)
     {
-        await _MessageService.SendItemsHaveBeenSavedMessage(GetContentType(), isFromDataBase: false);
+        await _MessageService.SendItemsHaveBeenSavedMessage(GetContentType());
     }
     protected override async Task SaveAllItems()
     {
-        await _MessageService.SendItemsHaveBeenSavedMessage(GetContentType(), isFromDataBase: false);
+        await _MessageService.SendItemsHaveBeenSavedMessage(GetContentType());
     }
     protected override bool CanAddNewItemExecute()
     {
@@ -155,7 +155,7 @@ public partial class TAUdpReadViewModel : DevOpsCollectionViewModel<clsConfigUDP
     /// </summary>
     protected override SavableContent GetContentType()
     {
-        return SavableContent.CMI_UDP;
+        return SavableContent.CMIUDP;
     }
     protected override void RemoveItemFromCache(clsConfigUDPCMI item)
     {

@@ -7,7 +7,6 @@ using System.Windows.Data;
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using SiMon_Classes;
-using SiMon_Classes.Interfaces;
 using SiMon_Common.Interfaces;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Models;
@@ -24,7 +23,7 @@ namespace RenreNo.WPF.ViewModels
         private readonly List<clsConfigUDPCMI.CMIvalueType> _ValueTypes = Enum.GetValues<clsConfigUDPCMI.CMIvalueType>().ToList();
 
         [ObservableProperty]
-        private clsConfigUDPCMI.CMIvalueType _AnalogueDigital = clsConfigUDPCMI.CMIvalueType.Number;
+        private clsConfigUDPCMI.CMIvalueType _AnalogueDigital = clsConfigUDPCMI.CMIvalueType.analog;
 
         [ObservableProperty]
         private double _Multiplier = 1.0;
@@ -84,13 +83,13 @@ namespace RenreNo.WPF.ViewModels
             clsConfigUDPCMI item = new clsConfigUDPCMI
             { 
                 aktiv = 1,
-                analogdigital = clsConfigUDPCMI.CMIvalueType.Number,
+                analogdigital = clsConfigUDPCMI.CMIvalueType.analog,
                 DataKonfig = _RealDkRef,
                 Faktor = Multiplier,
                 ipadresse = ipA,
                 knoten = (byte)Node,
                 pdo = this.Pdo,
-                ReadOrWrite = clsConfigUDPCMI.CMIReadWrite.Write,
+                ReadOrWrite = clsConfigUDPCMI.CMIReadWrite.write,
                 refSName = RefSName,
                 raw = Raw,
                 raw_value = RawValue,

@@ -4,7 +4,6 @@ using RenreNo.WPF.Business.Visual;
 using RenreNo.WPF.Models;
 using SiMon_Common.Utility;
 using RenreNo.WPF.Interfaces;
-using GarroDor.Library.Manager;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Diagnostics.CodeAnalysis;

@@ -35,7 +35,7 @@ namespace RenreNo.WPF.ViewModels
         {
             var saveTypes = new List<SiMon_Classes.DevOpsSaveType>
             {
-                SiMon_Classes.DevOpsSaveType.SettingsUDP
+                SiMon_Classes.DevOpsSaveType.BasicUDP
             };
 
             // After the save the host is pinged, and existing host data is not purged on the first
@@ -65,7 +65,22 @@ namespace RenreNo.WPF.ViewModels
 
         protected override SavableContent GetContentType()
         {
-            return SavableContent.UDPInput;
+            return SavableContent.UDP_Input;
         }
+
+        protected override async Task<clsBasicUDP> AddNewItemToCache(string identifier)
+        {
+            var item = new clsBasicUDP();
+            item.SetIdentifier(identifier);
+            return await AddNewItemToCache(item) ? item : null;
+        }
+
+        protected override Task<bool> AddNewItemToCache(clsBasicUDP item)
+        {
+            _Cache.CachedBasicUDP.Add(item);
+            return Task.FromResult(true);
+        }
+
+        protected override void RemoveItemFromCache(clsBasicUDP item) => _Cache.CachedBasicUDP.Remove(item);
     }
 }

@@ -1,7 +1,6 @@
 using CommunityToolkit.Mvvm.Messaging;
 using SiMon_Common.Packages;
 using SiMon_Classes;
-using PelroVan.WPF.Models.VisualTreeSearch;
 using RenreNo.WPF.Interfaces;
 using RenreNo.WPF.Interfaces.Services;
 using RenreNo.WPF.Messages;

@@ -6,7 +6,6 @@ using SiMon_Classes;
 using SiMon_Common.Extensions;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Models;
-using SiMon_Common.Params;
 using SiMon_Common.ReturnValues;
 using SiMon_Common.Utility;
 using RenreNo.WPF.Business;
@@ -21,7 +20,6 @@ using RenreNo.WPF.Messages.Async;
 using RenreNo.WPF.Messages.DropFiles;
 using RenreNo.WPF.Messages.ImportExport;
 using RenreNo.WPF.Models;
-using RenreNo.WPF.Utility;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -32,7 +30,6 @@ using System.Windows.Data;
 using System.Windows.Input;
 using SchemaTags = SiMon_Common.Utility.TagFinder;
 using CommandAsync = CommunityToolkit.Mvvm.Input.AsyncRelayCommand;
-using Screen = RenreNo.WPF.Utility.Screen;
 
 namespace RenreNo.WPF.ViewModels
 {
@@ -104,7 +101,7 @@ namespace RenreNo.WPF.ViewModels
                 // Unsaved description text takes priority over the edited Description field, so
                 // the stored copy of the current item wins when one exists.
                 if (item is not null &&
-                    _ContentStorage.TryGetUnsavedContent(item, ItemPropertyDescriptions.Description, out string unsavedCodeDescription))
+                    _ContentStorage.TryGetUnsavedContent(item, Services.UnsavedStorageKeys.Schema.Description, out string unsavedCodeDescription))
                     return unsavedCodeDescription;
 
                 return Description;
@@ -233,7 +230,7 @@ namespace RenreNo.WPF.ViewModels
 
         protected override SavableContent GetContentType()
         {
-            return SavableContent.XamlSchemas;
+            return SavableContent.XamlSchema;
         }
 
         protected override bool CanChangeDescriptionExecute(clsSchemaXAML item) => true;
@@ -246,15 +243,15 @@ namespace RenreNo.WPF.ViewModels
         public ICommand CreateXamlPreviewCommand => new RelayCommand<clsSchemaXAML>(CreateXamlPreview, _ => true);
 
         public IAsyncRelayCommand CreateXamlPreviewWithCustomVersionCommand
-            => new CommandAsync<clsSchemaXAML>(CreateXamlPreviewWithCustomVersion, _ => true);
+            => new AsyncRelayCommand<clsSchemaXAML>(CreateXamlPreviewWithCustomVersion, _ => true);
 
-        public IAsyncRelayCommand ShowFullXamlCodeCommand => new CommandAsync<clsSchemaXAML>(ShowFullXamlCode, _ => true);
+        public IAsyncRelayCommand ShowFullXamlCodeCommand => new AsyncRelayCommand<clsSchemaXAML>(ShowFullXamlCode, _ => true);
 
         public ICommand UnselectAllTagsCommand => new RelayCommand(UnselectAllTags, () => true);
         public IAsyncRelayCommand ToggleSaveSubMenuCommand => new CommandAsync(ToggleSaveSubMenu, () => true);
         public IAsyncRelayCommand TogglePreviewSubMenuCommand => new CommandAsync(TogglePreviewSubMenu, () => true);
 
-        public IAsyncRelayCommand DisplayIncludeTreeViewCommand => new CommandAsync<clsSchemaXAML>(DisplayIncludeTreeView, _ => true);
+        public IAsyncRelayCommand DisplayIncludeTreeViewCommand => new AsyncRelayCommand<clsSchemaXAML>(DisplayIncludeTreeView, _ => true);
 
         public IAsyncRelayCommand SetGroupDisplayModeCommand => new CommandAsync(SetGroupDisplayMode, () => true);
         public IAsyncRelayCommand SetListDisplayModeCommand => new CommandAsync(SetListDisplayMode, () => true);
@@ -263,9 +260,9 @@ namespace RenreNo.WPF.ViewModels
         public IAsyncRelayCommand InitGroupSortingModeCommand => new CommandAsync(InitGroupSortingMode, () => true);
         public IAsyncRelayCommand SwitchGroupSortingModeCommand => new CommandAsync(SwitchGroupSortingMode, () => true);
 
-        public IAsyncRelayCommand RenameGroupCommand => new CommandAsync<XamlSchemaItemBase>(RenameGroup, _ => true);
-        public IAsyncRelayCommand RemoveGroupOnlyCommand => new CommandAsync<XamlSchemaItemBase>(RemoveGroupOnly, _ => true);
-        public IAsyncRelayCommand RemoveGroupAndAllItemsCommand => new CommandAsync<XamlSchemaItemBase>(RemoveGroupAndAllItems, _ => true);
+        public IAsyncRelayCommand RenameGroupCommand => new AsyncRelayCommand<XamlSchemaItemBase>(RenameGroup, _ => true);
+        public IAsyncRelayCommand RemoveGroupOnlyCommand => new AsyncRelayCommand<XamlSchemaItemBase>(RemoveGroupOnly, _ => true);
+        public IAsyncRelayCommand RemoveGroupAndAllItemsCommand => new AsyncRelayCommand<XamlSchemaItemBase>(RemoveGroupAndAllItems, _ => true);
 
 
         public ICommand ToggleTagBubbleCommand => new RelayCommand(ToggleTagBubble, () => true);
@@ -285,7 +282,7 @@ namespace RenreNo.WPF.ViewModels
                 // loading an item's text would be stored as an unsaved change.
                 if (!_CurrentlyChangingItem && CurrentItem is not null)
                 {
-                    _ContentStorage.StoreUnsavedContent(value, CurrentItem, ItemPropertyDescriptions.XAML);
+                    _ContentStorage.StoreUnsavedContent(value, CurrentItem, Services.UnsavedStorageKeys.Schema.XAML);
                     XAMLSchema_IsUnsaved = true;
                 }
 
@@ -302,7 +299,7 @@ namespace RenreNo.WPF.ViewModels
                 // as unsaved description content.
                 if (!_CurrentlyChangingItem && CurrentItem is not null)
                 {
-                    _ContentStorage.StoreUnsavedContent(value, CurrentItem, ItemPropertyDescriptions.Description);
+                    _ContentStorage.StoreUnsavedContent(value, CurrentItem, Services.UnsavedStorageKeys.Schema.Description);
                     Description_IsUnsaved = true;
                 }
 
@@ -373,7 +370,7 @@ namespace RenreNo.WPF.ViewModels
 
             // An unsaved copy of the code takes priority over the stored bXAML, and the unsaved
             // flag is raised so the editor shows pending changes.
-            if (_ContentStorage.TryGetUnsavedContent(item, ItemPropertyDescriptions.XAML, out string? unsavedItemCode) && unsavedItemCode is not null)
+            if (_ContentStorage.TryGetUnsavedContent(item, Services.UnsavedStorageKeys.Schema.XAML, out string? unsavedItemCode) && unsavedItemCode is not null)
             {
                 itemCode = unsavedItemCode;
                 XAMLSchema_IsUnsaved = true;
@@ -386,7 +383,7 @@ namespace RenreNo.WPF.ViewModels
         {
             string itemDescription = item.bez;
 
-            if (_ContentStorage.TryGetUnsavedContent(item, ItemPropertyDescriptions.Description, out string? unsavedItemDescription) &&
+            if (_ContentStorage.TryGetUnsavedContent(item, Services.UnsavedStorageKeys.Schema.Description, out string? unsavedItemDescription) &&
                 unsavedItemDescription is not null)
             {
                 itemDescription = unsavedItemDescription;
@@ -405,8 +402,8 @@ namespace RenreNo.WPF.ViewModels
         public bool HasUnsavedContent()
         {
             if (CurrentItem is null) return false;
-            return _ContentStorage.HasUnsavedChange(CurrentItem, ItemPropertyDescriptions.Description) ||
-                   _ContentStorage.HasUnsavedChange(CurrentItem, ItemPropertyDescriptions.XAML);
+            return _ContentStorage.HasUnsavedChange<clsSchemaXAML, string>(CurrentItem, Services.UnsavedStorageKeys.Schema.Description) ||
+                   _ContentStorage.HasUnsavedChange<clsSchemaXAML, string>(CurrentItem, Services.UnsavedStorageKeys.Schema.XAML);
         }
 
         protected override async Task SaveCurrentItem(clsSchemaXAML item)
@@ -424,22 +421,22 @@ namespace RenreNo.WPF.ViewModels
 
             // Save XAML
             //
-            if (_ContentStorage.HasUnsavedChange(item, ItemPropertyDescriptions.XAML))
+            if (_ContentStorage.HasUnsavedChange<clsSchemaXAML, string>(item, Services.UnsavedStorageKeys.Schema.XAML))
             {
                 // A null default means the item's bXAML may become null if the stored entry cannot
                 // be read as a string.
-                item.bXAML = _ContentStorage.GetUnsavedContent<string>(item, ItemPropertyDescriptions.XAML, defaultValue: null);
+                item.bXAML = _ContentStorage.GetUnsavedContent<string>(item, Services.UnsavedStorageKeys.Schema.XAML, defaultValue: null);
 
-                _ContentStorage.RevertUnsavedContent(item, ItemPropertyDescriptions.XAML);
+                _ContentStorage.RevertUnsavedContent<clsSchemaXAML, string>(item, Services.UnsavedStorageKeys.Schema.XAML);
             }
 
             // Save Description
             //
-            if (_ContentStorage.HasUnsavedChange(item, ItemPropertyDescriptions.Description))
+            if (_ContentStorage.HasUnsavedChange<clsSchemaXAML, string>(item, Services.UnsavedStorageKeys.Schema.Description))
             {
-                item.bez = _ContentStorage.GetUnsavedContent<string>(item, ItemPropertyDescriptions.Description, defaultValue: null);
+                item.bez = _ContentStorage.GetUnsavedContent<string>(item, Services.UnsavedStorageKeys.Schema.Description, defaultValue: null);
 
-                _ContentStorage.RevertUnsavedContent(item, ItemPropertyDescriptions.Description);
+                _ContentStorage.RevertUnsavedContent<clsSchemaXAML, string>(item, Services.UnsavedStorageKeys.Schema.Description);
             }
 
             // Reset view
@@ -458,7 +455,7 @@ namespace RenreNo.WPF.ViewModels
             if (notify)
             {
                 await _MessageService.SendToastMessage(OutputStringHelper.SingleItemSavedMessage(TypeDescription));
-                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchemas);
+                await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchema);
             }
         }
 
@@ -476,13 +473,13 @@ namespace RenreNo.WPF.ViewModels
             UpdateTags(recreateGroups: true);
 
             await _MessageService.SendToastMessage(OutputStringHelper.AllItemsSavedMessage(TypeDescription));
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchemas);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchema);
         }
 
         private List<clsSchemaXAML> GetAllUnsavedItems()
         {
-            List<clsSchemaXAML> unsavedXamlCode = _ContentStorage.GetUnsavedItems<string, clsSchemaXAML>(ItemPropertyDescriptions.XAML);
-            List<clsSchemaXAML> unsavedDescriptions = _ContentStorage.GetUnsavedItems<string, clsSchemaXAML>(ItemPropertyDescriptions.Description);
+            List<clsSchemaXAML> unsavedXamlCode = _ContentStorage.GetUnsavedItems<string, clsSchemaXAML>(Services.UnsavedStorageKeys.Schema.XAML);
+            List<clsSchemaXAML> unsavedDescriptions = _ContentStorage.GetUnsavedItems<string, clsSchemaXAML>(Services.UnsavedStorageKeys.Schema.Description);
 
             List<clsSchemaXAML> allUnsavedItems = [];
             allUnsavedItems.AddRange(unsavedXamlCode);
@@ -507,8 +504,8 @@ namespace RenreNo.WPF.ViewModels
         {
             if (item is null) return;
 
-            _ContentStorage.RevertUnsavedContent(item, ItemPropertyDescriptions.XAML);
-            _ContentStorage.RevertUnsavedContent(item, ItemPropertyDescriptions.Description);
+            _ContentStorage.RevertUnsavedContent<clsSchemaXAML, string>(item, Services.UnsavedStorageKeys.Schema.XAML);
+            _ContentStorage.RevertUnsavedContent<clsSchemaXAML, string>(item, Services.UnsavedStorageKeys.Schema.Description);
 
             await Task.CompletedTask;
         }
@@ -551,7 +548,7 @@ namespace RenreNo.WPF.ViewModels
         private async Task AddItem(string identifier, XamlType xamlType)
         {
             clsSchemaXAML? newItem = await AddNewItemToCache(identifier, xamlType);
-            RefreshItemView(isInitializing: true);
+            RefreshItemView();
 
             await LoadItem(newItem);
         }
@@ -610,7 +607,7 @@ namespace RenreNo.WPF.ViewModels
 
             switch (xamlType)
             {
-                case XamlType.WPF:
+                case XamlType.WPFXaml:
                     description += " [wpf]";
                     break;
                 case XamlType.Xamarin:
@@ -678,7 +675,7 @@ namespace RenreNo.WPF.ViewModels
 
         protected override async Task SendItemsHaveBeenSavedMessage()
         {
-            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchemas);
+            await _MessageService.SendItemsHaveBeenSavedMessage(SavableContent.XamlSchema);
         }
 
         protected override void RemoveItemFromCache(clsSchemaXAML item) => RemoveItemFromCache(item, updateTags: true);
@@ -700,7 +697,7 @@ namespace RenreNo.WPF.ViewModels
 
             string description = item.bez;
 
-            if (_ContentStorage.TryGetUnsavedContent(item, ItemPropertyDescriptions.Description, out string? content) && content is not null)
+            if (_ContentStorage.TryGetUnsavedContent(item, Services.UnsavedStorageKeys.Schema.Description, out string? content) && content is not null)
             {
                 description = content;
             }
@@ -751,14 +748,14 @@ namespace RenreNo.WPF.ViewModels
 
             if (hadChanges)
             {
-                if (_ContentStorage.TryGetUnsavedContent(item, ItemPropertyDescriptions.Description, out string? content) &&
+                if (_ContentStorage.TryGetUnsavedContent(item, Services.UnsavedStorageKeys.Schema.Description, out string? content) &&
                     content is not null)
                 {
                     hadUnsavedDescription = true;
                     unsavedDescription = content;
                 }
 
-                if (_ContentStorage.TryGetUnsavedContent(item, ItemPropertyDescriptions.XAML, out content) && content is not null)
+                if (_ContentStorage.TryGetUnsavedContent(item, Services.UnsavedStorageKeys.Schema.XAML, out content) && content is not null)
                 {
                     hadUnsavedSchemaCode = true;
                     unsavedSchemaCode = content;
@@ -776,18 +773,18 @@ namespace RenreNo.WPF.ViewModels
             {
                 if (hadUnsavedDescription && unsavedDescription is not null)
                 {
-                    _ContentStorage.StoreUnsavedContent(unsavedDescription, newItem, ItemPropertyDescriptions.Description);
+                    _ContentStorage.StoreUnsavedContent(unsavedDescription, newItem, Services.UnsavedStorageKeys.Schema.Description);
                 }
 
                 if (hadUnsavedSchemaCode && unsavedSchemaCode is not null)
                 {
-                    _ContentStorage.StoreUnsavedContent(unsavedSchemaCode, newItem, ItemPropertyDescriptions.XAML);
+                    _ContentStorage.StoreUnsavedContent(unsavedSchemaCode, newItem, Services.UnsavedStorageKeys.Schema.XAML);
                 }
             }
 
             UpdateTags(recreateGroups: true);
 
-            RefreshItemView(isInitializing: true);
+            RefreshItemView();
             await LoadItem(newItem);
         }
 
@@ -837,7 +834,7 @@ namespace RenreNo.WPF.ViewModels
         {
             bool regularSearchActive = !string.IsNullOrWhiteSpace(FilterText);
 
-            List<TagHelper> selectedTags = _TagService.GetSelectedTags(checkbasedActive: true);
+            List<TagHelper> selectedTags = _TagService.GetSelectedTags(true);
             bool hasSelectedTags = selectedTags.Any();
 
             return regularSearchActive || hasSelectedTags;
@@ -860,7 +857,7 @@ namespace RenreNo.WPF.ViewModels
             bool tagsAreFiltered = false;
             bool schemaSelectedByTags = false;
 
-            List<TagHelper> selectedTags = _TagService.GetSelectedTags(checkbasedActive: true);
+            List<TagHelper> selectedTags = _TagService.GetSelectedTags(true);
             tagsAreFiltered = selectedTags.Any();
 
             if (tagsAreFiltered) schemaSelectedByTags = _TagService.IsSchemaSelectedByTags(schema);
@@ -896,10 +893,10 @@ namespace RenreNo.WPF.ViewModels
             HasXAMLsWithTags = _TagService.HasAnySchemaTags;
 
             _AllTags.Clear();
-            _AllTags.AddRange(_TagService.GetTags(valueBasedTags: true));
+            _AllTags.AddRange(_TagService.GetTags(true));
 
             _RegularTags.Clear();
-            _RegularTags.AddRange(_TagService.GetTags(valueBasedTags: false));
+            _RegularTags.AddRange(_TagService.GetTags(false));
 
             _GroupTags.Clear();
             _GroupTags.AddRange(_TagService.GetGroupTags());
@@ -920,10 +917,10 @@ namespace RenreNo.WPF.ViewModels
             HasXAMLsWithTags = _TagService.HasAnySchemaTags;
 
             _AllTags.Clear();
-            _AllTags.AddRange(_TagService.GetTags(valueBasedTags: true));
+            _AllTags.AddRange(_TagService.GetTags(true));
 
             _RegularTags.Clear();
-            _RegularTags.AddRange(_TagService.GetTags(valueBasedTags: false));
+            _RegularTags.AddRange(_TagService.GetTags(false));
 
             _GroupTags.Clear();
             _GroupTags.AddRange(_TagService.GetGroupTags());
@@ -1228,7 +1225,7 @@ namespace RenreNo.WPF.ViewModels
 
                 string schemaDescription = schema.bez;
 
-                if (_ContentStorage.TryGetUnsavedContent(schema, ItemPropertyDescriptions.Description, out string? unsavedDescription) &&
+                if (_ContentStorage.TryGetUnsavedContent(schema, Services.UnsavedStorageKeys.Schema.Description, out string? unsavedDescription) &&
                     unsavedDescription is not null)
                 {
                     schemaDescription = unsavedDescription;
@@ -1248,7 +1245,7 @@ namespace RenreNo.WPF.ViewModels
 
                 // Renaming only changes unsaved descriptions; the groups are rebuilt from saved
                 // data, so they show the new name only after the schemas are saved.
-                _ContentStorage.StoreUnsavedContent(newDescription, schema, ItemPropertyDescriptions.Description);
+                _ContentStorage.StoreUnsavedContent(newDescription, schema, Services.UnsavedStorageKeys.Schema.Description);
             }
         }
 
@@ -1268,7 +1265,7 @@ namespace RenreNo.WPF.ViewModels
 
                 string schemaDescription = schema.bez;
 
-                if (_ContentStorage.TryGetUnsavedContent(schema, ItemPropertyDescriptions.Description, out string? unsavedDescription) &&
+                if (_ContentStorage.TryGetUnsavedContent(schema, Services.UnsavedStorageKeys.Schema.Description, out string? unsavedDescription) &&
                     unsavedDescription is not null)
                 {
                     schemaDescription = unsavedDescription;
@@ -1278,7 +1275,7 @@ namespace RenreNo.WPF.ViewModels
 
                 // Like renaming, removing a group only writes unsaved descriptions; the schemas
                 // stay in the group until they are saved.
-                _ContentStorage.StoreUnsavedContent(descriptionWithRemovedTag, schema, ItemPropertyDescriptions.Description);
+                _ContentStorage.StoreUnsavedContent(descriptionWithRemovedTag, schema, Services.UnsavedStorageKeys.Schema.Description);
             }
 
             await Task.CompletedTask;
@@ -1304,7 +1301,7 @@ namespace RenreNo.WPF.ViewModels
 
             // Schemas are removed from the cache immediately, not as unsaved changes, unlike
             // renaming or removing only the group tag.
-            RefreshItemView(isInitializing: true);
+            RefreshItemView();
 
             _TagService.UpdateAllTags();
             RecreateXamlGroups(refreshViewAfterwards: true);
@@ -1325,7 +1322,7 @@ namespace RenreNo.WPF.ViewModels
 
                 string schemaDescription = schema.bez;
 
-                if (_ContentStorage.TryGetUnsavedContent(schema, ItemPropertyDescriptions.Description, out string? itemDescription) &&
+                if (_ContentStorage.TryGetUnsavedContent(schema, Services.UnsavedStorageKeys.Schema.Description, out string? itemDescription) &&
                     itemDescription is not null)
                     schemaDescription = itemDescription;
 

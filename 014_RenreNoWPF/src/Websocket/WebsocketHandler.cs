@@ -2,7 +2,6 @@ using CommunityToolkit.Mvvm.Messaging;
 using Newtonsoft.Json.Linq;
 using Simon_MobileAppWebsocketVBHandler;
 using SiMon_Classes;
-using SiMon_Classes.CSharp;
 using SiMon_Common;
 using SiMon_Common.Messages;
 using RenreNo.WPF.Interfaces;

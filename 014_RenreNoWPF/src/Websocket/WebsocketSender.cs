@@ -5,7 +5,6 @@ using CommunityToolkit.Mvvm.Messaging;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using SiMon_Classes;
-using SiMon_Classes.CSharp;
 using SiMon_Common;
 using SiMon_Common.Extensions;
 using SiMon_Common.Models;
@@ -52,7 +51,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 
 	protected override clsCacheBase.WebsocketMessageType GetInitRequest()
 	{
-		return clsCacheBase.WebsocketMessageType.InitRequestDevOps;
+		return clsCacheBase.WebsocketMessageType.configrequestinitconfigcomp;
 	}
 
 	protected override int GetInitRequestVersion()
@@ -231,7 +230,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 			_Messenger.Register<IncreaseImportCountMessage>(receiver, Handler);
 
 			//json
-			var requestType = clsCacheBase.WebsocketMessageType.GetVebBrowserDebugging;
+			var requestType = clsCacheBase.WebsocketMessageType.configdeletealldata;
 			string requestString = modEnumExtensions.GetEnumDescription(requestType);
 			JObject requestObject = SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Socket.GetActiveClient().WebSocketServiceID,
 				requestString, //Command
@@ -277,7 +276,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 		IProgress<ProgressArgs>? progress = null)
 	{
 		//Request TypeValue
-		var requestType = clsCacheBase.WebsocketMessageType.GetServiceInformationSummary;
+		var requestType = clsCacheBase.WebsocketMessageType.moduleinfosummaryrequest;
 
 		var dataRequest = new clsDataRequest(
 			_Socket,
@@ -294,7 +293,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 		if (answer == null) return new SiMon_Common.ReturnValues.Invalid("Result was null");
 		if (!answer.WasSuccessful) return answer.UnsuccessfulReason switch
 		{
-			UnsuccessfulRequestReason.TimedOut => RequestTimeout.Default,
+			UnsuccessfulRequestReason.Timeout => RequestTimeout.Default,
 			UnsuccessfulRequestReason.Cancelled => Cancelled.Default,
 			_ => new Invalid(answer.UnsuccessfulReason.ToString()),
 		};
@@ -326,7 +325,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 		IProgress<ProgressArgs>? progress = null)
 	{
 		//Request TypeValue
-		var requestType = clsCacheBase.WebsocketMessageType.ModuleCommandRequest;
+		var requestType = clsCacheBase.WebsocketMessageType.modulecommandrequest;
 		var messageData = new ModuleCommandRequestForHost(){Command = command};
 		// With an empty receiver sequence the message keeps its default receiver list.
 		if (receiver!.Any()) messageData.Receiver.AddRange(receiver);
@@ -347,7 +346,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 		if (answer == null) return new SiMon_Common.ReturnValues.Invalid("Result was null");
 		if (!answer.WasSuccessful) return answer.UnsuccessfulReason switch
 		{
-			UnsuccessfulRequestReason.TimedOut => RequestTimeout.Default,
+			UnsuccessfulRequestReason.Timeout => RequestTimeout.Default,
 			UnsuccessfulRequestReason.Cancelled => Cancelled.Default,
 			_ => new Invalid(answer.UnsuccessfulReason.ToString()),
 		};
@@ -374,7 +373,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 
 			// An Answer result reports its answer; every other result type reports the per-request
 			// details instead.
-			if (requestResult.ResultType == WebsocketSendingResultType.Answer)
+			if (requestResult.ResultType == WebsocketSendingResultType.Single)
 			{
 				progress?.Report(
 					ProgressArgs.JsonMessage(requestResult.Answer, "Result information"));
@@ -403,7 +402,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 		IProgress<ProgressArgs>? progress = null)
 	{
 		//Request TypeValue
-		var requestType = clsCacheBase.WebsocketMessageType.ModuleDataRequest;
+		var requestType = clsCacheBase.WebsocketMessageType.moduledatarequest;
 		var messageData = new ModuleDataRequestForHost() { Request = request, Receiver = receiver};
 		if (arguments != null)
 		{
@@ -423,7 +422,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 		if (answer == null) return new SiMon_Common.ReturnValues.Invalid("Result was null");
 		if (!answer.WasSuccessful) return answer.UnsuccessfulReason switch
 		{
-			UnsuccessfulRequestReason.TimedOut => RequestTimeout.Default,
+			UnsuccessfulRequestReason.Timeout => RequestTimeout.Default,
 			UnsuccessfulRequestReason.Cancelled => Cancelled.Default,
 			_ => new Invalid(answer.UnsuccessfulReason.ToString()),
 		};
@@ -501,7 +500,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 		var webSocket = _Socket;
 		// Without a socket the variable change is silently not sent.
 		if (webSocket == null) return;
-		var messageType = clsCacheBase.WebsocketMessageType.NetworkValue;
+		var messageType = clsCacheBase.WebsocketMessageType.system_setenvironmentvariable;
 		var messagetext = modEnumExtensions.GetEnumDescription(messageType);
 		clsEnvironmentVariableArgs data = new clsEnvironmentVariableArgs
 		{

@@ -49,12 +49,12 @@ namespace RenreNo.WPF.Interfaces.Services
         Task SendToastMessage(string message);
         Task SendChangeCountMessage(int addedItems, int removedItems, int updatedItems);
         /// <summary>
-        /// Defaults to SavableContent.None; isInformationOnly marks the message as a notice rather
+        /// Defaults to SavableContent.Unspecified; isInformationOnly marks the message as a notice rather
         /// than a request to act.
         /// </summary>
-        Task SendItemsHaveBeenSavedMessage(SavableContent itemType = SavableContent.None, object additionalInfo = null, bool isInformationOnly = false);
+        Task SendItemsHaveBeenSavedMessage(SavableContent itemType = SavableContent.Unspecified, object additionalInfo = null, bool isInformationOnly = false);
         Task SendPushDataKonfigValueMessage(List<clsDataKonfig> dataKonfigs, object value, bool pushImmediately = false);
-        Task SendOpenDataKonfigEditWindowMessage(clsCacheBase cache, DataKonfigEditMode mode, clsDataKonfig datakonfig);
+        Task SendOpenDataKonfigEditWindowMessage(clsCacheBase cache, DataKonfigEditMode mode, clsDataKonfig datakonfig = null);
         Task SendOpenDataKonfigValueChangeWindowMessage(DevOpsCache cache, List<clsDataKonfig> datakonfigs);
         Task SendOpenDataKonfigPropertyChangeWindowMessage(DevOpsCache cache, List<clsDataKonfig> datakonfigs);
         Task SendMainMenuOpenChangedMessage(bool isOpen);
@@ -80,8 +80,8 @@ namespace RenreNo.WPF.Interfaces.Services
         /// returned without showing the dialog again.
         /// </summary>
         Task<YesNoCancelMessageResults> SendYesNoCancelRequest(string title, string message,
-            string messageIdentifier, YesNoCancelDialogButtonFocus buttonFocus = YesNoCancelDialogButtonFocus.None,
-            bool dontAskMeAgain = false, YesNoCancelDialogResult defaultAnswer = YesNoCancelDialogResult.None);
+            string messageIdentifier, YesNoCancelDialogButtonFocus buttonFocus = YesNoCancelDialogButtonFocus.Negative,
+            bool dontAskMeAgain = false, YesNoCancelDialogResult defaultAnswer = YesNoCancelDialogResult.Cancel);
 
         Task<PasswordDialogResult> SendPasswordRequest(string title, string message);
         /// <summary>

@@ -18,12 +18,11 @@ namespace RenreNo.WPF.Interfaces.Services
         bool HasUnsavedChange<IDevOpsChangeable, TValueType>(SiMon_Classes.IDevOpsChangeable changeableObject, string key);
         bool HasUnsavedChanges<IDevOpsChangeable>(SiMon_Classes.IDevOpsChangeable changeableObject);
         bool HasUnsavedChanges();
-        void RevertUnsavedContent<TSaveableObject, TValueType>(TSaveableObject item, string key, bool removeUnsavedChangesFlag) where TSaveableObject : ISavable, IDevOpsChangeable;
+        void RevertUnsavedContent<TSaveableObject, TValueType>(TSaveableObject item, string key, bool removeUnsavedChangesFlag = false) where TSaveableObject : ISavable, IDevOpsChangeable;
         bool StoreUnsavedContent<TValueType, TSaveableObject>(TValueType value, TSaveableObject saveableObject, string key) where TSaveableObject : ISavable, IDevOpsChangeable;
         /// <summary>
-        /// The ref argument holds the default on input and is overwritten only when the method
-        /// returns true.
+        /// The out argument holds the stored edit when the method returns true, else default.
         /// </summary>
-        public bool TryGetUnsavedContent<TValueType>(IDevOpsChangeable saveableObject, string key, ref TValueType defaultValue);
+        public bool TryGetUnsavedContent<TValueType>(IDevOpsChangeable saveableObject, string key, out TValueType defaultValue);
     }
 }

@@ -1,0 +1,11 @@
+namespace RenreNo.WPF.Enums;
+
+/// <summary>
+/// How the search text is matched.
+/// </summary>
+public enum TextSearchMode
+{
+    Default,
+    CaseSensitive,
+    Regex,
+}

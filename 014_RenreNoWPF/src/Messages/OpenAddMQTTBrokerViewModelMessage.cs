@@ -1,0 +1,10 @@
+using SiMon_Common.Interfaces;
+
+namespace RenreNo.WPF.Messages;
+
+/// <summary>
+/// Opens the page that adds an MQTT broker.
+/// </summary>
+public class OpenAddMQTTBrokerViewModelMessage : IMessage
+{
+}

@@ -1,0 +1,10 @@
+using SiMon_Common.Interfaces;
+
+namespace RenreNo.WPF.Messages;
+
+/// <summary>
+/// The user switched to another tab.
+/// </summary>
+public class TabHasBeenSwitchedMessage : IMessage
+{
+}
