@@ -1,0 +1,143 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports GarroDor.Instance
+Imports GarroDor.Library
+Imports Microsoft.Data.Sqlite
+Imports Modbus.Device
+Imports MQTTnet
+Imports MQTTnet.Server
+Imports SiMon_Classes
+Imports Xunit
+
+''' <summary>
+''' IO_MQTTModule and the Modbus master/slave modules in the running host, against peers on 127.0.0.1:
+''' configuration is written with the host's DB handler (MQTT: into its tables), then the host reloads.
+''' </summary>
+<Collection("Host")>
+Public Class MqttModbusTests
+    Private ReadOnly _Fixture As HostFixture
+
+    Public Sub New(fixture As HostFixture)
+        _Fixture = fixture
+    End Sub
+
+    Private ReadOnly Property Cache As clsCache
+        Get
+            Return CType(_Fixture.Host.DataCache, clsCache)
+        End Get
+    End Property
+
+    ''' <summary>Runs parameterised SQL on the host's config DB (new data points, MQTT tables the handler cannot write).</summary>
+    Private Sub Sql(text As String, ParamArray values() As Object)
+        Using con As New SqliteConnection($"Data Source={IO.Path.Combine(_Fixture.Folder, "config.db")}")
+            con.Open()
+            Using cmd = con.CreateCommand()
+                cmd.CommandText = text
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue($"@p{i}", values(i))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    Private Sub NewIntDK(name As String)
+        Sql("INSERT INTO TDATAKONFIG (SNAME, BEZ, VALUETYP, DEZIMALEN, LASTVALUEINT, LASTVALUEBOOL, LASTVALUENUMERIC, LASTVALUETEXT) VALUES (@p0, @p0, @p1, 0, 0, 0, 0, '0')", name, CInt(clsDataKonfig.DataKonfigTyp._Integer))
+    End Sub
+
+    Private Function DK(name As String) As clsDataKonfig
+        Return Cache.NewDKCacheDictionary(name)
+    End Function
+
+    Private Sub SetInt(name As String, value As Integer)
+        Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK(name), clsDataKonfig.DataKonfigTyp._Integer, Date.Now, value)
+    End Sub
+
+    Private Sub ReloadHost()
+        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
+    End Sub
+
+    <Fact>
+    Public Async Function MqttMessageBecomesValueAndChangedWriteDKIsPublished() As Task
+        Dim port = HostFixture.FreePort()
+        Dim factory As New MqttServerFactory()
+        Dim options = factory.CreateServerOptionsBuilder().WithDefaultEndpoint().WithDefaultEndpointBoundIPAddress(IPAddress.Loopback).WithDefaultEndpointPort(port).Build()
+        Using server = factory.CreateMqttServer(options)
+            Dim published As New Concurrent.ConcurrentQueue(Of String)
+            AddHandler server.InterceptingPublishAsync, Function(e)
+                                                            published.Enqueue(e.ApplicationMessage.Topic & "=" & e.ApplicationMessage.ConvertPayloadToString())
+                                                            Return Task.CompletedTask
+                                                        End Function
+            Await server.StartAsync()
+
+            NewIntDK("mqttIn") : NewIntDK("mqttOut")
+            Sql("INSERT INTO TConfigMQTTBroker (sname, bez, ip, port, tls) VALUES ('broker1', '', '127.0.0.1', @p0, 0)", port)
+            Sql("INSERT INTO TConfigMQTTRead (refsname, dk, Topic) VALUES ('broker1', 'mqttIn', 'simon/in')")
+            Sql("INSERT INTO TConfigMQTTWrite (refsname, dk, Topic) VALUES ('broker1', 'mqttOut', 'simon/out')")
+            ReloadHost()
+            HostFixture.WaitFor(Function() server.GetClientsAsync().Result.Count > 0, 10000)
+
+            Await server.InjectApplicationMessage(New InjectedMqttApplicationMessage(New MqttApplicationMessageBuilder().WithTopic("simon/in").WithPayload("42").Build()) With {.SenderClientId = "test"})
+            HostFixture.WaitFor(Function() DK("mqttIn").lastvalueint = 42, 10000)
+
+            SetInt("mqttOut", 7)
+            HostFixture.WaitFor(Function() published.Contains("simon/out=7"), 10000)
+            Await server.StopAsync()
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function ModbusMasterReadsSlaveRegisterAndWritesChangedDKBack() As Task
+        Dim port = HostFixture.FreePort()
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        Dim slave = ModbusTcpSlave.CreateTcp(1, listener)
+        slave.DataStore.HoldingRegisters(11) = 1234
+        Dim listening = slave.ListenAsync()
+
+        NewIntDK("mbIn") : NewIntDK("mbOut")
+        Dim master As New clsConfigNModBusMaster With {.SName = "master1", .Bez = "", .IPadresse = "127.0.0.1", .Port = port, .Aktiv = 1, .SlaveId = 1, .Interval = 100,
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
+        master.ReadAddrs.Add(New clsConfigNModBusReadAddr With {.RefSName = "master1", .DKNames = "mbIn", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.UInt16, .StartAddress = 10, .Faktor = 1, .Cyclesinterval = 1})
+        master.WriteAddrs.Add(New clsConfigNModBusWriteAddr With {.RefSName = "master1", .DKNames = "mbOut", .FuncType = ModbusFunctionType.WriteSingleRegister, .DataType = ModbusDataType.UInt16, .StartAddress = 20, .Faktor = 1, .Cyclesinterval = 60})
+        Cache.xNetDB.schreibeConfigNModBusMaster(master)
+        Cache.xNetDB.updatexnsystem("NModBusMaster_aktiv", "1")
+        ReloadHost()
+
+        HostFixture.WaitFor(Function() DK("mbIn").lastvalueint = 1234, 10000)
+        SetInt("mbOut", 321)
+        HostFixture.WaitFor(Function() slave.DataStore.HoldingRegisters(21) = 321, 10000)
+        listener.Stop()
+        Await listening
+    End Function
+
+    <Fact>
+    Public Async Function HostModbusSlaveAnswersAndTakesWrites() As Task
+        Dim port = HostFixture.FreePort()
+        NewIntDK("slvOut") : NewIntDK("slvIn")
+        Dim cfg As New clsConfigNModbusSlave With {.SName = "slave1", .Bez = "", .Port = port, .Aktiv = 1, .UnitIDs = "1",
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
+        cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave1", .DKName = "slvOut", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.UInt16, .UnitID = 1, .StartAddress = 6,
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian})
+        cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave1", .DKName = "slvIn", .FuncType = ModbusFunctionType.WriteSingleRegister, .DataType = ModbusDataType.UInt16, .UnitID = 1, .StartAddress = 8,
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian})
+        Cache.xNetDB.schreibeConfigNModBusSlave(cfg)
+        Cache.xNetDB.updatexnsystem("NModBusSlave_aktiv", "1")
+        ReloadHost()
+        SetInt("slvOut", 555)
+
+        Using client As New TcpClient()
+            HostFixture.WaitFor(Function()
+                                    Try
+                                        client.Connect(IPAddress.Loopback, port)
+                                    Catch ex As SocketException
+                                    End Try
+                                    Return client.Connected
+                                End Function, 10000)
+            Using master = ModbusIpMaster.CreateIp(client)
+                Assert.Equal(CUShort(555), (Await master.ReadHoldingRegistersAsync(1, 5, 1))(0))
+                Await master.WriteSingleRegisterAsync(1, 7, 99)
+            End Using
+        End Using
+        HostFixture.WaitFor(Function() DK("slvIn").lastvalueint = 99, 10000)
+    End Function
+End Class
