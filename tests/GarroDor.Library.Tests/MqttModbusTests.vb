@@ -41,8 +41,8 @@ Public Class MqttModbusTests
         End Using
     End Sub
 
-    Private Sub NewIntDK(name As String)
-        Sql("INSERT INTO TDATAKONFIG (SNAME, BEZ, VALUETYP, DEZIMALEN, LASTVALUEINT, LASTVALUEBOOL, LASTVALUENUMERIC, LASTVALUETEXT) VALUES (@p0, @p0, @p1, 0, 0, 0, 0, '0')", name, CInt(clsDataKonfig.DataKonfigTyp._Integer))
+    Private Sub NewDK(name As String, Optional typ As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp._Integer)
+        Sql("INSERT INTO TDATAKONFIG (SNAME, BEZ, VALUETYP, DEZIMALEN, LASTVALUEINT, LASTVALUEBOOL, LASTVALUENUMERIC, LASTVALUETEXT) VALUES (@p0, @p0, @p1, 2, 0, 0, 0, '0')", name, CInt(typ))
     End Sub
 
     Private Function DK(name As String) As clsDataKonfig
@@ -70,20 +70,34 @@ Public Class MqttModbusTests
                                                         End Function
             Await server.StartAsync()
 
-            NewIntDK("mqttIn") : NewIntDK("mqttOut")
+            NewDK("mqttIn") : NewDK("mqttOut")
+            NewDK("mqttNum", clsDataKonfig.DataKonfigTyp._Numeric) : NewDK("mqttBool", clsDataKonfig.DataKonfigTyp._Bool)
             Sql("INSERT INTO TConfigMQTTBroker (sname, bez, ip, port, tls) VALUES ('broker1', '', '127.0.0.1', @p0, 0)", port)
             Sql("INSERT INTO TConfigMQTTRead (refsname, dk, Topic) VALUES ('broker1', 'mqttIn', 'simon/in')")
+            Sql("INSERT INTO TConfigMQTTRead (refsname, dk, Topic) VALUES ('broker1', 'mqttNum', 'simon/num'), ('broker1', 'mqttBool', 'simon/bool')")
             Sql("INSERT INTO TConfigMQTTWrite (refsname, dk, Topic) VALUES ('broker1', 'mqttOut', 'simon/out')")
             ReloadHost()
             HostFixture.WaitFor(Function() server.GetClientsAsync().Result.Count > 0, 10000)
 
-            Await server.InjectApplicationMessage(New InjectedMqttApplicationMessage(New MqttApplicationMessageBuilder().WithTopic("simon/in").WithPayload("42").Build()) With {.SenderClientId = "test"})
+            Await Inject(server, "simon/in", "42")
             HostFixture.WaitFor(Function() DK("mqttIn").lastvalueint = 42, 10000)
+
+            ' Bool takes only integer payloads ("true" is dropped, "5" is stored as 1); numbers are read en-US on a de-DE host.
+            Await Inject(server, "simon/bool", "true")
+            Await Inject(server, "simon/num", "21.5")
+            HostFixture.WaitFor(Function() DK("mqttNum").lastvaluenumeric = 21.5, 10000)
+            Assert.False(CBool(DK("mqttBool").lastvaluebool))
+            Await Inject(server, "simon/bool", "5")
+            HostFixture.WaitFor(Function() CBool(DK("mqttBool").lastvaluebool), 10000)
 
             SetInt("mqttOut", 7)
             HostFixture.WaitFor(Function() published.Contains("simon/out=7"), 10000)
             Await server.StopAsync()
         End Using
+    End Function
+
+    Private Shared Function Inject(server As MqttServer, topic As String, payload As String) As Task
+        Return server.InjectApplicationMessage(New InjectedMqttApplicationMessage(New MqttApplicationMessageBuilder().WithTopic(topic).WithPayload(payload).Build()) With {.SenderClientId = "test"})
     End Function
 
     <Fact>
@@ -94,7 +108,7 @@ Public Class MqttModbusTests
         slave.DataStore.HoldingRegisters(11) = 1234
         Dim listening = slave.ListenAsync()
 
-        NewIntDK("mbIn") : NewIntDK("mbOut")
+        NewDK("mbIn") : NewDK("mbOut")
         Dim master As New clsConfigNModBusMaster With {.SName = "master1", .Bez = "", .IPadresse = "127.0.0.1", .Port = port, .Aktiv = 1, .SlaveId = 1, .Interval = 100,
             .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
         master.ReadAddrs.Add(New clsConfigNModBusReadAddr With {.RefSName = "master1", .DKNames = "mbIn", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.UInt16, .StartAddress = 10, .Faktor = 1, .Cyclesinterval = 1})
@@ -106,6 +120,7 @@ Public Class MqttModbusTests
         HostFixture.WaitFor(Function() DK("mbIn").lastvalueint = 1234, 10000)
         SetInt("mbOut", 321)
         HostFixture.WaitFor(Function() slave.DataStore.HoldingRegisters(21) = 321, 10000)
+        Cache.xNetDB.updatexnsystem("NModBusMaster_aktiv", "0") ' off from the next reload on
         listener.Stop()
         Await listening
     End Function
@@ -113,7 +128,7 @@ Public Class MqttModbusTests
     <Fact>
     Public Async Function HostModbusSlaveAnswersAndTakesWrites() As Task
         Dim port = HostFixture.FreePort()
-        NewIntDK("slvOut") : NewIntDK("slvIn")
+        NewDK("slvOut") : NewDK("slvIn")
         Dim cfg As New clsConfigNModbusSlave With {.SName = "slave1", .Bez = "", .Port = port, .Aktiv = 1, .UnitIDs = "1",
             .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
         cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave1", .DKName = "slvOut", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.UInt16, .UnitID = 1, .StartAddress = 6,
@@ -135,6 +150,7 @@ Public Class MqttModbusTests
                                 End Function, 10000)
             Using master = ModbusIpMaster.CreateIp(client)
                 Assert.Equal(CUShort(555), (Await master.ReadHoldingRegistersAsync(1, 5, 1))(0))
+                Assert.Equal(CUShort(0), (Await master.ReadHoldingRegistersAsync(1, 100, 1))(0)) ' no data point there: answered with 0
                 Await master.WriteSingleRegisterAsync(1, 7, 99)
             End Using
         End Using
