@@ -92,6 +92,7 @@ Public Class MqttModbusTests
 
             SetInt("mqttOut", 7)
             HostFixture.WaitFor(Function() published.Contains("simon/out=7"), 10000)
+            Sql("DELETE FROM TConfigMQTTBroker WHERE sname = 'broker1'") ' no broker for later reloads
             Await server.StopAsync()
         End Using
     End Function
