@@ -256,6 +256,7 @@ Public Class GarroDorInstance
     End Function
 
     Private Async Function ReloadHost() As Task
+        Globalization.CultureInfo.CurrentCulture = _HostCultureService.HostCulture
         Await _ReloadService.ReloadHost()
     End Function
 End Class

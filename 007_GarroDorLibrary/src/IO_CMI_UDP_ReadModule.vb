@@ -237,7 +237,7 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                     'Nur bei einer Wertänderung schreiben.
 
                                     Select Case myConfUDP.DataKonfig.valuetyp
-                                        Case clsDataKonfig.DataKonfigTyp._Numeric
+                                        Case clsDataKonfig.DataKonfigTyp._Integer
                                             ' Skips the write when the change is smaller than
                                             ' onlyOnChangeLevel. For example, with a last value
                                             ' of 200, a new value of 203 and a level of 5,
@@ -266,7 +266,7 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                     'Nur eintragen wenn time2change abgelaufen
                                     Select Case myConfUDP.DataKonfig.valuetyp
 
-                                        Case clsDataKonfig.DataKonfigTyp._Numeric
+                                        Case clsDataKonfig.DataKonfigTyp._Integer
                                             ' The last value and timestamp change only when the
                                             ' write returns 0. After a failed write, the next
                                             ' packet is compared against the old value again and
@@ -307,7 +307,7 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                     If myConfUDP.DataKonfig.onlyOnChange = 1 Then
 
                                         Select Case myConfUDP.DataKonfig.valuetyp
-                                            Case clsDataKonfig.DataKonfigTyp._Numeric
+                                            Case clsDataKonfig.DataKonfigTyp._Integer
                                                 If myConfUDP.DataKonfig.lastvalueint(True) = cmiKnoten.digital(i) Then go = False
                                             Case clsDataKonfig.DataKonfigTyp._Bool
                                                 If myConfUDP.DataKonfig.lastvaluebool(True) = cmiKnoten.digital(i) Then go = False
@@ -324,7 +324,7 @@ Partial Public Class IO_CMI_UDP_ReadModule
                                     If go Then
                                         'Nur eintragen wenn time2change abgelaufen
                                         Select Case myConfUDP.DataKonfig.valuetyp
-                                            Case clsDataKonfig.DataKonfigTyp._Numeric
+                                            Case clsDataKonfig.DataKonfigTyp._Integer
                                                 cache.xNetDB.schreibeDataWert2DB(myConfUDP.DataKonfig.ID, 1, datum, cmiKnoten.digital(i), 0, 0, "")
                                             Case clsDataKonfig.DataKonfigTyp._Bool
                                                 cache.xNetDB.schreibeDataWert2DB(myConfUDP.DataKonfig.ID, 2, datum, 0, cmiKnoten.digital(i), 0, "")

@@ -251,7 +251,7 @@ Public Class IO_CMI_UDP_WriteModule
                 Dim xCalcedWertInt As Integer
                 Dim xFaktor As Double
                 Select Case xcmiDatapoint.DataKonfig.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp._Numeric
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         xFaktor = xcmiDatapoint.Faktor
                         ' Analog values are scaled by Faktor and clamped at 0. Numeric values
                         ' below are scaled but not clamped. CInt rounds half to even, so 2.5
@@ -279,7 +279,7 @@ Public Class IO_CMI_UDP_WriteModule
                 ' the stored one.
                 If xcmiDatapoint.raw = 1 Then
                     Select Case xcmiDatapoint.DataKonfig.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp._Numeric
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             If xcmiDatapoint.DataKonfig.lastvalueint <> CInt(xcmiDatapoint.raw_value) Then
                                 xcmiDatapoint.DataKonfig.lastvalueint = CInt(xcmiDatapoint.raw_value)
                                 myHostCache.xNetDB.schreibeDataWert2DB(
