@@ -26,16 +26,16 @@ Public Class clsUser
 
     Public Property ID As Integer
     <ShallowEqualProperty>
-    Public Property Benutzername As String
+    Public Property Benutzername As String = ""
     ''' <summary>Plain password (import files only); SetPassword stores the hash.</summary>
-    Public Property Passwort As String
+    Public Property Passwort As String = ""
     Public Property PasswortHash As Byte()
     Public Property HashSalt As Byte()
     Public Property HashIterations As Integer
     <ShallowEqualProperty>
-    Public Property startupSchema As String
+    Public Property startupSchema As String = ""
     <ShallowEqualProperty>
-    Public Property UserXamlTag As String
+    Public Property UserXamlTag As String = ""
     <ShallowEqualProperty>
     Public Property rightConfigView As UserTyp
     <ShallowEqualProperty>

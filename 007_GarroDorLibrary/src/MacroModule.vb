@@ -211,7 +211,7 @@ Public Class MacroModule
 
             Dim cache = MyBase.HostCacheInstance
 
-            Dim newDKs = e.NewItems.Cast(Of clsDataKonfig)()
+            Dim newDKs = e.NewItems.Cast(Of KeyValuePair(Of String, clsDataKonfig))().Select(Function(item) item.Value)
             For Each DK In newDKs
                 Dim activeMacros = cache.CachedMacros.Where(Function(mac) mac.istAktiv = 1)
 

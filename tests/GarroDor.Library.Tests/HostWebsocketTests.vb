@@ -1,0 +1,115 @@
+Imports System.Collections.ObjectModel
+Imports System.Threading
+Imports GarroDor.Library
+Imports Microsoft.Extensions.DependencyInjection
+Imports Newtonsoft.Json.Linq
+Imports SiMon_Classes
+Imports SiMon_Logging
+Imports Simon_MobileAppWebsocketVBHandler
+Imports WebSockets.Common
+Imports Xunit
+
+''' <summary>A client on the host's websocket (127.0.0.1): login, init config, a data point created, posted and read back.</summary>
+<Collection("Host")>
+Public Class HostWebsocketTests
+    Implements IDisposable
+
+    Private ReadOnly _Fixture As HostFixture
+    Private ReadOnly _Client As clsWSClient
+    ' The admin user the host creates at start (SIMON_ADMIN_USER/SIMON_ADMIN_PASS, else its defaults).
+    Private ReadOnly _AdminUser As String = If(Environment.GetEnvironmentVariable("SIMON_ADMIN_USER"), "<ADMIN_USER>")
+    Private ReadOnly _AdminPass As String = If(Environment.GetEnvironmentVariable("SIMON_ADMIN_PASS"), "<ADMIN_PASSWORD>")
+
+    Public Sub New(fixture As HostFixture)
+        _Fixture = fixture
+        _Client = New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = fixture.WebPort,
+                                  .logginObj = New WebSocketLogger(New clsMainLogger(False, False, "HostWebsocketTests"))})
+        _Client.ChangeSyncContext(Nothing)
+        _Client.InitConnection()
+        Assert.True(SpinWait.SpinUntil(Function() _Client.ConnectionUsable, 10000))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Client.ManuallyClose()
+    End Sub
+
+    ''' <summary>Sends one request and waits for the host's answer with the same c_id (Nothing after the time-out).</summary>
+    Private Function Request(method As String, parameters As Dictionary(Of String, String), Optional timeoutMs As Integer = 10000) As JObject
+        Dim callback = Guid.NewGuid().ToString()
+        Dim answer As JObject = Nothing
+        Dim received As New ManualResetEventSlim()
+        Dim handler = Sub(s As Object, e As JObject)
+                          If CStr(e("c_id")) = callback Then answer = e : received.Set()
+                      End Sub
+        AddHandler _Client.JObjectReceived, handler
+        Try
+            _Client.SendWebSocket(SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Client.GetActiveClient().WebSocketServiceID, method, "", callback, "value", parameters, _Client.GetWSBase()))
+            received.Wait(timeoutMs)
+        Finally
+            RemoveHandler _Client.JObjectReceived, handler
+        End Try
+        Return answer
+    End Function
+
+    <Fact>
+    Public Sub AdminLogsInAndWrongPasswordIsRefused()
+        Dim login As New clsLogin(_Client)
+        Dim ok = login.SendAndWaitForLoginRequest(_AdminUser, _AdminPass)
+        Assert.True(ok.WasSuccessful)
+        Assert.Equal("Main", ok.StartupSchema)
+
+        Dim refused = New clsLogin(_Client).SendAndWaitForLoginRequest(_AdminUser, _AdminPass & "x")
+        Assert.False(refused.WasSuccessful)
+        Assert.Equal(UnsuccessfulHostRequestReason.InvalidPassword, refused.UnsuccessfulDetailReason)
+    End Sub
+
+    <Fact>
+    Public Sub InitConfigAnswersWithTheHostsDataPoints()
+        Dim init = New clsInitRequest(_Client, clsCacheBase.WebsocketMessageType.configrequestinitconfigcomp, 1, CancellationToken.None).SendAndWaitForInitRequest()
+        Assert.True(init.WasSuccessful)
+        Assert.Equal(1, CInt(init.AnswerItem("version")))
+        Dim dks = modWebsocket.DecompressAndDeserialize(Of ObservableCollection(Of clsDataKonfig))(CStr(init.AnswerItem("datenpunkte")))
+        Assert.Contains(dks, Function(d) d.sName = "xNetStartUpLog")
+    End Sub
+
+    <Fact>
+    Public Sub CreatedDataPointTakesPostedValueInCacheAndDB()
+        Dim name = "WsTest_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim dk As New clsDataKonfig With {.ID = -1, .sName = name, .Bez = "created over ws", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
+                                 .history = clsDataKonfig.enumHistory.HistoryAndLastValue}
+        Request("createdk", New Dictionary(Of String, String) From {{"v", modWebsocket.CompressString(modSerialization.Serialize(New List(Of clsDataKonfig) From {dk}))}}, 2000)
+
+        Dim cache = HostService.Services.GetRequiredService(Of clsCache)()
+        Dim hostDK As clsDataKonfig = Nothing
+        HostFixture.WaitFor(Function() cache.NewDKCacheDictionary.TryGetValue(name, hostDK), 10000)
+        Assert.True(hostDK.ID > 0)
+
+        ' Values travel in the websocket culture (de-DE), as clients format them.
+        Request("postdk", New Dictionary(Of String, String) From {{"d", name & "|" & 42.5.ToString(_WebsocketCulture)}}, 1000)
+        HostFixture.WaitFor(Function() hostDK.LastValue = 42.5.ToString(_WebsocketCulture), 10000)
+
+        ' Read back from the host's history table (the DB stack writes it in batches).
+        Dim list As ObservableCollection(Of clsWertMig) = Nothing
+        HostFixture.WaitFor(Function()
+                                Dim values = Request("requestvaluelist", New Dictionary(Of String, String) From {{"value", name & "|1"}})
+                                list = modSerialization.Deserialize(Of ObservableCollection(Of clsWertMig))(CStr(values("value")))
+                                Return list IsNot Nothing AndAlso list.Count = 1
+                            End Function, 20000)
+        Assert.Equal(42.5, CDbl(list(0).Wert))
+
+        ' changedk: the listed properties are taken from the sent data point, in the cache and in TDATAKONFIG.
+        Request("changedk", New Dictionary(Of String, String) From {{"dksname", name}, {"properties", "[""Einheit""]"},
+                {"dk", Newtonsoft.Json.JsonConvert.SerializeObject(New clsDataKonfig With {.sName = name, .Einheit = "kWh"})}}, 1000)
+        HostFixture.WaitFor(Function() hostDK.Einheit = "kWh", 10000)
+        Dim db = HostService.Services.GetRequiredService(Of SIMON.IDBHandler)()
+        Assert.Equal("kWh", db.DataKonfigs.LoadDataKonfig()(name).Einheit)
+    End Sub
+
+    <Fact>
+    Public Sub PostToUnknownDataPointStoresNothing()
+        Dim name = "WsTest_Unknown_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Request("postdk", New Dictionary(Of String, String) From {{"d", name & "|1"}}, 500)
+        Dim cache = HostService.Services.GetRequiredService(Of clsCache)()
+        Assert.False(cache.NewDKCacheDictionary.ContainsKey(name))
+    End Sub
+End Class
