@@ -54,6 +54,10 @@ Public Class HostFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.StopHostAndWaitForFinish().Wait()
+        Try
+            Directory.Delete(Folder, True)
+        Catch ex As IOException
+        End Try
     End Sub
 End Class
 

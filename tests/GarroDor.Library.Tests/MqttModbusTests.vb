@@ -59,6 +59,7 @@ Public Class MqttModbusTests
 
     <Fact>
     Public Async Function MqttMessageBecomesValueAndChangedWriteDKIsPublished() As Task
+        Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("de-DE") ' values are read as the host (de-DE) stored them
         Dim port = HostFixture.FreePort()
         Dim factory As New MqttServerFactory()
         Dim options = factory.CreateServerOptionsBuilder().WithDefaultEndpoint().WithDefaultEndpointBoundIPAddress(IPAddress.Loopback).WithDefaultEndpointPort(port).Build()
