@@ -441,7 +441,8 @@ Public Class clsDataKonfig
 
 #Region "Reflection"
     ''' <summary>The DK property that carries clsAttDKPropType with the given SQL field name (or property name).</summary>
-    Public Shared Function GetAttDKPropTypeInfo(name As String) As PropertyInfo
+    Public Shared Function GetAttDKPropTypeInfo(prop As enumDKProperties) As PropertyInfo
+        Dim name = prop.ToString()
         For Each p In GetType(clsDataKonfig).GetProperties()
             Dim att = p.GetCustomAttribute(Of clsAttDKPropType)()
             If att Is Nothing Then Continue For

@@ -324,7 +324,7 @@ Partial Public Class SQLDBHandlingSQLite
                                        Optional PushChange As Boolean = True, Optional RefreshWriteActions As Boolean = True) As Boolean
 
         Try
-            Dim cProp As PropertyInfo = clsDataKonfig.GetAttDKPropTypeInfo(ChangeName.ToString())
+            Dim cProp As PropertyInfo = clsDataKonfig.GetAttDKPropTypeInfo(ChangeName)
             If cProp Is Nothing Then Return False
 
             Dim attTyp As clsAttDKPropType = cProp.GetCustomAttribute(GetType(clsAttDKPropType))

@@ -172,7 +172,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         If dkSourceFromWS Is Nothing Then Exit Sub
         Dim thisPropValues As New Dictionary(Of clsDataKonfig.enumDKProperties, Object)
         For Each thisPropName As clsDataKonfig.enumDKProperties In dkPropList
-            thisPropValues.Add(thisPropName, clsDataKonfig.GetAttDKPropTypeInfo(thisPropName.ToString()).GetValue(dkSourceFromWS))
+            thisPropValues.Add(thisPropName, clsDataKonfig.GetAttDKPropTypeInfo(thisPropName).GetValue(dkSourceFromWS))
         Next
 
         'Propertys an DB senden
