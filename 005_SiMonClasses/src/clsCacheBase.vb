@@ -190,6 +190,11 @@ Public MustOverride Sub LogErrorForRegeln(myex As Exception)
 ''' </summary>
 Default Public MustOverride ReadOnly Property DKBeforeLastValue(_sName As String) As Object
 
+''' <summary>Course of the data point ([[name]] in macros): "+" rising, "-" falling, "=" unchanged.</summary>
+Public Function DKCourse(_sName As String) As String
+    Return NewDKCacheDictionary(_sName).course
+End Function
+
 ''' <summary>
 ''' Every override must repeat each optional default exactly, because VB rejects an override whose
 ''' default values differ. Changing one default here therefore means changing it in every host as

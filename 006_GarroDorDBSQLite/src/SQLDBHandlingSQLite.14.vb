@@ -97,12 +97,12 @@ Partial Public Class SQLDBHandlingSQLite
             cmd.Parameters.AddWithValue("@formel", EncryptWithParameters(Formel.formel, FullInitInfo.CryptPW, Nothing))
             cmd.Parameters.AddWithValue("@IstAktiv", Formel.IstAktiv)
 
-            numRows = cmd.ExecuteNonQuery()
+            numRows = cmd.NullsAsDBNull.ExecuteNonQuery()
 
             If numRows = 0 Then
                 cmd.CommandText = String.Format("INSERT INTO {0} (sName,bez,formel,IstAktiv)" & _
                                                 " VALUES (@sName,@bez,@formel,@IstAktiv)", FormulaTables.Config)
-                numRows = cmd.ExecuteNonQuery()
+                numRows = cmd.NullsAsDBNull.ExecuteNonQuery()
             End If
 
             Return numRows

@@ -148,14 +148,14 @@ Partial Public Class SQLDBHandlingSQLite
                 ' "returning ID" makes the insert yield the new row's ID as a scalar. It is
                 ' written back to the caller's object, so the next save of the same object takes
                 ' the update path.
-                Dim macroID As Long = Convert.ToInt64(DBCommand.ExecuteScalar())
+                Dim macroID As Long = Convert.ToInt64(DBCommand.NullsAsDBNull.ExecuteScalar())
                 Macro.ID = macroID
 
                 ' The insert reports 1 when an ID above 0 came back, else 0. The update reports
                 ' the number of rows changed.
                 Return If(macroID > 0, 1, 0)
             Else
-                Return DBCommand.ExecuteNonQuery()
+                Return DBCommand.NullsAsDBNull.ExecuteNonQuery()
             End If
 
 
@@ -260,7 +260,7 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' Update-or-insert: the row is matched by sName only, so an imported macro keeps the
             ' ID already stored under that name. Macro.ID from the import is ignored on this path.
-            Dim nbRows As Integer = DBCommand.ExecuteNonQuery()
+            Dim nbRows As Integer = DBCommand.NullsAsDBNull.ExecuteNonQuery()
 
             ' Zero rows means no macro with this name exists yet. If several rows share the name,
             ' all of them are updated and their count is returned.
@@ -269,7 +269,7 @@ Partial Public Class SQLDBHandlingSQLite
                 ' INSERT must keep exactly the same placeholder names, including @sName.
                 DBCommand.CommandText = "INSERT INTO TMacros (sName,refMacroVorlage,istAktiv,MacroText,paramName01,paramName02,paramName03,paramName04,paramName05,paramName06,paramName07,paramName08,paramName09,paramName10,StringParam01,StringParam02,StringParam03,StringParam04,StringParam05,StringParam06,StringParam07,StringParam08,StringParam09,StringParam10,StringParam11,StringParam12,StringParam13,StringParam14,StringParam15,StringParam16,StringParam17,StringParam18,StringParam19,StringParam20,StringParam21,StringParam22,StringParam23,StringParam24,StringParam25,NumericParam01,NumericParam02,NumericParam03,NumericParam04,NumericParam05,NumericParam06,NumericParam07,NumericParam08,NumericParam09,NumericParam10,IntParam01,IntParam02,IntParam03,IntParam04,IntParam05,IntParam06,IntParam07,IntParam08,IntParam09,IntParam10) VALUES (@sName,@refMacroVorlage,@istAktiv,@MacroText,@paramName01,@paramName02,@paramName03,@paramName04,@paramName05,@paramName06,@paramName07,@paramName08,@paramName09,@paramName10,@StringParam01,@StringParam02,@StringParam03,@StringParam04,@StringParam05,@StringParam06,@StringParam07,@StringParam08,@StringParam09,@StringParam10,@StringParam11,@StringParam12,@StringParam13,@StringParam14,@StringParam15,@StringParam16,@StringParam17,@StringParam18,@StringParam19,@StringParam20,@StringParam21,@StringParam22,@StringParam23,@StringParam24,@StringParam25,@NumericParam01,@NumericParam02,@NumericParam03,@NumericParam04,@NumericParam05,@NumericParam06,@NumericParam07,@NumericParam08,@NumericParam09,@NumericParam10,@IntParam01,@IntParam02,@IntParam03,@IntParam04,@IntParam05,@IntParam06,@IntParam07,@IntParam08,@IntParam09,@IntParam10) returning ID"
 
-                Dim macroID As Long = Convert.ToInt64(DBCommand.ExecuteScalar())
+                Dim macroID As Long = Convert.ToInt64(DBCommand.NullsAsDBNull.ExecuteScalar())
                 Macro.ID = macroID
 
                 ' After the insert, the count is 1 only when a valid ID came back.

@@ -79,9 +79,9 @@ Partial Public Class SQLDBHandlingSQLite
             sql_command.Parameters.AddWithValue("@ID", Regel.ID)
 
             If Regel.ID <= 0 Then
-                insertedID = Convert.ToInt64(sql_command.ExecuteScalar())
+                insertedID = Convert.ToInt64(sql_command.NullsAsDBNull.ExecuteScalar())
             Else
-                sql_command.ExecuteNonQuery()
+                sql_command.NullsAsDBNull.ExecuteNonQuery()
                 insertedID = Regel.ID
             End If
         Catch ex As Exception
@@ -119,9 +119,9 @@ Partial Public Class SQLDBHandlingSQLite
             sql_command.Parameters.AddWithValue("@ID", Regel.ID)
 
             If Regel.ID <= 0 Then
-                insertedID = Convert.ToInt64(sql_command.ExecuteScalar())
+                insertedID = Convert.ToInt64(sql_command.NullsAsDBNull.ExecuteScalar())
             Else
-                sql_command.ExecuteNonQuery()
+                sql_command.NullsAsDBNull.ExecuteNonQuery()
                 insertedID = Regel.ID
             End If
         Catch ex As Exception
@@ -322,7 +322,7 @@ Partial Public Class SQLDBHandlingSQLite
                 ' "returning ID" makes ExecuteScalar yield the new row ID. Children are then
                 ' written with the rule's name and get their own new IDs. No older child rows are
                 ' removed on this path.
-                Regel.ID = Convert.ToInt64(sql_command.ExecuteScalar())
+                Regel.ID = Convert.ToInt64(sql_command.NullsAsDBNull.ExecuteScalar())
                 For Each Item As clsRegelDetail In Regel.RegelDetails
                     Item.refsName = Regel.sName
                     Item.ID = schreibeRegelDetail(Item)
@@ -332,7 +332,7 @@ Partial Public Class SQLDBHandlingSQLite
                     Item1.ID = schreibeRegelErg(Item1)
                 Next
             Else
-                sql_command.ExecuteNonQuery()
+                sql_command.NullsAsDBNull.ExecuteNonQuery()
                 ' An empty list skips the reconciliation, so existing children stay in the
                 ' database. They are only deleted when at least one item is present.
                 If Regel.RegelDetails.Count > 0 Then

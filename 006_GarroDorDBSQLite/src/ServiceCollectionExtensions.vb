@@ -30,4 +30,11 @@ Public Module ServiceCollectionExtensions
         Return services
     End Function
 
+    ''' <summary>Microsoft.Data.Sqlite refuses parameters whose value is Nothing; they are stored as NULL.</summary>
+    <Runtime.CompilerServices.Extension>
+    Friend Function NullsAsDBNull(command As Microsoft.Data.Sqlite.SqliteCommand) As Microsoft.Data.Sqlite.SqliteCommand
+        For Each parameter In command.Parameters.Cast(Of Microsoft.Data.Sqlite.SqliteParameter).Where(Function(p) p.Value Is Nothing) : parameter.Value = DBNull.Value : Next
+        Return command
+    End Function
+
 End Module

@@ -433,7 +433,8 @@ Public Class MacroModule
             Dim cache = MyBase.HostCacheInstance
             ' hier muss unterschieden werden ob das Makro-DK eine Vorlage hat (dann kompilierte Code nutzen)
 
-            If (_Macro.MacroTypeBasedOnMetaData = MetaMacroType.CustomMacro) Then
+            ' Same choice as the code builder (008): a macro without template and metadata is compiled as SubSimple<ID>.
+            If (_Macro.MacroTypeBasedOnMetaData = MetaMacroType.CustomMacro) OrElse (String.IsNullOrEmpty(_Macro.refMacroVorlage) AndAlso _Macro.MetaData Is Nothing) Then
                 _CodeCompiler.InvokeMacro(_Macro.ID, MacroAssembly, MacroClassObject, cache, _Macro, _Trigger, _Worker)
 
                 If HostSettings.DebugShowMacros Then

@@ -132,7 +132,7 @@ Partial Public Class clsCache
     ''' <param name="_MacroSName"></param>
     ''' <param name="_RegelSName"></param>
     ''' <param name="_Worker"></param>
-    Public Sub MacroAusfuehrenForRegel(_MacroSName As String, _RegelSName As String, _Worker As clsSiMonMFRBackgroundWorker)
+    Public Sub MacroAusfuehrenForRegel(_MacroSName As String, _RegelSName As String, Optional _Worker As clsSiMonMFRBackgroundWorker = Nothing)
 
         Try
 

@@ -280,8 +280,9 @@ Public Module VBCodeBuilder
                     ' The rule name becomes part of the identifier Sub<name>. RegelToCode also
                     ' embeds it unescaped in string literals, so it must be valid identifier text
                     ' with no quotes. The Cache parameter shadows the shared Cache field of
-                    ' Class1.
-                    output &= vbNewLine & "Public Shared Sub Sub" & rule.sName & "(ByRef Cache As clsCacheBase)"
+                    ' Class1. It is typed Object: the rule code calls members only the host's
+                    ' clsCache has (MailZielReplace, SendSMSForRegeln, ...), bound at run time.
+                    output &= vbNewLine & "Public Shared Sub Sub" & rule.sName & "(ByRef Cache As Object)"
                     output &= vbNewLine & "Try"
                     ' notifications must actually be an ObservableCollection(Of clsMeldung), or
                     ' DirectCast throws. The exception is caught below and the function returns
@@ -532,13 +533,13 @@ Public Module VBCodeBuilder
                         If Not PortingFromFramework.IsNothing(notification) Then
                             Select Case notification.Typ
                                 Case clsMeldung.MeldungTyp.Email
-                                    regelTmp.Append(Environment.NewLine).Append("Dim Mail").Append(rule.RegelErg.IndexOf(regelerg)).Append(" As New Calc()")
+                                    regelTmp.Append(Environment.NewLine).Append("Dim Mail").Append(rule.RegelErg.IndexOf(regelerg)).Append(" = Cache")
                                     ' The subject keeps its text but drops the line break: "A" &
                                     ' LF & "B" becomes "A" & / "B", which gives AB. The body keeps
                                     ' it: "A" & vbLf & / "B" gives A, LF, B. Both rely on line
                                     ' continuation after &.
                                     Dim mailSubject As String = notification.Text1.Replace(vbLf, """ &" & vbLf & """")
-                                    regelTmp.Append(Environment.NewLine).Append("Mail").Append(rule.RegelErg.IndexOf(regelerg)).Append(".sendMail(Cache.MeldungTextReplace(""").Append(notification.getFullTextForEmail.Replace(vbLf, """ & vbLf &" & vbLf & """")).Append("""), Cache.MailZielReplace(""").Append(notification.Ziel).Append("""), Cache.MeldungTextReplace(""").Append(mailSubject).Append("""))")
+                                    regelTmp.Append(Environment.NewLine).Append("Mail").Append(rule.RegelErg.IndexOf(regelerg)).Append(".SendMacroMail(Cache.MeldungTextReplace(""").Append(notification.getFullTextForEmail.Replace(vbLf, """ & vbLf &" & vbLf & """")).Append("""), Cache.MailZielReplace(""").Append(notification.Ziel).Append("""), Cache.MeldungTextReplace(""").Append(mailSubject).Append("""))")
                                     regelTmp.Append(Environment.NewLine).Append("Mail").Append(rule.RegelErg.IndexOf(regelerg)).Append(" = Nothing")
                                 Case clsMeldung.MeldungTyp.PNP_WCF
                                     ' For this type and the next two, the emitted line starts with
