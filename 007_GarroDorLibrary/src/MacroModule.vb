@@ -211,7 +211,8 @@ Public Class MacroModule
 
             Dim cache = MyBase.HostCacheInstance
 
-            Dim newDKs = e.NewItems.Cast(Of clsDataKonfig)()
+            ' NewDKCacheDictionary reports added entries as key/value pairs.
+            Dim newDKs = e.NewItems.Cast(Of KeyValuePair(Of String, clsDataKonfig))().Select(Function(x) x.Value)
             For Each DK In newDKs
                 Dim activeMacros = cache.CachedMacros.Where(Function(mac) mac.istAktiv = 1)
 
