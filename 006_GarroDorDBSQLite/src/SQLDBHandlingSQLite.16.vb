@@ -84,14 +84,14 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' The UPDATE matches by sName, not ID. Every row with that name is overwritten and
             ' counted, so the result can be above 1. Only 0 leads to an insert.
-            ret = TN.ExecuteNonQuery()
+            ret = TN.NullsAsDBNull.ExecuteNonQuery()
 
             If ret = 0 Then
                 ' The INSERT reuses the parameters already bound for the UPDATE, so both
                 ' statements must keep the same parameter names. RETURNING ID hands back the new
                 ' row's key, which is written into Meldung.ID.
                 TN.CommandText = String.Format("INSERT INTO {0} (Typ,Ziel,Text1,Text2,Text3,Text4,Text5,sName) VALUES (@Typ,@Ziel,@Text1,@Text2,@Text3,@Text4,@Text5,@sName) returning ID", "TMELDUNG")
-                Dim NewID As Long = Convert.ToInt64(TN.ExecuteScalar())
+                Dim NewID As Long = Convert.ToInt64(TN.NullsAsDBNull.ExecuteScalar())
                 Meldung.ID = NewID
                 ' For an insert, 1 is returned when a positive ID came back, else 0. Together with
                 ' the UPDATE count and the -1 on error, this forms the whole return range.
