@@ -52,13 +52,14 @@ Public Class MacroRuleFormulaTests
         rule.RegelDetails.Add(New clsRegelDetail With {.refsName = "RHot", .refDataKonfig = "RIn", .COperator = ">", .CTyp = clsRegel.RegelCTyp.Value, .CValue = "5"})
         rule.RegelErg.Add(New clsRegelErg With {.refsName = "RHot", .RegTyp = clsRegel.RegelCTyp.Value, .ErgTyp = True, .ErgValue = "1", .TargetDataKonfig = "ROut"})
         rule.RegelErg.Add(New clsRegelErg With {.refsName = "RHot", .RegTyp = clsRegel.RegelCTyp.Value, .ErgTyp = False, .ErgValue = "0", .TargetDataKonfig = "ROut"})
-        ' A rule whose actions are a snapshot notification to a file, a mail (SILENT: not sent) and a macro run.
+        ' A rule whose actions are a snapshot notification to a file, a mail (SILENT: not sent) and a macro run;
+        ' the macro reads the course of WIn ([[WIn]]).
         Dim warn As New clsRegel With {.sName = "RWarn", .IstAktiv = 1, .BOperator = "And"}
         warn.RegelDetails.Add(New clsRegelDetail With {.refsName = "RWarn", .refDataKonfig = "WIn", .COperator = ">", .CTyp = clsRegel.RegelCTyp.Value, .CValue = "5"})
         warn.RegelErg.Add(New clsRegelErg With {.refsName = "RWarn", .RegTyp = clsRegel.RegelCTyp.Meldung, .ErgTyp = True, .TargetDataKonfig = "SnapFile"})
         warn.RegelErg.Add(New clsRegelErg With {.refsName = "RWarn", .RegTyp = clsRegel.RegelCTyp.Meldung, .ErgTyp = True, .TargetDataKonfig = "MailOps"})
         warn.RegelErg.Add(New clsRegelErg With {.refsName = "RWarn", .RegTyp = clsRegel.RegelCTyp.Macro, .ErgTyp = True, .ErgValue = "Marker"})
-        Dim marker As New clsMacro With {.sName = "Marker", .istAktiv = 1, .MacroText = "<<MarkOut>> = 5"}
+        Dim marker As New clsMacro With {.sName = "Marker", .istAktiv = 1, .MacroText = "If [[WIn]] = ""+"" Then <<MarkOut>> = 5"}
         Dim snapshot As New clsMeldung With {.sName = "SnapFile", .Typ = clsMeldung.MeldungTyp.Snapshot, .Ziel = IO.Path.Combine(_Fixture.Folder, "snap.txt"), .Text1 = "hot {WIn}"}
         Dim mail As New clsMeldung With {.sName = "MailOps", .Typ = clsMeldung.MeldungTyp.Email, .Ziel = "ops@127.0.0.1", .Text1 = "warm"}
         Dim formula As New clsFormel With {.sName = "FSum", .IstAktiv = 1, .formel = "<<FA>> + <<FB>>"}
