@@ -1,0 +1,73 @@
+Imports System.IO
+Imports GarroDor.Instance
+Imports GarroDor.Library
+Imports Microsoft.Data.Sqlite
+Imports SiMon_Classes
+Imports Xunit
+
+''' <summary>
+''' Device modules run against their stand-ins (stubs/): a device on 127.0.0.1 is "present".
+''' Each test configures the module in the host's config DB, (re)loads it as the host does, and
+''' checks a value from the device landing in a data point and a changed data point reaching the device.
+''' </summary>
+<Collection("Host")>
+Public Class DeviceModuleTests
+    Private ReadOnly _Fixture As HostFixture
+    Private ReadOnly _Cache As clsCache
+
+    Public Sub New(fixture As HostFixture)
+        _Fixture = fixture
+        _Cache = CType(fixture.Host.DataCache, clsCache)
+        ' The host's threads run de-DE (HostCultureService); the macro API used here expects that too.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+    End Sub
+
+    ''' <summary>Runs one statement on the host's config DB, values bound as @p0, @p1, ...</summary>
+    Private Sub Exec(sql As String, ParamArray values As Object())
+        Using con As New SqliteConnection("Data Source=" & Path.Combine(_Fixture.Folder, "config.db"))
+            con.Open()
+            Using cmd = con.CreateCommand()
+                cmd.CommandText = sql
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>A real (non-temporary) numeric data point, created as a macro would.</summary>
+    Private Sub NewDK(name As String)
+        _Cache.MacroWert(name, True, False) = 0
+    End Sub
+
+    Private Function Value(name As String) As Double
+        Return CDbl(_Cache.MacroWert(name))
+    End Function
+
+    <Fact>
+    Public Sub S7_ReadsDataBlockIntoDataPointAndWritesChangedDataPoint()
+        NewDK("p12S7In") : NewDK("p12S7Out")
+        Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 200, 1)", "p12plc", "127.0.0.1")
+        Exec("INSERT INTO TS7READBASE (REFSNAME, DBNUMBER, BUFFERSIZE, ISTAKTIV) VALUES (@p0, 5, 4, 1)", "p12plc")
+        Exec("INSERT INTO TS7READCONFIGS (REFSNAME, REFDBNUMBER, MPOSITION, TYP, REFDK, ISTAKTIV) VALUES (@p0, 5, 2, @p1, @p2, 1)", "p12plc", CInt(S7Types._Int), "p12S7In")
+        Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 6, 0, @p2, 1)", "p12plc", "p12S7Out", CInt(S7Types._Int))
+        Dim plc As New Sharp7.S7Client
+        Assert.Equal(0, plc.ConnectTo("127.0.0.1", 0, 1))
+        Dim buf(3) As Byte
+        Sharp7.S7.SetIntAt(buf, 2, 1234)
+        plc.DBWrite(5, 0, 4, buf)
+
+        ' The S7 configs are part of the cache, so the host reloads as a whole (HostCommandType.Reload).
+        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
+        HostFixture.WaitFor(Function() Value("p12S7In") = 1234, 20000)
+
+        _Cache.MacroWert("p12S7Out") = 321
+        HostFixture.WaitFor(Function()
+                                Dim b(1) As Byte
+                                plc.DBRead(6, 0, 2, b)
+                                Return Sharp7.S7.GetIntAt(b, 0) = 321
+                            End Function, 20000)
+    End Sub
+
+End Class
