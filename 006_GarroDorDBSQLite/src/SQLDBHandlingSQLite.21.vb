@@ -321,7 +321,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
                 Dim snmpm As New clsConfigSNMPManagerItem
                 If Not IsDBNull(sqlreadconfig("refsname")) Then snmpm.RefSName = sqlreadconfig("refsname").ToString
                 If Not IsDBNull(sqlreadconfig("dk")) Then snmpm.DKName = sqlreadconfig("dk").ToString
-                If Not IsDBNull(sqlreadconfig("Oid")) Then snmpm.Oid = sqlreadconfig("oid").ToString
+                If Not IsDBNull(sqlreadconfig("oid")) Then snmpm.Oid = sqlreadconfig("oid").ToString
                 If Not IsDBNull(sqlreadconfig("cyclesinterval")) Then snmpm.Cyclesinterval = CInt(sqlreadconfig("cyclesinterval"))
                 If Not IsDBNull(sqlreadconfig("timeout")) Then snmpm.Timeout = sqlreadconfig("timeout")
                 If Not IsDBNull(sqlreadconfig("faktor")) Then snmpm.Faktor = sqlreadconfig("faktor")
@@ -359,7 +359,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
                 Dim snmpm As New clsConfigSNMPManagerItem
                 If Not IsDBNull(sqlreadconfig("refsname")) Then snmpm.RefSName = sqlreadconfig("refsname").ToString
                 If Not IsDBNull(sqlreadconfig("dk")) Then snmpm.DKName = sqlreadconfig("dk").ToString
-                If Not IsDBNull(sqlreadconfig("Oid")) Then snmpm.Oid = sqlreadconfig("oid").ToString
+                If Not IsDBNull(sqlreadconfig("oid")) Then snmpm.Oid = sqlreadconfig("oid").ToString
                 If Not IsDBNull(sqlreadconfig("faktor")) Then snmpm.Faktor = sqlreadconfig("faktor")
                 _newDataConfigCache.TryGetValue(snmpm.DKName, snmpm.DK)
                 snmpColl.Add(snmpm)

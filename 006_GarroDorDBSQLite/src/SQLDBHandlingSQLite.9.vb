@@ -220,7 +220,7 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SQLDBHandlingBase
                     If Not IsDBNull(cfgreader("readgrp")) Then configBeckhoffNet.ReadGrp = cfgreader("readgrp").ToString()
                     If Not IsDBNull(cfgreader("readofs")) Then configBeckhoffNet.ReadOfs = cfgreader("readofs").ToString()
                     If Not IsDBNull(cfgreader("readport")) Then Integer.TryParse(cfgreader("readport"), configBeckhoffNet.ReadPort)
-                    If Not IsDBNull(cfgreader("Writecycle")) Then Integer.TryParse(cfgreader("writecycle"), configBeckhoffNet.WriteCycle)
+                    If Not IsDBNull(cfgreader("writecycle")) Then Integer.TryParse(cfgreader("writecycle"), configBeckhoffNet.WriteCycle)
                     If Not IsDBNull(cfgreader("writegrp")) Then configBeckhoffNet.WriteGrp = cfgreader("writegrp").ToString()
                     If Not IsDBNull(cfgreader("writeofs")) Then configBeckhoffNet.WriteOfs = cfgreader("writeofs").ToString()
                     If Not IsDBNull(cfgreader("writeport")) Then Integer.TryParse(cfgreader("writeport"), configBeckhoffNet.WritePort)

@@ -70,4 +70,32 @@ Public Class DeviceModuleTests
                             End Function, 20000)
     End Sub
 
+    <Fact>
+    Public Sub SNMP_PollsAgentIntoDataPointAndSetsChangedDataPoint()
+        NewDK("p12SnmpIn") : NewDK("p12SnmpOut")
+        _Cache.xNetDB.updatexnsystem("SNMPManager_activ", "1")
+        Exec("INSERT INTO TCONFIGSNMP (SNAME, IP, PORT, COMMUNITY, VERSION, ACTIVE, INTERVAL, TIMEOUT) VALUES (@p0, @p1, 16161, @p2, @p3, 1, 200, 1000)", "p12agent", "127.0.0.1", "public", "V2")
+        Exec("INSERT INTO TCONFIGSNMPREADADDR (REFSNAME, DK, OID, CYCLESINTERVAL, TEILER, TIMEOUT, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1, 0, 1)", "p12agent", "p12SnmpIn", "1.3.6.1.4.1.99.1")
+        Exec("INSERT INTO TCONFIGSNMPWRITEADDR (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12agent", "p12SnmpOut", "1.3.6.1.4.1.99.2")
+        Dim agent As New Net.IPEndPoint(Net.IPAddress.Loopback, 16161)
+        Dim community As New Lextm.SharpSnmpLib.OctetString("public")
+        Lextm.SharpSnmpLib.Messaging.Messenger.Set(Lextm.SharpSnmpLib.VersionCode.V2, agent, community,
+            {New Lextm.SharpSnmpLib.Variable(New Lextm.SharpSnmpLib.ObjectIdentifier("1.3.6.1.4.1.99.1"), New Lextm.SharpSnmpLib.Integer32(42))}, 1000)
+
+        ' The module's switch (XNSystem SNMPManager_activ) is read on (re)load of the host.
+        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
+        HostFixture.WaitFor(Function() Value("p12SnmpIn") = 42, 20000)
+
+        _Cache.MacroWert("p12SnmpOut") = 7.5
+        HostFixture.WaitFor(Function()
+                                Try
+                                    Dim v = Lextm.SharpSnmpLib.Messaging.Messenger.Get(Lextm.SharpSnmpLib.VersionCode.V2, agent, community,
+                                        {New Lextm.SharpSnmpLib.Variable(New Lextm.SharpSnmpLib.ObjectIdentifier("1.3.6.1.4.1.99.2"), Nothing)}, 1000)
+                                    Return BitConverter.ToDouble(CType(v(0).Data, Lextm.SharpSnmpLib.OctetString).GetRaw(), 0) = 7.5
+                                Catch ex As InvalidOperationException
+                                    Return False
+                                End Try
+                            End Function, 20000)
+    End Sub
+
 End Class
