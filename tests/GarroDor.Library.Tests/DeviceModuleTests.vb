@@ -98,4 +98,26 @@ Public Class DeviceModuleTests
                             End Function, 20000)
     End Sub
 
+    <Fact>
+    Public Sub KNX_GroupValueLandsInDataPointAndChangedDataPointIsWrittenToGroup()
+        NewDK("p12KnxIn") : NewDK("p12KnxOut")
+        Exec("INSERT INTO TCONFIGKNXNET (SNAME, IP, PORT, IPTYP, INTERVAL) VALUES (@p0, @p1, 13671, 0, 1)", "p12knx", "127.0.0.1")
+        Exec("INSERT INTO TCONFIGKNXR (REFNET, ADDRESS, KNXTYP, REFDK, DOREQUEST) VALUES (@p0, @p1, @p2, @p3, 1)", "p12knx", "1/2/3", "9.001", "p12KnxIn")
+        Exec("INSERT INTO TCONFIGKNXW (REFNET, ADDRESS, KNXTYP, REFDK) VALUES (@p0, @p1, @p2, @p3)", "p12knx", "1/2/4", "9.001", "p12KnxOut")
+        ' A second member on the stand-in's line at 127.0.0.1, as a KNX device would be.
+        Dim device As New Knx.Falcon.Sdk.Bus(New Knx.Bus.Common.Configuration.KnxIpTunnelingConnectorParameters("127.0.0.1", 13671, False))
+        device.Connect()
+        Dim written As Object = Nothing
+        AddHandler device.GroupValueReceived, Sub(e) If e.Address = New Knx.Bus.Common.GroupAddress("1/2/4") Then written = e.Value.ToString()
+        Dim dpt = New Knx.Bus.Common.DatapointTypes.DptFactory().Create(9, 1)
+
+        _Cache.ReloadIO("KNX")
+        device.WriteValue("1/2/3", dpt.ToGroupValue(21.0), Knx.Bus.Common.Priority.Low)
+        HostFixture.WaitFor(Function() Value("p12KnxIn") = 21, 20000)
+
+        _Cache.MacroWert("p12KnxOut") = 5
+        HostFixture.WaitFor(Function() CStr(written) = "5", 20000)
+        device.Disconnect()
+    End Sub
+
 End Class
