@@ -120,4 +120,26 @@ Public Class DeviceModuleTests
         device.Disconnect()
     End Sub
 
+    <Fact>
+    Public Sub Beckhoff_ReadBlockLandsInDataPointAndChangedDataPointIsWrittenToWriteBlock()
+        NewDK("p12BkIn") : NewDK("p12BkOut")
+        Exec("INSERT INTO TConfigBeckhoffInstances (sname, AMSID, interval, readcycle, readgrp, readofs, readport, writecycle, writegrp, writeofs, writeport) VALUES (@p0, @p1, 100, 1, @p2, @p3, 801, 1, @p4, @p3, 801)", "p12bk", "127.0.0.1.1.1", "F020", "0", "F030")
+        Exec("INSERT INTO TConfigBeckhoffRBlocks (refsname, offset, refDK, BType, BDevice) VALUES (@p0, @p1, @p2, @p3, @p4)", "p12bk", "2", "p12BkIn", "UINT", CInt(clsConfigBeckhoffBlock.eBeckhoffDevices.KL1501))
+        Exec("INSERT INTO TConfigBeckhoffWBlocks (refsname, offset, refDK, BType, BDevice) VALUES (@p0, @p1, @p2, @p3, @p4)", "p12bk", "0", "p12BkOut", "INT", CInt(clsConfigBeckhoffBlock.eBeckhoffDevices.KL4001))
+        Dim plc As New TwinCAT.Ads.AdsClient
+        plc.Connect("127.0.0.1.1.1", 801)
+        plc.Write(&HF020UI, 2, BitConverter.GetBytes(CUShort(4321)))
+
+        _Cache.ReloadIO("BECKHOFF")
+        HostFixture.WaitFor(Function() Value("p12BkIn") = 4321, 20000)
+
+        ' KL4001 maps value / 10 * 32767 onto an Int16: 5 gives 16384.
+        _Cache.MacroWert("p12BkOut") = 5
+        HostFixture.WaitFor(Function()
+                                Dim b(1) As Byte
+                                plc.Read(&HF030UI, 0, b)
+                                Return BitConverter.ToInt16(b, 0) = 16384
+                            End Function, 20000)
+    End Sub
+
 End Class
