@@ -142,4 +142,31 @@ Public Class DeviceModuleTests
                             End Function, 20000)
     End Sub
 
+    <Fact>
+    Public Sub OPC_MonitoredNodeLandsInDataPointAndChangedDataPointIsWrittenToNode()
+        NewDK("p12OpcIn") : NewDK("p12OpcOut")
+        Const url = "opc.tcp://127.0.0.1:14840"
+        _Cache.xNetDB.updatexnsystem("OPCClient_activ", "1")
+        Exec("INSERT INTO TCONFIGOPCCLIENT (SNAME, BEZ, ENDPOINT, ACTIVE, INTERVAL) VALUES (@p0, @p0, @p1, 1, 200)", "p12opc", url)
+        Exec("INSERT INTO TCONFIGOPCCLIENTREADADD (REFSNAME, DK, NODEID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12opc", "p12OpcIn", "ns=2;s=p12In")
+        Exec("INSERT INTO TCONFIGOPCCLIENTWRITEADD (REFSNAME, DK, NODEID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12opc", "p12OpcOut", "ns=2;s=p12Out")
+        ' A second session on the stand-in's server at 127.0.0.1 plays the device.
+        Dim server = Opc.Ua.Client.Session.Create(New Opc.Ua.ApplicationConfiguration(), New Opc.Ua.ConfiguredEndpoint(Nothing, Opc.Ua.Client.CoreClientUtils.SelectEndpoint(url, False, 1000), Nothing), False, "device", 60000, Nothing, Nothing).Result
+        Dim written As Object = Nothing
+        Dim watch As New Opc.Ua.Client.MonitoredItem With {.StartNodeId = "ns=2;s=p12Out"}
+        AddHandler watch.Notification, Sub(m, e) written = m.DequeueValues().Last().Value
+        Dim subscription As New Opc.Ua.Client.Subscription
+        server.AddSubscription(subscription)
+        subscription.AddItems({watch})
+        subscription.Create()
+        Dim results As Opc.Ua.StatusCodeCollection = Nothing, diagnostics As Opc.Ua.DiagnosticInfoCollection = Nothing
+        server.Write(Nothing, New Opc.Ua.WriteValueCollection From {New Opc.Ua.WriteValue With {.NodeId = "ns=2;s=p12In", .AttributeId = Opc.Ua.Attributes.Value, .Value = New Opc.Ua.DataValue With {.Value = 17.0}}}, results, diagnostics)
+
+        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
+        HostFixture.WaitFor(Function() Value("p12OpcIn") = 17, 20000)
+
+        _Cache.MacroWert("p12OpcOut") = 3
+        HostFixture.WaitFor(Function() Equals(written, 3.0), 20000)
+    End Sub
+
 End Class
