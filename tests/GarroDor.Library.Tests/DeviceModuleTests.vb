@@ -169,4 +169,51 @@ Public Class DeviceModuleTests
         HostFixture.WaitFor(Function() Equals(written, 3.0), 20000)
     End Sub
 
+    ''' <summary>A device on the BACnet stand-in's in-memory BACnet/IP network: answers Who-Is, reads and writes of AV1.</summary>
+    Private Shared Function BacnetDevice(name As String, instance As UInteger, onWrite As Action(Of Object)) As System.IO.BACnet.BacnetClient
+        Dim device As New System.IO.BACnet.BacnetClient(New System.IO.BACnet.BacnetIpUdpProtocolTransport(47808))
+        AddHandler device.OnWhoIs, Sub(c, adr, lo, hi) c.Iam(instance)
+        AddHandler device.OnReadPropertyRequest,
+            Sub(c, adr, id, obj, prop, seg)
+                Dim answer As Object()
+                Select Case CType(prop.propertyIdentifier, System.IO.BACnet.BacnetPropertyIds)
+                    Case System.IO.BACnet.BacnetPropertyIds.PROP_OBJECT_LIST
+                        answer = {New System.IO.BACnet.BacnetObjectId(System.IO.BACnet.BacnetObjectTypes.OBJECT_DEVICE, instance), New System.IO.BACnet.BacnetObjectId(System.IO.BACnet.BacnetObjectTypes.OBJECT_ANALOG_VALUE, 1)}
+                    Case System.IO.BACnet.BacnetPropertyIds.PROP_OBJECT_NAME
+                        answer = {If(obj.Type = System.IO.BACnet.BacnetObjectTypes.OBJECT_DEVICE, name, "AV" & obj.Instance)}
+                    Case System.IO.BACnet.BacnetPropertyIds.PROP_PRESENT_VALUE
+                        answer = {21.0F}
+                    Case Else
+                        c.ErrorResponse(adr, System.IO.BACnet.BacnetConfirmedServices.SERVICE_CONFIRMED_READ_PROPERTY, id, System.IO.BACnet.BacnetErrorClasses.ERROR_CLASS_OBJECT, System.IO.BACnet.BacnetErrorCodes.ERROR_CODE_OTHER)
+                        Return
+                End Select
+                c.ReadPropertyResponse(adr, id, c.GetSegmentBuffer(seg), obj, prop, answer.Select(Function(v) New System.IO.BACnet.BacnetValue(v)))
+            End Sub
+        AddHandler device.OnWritePropertyRequest,
+            Sub(c, adr, id, obj, value, seg)
+                onWrite(value.value(0).Value)
+                c.SimpleAckResponse(adr, System.IO.BACnet.BacnetConfirmedServices.SERVICE_CONFIRMED_WRITE_PROPERTY, id)
+            End Sub
+        device.Start()
+        Return device
+    End Function
+
+    <Fact>
+    Public Sub BACnet_PolledPresentValueLandsInDataPointAndChangedDataPointIsWrittenToObject()
+        NewDK("p12BacIn") : NewDK("p12BacOut")
+        Exec("INSERT INTO TCONFIGBACNETTRANSPORT (SNAME, PORT, TRANSPORTTYP, localIP, BBMD) VALUES (@p0, 47808, 0, @p1, @p2)", "p12line", "127.0.0.1", "")
+        Exec("INSERT INTO TCONFIGBACNETPROP (DEVICE, INSTANCE, REFDK, IP, INTERVAL, rw) VALUES (@p0, @p1, @p2, @p3, 1, 0)", "p12in", "AV1", "p12BacIn", "*")
+        Exec("INSERT INTO TCONFIGBACNETPROP (DEVICE, INSTANCE, REFDK, IP, INTERVAL, rw) VALUES (@p0, @p1, @p2, @p3, 0, 1)", "p12out", "AV1", "p12BacOut", "*")
+        Dim written As Object = Nothing
+        Dim reader = BacnetDevice("p12in", 4711, Nothing)
+        Dim actuator = BacnetDevice("p12out", 4712, Sub(v) written = v)
+
+        _Cache.ReloadIO("BACNET")
+        HostFixture.WaitFor(Function() Value("p12BacIn") = 21, 20000)
+
+        _Cache.MacroWert("p12BacOut") = 4
+        HostFixture.WaitFor(Function() Equals(written, 4.0F), 20000)
+        reader.Dispose() : actuator.Dispose()
+    End Sub
+
 End Class
