@@ -141,7 +141,7 @@ Partial Public Class SQLDBHandlingSQLite
                 If Not (IsDBNull(r.Item("trainrowpercent"))) Then NeuralNetConfig.TrainRowPercent = Convert.ToDouble(r.Item("trainrowpercent"))
                 ' DirectCast needs the reader value to already be a boxed DateInterval; it does
                 ' not convert from another numeric type.
-                If Not (IsDBNull(r.Item("traininterval"))) Then NeuralNetConfig.TrainInterval = DirectCast(r.Item("traininterval"), DateInterval)
+                If Not (IsDBNull(r.Item("traininterval"))) Then NeuralNetConfig.TrainInterval = CType(r.Item("traininterval"), DateInterval)
                 If Not (IsDBNull(r.Item("trainintervalamount"))) Then NeuralNetConfig.TrainIntervalAmount = Convert.ToInt32(r.Item("trainintervalamount"))
                 ' Convert.ToDateTime parses a stored text date with the current culture.
                 If Not (IsDBNull(r.Item("trainlastdate"))) Then NeuralNetConfig.TrainLastDate = Convert.ToDateTime(r.Item("trainlastdate"))
