@@ -185,8 +185,8 @@ Public Class SNMPManager
             Dim src As ISnmpData = Nothing
 
             Select Case ciWa.DK.valuetyp
-                Case clsDataKonfig.DataKonfigTyp._Bool
-                    ' Bool is sent as an integer scaled by Faktor. The other types are sent as raw
+                Case clsDataKonfig.DataKonfigTyp._Integer
+                    ' Integer is sent as an integer scaled by Faktor. The other types are sent as raw
                     ' bytes in machine byte order, or as text.
                     src = New Integer32(dk.lastvalueint(True, 1) * ciWa.Faktor)
                 Case clsDataKonfig.DataKonfigTyp._Bool
