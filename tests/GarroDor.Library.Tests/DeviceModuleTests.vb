@@ -1,6 +1,8 @@
 Imports System.IO
 Imports GarroDor.Instance
 Imports GarroDor.Library
+Imports Lextm.SharpSnmpLib
+Imports Lextm.SharpSnmpLib.Messaging
 Imports Microsoft.Data.Sqlite
 Imports SiMon_Classes
 Imports Xunit
@@ -71,31 +73,51 @@ Public Class DeviceModuleTests
     End Sub
 
     <Fact>
+    Public Sub S7_BitWriteSendsTheWholeByteWithItsNeighbourBits()
+        NewDK("p12S7Bit0") : NewDK("p12S7Bit3")
+        Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 0, 1)", "p12plcbits", "127.0.0.1")
+        Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 7, 4, 0, @p2, 1)", "p12plcbits", "p12S7Bit0", CInt(S7Types._Bit))
+        Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 7, 4, 3, @p2, 1)", "p12plcbits", "p12S7Bit3", CInt(S7Types._Bit))
+        Dim plc As New Sharp7.S7Client
+        plc.ConnectTo("127.0.0.1", 0, 1)
+        Dim readByte = Function()
+                           Dim b(0) As Byte
+                           plc.DBRead(7, 4, 1, b)
+                           Return b(0)
+                       End Function
+        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
+
+        _Cache.MacroWert("p12S7Bit3") = 1
+        HostFixture.WaitFor(Function() readByte() = &H8, 20000)
+        ' Setting bit 0 rebuilds the byte from both data points, so bit 3 stays set.
+        _Cache.MacroWert("p12S7Bit0") = 1
+        HostFixture.WaitFor(Function() readByte() = &H9, 20000)
+    End Sub
+
+    <Fact>
     Public Sub SNMP_PollsAgentIntoDataPointAndSetsChangedDataPoint()
         NewDK("p12SnmpIn") : NewDK("p12SnmpOut")
+        _Cache.MacroWert("p12SnmpInt", True, False, valuetyp:=clsDataKonfig.DataKonfigTyp._Integer) = 0
         _Cache.xNetDB.updatexnsystem("SNMPManager_activ", "1")
         Exec("INSERT INTO TCONFIGSNMP (SNAME, IP, PORT, COMMUNITY, VERSION, ACTIVE, INTERVAL, TIMEOUT) VALUES (@p0, @p1, 16161, @p2, @p3, 1, 200, 1000)", "p12agent", "127.0.0.1", "public", "V2")
         Exec("INSERT INTO TCONFIGSNMPREADADDR (REFSNAME, DK, OID, CYCLESINTERVAL, TEILER, TIMEOUT, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1, 0, 1)", "p12agent", "p12SnmpIn", "1.3.6.1.4.1.99.1")
         Exec("INSERT INTO TCONFIGSNMPWRITEADDR (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12agent", "p12SnmpOut", "1.3.6.1.4.1.99.2")
+        Exec("INSERT INTO TCONFIGSNMPWRITEADDR (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12agent", "p12SnmpInt", "1.3.6.1.4.1.99.3")
         Dim agent As New Net.IPEndPoint(Net.IPAddress.Loopback, 16161)
-        Dim community As New Lextm.SharpSnmpLib.OctetString("public")
-        Lextm.SharpSnmpLib.Messaging.Messenger.Set(Lextm.SharpSnmpLib.VersionCode.V2, agent, community,
-            {New Lextm.SharpSnmpLib.Variable(New Lextm.SharpSnmpLib.ObjectIdentifier("1.3.6.1.4.1.99.1"), New Lextm.SharpSnmpLib.Integer32(42))}, 1000)
+        Dim community As New OctetString("public")
+        Dim oid = Function(n As Integer) New ObjectIdentifier("1.3.6.1.4.1.99." & n)
+        Dim agentValue = Function(n As Integer) Messenger.Get(VersionCode.V2, agent, community, {New Variable(oid(n), Nothing)}, 1000)(0).Data
+        Messenger.Set(VersionCode.V2, agent, community, {New Variable(oid(1), New Integer32(42)), New Variable(oid(2), New Null), New Variable(oid(3), New Null)}, 1000)
 
         ' The module's switch (XNSystem SNMPManager_activ) is read on (re)load of the host.
         _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
         HostFixture.WaitFor(Function() Value("p12SnmpIn") = 42, 20000)
 
+        ' A Numeric data point goes out as the bytes of its Double, an Integer one as Integer32.
         _Cache.MacroWert("p12SnmpOut") = 7.5
-        HostFixture.WaitFor(Function()
-                                Try
-                                    Dim v = Lextm.SharpSnmpLib.Messaging.Messenger.Get(Lextm.SharpSnmpLib.VersionCode.V2, agent, community,
-                                        {New Lextm.SharpSnmpLib.Variable(New Lextm.SharpSnmpLib.ObjectIdentifier("1.3.6.1.4.1.99.2"), Nothing)}, 1000)
-                                    Return BitConverter.ToDouble(CType(v(0).Data, Lextm.SharpSnmpLib.OctetString).GetRaw(), 0) = 7.5
-                                Catch ex As InvalidOperationException
-                                    Return False
-                                End Try
-                            End Function, 20000)
+        HostFixture.WaitFor(Function() TypeOf agentValue(2) Is OctetString AndAlso BitConverter.ToDouble(CType(agentValue(2), OctetString).GetRaw(), 0) = 7.5, 20000)
+        _Cache.MacroWert("p12SnmpInt") = 9
+        HostFixture.WaitFor(Function() TypeOf agentValue(3) Is Integer32 AndAlso agentValue(3).ToString() = "9", 20000)
     End Sub
 
     <Fact>
