@@ -86,6 +86,7 @@ Public Class DeviceModuleTests
                            Return b(0)
                        End Function
         _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
+        _Cache.MacroWert("p12S7Bit3") = 0 : _Cache.MacroWert("p12S7Bit0") = 0
 
         _Cache.MacroWert("p12S7Bit3") = 1
         HostFixture.WaitFor(Function() readByte() = &H8, 20000)
