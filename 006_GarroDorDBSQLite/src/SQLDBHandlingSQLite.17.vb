@@ -139,8 +139,6 @@ Partial Public Class SQLDBHandlingSQLite
                 If Not (IsDBNull(r.Item("standardize"))) Then NeuralNetConfig.Standardize = Convert.ToBoolean(r.Item("standardize"))
                 If Not (IsDBNull(r.Item("isactive"))) Then NeuralNetConfig.IsActive = Convert.ToInt32(r.Item("isactive"))
                 If Not (IsDBNull(r.Item("trainrowpercent"))) Then NeuralNetConfig.TrainRowPercent = Convert.ToDouble(r.Item("trainrowpercent"))
-                ' DirectCast needs the reader value to already be a boxed DateInterval; it does
-                ' not convert from another numeric type.
                 If Not (IsDBNull(r.Item("traininterval"))) Then NeuralNetConfig.TrainInterval = CType(r.Item("traininterval"), DateInterval)
                 If Not (IsDBNull(r.Item("trainintervalamount"))) Then NeuralNetConfig.TrainIntervalAmount = Convert.ToInt32(r.Item("trainintervalamount"))
                 ' Convert.ToDateTime parses a stored text date with the current culture.
