@@ -46,7 +46,7 @@ namespace WebSockets.Common
         public double PartnerWebsocketVersion { get; set; }
         public DateTime ConnectTimeStamp { get; set; } = DateTime.Now;
         public enumSimonTyp SimonClientType { get; set; }
-        public bool ReceiveDKs { get; set; }
+        public bool ReceiveDKs { get; set; } = true;
 
         public void SendJObjectAfterEncryption(JObject obj)
         {

@@ -9,7 +9,7 @@ Imports Simon_MobileAppWebsocketVBHandler
 Imports WebSockets.Common
 Imports Xunit
 
-''' <summary>A client on the host's websocket (127.0.0.1): login, init config, a data point created, posted and read back.</summary>
+''' <summary>A client on the host's websocket (127.0.0.1): login, init config, data points created, posted, read back and pushed, saved and reloaded, host version.</summary>
 <Collection("Host")>
 Public Class HostWebsocketTests
     Implements IDisposable
@@ -111,5 +111,59 @@ Public Class HostWebsocketTests
         Request("postdk", New Dictionary(Of String, String) From {{"d", name & "|1"}}, 500)
         Dim cache = HostService.Services.GetRequiredService(Of clsCache)()
         Assert.False(cache.NewDKCacheDictionary.ContainsKey(name))
+    End Sub
+
+    <Fact>
+    Public Sub RequestDKsCompAnswersWithTheSystemDataPoints()
+        Dim answer = Request("requestdkscomp", New Dictionary(Of String, String) From {{"v", "*"}})
+        Dim dks = modWebsocket.DecompressAndDeserialize(Of ObservableCollection(Of clsDataKonfig))(CStr(answer("datenpunkte")))
+        Assert.Contains(dks, Function(d) d.sName = "xNetStartUpLog")
+    End Sub
+
+    <Fact>
+    Public Sub PostedValueIsPushedAsRealtimeDKToASecondClient()
+        Dim name = "WsPush_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim dk As New clsDataKonfig With {.ID = -1, .sName = name, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric}
+        Request("createdk", New Dictionary(Of String, String) From {{"v", modWebsocket.CompressString(modSerialization.Serialize(New List(Of clsDataKonfig) From {dk}))}}, 2000)
+        HostFixture.WaitFor(Function() HostService.Services.GetRequiredService(Of clsCache)().NewDKCacheDictionary.ContainsKey(name), 10000)
+
+        Dim second As New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = _Fixture.WebPort,
+                                      .logginObj = New WebSocketLogger(New clsMainLogger(False, False, "HostWebsocketTests2"))})
+        second.ChangeSyncContext(Nothing)
+        Dim pushed As String = Nothing
+        AddHandler second.JObjectReceived, Sub(s As Object, e As JObject)
+                                               If String.Equals(CStr(e("m")), "realtimedk", StringComparison.OrdinalIgnoreCase) AndAlso CStr(e("d")).StartsWith(name & "|") Then pushed = CStr(e("d"))
+                                           End Sub
+        second.InitConnection()
+        Try
+            Assert.True(SpinWait.SpinUntil(Function() second.ConnectionUsable, 10000))
+            Request("postdk", New Dictionary(Of String, String) From {{"d", name & "|" & 7.5.ToString(_WebsocketCulture)}}, 500)
+            HostFixture.WaitFor(Function() pushed IsNot Nothing, 10000)
+            Assert.Equal(name & "|" & 7.5.ToString(_WebsocketCulture), pushed)
+        Finally
+            second.ManuallyClose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SavedDataPointIsThereAfterReloadHost()
+        Dim name = "WsSaved_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        ' save_datakonfigs takes the full list: points left out are deleted from TDATAKONFIG.
+        Dim answer = Request("requestdkscomp", New Dictionary(Of String, String) From {{"v", "*"}})
+        Dim dks = modWebsocket.DecompressAndDeserialize(Of ObservableCollection(Of clsDataKonfig))(CStr(answer("datenpunkte")))
+        dks.Add(New clsDataKonfig With {.ID = 0, .sName = name, .Bez = "saved", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric})
+        Request("save_datakonfigs", New Dictionary(Of String, String) From {{"value", modSerialization.Serialize(dks)}}, 2000)
+        Request("reloadhost", New Dictionary(Of String, String), 500)
+
+        HostFixture.WaitFor(Function() HostService.Services.GetRequiredService(Of clsCache)().NewDKCacheDictionary.ContainsKey(name), 30000)
+        Dim db = HostService.Services.GetRequiredService(Of SIMON.IDBHandler)()
+        Assert.Equal("saved", db.DataKonfigs.LoadDataKonfig()(name).Bez)
+    End Sub
+
+    <Fact>
+    Public Sub RequestHostVersionAnswersTheVersion()
+        Dim answer = Request("requesthostversion", New Dictionary(Of String, String))
+        Assert.Equal("hostversion", CStr(answer("m")))
+        Assert.Equal("1.0.0", CStr(answer("d")))
     End Sub
 End Class
