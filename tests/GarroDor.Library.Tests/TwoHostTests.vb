@@ -89,4 +89,31 @@ Public Class TwoHostTests
             End Try
         End Try
     End Sub
+
+    <Fact>
+    Public Sub RouterClientDialsTheRouterSetOnThisMachine()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim xn = HostService.Services.GetRequiredService(Of SIMON.IDBHandler)().XNSystem
+        Dim reload = HostService.Services.GetRequiredService(Of IHostReloadService)()
+        Dim wsModule = CType(HostService.Services.GetRequiredService(Of IHostModuleFactory)().Modules_TryGetSingle(SiMonModuleID.HostWebSocket), WebSocketModule)
+        Try
+            ' Without a target network the router stays off; with one, the host dials targetrouter (here 127.0.0.1).
+            xn.updatexnsystem("tdb", "TwoHostNet")
+            xn.updatexnsystem("targetrouter", "127.0.0.1")
+            xn.updatexnsystem("routerport", CType(listener.LocalEndpoint, Net.IPEndPoint).Port.ToString())
+            xn.updatexnsystem("router_connection_is_secure", "0")
+            reload.ReloadHost().Wait()
+            wsModule.InitRouterClient()
+            Dim accept = listener.AcceptTcpClientAsync()
+            Assert.True(accept.Wait(10000))
+            Dim line = New StreamReader(accept.Result.GetStream()).ReadLine()
+            Assert.StartsWith("GET /router", line)
+        Finally
+            wsModule.unloadRouterClient()
+            xn.updatexnsystem("tdb", "")
+            reload.ReloadHost().Wait()
+            listener.Stop()
+        End Try
+    End Sub
 End Class
