@@ -1,0 +1,32 @@
+using System.Text;
+using CryptoLib;
+using SiMon_Common.Services;
+using SiMon_Common.Utility;
+using Xunit;
+
+public class CommonTests
+{
+    [Fact]
+    public void CryptoServiceDecryptsAsciiBytesOfACipherAndGivesNullForBlankInput()
+    {
+        ICrypt crypt = new CryptWithSalt(SecureStrings.ConvertToSecureString("pass"), SecureStrings.ConvertToSecureString("saltsalt"));
+        var service = new DefaultCryptoService(crypt);
+        Assert.Equal("geheim", service.Decrypt(Encoding.ASCII.GetBytes(crypt.Encrypt("geheim"))));
+        Assert.Null(service.Decrypt(Encoding.ASCII.GetBytes("  ")));
+    }
+
+    [Fact]
+    public void RandomGeneratorRepeatsForOneSeedAndGivesValidSubnetMasks()
+    {
+        var a = new RandomGeneratorService(42);
+        var b = new RandomGeneratorService(42);
+        Assert.Equal(Enumerable.Range(0, 5).Select(_ => a.GetIPv4()), Enumerable.Range(0, 5).Select(_ => b.GetIPv4()));
+        Assert.Equal(a.Sha1Generator.Next(), b.Sha1Generator.Next());
+        for (var i = 0; i < 50; i++)
+        {
+            var bits = a.GetIPv4SubnetMask().Split('.').Aggregate(0u, (acc, x) => (acc << 8) | byte.Parse(x));
+            Assert.Equal(0u, ~bits & (~bits + 1)); // ones only on the left: no 1 after a 0
+            Assert.InRange(a.GetPort(), 0, 65535);
+        }
+    }
+}
