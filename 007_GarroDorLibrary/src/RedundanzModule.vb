@@ -96,6 +96,8 @@ Public Class RedundanzModule
             ' The ping check stays off until the role exchange completes in
             ' redundanzClient_TextFrame.
             client.skipPingTimer = True
+            ' Handlers and timer are in place before the client dials the partner.
+            client.InitConnection()
         Catch ex As Exception
             LogError(ex, False, False)
         End Try
@@ -365,7 +367,7 @@ Public Class RedundanzModule
                             Select Case dk.valuetyp
                                 Case clsDataKonfig.DataKonfigTyp._Bool
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, 0, messageinhalt, 0, "", True, False, Nothing, Date.MinValue)
-                                Case clsDataKonfig.DataKonfigTyp._Numeric
+                                Case clsDataKonfig.DataKonfigTyp._Integer
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, messageinhalt, 0, 0, "", True, False, Nothing, Date.MinValue)
                                 Case clsDataKonfig.DataKonfigTyp._Numeric
                                     cacheinstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, timestamp, 0, 0, messageinhalt, "", True, False, Nothing, Date.MinValue)

@@ -19,8 +19,8 @@ Public Class TwoHostTests
         _Fixture = fixture
     End Sub
 
-    ''' <summary>Starts host B from host/bin in its own folder with its own simon.jini.</summary>
-    Private Shared Function StartHostB(folder As String, port As Integer) As Process
+    ''' <summary>Starts a host from host/bin in its own folder with its own simon.jini (inside network namespace netns when given).</summary>
+    Private Shared Function StartHost(folder As String, port As Integer, Optional netns As String = Nothing) As Process
         Dim root = AppContext.BaseDirectory
         While Not File.Exists(Path.Combine(root, "SiMon.sln")) : root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar)) : End While
         Dim bin = Path.Combine(root, "host", "bin", "Debug", "net10.0")
@@ -29,7 +29,8 @@ Public Class TwoHostTests
             Directory.CreateDirectory(Path.GetDirectoryName(target))
             File.Copy(f, target, True)
         Next
-        Dim psi As New ProcessStartInfo("dotnet", $"GarroDor.Host.dll LOCALINI WEBIP:127.0.0.1 WEBPORT:{port}") With {.WorkingDirectory = folder, .RedirectStandardOutput = True}
+        Dim args = $"GarroDor.Host.dll LOCALINI WEBIP:127.0.0.1 WEBPORT:{port}"
+        Dim psi As New ProcessStartInfo(If(netns Is Nothing, "dotnet", "ip"), If(netns Is Nothing, args, $"netns exec {netns} dotnet {args}")) With {.WorkingDirectory = folder, .RedirectStandardOutput = True}
         Dim p = Process.Start(psi)
         p.BeginOutputReadLine()
         Return p
@@ -58,7 +59,7 @@ Public Class TwoHostTests
         Dim name = "TwoHost_" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim folder = Path.Combine(Path.GetTempPath(), "simon-hostb-" & Path.GetRandomFileName())
         Dim port = HostFixture.FreePort()
-        Dim hostB = StartHostB(folder, port)
+        Dim hostB = StartHost(folder, port)
         Dim clientA As clsWSClient = Nothing, clientB As clsWSClient = Nothing
         Try
             clientB = Connect(port)
@@ -116,4 +117,86 @@ Public Class TwoHostTests
             listener.Stop()
         End Try
     End Sub
+
+    Private Shared Sub Run(command As String)
+        Using p = Process.Start("ip", command)
+            p.WaitForExit()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A redundant pair: both hosts list "A|B". A (this machine's namespace) serves 127.0.0.1:80; B runs in its own
+    ''' network namespace joined to A by a veth pair (198.18.77.1 = A, 198.18.77.2 = B), as two machines would.
+    ''' A starts first and becomes master; B, started later, stays slave and takes A's values over.
+    ''' </summary>
+    <Fact>
+    Public Sub RedundantPairSlaveTakesOverMasterValues()
+        Dim name = "Redundanz_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim tag = Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim ns = "simon-" & tag
+        Dim folderA = Path.Combine(Path.GetTempPath(), "simon-hosta-" & Path.GetRandomFileName())
+        Dim folderB = Path.Combine(Path.GetTempPath(), "simon-hostb-" & Path.GetRandomFileName())
+        Dim hostA As Process = Nothing, hostB As Process = Nothing, client As clsWSClient = Nothing
+        Try
+            ' A first runs alone to make the database: the data point and the redundancy addresses, set as a client sets them.
+            Dim port = HostFixture.FreePort()
+            hostA = StartHost(folderA, port)
+            client = Connect(port)
+            CreateDK(client, name)
+            Dim xn As New ObservableCollection(Of clsXNSystem) From {New clsXNSystem With {.BEZ = "redundanz_ip", .WERTTEXT = "198.18.77.1|198.18.77.2"}}
+            Send(client, "save_xnsystem", New Dictionary(Of String, String) From {{"value", modSerialization.Serialize(xn)}})
+            Dim configA = Path.Combine(folderA, "simon_config.db")
+            HostFixture.WaitFor(Function() ReadConfig(configA, "SELECT COUNT(*) FROM xnsystemconfig WHERE BEZ = 'redundanz_ip' AND WERTTEXT <> ''", Nothing) = "1" AndAlso
+                                           ReadConfig(configA, "SELECT COUNT(*) FROM TDATAKONFIG WHERE SNAME = @p", name) = "1", 20000)
+            client.ManuallyClose()
+            hostA.Kill(True)
+            hostA.WaitForExit()
+            Directory.CreateDirectory(folderB)
+            For Each dbFile In {"simon_config.db", "simon_history.db"}
+                File.Copy(Path.Combine(folderA, dbFile), Path.Combine(folderB, dbFile))
+            Next
+
+            Run($"netns add {ns}")
+            Run($"link add sim{tag}a type veth peer name sim{tag}b netns {ns}")
+            Run($"addr add 198.18.77.1/30 dev sim{tag}a")
+            Run($"link set sim{tag}a up")
+            Run($"-n {ns} addr add 198.18.77.2/30 dev sim{tag}b")
+            Run($"-n {ns} link set sim{tag}b up")
+            Run($"-n {ns} link set lo up")
+
+            hostA = StartHost(folderA, port)
+            ' In redundancy mode the web server listens on port 80, where the partner dials it.
+            client = Connect(80)
+            hostB = StartHost(folderB, HostFixture.FreePort(), ns)
+            Dim configB = Path.Combine(folderB, "simon_config.db")
+            HostFixture.WaitFor(Function()
+                                    Send(client, "postdk", New Dictionary(Of String, String) From {{"d", name & "|7"}})
+                                    Thread.Sleep(1000)
+                                    Return ReadConfig(configB, "SELECT LASTVALUENUMERIC FROM TDATAKONFIG WHERE SNAME = @p", name) = "7"
+                                End Function, 60000)
+        Finally
+            client?.ManuallyClose()
+            For Each p In {hostA, hostB}
+                If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill(True) : p.WaitForExit()
+            Next
+            Run($"netns del {ns}")
+            For Each f In {folderA, folderB}
+                Try
+                    Directory.Delete(f, True)
+                Catch ex As IOException
+                End Try
+            Next
+        End Try
+    End Sub
+
+    Private Shared Function ReadConfig(file As String, sql As String, parameter As String) As String
+        Using con As New Microsoft.Data.Sqlite.SqliteConnection($"Data Source={file};Mode=ReadOnly;Pooling=False")
+            con.Open()
+            Using cmd = con.CreateCommand()
+                cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@p", If(parameter, ""))
+                Return Convert.ToString(cmd.ExecuteScalar(), Globalization.CultureInfo.InvariantCulture)
+            End Using
+        End Using
+    End Function
 End Class
