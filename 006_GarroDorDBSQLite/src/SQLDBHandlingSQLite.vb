@@ -162,12 +162,10 @@ Partial Public Class SQLDBHandlingSQLite
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@refid", dk.ID)
 
-            ' BETWEEN includes both ends. Datum is compared as text, so Von.ToString and
-            ' Bis.ToString must produce the same format as the stored Datum values for the
-            ' comparison to follow time order.
+            ' BETWEEN includes both ends.
             cmd.CommandText &= " AND (Datum BETWEEN @von AND @bis)"
-            cmd.Parameters.AddWithValue("@von", Von.ToString)
-            cmd.Parameters.AddWithValue("@bis", Bis.ToString)
+            cmd.Parameters.AddWithValue("@von", Von)
+            cmd.Parameters.AddWithValue("@bis", Bis)
 
             result = Convert.ToInt32(cmd.ExecuteScalar())
         Catch ex As Exception

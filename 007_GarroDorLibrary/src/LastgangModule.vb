@@ -34,7 +34,7 @@ Public Class LastgangModule
     ''' <summary>
     ''' This is a thread-safe store of all loaded profiles, searched by name through enumeration.
     ''' </summary>
-    Private _LastgangCollection As New BlockingCollection(Of clsLastgang)
+    Private _LastgangCollection As BlockingCollection(Of clsLastgang)
 
     ' Nachkommastellen für Kalkulationen, danach wird gerundet
     Private decimalPlaces As Integer = 4
@@ -43,6 +43,7 @@ Public Class LastgangModule
 
     Public Sub New(cacheinstance As clsCacheBase, hostModules As IHostModuleFactory)
         MyBase.New(cacheinstance)
+        _LastgangCollection = HostCacheInstance.LastgangCollection
         _HostModules = hostModules
     End Sub
 
@@ -138,11 +139,12 @@ Public Class LastgangModule
 
             lastgang.CalculatedValues = calculatedValues
 
-            ' The stored string now holds percentages, and at the next load these become both
-            ' ParsedValues and CalculatedValues.
+            ' The stored string now holds percentages, and ParsedValues is parsed from it as at
+            ' load.
             Dim calculations = CalculationsToString(calculatedValues)
 
             SaveLastgang(lastgangSName, lastgang.RefSName, lastgang.Bez, calculations, Date.Now, lastgang.CalcIntervalBegin, lastgang.CalcIntervalEnd, lastgang.CalcMode, lastgang.AutoCalc)
+            lastgang.ParsedValues = ParseCalculationStringToArray(lastgang)
 
         Catch ex As Exception
             LogError(ex)
@@ -159,9 +161,6 @@ Public Class LastgangModule
             Dim lastgang As clsLastgang = _LastgangCollection.FirstOrDefault(Function(x) x.SName.Equals(lastgangSName))
 
             If lastgang Is Nothing Then Return -1
-            ' BerechneLastgang updates only CalculatedValues and the stored string, so this lookup
-            ' sees the new profile only after ParsedValues is rebuilt by a reload or
-            ' SaveLastgangSummenwerte.
             If lastgang.ParsedValues Is Nothing Then Return -1
 
             'wochentag ermitteln

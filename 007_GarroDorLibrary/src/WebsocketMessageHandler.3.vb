@@ -114,7 +114,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         For i As Integer = 0 To names.Count - 1
             Dim parameterName As String = "@sname" & i.ToString()
             placeholders.Add(parameterName)
-            parameters.Add(New FbParameter(parameterName, names(i)))
+            parameters.Add(_DB.Queries.GetDBParameter(parameterName, names(i)))
         Next
 
         _DB.Queries.DoExecuteNonQuery("DELETE FROM TMACROS WHERE SNAME IN (" & String.Join(", ", placeholders) & ")", DBConnectionType.Config, parameters)
@@ -125,7 +125,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         ' The same holds for every handler here.
         Dim receivedValue As String = messageArgs.MyData.GetValue("value").ToString
 
-        Dim parameters As New List(Of DbParameter) From {New FbParameter("@orgname", receivedValue)}
+        Dim parameters As New List(Of DbParameter) From {_DB.Queries.GetDBParameter("@orgname", receivedValue)}
         _DB.Queries.DoExecuteNonQuery("DELETE FROM TBILDER Where orgname=@orgname", DBConnectionType.Config, parameters)
 
         ' The delete sends no answer back. Every row whose orgname equals the received value

@@ -61,7 +61,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
             Dim escapedName As String = If(Item.sName, "").Replace("'", "''")
 
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & escapedName & "'", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE REFEXPORT = '" & escapedName & "'", DBConnectionType.Config, Nothing)
             _DB.Exports.schreibeExport(Item)
 
             If String.IsNullOrEmpty(ExportsToKeep) Then
@@ -73,7 +73,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         If Not String.IsNullOrEmpty(ExportsToKeep) Then
             _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE REFEXPORT NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TEXPORT", DBConnectionType.Config)
             _DB.Queries.DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.Config)
@@ -91,7 +91,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
             Dim escapedName As String = If(Item.sName, "").Replace("'", "''")
 
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & escapedName & "'", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE REFEXPORT = '" & escapedName & "'", DBConnectionType.Config, Nothing)
             _DB.Exports.schreibeExport(Item)
 
             If String.IsNullOrEmpty(ExportsToKeep) Then
@@ -103,7 +103,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
         If Not String.IsNullOrEmpty(ExportsToKeep) Then
             _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
-            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE REFEXPORT NOT IN (" & ExportsToKeep & ")", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TEXPORT", DBConnectionType.Config)
             _DB.Queries.DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.Config)
@@ -295,7 +295,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
                     Dim binary As String = ""
 
                     If Not String.IsNullOrEmpty(BildName) Then
-                        Dim TMP As clsBilder = Bilder.FirstOrDefault(Function(p) p.Bez = BildName)
+                        Dim TMP As clsBilder = Bilder.FirstOrDefault(Function(p) p.Bez = BildName OrElse p.Orgname = BildName)
 
                         If Not IsNothing(TMP) Then
                             Try

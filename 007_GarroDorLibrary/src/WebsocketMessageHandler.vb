@@ -98,6 +98,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         {"reloadhost", AddressOf ReloadHost},
         {"requestapiinitcomp", AddressOf RequestAPIInitComp},
         {"requestappini", AddressOf RequestAppIni},
+        {"requestinitappcomp", AddressOf RequestAppIni},
         {"requestdebugtest", AddressOf RequestDebugTest},
         {"requestdiagramm", AddressOf RequestDiagramm},
         {"requestdiagrammcomp", AddressOf RequestDiagrammComp},
