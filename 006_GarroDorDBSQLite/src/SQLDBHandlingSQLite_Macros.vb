@@ -334,7 +334,7 @@ Partial Public Class SQLDBHandlingSQLite
             cmdDB.Parameters.AddWithValue("@paramName09", MacroVorlage.paramName09)
             cmdDB.Parameters.AddWithValue("@paramName10", MacroVorlage.paramName10)
             ' i can be greater than 1 when several templates share the same sName.
-            Dim i As Integer = cmdDB.ExecuteNonQuery()
+            Dim i As Integer = cmdDB.NullsAsDBNull.ExecuteNonQuery()
 
             ' An UPDATE in SQLite counts every row whose sName matched, even when the stored
             ' values were already equal, so 0 here means only that no template of that name exists
@@ -342,7 +342,7 @@ Partial Public Class SQLDBHandlingSQLite
             If i = 0 Then
                 ' Es gibt noch keine Macrovorlage --> INSERT
                 cmdDB.CommandText = String.Format("INSERT INTO {0} (sName,MacroText,MacroXAML,paramName01,paramName02,paramName03,paramName04,paramName05,paramName06,paramName07,paramName08,paramName09,paramName10) VALUES (@sName,@MacroText,@MacroXAML,@paramName01,@paramName02,@paramName03,@paramName04,@paramName05,@paramName06,@paramName07,@paramName08,@paramName09,@paramName10) returning ID", "TMACROVORLAGEN")
-                Dim tmpID As Int64 = Convert.ToInt64(cmdDB.ExecuteScalar)
+                Dim tmpID As Int64 = Convert.ToInt64(cmdDB.NullsAsDBNull.ExecuteScalar)
 
                 MacroVorlage.ID = tmpID
                 ' The ID comes from "returning ID". A result that is not positive is reported as 0
@@ -405,7 +405,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' This must remain the exact opposite of the ID > 0 test above, so that the INSERT
             ' text is always run with ExecuteScalar and the UPDATE text with ExecuteNonQuery.
             If MacroVorlage.ID < 1 Then
-                Dim tmpID As Int64 = Convert.ToInt64(cmdDB.ExecuteScalar)
+                Dim tmpID As Int64 = Convert.ToInt64(cmdDB.NullsAsDBNull.ExecuteScalar)
 
                 MacroVorlage.ID = tmpID
 
@@ -415,7 +415,7 @@ Partial Public Class SQLDBHandlingSQLite
                     Return 0
                 End If
             Else
-                Dim i As Integer = cmdDB.ExecuteNonQuery()
+                Dim i As Integer = cmdDB.NullsAsDBNull.ExecuteNonQuery()
                 Return i
             End If
 
