@@ -168,9 +168,9 @@ Partial Public Class SQLDBHandlingFirebird
             ' An ID of zero or less marks a network that has not been stored yet. Any positive ID
             ' takes the update path.
             If NeuralNet.ID <= 0 Then
-                objCMDMain.CommandText = "INSERT INTO TNeuralNetworkBase (sname, bez, inputdk, inputneurons, neurontypes, hiddencount, learningrate, momentum, epochs, outputmultiplier, weights, stdmeans, stddev, stddistinct, standardize, isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate, datafunc) VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, @hiddencount, @learningrate, @momentum, @epochs, @outputmultiplier, @weights, @stdmeans, @stddev, @stddistinct, @standardize, @isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate) returning ID"
+                objCMDMain.CommandText = "INSERT INTO TNeuralNetworkBase (sname, bez, inputdk, inputneurons, neurontypes, hiddencount, learningrate, momentum, epochs, weights, stdmeans, stddev, stddistinct, standardize, isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate) VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, @hiddencount, @learningrate, @momentum, @epochs, @weights, @stdmeans, @stddev, @stddistinct, @standardize, @isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate) returning ID"
             Else
-                objCMDMain.CommandText = "UPDATE TNeuralNetworkBase SET sname=@sname, bez=@bez, inputdk=@inputdk, inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, outputmultiplier=@outputmultiplier, weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct==@stddistinct, standardize=@standardize, isactive=@isactive, trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where name=@name"
+                objCMDMain.CommandText = "UPDATE TNeuralNetworkBase SET sname=@sname, bez=@bez, inputdk=@inputdk, inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct, standardize=@standardize, isactive=@isactive, trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where id=@id"
             End If
 
             objCMDMain.Parameters.Clear()
@@ -193,6 +193,7 @@ Partial Public Class SQLDBHandlingFirebird
             objCMDMain.Parameters.AddWithValue("@traininterval", NeuralNet.TrainInterval)
             objCMDMain.Parameters.AddWithValue("@trainintervalamount", NeuralNet.TrainIntervalAmount)
             objCMDMain.Parameters.AddWithValue("@trainlastdate", NeuralNet.TrainLastDate)
+            objCMDMain.Parameters.AddWithValue("@id", NeuralNet.ID)
 
             ' This test has to agree with the one that chose the SQL text, because only the insert
             ' text returns a value for ExecuteScalar.

@@ -170,9 +170,9 @@ Partial Public Class SQLDBHandlingSQLite
             ' An ID of zero or less marks a network that has no row yet, so it is inserted;
             ' otherwise the existing row is updated.
             If NeuralNet.ID <= 0 Then
-                theQuery.CommandText = $"INSERT INTO {NeuralNetworkTables.Config} (sname, bez, inputdk, inputneurons, neurontypes, hiddencount, learningrate, momentum, epochs, outputmultiplier, weights, stdmeans, stddev, stddistinct, standardize, isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate, datafunc) VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, @hiddencount, @learningrate, @momentum, @epochs, @outputmultiplier, @weights, @stdmeans, @stddev, @stddistinct, @standardize, @isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate) returning ID"
+                theQuery.CommandText = $"INSERT INTO {NeuralNetworkTables.Config} (sname, bez, inputdk, inputneurons, neurontypes, hiddencount, learningrate, momentum, epochs, weights, stdmeans, stddev, stddistinct, standardize, isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate) VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, @hiddencount, @learningrate, @momentum, @epochs, @weights, @stdmeans, @stddev, @stddistinct, @standardize, @isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate) returning ID"
             Else
-                theQuery.CommandText = $"UPDATE {NeuralNetworkTables.Config} SET sname=@sname, bez=@bez, inputdk=@inputdk, inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, outputmultiplier=@outputmultiplier, weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct==@stddistinct, standardize=@standardize, isactive=@isactive, trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where name=@name"
+                theQuery.CommandText = $"UPDATE {NeuralNetworkTables.Config} SET sname=@sname, bez=@bez, inputdk=@inputdk, inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct, standardize=@standardize, isactive=@isactive, trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where id=@id"
             End If
 
             theQuery.Parameters.Clear()
@@ -195,14 +195,15 @@ Partial Public Class SQLDBHandlingSQLite
             theQuery.Parameters.AddWithValue("@traininterval", NeuralNet.TrainInterval)
             theQuery.Parameters.AddWithValue("@trainintervalamount", NeuralNet.TrainIntervalAmount)
             theQuery.Parameters.AddWithValue("@trainlastdate", NeuralNet.TrainLastDate)
+            theQuery.Parameters.AddWithValue("@id", NeuralNet.ID)
             If NeuralNet.ID <= 0 Then
                 ' ExecuteScalar yields the ID from the RETURNING clause; storing it on the object
                 ' sends the next save down the UPDATE branch.
-                NeuralNet.ID = Convert.ToInt32(theQuery.ExecuteScalar())
+                NeuralNet.ID = Convert.ToInt32(theQuery.NullsAsDBNull.ExecuteScalar())
                 Return 1
             Else
                 ' Returns the number of rows changed, which is 0 when no row matched.
-                Return theQuery.ExecuteNonQuery()
+                Return theQuery.NullsAsDBNull.ExecuteNonQuery()
             End If
         Catch ex As Exception
             LogError(ex, True, False)

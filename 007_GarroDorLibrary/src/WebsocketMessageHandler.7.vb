@@ -274,6 +274,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         _DB.Queries.DeleteAllFromTable("TNEURALNETWORKBASE", DBConnectionType.Config)
 
         For Each MyItem In NeuralNet
+            MyItem.ID = 0
             _DB.NeuralNet.schreibeNeuralNetwork(MyItem)
         Next
 

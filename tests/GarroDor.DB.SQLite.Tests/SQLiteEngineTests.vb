@@ -122,6 +122,17 @@ Public Class SQLiteEngineTests
     End Sub
 
     <Fact>
+    Public Sub NeuralNetNotTrainedYet_IsInsertedThenUpdatedInItsRow()
+        Dim db = OpenDb()
+        Dim net As New clsConfigNeuralNet With {.sname = "NN1", .bez = "first"} ' no weights yet: Nothing, stored as NULL
+        Assert.Equal(1, db.schreibeNeuralNetwork(net))
+        Assert.True(net.ID > 0)
+        net.bez = "second"
+        Assert.Equal(1, db.schreibeNeuralNetwork(net))
+        Assert.Equal("second", Assert.Single(db.LoadNeuralNetConfig()).bez)
+    End Sub
+
+    <Fact>
     Public Sub MemoryStore_AnswersAsNullStore()
         Dim mem As New SQLDBHandlingMemory(New clsIniOutput(), New DBHandlerServiceManager(Nothing, Nothing, _StackCache, New DBCache(), Nothing, Nothing), CallBaseInit:=False)
         Assert.Empty(mem.LoadUser())
