@@ -196,9 +196,9 @@ Partial Public Class SQLDBHandlingFirebird
             xcmd.ExecuteNonQuery()
             xcmd.CommandText = "CREATE INDEX ""INDEXSNAMEDATAKONFIG"" ON ""TDATAKONFIG"" (""SNAME"")"
             xcmd.ExecuteNonQuery()
-            ' The name RDB$1 is fixed text here. Its creation follows the TDATAKONFIG indexes in
-            ' the same Try, so it is skipped whenever either of those fails.
-            xcmd.CommandText = "CREATE UNIQUE INDEX ""RDB$1"" ON ""TLASTGANG"" (""ID"")"
+            ' The TLASTGANG index follows the TDATAKONFIG indexes in the same Try, so it is
+            ' skipped whenever either of those fails.
+            xcmd.CommandText = "CREATE UNIQUE INDEX ""INDEXUNIQUEIDLASTGANG"" ON ""TLASTGANG"" (""ID"")"
             xcmd.ExecuteNonQuery()
 
         Catch ex As Exception

@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _myFBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Dim _myFBDataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
-            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
+            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.History, True, "")
             _myFBCommand.CommandText = "SELECT"
             ' FIRST @TOPN and its parameter are both added only when TOP > 0; keep both checks
             ' in step or the placeholder has no value. With no ORDER BY, which N rows come
@@ -142,7 +142,7 @@ Partial Public Class SQLDBHandlingFirebird
             _myFBCommand.Parameters.AddWithValue("@ID", ID)
             _myFBCommand.Parameters.AddWithValue("@VONDATE", Von)
             _myFBCommand.Parameters.AddWithValue("@BISDATE", Bis)
-            _myFBDataReader = DoFBExecuteReader(_myFBCommand.CommandText, _myFBCommand, DBConnectionType.Config)
+            _myFBDataReader = DoFBExecuteReader(_myFBCommand.CommandText, _myFBCommand, DBConnectionType.History)
             ' The type is looked up once and reused for every row.
             Dim _WertTyp As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
             Dim _DataWerte As New clsValueDate
@@ -239,7 +239,7 @@ Partial Public Class SQLDBHandlingFirebird
             _myFBCommand.Parameters.AddWithValue("@BISDATE", Bis)
             ' The header is set before the query runs, so a failed query still returns it.
             _myDT = "refID;Datum;Wert"
-            _myFBDataReader = DoFBExecuteReader(_myFBCommand.CommandText, _myFBCommand, DBConnectionType.Config)
+            _myFBDataReader = DoFBExecuteReader(_myFBCommand.CommandText, _myFBCommand, DBConnectionType.History)
             While _myFBDataReader.Read
                 If Not IsDBNull(_myFBDataReader("Txt")) Then
                     _myDT &= Environment.NewLine & Convert.ToString(_myFBDataReader("Txt"))
@@ -272,7 +272,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _myFBDataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
             Dim _WertTyp As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
-            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
+            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.History, True, "")
             _myFBCommand.CommandText = "SELECT"
             If TOP > 0 Then
                 _myFBCommand.CommandText &= " FIRST @TOPN"
@@ -342,7 +342,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _myFBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Dim _myFBDataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
-            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
+            _myFBCommand.Connection = GetNewFBConnection(DBConnectionType.History, True, "")
             _myFBCommand.CommandText = ""
 
             Dim _SQLTEXT As String = "SELECT "

@@ -20,33 +20,38 @@ End Class
 ''' <summary>
 ''' Runs against the Firebird 3 server that .ci/firebird.sh installs and starts; it reads
 ''' SIMON_FB_DATABASE and SIMON_FB_PASSWORD (SIMON_FB_HOST, SIMON_FB_USER: 127.0.0.1, SYSDBA)
-''' and does nothing when they are unset.
+''' and does nothing when they are unset. Config and history go to two databases, as simon.jini's
+''' DBNameC and DBNameH set them: SIMON_FB_DATABASE and a .history.fdb beside it.
 ''' </summary>
 Public Class FirebirdEngineTests
     Private ReadOnly _StackCache As New DBStackCache()
     Private _Db As SQLDBHandlingBase
 
     <Fact>
-    Public Sub EmptyDatabase_GetsSchema_ValueAndUserAreWrittenAndReadBack()
+    Public Sub EmptyDatabases_GetSchema_ValueUserAndNeuralNetAreWrittenAndReadBack()
         Dim dbName = Environment.GetEnvironmentVariable("SIMON_FB_DATABASE")
         Dim pass = Environment.GetEnvironmentVariable("SIMON_FB_PASSWORD")
         If String.IsNullOrEmpty(dbName) OrElse String.IsNullOrEmpty(pass) Then Return
         Dim host = If(Environment.GetEnvironmentVariable("SIMON_FB_HOST"), "127.0.0.1")
         Dim user = If(Environment.GetEnvironmentVariable("SIMON_FB_USER"), "SYSDBA")
 
-        ' An empty database on every run.
+        ' Two empty databases on every run.
+        Dim histName = IO.Path.ChangeExtension(dbName, ".history.fdb")
         Dim cs = New FbConnectionStringBuilder With {.DataSource = host, .Database = dbName, .UserID = user, .Password = pass, .Pooling = False}.ToString()
-        Try
-            FbConnection.DropDatabase(cs)
-        Catch ex As FbException
-        End Try
-        FbConnection.CreateDatabase(cs, pageSize:=16384)
+        For Each name In {dbName, histName}
+            Dim one = New FbConnectionStringBuilder With {.DataSource = host, .Database = name, .UserID = user, .Password = pass, .Pooling = False}.ToString()
+            Try
+                FbConnection.DropDatabase(one)
+            Catch ex As Exception ' a database not there yet
+            End Try
+            FbConnection.CreateDatabase(one, pageSize:=16384)
+        Next
 
         ' As the host does: a clsIniOutput of DB type Firebird, then New SQLDBHandlingFirebird as DBGenerationService.GetDB makes it.
         Dim ini As New clsIniOutput()
         ini.GLOBAL.DBType = enumDBType.firebird
         ini.GLOBAL.DBServerC = host : ini.GLOBAL.DBNameC = dbName : ini.GLOBAL.DBUserC = user : ini.GLOBAL.DBPassC = pass
-        ini.GLOBAL.DBServerH = host : ini.GLOBAL.DBNameH = dbName : ini.GLOBAL.DBUserH = user : ini.GLOBAL.DBPassH = pass
+        ini.GLOBAL.DBServerH = host : ini.GLOBAL.DBNameH = histName : ini.GLOBAL.DBUserH = user : ini.GLOBAL.DBPassH = pass
         ini.GLOBAL.DBServerD = host : ini.GLOBAL.DBNameD = dbName : ini.GLOBAL.DBUserD = user : ini.GLOBAL.DBPassD = pass
         Dim sender = DispatchProxy.Create(Of IHostWebsocketSender, SilentSender)()
         Dim dbCache As New DBCache()
@@ -61,6 +66,11 @@ Public Class FirebirdEngineTests
         Assert.Equal(0, db.DoesTableExist("TDATAKONFIG", DBConnectionType.Config))
         Assert.Equal(0, db.DoesTableExist("TDATAWERTENUMERIC", DBConnectionType.History))
         Assert.Equal("10.27", db.ReadTableXNSystemVarTXT("version", "0", DBConnectionType.Config)) ' created at 10.5, then every upgrade step
+        ' TLASTGANG's own unique index (besides the one of its column constraint, named RDB$n)
+        Using conn As New FbConnection(cs)
+            conn.Open()
+            Assert.Equal(1, CInt(New FbCommand("SELECT COUNT(*) FROM RDB$INDICES WHERE RDB$RELATION_NAME = 'TLASTGANG' AND RDB$UNIQUE_FLAG = 1 AND RDB$INDEX_NAME NOT STARTING WITH 'RDB$'", conn).ExecuteScalar()))
+        End Using
 
         ' a data point and its value
         db.WriteDataKonfigs(enumDKWriteType.upsertFullBySName.GetDKWriteInput(),
@@ -75,7 +85,10 @@ Public Class FirebirdEngineTests
             db.ExecuteDBStackItem(item, db.GetNewConnection(DBConnectionType.Config), db.GetNewConnection(DBConnectionType.History), False)
         End While
         Assert.Equal(21.5, db.LoadDataKonfig()("T1").lastvaluenumeric)
+        ' the history readers, as the host's history requests call them
         Assert.Equal(21.5, Assert.Single(db.LoadAllWerteByDataKonfig(dk.ID)).WertNumeric)
+        Assert.Equal(21.5, Assert.Single(db.LoadAllWerteByDataKonfigAndREALTime(dk.ID, at.AddHours(-1), at.AddHours(1))).WertNumeric)
+        Assert.Equal(21.5, CDbl(Assert.Single(db.LoadWerteByDataKonfigAndTop(dk.ID, 10)).Wert))
 
         ' a user, found by login
         Dim anna As New clsUser With {.Benutzername = "anna"}
@@ -83,5 +96,13 @@ Public Class FirebirdEngineTests
         db.schreibeUser(anna)
         Assert.Equal("anna", db.UserLoginWithUserReturningWithDB("anna", "secret")?.Benutzername)
         Assert.Null(db.UserLoginWithUserReturningWithDB("anna", "wrong"))
+
+        ' a neural net not trained yet (no weights): inserted, then updated in its row
+        Dim net As New clsConfigNeuralNet With {.sname = "NN1", .bez = "first", .TrainLastDate = at}
+        Assert.Equal(1, db.schreibeNeuralNetwork(net))
+        Assert.True(net.ID > 0)
+        net.bez = "second"
+        Assert.Equal(1, db.schreibeNeuralNetwork(net))
+        Assert.Equal("second", Assert.Single(db.LoadNeuralNetConfig()).bez)
     End Sub
 End Class
