@@ -442,12 +442,12 @@ Partial Public Class SQLDBHandlingSQLServer
         End If
         ' This block is checked on its own, separate from the oOLEDB block, so both run when
         ' both flags are set. output is only set by the oOLEDB part.
-        If DBType.HasFlag(DBConnectionType.Config) Then
+        If DBType.HasFlag(DBConnectionType.History) Then
             Dim cmd = GetDBCommand()
             ' CType throws InvalidCastException if GetDBCommand returns anything other than a
             ' SqlCommand. There is no Try in this method, so such errors reach the caller.
             Dim sqlCmd = CType(cmd, SqlClient.SqlCommand)
-            CreateTable(sqlCmd, "TDataWerteDateTime", "REFID int not null, WERT datetime, DATUM datetime", DBConnectionType.Config)
+            CreateTable(sqlCmd, "TDataWerteDateTime", "REFID int not null, WERT datetime, DATUM datetime", DBConnectionType.History)
             cmd = CType(sqlCmd, Common.DbCommand)
         End If
     End Sub
