@@ -287,6 +287,7 @@ public abstract class Bootstrapper
         services.AddSingleton<IPackageManagerService, PackageManagerService>();
         services.AddSingleton<IHostModuleManager, HostModuleManager>();
         services.AddSingleton<IMacroActiveStateManager, MacroActiveStateManager>();
+        services.AddSingleton<IExecuteMacroService, ExecuteMacroService>();
 
         // The abstract registrations run after the shared services, so a subclass registration for
         // the same service type is added later and wins for single resolves.
