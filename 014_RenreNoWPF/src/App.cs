@@ -5,6 +5,7 @@ using Microsoft.Extensions.DependencyInjection;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Models;
 using SiMon_Common.ReturnValues;
+using RenreNo.WPF.Interfaces;
 using RenreNo.WPF.Messages;
 using RenreNo.WPF.Models;
 using RenreNo.WPF.ViewModels;
@@ -15,8 +16,8 @@ namespace RenreNo.WPF;
 /// <summary>
 /// Start of the configuration tool: reads the switches (debug, profile, reset-settings, fullscreen,
 /// skip-version-check, router-ip, router-port), loads or resets the stored settings, shows the main
-/// window, signs in with a profile (the profile switch, else asked for) and shows the main view of
-/// that host connection.
+/// window, signs in with a profile (the profile switch, else asked for), loads the host's
+/// configuration and shows the main view of that host connection.
 /// </summary>
 public class App : Application
 {
@@ -107,6 +108,15 @@ public class App : Application
         var services = _Bootstrapper.CreateMainViewServiceCollection(login.ResultingSocket, profile, profile.HostIdentifier);
         services.AddSingleton(new InstanceSettings { DevOpsType = DevOpsType.Full, UseQuickSave = profile.UseQuickSave });
         var mainViewProvider = _Bootstrapper.BuildMainViewServiceProvider(services);
+
+        // the editors start on the host's configuration: fetched once here, after the sign-in
+        window.SetStatus("Loading the host's configuration ...");
+        var websocketSender = mainViewProvider.GetRequiredService<IDevOpsWebsocketSender>();
+        if (!await Task.Run(() => websocketSender.SendInitRequestToUpdateConfigAndWaitForAnswer(CancellationToken.None, out _, AppSettings.TimeoutFetchingInitialData)))
+        {
+            window.SetStatus($"Loading the host's configuration failed (no answer within {AppSettings.TimeoutFetchingInitialData} s).");
+            return;
+        }
 
         var mainViewModel = mainViewProvider.GetRequiredService<MainViewModel>();
         // closing the host connection (e.g. signing off after the host data was deleted) ends the program
