@@ -52,6 +52,9 @@ Public Class WebserverMessageHandler
         ' already been closed.
         If webServer Is Nothing Then Return
         AddHandler webServer.NewTextFrame, AddressOf Webserver_TextReceived
+        ' Stays attached through CloseWebServer: the connections the close ends still take their
+        ' modules off the list.
+        AddHandler webServer.ConnectionClosed, AddressOf RemoveClosedModuleConnection
         _WebsocketCache.WebserverInfo.Server = webServer
         _WebsocketCache.WebserverInfo.Port = listenPort
         _WebsocketCache.WebserverInfo.IP = ipAddress

@@ -9,7 +9,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 	''' <summary>
 	''' Builds the compressed init answer: every section is serialized and then compressed on its
 	''' own, so the client must decompress each key separately. It also carries sections that
-	''' RequestInitConfig lacks: API classes and methods, Beckhoff, OPC, SNMP, neural nets, S7,
+	''' RequestInitConfig lacks: API classes, methods and keys, Beckhoff, OPC, SNMP, neural nets, S7,
 	''' configudpcmi and systemhistory. All loads run before anything is added to the answer, so an
 	''' exception from any loader leaves MyAnswer without data sections.
 	''' </summary>
@@ -24,6 +24,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 		Dim MyBilder As ObservableCollection(Of clsBilder) = _DB.Bilder.LoadBilder(False, False)
 		Dim MyConfigApiClassen As ObservableCollection(Of clsConfigApiClass) = _DB.API.readConfigApiClassFromDB
 		Dim MyConfigApiMethods As ObservableCollection(Of clsConfigApiMethod) = _DB.API.readConfigApiMethodFromDB
+		Dim MyApiKeys As ObservableCollection(Of clsApiKey) = _DB.ApiKeys.ReadApiKeys
 		Dim MyConfigBACnetP As ObservableCollection(Of clsBACnetProperty) = _DB.BACNet.readConfigBACnetPropfromDB(False)
 		Dim MyConfigBACnetServerP As ObservableCollection(Of clsBACnetServerProperty) = _DB.BACNet.readConfigBACnetServerPropfromDB
 		Dim MyConfigBACnetT As ObservableCollection(Of clsBACnetTransport) = _DB.BACNet.readConfigBACnetTransportfromDB
@@ -74,6 +75,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 		messageArgs.MyAnswer.Add("bilder", CompressString(Serialize(MyBilder)))
 		messageArgs.MyAnswer.Add("configapiclasses", CompressString(Serialize(MyConfigApiClassen)))
 		messageArgs.MyAnswer.Add("configapimethods", CompressString(Serialize(MyConfigApiMethods)))
+		messageArgs.MyAnswer.Add("apikeys", CompressString(Serialize(MyApiKeys)))
 		messageArgs.MyAnswer.Add("configbacnetp", CompressString(Serialize(MyConfigBACnetP)))
 		messageArgs.MyAnswer.Add("configbacnetserverp", CompressString(Serialize(MyConfigBACnetServerP)))
 		messageArgs.MyAnswer.Add("configbacnett", CompressString(Serialize(MyConfigBACnetT)))

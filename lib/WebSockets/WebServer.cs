@@ -24,6 +24,9 @@ namespace WebSockets.Server.Shared
         /// <summary>Raised for every text frame of any connection, see <see cref="TextEventArgs"/>.</summary>
         event EventHandler<TextEventArgs> NewTextFrame;
 
+        /// <summary>Raised when an open connection has closed; the sender is its <see cref="SimonWebSocketService"/>.</summary>
+        event EventHandler ConnectionClosed;
+
         /// <summary>The connections open now (a snapshot).</summary>
         IEnumerable<SimonWebSocketService> OpenConnections { get; }
     }
@@ -79,6 +82,7 @@ namespace WebSockets.Server
         }
 
         public event EventHandler<TextEventArgs> NewTextFrame;
+        public event EventHandler ConnectionClosed;
 
         public IEnumerable<SimonWebSocketService> OpenConnections => _connections.Values;
 
@@ -135,7 +139,10 @@ namespace WebSockets.Server
             finally
             {
                 if (_connections.TryRemove(service.WebSocketServiceID, out _))
+                {
                     _logger?.GetLogWrapper()?.LogInfo($"Websocket {service.WebSocketServiceID} closed");
+                    ConnectionClosed?.Invoke(service, EventArgs.Empty);
+                }
                 service.Dispose();
                 tcp.Close();
             }

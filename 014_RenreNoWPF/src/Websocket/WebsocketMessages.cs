@@ -15,25 +15,3 @@ public class BackgroundInformationMessage(string message, DateTime timestamp)
 public class IncreaseImportCountMessage
 {
 }
-
-/// <summary>
-/// Payload of a module command request (modulecommandrequest): the command for the given modules
-/// (none: every module) with its argument values.
-/// </summary>
-public class ModuleCommandRequestForHost
-{
-    public string Command { get; set; } = string.Empty;
-    public List<Guid> Receiver { get; set; } = [];
-    public List<HostModuleInteractionArgumentValue> Arguments { get; set; } = [];
-}
-
-/// <summary>
-/// Payload of a module data request (moduledatarequest): the request for one module with its
-/// argument values.
-/// </summary>
-public class ModuleDataRequestForHost
-{
-    public string Request { get; set; } = string.Empty;
-    public Guid Receiver { get; set; }
-    public List<HostModuleInteractionArgumentValue> Arguments { get; set; } = [];
-}

@@ -30,7 +30,7 @@ public class WebsocketSender : clsWebsocketSenderBase, IDevOpsWebsocketSender
 	/// The broadcast overload sends this fixed value as the only receiver, so it must stay constant
 	/// for broadcast requests to be recognised as such.
 	/// </summary>
-	private static readonly Guid _MagicBroadcastCommandGuid = new Guid("deadbabe-deaf-face-cafe-beefedfacade");
+	private static readonly Guid _MagicBroadcastCommandGuid = ModuleCommandRequestForHost.BroadcastReceiver;
 
 	#endregion Private Properties
 
