@@ -52,8 +52,8 @@ Public Class IO_S7Module
                         MyWriteConfig.realDKRef = TestDK
                         AddHandler MyWriteConfig.realDKRef.ValueChanged, AddressOf MyWriteConfig.RaiseDKChanged
                         ' A data point change reaches SendDKToS7 through RaiseDKChanged and
-                        ' DoSome.
-                        AddHandler MyWriteConfig.DoSome, AddressOf SendDKToS7
+                        ' DoSome, on a pool thread, so the changing caller is not held up.
+                        AddHandler MyWriteConfig.DoSome, AddressOf SendDKToS7Async
                     End If
                 Next
 

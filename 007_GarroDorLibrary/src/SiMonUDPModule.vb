@@ -276,7 +276,7 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
         ' Commands match case-insensitively. Any fields after the command are ignored here.
         Select Case rawUDPData.ToLower
             Case "@hello"
-                HandleHelloSignal(splittedData)
+                HandleHelloSignal(splittedData, dataItem.Sender)
 
             Case "@requesthello"
                 HandleRequestHelloSignal(splittedData)
@@ -284,8 +284,22 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
 
     End Sub
 
-    Private Sub HandleHelloSignal(splittedData() As String)
+    ''' <summary>
+    ''' Enters or refreshes the sender in the cache's SiMonUDPList, keyed by name and address.
+    ''' Example: "Host2|XNSystem|@hello|SiMon|8080" from 10.0.0.5 gives Host2, 10.0.0.5, port 8080.
+    ''' </summary>
+    Private Sub HandleHelloSignal(splittedData() As String, sender As Net.IPEndPoint)
         If splittedData Is Nothing Then Return
+        Dim list = HostCacheInstance().SiMonUDPList
+        Dim ip = sender.Address.ToString()
+        Dim instanz = list.FirstOrDefault(Function(x) x.Name = splittedData(0) AndAlso x.IP = ip)
+        If instanz Is Nothing Then
+            instanz = New clsSiMonInstanz With {.Name = splittedData(0), .IP = ip}
+            list.Add(instanz)
+        End If
+        [Enum].TryParse(splittedData(1), instanz.Typ)
+        If splittedData.Length > 4 Then Integer.TryParse(splittedData(4), instanz.Port)
+        instanz.LastSeen = Date.Now
     End Sub
 
     Private Sub HandleRequestHelloSignal(splittedData() As String)

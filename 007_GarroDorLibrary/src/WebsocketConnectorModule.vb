@@ -175,13 +175,13 @@ Public Class WebsocketConnectorModule
                         Case clsDataKonfig.DataKonfigTyp._Integer
                             ' Parse failures throw and end up in the Catch below, so the
                             ' message is logged and the value is dropped.
-                            CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, 0, Integer.Parse(dkResultValue), 0.0, "", False, False, DKClients)
+                            CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, Integer.Parse(dkResultValue), 0, 0.0, "", False, False, DKClients)
 
                         Case clsDataKonfig.DataKonfigTyp._Bool
-                            ' Bool values arrive as integer text and go into the first numeric
-                            ' argument; int values use the second, double the third, string
+                            ' Bool values arrive as integer text and go into the second numeric
+                            ' argument; int values use the first, double the third, string
                             ' and CSV the text argument, dates the last one.
-                            CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, Integer.Parse(dkResultValue), 0, 0.0, "", False, False, DKClients)
+                            CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(matchingDK, matchingDK.valuetyp, dkDateTime, 0, Integer.Parse(dkResultValue), 0.0, "", False, False, DKClients)
                         Case clsDataKonfig.DataKonfigTyp._Numeric
                             ' Doubles are parsed with _WebsocketCulture rather than the host
                             ' culture, so the decimal separator follows that fixed culture;
@@ -262,9 +262,9 @@ Public Class WebsocketConnectorModule
 
             Select Case dkInstance.valuetyp
                 Case clsDataKonfig.DataKonfigTyp._Integer
-                    CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, Integer.Parse(returnedDK.LastValue), 0.0, "", True)
-                Case clsDataKonfig.DataKonfigTyp._Bool
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), Integer.Parse(returnedDK.LastValue), 0, 0.0, "", True)
+                Case clsDataKonfig.DataKonfigTyp._Bool
+                    CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, Integer.Parse(returnedDK.LastValue), 0.0, "", True)
                 Case clsDataKonfig.DataKonfigTyp._Numeric
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, 0, Double.Parse(returnedDK.LastValue, _WebsocketCulture), "", True)
                 Case clsDataKonfig.DataKonfigTyp._String

@@ -52,7 +52,7 @@ Public Class XnSystemLoadingService
 
         With _WebsocketCache
 
-            .InstanceType = clsSiMonInstanz.InstanzTyp.Host
+            .InstanceType = clsSiMonInstanz.InstanzTyp.XNSystem
             .InstanceName = _XnSystemDBHandler.ReadFromXNSystem(_bez:=enumXNSysCfg.iname.ToString("F"), _defaultValue:="")
 
             With .RedundancyInfo

@@ -58,7 +58,8 @@ Public Module VBCodeCompiler
             If MessageOutput Is Nothing Then MessageOutput = New ObservableCollection(Of String)
             MessageOutput.Clear()
 
-            Dim logMessages As New List(Of String)
+            ' A lambda cannot use a ByRef parameter, so it writes through a local holding the same collection.
+            Dim logMessages = MessageOutput
 
             Dim logAction = Sub(message As Object)
                                 logMessages.Add(message)

@@ -49,36 +49,58 @@ Public Class TwoHostTests
         c.SendWebSocket(SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(c.GetActiveClient().WebSocketServiceID, method, "", "", "value", parameters, c.GetWSBase()))
     End Sub
 
-    Private Shared Sub CreateDK(c As clsWSClient, name As String)
-        Dim dk As New clsDataKonfig With {.ID = -1, .sName = name, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric}
+    Private Shared Sub CreateDK(c As clsWSClient, name As String, Optional typ As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp._Numeric)
+        Dim dk As New clsDataKonfig With {.ID = -1, .sName = name, .valuetyp = typ}
         Send(c, "createdk", New Dictionary(Of String, String) From {{"v", modWebsocket.CompressString(modSerialization.Serialize(New List(Of clsDataKonfig) From {dk}))}})
     End Sub
 
+    ''' <summary>B's values at connect come with B's answer to requestdkscomp, later changes as realtimedk.</summary>
     <Fact>
     Public Sub DataPointChangedOnHostBAppearsOnHostA()
         Dim name = "TwoHost_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim intName = name & "_int", boolName = name & "_bool"
         Dim folder = Path.Combine(Path.GetTempPath(), "simon-hostb-" & Path.GetRandomFileName())
         Dim port = HostFixture.FreePort()
         Dim hostB = StartHost(folder, port)
         Dim clientA As clsWSClient = Nothing, clientB As clsWSClient = Nothing
         Try
             clientB = Connect(port)
-            CreateDK(clientB, name)
             clientA = Connect(_Fixture.WebPort)
-            CreateDK(clientA, name)
+            For Each c In {clientB, clientA}
+                CreateDK(c, name)
+                CreateDK(c, intName, clsDataKonfig.DataKonfigTyp._Integer)
+                CreateDK(c, boolName, clsDataKonfig.DataKonfigTyp._Bool)
+            Next
             Dim cache = HostService.Services.GetRequiredService(Of clsCache)()
-            HostFixture.WaitFor(Function() cache.NewDKCacheDictionary.ContainsKey(name), 10000)
+            HostFixture.WaitFor(Function() {name, intName, boolName}.All(Function(n) cache.NewDKCacheDictionary.ContainsKey(n)), 10000)
+            Dim configB = Path.Combine(folder, "simon_config.db")
+            HostFixture.WaitFor(Function() ReadConfig(configB, "SELECT COUNT(*) FROM TDATAKONFIG WHERE SNAME LIKE @p", name & "%") = "3", 10000)
+            For Each d In {name & "|3", intName & "|5", boolName & "|1"}
+                Send(clientB, "postdk", New Dictionary(Of String, String) From {{"d", d}})
+            Next
+            HostFixture.WaitFor(Function() ReadConfig(configB, "SELECT LASTVALUENUMERIC FROM TDATAKONFIG WHERE SNAME = @p", name) = "3" AndAlso
+                                           ReadConfig(configB, "SELECT LASTVALUEINT FROM TDATAKONFIG WHERE SNAME = @p", intName) = "5" AndAlso
+                                           ReadConfig(configB, "SELECT LASTVALUEBOOL FROM TDATAKONFIG WHERE SNAME = @p", boolName) = "1", 20000)
 
-            ' A's connector to B reads the data point; written through A's DB handler, then A reloads.
+            ' A's connector to B reads the data points; written through A's DB handler, then A reloads.
             Dim connector As New clsHostWebsocketConnector With {.sName = "HostB", .Active = True, .Target = "127.0.0.1", .Port = port, .Network = "", .Channel = ""}
-            connector.Reads.Add(New clsHostWebsocketRead With {.Active = True, .refDKSName = name, .DKNewName = "", .refHost = "HostB"})
+            For Each n In {name, intName, boolName}
+                connector.Reads.Add(New clsHostWebsocketRead With {.Active = True, .refDKSName = n, .DKNewName = "", .refHost = "HostB"})
+            Next
             HostService.Services.GetRequiredService(Of SIMON.IDBHandler)().WebsocketConnectors.schreibeWebsocketConnector(connector)
             HostService.Services.GetRequiredService(Of IHostReloadService)().ReloadHost().Wait()
             Dim wsCache = HostService.Services.GetRequiredService(Of IHostWebsocketCache)()
             HostFixture.WaitFor(Function() wsCache.WebsocketConnectorInfo.Clients.GetAllValues.Any(Function(x) x.sName = "HostB" AndAlso x.WebsocketClient.ConnectionUsable), 30000)
 
-            Send(clientB, "postdk", New Dictionary(Of String, String) From {{"d", name & "|7"}})
-            HostFixture.WaitFor(Function() HostService.Services.GetRequiredService(Of clsCache)().NewDKCacheDictionary(name).LastValue = "7", 20000)
+            Dim value = Function(n As String) HostService.Services.GetRequiredService(Of clsCache)().NewDKCacheDictionary(n).LastValue
+            HostFixture.WaitFor(Function() value(name) = "3" AndAlso value(intName) = "5" AndAlso value(boolName) = "1", 20000)
+
+            For Each d In {name & "|7", intName & "|9", boolName & "|0"}
+                Send(clientB, "postdk", New Dictionary(Of String, String) From {{"d", d}})
+            Next
+            HostFixture.WaitFor(Function() value(name) = "7" AndAlso value(intName) = "9" AndAlso value(boolName) = "0", 20000)
+            Send(clientB, "postdk", New Dictionary(Of String, String) From {{"d", boolName & "|1"}})
+            HostFixture.WaitFor(Function() value(boolName) = "1", 20000)
         Finally
             clientA?.ManuallyClose()
             clientB?.ManuallyClose()
