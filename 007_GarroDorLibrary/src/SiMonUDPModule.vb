@@ -163,8 +163,11 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
             Dim ct As Threading.CancellationToken = tokenSource.Token
             _CancellationTokenSource = tokenSource
 
-            ' There is one listener per local IPv4 address, all on the host port.
-            Dim listenOnIPs = GetLocalIPv4Addresses()
+            ' There is one listener per local IPv4 address, all on the host port; the setting
+            ' udplisten names one address instead (0.0.0.0, its default, stands for all).
+            Dim listenIP As Net.IPAddress = Nothing
+            Dim listenOnIPs = If(Net.IPAddress.TryParse(_WebsocketCache.UDPInfo.ListenIP, listenIP) AndAlso Not listenIP.Equals(Net.IPAddress.Any),
+                                 New List(Of Net.IPAddress) From {listenIP}, GetLocalIPv4Addresses())
             For Each ip In listenOnIPs
                 Dim listener = New UdpListener(ip, UDP_Host_ListenPort)
                 _UdpListener.Add(listener)

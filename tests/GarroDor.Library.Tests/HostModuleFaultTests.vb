@@ -14,7 +14,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Host modules in the running host: a macro's compile error pushed to clients, a write to an absent PLC,
-''' the SiMon UDP module's start, the weather module on a local forecast file.
+''' the SiMon UDP module's start and a peer's hello, the weather module on a local forecast file.
 ''' </summary>
 <Collection("Host")>
 Public Class HostModuleFaultTests
@@ -126,22 +126,27 @@ Public Class HostModuleFaultTests
     End Sub
 
     ''' <summary>
-    ''' The module takes the broadcast addresses and its listen addresses from this machine's network
-    ''' interfaces (ip / ifconfig, loopback left out). Both tools are switched off here, so it finds none and
-    ''' sends nothing: nothing leaves this machine.
+    ''' The module broadcasts its hello on this machine's network interfaces (ip / ifconfig, loopback left
+    ''' out): both tools are switched off here, so it sends nothing out. It listens on 127.0.0.1 (udplisten),
+    ''' where a peer's hello enters SiMonUDPList.
     ''' </summary>
     <Fact>
-    Public Sub SiMonUdpModuleStartsWithTheHostsInstanceType()
+    Public Sub SiMonUdpModuleStartsAndTakesAPeersHello()
         Dim ipOff = modNetwork.IpCommandIsDisabled, ifconfigOff = modNetwork.IfConfigCommandIsDisabled
         modNetwork.IpCommandIsDisabled = True
         modNetwork.IfConfigCommandIsDisabled = True
         Request("postdk", New Dictionary(Of String, String) From {{"d", "xNetPushHostLogs|1"}})
         Try
-            Reload("iname", "Host21")
+            Reload("iname", "Host21", "udplisten", "127.0.0.1")
             HostFixture.WaitFor(Function() _Pushed.Any(Function(p) p.Contains("[SiMon-UDP] init done")), 20000)
+            Dim hello = New CryptoLib.CryptWithSalt(clsCacheBase.AES_Pass, clsCacheBase.AES_Salt).Encrypt("Peer21|XNSystem|@hello|SiMon|8080")
+            Using peer As New Net.Sockets.UdpClient()
+                peer.Send(Text.Encoding.ASCII.GetBytes(hello), hello.Length, "127.0.0.1", SiMonUDPModule.UDP_Host_ListenPort)
+            End Using
+            HostFixture.WaitFor(Function() Cache.SiMonUDPList.Any(Function(x) x.Name = "Peer21" AndAlso x.IP = "127.0.0.1" AndAlso x.Port = 8080 AndAlso x.Typ = clsSiMonInstanz.InstanzTyp.XNSystem), 10000)
         Finally
             Request("postdk", New Dictionary(Of String, String) From {{"d", "xNetPushHostLogs|0"}})
-            Reload("iname", "")
+            Reload("iname", "", "udplisten", "0.0.0.0")
             modNetwork.IpCommandIsDisabled = ipOff
             modNetwork.IfConfigCommandIsDisabled = ifconfigOff
         End Try
