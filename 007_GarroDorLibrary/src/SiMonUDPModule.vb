@@ -163,8 +163,11 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
             Dim ct As Threading.CancellationToken = tokenSource.Token
             _CancellationTokenSource = tokenSource
 
-            ' There is one listener per local IPv4 address, all on the host port.
-            Dim listenOnIPs = GetLocalIPv4Addresses()
+            ' There is one listener per local IPv4 address, all on the host port; the setting
+            ' udplisten names one address instead (0.0.0.0, its default, stands for all).
+            Dim listenIP As Net.IPAddress = Nothing
+            Dim listenOnIPs = If(Net.IPAddress.TryParse(_WebsocketCache.UDPInfo.ListenIP, listenIP) AndAlso Not listenIP.Equals(Net.IPAddress.Any),
+                                 New List(Of Net.IPAddress) From {listenIP}, GetLocalIPv4Addresses())
             For Each ip In listenOnIPs
                 Dim listener = New UdpListener(ip, UDP_Host_ListenPort)
                 _UdpListener.Add(listener)
@@ -276,7 +279,7 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
         ' Commands match case-insensitively. Any fields after the command are ignored here.
         Select Case rawUDPData.ToLower
             Case "@hello"
-                HandleHelloSignal(splittedData)
+                HandleHelloSignal(splittedData, dataItem.Sender)
 
             Case "@requesthello"
                 HandleRequestHelloSignal(splittedData)
@@ -284,8 +287,22 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
 
     End Sub
 
-    Private Sub HandleHelloSignal(splittedData() As String)
+    ''' <summary>
+    ''' Enters or refreshes the sender in the cache's SiMonUDPList, keyed by name and address.
+    ''' Example: "Host2|XNSystem|@hello|SiMon|8080" from 10.0.0.5 gives Host2, 10.0.0.5, port 8080.
+    ''' </summary>
+    Private Sub HandleHelloSignal(splittedData() As String, sender As Net.IPEndPoint)
         If splittedData Is Nothing Then Return
+        Dim list = HostCacheInstance().SiMonUDPList
+        Dim ip = sender.Address.ToString()
+        Dim instanz = list.FirstOrDefault(Function(x) x.Name = splittedData(0) AndAlso x.IP = ip)
+        If instanz Is Nothing Then
+            instanz = New clsSiMonInstanz With {.Name = splittedData(0), .IP = ip}
+            list.Add(instanz)
+        End If
+        [Enum].TryParse(splittedData(1), instanz.Typ)
+        If splittedData.Length > 4 Then Integer.TryParse(splittedData(4), instanz.Port)
+        instanz.LastSeen = Date.Now
     End Sub
 
     Private Sub HandleRequestHelloSignal(splittedData() As String)
