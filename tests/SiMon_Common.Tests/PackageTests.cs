@@ -25,7 +25,7 @@ public class PackageTests
     }
 
     [Fact]
-    public async Task PackageCreatedFromMacroTemplateLoadsBackWithTheSameContent()
+    public async Task PackageCreatedFromMacroTemplateAndImageLoadsBackAndInstalls()
     {
         var root = Directory.CreateTempSubdirectory("simonroot").FullName;
         File.WriteAllText(Path.Combine(root, "SiMon.sln"), "");
@@ -38,6 +38,7 @@ public class PackageTests
         export.SetPackageName("demo");
         export.SetPackageVersion("1.2");
         export.MacroTemplates.Add(new PackageItem<clsMacroVorlage>(new clsMacroVorlage { sName = "Answer", MacroText = code }, ExportItemOptions.Default));
+        export.Images.Add(new clsBilder { Orgname = "logo.png", Binary = [1, 2, 3] });
         var created = await provider.GetRequiredService<IPackageProjectCreator>()
             .Create(export, new ProjectBuilderArguments { PackageName = "demo", SimonRootDirectory = root });
         Assert.True(created.IsT0, created.IsT1 ? string.Join("; ", created.AsT1.Select(x => x.Value.Message)) : "");
@@ -51,6 +52,12 @@ public class PackageTests
         var template = Assert.Single(container.MacroTemplates).Result;
         Assert.Equal("Answer", template.sName);
         Assert.Equal(code.Split('\n'), template.MacroText.TrimEnd().Split(Environment.NewLine));
+        Assert.Equal("logo.png", Assert.Single(container.Images).Result.Orgname);
+
+        // Installed into the cache, the image is found under its own name.
+        var cache = provider.GetRequiredService<clsCacheBase>();
+        await provider.GetRequiredService<ICacheUpdateService>().UpdateCache(container, new CacheUpdateSettings { CacheInstance = cache, PackageInfo = container.PackageInfo });
+        Assert.Equal([1, 2, 3], Assert.Single(cache.CachedImages, x => x.Orgname == "logo.png").Binary);
         Directory.Delete(root, true);
     }
 

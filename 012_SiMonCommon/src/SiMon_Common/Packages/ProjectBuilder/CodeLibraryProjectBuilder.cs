@@ -418,11 +418,12 @@ public class CodeLibraryProjectBuilder(PackageExportContainer container, Project
     {
         const PackageContentType contentType = PackageContentType.Image;
         // The file name is taken from the original name without extension, and the extension is
-        // read from the item separately, so it stays as it was while the name is made safe.
-        var itemName = item.GetOrgNameWithoutExtension();
+        // read from the item separately, so it stays as it was while the name is made safe; both
+        // come without a dot, as FileToCreate puts one between them.
+        var itemName = Path.GetFileNameWithoutExtension(item.Orgname);
         var contentDescription = GetLoggingIdentifier(item.Orgname, contentType);
         var binaryContent = item.Binary;
-        var fileExtension = item.GetFileExtension();
+        var fileExtension = item.GetFileExtension().TrimStart('.');
 
         // location
         var location = GetDirectoryForContentType(contentType);
