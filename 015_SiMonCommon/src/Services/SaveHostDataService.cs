@@ -988,7 +988,7 @@ public class SaveHostDataService : ISaveHostDataService
         string? requestData = modWebsocket.SerialiseAndCompress(datakonfigsToCreate);
 
         bool success = await SendSaveRequest(
-            clsCacheBase.WebsocketMessageType.configsave_datakonfigscomp,
+            clsCacheBase.WebsocketMessageType.configsave_createdkscomp,
             requestData,
             args,
             identifier: "datakonfigs",
