@@ -390,7 +390,7 @@ Public Class clsWebsocketSender
     End Sub
 
     Public Sub SendViewerMacro(macro As clsMacro) Implements IViewerWebsocketSender.SendViewerMacro
-        Dim request = clsCacheBase.WebsocketMessageType.viewerschreibemacro
+        Dim request = clsCacheBase.WebsocketMessageType.viewerschreibemacrocomp
         Dim requestString As String = GetEnumDescription(request)
         Dim logString = SiMon_Languages.Resources.sending_request
         If _DebuggerVersion Then Logging.LogInfo(String.Format((logString), requestString))
