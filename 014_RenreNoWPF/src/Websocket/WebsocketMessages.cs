@@ -8,10 +8,3 @@ public class BackgroundInformationMessage(string message, DateTime timestamp)
     public string Message { get; } = message;
     public DateTime Timestamp { get; } = timestamp;
 }
-
-/// <summary>
-/// The host reported one more import (increaseimportcount); the cache's counter has been raised.
-/// </summary>
-public class IncreaseImportCountMessage
-{
-}

@@ -5,6 +5,7 @@ using CommunityToolkit.Mvvm.Messaging;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using SiMon_Classes;
+using Simon_MobileAppWebsocketVBHandler;
 using SiMon_Common;
 using SiMon_Common.Extensions;
 using SiMon_Common.Models;
