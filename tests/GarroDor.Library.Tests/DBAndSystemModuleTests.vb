@@ -24,17 +24,10 @@ Public Class DBAndSystemModuleTests
         End Get
     End Property
 
-    Private Sub Reload(ParamArray xnSystem() As String)
-        For i = 0 To xnSystem.Length - 1 Step 2
-            HostService.Services.GetRequiredService(Of SIMON.IDBHandlerXNSystem)().updatexnsystem(xnSystem(i), xnSystem(i + 1))
-        Next
-        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
-    End Sub
-
     ''' <summary>A numeric data point with history, with values written at the given times.</summary>
     Private Function Numeric(name As String, maxHistory As Long, ParamArray values() As (At As Date, Value As Double)) As clsDataKonfig
         Cache.addRealDataKonfig(name, name, 0, 1, clsDataKonfig.DataKonfigTyp._Numeric, "", maxHistory)
-        Reload()
+        _Fixture.Reload()
         For Each v In values
             Cache.xNetDB.schreibeDataWert2DB(name, 0, v.At, _WertNumeric:=v.Value)
         Next
@@ -55,7 +48,7 @@ Public Class DBAndSystemModuleTests
         Dim dk = Numeric("dbc_num", 3, Enumerable.Range(1, 8).Select(Function(i) (t0.AddMinutes(i), CDbl(i))).ToArray())
         HostFixture.WaitFor(Function() Cache.xNetDB.GetHistoryValueCount(dk) = 8, 10000)
         ' The cleaner loads with the host only; switched on in XNSystem it is loaded again, as at start.
-        Reload("DBCleaner_istaktiv", "1")
+        _Fixture.Reload("DBCleaner_istaktiv", "1")
         HostService.Services.GetRequiredService(Of IHostModuleFactory)().Modules_CallLoad(SiMonModuleID.DBCleaner).Wait()
         HostFixture.WaitFor(Function() Cache.xNetDB.GetHistoryValueCount(dk) = 3, 10000)
     End Sub
@@ -78,11 +71,11 @@ Public Class DBAndSystemModuleTests
     Public Sub SystemUsageWritesTheCpuDataPoint()
         Cache.xNetDKCPUUsage.lastvaluenumeric = -1
         Try
-            Reload("CPUUsageInterval", "300")
+            _Fixture.Reload("CPUUsageInterval", "300")
             HostFixture.WaitFor(Function() Cache.xNetDKCPUUsage.lastvaluenumeric <> -1, 10000)
             Assert.InRange(Cache.xNetDKCPUUsage.lastvaluenumeric, 0.0, 100.0)
         Finally
-            Reload("CPUUsageInterval", "0")
+            _Fixture.Reload("CPUUsageInterval", "0")
         End Try
     End Sub
 

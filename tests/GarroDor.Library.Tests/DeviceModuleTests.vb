@@ -3,7 +3,6 @@ Imports GarroDor.Instance
 Imports GarroDor.Library
 Imports Lextm.SharpSnmpLib
 Imports Lextm.SharpSnmpLib.Messaging
-Imports Microsoft.Data.Sqlite
 Imports SiMon_Classes
 Imports Xunit
 
@@ -24,20 +23,6 @@ Public Class DeviceModuleTests
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
     End Sub
 
-    ''' <summary>Runs one statement on the host's config DB, values bound as @p0, @p1, ...</summary>
-    Private Sub Exec(sql As String, ParamArray values As Object())
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(_Fixture.Folder, "config.db"))
-            con.Open()
-            Using cmd = con.CreateCommand()
-                cmd.CommandText = sql
-                For i = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, values(i))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
-
     ''' <summary>A real (non-temporary) numeric data point, created as a macro would.</summary>
     Private Sub NewDK(name As String)
         _Cache.MacroWert(name, True, False) = 0
@@ -50,10 +35,10 @@ Public Class DeviceModuleTests
     <Fact>
     Public Sub S7_ReadsDataBlockIntoDataPointAndWritesChangedDataPoint()
         NewDK("p12S7In") : NewDK("p12S7Out")
-        Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 200, 1)", "p12plc", "127.0.0.1")
-        Exec("INSERT INTO TS7READBASE (REFSNAME, DBNUMBER, BUFFERSIZE, ISTAKTIV) VALUES (@p0, 5, 4, 1)", "p12plc")
-        Exec("INSERT INTO TS7READCONFIGS (REFSNAME, REFDBNUMBER, MPOSITION, TYP, REFDK, ISTAKTIV) VALUES (@p0, 5, 2, @p1, @p2, 1)", "p12plc", CInt(S7Types._Int), "p12S7In")
-        Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 6, 0, @p2, 1)", "p12plc", "p12S7Out", CInt(S7Types._Int))
+        _Fixture.Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 200, 1)", "p12plc", "127.0.0.1")
+        _Fixture.Exec("INSERT INTO TS7READBASE (REFSNAME, DBNUMBER, BUFFERSIZE, ISTAKTIV) VALUES (@p0, 5, 4, 1)", "p12plc")
+        _Fixture.Exec("INSERT INTO TS7READCONFIGS (REFSNAME, REFDBNUMBER, MPOSITION, TYP, REFDK, ISTAKTIV) VALUES (@p0, 5, 2, @p1, @p2, 1)", "p12plc", CInt(S7Types._Int), "p12S7In")
+        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 6, 0, @p2, 1)", "p12plc", "p12S7Out", CInt(S7Types._Int))
         Dim plc As New Sharp7.S7Client
         Assert.Equal(0, plc.ConnectTo("127.0.0.1", 0, 1))
         Dim buf(3) As Byte
@@ -75,9 +60,9 @@ Public Class DeviceModuleTests
     <Fact>
     Public Sub S7_BitWriteSendsTheWholeByteWithItsNeighbourBits()
         NewDK("p12S7Bit0") : NewDK("p12S7Bit3")
-        Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 0, 1)", "p12plcbits", "127.0.0.1")
-        Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 7, 4, 0, @p2, 1)", "p12plcbits", "p12S7Bit0", CInt(S7Types._Bit))
-        Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 7, 4, 3, @p2, 1)", "p12plcbits", "p12S7Bit3", CInt(S7Types._Bit))
+        _Fixture.Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 0, 1)", "p12plcbits", "127.0.0.1")
+        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 7, 4, 0, @p2, 1)", "p12plcbits", "p12S7Bit0", CInt(S7Types._Bit))
+        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 7, 4, 3, @p2, 1)", "p12plcbits", "p12S7Bit3", CInt(S7Types._Bit))
         Dim plc As New Sharp7.S7Client
         plc.ConnectTo("127.0.0.1", 0, 1)
         Dim readByte = Function()
@@ -100,10 +85,10 @@ Public Class DeviceModuleTests
         NewDK("p12SnmpIn") : NewDK("p12SnmpOut")
         _Cache.MacroWert("p12SnmpInt", True, False, valuetyp:=clsDataKonfig.DataKonfigTyp._Integer) = 0
         _Cache.xNetDB.updatexnsystem("SNMPManager_activ", "1")
-        Exec("INSERT INTO TCONFIGSNMP (SNAME, IP, PORT, COMMUNITY, VERSION, ACTIVE, INTERVAL, TIMEOUT) VALUES (@p0, @p1, 16161, @p2, @p3, 1, 200, 1000)", "p12agent", "127.0.0.1", "public", "V2")
-        Exec("INSERT INTO TCONFIGSNMPREADADDR (REFSNAME, DK, OID, CYCLESINTERVAL, TEILER, TIMEOUT, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1, 0, 1)", "p12agent", "p12SnmpIn", "1.3.6.1.4.1.99.1")
-        Exec("INSERT INTO TCONFIGSNMPWRITEADDR (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12agent", "p12SnmpOut", "1.3.6.1.4.1.99.2")
-        Exec("INSERT INTO TCONFIGSNMPWRITEADDR (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12agent", "p12SnmpInt", "1.3.6.1.4.1.99.3")
+        _Fixture.Exec("INSERT INTO TCONFIGSNMP (SNAME, IP, PORT, COMMUNITY, VERSION, ACTIVE, INTERVAL, TIMEOUT) VALUES (@p0, @p1, 16161, @p2, @p3, 1, 200, 1000)", "p12agent", "127.0.0.1", "public", "V2")
+        _Fixture.Exec("INSERT INTO TCONFIGSNMPREADADDR (REFSNAME, DK, OID, CYCLESINTERVAL, TEILER, TIMEOUT, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1, 0, 1)", "p12agent", "p12SnmpIn", "1.3.6.1.4.1.99.1")
+        _Fixture.Exec("INSERT INTO TCONFIGSNMPWRITEADDR (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12agent", "p12SnmpOut", "1.3.6.1.4.1.99.2")
+        _Fixture.Exec("INSERT INTO TCONFIGSNMPWRITEADDR (REFSNAME, DK, OID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12agent", "p12SnmpInt", "1.3.6.1.4.1.99.3")
         Dim agent As New Net.IPEndPoint(Net.IPAddress.Loopback, 16161)
         Dim community As New OctetString("public")
         Dim oid = Function(n As Integer) New ObjectIdentifier("1.3.6.1.4.1.99." & n)
@@ -124,9 +109,9 @@ Public Class DeviceModuleTests
     <Fact>
     Public Sub KNX_GroupValueLandsInDataPointAndChangedDataPointIsWrittenToGroup()
         NewDK("p12KnxIn") : NewDK("p12KnxOut")
-        Exec("INSERT INTO TCONFIGKNXNET (SNAME, IP, PORT, IPTYP, INTERVAL) VALUES (@p0, @p1, 13671, 0, 1)", "p12knx", "127.0.0.1")
-        Exec("INSERT INTO TCONFIGKNXR (REFNET, ADDRESS, KNXTYP, REFDK, DOREQUEST) VALUES (@p0, @p1, @p2, @p3, 1)", "p12knx", "1/2/3", "9.001", "p12KnxIn")
-        Exec("INSERT INTO TCONFIGKNXW (REFNET, ADDRESS, KNXTYP, REFDK) VALUES (@p0, @p1, @p2, @p3)", "p12knx", "1/2/4", "9.001", "p12KnxOut")
+        _Fixture.Exec("INSERT INTO TCONFIGKNXNET (SNAME, IP, PORT, IPTYP, INTERVAL) VALUES (@p0, @p1, 13671, 0, 1)", "p12knx", "127.0.0.1")
+        _Fixture.Exec("INSERT INTO TCONFIGKNXR (REFNET, ADDRESS, KNXTYP, REFDK, DOREQUEST) VALUES (@p0, @p1, @p2, @p3, 1)", "p12knx", "1/2/3", "9.001", "p12KnxIn")
+        _Fixture.Exec("INSERT INTO TCONFIGKNXW (REFNET, ADDRESS, KNXTYP, REFDK) VALUES (@p0, @p1, @p2, @p3)", "p12knx", "1/2/4", "9.001", "p12KnxOut")
         ' A second member on the stand-in's line at 127.0.0.1, as a KNX device would be.
         Dim device As New Knx.Falcon.Sdk.Bus(New Knx.Bus.Common.Configuration.KnxIpTunnelingConnectorParameters("127.0.0.1", 13671, False))
         device.Connect()
@@ -146,9 +131,9 @@ Public Class DeviceModuleTests
     <Fact>
     Public Sub Beckhoff_ReadBlockLandsInDataPointAndChangedDataPointIsWrittenToWriteBlock()
         NewDK("p12BkIn") : NewDK("p12BkOut")
-        Exec("INSERT INTO TConfigBeckhoffInstances (sname, AMSID, interval, readcycle, readgrp, readofs, readport, writecycle, writegrp, writeofs, writeport) VALUES (@p0, @p1, 100, 1, @p2, @p3, 801, 1, @p4, @p3, 801)", "p12bk", "127.0.0.1.1.1", "F020", "0", "F030")
-        Exec("INSERT INTO TConfigBeckhoffRBlocks (refsname, offset, refDK, BType, BDevice) VALUES (@p0, @p1, @p2, @p3, @p4)", "p12bk", "2", "p12BkIn", "UINT", CInt(clsConfigBeckhoffBlock.eBeckhoffDevices.KL1501))
-        Exec("INSERT INTO TConfigBeckhoffWBlocks (refsname, offset, refDK, BType, BDevice) VALUES (@p0, @p1, @p2, @p3, @p4)", "p12bk", "0", "p12BkOut", "INT", CInt(clsConfigBeckhoffBlock.eBeckhoffDevices.KL4001))
+        _Fixture.Exec("INSERT INTO TConfigBeckhoffInstances (sname, AMSID, interval, readcycle, readgrp, readofs, readport, writecycle, writegrp, writeofs, writeport) VALUES (@p0, @p1, 100, 1, @p2, @p3, 801, 1, @p4, @p3, 801)", "p12bk", "127.0.0.1.1.1", "F020", "0", "F030")
+        _Fixture.Exec("INSERT INTO TConfigBeckhoffRBlocks (refsname, offset, refDK, BType, BDevice) VALUES (@p0, @p1, @p2, @p3, @p4)", "p12bk", "2", "p12BkIn", "UINT", CInt(clsConfigBeckhoffBlock.eBeckhoffDevices.KL1501))
+        _Fixture.Exec("INSERT INTO TConfigBeckhoffWBlocks (refsname, offset, refDK, BType, BDevice) VALUES (@p0, @p1, @p2, @p3, @p4)", "p12bk", "0", "p12BkOut", "INT", CInt(clsConfigBeckhoffBlock.eBeckhoffDevices.KL4001))
         Dim plc As New TwinCAT.Ads.AdsClient
         plc.Connect("127.0.0.1.1.1", 801)
         plc.Write(&HF020UI, 2, BitConverter.GetBytes(CUShort(4321)))
@@ -170,9 +155,9 @@ Public Class DeviceModuleTests
         NewDK("p12OpcIn") : NewDK("p12OpcOut")
         Const url = "opc.tcp://127.0.0.1:14840"
         _Cache.xNetDB.updatexnsystem("OPCClient_activ", "1")
-        Exec("INSERT INTO TCONFIGOPCCLIENT (SNAME, BEZ, ENDPOINT, ACTIVE, INTERVAL) VALUES (@p0, @p0, @p1, 1, 200)", "p12opc", url)
-        Exec("INSERT INTO TCONFIGOPCCLIENTREADADD (REFSNAME, DK, NODEID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12opc", "p12OpcIn", "ns=2;s=p12In")
-        Exec("INSERT INTO TCONFIGOPCCLIENTWRITEADD (REFSNAME, DK, NODEID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12opc", "p12OpcOut", "ns=2;s=p12Out")
+        _Fixture.Exec("INSERT INTO TCONFIGOPCCLIENT (SNAME, BEZ, ENDPOINT, ACTIVE, INTERVAL) VALUES (@p0, @p0, @p1, 1, 200)", "p12opc", url)
+        _Fixture.Exec("INSERT INTO TCONFIGOPCCLIENTREADADD (REFSNAME, DK, NODEID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12opc", "p12OpcIn", "ns=2;s=p12In")
+        _Fixture.Exec("INSERT INTO TCONFIGOPCCLIENTWRITEADD (REFSNAME, DK, NODEID, TEILER, FAKTOR) VALUES (@p0, @p1, @p2, 1, 1)", "p12opc", "p12OpcOut", "ns=2;s=p12Out")
         ' A second session on the stand-in's server at 127.0.0.1 plays the device.
         Dim server = Opc.Ua.Client.Session.Create(New Opc.Ua.ApplicationConfiguration(), New Opc.Ua.ConfiguredEndpoint(Nothing, Opc.Ua.Client.CoreClientUtils.SelectEndpoint(url, False, 1000), Nothing), False, "device", 60000, Nothing, Nothing).Result
         Dim written As Object = Nothing
@@ -224,9 +209,9 @@ Public Class DeviceModuleTests
     <Fact>
     Public Sub BACnet_PolledPresentValueLandsInDataPointAndChangedDataPointIsWrittenToObject()
         NewDK("p12BacIn") : NewDK("p12BacOut")
-        Exec("INSERT INTO TCONFIGBACNETTRANSPORT (SNAME, PORT, TRANSPORTTYP, localIP, BBMD) VALUES (@p0, 47808, 0, @p1, @p2)", "p12line", "127.0.0.1", "")
-        Exec("INSERT INTO TCONFIGBACNETPROP (DEVICE, INSTANCE, REFDK, IP, INTERVAL, rw) VALUES (@p0, @p1, @p2, @p3, 1, 0)", "p12in", "AV1", "p12BacIn", "*")
-        Exec("INSERT INTO TCONFIGBACNETPROP (DEVICE, INSTANCE, REFDK, IP, INTERVAL, rw) VALUES (@p0, @p1, @p2, @p3, 0, 1)", "p12out", "AV1", "p12BacOut", "*")
+        _Fixture.Exec("INSERT INTO TCONFIGBACNETTRANSPORT (SNAME, PORT, TRANSPORTTYP, localIP, BBMD) VALUES (@p0, 47808, 0, @p1, @p2)", "p12line", "127.0.0.1", "")
+        _Fixture.Exec("INSERT INTO TCONFIGBACNETPROP (DEVICE, INSTANCE, REFDK, IP, INTERVAL, rw) VALUES (@p0, @p1, @p2, @p3, 1, 0)", "p12in", "AV1", "p12BacIn", "*")
+        _Fixture.Exec("INSERT INTO TCONFIGBACNETPROP (DEVICE, INSTANCE, REFDK, IP, INTERVAL, rw) VALUES (@p0, @p1, @p2, @p3, 0, 1)", "p12out", "AV1", "p12BacOut", "*")
         Dim written As Object = Nothing
         Dim reader = BacnetDevice("p12in", 4711, Nothing)
         Dim actuator = BacnetDevice("p12out", 4712, Sub(v) written = v)

@@ -3,7 +3,11 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports GarroDor.Instance
 Imports GarroDor.Library
+Imports Microsoft.Data.Sqlite
+Imports Microsoft.Extensions.DependencyInjection
+Imports Newtonsoft.Json.Linq
 Imports SiMon_Classes
+Imports Simon_MobileAppWebsocketVBHandler
 Imports Xunit
 
 ''' <summary>
@@ -50,6 +54,46 @@ Public Class HostFixture
             If sw.ElapsedMilliseconds > timeoutMs Then Throw New TimeoutException("condition not met in time")
             Threading.Thread.Sleep(50)
         End While
+    End Sub
+
+    ''' <summary>Sends one request from the client; waits up to the time-out for the answer with the same c_id (and method m, if given); Nothing if none came.</summary>
+    Public Shared Function Request(client As clsWSClient, method As String, parameters As Dictionary(Of String, String), timeoutMs As Integer, Optional m As String = Nothing) As JObject
+        Dim callback = Guid.NewGuid().ToString()
+        Dim answer As JObject = Nothing
+        Dim received As New Threading.ManualResetEventSlim()
+        Dim handler = Sub(s As Object, e As JObject)
+                          If CStr(e("c_id")) = callback AndAlso (m Is Nothing OrElse CStr(e("m")) = m) Then answer = e : received.Set()
+                      End Sub
+        AddHandler client.JObjectReceived, handler
+        Try
+            client.SendWebSocket(SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(client.GetActiveClient().WebSocketServiceID, method, "", callback, "value", parameters, client.GetWSBase()))
+            received.Wait(timeoutMs)
+        Finally
+            RemoveHandler client.JObjectReceived, handler
+        End Try
+        Return answer
+    End Function
+
+    ''' <summary>Writes the XNSystem settings (name, value, name, value ...) and reloads the host.</summary>
+    Public Sub Reload(ParamArray xnSystem() As String)
+        For i = 0 To xnSystem.Length - 1 Step 2
+            HostService.Services.GetRequiredService(Of SIMON.IDBHandlerXNSystem)().updatexnsystem(xnSystem(i), xnSystem(i + 1))
+        Next
+        Host.SendHostCommand(HostCommandType.Reload).Wait()
+    End Sub
+
+    ''' <summary>Runs one statement on the host's config DB, values bound as @p0, @p1, ...</summary>
+    Public Sub Exec(sql As String, ParamArray values As Object())
+        Using con As New SqliteConnection("Data Source=" & Path.Combine(Folder, "config.db"))
+            con.Open()
+            Using cmd = con.CreateCommand()
+                cmd.CommandText = sql
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

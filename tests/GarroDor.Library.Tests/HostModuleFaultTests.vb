@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Threading
 Imports GarroDor.Instance
 Imports GarroDor.Library
-Imports Microsoft.Data.Sqlite
 Imports Microsoft.Extensions.DependencyInjection
 Imports Newtonsoft.Json.Linq
 Imports SiMon_Classes
@@ -50,41 +49,8 @@ Public Class HostModuleFaultTests
 
     ''' <summary>Sends one request; with a time-out, waits for the answer with the same c_id (Nothing if none came).</summary>
     Private Function Request(method As String, parameters As Dictionary(Of String, String), Optional timeoutMs As Integer = 0) As JObject
-        Dim callback = Guid.NewGuid().ToString()
-        Dim answer As JObject = Nothing
-        Dim received As New ManualResetEventSlim()
-        Dim handler = Sub(s As Object, e As JObject)
-                          If CStr(e("c_id")) = callback Then answer = e : received.Set()
-                      End Sub
-        AddHandler _Client.JObjectReceived, handler
-        Try
-            _Client.SendWebSocket(SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Client.GetActiveClient().WebSocketServiceID, method, "", callback, "value", parameters, _Client.GetWSBase()))
-            received.Wait(timeoutMs)
-        Finally
-            RemoveHandler _Client.JObjectReceived, handler
-        End Try
-        Return answer
+        Return HostFixture.Request(_Client, method, parameters, timeoutMs)
     End Function
-
-    Private Sub Reload(ParamArray xnSystem() As String)
-        For i = 0 To xnSystem.Length - 1 Step 2
-            HostService.Services.GetRequiredService(Of SIMON.IDBHandlerXNSystem)().updatexnsystem(xnSystem(i), xnSystem(i + 1))
-        Next
-        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
-    End Sub
-
-    Private Sub Exec(sql As String, ParamArray values As Object())
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(_Fixture.Folder, "config.db"))
-            con.Open()
-            Using cmd = con.CreateCommand()
-                cmd.CommandText = sql
-                For i = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, values(i))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
 
     <Fact>
     Public Sub MacroCompileErrorIsPushedToClientsWithLineAndMessage()
@@ -93,13 +59,13 @@ Public Class HostModuleFaultTests
         Request("schreibemacro", New Dictionary(Of String, String) From {{"value", modSerialization.Serialize(macro)}})
         Try
             HostFixture.WaitFor(Function() HostService.Services.GetRequiredService(Of SIMON.IDBHandler)().Macros.LoadMacros(True).Any(Function(m) m.sName = "Broken21"), 10000)
-            Reload()
+            _Fixture.Reload()
             ' The macro module's own report of the compiler's messages (the compiler's log pushes its own line too).
             HostFixture.WaitFor(Function() _Pushed.Any(Function(p) p.Contains("[Macros] -> ") AndAlso p.Contains("> Source: Macro Broken21 (Line: 2)") AndAlso p.Contains("UnknownThing21")), 20000)
         Finally
             HostService.Services.GetRequiredService(Of SIMON.IDBHandler)().Macros.LoescheMacro("Broken21")
             Request("postdk", New Dictionary(Of String, String) From {{"d", "xNetPushHostLogs|0"}})
-            Reload()
+            _Fixture.Reload()
         End Try
     End Sub
 
@@ -107,21 +73,21 @@ Public Class HostModuleFaultTests
     Public Sub WriteToAbsentPlcLeavesTheClientsWebsocketAnswering()
         Cache.MacroWert("S7Absent21", True, False) = 0
         ' Sharp7's stand-in treats every address but 127.0.0.1 as an absent PLC (its connect times out).
-        Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES ('plc21', '127.0.0.2', 0, 1, 0, 1)")
-        Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, TYP, ISTAKTIV) VALUES ('plc21', 'S7Absent21', 21, 0, @p0, 1)", CInt(S7Types._Int))
+        _Fixture.Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES ('plc21', '127.0.0.2', 0, 1, 0, 1)")
+        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, TYP, ISTAKTIV) VALUES ('plc21', 'S7Absent21', 21, 0, @p0, 1)", CInt(S7Types._Int))
         Try
-            Reload()
+            _Fixture.Reload()
             Request("postdk", New Dictionary(Of String, String) From {{"d", "S7Absent21|5"}})
             Dim answer = Request("requesthostversion", New Dictionary(Of String, String), 5000)
             Assert.NotNull(answer)
             Assert.Equal("5", Cache.NewDKCacheDictionary("S7Absent21").LastValue)
         Finally
-            Exec("DELETE FROM TS7WRITECONFIGS WHERE REFSNAME = 'plc21'")
-            Exec("DELETE FROM TS7BASE WHERE SNAME = 'plc21'")
+            _Fixture.Exec("DELETE FROM TS7WRITECONFIGS WHERE REFSNAME = 'plc21'")
+            _Fixture.Exec("DELETE FROM TS7BASE WHERE SNAME = 'plc21'")
             ' Unloaded, the module ends its connect retries.
             HostService.Services.GetRequiredService(Of IHostModuleFactory)().Modules_CallUnLoad(SiMonModuleID.S7).Wait()
             Thread.Sleep(2500)
-            Reload()
+            _Fixture.Reload()
         End Try
     End Sub
 
@@ -137,7 +103,7 @@ Public Class HostModuleFaultTests
         modNetwork.IfConfigCommandIsDisabled = True
         Request("postdk", New Dictionary(Of String, String) From {{"d", "xNetPushHostLogs|1"}})
         Try
-            Reload("iname", "Host21", "udplisten", "127.0.0.1")
+            _Fixture.Reload("iname", "Host21", "udplisten", "127.0.0.1")
             HostFixture.WaitFor(Function() _Pushed.Any(Function(p) p.Contains("[SiMon-UDP] init done")), 20000)
             Dim hello = New CryptoLib.CryptWithSalt(clsCacheBase.AES_Pass, clsCacheBase.AES_Salt).Encrypt("Peer21|XNSystem|@hello|SiMon|8080")
             Using peer As New Net.Sockets.UdpClient()
@@ -146,7 +112,7 @@ Public Class HostModuleFaultTests
             HostFixture.WaitFor(Function() Cache.SiMonUDPList.Any(Function(x) x.Name = "Peer21" AndAlso x.IP = "127.0.0.1" AndAlso x.Port = 8080 AndAlso x.Typ = clsSiMonInstanz.InstanzTyp.XNSystem), 10000)
         Finally
             Request("postdk", New Dictionary(Of String, String) From {{"d", "xNetPushHostLogs|0"}})
-            Reload("iname", "", "udplisten", "0.0.0.0")
+            _Fixture.Reload("iname", "", "udplisten", "0.0.0.0")
             modNetwork.IpCommandIsDisabled = ipOff
             modNetwork.IfConfigCommandIsDisabled = ifconfigOff
         End Try
@@ -160,14 +126,14 @@ Public Class HostModuleFaultTests
         Cache.MacroWert("wetter_latitude", True, False) = 48
         Cache.MacroWert("wetter_longitude", True, False) = 11
         Try
-            Reload("wetter_istaktiv", "1", "wetter_interval", "1")
+            _Fixture.Reload("wetter_istaktiv", "1", "wetter_interval", "1")
             HostFixture.WaitFor(Function() Cache.NewDKCacheDictionary.ContainsKey(Cache.TempMaxName) AndAlso Cache.NewDKCacheDictionary(Cache.TempMaxName).LastValue = "24", 20000)
             Dim value = Function(name As String) Cache.NewDKCacheDictionary(name).LastValue
             Assert.Equal({"11", "60", "3", "4", "1013"},
                          {value(Cache.TempMinName), value(Cache.HumidityName), value(Cache.WetterName), value(Cache.WindSpName), value(Cache.PressName)})
         Finally
             IO.File.Delete(file)
-            Reload("wetter_istaktiv", "0")
+            _Fixture.Reload("wetter_istaktiv", "0")
         End Try
     End Sub
 End Class

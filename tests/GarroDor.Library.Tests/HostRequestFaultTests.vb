@@ -46,20 +46,9 @@ Public Class HostRequestFaultTests
         End Get
     End Property
 
-    ''' <summary>Sends one request; returns the answer with the same c_id (and method m, if given), or Nothing after the time-out.</summary>
+    ''' <summary>Sends one request with one parameter (see HostFixture.Request).</summary>
     Private Function Request(method As String, key As String, value As String, Optional timeoutMs As Integer = 10000, Optional m As String = Nothing) As JObject
-        Dim callback = Guid.NewGuid().ToString()
-        Dim answer As JObject = Nothing
-        Dim received As New ManualResetEventSlim()
-        Dim handler = Sub(s As Object, e As JObject)
-                          If CStr(e("c_id")) = callback AndAlso (m Is Nothing OrElse CStr(e("m")) = m) Then answer = e : received.Set()
-                      End Sub
-        AddHandler _Client.JObjectReceived, handler
-        _Client.SendWebSocket(SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Client.GetActiveClient().WebSocketServiceID, method, "", callback, "value",
-                              New Dictionary(Of String, String) From {{key, value}}, _Client.GetWSBase()))
-        received.Wait(timeoutMs)
-        RemoveHandler _Client.JObjectReceived, handler
-        Return answer
+        Return HostFixture.Request(_Client, method, New Dictionary(Of String, String) From {{key, value}}, timeoutMs, m)
     End Function
 
     ''' <summary>A numeric data point with history, with values written at the given times.</summary>

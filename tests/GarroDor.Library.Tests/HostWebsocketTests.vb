@@ -33,22 +33,8 @@ Public Class HostWebsocketTests
         _Client.ManuallyClose()
     End Sub
 
-    ''' <summary>Sends one request and waits for the host's answer with the same c_id (Nothing after the time-out).</summary>
     Private Function Request(method As String, parameters As Dictionary(Of String, String), Optional timeoutMs As Integer = 10000) As JObject
-        Dim callback = Guid.NewGuid().ToString()
-        Dim answer As JObject = Nothing
-        Dim received As New ManualResetEventSlim()
-        Dim handler = Sub(s As Object, e As JObject)
-                          If CStr(e("c_id")) = callback Then answer = e : received.Set()
-                      End Sub
-        AddHandler _Client.JObjectReceived, handler
-        Try
-            _Client.SendWebSocket(SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Client.GetActiveClient().WebSocketServiceID, method, "", callback, "value", parameters, _Client.GetWSBase()))
-            received.Wait(timeoutMs)
-        Finally
-            RemoveHandler _Client.JObjectReceived, handler
-        End Try
-        Return answer
+        Return HostFixture.Request(_Client, method, parameters, timeoutMs)
     End Function
 
     <Fact>
