@@ -1,3 +1,4 @@
+Imports System.Data.Common
 Imports System.Reflection
 Imports Newtonsoft.Json
 Imports Simon_MobileAppWebsocketVBHandler
@@ -192,9 +193,15 @@ Partial Public MustInherit Class WebsocketMessageHandler
     End Sub
 
     Private Sub UpsertUdpCmiRead(dataContainer As WebsocketDataContainer)
+        Dim udpCmi As clsConfigUDPCMI = JsonConvert.DeserializeObject(Of clsConfigUDPCMI)(dataContainer.Data)
+        _DB.CMI.DeleteSingleConfigUDPCMIReadFromDB(udpCmi)
+        _DB.CMI.schreibeUDPCMIREAD(udpCmi)
     End Sub
 
     Private Sub UpsertUdpCmiWrite(dataContainer As WebsocketDataContainer)
+        Dim udpCmi As clsConfigUDPCMI = JsonConvert.DeserializeObject(Of clsConfigUDPCMI)(dataContainer.Data)
+        _DB.CMI.DeleteSingleConfigUDPCMIWriteFromDB(udpCmi)
+        _DB.CMI.schreibeUDPCMIWRITE(udpCmi)
     End Sub
 
     Private Sub UpsertDataKonfig(dataContainer As WebsocketDataContainer)
@@ -216,15 +223,24 @@ Partial Public MustInherit Class WebsocketMessageHandler
     End Sub
 
     Private Sub UpsertExport(dataContainer As WebsocketDataContainer)
+        Dim export As clsExport = JsonConvert.DeserializeObject(Of clsExport)(dataContainer.Data)
+        _DB.Exports.LoescheExportDataKonfigs(export.sName)
+        _DB.Exports.schreibeExport(export)
     End Sub
 
     Private Sub UpsertFilter(dataContainer As WebsocketDataContainer)
+        Dim filter As clsFilterIN = JsonConvert.DeserializeObject(Of clsFilterIN)(dataContainer.Data)
+        _DB.FilterIN.schreibeFilterINByID(filter)
     End Sub
 
     Private Sub UpsertFormel(dataContainer As WebsocketDataContainer)
+        Dim formel As clsFormel = JsonConvert.DeserializeObject(Of clsFormel)(dataContainer.Data)
+        _DB.Formeln.schreibeFormelBySName(formel)
     End Sub
 
     Private Sub UpsertLastgang(dataContainer As WebsocketDataContainer)
+        Dim lastgang As clsLastgang = JsonConvert.DeserializeObject(Of clsLastgang)(dataContainer.Data)
+        _DB.Lastgang.schreibeLastgang(lastgang)
     End Sub
 
     Private Sub UpsertMacro(dataContainer As WebsocketDataContainer)
@@ -238,18 +254,31 @@ Partial Public MustInherit Class WebsocketMessageHandler
     End Sub
 
     Private Sub UpsertMailing(dataContainer As WebsocketDataContainer)
+        Dim mail As clsMail = JsonConvert.DeserializeObject(Of clsMail)(dataContainer.Data)
+        If Not mail.PwIsCrypted Then mail.Passwort = BasicSiMonCrypt.EncryptWithParameters(mail.Passwort, _InitInfo.CryptPW, Nothing)
+        _DB.Mailings.schreibeMail(mail)
     End Sub
 
     Private Sub UpsertMeldung(dataContainer As WebsocketDataContainer)
+        Dim meldung As clsMeldung = JsonConvert.DeserializeObject(Of clsMeldung)(dataContainer.Data)
+        _DB.Meldungen.schreibeMeldung(meldung)
     End Sub
 
     Private Sub UpsertNeuralNetwork(dataContainer As WebsocketDataContainer)
+        Dim neuralNet As clsConfigNeuralNet = JsonConvert.DeserializeObject(Of clsConfigNeuralNet)(dataContainer.Data)
+        _DB.NeuralNet.schreibeNeuralNetwork(neuralNet)
     End Sub
 
     Private Sub UpsertRegel(dataContainer As WebsocketDataContainer)
+        Dim regel As clsRegel = JsonConvert.DeserializeObject(Of clsRegel)(dataContainer.Data)
+        _DB.Regeln.LoescheRegelDetail(regel.sName)
+        _DB.Regeln.LoescheRegelErg(regel.sName)
+        _DB.Regeln.schreibeRegelBySName(regel)
     End Sub
 
     Private Sub UpsertS7(dataContainer As WebsocketDataContainer)
+        Dim s7 As clsConfigS7Base = JsonConvert.DeserializeObject(Of clsConfigS7Base)(dataContainer.Data)
+        _DB.S7.schreibeS7BySName(s7)
     End Sub
 
     Private Sub UpsertSchema(dataContainer As WebsocketDataContainer)
@@ -258,9 +287,14 @@ Partial Public MustInherit Class WebsocketMessageHandler
     End Sub
 
     Private Sub UpsertUser(dataContainer As WebsocketDataContainer)
+        Dim user As clsUser = JsonConvert.DeserializeObject(Of clsUser)(dataContainer.Data)
+        If Not String.IsNullOrEmpty(user.Passwort) Then user.SetPassword(user.Passwort)
+        _DB.Users.schreibeUserByUsername(user)
     End Sub
 
     Private Sub UpsertWebsocketConnector(dataContainer As WebsocketDataContainer)
+        Dim connector As clsHostWebsocketConnector = JsonConvert.DeserializeObject(Of clsHostWebsocketConnector)(dataContainer.Data)
+        _DB.WebsocketConnectors.schreibeWebsocketConnector(connector)
     End Sub
 
 #End Region
@@ -350,9 +384,13 @@ Partial Public MustInherit Class WebsocketMessageHandler
     End Sub
 
     Private Sub DeleteIUdpCmiRead(dataContainer As WebsocketDataContainer)
+        Dim udpCmi As clsConfigUDPCMI = JsonConvert.DeserializeObject(Of clsConfigUDPCMI)(dataContainer.Data)
+        _DB.CMI.DeleteSingleConfigUDPCMIReadFromDB(udpCmi)
     End Sub
 
     Private Sub DeleteUdpCmiWrite(dataContainer As WebsocketDataContainer)
+        Dim udpCmi As clsConfigUDPCMI = JsonConvert.DeserializeObject(Of clsConfigUDPCMI)(dataContainer.Data)
+        _DB.CMI.DeleteSingleConfigUDPCMIWriteFromDB(udpCmi)
     End Sub
 
 
@@ -373,15 +411,23 @@ Partial Public MustInherit Class WebsocketMessageHandler
     End Sub
 
     Private Sub DeleteExport(dataContainer As WebsocketDataContainer)
+        Dim export As clsExport = JsonConvert.DeserializeObject(Of clsExport)(dataContainer.Data)
+        _DB.Exports.LoescheExport(export.sName)
     End Sub
 
     Private Sub DeleteFilter(dataContainer As WebsocketDataContainer)
+        Dim filter As clsFilterIN = JsonConvert.DeserializeObject(Of clsFilterIN)(dataContainer.Data)
+        _DB.FilterIN.LoescheFilterIN(filter.ID)
     End Sub
 
     Private Sub DeleteFormel(dataContainer As WebsocketDataContainer)
+        Dim formel As clsFormel = JsonConvert.DeserializeObject(Of clsFormel)(dataContainer.Data)
+        _DB.Formeln.LoescheFormel(formel.sName)
     End Sub
 
     Private Sub DeleteLastgang(dataContainer As WebsocketDataContainer)
+        Dim lastgang As clsLastgang = JsonConvert.DeserializeObject(Of clsLastgang)(dataContainer.Data)
+        _DB.Queries.DoExecuteNonQuery("DELETE FROM TLASTGANG WHERE SNAME=@sname", DBConnectionType.Config, New List(Of DbParameter) From {_DB.Queries.GetDBParameter("@sname", lastgang.SName)})
     End Sub
 
     Private Sub DeleteMacro(dataContainer As WebsocketDataContainer)
@@ -398,18 +444,31 @@ Partial Public MustInherit Class WebsocketMessageHandler
     End Sub
 
     Private Sub DeleteMailing(dataContainer As WebsocketDataContainer)
+        Dim mail As clsMail = JsonConvert.DeserializeObject(Of clsMail)(dataContainer.Data)
+        _DB.Mailings.LoescheMail(mail.sName)
     End Sub
 
     Private Sub DeleteMeldung(dataContainer As WebsocketDataContainer)
+        Dim meldung As clsMeldung = JsonConvert.DeserializeObject(Of clsMeldung)(dataContainer.Data)
+        _DB.Meldungen.LoescheMeldung(meldung.sName)
     End Sub
 
     Private Sub DeleteNeuralNetwork(dataContainer As WebsocketDataContainer)
+        Dim neuralNet As clsConfigNeuralNet = JsonConvert.DeserializeObject(Of clsConfigNeuralNet)(dataContainer.Data)
+        _DB.Queries.DoExecuteNonQuery("DELETE FROM TNEURALNETWORKBASE WHERE SNAME=@sname", DBConnectionType.Config, New List(Of DbParameter) From {_DB.Queries.GetDBParameter("@sname", neuralNet.sname)})
     End Sub
 
     Private Sub DeleteRegel(dataContainer As WebsocketDataContainer)
+        Dim regel As clsRegel = JsonConvert.DeserializeObject(Of clsRegel)(dataContainer.Data)
+        _DB.Regeln.LoescheRegel(regel.sName)
     End Sub
 
     Private Sub DeleteS7(dataContainer As WebsocketDataContainer)
+        Dim s7 As clsConfigS7Base = JsonConvert.DeserializeObject(Of clsConfigS7Base)(dataContainer.Data)
+        _DB.Queries.DoExecuteNonQuery("DELETE FROM TS7BASE WHERE SNAME=@sname", DBConnectionType.Config, New List(Of DbParameter) From {_DB.Queries.GetDBParameter("@sname", s7.sName)})
+        For Each childTable In {"TS7READBASE", "TS7READCONFIGS", "TS7WRITECONFIGS"}
+            _DB.Queries.DoExecuteNonQuery("DELETE FROM " & childTable & " WHERE REFSNAME=@sname", DBConnectionType.Config, New List(Of DbParameter) From {_DB.Queries.GetDBParameter("@sname", s7.sName)})
+        Next
     End Sub
 
     Private Sub DeleteSchema(dataContainer As WebsocketDataContainer)
@@ -420,9 +479,13 @@ Partial Public MustInherit Class WebsocketMessageHandler
     End Sub
 
     Private Sub DeleteUser(dataContainer As WebsocketDataContainer)
+        Dim user As clsUser = JsonConvert.DeserializeObject(Of clsUser)(dataContainer.Data)
+        _DB.Users.DeleteUserByID(user.ID)
     End Sub
 
     Private Sub DeleteWebsocketConnector(dataContainer As WebsocketDataContainer)
+        Dim connector As clsHostWebsocketConnector = JsonConvert.DeserializeObject(Of clsHostWebsocketConnector)(dataContainer.Data)
+        _DB.WebsocketConnectors.DeleteWebsocketConnector(connector)
     End Sub
 #End Region
 

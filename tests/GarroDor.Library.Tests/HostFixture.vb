@@ -84,6 +84,11 @@ Public Class HostFixture
 
     ''' <summary>Runs one statement on the host's config DB, values bound as @p0, @p1, ...</summary>
     Public Sub Exec(sql As String, ParamArray values As Object())
+        Scalar(sql, values)
+    End Sub
+
+    ''' <summary>Runs one statement as Exec does and returns the first column of its first row.</summary>
+    Public Function Scalar(sql As String, ParamArray values As Object()) As Object
         Using con As New SqliteConnection("Data Source=" & Path.Combine(Folder, "config.db"))
             con.Open()
             Using cmd = con.CreateCommand()
@@ -91,10 +96,10 @@ Public Class HostFixture
                 For i = 0 To values.Length - 1
                     cmd.Parameters.AddWithValue("@p" & i, values(i))
                 Next
-                cmd.ExecuteNonQuery()
+                Return cmd.ExecuteScalar()
             End Using
         End Using
-    End Sub
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.StopHostAndWaitForFinish().Wait()
