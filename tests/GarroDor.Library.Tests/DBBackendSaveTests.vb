@@ -5,9 +5,7 @@ Imports Microsoft.Extensions.DependencyInjection
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports SiMon_Classes
-Imports SiMon_Logging
 Imports Simon_MobileAppWebsocketVBHandler
-Imports WebSockets.Common
 Imports Xunit
 
 ''' <summary>Configuration saved over the host's websocket as the configurator sends it: macro templates with unset fields, neural nets.</summary>
@@ -18,11 +16,7 @@ Public Class DBBackendSaveTests
     Private ReadOnly _Client As clsWSClient
 
     Public Sub New(fixture As HostFixture)
-        _Client = New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = fixture.WebPort,
-                                  .logginObj = New WebSocketLogger(New clsMainLogger(False, False, "DBBackendSaveTests"))})
-        _Client.ChangeSyncContext(Nothing)
-        _Client.InitConnection()
-        Assert.True(SpinWait.SpinUntil(Function() _Client.ConnectionUsable, 10000))
+        _Client = HostFixture.Connect(fixture.WebPort, "DBBackendSaveTests")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -8,6 +8,8 @@ Imports Microsoft.Extensions.DependencyInjection
 Imports Newtonsoft.Json.Linq
 Imports SiMon_Classes
 Imports Simon_MobileAppWebsocketVBHandler
+Imports SiMon_Logging
+Imports WebSockets.Common
 Imports Xunit
 
 ''' <summary>
@@ -45,6 +47,16 @@ Public Class HostFixture
         Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Return port
+    End Function
+
+    ''' <summary>A client connected to the host on 127.0.0.1 at the port, logging under the name; fails the test if it is not usable in time.</summary>
+    Public Shared Function Connect(port As Integer, name As String, Optional timeoutMs As Integer = 10000) As clsWSClient
+        Dim c As New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = port,
+                                 .logginObj = New WebSocketLogger(New clsMainLogger(False, False, name))})
+        c.ChangeSyncContext(Nothing)
+        c.InitConnection()
+        Assert.True(Threading.SpinWait.SpinUntil(Function() c.ConnectionUsable, timeoutMs))
+        Return c
     End Function
 
     ''' <summary>Polls until the condition holds; fails the test after the time-out.</summary>

@@ -5,9 +5,7 @@ Imports GarroDor.Library
 Imports Microsoft.Extensions.DependencyInjection
 Imports Newtonsoft.Json.Linq
 Imports SiMon_Classes
-Imports SiMon_Logging
 Imports Simon_MobileAppWebsocketVBHandler
-Imports WebSockets.Common
 Imports Xunit
 
 ''' <summary>
@@ -23,11 +21,7 @@ Public Class HostRequestFaultTests
 
     Public Sub New(fixture As HostFixture)
         _Fixture = fixture
-        _Client = New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = fixture.WebPort,
-                                  .logginObj = New WebSocketLogger(New clsMainLogger(False, False, "HostRequestFaultTests"))})
-        _Client.ChangeSyncContext(Nothing)
-        _Client.InitConnection()
-        Assert.True(SpinWait.SpinUntil(Function() _Client.ConnectionUsable, 10000))
+        _Client = HostFixture.Connect(fixture.WebPort, "HostRequestFaultTests")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -22,11 +22,7 @@ Public Class HostWebsocketTests
 
     Public Sub New(fixture As HostFixture)
         _Fixture = fixture
-        _Client = New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = fixture.WebPort,
-                                  .logginObj = New WebSocketLogger(New clsMainLogger(False, False, "HostWebsocketTests"))})
-        _Client.ChangeSyncContext(Nothing)
-        _Client.InitConnection()
-        Assert.True(SpinWait.SpinUntil(Function() _Client.ConnectionUsable, 10000))
+        _Client = HostFixture.Connect(fixture.WebPort, "HostWebsocketTests")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

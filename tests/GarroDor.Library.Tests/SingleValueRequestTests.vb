@@ -1,9 +1,6 @@
-Imports System.Threading
 Imports Newtonsoft.Json.Linq
 Imports SiMon_Classes
-Imports SiMon_Logging
 Imports Simon_MobileAppWebsocketVBHandler
-Imports WebSockets.Common
 Imports Xunit
 
 ''' <summary>
@@ -20,11 +17,7 @@ Public Class SingleValueRequestTests
 
     Public Sub New(fixture As HostFixture)
         _Fixture = fixture
-        _Client = New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = fixture.WebPort,
-                                  .logginObj = New WebSocketLogger(New clsMainLogger(False, False, "SingleValueRequestTests"))})
-        _Client.ChangeSyncContext(Nothing)
-        _Client.InitConnection()
-        Assert.True(SpinWait.SpinUntil(Function() _Client.ConnectionUsable, 10000))
+        _Client = HostFixture.Connect(fixture.WebPort, "SingleValueRequestTests")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

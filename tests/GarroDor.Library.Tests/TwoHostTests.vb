@@ -5,9 +5,7 @@ Imports GarroDor.Library
 Imports Microsoft.Extensions.DependencyInjection
 Imports Newtonsoft.Json.Linq
 Imports SiMon_Classes
-Imports SiMon_Logging
 Imports Simon_MobileAppWebsocketVBHandler
-Imports WebSockets.Common
 Imports Xunit
 
 ''' <summary>Host A (the fixture) and host B (a second process on 127.0.0.1): A's websocket connector reads a data point of B.</summary>
@@ -37,12 +35,7 @@ Public Class TwoHostTests
     End Function
 
     Private Shared Function Connect(port As Integer) As clsWSClient
-        Dim c As New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = port,
-                                 .logginObj = New WebSocketLogger(New clsMainLogger(False, False, "TwoHostTests"))})
-        c.ChangeSyncContext(Nothing)
-        c.InitConnection()
-        Assert.True(SpinWait.SpinUntil(Function() c.ConnectionUsable, 30000))
-        Return c
+        Return HostFixture.Connect(port, "TwoHostTests", 30000)
     End Function
 
     Private Shared Sub Send(c As clsWSClient, method As String, parameters As Dictionary(Of String, String))
