@@ -112,7 +112,7 @@ namespace SiMon_Common.MacroEditor.Utility
             string dataFileTempPath = Path.Combine(tempDirectory, "data.json");
             string macroFileTempPath = Path.Combine(tempDirectory, "macrotemplates.json");
             string dksFileTempPath = Path.Combine(tempDirectory, "datakonfigs.json");
-            string resultFilePath = Path.Combine(directoryPath, filename);
+            string resultFilePath = Path.Combine(directoryPath, filename + ".pageexport");
             resultFilePath = Path.ChangeExtension(resultFilePath, ".pageexport");
 
             try
