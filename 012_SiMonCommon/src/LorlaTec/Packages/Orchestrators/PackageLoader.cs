@@ -447,7 +447,7 @@ namespace SiMon_Common.Packages.Orchestrators
                 return new Problem();
             }
 
-            bool isPackageADowngrade = _PackageDependencyService.IsPackageDowngrade(installedPackages, packageInfo, progress);
+            bool isPackageADowngrade = _PackageDependencyService.IsPackageDowngrade(installedPackages, importContainer.PackageInfo, progress);
             if (isPackageADowngrade)
             {
                 progress.Report("Found a installed package with the same name that would result in a downgrade. Cannot load the package.", MessagePriority.Warning);
