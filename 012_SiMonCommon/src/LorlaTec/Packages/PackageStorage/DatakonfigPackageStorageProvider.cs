@@ -183,10 +183,9 @@ public class DatakonfigPackageStorageProvider : IPackageStorageProvider
         var result = new PackagesChangedEventArgs();
         var dk = await PackageConfigDK;
         var newCollectionValue = dk.LastValue;
-        var oldCollectionValue = _CurrentPackageDKValue;
+        var oldCollectionValue = string.IsNullOrWhiteSpace(_CurrentPackageDKValue) ? "[]" : _CurrentPackageDKValue;
 
-        // An empty snapshot fails to parse, so a change arriving before initialisation set the
-        // snapshot reports an error.
+        // A blank snapshot counts as no packages, as in GetInstalledPackages.
         var oldCollectionSuccess = TryGetPackageCollection(oldCollectionValue, out var oldCollection);
         var newCollectionSuccess = TryGetPackageCollection(newCollectionValue, out var newCollection);
         if (!(oldCollectionSuccess && newCollectionSuccess)) {
