@@ -109,7 +109,7 @@ public class CommonMacroCodeCacheUpdater(CacheUpdateServiceManager serviceManage
         var cleanedContent = FindAndRemoveCommonMacroCode(previousContent, settings);
 
         // Removed only when the text changed; otherwise no region for this package was found.
-        var isRemoved = previousContent.GetHashCode() != cleanedContent.GetHashCode();
+        var isRemoved = previousContent?.GetHashCode() != cleanedContent?.GetHashCode();
 
         storage.WERTTEXT = cleanedContent;
 
