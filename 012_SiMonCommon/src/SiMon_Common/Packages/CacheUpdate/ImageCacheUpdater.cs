@@ -68,10 +68,9 @@ namespace SiMon_Common.Packages.CacheUpdate
             // A matching identifier alone is not a conflict; it counts as one only when the names
             // match ignoring case and the bytes differ.
             if (existingImageFound)
-                existingImageFound = await AreConflicting(cachedImage!, loadingResult, settings);
+                existingImageFound = IsSameImage(cachedImage!, loadingResult) || await AreConflicting(cachedImage!, loadingResult, settings);
 
-            // Byte-identical images end up below and are added as new entries, because
-            // AreConflicting returns false for them.
+            // Byte-identical images are passed on as well, and HandleConflictingImages skips them.
             if (existingImageFound)
                 return await HandleConflictingImages(cachedImage!, loadingResult, settings);
 
@@ -95,7 +94,7 @@ namespace SiMon_Common.Packages.CacheUpdate
             bool existingImageFound = TryFindItemByIdentifier(itemsByIdentifier, loadingResult.GetIdentifier(), out clsBilder? cachedImage);
 
             if (existingImageFound)
-                existingImageFound = await AreConflicting(cachedImage!, loadingResult, settings);
+                existingImageFound = IsSameImage(cachedImage!, loadingResult) || await AreConflicting(cachedImage!, loadingResult, settings);
 
             if (existingImageFound)
                 return await HandleConflictingImages(cachedImage!, loadingResult, settings);
