@@ -29,11 +29,13 @@ public class DuplicateImageIdentifierConflictValidator :
     public override async Task<ValidationResult> IsValidResolution(DuplicateImageIdentifier conflict,
         ConflictResolution resolution)
     {
-        // Any resolution other than a rename, including overwrite and skip, returns
-        // NoResolutionResult here, unlike the typed overload above.
+        // Overwrite and skip always pass, as in the typed overload above; any other
+        // resolution that is not a rename returns NoResolutionResult here.
         return resolution switch
         {
             RenameImageIdentifierResolution renameResolution => await IsValidResolution(conflict, renameResolution),
+            OverwriteResolution => await SuccessResult,
+            SkipResolution => await SuccessResult,
             _ => await NoResolutionResult
         };
     }
