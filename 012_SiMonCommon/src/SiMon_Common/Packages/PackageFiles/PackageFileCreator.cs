@@ -306,9 +306,9 @@ namespace SiMon_Common.Packages.PackageFiles
             // A missing or blank source folder is not an error; the content type is just absent.
             if (!string.IsNullOrWhiteSpace(sourcePath) && Directory.Exists(sourcePath))
             {
-                // Only top-level files are counted here, so a folder holding only subfolders is
-                // skipped even if SearchRecursively is set.
-                if (Directory.GetFiles(sourcePath).Length == 0)
+                // Files in subfolders are counted only when SearchRecursively is set.
+                if (Directory.GetFiles(sourcePath, "*",
+                        exportInfo.SearchRecursively ? SearchOption.AllDirectories : SearchOption.TopDirectoryOnly).Length == 0)
                     // An empty source directory is not an error – just skip it so the
                     // package simply contains none of this content type.
                     return true;
