@@ -40,11 +40,11 @@ public class PackageFileSystemHandler : IPackageFileSystemHandler
         var exists = targetDirectory.Exists;
         var shouldCleanTarget = _Settings.CleanTargetDirectory;
 
-        // When cleaning fails, or cleaning is not requested, control falls through to Create,
+        // When cleaning is not requested, control falls through to Create,
         // which leaves an existing directory and its contents in place and still reports success.
-        if (exists && shouldCleanTarget && TryToCleanTargetDirectory(targetDirectory))
+        if (exists && shouldCleanTarget)
         {
-            return true;
+            return TryToCleanTargetDirectory(targetDirectory);
         }
         else
             return TryToCreateTargetDirectory(targetDirectory);
