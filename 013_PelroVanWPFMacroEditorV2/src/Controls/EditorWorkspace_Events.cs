@@ -251,8 +251,13 @@ public partial class EditorWorkspace
 
   private async Task ShowItemSettingsInFlyout(IIOElement item)
   {
+    // Editor is in Simulation Mode - no editing allowed
+    if (CurrentMode == CurrentEditorMode.ViewOnly)
+      return;
+
     if (item is IOElement ioItem)
     {
+      await ClearOpenFlyouts();
       FlyoutControl = new IOElementItemSettings(
         EditorCache,
         DialogService,
@@ -267,6 +272,9 @@ public partial class EditorWorkspace
         SendActivity("Settings opened for ouput element: " + ioItem.Name);
       else
         SendActivity("Settings opened for IO element: " + ioItem.Name);
+
+      if (FlyoutControl is EditorItemSettingsBase flyoutControl)
+        AddFlyoutHandler(flyoutControl);
       return;
     }
   }
