@@ -490,9 +490,9 @@ public partial class StraightSegmentedEditorLine : EditorLine, ISegmentedLine
 		if (localSegment == null) return;
 
 		_Segments.Remove(localSegment);
-		UpdateSegmentedLine();
-		UpdateCollider();
 		SegmentsView?.Refresh();
+		UpdateAfterLineChange();
+		SendLinePropertyUpdate();
 
 	}
 
@@ -756,6 +756,7 @@ public partial class StraightSegmentedEditorLine : EditorLine, ISegmentedLine
 		List<Point> points = segmentPoints.Skip(1).SkipLast(1).ToList();
 		_Segments.Clear();
 		_Segments.AddRange(points.Select(x => new DisplayPoint(x, EditorSegmentIndicator.CenterOffsetFunction)));
+		SegmentsView?.Refresh();
 		UpdateAfterLineChange();
 	}
 
