@@ -87,7 +87,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
             SNameGenerator = sNameGenerator;
 
             // The flags record whether a cache was supplied, even an empty one. An empty cache
-            // list still leads to syncing, which drops every parsed IO.
+            // list still leads to syncing, which keeps every parsed IO.
             HasCachedInputs = cachedInputs != null;
 
             HasCachedOutputs = cachedOutputs != null;
@@ -338,7 +338,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
         /// Merges saved IO layouts into freshly parsed ones. Matched IOs take the saved ID, input
         /// mode, fixed value, hidden and required flags, and position. Saved IOs with no parsed
         /// match are rebuilt and flagged obsolete. Parsed IOs that never appear in the cache are
-        /// dropped from the result.
+        /// kept with their parsed settings.
         /// </summary>
         protected List<IOElement> SyncCachedIOCollections(List<IOElement> parsedIOs, List<IOItemData> cachedIOs)
         {
@@ -395,9 +395,17 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
                 }
             }
 
-            // Obsolete IOs are always placed after every matched IO. For example, if the matched
+            foreach (IOElement parsedIO in parsedIOs)
+            {
+                if (!ordered.Contains(parsedIO))
+                {
+                    ordered.Add(parsedIO);
+                }
+            }
+
+            // Obsolete IOs are always placed after every parsed IO. For example, if the parsed
             // positions are 0, 3 and 5 and there are two obsolete IOs, they get positions 6 and 7.
-            // If nothing matched, numbering starts at 1.
+            // If there are no parsed IOs, numbering starts at 1.
             if (obsolet.Count > 0)
             {
                 int startPos = ordered.Count > 0 ? ordered.Max(x => x.Position) : 0;
@@ -420,7 +428,7 @@ namespace PelroVan.WPF.MacroEditorV2.Controls.Workspace
 
         /// <summary>
         /// With no cache, the parsed IOs are returned as they are. With an empty cache list, the
-        /// sync returns an empty list, because only cached entries are kept.
+        /// sync returns the parsed IOs with their parsed settings.
         /// </summary>
         protected List<IOElement> CreateIOs(List<clsIODKMetaData> metadata, IOElementType ioType, List<IOItemData> cachedItems = null)
         {
