@@ -312,10 +312,13 @@ public class MacroItemGenerator
         var id = itemData.ID;
         string macroSName = itemData.MacroSName!;
 
-        // Custom items are created only when a logger was supplied; without one this returns
-        // before anything is added to Items, so the macro silently gets no item at all, not even a
-        // missing placeholder.
-        if (_Logger is null) return;
+        // Custom items are created only when a logger was supplied; without one the macro is
+        // created as a plain macro item instead.
+        if (_Logger is null)
+        {
+            CreateRegularMacro(itemData, foundTemplate, templateParser, cachedInputs, cachedOutputs, isReadOnly);
+            return;
+        }
         // When no prebuilt library cache is passed, as in the sequential path, each custom item
         // gets its own newly created lazy cache.
         libCache ??= _XamlParserService.CreateLazyLibraryCache(_Cache, _Socket);
