@@ -8,7 +8,7 @@ namespace PelroVan.WPF.MacroEditorV2.Pathfinding;
 
 /// <summary>
 /// Eight-direction search using Euclidean distance; a diagonal step still costs 1 in the base
-/// class, while the estimate for one diagonal neighbour is about 1.41.
+/// class, so the estimate is the Euclidean distance divided by the square root of 2.
 /// </summary>
 public class AStar8D : AStar
 {
@@ -20,7 +20,7 @@ public class AStar8D : AStar
 
     protected override double CalculateMovementCostValue(Coordinate2D source, Coordinate2D destination)
     {
-        return source.EuclideanDistance(destination);
+        return source.EuclideanDistance(destination) / Math.Sqrt(2);
     }
 
     protected override List<Offset2D> GetNeighbourCellOffsets()
