@@ -204,9 +204,9 @@ namespace PelroVan.WPF.MacroEditorV2.Pathfinding
                     // Down-scaling is an arithmetic right shift, so the factor is a power-of-two
                     // exponent: with the default 3, 20 >> 3 = 2.
                     int scaledDown = value >> factor;
-                    // A positive value smaller than one cell still takes one cell, so small sizes
+                    // A positive size smaller than one cell still takes one cell, so small sizes
                     // never vanish: 5 >> 3 gives 0, returned as 1.
-                    if(scaledDown == 0) return 1;
+                    if(scaledDown == 0 && correctRemainder) return 1;
                     bool isRemainderPresent = value % (1 << factor) != 0;
                     // Sizes round up so a partly covered cell counts as covered: 20 gives 2 cells,
                     // plus 1 for the remainder 4, making 3.
