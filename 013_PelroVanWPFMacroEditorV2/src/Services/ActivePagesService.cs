@@ -132,7 +132,7 @@ public class ActivePagesService : IActivePagesService
         if (currentParent != oldParent)
             return;
 
-        _PagesAndParents.Remove(pageWrapper);
+        _PagesAndParents.Remove(wrapperKey);
         Trace.TraceInformation($"Parent for page wrapper {pageWrapper.Header} is not {oldParent} anymore");
     }
 
