@@ -67,8 +67,9 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
                     }
                 }
             }
-            catch
+            catch (System.Exception ex)
             {
+                System.Windows.Forms.MessageBox.Show(ex.Message, "Save CSV File", MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
         }
     }
