@@ -76,6 +76,8 @@ public partial class PagesFlyoutViewModel : ItemMenuFlyoutViewModel,
             HasHighPrivileges = true;
         else
             HasHighPrivileges = false;
+
+        AvailablePagesView?.Refresh();
     }
 
     #region FlyoutMenu Options
