@@ -166,8 +166,8 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
       if (settings == null) return;
       EditorWidth = settings.DimensionWidth;
       EditorHeight = settings.DimensionHeight;
-      // DimensionMode is set directly, so SelectedDimensionModeHelper can keep showing a different
-      // entry than the loaded mode.
+      // The selector follows the loaded mode, and DimensionMode then takes the loaded value.
+      SelectedDimensionModeHelper = _AvailableDimensionModeItems.Find(x => x.Mode == settings.DimensionMode);
       DimensionMode = settings.DimensionMode;
       AlwaysDisplayToolTipForLongDataKonfigSNames = settings.AlwaysDisplayToolTipForLongDataKonfigSNames;
       EnableSnapping = settings.EnableSnapping;
