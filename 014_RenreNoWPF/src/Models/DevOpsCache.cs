@@ -93,67 +93,74 @@ public class DevOpsCache : PelroVan.WPF.MacroEditorV2.Models.DummyCache
 
     public override void AddBackgroundLogMessage(clsDateString message)
     {
-        lock (_BackgroundLogsLock)
+        var dispatcher = Application.Current.Dispatcher;
+        // The log collection is changed only on the UI thread, and the lock is taken inside the
+        // dispatcher delegate so adds and clears stay in order.
+        dispatcher.Invoke(() =>
         {
-            var currentCount = BackgroundLogs.Count;
-            var isLogCountExceeded = BackgroundLogLimit > 0 && currentCount >= BackgroundLogLimit;
-            // With a limit of 100 and 100 entries, one item is removed after the add, so the list
-            // stays at 100; a limit of 0 or less means no trimming.
-            var itemsToRemove = isLogCountExceeded ? (currentCount + 1) - BackgroundLogLimit : 0;
-
-            var dispatcher = Application.Current.Dispatcher;
-            // The log collection is changed only on the UI thread, and the lock is held across the
-            // blocking Invoke so adds and clears stay in order.
-            dispatcher.Invoke(() =>
+            lock (_BackgroundLogsLock)
             {
+                var currentCount = BackgroundLogs.Count;
+                var isLogCountExceeded = BackgroundLogLimit > 0 && currentCount >= BackgroundLogLimit;
+                // With a limit of 100 and 100 entries, one item is removed after the add, so the list
+                // stays at 100; a limit of 0 or less means no trimming.
+                var itemsToRemove = isLogCountExceeded ? (currentCount + 1) - BackgroundLogLimit : 0;
+
                 BackgroundLogs.Add(message);
                 for (var i = 0; i < itemsToRemove; i++)
                     BackgroundLogs.RemoveAt(0);
-            });
-        }
+            }
+        });
     }
 
     public override void ClearBackgroundLogMessage()
     {
-        lock (_BackgroundLogsLock)
+        var dispatcher = Application.Current.Dispatcher;
+        // Clearing also goes through the dispatcher under the same lock, so it cannot
+        // interleave with a pending add.
+        dispatcher.Invoke(() =>
         {
-            var dispatcher = Application.Current.Dispatcher;
-            // Clearing also goes through the dispatcher under the same lock, so it cannot
-            // interleave with a pending add.
-            dispatcher.Invoke(() => BackgroundLogs.Clear());
-        }
+            lock (_BackgroundLogsLock)
+            {
+                BackgroundLogs.Clear();
+            }
+        });
     }
 
     public override void AddHostLogMessage(string message, DateTime? timestamp = null)
     {
-        lock (_HostLogLock)
-        {
-            clsHostLogMessage messageItem = new clsHostLogMessage(message, timestamp, "");
-            var currentCount = HostLogs.Count;
-            var isLogCountExceeded = HostLogLimit > 0 && currentCount >= HostLogLimit;
-            // Same trimming rule as the background log: with a limit of 50 and 60 entries, 11
-            // oldest items go after the add, leaving 50.
-            var itemsToRemove = isLogCountExceeded ? (currentCount + 1) - HostLogLimit : 0;
+        clsHostLogMessage messageItem = new clsHostLogMessage(message, timestamp, "");
 
-            var dispatcher = Application.Current.Dispatcher;
-            // HostLogs is modified only through the dispatcher; a call made on the UI thread runs
-            // the delegate inline.
-            dispatcher.Invoke(() =>
+        var dispatcher = Application.Current.Dispatcher;
+        // HostLogs is modified only through the dispatcher; a call made on the UI thread runs
+        // the delegate inline.
+        dispatcher.Invoke(() =>
+        {
+            lock (_HostLogLock)
             {
+                var currentCount = HostLogs.Count;
+                var isLogCountExceeded = HostLogLimit > 0 && currentCount >= HostLogLimit;
+                // Same trimming rule as the background log: with a limit of 50 and 60 entries, 11
+                // oldest items go after the add, leaving 50.
+                var itemsToRemove = isLogCountExceeded ? (currentCount + 1) - HostLogLimit : 0;
+
                 HostLogs.Add(messageItem);
                 for (var i = 0; i < itemsToRemove; i++)
                     HostLogs.RemoveAt(0);
-            });
-        }
+            }
+        });
     }
 
     public override void ClearHostLogMessages()
     {
-        lock (_HostLogLock)
+        var dispatcher = Application.Current.Dispatcher;
+        dispatcher.Invoke(() =>
         {
-            var dispatcher = Application.Current.Dispatcher;
-            dispatcher.Invoke(() => HostLogs.Clear());
-        }
+            lock (_HostLogLock)
+            {
+                HostLogs.Clear();
+            }
+        });
     }
 
     #endregion
