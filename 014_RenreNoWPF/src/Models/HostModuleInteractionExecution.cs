@@ -29,6 +29,7 @@ public abstract partial class HostModuleInteractionExecution : ObservableObject
 	[ObservableProperty]
 	private bool _Success = false;
 	[ObservableProperty]
+	[NotifyCanExecuteChangedFor(nameof(CancelCommand))]
 	private bool _CanCancel = false;
 
 	public Progress<ProgressArgs> GetProgressTracker()
