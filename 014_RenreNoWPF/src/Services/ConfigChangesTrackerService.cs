@@ -131,8 +131,11 @@ public partial class ConfigChangesTrackerService(DevOpsCache cache, ILogger logg
         var newDataItems = modWebsocket.TryReadDataDecompressAndDeserialize<ObservableCollection<clsDataKonfig>>(dataitem, identifier) ?? [];
         deserialisationCallBack(newDataItems);
             
-        // ToDictionary throws on duplicate sName values, since this overload does not run the
-        // duplicate check.
+        // Duplicate sName values among the accepted entries skip the comparison, since
+        // ToDictionary would throw on them.
+        if (HasDuplicateIdentifiers(newDataItems.Where(dk => identifierFilter(dk.sName)).Select(dk => dk.sName)))
+            return new ConfigurationIssue(
+                $"Received collection for section {identifier} has duplicate identifiers, skipping comparison");
         var newDataKonfigDictionary = newDataItems.Where(dk => identifierFilter(dk.sName)).ToDictionary(x => x.sName, x => x);
         // Unfiltered, the live cache dictionary is passed through without copying.
         IDictionary<string, clsDataKonfig> tmpDict = isFiltered 
