@@ -46,8 +46,8 @@ public class DevOpsCacheImporter : CacheImporter
           value.Einheit = item.Einheit;
           value.FilterOUT = item.FilterOUT;
           value.history = item.history;
-          // IgnoreValuesString is only overwritten when the cached value is not null.
-          if (value.IgnoreValuesString != null!)
+          // IgnoreValuesString is only overwritten when the imported value is not null.
+          if (item.IgnoreValuesString != null!)
             value.IgnoreValuesString = item.IgnoreValuesString;
           value.maxValue = item.maxValue;
           value.minValue = item.minValue;
