@@ -49,7 +49,7 @@ namespace RenreNo.WPF.Services
             if (foundImageBinaries.SequenceEqual(currentImageBinaries))
             {
                 // No need to overwrite, the found and conflicting images are exactly the same, no complains
-                progress.Report($"Skipping image {packageImage.GetIdentifier()}, because it already exists");
+                progress?.Report($"Skipping image {packageImage.GetIdentifier()}, because it already exists");
                 return Skip;
             }
 
@@ -64,7 +64,7 @@ namespace RenreNo.WPF.Services
             if (result is null || result.Cancelled)
             {
                 // Selection was cancelled, no item will be overwritten
-                progress.Report($"Selection was cancelled, skipping image {packageImage.GetIdentifier()}");
+                progress?.Report($"Selection was cancelled, skipping image {packageImage.GetIdentifier()}");
                 return Skip;
             }
 
@@ -74,7 +74,7 @@ namespace RenreNo.WPF.Services
                 if (newImageIdentifier is null)
                 {
                     // Input was cancelled, no item will be overwritten
-                    progress.Report($"Entering input was cancelled, skipping image {packageImage.GetIdentifier()}");
+                    progress?.Report($"Entering input was cancelled, skipping image {packageImage.GetIdentifier()}");
                     return Skip;
                 }
                 else
@@ -89,7 +89,7 @@ namespace RenreNo.WPF.Services
                 result.SelectedImage == packageImage)
             {
                 // Overwrites the image
-                progress.Report($"Replacing image binaries for image {packageImage.GetIdentifier()}");
+                progress?.Report($"Replacing image binaries for image {packageImage.GetIdentifier()}");
                 return new OverwriteResolution();
             }
 
@@ -133,7 +133,7 @@ namespace RenreNo.WPF.Services
                     var sanitizedImageNameWithExtension = Path.ChangeExtension(enteredIdentifier, imageExtension);
                     // The comparison is ordinal and case sensitive, so a name that differs only in
                     // case counts as new.
-                    var foundImage = _Cache.CachedImages.FirstOrDefault(x => x.Orgname.Equals(sanitizedImageNameWithExtension));
+                    var foundImage = _Cache.CachedImages.FirstOrDefault(x => string.Equals(x.Orgname, sanitizedImageNameWithExtension));
                     if (foundImage is not null)
                     {
                         // Identifier alread exists
