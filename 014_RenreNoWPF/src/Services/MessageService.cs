@@ -145,8 +145,8 @@ public class MessageService : IMessageService
     )
     {
         var requestMessage = new CreateMultipleMacroInstancesMessageAsync(cache, template);
-        // Awaiting the sent message waits for the async request it carries.
-        await _Messenger.Send(requestMessage);
+        // The reply, if one was given, is awaited below through the message's response.
+        _Messenger.Send(requestMessage);
 
         // No reply means no recipient answered, which is reported as Invalid rather than as a
         // cancel.
