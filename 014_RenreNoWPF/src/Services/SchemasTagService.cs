@@ -233,9 +233,8 @@ public class SchemasTagService : ISchemasTagService
             UpdateDictionariesAddTagForSchema(schema, tag);
         }
 
-        // Reflects only this schema's tags, so it turns false when this schema has none even if
-        // other schemas still do.
-        HasAnySchemaTags = tagList.Count > 0;
+        // Reflects all tags still in use, so it stays true while any schema still has a tag.
+        HasAnySchemaTags = _CurrentTags.Count > 0;
     }
     #endregion
 
