@@ -297,7 +297,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
 
     /// <summary>
     /// Drops the pending edit for one key in the store for TValueType. The item's own entry in the
-    /// outer dictionary stays, even when its last key is removed.
+    /// outer dictionary is removed as well once its last key is removed.
     /// </summary>
     public void RevertUnsavedContent<TSaveableObject, TValueType>(TSaveableObject item, string key, bool removeUnsavedChangesFlag = false)
         where TSaveableObject : ISavable, IDevOpsChangeable
@@ -313,6 +313,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                 if (_UnsavedStringStorages.TryGetValue(item, out var dictTypString))
                 {
                     dictTypString.Remove(key);
+                    if (dictTypString.Count == 0) _UnsavedStringStorages.Remove(item);
                     // The flag is cleared only when this item has an entry in the matching store,
                     // and it is cleared even if other keys or other stores still hold edits for
                     // the item.
@@ -323,6 +324,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                 if (_UnsavedBoolStorages.TryGetValue(item, out var dictTypBool))
                 {
                     dictTypBool.Remove(key);
+                    if (dictTypBool.Count == 0) _UnsavedBoolStorages.Remove(item);
                     if (removeUnsavedChangesFlag) item.HasUnsavedChanges = false;
                 }
                 break;
@@ -330,6 +332,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                 if (_UnsavedDicOfIntStringStorages.TryGetValue(item, out var dictTypDicOfIntString))
                 {
                     dictTypDicOfIntString.Remove(key);
+                    if (dictTypDicOfIntString.Count == 0) _UnsavedDicOfIntStringStorages.Remove(item);
                     if (removeUnsavedChangesFlag) item.HasUnsavedChanges = false;
                 }
                 break;
@@ -337,6 +340,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                 if (_UnsavedClsSchemaXAMLStorages.TryGetValue(item, out var dictTypSchemaXAML))
                 {
                     dictTypSchemaXAML.Remove(key);
+                    if (dictTypSchemaXAML.Count == 0) _UnsavedClsSchemaXAMLStorages.Remove(item);
                     if (removeUnsavedChangesFlag) item.HasUnsavedChanges = false;
                 }
                 break;
@@ -344,6 +348,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                 if (_UnsavedClsMacroVorlageStorages.TryGetValue(item, out var dictTypMacroVorlage))
                 {
                     dictTypMacroVorlage.Remove(key);
+                    if (dictTypMacroVorlage.Count == 0) _UnsavedClsMacroVorlageStorages.Remove(item);
                     if (removeUnsavedChangesFlag) item.HasUnsavedChanges = false;
                 }
                 break;
@@ -351,6 +356,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                 if (_UnsavedUserTypStorages.TryGetValue(item, out var dictTypUserTyped))
                 {
                     dictTypUserTyped.Remove(key);
+                    if (dictTypUserTyped.Count == 0) _UnsavedUserTypStorages.Remove(item);
                     if (removeUnsavedChangesFlag) item.HasUnsavedChanges = false;
                 }
                 break;
@@ -425,8 +431,8 @@ public class UnsavedContentStorage : IUnsavedContentStorage
     }
 
     /// <summary>
-    /// True as soon as the item has an entry in any store. Because a revert leaves the entry in
-    /// place, this stays true after all of the item's keys have been reverted.
+    /// True as soon as the item has an entry in any store. A revert of the item's last key in a
+    /// store removes that entry, so that store then no longer counts.
     /// </summary>
     public bool HasUnsavedChanges<IDevOpsChangeable>(SiMon_Classes.IDevOpsChangeable changeableObject)
     {
@@ -442,8 +448,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
     }
 
     /// <summary>
-    /// True when any store holds an entry for any item. Like the per-item check, it counts entries
-    /// whose key dictionaries are empty.
+    /// True when any store holds an entry for any item.
     /// </summary>
     public bool HasUnsavedChanges()
     {
