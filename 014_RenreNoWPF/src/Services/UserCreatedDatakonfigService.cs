@@ -47,7 +47,7 @@ public class UserCreatedDatakonfigService : ObservableRecipient, IUserCreatedDat
     public async Task Initialise(bool forceInitialise = false)
     {
         // The check runs before taking the semaphore, so two first callers can both pass it; the
-        // semaphore then makes the second rebuild wait for the first instead of interleaving.
+        // second then waits for the first and finds the load done in the check below.
         if (_IsInitialised && !forceInitialise)
             return;
 
@@ -56,6 +56,9 @@ public class UserCreatedDatakonfigService : ObservableRecipient, IUserCreatedDat
             // WaitAsync sits inside try, so if it throws, finally still calls Release without
             // having entered.
             await _InitialisationSemaphore.WaitAsync();
+
+            if (_IsInitialised && !forceInitialise)
+                return;
 
             // Clearing first lets a forced re-initialise rebuild both lists from storage instead
             // of appending to them.
@@ -74,14 +77,13 @@ public class UserCreatedDatakonfigService : ObservableRecipient, IUserCreatedDat
                 // and the lists keep only the entries added so far.
                 _UserCreatedDataKonfigNames.Add(storedDatakonfig.sName, storedDatakonfig);
             }
+
+            // Set only after a complete load, so a failed load is retried by the next call.
+            _IsInitialised = true;
         }
         finally
         {
             _InitialisationSemaphore.Release();
-
-            // Set in finally, so a failed load still counts as initialised and later calls will
-            // not retry unless forced.
-            _IsInitialised = true;
         }
     }
 
@@ -91,17 +93,24 @@ public class UserCreatedDatakonfigService : ObservableRecipient, IUserCreatedDat
     /// </summary>
     public async void Receive(AddNewUserCreatedDataKonfigMessage message)
     {
-        await Initialise();
+        try
+        {
+            await Initialise();
 
-        var dk = message.DataKonfig;
-        // A name already present is ignored, leaving the existing instance in place.
-        if (_UserCreatedDataKonfigNames.ContainsKey(dk.sName))
-            return;
+            var dk = message.DataKonfig;
+            // A name already present is ignored, leaving the existing instance in place.
+            if (_UserCreatedDataKonfigNames.ContainsKey(dk.sName))
+                return;
 
-        UserCreatedDataKonfigs.Add(dk);
-        _UserCreatedDataKonfigNames.Add(dk.sName, dk);
+            UserCreatedDataKonfigs.Add(dk);
+            _UserCreatedDataKonfigNames.Add(dk.sName, dk);
 
-        Trace.TraceInformation("User created datakonfig-storage has been updated");
+            Trace.TraceInformation("User created datakonfig-storage has been updated");
+        }
+        catch (Exception e)
+        {
+            Trace.TraceError(e.ToString());
+        }
     }
 
     public bool IsUserCreatedDatakonfig(clsDataKonfig dk) => IsUserCreatedDatakonfig(dk.sName);
