@@ -521,6 +521,10 @@ namespace RenreNo.WPF.ViewModels
                             break;
                     }
                 }
+
+                // The target region is refreshed from the full code, which may have changed since it was last shown
+                if (containerToSwitchTo.CommonMacroCodeType == CommonMacroCodeType.PackageCode)
+                    UpdatePackageCode(_FullCodeContainer.Code, containerToSwitchTo);
             }
             else
             {
@@ -634,11 +638,20 @@ namespace RenreNo.WPF.ViewModels
             {
                 if (_HasValidXNSystem && _XNSystemEntry != null)
                 {
-                    _FullCodeContainer.Code = _XNSystemEntry.WERTTEXT;
+                    _FullCodeContainer.Code = _XNSystemEntry.WERTTEXT ?? "";
+
+                    _CurrentlyChangingEditorText = true;
 
                     CurrentEditorText = _FullCodeContainer.Code;
 
+                    _CurrentlyChangingEditorText = false;
+
                     _FullCodeContainer.HasUnsavedChanges = false;
+
+                    foreach (var container in _PackageCommonMacroCodeRegions)
+                        container.HasUnsavedChanges = false;
+
+                    SelectContainer(_FullCodeContainer);
                 }
             }
 
@@ -749,8 +762,8 @@ namespace RenreNo.WPF.ViewModels
             // Check if the current file still contains the package region
             Match regionMatch = regionRegex.Match(fullCodeString);
 
-            // When the region is gone from the full code, the edit is dropped, yet the flags below
-            // still mark the package clean and the full code changed.
+            // When the region is gone from the full code, nothing is merged and the package keeps
+            // its unsaved edits.
             if (regionMatch.Success)
             {
                 string updatedPackageContent = BuildNewPackageContent(currentEditedControl);
@@ -760,8 +773,14 @@ namespace RenreNo.WPF.ViewModels
                 // restored by the blank lines BuildNewPackageContent adds.
                 fullCodeString = regionRegex.Replace(fullCodeString, updatedPackageContent);
             }
+            else
+            {
+                await ShowToast("Package region not found in full code, changes have not been applied");
 
-            // The region counts as merged even when no match was found above.
+                return;
+            }
+
+            // The region counts as merged once its content is written into the full code.
             currentEditedControl.HasUnsavedChanges = false;
 
             fullCode.Code = fullCodeString;
