@@ -73,18 +73,22 @@ namespace RenreNo.WPF.ViewModels
         {
             await _ConfigIssuesService.AnalyseConfigIssues(true);
 
-            // With no issues both flags are reset but the lists keep their previous entries.
+            // With no issues both flags and both lists are reset.
             if (!_ConfigIssuesService.ConfigHasIssues)
                 await HandleNoDuplicates();
             else
             {
-                // Each list is replaced only when its own flag is set, so a category that is now
-                // clean keeps its old entries and flag.
+                // Each list is replaced when its own flag is set, and a category that is now
+                // clean has its entries and flag cleared.
                 if (_ConfigIssuesService.HasIdentifierIssues)
                     await HandleIdentifierDuplicates(_ConfigIssuesService.IdentifierDuplicates);
+                else
+                    await HandleIdentifierDuplicates([]);
 
                 if (_ConfigIssuesService.HasResourceIssues)
                     await HandleResourceDuplicates(_ConfigIssuesService.ResourceDuplicates);
+                else
+                    await HandleResourceDuplicates([]);
             }
         }
 
@@ -116,6 +120,8 @@ namespace RenreNo.WPF.ViewModels
 
             HasResourceIssues = false;
             HasIdentifierIssues = false;
+            _IdentifierDuplicates.Clear();
+            _ResourceDuplicates.Clear();
             DuplicateIdentifierKeys?.Refresh();
             DuplicateResourceKeys?.Refresh();
 
