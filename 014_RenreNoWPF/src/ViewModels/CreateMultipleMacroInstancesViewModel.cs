@@ -188,9 +188,17 @@ public class CreateMultipleMacroInstancesViewModel : WindowViewModelBase
         await Task.CompletedTask;
 
         // Enumerable.Range throws if start + count - 1 exceeds int.MaxValue.
-        List<string> items = Enumerable.Range(startingIndex, numberOfInstances)
-            .Select(x => string.Format(formatString, x))
-            .ToList();
+        List<string> items;
+        try
+        {
+            items = Enumerable.Range(startingIndex, numberOfInstances)
+                .Select(x => string.Format(formatString, x))
+                .ToList();
+        }
+        catch (FormatException)
+        {
+            return new Invalid("Cannot create items, because format string is not valid");
+        }
 
         return new PreviewParams(items, formatString, startingIndex, numberOfInstances, setAllMacrosActive);
     }
