@@ -965,9 +965,10 @@ public partial class CurrentChangesViewModel : DevOpsViewModelCacheBase,
             return TransferResult.Unknown;
 
         // TransferChangesWithDelays creates a fresh source before calling this, so Cancel reaches
-        // the save call too. On the quick save path, whatever source is left from an earlier run
-        // is reused.
-        _TokenSource ??= new CancellationTokenSource();
+        // the save call too. On the quick save path, a source left from an earlier run is reused
+        // unless it has already been cancelled.
+        if (_TokenSource == null || _TokenSource.IsCancellationRequested)
+            _TokenSource = new CancellationTokenSource();
         var token = _TokenSource.Token;
         // Progress<T> posts each report to the context current at construction, so log entries
         // arrive where this is created.
