@@ -45,6 +45,7 @@ public partial class DataKonfigsViewModel : DevOpsViewModelCacheBase
     [ObservableProperty] private bool _IsHistoryFilterActive = false;
     
     private bool _DataKonfigsAreLoaded;
+    private string _LastValidRegexFilterText = "";
     private static readonly clsDataKonfig _DefaultDataKonfig = new clsDataKonfig();
     private readonly IDevOpsWebsocketSender _WebsocketSender;
     private readonly SiMon_Common.Models.InstanceSettings _Settings;
@@ -164,6 +165,7 @@ public partial class DataKonfigsViewModel : DevOpsViewModelCacheBase
         try
         {
             Regex r = new(expression, RegexOptions.IgnoreCase);
+            _LastValidRegexFilterText = expression;
             FilterTextHasIssues = false;
             FilterTextIssueDetails = "";
         }
@@ -226,7 +228,7 @@ public partial class DataKonfigsViewModel : DevOpsViewModelCacheBase
             // Here the pattern is matched with default options, so the match is case-sensitive.
             // The plain-text branch below ignores case.
             return EvaluateFilter(dk, 
-                propertyValue => Regex.IsMatch(propertyValue, filterText));
+                propertyValue => Regex.IsMatch(propertyValue, FilterTextHasIssues ? _LastValidRegexFilterText : filterText));
         }
         else
         {
