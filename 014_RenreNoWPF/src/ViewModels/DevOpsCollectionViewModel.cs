@@ -664,7 +664,7 @@ public abstract partial class DevOpsCollectionViewModel<T> : DevOpsViewModelCach
 
         var items = GetPackageCollection(package);
 
-        if (items != null && items.Exists(x => x.sname.Equals(currentItemSName, StringComparison.InvariantCultureIgnoreCase)))
+        if (items != null && items.Exists(x => string.Equals(x.sname, currentItemSName, StringComparison.InvariantCultureIgnoreCase)))
         {
             return true;
         }
