@@ -65,6 +65,11 @@ namespace RenreNo.WPF.ViewModels
 				if (devopsType == DevOpsType.Local)
 				{
 					item.IsSelected = true;
+					if (item.ItemType == DevOpsExportType.XAMLSchemas)
+					{
+						ShowXamlExportOption = true;
+						ExportAllXamls = true;
+					}
 				}
 
 				// Subscribed after the initial IsSelected assignment, so the default selection
@@ -142,7 +147,7 @@ namespace RenreNo.WPF.ViewModels
 					allTagsValid = true;
 					foreach (string tag in allTags)
 					{
-						if (!tags.Contains(tag))
+						if (!tags.Contains(tag, StringComparer.OrdinalIgnoreCase))
 						{
 							allTagsValid = false;
 							break;
@@ -398,7 +403,7 @@ namespace RenreNo.WPF.ViewModels
 					// Tags are counted case-insensitively, lowercased here. Example: "Pump" and
 					// "pump" on two layouts give one entry "pump" with count 2. The per-schema
 					// lists in _SchemaTags keep their original case, so the filter's Contains
-					// check is case-sensitive against them.
+					// check compares against them case-insensitively.
 					string normalisedTag = tag.ToLower();
 					if (allTags.ContainsKey(normalisedTag))
 					{
