@@ -361,14 +361,21 @@ public class FormulaViewModel : DevOpsCollectionViewModel<clsFormel>, ICanSaveCu
             description = content;
         }
 
-        string oldDescription = Description;
+        string oldDescription = IsItemLoaded(item) ? Description : description;
         string newDescription = await AskUserForNewDescription(description);
         if (string.Equals(oldDescription, newDescription))
         {
             return;
         }
 
-        Description = newDescription;
+        if (IsItemLoaded(item))
+        {
+            Description = newDescription;
+        }
+        else
+        {
+            _ContentStorage.StoreUnsavedContent(newDescription, item, nameof(Description));
+        }
     }
 
     /// <summary>
