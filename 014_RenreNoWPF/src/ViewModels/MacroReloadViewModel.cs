@@ -97,7 +97,7 @@ public partial class MacroReloadViewModel : DevOpsViewModelBase
         _MessageService.SendBusyMessage(false, "", false, "");
 
         // wenn dkref.LastValue != "", dann wurde das CancellationToken getriggert, hat nicht so geklappt wie erwartet
-        if (dkref.LastValue != "")
+        if (dkref.LastValue != "" || localCTS.Token.IsCancellationRequested)
         {
             // The waitTimeoutMS value in milliseconds fills the placeholder in the text.
             await _MessageService.SendToastMessage(string.Format(SiMon_Languages.Resources.reload_macros_stillrunning, waitTimeoutMS));
