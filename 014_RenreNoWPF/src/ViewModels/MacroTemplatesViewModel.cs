@@ -1265,6 +1265,10 @@ namespace RenreNo.WPF.ViewModels
                 }
 
             }
+            else
+            {
+                MetaDataSchemasSet = false;
+            }
 
             // The unsaved flags are settled before the editor texts are assigned, and those
             // setters do not set flags while an item is loading.
