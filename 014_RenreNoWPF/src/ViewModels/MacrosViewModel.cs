@@ -902,9 +902,8 @@ namespace RenreNo.WPF.ViewModels
                 await ShowToast("Macro is not active");
                 return;
             }
-            // The triggers offered come from the loaded macro, not from the macro passed to the
-            // command.
-            List<string> availableTriggers = GetCurrentTriggers();
+            // The triggers offered come from the macro passed to the command.
+            List<string> availableTriggers = GetTriggersOf(item);
             string? trigger = await _MessageService.SendTriggerSelectionRequest(availableTriggers);
             // A null trigger means the selection was cancelled.
             if (trigger is null)
@@ -916,16 +915,15 @@ namespace RenreNo.WPF.ViewModels
         }
 
         /// <summary>
-        /// Returns the triggers of the loaded macro, or an empty list when none is loaded, the
+        /// Returns the triggers of the given macro, or an empty list when none is given, the
         /// parser returns null or parsing throws.
         /// </summary>
-        private List<string> GetCurrentTriggers()
+        private List<string> GetTriggersOf(clsMacro? macro)
         {
-            var current = CurrentItem;
-            if (current is null) return [];
+            if (macro is null) return [];
             try
             {
-                return _MacroTriggerParserService.GetTriggers(current) ?? [];
+                return _MacroTriggerParserService.GetTriggers(macro) ?? [];
             }
             catch (Exception ex)
             {
