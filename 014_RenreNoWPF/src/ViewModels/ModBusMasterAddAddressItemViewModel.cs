@@ -204,7 +204,9 @@ namespace RenreNo.WPF.ViewModels
             // ClearInputs leaves RefSName untouched, so several items can be created in a row for
             // the same reference configuration.
             _CreatedItems.Add(item);
+            var addressType = AddressType;
             ClearInputs();
+            AddressType = addressType;
 
             if (finishOnSuccess)
             {
