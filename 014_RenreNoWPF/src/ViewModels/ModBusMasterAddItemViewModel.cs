@@ -76,8 +76,7 @@ namespace RenreNo.WPF.ViewModels
                 _MessageService.SendToastMessage("A modbus master item with the identifier already exists");
                 return;
             }
-            // The entry stores the untrimmed SName, so surrounding spaces survive even though
-            // uniqueness was checked on the trimmed value.
+            // The entry stores the trimmed SName, the same value uniqueness was checked on.
             var newItem = new clsConfigNModBusMaster()
             {
                 Bez = Description,
@@ -86,7 +85,7 @@ namespace RenreNo.WPF.ViewModels
                 Port = Port,
                 RegDataFormat=RegDataFormat,
                 CrossRegDataFormat = CrossRegDataFormat,
-                SName = SName,
+                SName = sname,
                 SlaveId = SlaveID
             };
 
