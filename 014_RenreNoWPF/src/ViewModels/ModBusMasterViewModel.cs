@@ -52,7 +52,7 @@ public partial class ModBusMasterViewModel : DevOpsCollectionViewModel<clsConfig
     private clsConfigNModBusReadAddr _CurrentReadAddress = null;
 
     [ObservableProperty]
-    private clsConfigNModBusReadAddr _CurrentWriteAddress = null;
+    private clsConfigNModBusWriteAddr _CurrentWriteAddress = null;
 
     #endregion
 
@@ -174,7 +174,7 @@ public partial class ModBusMasterViewModel : DevOpsCollectionViewModel<clsConfig
         clsConfigNModBusMaster item = CurrentItem;
         if (item == null) return;
 
-        clsConfigNModBusReadAddr selectedAddress = CurrentReadAddress;
+        clsConfigNModBusWriteAddr selectedAddress = CurrentWriteAddress;
         if (selectedAddress == null) return;
 
         clsConfigNModBusWriteAddr address = new()
