@@ -75,11 +75,11 @@ public partial class MQTTBrokerViewModel
     }
 
     /// <summary>
-    /// The item passed by the command is ignored; CurrentItem is what gets removed.
+    /// The item passed by the command is removed; CurrentItem is used when none is passed.
     /// </summary>
     private async Task DeleteItem(clsConfigMQTTBroker item)
     {
-        await RemoveItem(CurrentItem);
+        await RemoveItem(item ?? CurrentItem);
         ItemView?.Refresh();
         
         await Task.CompletedTask;
