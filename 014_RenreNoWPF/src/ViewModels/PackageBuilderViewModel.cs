@@ -374,11 +374,12 @@ public partial class PackageBuilderViewModel : DevOpsViewModelCacheBase
         List<PackageItem<clsSchemaXAML>> selectedXamarinSchemas = GetSelectedItems<clsSchemaXAML>(_XamarinSchemaSelection);
         List<PackageItem<clsSchemaXAML>> selectedAvaloniaSchemas = GetSelectedItems<clsSchemaXAML>(_AvaloniaSchemaSelection);
 
+        List<MarkdownEntry> markdownEntries = MarkdownEntries.ToList();
         // A PackageInfo markdown entry is added only when the info text is not blank.
         if (!string.IsNullOrWhiteSpace(infoMarkdown))
-            MarkdownEntries.Add(new MarkdownEntry{FileName = "PackageInfo", Content = infoMarkdown, IsVisibleToUser = true});
+            markdownEntries.Add(new MarkdownEntry{FileName = "PackageInfo", Content = infoMarkdown, IsVisibleToUser = true});
         
-        IEnumerable<PackageItem<MarkdownEntry>> markdowns = MarkdownEntries.Select(x => new PackageItem<MarkdownEntry>(x, ExportItemOptions.Default));
+        IEnumerable<PackageItem<MarkdownEntry>> markdowns = markdownEntries.Select(x => new PackageItem<MarkdownEntry>(x, ExportItemOptions.Default));
         List<PMdependencyEntry> dependencies = Dependencies.ToList();
         
         PackageExportContainer container = new PackageExportContainer();
