@@ -219,7 +219,7 @@ namespace RenreNo.WPF.ViewModels
 		private async Task<List<SearchResultItem>> ApplySearchParameter(PageSearchOptions options)
 		{
 			List<EditorConfigurationSearchResult> results = await _PageSearchService.SearchAll(options);
-			if (results == null) return new List<SearchResultItem>();
+			if (results == null || results.Count == 0) return new List<SearchResultItem>();
 			// All editor page matches share one header whose count is results.Count, placed before
 			// the page entries.
 			List<SearchResultItem> resultCollection = new List<SearchResultItem>()
