@@ -391,8 +391,7 @@ namespace SiMon_Common.Services
                 string targetFile = file.Replace(source, target);
 
                 // With overwrite off, an existing target file is skipped when skip is set.
-                // Otherwise the loop stops and the remaining files are left uncopied, yet the
-                // caller still reports success.
+                // Otherwise an exception is thrown, so the caller reports the copy as failed.
                 if (File.Exists(targetFile) && !overwriteFiles)
                 {
                     if (skipFileIfExists)
@@ -401,7 +400,7 @@ namespace SiMon_Common.Services
                     }
                     else
                     {
-                        break;
+                        throw new IOException($"Target file '{targetFile}' already exists");
                     }
                 }
 
