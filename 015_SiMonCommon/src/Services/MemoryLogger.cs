@@ -20,12 +20,21 @@ public sealed class MemoryLogger : IMemoryLogger
     private readonly List<LoggingMessage> _Messages = [];
 
     /// <summary>
-    /// Returns the live list without taking the lock, so enumerating it while another thread logs
-    /// can throw.
+    /// Returns a copy of the list taken under the lock, so enumerating it while another thread logs
+    /// is safe.
     /// </summary>
     public IEnumerable<LoggingMessage> GetLogs()
     {
-        return _Messages;
+        try
+        {
+            _Semaphore.Wait();
+
+            return _Messages.ToArray();
+        }
+        finally
+        {
+            _Semaphore.Release();
+        }
     }
 
     /// <summary>
