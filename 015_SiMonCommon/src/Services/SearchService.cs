@@ -38,8 +38,7 @@ public class SearchService
     }
 
     /// <summary>
-    /// A null content is passed straight to the compare function; the null-forgiving operator only
-    /// silences the compiler.
+    /// A null content never matches and is not passed to the compare function.
     /// </summary>
-    public bool Matches(string? content) => _CompareFunction.Invoke(content!);
+    public bool Matches(string? content) => content is not null && _CompareFunction.Invoke(content);
 }
