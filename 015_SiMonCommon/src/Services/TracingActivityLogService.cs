@@ -7,9 +7,9 @@ namespace SiMon_Common.Services;
 public class TracingActivityLogService : IActivityLogService
 {
     /// <summary>
-    /// Each read returns a new empty collection, so added items are not kept between calls.
+    /// A single collection is created once and reused, so added items are kept between calls.
     /// </summary>
-    public ObservableCollection<clsDateString> ActivityLogItems => [];
+    public ObservableCollection<clsDateString> ActivityLogItems { get; } = [];
 
     /// <summary>
     /// refreshView is passed along but never acted on by the overload that finally adds the item.
