@@ -36,14 +36,22 @@ public class UdpListener
             _CurrentlyActive = true;
         }
 
-        using var client = GetClient();
-
-        while (!token.IsCancellationRequested)
+        try
         {
-            // Cancelling the token ends the wait with an OperationCanceledException rather than a
-            // clean loop exit.
-            var receivedData = await client.ReceiveAsync(token);
-            callback?.Invoke(this, receivedData);
+            using var client = GetClient();
+
+            while (!token.IsCancellationRequested)
+            {
+                // Cancelling the token ends the wait with an OperationCanceledException rather than a
+                // clean loop exit.
+                var receivedData = await client.ReceiveAsync(token);
+                callback?.Invoke(this, receivedData);
+            }
+        }
+        finally
+        {
+            lock (_Lock)
+                _CurrentlyActive = false;
         }
     }
 
@@ -55,14 +63,21 @@ public class UdpListener
                 return;
             _CurrentlyActive = true;
         }
-        using var client = GetClient();
-
-        while (!token.IsCancellationRequested)
+        try
         {
-            var receivedData = await client.ReceiveAsync(token);
-            await asyncCallback.Invoke(this, receivedData);
+            using var client = GetClient();
+
+            while (!token.IsCancellationRequested)
+            {
+                var receivedData = await client.ReceiveAsync(token);
+                await asyncCallback.Invoke(this, receivedData);
+            }
         }
-        _CurrentlyActive = false;
+        finally
+        {
+            lock (_Lock)
+                _CurrentlyActive = false;
+        }
     }
         
     /// <summary>
