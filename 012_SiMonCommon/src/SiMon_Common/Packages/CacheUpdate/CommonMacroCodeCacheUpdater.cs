@@ -68,7 +68,7 @@ public class CommonMacroCodeCacheUpdater(CacheUpdateServiceManager serviceManage
 
         // If removing the region did not change the text, there was no region to replace and the
         // package counts as newly added. Equal hash codes are taken to mean equal text.
-        var isAdded = cleanedContent.GetHashCode() == previousContent.GetHashCode();
+        var isAdded = cleanedContent?.GetHashCode() == previousContent?.GetHashCode();
 
         var newContent = new StringBuilder();
         newContent.AppendLine(cleanedContent);
