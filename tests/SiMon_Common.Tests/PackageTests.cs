@@ -8,6 +8,7 @@ using SiMon_Common.Packages.Conflicts;
 using SiMon_Common.Packages.Contracts;
 using SiMon_Common.Packages.FileBuilder;
 using SiMon_Common.Packages.Models;
+using SiMon_Common.Packages.PackageStorage;
 using SiMon_Common.Services;
 using Xunit;
 
@@ -92,5 +93,19 @@ public class PackageTests
 
         Assert.Empty(same);
         Assert.IsType<DuplicateImageIdentifier>(Assert.Single(other));
+    }
+
+    [Fact]
+    public async Task LoaderRefusesAnOlderVersionOfAnInstalledPackage()
+    {
+        using var provider = Services(s => s.AddPackageStorage<MemoryPackageStorageProvider>().EnablePackageInstallation());
+        var storage = provider.GetRequiredService<IPackageStorageProvider>();
+        await storage.AddOrUpdatePackage(new InstalledPackage { PackageName = "demo", Version = new Version(2, 0), InstallInfo = new clsPaketBeschreibung { PaketName = "demo", Version = "2.0" } });
+
+        var loaded = await provider.GetRequiredService<IPackageLoader>()
+            .LoadPackage(new PackageImportContainer(new clsPaketBeschreibung { PaketName = "demo", Version = "1.0" }), _Progress);
+
+        Assert.False(loaded);
+        Assert.Equal(new Version(2, 0), Assert.Single((await storage.GetInstalledPackages()).AsT0).Version);
     }
 }
