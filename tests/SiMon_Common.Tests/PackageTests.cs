@@ -108,4 +108,18 @@ public class PackageTests
         Assert.False(loaded);
         Assert.Equal(new Version(2, 0), Assert.Single((await storage.GetInstalledPackages()).AsT0).Version);
     }
+
+    [Fact]
+    public async Task ImageUpdaterSkipsAnImageTheCacheAlreadyHolds()
+    {
+        using var provider = Services(s => s.EnablePackageInstallation());
+        var cache = provider.GetRequiredService<clsCacheBase>();
+        cache.CachedImages.Add(new clsBilder { Orgname = "logo.png", Binary = [1, 2, 3] });
+        var container = new PackageImportContainer(new clsPaketBeschreibung { PaketName = "demo", Version = "1.0" });
+        container.Images.Add(new(new PMimageEntry(), new clsBilder { Orgname = "logo.png", Binary = [1, 2, 3] }));
+
+        await provider.GetRequiredService<ICacheUpdateService>().UpdateCache(container, new CacheUpdateSettings { CacheInstance = cache, PackageInfo = container.PackageInfo });
+
+        Assert.Single(cache.CachedImages);
+    }
 }
