@@ -122,4 +122,20 @@ public class PackageTests
 
         Assert.Single(cache.CachedImages);
     }
+
+    [Fact]
+    public async Task CommonMacroCodeUpdaterCopesWithMacroStorageWithoutText()
+    {
+        using var provider = Services(s => s.EnablePackageInstallation());
+        var cache = provider.GetRequiredService<clsCacheBase>();
+        var storage = new clsXNSystem { BEZ = "macrocode", WERTTEXT = null };
+        cache.CachedXNSystem.Add(storage);
+        var updater = ActivatorUtilities.CreateInstance<CommonMacroCodeCacheUpdater>(provider);
+        var settings = new CacheUpdateSettings { CacheInstance = cache, PackageInfo = new clsPaketBeschreibung { PaketName = "demo" }, Progress = _Progress };
+
+        await updater.Remove(new PMallgMacroCodeEntry(), settings);
+        await updater.Add(new LoadingResult<PMallgMacroCodeEntry, clsCommonMacroCode>(new PMallgMacroCodeEntry(), new clsCommonMacroCode { Code = "Dim x = 1" }), settings);
+
+        Assert.Contains("#Region \"demo\"", storage.WERTTEXT);
+    }
 }
