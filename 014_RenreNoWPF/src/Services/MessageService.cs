@@ -332,12 +332,15 @@ public class MessageService : IMessageService
     }
 
     /// <summary>
-    /// Unlike most senders here, this awaits the async request, so callers wait until it completes.
+    /// Unlike most senders here, this awaits the reply, if one was given, so callers wait until it
+    /// completes.
     /// </summary>
     public async Task SendOpenDetailViewMessage(IDevOpsChangeable item)
     {
         var requestMessage = new OpenDetailViewMessageAsync(item);
-        await _Messenger.Send(requestMessage);
+        _Messenger.Send(requestMessage);
+        if (requestMessage.HasReceivedResponse)
+            await requestMessage.Response;
     }
 
     public async Task SendOpenDataKonfigExportWindowMessage(DevOpsCache cache, List<clsDataKonfig> dks)
