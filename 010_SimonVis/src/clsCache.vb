@@ -88,17 +88,17 @@ Public Class clsCache
     End Sub
 
     Public Overrides Sub AddHostLogMessage(logMessage As String, Optional timestamp As Date? = Nothing)
-        SyncLock _HostLogLock
-            Dim newHostLogEntry = New clsHostLogMessage(logMessage, timestamp, "")
+        Dim newHostLogEntry = New clsHostLogMessage(logMessage, timestamp, "")
 
-            Dim currentHostLogsCount = HostLogs.Count
+        DispatcherService.Invoke(
+            Sub()
+                SyncLock _HostLogLock
+                    Dim currentHostLogsCount = HostLogs.Count
 
-            Dim hostLogLimitIsReached = HostLogLimit > 0 AndAlso currentHostLogsCount >= HostLogLimit
+                    Dim hostLogLimitIsReached = HostLogLimit > 0 AndAlso currentHostLogsCount >= HostLogLimit
 
-            Dim amountOfItemsToRemoveFromLog = currentHostLogsCount + 1 - HostLogLimit
+                    Dim amountOfItemsToRemoveFromLog = currentHostLogsCount + 1 - HostLogLimit
 
-            DispatcherService.Invoke(
-                Sub()
                     'add new entry
                     HostLogs.Add(newHostLogEntry)
 
@@ -108,14 +108,17 @@ Public Class clsCache
                             HostLogs.RemoveAt(0)
                         Next
                     End If
-                End Sub)
-        End SyncLock
+                End SyncLock
+            End Sub)
     End Sub
 
     Public Overrides Sub ClearHostLogMessages()
-        SyncLock _HostLogLock
-            DispatcherService.Invoke(Sub() HostLogs.Clear())
-        End SyncLock
+        DispatcherService.Invoke(
+            Sub()
+                SyncLock _HostLogLock
+                    HostLogs.Clear()
+                End SyncLock
+            End Sub)
     End Sub
 
     Public Sub CheckForGlobalResources()
