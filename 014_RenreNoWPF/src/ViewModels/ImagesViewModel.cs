@@ -96,11 +96,12 @@ public partial class ImagesViewModel : DevOpsCollectionViewModel<clsBilder>, ICa
                 description = content;
             }
         }
-        string? oldDescription =  Description;
+        string? oldDescription = IsItemLoaded(item) ? Description : description;
         string? newDescription = await AskUserForNewDescription(description);
             
         if (string.Equals(oldDescription, newDescription)) return;
-        Description = newDescription;
+        if (IsItemLoaded(item)) Description = newDescription;
+        else _ContentStorage.StoreUnsavedContent(newDescription, item, nameof(Description));
     }
     
     public new async Task SaveAll()
