@@ -702,13 +702,16 @@ namespace RenreNo.WPF.ViewModels
                 description = content;
             }
 
-            string oldDescription = Description;
+            string oldDescription = IsItemLoaded(item) ? Description : description;
             string newDescription = await AskUserForNewDescription(description);
 
-            // Compared against the field currently shown in the editor, not the stored or unsaved
-            // value used as the dialog's starting text.
+            // For the loaded item this is compared against the field currently shown in the
+            // editor, for another item against its stored or unsaved description.
             if (string.Equals(oldDescription, newDescription)) return;
-            Description = newDescription;
+            if (IsItemLoaded(item))
+                Description = newDescription;
+            else
+                _ContentStorage.StoreUnsavedContent(newDescription, item, Services.UnsavedStorageKeys.Schema.Description);
 
             UpdateTagsForSchema(item);
         }
