@@ -976,7 +976,7 @@ namespace RenreNo.WPF.ViewModels
         {
             if (item is null) { return; }
 
-            var availableTriggers = GetCurrentTriggers();
+            var availableTriggers = GetTriggersOf(item);
             string? trigger = await _MessageService.SendTriggerSelectionRequest(availableTriggers);
 
             // A null trigger means the selection dialog was cancelled, and no macro runs.
@@ -990,11 +990,9 @@ namespace RenreNo.WPF.ViewModels
         }
         /// <summary>
         /// Trigger parsing errors are only written to debug output and give an empty list.
-        /// ExecuteAllMacros uses the current item's triggers, not those of the item passed in.
         /// </summary>
-        private List<string> GetCurrentTriggers()
+        private List<string> GetTriggersOf(clsMacroVorlage? item)
         {
-            var item = CurrentItem;
             if (item == null)
             {
                 return new List<string>();
