@@ -174,6 +174,7 @@ public class EditorResultEvaluator : IEditorResultEvaluator
         if (!_DataHasBeenCollected) AnalyseCurrentConfig();
 
         var customMacros = new List<DataKonfigTriggerMacro>();
+        var triggerNameCounts = new Dictionary<string, int>();
 
         var instructions = _CollectedInstructions;
         var customMacroInstructions = instructions.OfType<CreateCustomTriggerMacro>();
@@ -183,8 +184,12 @@ public class EditorResultEvaluator : IEditorResultEvaluator
             var sourceDkSName = instruction.ValueSourceDKName;
             var targetDkSName = instruction.ValueTargetDKName;
             var connectionID = instruction.ConnectionID;
-            // The trigger macro sName is derived only from the source and target datakonfig names.
+            // The trigger macro sName is derived from the source and target datakonfig names;
+            // repeats of one pair in this run get "_1", "_2", ... so that every name is unique.
             var sName = _SNamegenerator.GenerateTriggerMacroSName(sourceDkSName, targetDkSName);
+            triggerNameCounts.TryGetValue(sName, out var count);
+            triggerNameCounts[sName] = count + 1;
+            if (count > 0) sName = $"{sName}_{count}";
 
             var customMacro = new DataKonfigTriggerMacro(sourceDkSName, targetDkSName, connectionID, sName);
 
