@@ -1,5 +1,6 @@
 using System.Text;
 using CryptoLib;
+using SiMon_Common.Models;
 using SiMon_Common.Services;
 using SiMon_Common.Utility;
 using Xunit;
@@ -28,5 +29,17 @@ public class CommonTests
             Assert.Equal(0u, ~bits & (~bits + 1)); // ones only on the left: no 1 after a 0
             Assert.InRange(a.GetPort(), 0, 65535);
         }
+    }
+
+    [Fact]
+    public void DirectoryCopyWithoutOverwriteOrSkipFailsWhenATargetFileExists()
+    {
+        var source = Directory.CreateTempSubdirectory("copysource").FullName;
+        var target = Directory.CreateTempSubdirectory("copytarget").FullName;
+        File.WriteAllText(Path.Combine(source, "a.txt"), "a");
+        File.WriteAllText(Path.Combine(source, "b.txt"), "b");
+        File.WriteAllText(Path.Combine(target, "a.txt"), "old");
+        var service = new DefaultFileSystemService(new MemoryLogger());
+        Assert.False(service.CopyDirectory(new DirectoryCopyInstructions(source, target, Overwrite: false), dryRun: false));
     }
 }
