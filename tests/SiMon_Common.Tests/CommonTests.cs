@@ -42,4 +42,12 @@ public class CommonTests
         var service = new DefaultFileSystemService(new MemoryLogger());
         Assert.False(service.CopyDirectory(new DirectoryCopyInstructions(source, target, Overwrite: false), dryRun: false));
     }
+
+    [Fact]
+    public void TracingActivityLogKeepsAddedEntries()
+    {
+        var log = new TracingActivityLogService();
+        log.AddToActivityLog("started");
+        Assert.Equal("started", Assert.Single(log.ActivityLogItems).StringValue);
+    }
 }
