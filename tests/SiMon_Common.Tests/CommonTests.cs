@@ -1,8 +1,11 @@
+using System.Net;
+using System.Net.Sockets;
 using System.Text;
 using CryptoLib;
 using SiMon_Common.Models;
 using SiMon_Common.Services;
 using SiMon_Common.Utility;
+using SiMon_Common.Web;
 using Xunit;
 
 public class CommonTests
@@ -49,5 +52,28 @@ public class CommonTests
         var log = new TracingActivityLogService();
         log.AddToActivityLog("started");
         Assert.Equal("started", Assert.Single(log.ActivityLogItems).StringValue);
+    }
+
+    [Fact]
+    public async Task UdpListenerListensAgainAfterItsTokenWasCancelled()
+    {
+        int port;
+        using (var probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
+            port = ((IPEndPoint)probe.Client.LocalEndPoint!).Port;
+        var listener = new UdpListener(IPAddress.Loopback, port);
+        using (var first = new CancellationTokenSource())
+        {
+            var run = listener.StartListening((_, _) => { }, first.Token);
+            first.Cancel();
+            await Assert.ThrowsAnyAsync<OperationCanceledException>(() => run);
+        }
+
+        var received = new TaskCompletionSource<string>();
+        using var second = new CancellationTokenSource();
+        _ = listener.StartListening((_, result) => received.TrySetResult(Encoding.ASCII.GetString(result.Buffer)), second.Token);
+        using var sender = new UdpClient();
+        await sender.SendAsync(Encoding.ASCII.GetBytes("hello"), new IPEndPoint(IPAddress.Loopback, port));
+        Assert.Equal("hello", await received.Task.WaitAsync(TimeSpan.FromSeconds(5)));
+        second.Cancel();
     }
 }
