@@ -100,7 +100,7 @@ Public Class clsWSHostClient : Inherits clsWSBase
 
     Private Sub MyWSRouterClient_ConnectionOpened(sender As Object, e As ConnectionOpenedEventArgs)
         Try
-            Dim tmpSocket As Socket = DirectCast(MyWSRouterClient.TcpClient, TcpClient).Client
+            Dim tmpSocket As Socket = MyWSRouterClient.TcpClient.Client
             ' As soon as the router link opens, the local and remote endpoints of its socket
             ' are recorded as step 3 and sent to the peer over the router.
             myPunchtrough.SetStep3(MyWSRouterClient.WebSocketServiceID, tmpSocket.LocalEndPoint, tmpSocket.RemoteEndPoint)
@@ -216,7 +216,7 @@ Public Class clsWSHostClient : Inherits clsWSBase
     Private Sub InitPunchThroughProcess()
         Try
 
-            Dim tmpSocket As Socket = DirectCast(MyWSRouterClient.TcpClient, TcpClient).Client
+            Dim tmpSocket As Socket = MyWSRouterClient.TcpClient.Client
             myPunchtrough = New clsPunchThroughHelper(InitInfo.networkname, tmpSocket.LocalEndPoint, tmpSocket.RemoteEndPoint)
             sendTCPPunchInfo(myPunchtrough)
 

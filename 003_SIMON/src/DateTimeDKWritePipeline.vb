@@ -88,7 +88,7 @@ Public Class DateTimeDKWritePipeline
             If CDbl(myDK.valueChangeTimeRange) > 0 Then
                 ' A jump is limited only within valueChangeTimeRange seconds of the last update.
                 ' Later values may move any distance.
-                If CDate(Input.InputDate) <= myDK.lastvalueupdate(True, 1).AddSeconds(myDK.valueChangeTimeRange) Then
+                If Input.InputDate <= myDK.lastvalueupdate(True, 1).AddSeconds(myDK.valueChangeTimeRange) Then
                     Dim differenceValue As Double = -1
                     differenceValue = Math.Abs((myDK.lastvaluedatetime(True, 1) - Input.InputValueDateTime).Ticks)
                     ' valueChangeRange is in ticks. With a 60 s window and 36,000,000,000 (one

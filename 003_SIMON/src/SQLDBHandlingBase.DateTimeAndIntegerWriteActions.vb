@@ -386,7 +386,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' One storage delegate is chosen from four flags: history, last value, onlyOnChange =
             ' 1 and Revisionssicher = 1. WriteDecisionTreeInteger must be assigned before this
             ' runs for any point with ID > 0.
-            myList.Add(CType(WriteDecisionTreeInteger.GetCorrectDelegate(myHistoryTable, input.IsWriteLastValue(), CBool(input.onlyOnChange = 1), CBool(input.Revisionssicher = 1)), clsDataKonfig.DelegateCheckNoType))
+            myList.Add(WriteDecisionTreeInteger.GetCorrectDelegate(myHistoryTable, input.IsWriteLastValue(), input.onlyOnChange = 1, input.Revisionssicher = 1))
 
         End If
         ' Here any nonzero onlyOnChange selects the only-on-change cache step.

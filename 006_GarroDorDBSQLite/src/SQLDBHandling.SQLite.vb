@@ -38,10 +38,10 @@ Partial Public Class SQLDBHandlingSQLite
                 If Not IsDBNull(reader("regdataformat")) Then rec.RegDataFormat = CType(Convert.ToInt32(reader("regdataformat")), SiMon_Classes.ModbusDataFormat)
                 If Not IsDBNull(reader("crossregdataformat")) Then rec.CrossRegDataFormat = CType(Convert.ToInt32(reader("crossregdataformat")), SiMon_Classes.ModbusDataFormat)
                 If Not IsDBNull(reader("datatype")) Then rec.DataType = CType(Convert.ToInt32(reader("datatype")), SiMon_Classes.ModbusDataType)
-                If Not IsDBNull(reader("startaddr")) Then rec.StartAddress = CType(Convert.ToInt32(reader("startaddr")), Integer)
-                If Not IsDBNull(reader("points")) Then rec.NumberOfPoints = CType(Convert.ToInt32(reader("points")), Integer)
-                If Not IsDBNull(reader("faktor")) Then rec.Faktor = CType(Convert.ToDouble(reader("faktor")), Double)
-                If Not IsDBNull(reader("cyclesinterval")) Then rec.Cyclesinterval = CType(Convert.ToInt32(reader("cyclesinterval")), Integer)
+                If Not IsDBNull(reader("startaddr")) Then rec.StartAddress = Convert.ToInt32(reader("startaddr"))
+                If Not IsDBNull(reader("points")) Then rec.NumberOfPoints = Convert.ToInt32(reader("points"))
+                If Not IsDBNull(reader("faktor")) Then rec.Faktor = Convert.ToDouble(reader("faktor"))
+                If Not IsDBNull(reader("cyclesinterval")) Then rec.Cyclesinterval = Convert.ToInt32(reader("cyclesinterval"))
                 answer.Add(rec)
             End While
         Catch ex As Exception
@@ -81,10 +81,10 @@ Partial Public Class SQLDBHandlingSQLite
                 If Not IsDBNull(reader("regdataformat")) Then rec.RegDataFormat = CType(reader("regdataformat"), SiMon_Classes.ModbusDataFormat)
                 If Not IsDBNull(reader("crossregdataformat")) Then rec.CrossRegDataFormat = CType(reader("crossregdataformat"), SiMon_Classes.ModbusDataFormat)
                 If Not IsDBNull(reader("datatype")) Then rec.DataType = CType(reader("datatype"), SiMon_Classes.ModbusDataType)
-                If Not IsDBNull(reader("startaddr")) Then rec.StartAddress = CType(Convert.ToInt32(reader("startaddr")), Integer)
-                If Not IsDBNull(reader("points")) Then rec.NumberOfPoints = CType(Convert.ToInt32(reader("points")), Integer)
+                If Not IsDBNull(reader("startaddr")) Then rec.StartAddress = Convert.ToInt32(reader("startaddr"))
+                If Not IsDBNull(reader("points")) Then rec.NumberOfPoints = Convert.ToInt32(reader("points"))
                 If Not IsDBNull(reader("faktor")) Then rec.Faktor = Convert.ToDouble(reader("faktor"))
-                If Not IsDBNull(reader("cyclesinterval")) Then rec.Cyclesinterval = CType(Convert.ToInt32(reader("cyclesinterval")), Integer)
+                If Not IsDBNull(reader("cyclesinterval")) Then rec.Cyclesinterval = Convert.ToInt32(reader("cyclesinterval"))
                 answer.Add(rec)
             End While
         Catch ex As Exception
@@ -162,8 +162,8 @@ Partial Public Class SQLDBHandlingSQLite
                 If Not IsDBNull(reader("regdataformat")) Then rec.RegDataFormat = CType(reader("regdataformat"), SiMon_Classes.ModbusDataFormat)
                 If Not IsDBNull(reader("crossregdataformat")) Then rec.CrossRegDataFormat = CType(reader("crossregdataformat"), SiMon_Classes.ModbusDataFormat)
                 If Not IsDBNull(reader("datatype")) Then rec.DataType = CType(reader("datatype"), SiMon_Classes.ModbusDataType)
-                If Not IsDBNull(reader("startaddr")) Then rec.StartAddress = CType(Convert.ToInt32(reader("startaddr")), Integer)
-                If Not IsDBNull(reader("points")) Then rec.NumberOfPoints = CType(Convert.ToInt32(reader("points")), Integer)
+                If Not IsDBNull(reader("startaddr")) Then rec.StartAddress = Convert.ToInt32(reader("startaddr"))
+                If Not IsDBNull(reader("points")) Then rec.NumberOfPoints = Convert.ToInt32(reader("points"))
                 If Not IsDBNull(reader("faktor")) Then rec.Faktor = Convert.ToDouble(reader("faktor"))
                 ' This runs after the columns are read, so a row that stores Undefined and a row
                 ' whose column is NULL, leaving Undefined, both take the slave's default format.

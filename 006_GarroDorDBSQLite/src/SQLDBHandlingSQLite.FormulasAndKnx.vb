@@ -33,7 +33,7 @@ Partial Public Class SQLDBHandlingSQLite
                     If Not IsDBNull(r("bez")) Then DataRow.bez = r("bez").ToString()
                     ' Only the formula column is encrypted; sName, bez and IstAktiv are read as
                     ' plain values.
-                    If Not IsDBNull(r("formel")) Then DataRow.formel = DecryptWithParameters(CStr(r("formel").ToString), FullInitInfo.CryptPW, Nothing)
+                    If Not IsDBNull(r("formel")) Then DataRow.formel = DecryptWithParameters(r("formel").ToString, FullInitInfo.CryptPW, Nothing)
                     If Not IsDBNull(r("IstAktiv")) Then DataRow.IstAktiv = Convert.ToInt32(r("IstAktiv"))
 
                     nList.Add(DataRow)

@@ -204,7 +204,7 @@ Partial Public Class SQLDBHandlingSQLite
                 If item IsNot Nothing Then
                     ' Only slot 1 of lastvaluenumeric and lastvalueupdate is written.
                     item.lastvaluenumeric(1) = CDbl(reader.Item("Wert"))
-                    item.lastvalueupdate(1) = CDate(_datum)
+                    item.lastvalueupdate(1) = _datum
                 End If
 
             End While
@@ -227,7 +227,7 @@ Partial Public Class SQLDBHandlingSQLite
                 Dim item = dataKonfigList.FirstOrDefault(Function(x) x.ID = CLng(reader.Item("refID")))
                 If item IsNot Nothing Then
                     item.lastvaluenumeric(1) = CDbl(reader.Item("Wert"))
-                    item.lastvalueupdate(1) = CDate(_datum)
+                    item.lastvalueupdate(1) = _datum
                 End If
 
             End While

@@ -58,7 +58,7 @@ Public Class ClsBeckhoffRuntime
     Private Function GetBit(ByRef myByte As Int16, ByVal bitNr As Integer) As Integer
         Try
             ' Masking with 15 keeps the shift within the 16 bits of an Int16.
-            GetBit = CInt((myByte >> (bitNr And 15)) And 1)
+            GetBit = (myByte >> (bitNr And 15)) And 1
         Catch ex As Exception
             GetBit = 0
         End Try
@@ -121,7 +121,7 @@ Public Class ClsBeckhoffRuntime
                         Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL4001           'Value/10*32767   Int16  | Mapping: 0 = 0 | 100.0 = 327.670       Must start at byte number, has no bit settings |  Wert / 10*32767
                             Select Case DK.valuetyp
                                 Case clsDataKonfig.DataKonfigTyp._Bool
-                                    Array.Copy(BitConverter.GetBytes(CInt(DK.lastvaluebool * 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)
+                                    Array.Copy(BitConverter.GetBytes(DK.lastvaluebool * 10 * 32767), 0, _WBytes, ConfigBlock.OffsetByte, 2)
 
                                 Case clsDataKonfig.DataKonfigTyp._Integer
                                     ' With value/10*32767, an input of 5 gives 16383.5, which CInt
@@ -137,7 +137,7 @@ Public Class ClsBeckhoffRuntime
                         Case clsConfigBeckhoffBlock.eBeckhoffDevices.KL4408
                             Select Case DK.valuetyp
                                 Case clsDataKonfig.DataKonfigTyp._Bool
-                                    Array.Copy(BitConverter.GetBytes(CInt(DK.lastvaluebool * 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)
+                                    Array.Copy(BitConverter.GetBytes(DK.lastvaluebool * 10 * 32767), 0, _WBytes, ConfigBlock.OffsetByte, 2)
 
                                 Case clsDataKonfig.DataKonfigTyp._Integer
                                     Array.Copy(BitConverter.GetBytes(CInt(DK.lastvalueint / 10 * 32767)), 0, _WBytes, ConfigBlock.OffsetByte, 2)

@@ -175,7 +175,7 @@ Public Class FormelModule
         Try
             Dim hcache = HostCacheInstance
             Dim res = _CodeCompiler.InvokeFormel(Formel.sName, FormelAssembly, FormelClassObject, hcache)
-            Dim ValueObj = CObj(res)
+            Dim ValueObj = res
 
             Dim foundDK As clsDataKonfig = Nothing
             If hcache.NewDKCacheDictionary.TryGetValue(Formel.sName, foundDK) Then

@@ -1213,7 +1213,7 @@ Partial Public Class IO_BACnetModule
                         Dim _vals As IList(Of BacnetValue) = Nothing
 
                         ' objectname
-                        If comm.ReadPropertyRequest(adr, deviceobjid, BacnetPropertyIds.PROP_OBJECT_NAME, _vals, 0, UInteger.MaxValue) Then objectName = CType(_vals(0).ToString(), String)
+                        If comm.ReadPropertyRequest(adr, deviceobjid, BacnetPropertyIds.PROP_OBJECT_NAME, _vals, 0, UInteger.MaxValue) Then objectName = _vals(0).ToString()
                     Catch
                     End Try
                 Catch ex As Exception
@@ -1619,7 +1619,7 @@ Partial Public Class IO_BACnetModule
                             myValue(0).Value = CType(myBACNetServerProperty.myDK.lastvaluebool(True, 1), Double)
 
                         Case clsDataKonfig.DataKonfigTyp._Numeric
-                            myValue(0).Value = CType(myBACNetServerProperty.myDK.lastvaluenumeric(True, 1), Double)
+                            myValue(0).Value = myBACNetServerProperty.myDK.lastvaluenumeric(True, 1)
 
                         Case Else
                             ' Case others cant handle
@@ -1634,13 +1634,13 @@ Partial Public Class IO_BACnetModule
                     Select Case myBACNetServerProperty.myDK.valuetyp
 
                         Case clsDataKonfig.DataKonfigTyp._Integer
-                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.lastvalueint(True, 1) <> 0)
+                            myValue(0).Value = myBACNetServerProperty.myDK.lastvalueint(True, 1) <> 0
 
                         Case clsDataKonfig.DataKonfigTyp._Bool
-                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.lastvaluebool(True, 1) <> 0)
+                            myValue(0).Value = myBACNetServerProperty.myDK.lastvaluebool(True, 1) <> 0
 
                         Case clsDataKonfig.DataKonfigTyp._Numeric
-                            myValue(0).Value = CBool(myBACNetServerProperty.myDK.lastvaluenumeric(True, 1) <> 0)
+                            myValue(0).Value = myBACNetServerProperty.myDK.lastvaluenumeric(True, 1) <> 0
 
                     End Select
 

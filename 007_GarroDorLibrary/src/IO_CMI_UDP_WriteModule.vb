@@ -261,7 +261,7 @@ Public Class IO_CMI_UDP_WriteModule
                     Case clsDataKonfig.DataKonfigTyp._Bool
                         ' The Digital value is compared and packed as 0 or 1. Only a stored 1 sets
                         ' a bit in the packet.
-                        xCalcedWertInt = CInt(Math.Max(xcmiDatapoint.DataKonfig.lastvaluebool, 0))
+                        xCalcedWertInt = Math.Max(xcmiDatapoint.DataKonfig.lastvaluebool, 0)
                         xCalcedWertOK = True
                     Case clsDataKonfig.DataKonfigTyp._Numeric
                         xFaktor = xcmiDatapoint.Faktor
@@ -283,14 +283,14 @@ Public Class IO_CMI_UDP_WriteModule
                             If xcmiDatapoint.DataKonfig.lastvalueint <> CInt(xcmiDatapoint.raw_value) Then
                                 xcmiDatapoint.DataKonfig.lastvalueint = CInt(xcmiDatapoint.raw_value)
                                 myHostCache.xNetDB.schreibeDataWert2DB(
-                                    CInt(xcmiDatapoint.DataKonfig.ID), CInt(xcmiDatapoint.DataKonfig.valuetyp), Now, CInt(xcmiDatapoint.DataKonfig.lastvalueint),
+                                    xcmiDatapoint.DataKonfig.ID, CInt(xcmiDatapoint.DataKonfig.valuetyp), Now, CInt(xcmiDatapoint.DataKonfig.lastvalueint),
                                     0, 0, "", False, False, Nothing)
                             End If
                         Case clsDataKonfig.DataKonfigTyp._Bool
                             If xcmiDatapoint.DataKonfig.lastvaluebool <> CInt(xcmiDatapoint.raw_value) Then
                                 xcmiDatapoint.DataKonfig.lastvaluebool = CInt(xcmiDatapoint.raw_value)
                                 myHostCache.xNetDB.schreibeDataWert2DB(
-                                    CInt(xcmiDatapoint.DataKonfig.ID), CInt(xcmiDatapoint.DataKonfig.valuetyp), Now,
+                                    xcmiDatapoint.DataKonfig.ID, CInt(xcmiDatapoint.DataKonfig.valuetyp), Now,
                                     0, xcmiDatapoint.DataKonfig.lastvaluebool, 0, "", False, False, Nothing)
                             End If
 
@@ -298,7 +298,7 @@ Public Class IO_CMI_UDP_WriteModule
                             If xcmiDatapoint.DataKonfig.lastvaluenumeric <> xcmiDatapoint.raw_value Then
                                 xcmiDatapoint.DataKonfig.lastvaluenumeric = xcmiDatapoint.raw_value
                                 myHostCache.xNetDB.schreibeDataWert2DB(
-                                    CInt(xcmiDatapoint.DataKonfig.ID), CInt(xcmiDatapoint.DataKonfig.valuetyp), Now,
+                                    xcmiDatapoint.DataKonfig.ID, CInt(xcmiDatapoint.DataKonfig.valuetyp), Now,
                                     0, 0, xcmiDatapoint.DataKonfig.lastvaluenumeric, "", False, False, Nothing)
                             End If
 
@@ -350,7 +350,7 @@ Public Class IO_CMI_UDP_WriteModule
                             If xknoten.digital(xcmiDatapoint.pdo - 1) <> CByte(xCalcedWertInt) OrElse digitalTimeDiff > myResendIntervalSeconds Then
                                 If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPWRITE Then LogInfo(String.Format("{0} Wert digital {1}/{2}-{3}-{4}", Me.SystemName, xcmiDatapoint.pdo, xknoten.digital(xcmiDatapoint.pdo - 1), xCalcedWertInt, digitalTimeDiff))
                                 xknoten.digitalSet(xcmiDatapoint.pdo - 1) = True
-                                xknoten.digital(xcmiDatapoint.pdo - 1) = CInt(xCalcedWertInt)
+                                xknoten.digital(xcmiDatapoint.pdo - 1) = xCalcedWertInt
                             End If
 
                         Else
@@ -362,7 +362,7 @@ Public Class IO_CMI_UDP_WriteModule
                                 If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPWRITE Then LogInfo(String.Format("{0} Wert digital {1}/{2}-{3}-{4}", Me.SystemName, xcmiDatapoint.pdo, xknoten.digital(xcmiDatapoint.pdo - 1), xCalcedWertInt, digitalTimeDiff))
 
                                 xknoten.digitalSet(xcmiDatapoint.pdo - 1) = True
-                                xknoten.digital(xcmiDatapoint.pdo - 1) = CInt(xCalcedWertInt)
+                                xknoten.digital(xcmiDatapoint.pdo - 1) = xCalcedWertInt
                             End If
                         End If
                     End If

@@ -66,7 +66,7 @@ Public Class IO_MQTTBroker
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     Dim newvalue As Integer = 0
                     If Integer.TryParse(value, CultureInfo.CreateSpecificCulture("en-US"), newvalue) Then
-                        If item.DataKonfig.lastvalueint <> CInt(newvalue) Then
+                        If item.DataKonfig.lastvalueint <> newvalue Then
                             _Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(item.DataKonfig, item.DataKonfig.valuetyp, Date.Now, newvalue, 0, 0, "")
                         End If
                     End If
@@ -75,7 +75,7 @@ Public Class IO_MQTTBroker
                     ' The en-US culture makes "21.5" read as 21.5 whatever the host's regional
                     ' settings are.
                     If Double.TryParse(value, CultureInfo.CreateSpecificCulture("en-US"), newvalue) Then
-                        If item.DataKonfig.lastvaluenumeric <> CDbl(newvalue) Then
+                        If item.DataKonfig.lastvaluenumeric <> newvalue Then
                             _Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(item.DataKonfig, item.DataKonfig.valuetyp, Date.Now, 0, 0, newvalue, "")
                         End If
                     End If
@@ -243,7 +243,7 @@ Public Class IO_MQTTBroker
 
         ' TLS is used only when the setting converts to 1. Only TLS 1.3 is offered, and
         ' certificate revocation errors do not stop the handshake.
-        Dim ischeckTLS As Boolean = (CInt(MyConfig.TLS) = 1)
+        Dim ischeckTLS As Boolean = (MyConfig.TLS = 1)
 
         Dim mqttClientTlsOptions As MqttClientTlsOptions
         If ischeckTLS Then

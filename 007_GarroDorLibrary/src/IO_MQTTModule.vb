@@ -23,7 +23,7 @@ Public Class IO_MQTTModule
 
     Private Sub readConfig()
         Try
-            Dim cache As clsCache = CType(HostCacheInstance, clsCache)
+            Dim cache As clsCache = HostCacheInstance
 
             ' Cleared first so a repeated load does not duplicate entries; if reading throws,
             ' no brokers are created.
@@ -47,7 +47,7 @@ Public Class IO_MQTTModule
 
     Public Overrides Async Function LoadModuleAsync(ct As CancellationToken) As Task(Of SiMonModuleResult)
         Try
-            Dim cache As clsCache = CType(HostCacheInstance, clsCache)
+            Dim cache As clsCache = HostCacheInstance
             MyCTS = New Threading.CancellationTokenSource
             modLogWrapperHost.LogInfoForHostStartUpAndPush(String.Format("{0} init", SystemName))
 
@@ -92,7 +92,7 @@ Public Class IO_MQTTModule
     ''' IO_MQTTBrokerの作成処理
     ''' </summary>
     Public Async Function CreateMQTTBroker(config As SiMon_Classes.clsConfigMQTTBroker, sysname As String, ctoken As CancellationToken) As Task(Of IO_MQTTBroker)
-        Dim bCache As clsCache = CType(HostCacheInstance, clsCache)
+        Dim bCache As clsCache = HostCacheInstance
         Dim hModules = _HostModules
         Dim bNewBroker As IO_MQTTBroker = New IO_MQTTBroker(bCache, hModules, config, sysname, ctoken)
         ' Awaited here so only initialized brokers are returned and collected.

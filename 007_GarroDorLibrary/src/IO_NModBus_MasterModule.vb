@@ -34,7 +34,7 @@ Public Class IO_NModBus_MasterModule
 
     Private Sub readConfig()
         Try
-            Dim LocalCache As clsCache = CType(Me.HostCacheInstance, clsCache)
+            Dim LocalCache As clsCache = Me.HostCacheInstance
             ' If the database read below throws, this list stays cleared and no master is
             ' created; the error is only logged.
             LocalCache.ConfigNModBusMaster_Collect.Clear()
@@ -56,7 +56,7 @@ Public Class IO_NModBus_MasterModule
         Dim retVal As SiMonModuleResult
 
         Try
-            Dim LocalCache As clsCache = CType(Me.HostCacheInstance, clsCache)
+            Dim LocalCache As clsCache = Me.HostCacheInstance
 
             ' Its token is handed to every master created in this load and is cancelled on
             ' unload.
@@ -132,7 +132,7 @@ Public Class IO_NModBus_MasterModule
     ''' <param name="sysname">system name, used for logging</param>
     ''' <param name="ctoken">cancellation, used to stop task</param>
     Public Async Function CreateNModbus_Master(config As clsConfigNModBusMaster, sysname As String, ctoken As Threading.CancellationToken) As Task(Of NModbus_Master)
-        Dim localcache As clsCache = CType(Me.HostCacheInstance, clsCache)
+        Dim localcache As clsCache = Me.HostCacheInstance
         Dim hostingInstances As IHostModuleFactory = Me._HostModules
         Dim localNModbus_Master As New NModbus_Master(localcache, hostingInstances, config, sysname, ctoken)
 

@@ -466,7 +466,7 @@ Public Class MacroModule
     ''' </summary>
     Private Shared Function SearchMacroTemplateId(cache As clsCache, macro As clsMacro, Optional defaultId As Integer = -999) As Integer
         If macro.refMacroVorlageObj IsNot Nothing Then
-            Return CInt(macro.refMacroVorlageObj.ID)
+            Return macro.refMacroVorlageObj.ID
         End If
 
         Dim templateName As String = macro.refMacroVorlage
@@ -479,7 +479,7 @@ Public Class MacroModule
         If template Is Nothing Then Return defaultId
 
         macro.refMacroVorlageObj = template
-        Return CInt(template.ID)
+        Return template.ID
     End Function
 
     Private Sub MacroBW_Completed(sender As Object, e As RunWorkerCompletedEventArgs)

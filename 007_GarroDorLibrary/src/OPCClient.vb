@@ -79,7 +79,7 @@ Public Class OPCClient
             Case clsDataKonfig.DataKonfigTyp._Bool
                 value.Value = DKWrite.lastvaluebool <> 0
             Case clsDataKonfig.DataKonfigTyp._Numeric
-                value.Value = CDbl(DKWrite.lastvaluenumeric * item.Faktor)
+                value.Value = DKWrite.lastvaluenumeric * item.Faktor
             Case clsDataKonfig.DataKonfigTyp._String
                 value.Value = DKWrite.lastvaluetext
             Case Else

@@ -20,7 +20,7 @@ Public Module ObservableCollectionExtensions
         ' iterate through the collection and decrypt all values that are in the list
         For Each myItem In input
             ' Changes below are made on the Clone result, not on myItem itself.
-            Dim clonedItem = CType(myItem.Clone, clsXNSystem)
+            Dim clonedItem = myItem.Clone
             ' check the contained values and decrypt them
             If valuesToDecrypt.Contains(clonedItem.BEZ) Then
                 clonedItem.WERTTEXT = BasicSiMonCrypt.DecryptWithParameters(clonedItem.WERTTEXT, initInfo.CryptPW, Nothing)

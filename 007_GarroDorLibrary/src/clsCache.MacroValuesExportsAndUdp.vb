@@ -105,13 +105,13 @@ Partial Public Class clsCache
 
                         Case DataKonfigTyp._Numeric
 
-                            If _inputDK.lastvaluetext(True, 1) <> CStr(value.ToString()) Then
+                            If _inputDK.lastvaluetext(True, 1) <> value.ToString() Then
 
                                 xNetDB.SchreibeDataWert2DB_ByDataKonfig(_inputDK, _inputDK.valuetyp, pk_time, 0, 0, 0, CStr(value))
                             End If
 
                         Case DataKonfigTyp._String
-                            If _inputDK.lastvaluetext(True, 1) <> CStr(value.ToString()) Then
+                            If _inputDK.lastvaluetext(True, 1) <> value.ToString() Then
 
 
                                 xNetDB.SchreibeDataWert2DB_ByDataKonfig(_inputDK, _inputDK.valuetyp, pk_time, 0, 0, 0, CStr(value))
@@ -168,7 +168,7 @@ Partial Public Class clsCache
                     Rc = DK.lastvaluetext(True, 1)
 
                 Case DataKonfigTyp._String
-                    Rc = CStr(DK.lastvaluetext(True, 1))
+                    Rc = DK.lastvaluetext(True, 1)
 
                 Case DataKonfigTyp._DateTime
 

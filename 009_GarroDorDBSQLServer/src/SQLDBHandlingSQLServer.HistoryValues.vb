@@ -241,19 +241,19 @@ Partial Public Class SQLDBHandlingSQLServer
                 Select Case wT
                     Case DataKonfigTyp._Integer
                         If Not IsDBNull(dr("Wert2")) Then
-                            wert.WertNumeric = CDbl(Convert.ToDouble(dr("Wert2")))
+                            wert.WertNumeric = Convert.ToDouble(dr("Wert2"))
                             ' Convert.ToInt32 on the scaled decimal rounds to the nearest
                             ' whole number, with ties going to the even one. For example,
                             ' 123.45 gives 123 and 2.5 gives 2.
-                            wert.WertInt = CInt(Convert.ToInt32(dr("Wert2")))
+                            wert.WertInt = Convert.ToInt32(dr("Wert2"))
                         End If
                     Case DataKonfigTyp._Bool
                         If Not IsDBNull(dr("Wert2")) Then
-                            wert.WertNumeric = CDbl(Convert.ToDouble(dr("Wert2")))
+                            wert.WertNumeric = Convert.ToDouble(dr("Wert2"))
                             wert.WertBool = If(dr("Wert2").ToString = "1", 1, 0)
                         End If
                     Case DataKonfigTyp._Numeric
-                        If Not IsDBNull(dr("Wert2")) Then wert.WertNumeric = CDbl(Convert.ToDouble(dr("Wert2")))
+                        If Not IsDBNull(dr("Wert2")) Then wert.WertNumeric = Convert.ToDouble(dr("Wert2"))
                     Case DataKonfigTyp._String
                         If Not IsDBNull(dr("Wert2")) Then
                             ' Text that does not parse as a number leaves WertNumeric at 0,

@@ -316,7 +316,7 @@ Partial Public Class DiagramBase
             Case clsDataKonfig.DataKonfigTyp._Integer
                 Return CDbl(dk.lastvalueint(True, 1))
             Case clsDataKonfig.DataKonfigTyp._Numeric
-                Return CDbl(dk.lastvaluenumeric(True, 1))
+                Return dk.lastvaluenumeric(True, 1)
             Case Else
                 Return Nothing
         End Select

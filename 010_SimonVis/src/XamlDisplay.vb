@@ -590,7 +590,7 @@ Public Class XamlDisplay
         If item Is Nothing Then Exit Sub
         Dim sName As String = item.DataKonfig
         If String.IsNullOrEmpty(sName) Then Exit Sub
-        Dim schema = _Cache.CachedSchemaXAML.FirstOrDefault(Function(x) CBool(x.sName = sName))
+        Dim schema = _Cache.CachedSchemaXAML.FirstOrDefault(Function(x) x.sName = sName)
         ' A missing schema gets a placeholder entry with the default replacement XAML. Later
         ' refreshes can then write their content into it.
         If schema Is Nothing Then

@@ -47,7 +47,7 @@ Partial Public Class simonControl
     ''' <returns></returns>
     Public Shared ReadOnly IsMasterProperty As DependencyProperty =
         DependencyProperty.Register("IsMaster", GetType(Integer), GetType(simonControl),
-                New FrameworkPropertyMetadata(CInt(0),
+                New FrameworkPropertyMetadata(0,
                     FrameworkPropertyMetadataOptions.AffectsRender,
                     AddressOf IsMasterChanged))
     Public Property IsMaster As Integer
@@ -225,7 +225,7 @@ Partial Public Class simonControl
     ''' <returns></returns>
     Public Shared ReadOnly DoActivityLogProperty As DependencyProperty =
         DependencyProperty.Register("DoActivityLog", GetType(Integer), GetType(simonControl),
-                New FrameworkPropertyMetadata(CInt(0),
+                New FrameworkPropertyMetadata(0,
                     FrameworkPropertyMetadataOptions.AffectsRender,
                     AddressOf DoActivityLogChanged))
     Public Property DoActivityLog As Integer
@@ -478,7 +478,7 @@ Public Class simonControlToggle
     ''' <returns></returns>
     Public Shared ReadOnly IsMasterProperty As DependencyProperty =
             DependencyProperty.Register("IsMaster", GetType(Integer), GetType(simonControlToggle),
-                    New FrameworkPropertyMetadata(CInt(0),
+                    New FrameworkPropertyMetadata(0,
                         FrameworkPropertyMetadataOptions.AffectsRender,
                         AddressOf IsMasterChanged))
     Public Property IsMaster As Integer
@@ -502,7 +502,7 @@ Public Class simonControlToggle
     ''' <returns></returns>
     Public Shared ReadOnly DoActivityLogProperty As DependencyProperty =
         DependencyProperty.Register("DoActivityLog", GetType(Integer), GetType(simonControlToggle),
-                New FrameworkPropertyMetadata(CInt(0),
+                New FrameworkPropertyMetadata(0,
                     FrameworkPropertyMetadataOptions.AffectsRender,
                     AddressOf DoActivityLogChanged))
     Public Property DoActivityLog As Integer

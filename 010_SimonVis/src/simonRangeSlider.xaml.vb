@@ -740,7 +740,7 @@ Public Class simonRangeSlider
                 Case DataKonfigTyp._Integer
                     Me._WebsocketSender.PostDKToWebsocket(dk, CInt(valueLower).ToString, "")
                 Case DataKonfigTyp._Numeric
-                    Me._WebsocketSender.PostDKToWebsocket(dk, CDbl(valueLower), "")
+                    Me._WebsocketSender.PostDKToWebsocket(dk, valueLower, "")
                 Case Else
                     ' Should not happend as only enum and num are allowed
             End Select

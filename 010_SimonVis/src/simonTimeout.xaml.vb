@@ -29,19 +29,19 @@ Public Shared ReadOnly ResetSchemaNameProperty As DependencyProperty = Dependenc
 ''' above zero, because a zero interval makes the timer setup throw and Loaded stops at its
 ''' catch.
 ''' </summary>
-Public Shared ReadOnly DurationUntilIdleResetProperty As DependencyProperty = DependencyProperty.Register("DurationUntilIdleReset", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(CInt(300), FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf DurationUntilIdleChanged)))
+Public Shared ReadOnly DurationUntilIdleResetProperty As DependencyProperty = DependencyProperty.Register("DurationUntilIdleReset", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(300, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf DurationUntilIdleChanged)))
 ''' <summary>
 ''' CheckIfIdleResetActive treats only 0 as off, so any other value lets input restart the
 ''' countdown. Starting on Loaded needs exactly 1.
 ''' </summary>
-Public Shared ReadOnly DoIdleResetProperty As DependencyProperty = DependencyProperty.Register("DoIdleReset", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(CInt(1), FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf DoIdleResetPropertyChanged)))
-Public Shared ReadOnly StartIdleResetImmediatelyProperty As DependencyProperty = DependencyProperty.Register("m_StartIdleResetImmediately", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(CInt(0), FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf StartIdleResetImmediatelyChanged)))
+Public Shared ReadOnly DoIdleResetProperty As DependencyProperty = DependencyProperty.Register("DoIdleReset", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(1, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf DoIdleResetPropertyChanged)))
+Public Shared ReadOnly StartIdleResetImmediatelyProperty As DependencyProperty = DependencyProperty.Register("m_StartIdleResetImmediately", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(0, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf StartIdleResetImmediatelyChanged)))
 ''' <summary>
 ''' Given in minutes, unlike the idle duration. The default of 720 gives 720 * 60 * 1000 =
 ''' 43,200,000 ms, which is 12 hours.
 ''' </summary>
-Public Shared ReadOnly DurationUntilPeriodicResetProperty As DependencyProperty = DependencyProperty.Register("DurationUntilPeriodicReset", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(CInt(720), FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf DurationUntilPeriodicResetChanged)))
-Public Shared ReadOnly DoPeriodicResetProperty As DependencyProperty = DependencyProperty.Register("DoPeriodicReset", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(CInt(0), FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf DoPeriodicResetChanged)))
+Public Shared ReadOnly DurationUntilPeriodicResetProperty As DependencyProperty = DependencyProperty.Register("DurationUntilPeriodicReset", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(720, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf DurationUntilPeriodicResetChanged)))
+Public Shared ReadOnly DoPeriodicResetProperty As DependencyProperty = DependencyProperty.Register("DoPeriodicReset", GetType(Integer), GetType(simonTimeout), New FrameworkPropertyMetadata(0, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf DoPeriodicResetChanged)))
 
 Private _IdleResetTimer As Timers.Timer
 Private _PeriodicResetTimer As Timers.Timer

@@ -114,7 +114,7 @@ Public Class simonValueViewerDiagrams : Inherits SimonControlBase
             Dim limits = sendingPlot.Axes.GetLimits
 
             ' The sending diagram is found by comparing Plot instances.
-            Dim changedSyncedCharts = From vm In _DiagramViewModels Where (vm.GetType Is (GetType(ScottPlotControlViewModel)) AndAlso CType(vm, ScottPlotControlViewModel).PlotControl.Plot.Equals(sendingPlot))
+            Dim changedSyncedCharts = From vm In _DiagramViewModels Where (vm.GetType Is (GetType(ScottPlotControlViewModel)) AndAlso vm.PlotControl.Plot.Equals(sendingPlot))
 
             If changedSyncedCharts.Any Then
                 Dim changedChart = changedSyncedCharts.FirstOrDefault
@@ -135,7 +135,7 @@ Public Class simonValueViewerDiagrams : Inherits SimonControlBase
                 For Each viewModel In _DiagramViewModels
                     If viewModel.GetType IsNot GetType(ScottPlotControlViewModel) Then Continue For
 
-                    Dim diagViewModel As ScottPlotControlViewModel = CType(viewModel, ScottPlotControlViewModel)
+                    Dim diagViewModel As ScottPlotControlViewModel = viewModel
 
                     If diagViewModel.PlotControl.Plot.Equals(sendingPlot) Then Continue For
 
@@ -145,10 +145,10 @@ Public Class simonValueViewerDiagrams : Inherits SimonControlBase
                     diagViewModel.PlotControl.Plot.RenderManager.AxisLimitsChanged = Nothing
                     ' An axis is copied only when both the sending diagram and this one have
                     ' syncing switched on for it.
-                    If diagViewModel.IsSynchedX AndAlso CType(changedChart, ScottPlotControlViewModel).IsSynchedX Then
+                    If diagViewModel.IsSynchedX AndAlso changedChart.IsSynchedX Then
                         diagViewModel.PlotControl.Plot.Axes.SetLimitsX(limits.XRange.Min, limits.XRange.Max)
                     End If
-                    If diagViewModel.IsSynchedY AndAlso CType(changedChart, ScottPlotControlViewModel).IsSynchedY Then
+                    If diagViewModel.IsSynchedY AndAlso changedChart.IsSynchedY Then
                         diagViewModel.PlotControl.Plot.Axes.SetLimitsY(limits.YRange.Min, limits.YRange.Max)
                     End If
 

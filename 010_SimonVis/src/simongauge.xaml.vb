@@ -135,7 +135,7 @@ Partial Public Class simonGauge
                     ' The 120/-120 pair matches the pointer scale used in
                     ' Pointer_Grid_MouseLeftButtonUp.
                     Dim sliderValue As Double = ArcSliderHelper.GetAngleReverse(textBlockNewValue.Value, 120, -120)
-                    gauge.EditSliderValue = CDbl(sliderValue)
+                    gauge.EditSliderValue = sliderValue
                 End If
             End If
 
@@ -505,8 +505,8 @@ Partial Public Class simonGauge
             ' The first segment's start and the last segment's end become the bounds, so segments
             ' are expected in ascending order. Both bounds are written together, because
             ' ValuePropertyChanged needs min below max.
-            Dim startValue As Double = CType(firstActiveColorSegment.StartValue, Double)
-            Dim endValue As Double = CType(lastActiveColorSegment.EndValue, Double)
+            Dim startValue As Double = firstActiveColorSegment.StartValue
+            Dim endValue As Double = lastActiveColorSegment.EndValue
             d.SetValue(MinValueProperty, startValue)
             d.SetValue(MaxValueProperty, endValue)
         Catch ex As Exception

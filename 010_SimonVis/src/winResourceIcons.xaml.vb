@@ -23,7 +23,7 @@ Public Class winResourceIcons
         For Each resourceName As String In _ResourceNames.Order
             ' FindResource throws for an unknown key rather than returning Nothing, so every name
             ' listed must exist as a resource or loading stops there.
-            Dim resource As Object = TryCast(FindResource(resourceName), Object)
+            Dim resource As Object = FindResource(resourceName)
             If resource Is Nothing Then Continue For
             ' Non-brush resources such as the StarStyle style are skipped, since only a Brush can
             ' fill the icon rectangle.

@@ -63,8 +63,8 @@ Public Class DBBackendSaveTests
         Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE") ' the cache API reads its time stamps in the host culture
         cache.MacroWert("TplIn", asTemp:=False) = 5
         Dim dk As clsDataKonfig = Nothing
-        HostFixture.WaitFor(Function() cache.NewDKCacheDictionary.TryGetValue("TplOut1", dk) AndAlso CStr(dk.LastValue) = "15", 10000)
-        HostFixture.WaitFor(Function() cache.NewDKCacheDictionary.TryGetValue("TplOut2", dk) AndAlso CStr(dk.LastValue) = "6", 10000)
+        HostFixture.WaitFor(Function() cache.NewDKCacheDictionary.TryGetValue("TplOut1", dk) AndAlso dk.LastValue = "15", 10000)
+        HostFixture.WaitFor(Function() cache.NewDKCacheDictionary.TryGetValue("TplOut2", dk) AndAlso dk.LastValue = "6", 10000)
     End Sub
 
     <Fact>

@@ -83,7 +83,7 @@ Public Class MacroRuleFormulaTests
 
     Private Shared Function Value(name As String) As String
         Dim dk As clsDataKonfig = Nothing
-        Return If(Cache.NewDKCacheDictionary.TryGetValue(name, dk), CStr(dk.LastValue), Nothing)
+        Return If(Cache.NewDKCacheDictionary.TryGetValue(name, dk), dk.LastValue, Nothing)
     End Function
 
     <Fact>
