@@ -174,8 +174,7 @@ Public Class FormelModule
     Private Sub FormelAuswerten2(Formel As clsFormel)
         Try
             Dim hcache = HostCacheInstance
-            Dim res = _CodeCompiler.InvokeFormel(Formel.sName, FormelAssembly, FormelClassObject, hcache)
-            Dim ValueObj = res
+            Dim ValueObj = _CodeCompiler.InvokeFormel(Formel.sName, FormelAssembly, FormelClassObject, hcache)
 
             Dim foundDK As clsDataKonfig = Nothing
             If hcache.NewDKCacheDictionary.TryGetValue(Formel.sName, foundDK) Then
