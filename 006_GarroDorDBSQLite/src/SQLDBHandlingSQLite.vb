@@ -184,7 +184,7 @@ Partial Public Class SQLDBHandlingSQLite
             '#Wert1(Datum,Wert)#Wert2(Datum,Wert)
 
             cmd.CommandText = "SELECT group_concat(datum||'$'||wert, '#') AS ResultString"
-            Dim AdditionalPriroTro As String = ""
+            Dim CustomDatumWert As String = ""
 
             ' Any type not listed adds no FROM clause, so the statement fails, the error is
             ' logged and "" is returned.
@@ -192,19 +192,19 @@ Partial Public Class SQLDBHandlingSQLite
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Integer values are stored scaled by 10^dez: Wert 12345 with dez 2 gives
                     ' 123.45.
-                    cmd.CommandText &= " " & AdditionalPriroTro & ",CAST(Wert / POWER(10, " & MyBase.getDez(ID) & ") as numeric(18,6)) AS Wert2" &
+                    cmd.CommandText &= " " & CustomDatumWert & ",CAST(Wert / POWER(10, " & MyBase.getDez(ID) & ") as numeric(18,6)) AS Wert2" &
                                                                      " FROM TDataWerteInt"
                 Case clsDataKonfig.DataKonfigTyp._Bool
-                    cmd.CommandText &= " " & AdditionalPriroTro & ",CAST(Wert as numeric(18,6)) AS Wert2" &
+                    cmd.CommandText &= " " & CustomDatumWert & ",CAST(Wert as numeric(18,6)) AS Wert2" &
                                                                     " FROM TDataWerteBool"
                 Case clsDataKonfig.DataKonfigTyp._Numeric
-                    cmd.CommandText &= " " & AdditionalPriroTro & ",Wert as Wert2" &
+                    cmd.CommandText &= " " & CustomDatumWert & ",Wert as Wert2" &
                                                                     " FROM TDataWerteNumeric"
                 Case clsDataKonfig.DataKonfigTyp._String
-                    cmd.CommandText &= " " & AdditionalPriroTro & ",Wert as Wert2" &
+                    cmd.CommandText &= " " & CustomDatumWert & ",Wert as Wert2" &
                                                                     " FROM TDataWerteText"
                 Case clsDataKonfig.DataKonfigTyp._DateTime
-                    cmd.CommandText &= " " & AdditionalPriroTro & ",Wert as Wert2" &
+                    cmd.CommandText &= " " & CustomDatumWert & ",Wert as Wert2" &
                                                                      " FROM TDataWerteDateTime"
             End Select
 
