@@ -33,16 +33,16 @@ public partial class FunctionsFlyoutView : UserControl
     {
         // Unsubscribe from the old FunctionsFlyoutViewModel and subscribe to the new one
 
-        if (e.OldValue is ViewModels.Flyouts.FunctionsFlyoutViewModel olcaloccaflyout)
+        if (e.OldValue is ViewModels.Flyouts.FunctionsFlyoutViewModel oldVm)
         {
             // Detaching first keeps a discarded view model from clearing the selection of the new
             // one.
-            olcaloccaflyout.PropertyChanged -= ViewModel_PropertyChanged;
+            oldVm.PropertyChanged -= ViewModel_PropertyChanged;
         }
 
-        if (e.NewValue is ViewModels.Flyouts.FunctionsFlyoutViewModel newocaloccaflyout)
+        if (e.NewValue is ViewModels.Flyouts.FunctionsFlyoutViewModel newVm)
         {
-            newocaloccaflyout.PropertyChanged += ViewModel_PropertyChanged;
+            newVm.PropertyChanged += ViewModel_PropertyChanged;
         }
     }
 
