@@ -119,7 +119,7 @@ Public Class WriteActionCollection
     ''' </summary>
     Public Shared Sub CutLastValueText(ByRef input As Object)
         If input.GetType() = GetType(String) Then
-            Dim maxLength = 4000
+            Dim maxLength = MaxLengthLastValueText
             Dim inputAsString = input.ToString()
             ' For example, a 5000-character string is cut to its first 4000 characters. A string
             ' of exactly 4000 characters is kept as it is.

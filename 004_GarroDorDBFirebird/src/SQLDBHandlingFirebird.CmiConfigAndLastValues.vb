@@ -229,7 +229,7 @@ Partial Public Class SQLDBHandlingFirebird
                     sql_Cmd.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Text longer than 4000 characters is cut to its first 4000. A 5000-character
                     ' value keeps characters 0 to 3999.
-                    If wert.ToString().Length > 4000 Then wert = wert.ToString().Substring(0, 4000)
+                    If wert.ToString().Length > MaxLengthLastValueText Then wert = wert.ToString().Substring(0, MaxLengthLastValueText)
                 Case (clsDataKonfig.DataKonfigTyp._XAML)
                     ' Blob values ignore the caller's connection. The helper opens its own, and
                     ' its result is the upsert row count, not 1.
