@@ -52,7 +52,7 @@ Partial Public Class SQLDBHandlingSQLite
                         ' A new salt is made for each user, so equal passwords give different
                         ' hashes.
                         HashSalt = SiMonUserCrypt.GenerateSalt(clsUser.BasicSaltLength)
-                        HashV = SiMonUserCrypt.GenerateHash(Encoding.UTF8.GetBytes(_str), HashSalt, clsUser.BasicIterations, CUInt(clsUser.BasicHashLength))
+                        HashV = SiMonUserCrypt.GenerateHash(Encoding.UTF8.GetBytes(_str), HashSalt, clsUser.BasicIterations, clsUser.BasicHashLength)
                         lstparams = New List(Of DbParameter)
                         lstparams.Add(New SqliteParameter("@PasswortHash", HashV))
                         lstparams.Add(New SqliteParameter("@HashSalt", HashSalt))
