@@ -173,7 +173,7 @@ Public Class clsHostLogin
   ''' <summary>
   ''' Callers always pass _HostPort, so the default of 80 only applies if it is omitted.
   ''' </summary>
-  Private Function GetConnection(isRemote As Boolean, hostname As String, Optional hostport As Integer = 80, Optional options As clsHostLoginOptions = Nothing) As IWebsocket
+  Private Function GetConnection(isRemote As Boolean, hostname As String, Optional hostport As Integer = DefaultHostPort, Optional options As clsHostLoginOptions = Nothing) As IWebsocket
     Dim forceRouter As Boolean = False
     If options IsNot Nothing Then forceRouter = options.ForceRouter
     Dim logMessageToSend As String = $"Init connection: [remote: {isRemote}]{If(Not isRemote, "", ", [router-url: " & _RouterURL & "], [router-port: " & CStr(_RouterPort) & "], [force-router: " & CStr(forceRouter) & "]")}, [hostname: {hostname}], [port: {hostport}]"
