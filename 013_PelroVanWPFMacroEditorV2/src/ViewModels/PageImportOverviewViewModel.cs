@@ -286,8 +286,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
             var distinct = Distinct(macroTemplatesListRef);
             var macroTemplatesView = distinct.ToDictionary(x => x.TemplateName, x => x);
 
-            // Despite its name, this tracks macro templates found in the cache.
-            var allDataKonfigsExistInCache = true;
+            var allMacroTemplatesExistInCache = true;
 
             if (requiredRef.Count == 0)
             {
@@ -324,13 +323,13 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
                     requiredMacroTemplatesRef.Add(requirement);
                     if (inCache == false)
                     {
-                        allDataKonfigsExistInCache = false;
+                        allMacroTemplatesExistInCache = false;
                     }
                 }
 
                 HasRequiredMacros = true;
                 RequiredMacrosView?.Refresh();
-                return allDataKonfigsExistInCache;
+                return allMacroTemplatesExistInCache;
             }
         }
 
