@@ -412,11 +412,10 @@ Partial Public Class SQLDBHandlingSQLite
             If nbRows = 0 Then
                 DBCommand.CommandText = String.Format("INSERT INTO {0} (sName,Server,Username,Passwort,SSL,Port) VALUES (@sName,@Server,@Username,@Passwort,@SSL,@Port) returning ID", "TMAILING")
 
-                ' Holds the new mail row ID despite the variable name.
-                Dim macroID As Long = Convert.ToInt64(DBCommand.ExecuteScalar())
-                Mail.ID = macroID
+                Dim mailID As Long = Convert.ToInt64(DBCommand.ExecuteScalar())
+                Mail.ID = mailID
 
-                nbRows = If(macroID > 0, 1, 0)
+                nbRows = If(mailID > 0, 1, 0)
             End If
 
             Return nbRows

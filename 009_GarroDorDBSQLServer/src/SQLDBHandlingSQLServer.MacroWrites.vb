@@ -71,14 +71,14 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Parameters.AddWithValue("@paramName08", MacroVorlage.paramName08)
             cmd.Parameters.AddWithValue("@paramName09", MacroVorlage.paramName09)
             cmd.Parameters.AddWithValue("@paramName10", MacroVorlage.paramName10)
-            Dim LoginID As Integer
-            LoginID = cmd.ExecuteNonQuery
+            Dim rowCount As Integer
+            rowCount = cmd.ExecuteNonQuery
 
             ' A count of 0 means no row has this sName yet, so the template is inserted. Any other
             ' count is returned as it is, with no insert, including more than 1 when several rows
             ' share the name. If the server reports -1 instead of a count, as SQL Server does
             ' under SET NOCOUNT ON, the insert is also skipped and the result looks like an error.
-            If LoginID = 0 Then
+            If rowCount = 0 Then
                 ' The insert reuses the parameters bound for the update. The text is therefore
                 ' encrypted only once, and both statements write identical values. Every
                 ' placeholder named in either statement must exist in that one parameter set.
@@ -118,13 +118,13 @@ Partial Public Class SQLDBHandlingSQLServer
                 ' from OUTPUT Inserted.ID. Convert.ToInt64 turns Nothing (no row returned) into 0,
                 ' so ID becomes 0 and the method returns 0. A DBNull would throw instead and lead
                 ' to -1.
-                Dim tmpLoginID As Long = Convert.ToInt64(cmd.ExecuteScalar())
+                Dim newID As Long = Convert.ToInt64(cmd.ExecuteScalar())
                 ' The caller's object receives the new ID. Passing the same object to
                 ' schreibeMacroVorlage afterwards therefore takes the update branch.
-                MacroVorlage.ID = tmpLoginID
-                LoginID = If(tmpLoginID > 0, 1, 0)
+                MacroVorlage.ID = newID
+                rowCount = If(newID > 0, 1, 0)
             End If
-            Return LoginID
+            Return rowCount
         Catch e As Exception
             ' The exception is logged and swallowed, so callers see only -1 and must check for it.
             ' The object's ID is assigned only after the insert has returned a value.
@@ -233,13 +233,13 @@ Partial Public Class SQLDBHandlingSQLServer
             ' ExecuteScalar to read the OUTPUT value, and the update text has no result set and
             ' needs the row count.
             If MacroVorlage.ID <= 0 Then
-                Dim tmpLoginID As Long = Convert.ToInt64(cmd.ExecuteScalar())
-                MacroVorlage.ID = tmpLoginID
-                Dim LoginID = If(tmpLoginID > 0, 1, 0)
-                Return LoginID
+                Dim newID As Long = Convert.ToInt64(cmd.ExecuteScalar())
+                MacroVorlage.ID = newID
+                Dim rowCount = If(newID > 0, 1, 0)
+                Return rowCount
             Else
-                Dim LoginID = cmd.ExecuteNonQuery()
-                Return LoginID
+                Dim rowCount = cmd.ExecuteNonQuery()
+                Return rowCount
             End If
         Catch e As Exception
             LogError(e, True, False)
@@ -527,13 +527,13 @@ Partial Public Class SQLDBHandlingSQLServer
             ' overwritten with 0.
             If Not Macro.ID > 0 Then
 
-                Dim tmpLoginID As Long = Convert.ToInt64(cmd.ExecuteScalar())
-                Macro.ID = tmpLoginID
-                Dim LoginID = If(tmpLoginID > 0, 1, 0)
-                Return LoginID
+                Dim newID As Long = Convert.ToInt64(cmd.ExecuteScalar())
+                Macro.ID = newID
+                Dim rowCount = If(newID > 0, 1, 0)
+                Return rowCount
             Else
-                Dim LoginID = cmd.ExecuteNonQuery()
-                Return LoginID
+                Dim rowCount = cmd.ExecuteNonQuery()
+                Return rowCount
             End If
         Catch e As Exception
             LogError(e, True, False)
@@ -684,13 +684,12 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Parameters.AddWithValue("@IntParam09", Macro.IntParam09)
             cmd.Parameters.AddWithValue("@IntParam10", Macro.IntParam10)
 
-            ' LoginID holds the update's row count here, not an ID.
-            Dim LoginID = cmd.ExecuteNonQuery()
+            Dim rowCount = cmd.ExecuteNonQuery()
 
             ' A count of 0 means no macro has this sName yet, so it is inserted. Any other count
             ' is returned unchanged, including more than 1 when the name is not unique. A -1 from
             ' the server, as under SET NOCOUNT ON, skips the insert and reads like an error.
-            If LoginID = 0 Then
+            If rowCount = 0 Then
                 ' The insert reuses the 59 parameters already bound for the update, so the
                 ' encrypted MacroText and all other values match what the update tried to write.
                 cmd.CommandText = "INSERT INTO TMacros " &
@@ -819,11 +818,11 @@ Partial Public Class SQLDBHandlingSQLServer
 
                 ' Nothing from ExecuteScalar becomes 0 here, so Macro.ID is set to 0 and 0 is
                 ' returned. A positive ID yields 1.
-                Dim tmpLoginID As Long = Convert.ToInt64(cmd.ExecuteScalar())
-                Macro.ID = tmpLoginID
-                LoginID = If(tmpLoginID > 0, 1, 0)
+                Dim newID As Long = Convert.ToInt64(cmd.ExecuteScalar())
+                Macro.ID = newID
+                rowCount = If(newID > 0, 1, 0)
             End If
-            Return LoginID
+            Return rowCount
         Catch e As Exception
             LogError(e, True, False)
             Return -1
