@@ -116,7 +116,7 @@ namespace PelroVan.WPF.MacroEditorV2.ViewModels
             editorWorkspaceService.RegisterWorkspaceManager(this);
             mainMenuViewModel.RegisterWorkspaceManager(this);
             editorItemFlyoutVm.RegisterWorkspaceManager(this);
-            ((IRegisterWorkspaceManager)previewVm).RegisterWorkspaceManager(this);
+            previewVm.RegisterWorkspaceManager(this);
 
             IsActive = true;
         }

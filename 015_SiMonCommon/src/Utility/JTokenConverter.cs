@@ -18,7 +18,7 @@ public static class JTokenConverter
 		try
 		{
 			using (StringWriter writer = new StringWriter(builder))
-				using (JsonTextWriter jsonWriter = new JsonTextWriter((TextWriter) writer))
+				using (JsonTextWriter jsonWriter = new JsonTextWriter(writer))
 				{
 					jsonWriter.Formatting = writeIndented ? Formatting.Indented : Formatting.None;
 					token.WriteTo(jsonWriter);
