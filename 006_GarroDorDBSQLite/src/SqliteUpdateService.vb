@@ -305,7 +305,7 @@ Public Class SqliteUpdateService
         Try
             ' _TableService must also implement IDBTableCreator. If it does not, the cast
             ' throws and the result is -99.
-            Return DirectCast(_TableService, IDBTableCreator).RenameColumn("TBILDER", columnNameOld, "binarydata", $"{BlobDatatype} default NULL", DBConnectionType.Config)
+            Return _TableService.RenameColumn("TBILDER", columnNameOld, "binarydata", $"{BlobDatatype} default NULL", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
             Return -99
@@ -608,42 +608,42 @@ Public Class SqliteUpdateService
             ' Each table's FAKTOR is renamed to FAKTORfix and back, and each rename passes the
             ' definition numeric default 1. The net result is the same column name with that
             ' definition. The second call of each pair needs the first to have succeeded.
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.MasterReadAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.MasterReadAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(ModbusTables.MasterReadAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(ModbusTables.MasterReadAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             ' Each table adds 2 before its two renames, matching the 2 set for the first
             ' table.
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.MasterWriteAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.MasterWriteAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(ModbusTables.MasterWriteAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(ModbusTables.MasterWriteAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.SlaveDkAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(ModbusTables.SlaveDkAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(ModbusTables.SlaveDkAddress.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(ModbusTables.SlaveDkAddress.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(CMITables.UDPRead.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(CMITables.UDPRead.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(CMITables.UDPRead.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(CMITables.UDPRead.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(CMITables.UDPWrite.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(CMITables.UDPWrite.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(CMITables.UDPWrite.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(CMITables.UDPWrite.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(OPCTables.ClientRead.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(OPCTables.ClientRead.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(OPCTables.ClientRead.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(OPCTables.ClientRead.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(OPCTables.ClientWrite.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(OPCTables.ClientWrite.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(OPCTables.ClientWrite.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(OPCTables.ClientWrite.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(SNMPTables.Read.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(SNMPTables.Read.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(SNMPTables.Read.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(SNMPTables.Read.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
 
             output += 2
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(SNMPTables.Write.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
-            output += DirectCast(_TableService, IDBTableCreator).RenameColumn(SNMPTables.Write.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(SNMPTables.Write.ToString, "FAKTOR", "FAKTORfix", $"{columnDefinition}", DBConnectionType.Config)
+            output += _TableService.RenameColumn(SNMPTables.Write.ToString, "FAKTORfix", "FAKTOR", $"{columnDefinition}", DBConnectionType.Config)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try

@@ -151,7 +151,7 @@ Public Class FormelModule
                                 PossibleBW.maybeBusy = True
                             End If
 
-                            PossibleBW.RunWorkerAsync(CObj(formel))
+                            PossibleBW.RunWorkerAsync(formel)
 
                             'allways debug
                             With hcache

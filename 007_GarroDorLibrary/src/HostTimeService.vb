@@ -300,9 +300,8 @@ Public Class HostTimeService
     Public ReadOnly Property DateTimeDK As clsDataKonfig Implements IHostTimeService.DateTimeDK
         Get
             Dim dkTime As clsDataKonfig = Nothing
-            ' Returns Nothing when "@DateTime" is not cached. The cast throws if the dictionary is
-            ' not a ConcurrentDictionary(Of String, clsDataKonfig).
-            DirectCast(_Cache.NewDKCacheDictionary, ConcurrentDictionary(Of String, clsDataKonfig)).TryGetValue("@DateTime", dkTime)
+            ' Returns Nothing when "@DateTime" is not cached.
+            _Cache.NewDKCacheDictionary.TryGetValue("@DateTime", dkTime)
             Return dkTime
         End Get
     End Property

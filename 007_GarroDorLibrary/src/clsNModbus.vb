@@ -169,12 +169,12 @@ Friend Class clsNModbusWriteItem 'für Masterklasse
             ' Reconnect only when the master or its transport is missing, then check again before
             ' writing.
             If Me.myMBConnection.myModBusIPMaster Is Nothing OrElse
-                DirectCast(Me.myMBConnection.myModBusIPMaster, Modbus.Device.ModbusDevice).Transport Is Nothing Then 'überprüfen ob Verbindung zum Server aufgebaut ist(Transport definiert)
+                Me.myMBConnection.myModBusIPMaster.Transport Is Nothing Then 'überprüfen ob Verbindung zum Server aufgebaut ist(Transport definiert)
                 Await Me.myMBConnection.checkConnectionAsync
             End If
 
             If Me.myMBConnection.myModBusIPMaster IsNot Nothing AndAlso
-                DirectCast(Me.myMBConnection.myModBusIPMaster, Modbus.Device.ModbusDevice).Transport IsNot Nothing Then 'überprüfen ob Verbindung zum Server aufgebaut ist
+                Me.myMBConnection.myModBusIPMaster.Transport IsNot Nothing Then 'überprüfen ob Verbindung zum Server aufgebaut ist
 
                 Dim myAddress As Integer = Me.StartAddress
                 ' All DK values go out as one contiguous block from StartAddress. A DK whose
@@ -205,9 +205,9 @@ Friend Class clsNModbusWriteItem 'für Masterklasse
                     Try
                         If tmpValues IsNot Nothing Then
                             If tmpValues.Length = 1 Then
-                                Await DirectCast(Me.myMBConnection.myModBusIPMaster, Modbus.Device.ModbusMaster).WriteSingleRegisterAsync(CByte(Me.SlaveId), CUShort(myAddress), tmpValues(0))
+                                Await Me.myMBConnection.myModBusIPMaster.WriteSingleRegisterAsync(CByte(Me.SlaveId), CUShort(myAddress), tmpValues(0))
                             Else
-                                Await DirectCast(Me.myMBConnection.myModBusIPMaster, Modbus.Device.ModbusMaster).WriteMultipleRegistersAsync(CByte(Me.SlaveId), CUShort(myAddress), tmpValues)
+                                Await Me.myMBConnection.myModBusIPMaster.WriteMultipleRegistersAsync(CByte(Me.SlaveId), CUShort(myAddress), tmpValues)
                             End If
                         End If
 
@@ -226,7 +226,7 @@ Friend Class clsNModbusWriteItem 'für Masterklasse
                                 Try
                                     ' CByte and CUShort throw on a SlaveId above 255 or an address
                                     ' above 65535; the Catch logs it.
-                                    Await DirectCast(Me.myMBConnection.myModBusIPMaster, Modbus.Device.ModbusMaster).WriteSingleCoilAsync(CByte(Me.SlaveId), CUShort(myAddress), CBool(myDK.lastvaluebool(True, 1)))
+                                    Await Me.myMBConnection.myModBusIPMaster.WriteSingleCoilAsync(CByte(Me.SlaveId), CUShort(myAddress), CBool(myDK.lastvaluebool(True, 1)))
                                 Catch ex As Exception
                                     LogError(ex, False, False)
                                 End Try
@@ -237,9 +237,9 @@ Friend Class clsNModbusWriteItem 'für Masterklasse
                                     Dim tmpValue As UShort() = DirectCast(_hostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule).DKValueToBytes(myDK, Me.RegDataFormat, Me.CrossRegDataFormat, Me.DataType, Me.Faktor, True)
                                     If tmpValue IsNot Nothing Then
                                         If tmpValue.Length = 1 Then
-                                            Await DirectCast(Me.myMBConnection.myModBusIPMaster, Modbus.Device.ModbusMaster).WriteSingleRegisterAsync(CByte(Me.SlaveId), CUShort(myAddress), tmpValue(0))
+                                            Await Me.myMBConnection.myModBusIPMaster.WriteSingleRegisterAsync(CByte(Me.SlaveId), CUShort(myAddress), tmpValue(0))
                                         Else
-                                            Await DirectCast(Me.myMBConnection.myModBusIPMaster, Modbus.Device.ModbusMaster).WriteMultipleRegistersAsync(CByte(Me.SlaveId), CUShort(myAddress), tmpValue)
+                                            Await Me.myMBConnection.myModBusIPMaster.WriteMultipleRegistersAsync(CByte(Me.SlaveId), CUShort(myAddress), tmpValue)
                                         End If
                                     End If
 

@@ -448,7 +448,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' SqlCommand. There is no Try in this method, so such errors reach the caller.
             Dim sqlCmd = CType(cmd, SqlClient.SqlCommand)
             CreateTable(sqlCmd, "TDataWerteDateTime", "REFID int not null, WERT datetime, DATUM datetime", DBConnectionType.History)
-            cmd = CType(sqlCmd, Common.DbCommand)
+            cmd = sqlCmd
         End If
     End Sub
 

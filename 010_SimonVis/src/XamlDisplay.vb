@@ -754,9 +754,9 @@ Public Class XamlDisplay
             ' its dialogs attach to that window.
             Dim messenger As IMessenger = New WeakReferenceMessenger()
             Dim credentialHandler = New WindowsCredentialHandler()
-            Dim credentialService = New DefaultCredentialService(CType(credentialHandler, ICredentialHandler))
-            Dim localStorageService = New DefaultLocalStorageService(CType(credentialService, ICredentialService))
-            Dim simonDialogService = New MetroDialogService(CType(localStorageService, ILocalStorageService), messenger, subWindow,
+            Dim credentialService = New DefaultCredentialService(credentialHandler)
+            Dim localStorageService = New DefaultLocalStorageService(credentialService)
+            Dim simonDialogService = New MetroDialogService(localStorageService, messenger, subWindow,
                                                             True)
             ' Passed as a pop-out, so that display never caches its schema. It shares this
             ' control's cache, replacer, providers and version.
@@ -1198,7 +1198,7 @@ Public Class XamlDisplay
             Select Case item.GetType
 
                 Case GetType(simonContainer)
-                    NullItems(CType(CType(item, simonContainer).userControl, ContentControl).Content)
+                    NullItems(CType(item, simonContainer).userControl.Content)
                     item = Nothing
                 Case GetType(simonButton)
                     With CType(item, simonButton)
@@ -1210,7 +1210,7 @@ Public Class XamlDisplay
                             Logging.LogError(ex)
                         End Try
 
-                        NullItems(CType(.userControl, ContentControl).Content)
+                        NullItems(.userControl.Content)
                         item = Nothing
                     End With
                 Case GetType(simonRefreshXAML)
@@ -1221,10 +1221,10 @@ Public Class XamlDisplay
                         Exit Select
                     End With
                 Case GetType(simonControl)
-                    NullItems(CType(CType(item, simonControl).userControl, ContentControl).Content)
+                    NullItems(CType(item, simonControl).userControl.Content)
                     item = Nothing
                 Case GetType(simonControlToggle)
-                    NullItems(CType(CType(item, simonControlToggle).userControl, ContentControl).Content)
+                    NullItems(CType(item, simonControlToggle).userControl.Content)
                     item = Nothing
                 Case GetType(simonDiagramm)
                     ' The diagram's refresh timer is stopped when the control is removed from the
@@ -1237,7 +1237,7 @@ Public Class XamlDisplay
                         NullItems(innerContent)
                     End With
                 Case GetType(simonTimeout)
-                    NullItems(CType(CType(item, simonTimeout).userControl, ContentControl).Content)
+                    NullItems(CType(item, simonTimeout).userControl.Content)
                     item = Nothing
                 Case Else
                     item = Nothing
