@@ -307,104 +307,103 @@ public class SaveHostDataService : ISaveHostDataService
         bool saveIOs = false
     )
     {
-        bool Saved;
-        // Despite its name, Saved ends up true only when the type was selected and its save
-        // failed. The first failure returns false at once, so no later type in the order is
-        // attempted and AfterSaveSelection does not run. A type that is not selected leaves Saved
-        // false.
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Formulas) ?? false))
-            Saved = !await SaveFormulas(args);
-        if (Saved)
+        bool failed;
+        // failed ends up true only when the type was selected and its save failed. The first
+        // failure returns false at once, so no later type in the order is attempted and
+        // AfterSaveSelection does not run. A type that is not selected leaves failed false.
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.Formulas) ?? false))
+            failed = !await SaveFormulas(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Images) ?? false))
-            Saved = !await SaveImages(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.Images) ?? false))
+            failed = !await SaveImages(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Macros) ?? false))
-            Saved = !await SaveMacros(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.Macros) ?? false))
+            failed = !await SaveMacros(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.MacroTemplates) ?? false))
-            Saved = !await SaveMacroTemplates(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.MacroTemplates) ?? false))
+            failed = !await SaveMacroTemplates(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.CommonMacroCode) ?? false))
-            Saved = !await SaveCommonMacroCode(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.CommonMacroCode) ?? false))
+            failed = !await SaveCommonMacroCode(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Users) ?? false))
-            Saved = !await SaveUsers(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.Users) ?? false))
+            failed = !await SaveUsers(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.XAML) ?? false))
-            Saved = !await SaveXAMLSchemas(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.XAML) ?? false))
+            failed = !await SaveXAMLSchemas(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Datakonfigs) ?? false))
-            Saved = !await SaveDataKonfigs(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.Datakonfigs) ?? false))
+            failed = !await SaveDataKonfigs(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.HostWebSocketConnector) ?? false))
-            Saved = !await SaveHostWebsocketConnectors(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.HostWebSocketConnector) ?? false))
+            failed = !await SaveHostWebsocketConnectors(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Exports) ?? false))
-            Saved = !await SaveExports(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.Exports) ?? false))
+            failed = !await SaveExports(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Mail) ?? false))
-            Saved = !await SaveMails(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.Mail) ?? false))
+            failed = !await SaveMails(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.Notification) ?? false))
-            Saved = !await SaveNotification(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.Notification) ?? false))
+            failed = !await SaveNotification(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.NeuralNet) ?? false))
-            Saved = !await SaveNeuralNet(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.NeuralNet) ?? false))
+            failed = !await SaveNeuralNet(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.FilterIN) ?? false))
-            Saved = !await SaveFilterIn(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.FilterIN) ?? false))
+            failed = !await SaveFilterIn(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.S7) ?? false))
-            Saved = !await SaveS7(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.S7) ?? false))
+            failed = !await SaveS7(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BasicUDP) ?? false))
-            Saved = !await SaveBasicUDP(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.BasicUDP) ?? false))
+            failed = !await SaveBasicUDP(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.XNSystem) ?? false))
-            Saved = !await SaveXNSystem(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.XNSystem) ?? false))
+            failed = !await SaveXNSystem(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.XNSystemHistory) ?? false))
-            Saved = !await SaveXNSystemHistory(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.XNSystemHistory) ?? false))
+            failed = !await SaveXNSystemHistory(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ApiKey) ?? false))
-            Saved = !await SaveApiKey(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.ApiKey) ?? false))
+            failed = !await SaveApiKey(args);
+        if (failed)
             return false;
 
         // The result of the IO saves is discarded. A failing IO save never changes this method's
@@ -424,50 +423,50 @@ public class SaveHostDataService : ISaveHostDataService
     /// <returns></returns>
     protected async Task<bool> SaveIOSelection(List<DevOpsSaveType> saveSelection, SaveHostDataArguments args)
     {
-        bool Saved;
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.REST_API_Classes) ?? false))
-            Saved = !await SaveAPIClasses(args);
-        if (Saved)
+        bool failed;
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.REST_API_Classes) ?? false))
+            failed = !await SaveAPIClasses(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.REST_API_Methods) ?? false))
-            Saved = !await SaveAPIMethods(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.REST_API_Methods) ?? false))
+            failed = !await SaveAPIMethods(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BACNetProperty) ?? false))
-            Saved = !await SaveBacNetProperty(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.BACNetProperty) ?? false))
+            failed = !await SaveBacNetProperty(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BACNetTransport) ?? false))
-            Saved = !await SaveBacNetTransport(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.BACNetTransport) ?? false))
+            failed = !await SaveBacNetTransport(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BACNetServerProperty) ?? false))
-            Saved = !await SaveBacNetServerProperty(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.BACNetServerProperty) ?? false))
+            failed = !await SaveBacNetServerProperty(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.BeckhoffNet) ?? false))
-            Saved = !await SaveBeckhoff(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.BeckhoffNet) ?? false))
+            failed = !await SaveBeckhoff(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.CMICGIData) ?? false))
-            Saved = !await SaveCMICGIData(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.CMICGIData) ?? false))
+            failed = !await SaveCMICGIData(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.CMICGINet) ?? false))
-            Saved = !await SaveCMICGINet(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.CMICGINet) ?? false))
+            failed = !await SaveCMICGINet(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.KNXNet) ?? false))
-            Saved = !await SaveKNXNet(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.KNXNet) ?? false))
+            failed = !await SaveKNXNet(args);
+        if (failed)
             return false;
 
         // The read and write sets are both sent even when the first one fails. Only then does
@@ -480,19 +479,19 @@ public class SaveHostDataService : ISaveHostDataService
                 return false;
         }
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ModbusMaster) ?? false))
-            Saved = !await SaveModbusMaster(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.ModbusMaster) ?? false))
+            failed = !await SaveModbusMaster(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.ModbusSlave) ?? false))
-            Saved = !await SaveModbusSlave(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.ModbusSlave) ?? false))
+            failed = !await SaveModbusSlave(args);
+        if (failed)
             return false;
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.SNMP) ?? false))
-            Saved = !await SaveSNMP(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.SNMP) ?? false))
+            failed = !await SaveSNMP(args);
+        if (failed)
             return false;
 
         // Same as KNX: the read and write sets are always both attempted before the combined
@@ -505,9 +504,9 @@ public class SaveHostDataService : ISaveHostDataService
                 return false;
         }
 
-        if ((Saved = saveSelection?.Contains(DevOpsSaveType.OPCClients) ?? false))
-            Saved = !await SaveOPCClients(args);
-        if (Saved)
+        if ((failed = saveSelection?.Contains(DevOpsSaveType.OPCClients) ?? false))
+            failed = !await SaveOPCClients(args);
+        if (failed)
             return false;
 
         return true;
