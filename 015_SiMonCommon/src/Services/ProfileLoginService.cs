@@ -1,3 +1,4 @@
+using PelroVan.WPF;
 using Simon_MobileAppWebsocketVBHandler;
 using SiMon_Classes;
 using SiMon_Common.Interfaces.Services;
@@ -103,7 +104,7 @@ namespace SiMon_Common.Services
 		/// </summary>
 		private async Task<int> GetHostLoginTimeout()
 		{
-			return await _LocalStorageService.GetStoredTimeoutSetting("TimeoutLoginAttempt", 10);
+			return await _LocalStorageService.GetStoredTimeoutSetting("TimeoutLoginAttempt", CommonDefaults.TimeoutLoginAttempt);
 		}
 
 
