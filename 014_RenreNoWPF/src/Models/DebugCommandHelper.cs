@@ -21,7 +21,7 @@ namespace RenreNo.WPF.Models
             Command = command;
             CommandType = commandType;
             string name = commandType.ToString();
-            var enumDescription = ((Enum)commandType).GetEnumDescription();
+            var enumDescription = commandType.GetEnumDescription();
             // A blank description falls back to the member name, so the label is never empty
             // because of a missing description.
             if (!string.IsNullOrWhiteSpace(enumDescription))
