@@ -170,7 +170,7 @@ namespace RenreNo.WPF.Business
         // List
         private static string _ListDetailDescription = "Control allowing to display property information for one or multiple datakonfigs.";
         private static string _ListDocumentationURI = "http://docs.example:8080/tfs/DefaultCollection/SiMon/_wiki/wikis/SiMon.wiki/34/simonList";
-        private static string _ListTextFormat = "<SimonVis:simonList TargetDataKonfigs=\"{0}\"/>";
+        private static string _ListTextFormat = "<SimonVis:simonList TargetDataKonfigs=\"{0}\" ColumnNames=\"{1}\"/>";
 
         // PasswordChange
         private static string _PasswordChangeDetailDescription = "Control allowing for a user to change his password.";
@@ -1030,7 +1030,7 @@ namespace RenreNo.WPF.Business
                 "The datakonfig whose property values are displayed",
                 dkNameProvider);
 
-            // The column names fill TargetDataKonfigs ({0} takes the datakonfig), with names
+            // The column names fill ColumnNames ({0} takes the datakonfig), with names
             // separated by "|".
             XamlToolboxInputReplacementItem listRep2 = new XamlToolboxInputReplacementItem(
                 InputType.TextInsert,
