@@ -25,7 +25,7 @@ Public Class WebsocketConnectorCollection
         Dim clientId = wsClient?.WebSocketServiceID
         Dim isRemoteConnection = match.IsRemoteConnection
         Dim clientInfo = match.Target
-        Dim connectionSince As DateTime? = wsClient?.ConnectTimeStamp.ToLocalTime
+        Dim connectionSince As DateTime? = wsClient?.ConnectTimeStamp.ToUniversalTime
         ' Every entry is reported as a host, and IsRemoteConnection is stored as IsRouterClient.
         Return New WebsocketClientInfo(If(clientId, "Unknown"), isRemoteConnection, True, clientInfo, connectionSince)
     End Function
