@@ -53,6 +53,7 @@ Public Class clsDataRequest
 
         Try
             SendMessage("Trying to send request and waiting for answer")
+            ResetStatusVariables()
 
             ' Both handlers are attached and the timer is started before sending. That way a fast
             ' reply cannot arrive unobserved, and the timeout also covers the send itself.
@@ -83,7 +84,7 @@ Public Class clsDataRequest
             SendMessage("Request sent, waiting for answer")
 
             ' Wait throws OperationCanceledException if the token is cancelled during the wait.
-            ' That lands in the Catch, and the call returns Unknown.
+            ' That lands in the Catch, and the call returns Cancelled.
             _ResetEvent.Wait(_Token)
             SendMessage("Finished waiting")
 
@@ -109,6 +110,9 @@ Public Class clsDataRequest
                 Return New clsRequestResultArgs(_WebsocketAnswerText, _WebsocketAnswerItem)
             End If
 
+        Catch ex As OperationCanceledException When _Token.IsCancellationRequested
+            SendMessage("Cancelled")
+            Return New clsRequestResultArgs(UnsuccessfulRequestReason.Cancelled)
         Catch ex As Exception
             LogError(ex)
         Finally
@@ -119,7 +123,7 @@ Public Class clsDataRequest
             RemoveHandler _Socket.TextReceived, AddressOf WebsocketReceivedHandler
         End Try
 
-        ' Reached after an exception, including cancellation during the wait.
+        ' Reached after an exception other than cancellation during the wait.
         Return New clsRequestResultArgs(UnsuccessfulRequestReason.Unknown)
 
     End Function
@@ -150,8 +154,14 @@ Public Class clsDataRequest
         Dim fText = e.Text
         If String.IsNullOrWhiteSpace(fText) Then Return
 
-        Dim obj = Newtonsoft.Json.JsonConvert.DeserializeObject(fText)
-        Dim fObj = DirectCast(obj, Newtonsoft.Json.Linq.JObject)
+        Dim obj As Object
+        Try
+            obj = Newtonsoft.Json.JsonConvert.DeserializeObject(fText)
+        Catch ex As Newtonsoft.Json.JsonException
+            Return
+        End Try
+        Dim fObj = TryCast(obj, Newtonsoft.Json.Linq.JObject)
+        If fObj Is Nothing Then Return
         Dim fToken = fObj.GetValue("m")
         If fToken Is Nothing Then Return
         Dim fValueAsString As String = fToken.ToString()
