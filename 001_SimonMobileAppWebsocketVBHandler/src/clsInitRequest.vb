@@ -99,6 +99,9 @@ Public Class clsInitRequest
                 SendMessage("Init successful")
                 Return New clsInitRequestResultArgs(_WebsocketAnswerText, _WebsocketAnswerItem)
             End If
+        Catch ex As OperationCanceledException When _Token.IsCancellationRequested
+            SendMessage("Cancelled")
+            Return New clsInitRequestResultArgs(UnsuccessfulRequestReason.Cancelled)
         Catch ex As Exception
             LogError(ex, "")
         Finally
