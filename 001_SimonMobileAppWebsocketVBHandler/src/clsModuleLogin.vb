@@ -29,6 +29,9 @@ Public Class clsModuleLogin
     ''' <remarks>This ID is unique for a module and its instance id (module and instance name must be unique!) and is used specifically for this module instance and the host. The host responds only to this ID</remarks>
     Private _ServiceID As String
 
+    ''' <summary>Socket used for the most recent login request</summary>
+    Private _LoginSocket As IWebsocket
+
     ''' <summary>
     ''' With no socket, the overload without a socket parameter returns SocketWasNull. With no
     ''' options, or options that do not allow cancellation, the login can only end by answer or
@@ -61,6 +64,7 @@ Public Class clsModuleLogin
         If WasOperationCancelled() Then
             Return New clsHostLoginResultArgs(UnsuccessfulHostRequestReason.Cancelled, UnsuccessfulHostRequestReason.Unknown)
         End If
+        _LoginSocket = socket
         Try
             SendMessage("Trying to login, waiting for either timeout, cancellation or connection response")
             ' Handlers are attached and the timer is started before the request is sent, so a
@@ -108,7 +112,7 @@ Public Class clsModuleLogin
 
         If _LoginWasSuccessful = True Then
             SendMessage("Login successful")
-            Return clsHostLoginResultArgs.ServiceLoginSuccess(_Socket, _ServiceID)
+            Return clsHostLoginResultArgs.ServiceLoginSuccess(_LoginSocket, _ServiceID)
         End If
 
         ' An answer was received but the host reported Success = False.
@@ -154,7 +158,7 @@ Public Class clsModuleLogin
         Dim requestType = jsonmessage.GetValue("m")
         Dim callBackToken As JToken = jsonmessage.GetValue("c_id")
 
-        If String.Equals(_CurrentCallback, callBackToken.ToString, StringComparison.InvariantCultureIgnoreCase) = False Then
+        If callBackToken Is Nothing OrElse String.Equals(_CurrentCallback, callBackToken.ToString, StringComparison.InvariantCultureIgnoreCase) = False Then
             Return
         End If
         Try
@@ -177,11 +181,11 @@ Public Class clsModuleLogin
         If _TimeoutHasHappened Then
             Return
         End If
-        _TimeoutTimer.Stop()
         Dim response As HostModuleLoginResult = Nothing
         ' If the payload cannot be read, nothing is recorded and the wait continues until
         ' timeout or cancellation.
         If TryReadDataDecompressAndDeserialize(message, "d", response) = True Then
+            _TimeoutTimer.Stop()
             _LoginWasSuccessful = response.Success
             _WebsocketAnswerWasReceived = True
             _ServiceID = response.ServiceID
