@@ -148,7 +148,7 @@ Public MustInherit Class clsWSBase
         End Get
         Set(ByVal value As Boolean)
             _connectionUseable = value
-            OnPropertyChanged("connectionUseable")
+            OnPropertyChanged("ConnectionUsable")
             CheckIfConnectionUseable()
         End Set
     End Property
@@ -179,7 +179,7 @@ Public MustInherit Class clsWSBase
         End Get
         Set(ByVal value As Double)
             _lastreceivedPing = value
-            OnPropertyChanged("lastreceivedPing")
+            OnPropertyChanged("LastReceivedPing")
         End Set
     End Property
 
@@ -291,7 +291,7 @@ Public MustInherit Class clsWSBase
         Try
             LogWrapper?.LogError(exception)
         Catch ex As Exception
-            LogError(ex)
+            Trace.TraceError(ex.ToString())
         End Try
     End Sub
 
