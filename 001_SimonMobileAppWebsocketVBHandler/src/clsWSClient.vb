@@ -151,6 +151,7 @@ Public Class clsWSClient
                 If ((routerClientWasManuallyKilled)) Then
                 Else
                     ConnectionUsable = False
+                    firstPing = True
                     Init()
                 End If
             End If
@@ -162,7 +163,7 @@ Public Class clsWSClient
 
     ''' <summary>
     ''' The first ping answer over the router triggers the request for punch-through
-    ''' information. It is reset to True when a local connection closes, so the next router
+    ''' information. It is reset to True when a connection closes, so the next router
     ''' round asks again.
     ''' </summary>
     Private firstPing As Boolean = True
