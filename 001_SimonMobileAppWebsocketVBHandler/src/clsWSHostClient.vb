@@ -357,6 +357,8 @@ Public Class clsWSHostClient : Inherits clsWSBase
     End Sub
     Protected Overrides Sub CloseAllConnections()
         Try
+            If Not InitialConnectTimer Is Nothing Then InitialConnectTimer.Dispose()
+            InitialConnectTimer = Nothing
             If Not MyWSRouterClient Is Nothing Then MyWSRouterClient.Dispose()
             If Not MyWSLocalClient Is Nothing Then MyWSLocalClient.Dispose()
         Catch ex As Exception
