@@ -566,7 +566,7 @@ Public MustInherit Class clsWebsocketSenderBase
                  If token.IsCancellationRequested Then
                      progress?.Report("Reload: Operation has been cancelled")
                  ElseIf e.SignalTime >= xTimeOut Then
-                     xSuccessFull = True
+                     xCancelledByTimeout = True
                      progress?.Report("Reload: Operation timed out")
                      xAllData.Set()
                  End If
@@ -600,7 +600,7 @@ Public MustInherit Class clsWebsocketSenderBase
 
             Catch ex As Exception
 
-                _Logger.LogError(ex)
+                _Logger?.LogError(ex)
 
             End Try
 
@@ -854,7 +854,7 @@ Public MustInherit Class clsWebsocketSenderBase
 
                         'Do not add sensitive data
                         Dim xLogMessage As String = String.Format(xMessage, seriesDK, xCallBackHandler.CallBackID)
-                        If _Debug Then _Logger.LogInfo(xLogMessage)
+                        If _Debug Then _Logger?.LogInfo(xLogMessage)
 
 
                         Dim xReturnValue As Object = xCallBackHandler.ReturnValue
@@ -876,7 +876,7 @@ Public MustInherit Class clsWebsocketSenderBase
 
                                 'Do not add sensitive data
                                 Dim xNoAnswerMessage As String = String.Format(xNoAnswerDuringTime, seriesDK)
-                                If _Debug Then _Logger.LogInfo(xNoAnswerMessage)
+                                If _Debug Then _Logger?.LogInfo(xNoAnswerMessage)
 
                                 Exit Sub
 
@@ -932,7 +932,7 @@ Public MustInherit Class clsWebsocketSenderBase
             Dim xMessage As String = Resources.request_value_for_datakonfig
             'Check for sensitive data
             Dim xLogMessage As String = String.Format(xMessage, seriesDK, requestString)
-            If _Debug Then _Logger.LogInfo(xLogMessage)
+            If _Debug Then _Logger?.LogInfo(xLogMessage)
 
             SendWebsocketRequest(request:=clsCacheBase.WebsocketMessageType.viewerrequestdiagramm,
                                  value:=requestString,
@@ -953,7 +953,7 @@ Public MustInherit Class clsWebsocketSenderBase
                 Dim xMessageTimeOut As String = Resources.request_value_for_datakonfig_timed_out
                 'Check for sensitive data
                 Dim xTimeOutMessage As String = String.Format(xMessageTimeOut, seriesDK, requestString)
-                _Logger.LogInfo(xTimeOutMessage)
+                _Logger?.LogInfo(xTimeOutMessage)
 
             End If
 
