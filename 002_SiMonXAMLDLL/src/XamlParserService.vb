@@ -269,7 +269,7 @@ Public Class TracingWebsocketSender
         If _Trace Then
 
 
-            Trace.WriteLine($"{"SendReloadHostRequest"}")
+            Trace.WriteLine($"{"SendReloadHostRequestAndWaitUntilFinished"}")
         End If
         Return False
     End Function
