@@ -70,7 +70,8 @@ Public MustInherit Class DBUpdateService
     Public Function AutoUpdateDatabases() As Integer Implements IDBUpdater.AutoUpdateDatabases
 
         ' Result codes: 0 means both databases have the XNSystem table and CheckDatabaseVersion
-        ' supplies the result. -999 means one of the table checks did not return 0 or -1.
+        ' supplies the result. -999 means one of the table checks did not return 0 or -1, or an
+        ' exception was logged.
         Dim errVorhanden As Integer = 0
         Dim errHist As Integer = 0
         Dim errConfig As Integer = 0
@@ -114,6 +115,7 @@ Public MustInherit Class DBUpdateService
 
             Catch ex As Exception
                 LogError(ex, True, True)
+                errVorhanden = -999
             End Try
         End With
 
