@@ -66,6 +66,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             End If
         Catch ex As Exception
             LogError(ex, True, False)
+            Throw
         Finally
             ' Release follows the flags passed in the input, so a connection, command or
             ' reader supplied by the caller stays open when its flag is False.
@@ -136,6 +137,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         SQL_Text.Append(WherePreString)
                         _sql_holder.Command.Parameters.AddRange(WhereParams.ToArray)
                     End If
+                End If
+                If String.IsNullOrEmpty(WherePreString) Then
+                    Continue For
                 End If
                 If String.IsNullOrEmpty(input.ReturningFieldUpdate) = False Then
                     SQL_Text.Append(" RETURNING " & input.ReturningFieldUpdate)
