@@ -397,6 +397,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Catch ex As Exception
             LogError(ex, True, True)
+            myReturn = -1
         End Try
 
         Return myReturn
