@@ -331,7 +331,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             myDK.Uebertragung = 1
             ' DontTrigger is set by the cache steps for old-dated or unchanged values.
             If Input.DontTrigger = False Then
-                myDK.lastvaluenumeric = Nothing
+                myDK.lastvaluenumeric(True, Nothing) = Nothing
             End If
         Catch ex As Exception
             LogError(ex, True, False)
