@@ -196,7 +196,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' <param name="_reader">the reader containing the data</param>
     Friend Sub DataKonfigFromReader(ByRef _item As clsDataKonfig, ByRef _reader As DbDataReader)
         ' A failure on any column ends filling at that point. Fields after it keep their
-        ' previous values, and nothing is logged.
+        ' previous values, and the error is logged.
         Try
 
 
@@ -263,7 +263,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                 ' value of 2.5 gives 2 and 3.5 gives 4.
                                 _item.lastvaluebool(True) = Convert.ToInt32(_item.InitWert)
                             Case clsDataKonfig.DataKonfigTyp._Integer
-                                _item.lastvalueint(True) = Convert.ToInt32(_item.InitWert)
+                                _item.lastvalueint(True) = Convert.ToInt64(_item.InitWert)
                             Case clsDataKonfig.DataKonfigTyp._Numeric
                                 _item.lastvaluenumeric(True) = _item.InitWert
                             Case clsDataKonfig.DataKonfigTyp._String
@@ -282,7 +282,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             If Not PortingFromFramework.IsDBNull(_reader("Readonly")) Then _item.ReadOnly = Convert.ToBoolean(_reader("Readonly"))
             If Not PortingFromFramework.IsDBNull(_reader("IsConfig")) Then _item.IsConfig = Convert.ToBoolean(_reader("IsConfig"))
         Catch ex As Exception
-
+            LogError(ex, True, False)
         End Try
     End Sub
 
