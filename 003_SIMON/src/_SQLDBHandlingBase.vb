@@ -130,6 +130,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             SetXNSystemVariables()
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, True)
+            Return False
         End Try
         Return True
     End Function
