@@ -752,7 +752,7 @@ Public Class FirebirdTableService
             ' Errors are logged, and whatever names were read up to that point are returned.
             modLogWrapperDB.LogError(ex, True, False)
         Finally
-            _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd, dr)
+            If cmd IsNot Nothing Then _ConnectionService.ReleaseDbObjects(cmd.Connection, cmd, dr)
         End Try
 
         Return result
