@@ -518,8 +518,8 @@ Public Class FirebirdUpdateService
     Protected Overrides Sub DBUpdate1017_1018(ByRef output As Integer, DBType As DBConnectionType)
         Dim relevantDBTypes As DBConnectionType = DBConnectionType.Config
         Dim sysNameTable As String = TableNames.getXNSystemNameByConnType(relevantDBTypes)
-        ' The helper catches its own errors and returns 0, so a failing table does not stop the
-        ' next one. Its result is not used, and output is never set in this step.
+        ' The helper logs its errors and passes them on, so a failing table ends the step. Its
+        ' result is not used, and output is never set in this step.
         If DBType.HasFlag(relevantDBTypes) Then
             'TFORMEL
             DBUpdate1017_1018_EncryptionHelper("TFORMEL", "SNAME", "FORMEL")
@@ -606,7 +606,7 @@ Public Class FirebirdUpdateService
             Return 1 'success
         Catch ex As Exception
             LogError(ex, True, False) 'Fehler loggen
-            Return 0 'Error
+            Throw
         Finally
             _ConnectionService.ReleaseDbObject(reader)
             _ConnectionService.ReleaseDbObject(readCommand)
@@ -674,14 +674,14 @@ Public Class FirebirdUpdateService
                 }
                 For Each faktorUpdate In faktorUpdates
                     ' The unquoted column name makes this a correlated subquery on the row being
-                    ' updated: DK='T1' looks up TDATAKONFIG where SNAME='T1'. No match yields NULL
-                    ' and so a NULL FAKTOR. Two TDATAKONFIG rows with the same SNAME make Firebird
+                    ' updated: DK='T1' looks up TDATAKONFIG where SNAME='T1'. No match yields NULL,
+                    ' which COALESCE turns back into 1. Two TDATAKONFIG rows with the same SNAME make Firebird
                     ' reject the singleton subquery, which ends the whole step.
                     Dim decimalsSelect As String = $"(SELECT DEZIMALEN FROM {"TDATAKONFIG"} WHERE SNAME={faktorUpdate.ColumnName})"
                     Dim faktorValue As String = String.Format(faktorUpdate.Formula, decimalsSelect)
                     ' There is no WHERE clause, so every row's FAKTOR=1 written above is replaced
-                    ' by the formula result.
-                    Dim updateSql As String = $"UPDATE {faktorUpdate.TableName} SET FAKTOR=({faktorValue})"
+                    ' by the formula result where it has one.
+                    Dim updateSql As String = $"UPDATE {faktorUpdate.TableName} SET FAKTOR=COALESCE(({faktorValue}),1)"
                     _QueryService.DoExecuteNonQuery(updateSql, DBConnectionType.Config, Nothing)
                 Next
             Catch ex As Exception
