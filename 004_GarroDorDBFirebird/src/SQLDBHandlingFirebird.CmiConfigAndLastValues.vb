@@ -411,7 +411,7 @@ Partial Public Class SQLDBHandlingFirebird
 
                 ' Returns True without writing, pushing or regenerating write actions when the
                 ' value is unchanged, so callers cannot tell "already equal" from "changed".
-                If currValue.Equals(newValue) Then Return True
+                If System.Object.Equals(currValue, newValue) Then Return True
 
 
                 ' Only entries with an ID above zero are written to TDATAKONFIG. Otherwise the
