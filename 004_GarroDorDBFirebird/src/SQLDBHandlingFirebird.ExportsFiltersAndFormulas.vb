@@ -73,7 +73,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function LoadExports() As ObservableCollection(Of clsExport)
         Dim tmpExports As New ObservableCollection(Of clsExport)
         Dim myCMD As New FbCommand
-        Dim myReader As FbDataReader
+        Dim myReader As FbDataReader = Nothing
         Try
             myCMD.CommandText = "SELECT * FROM TExport"
             myCMD.Connection = Me.GetNewFBConnection(DBConnectionType.Config, True, "")
@@ -103,7 +103,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' as a complete one.
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(myCMD.Connection, myCMD, Nothing)
+            ReleaseFBObjects(myCMD.Connection, myCMD, myReader)
         End Try
         Return tmpExports
     End Function
