@@ -70,7 +70,7 @@ Partial Public Class SQLDBHandlingFirebird
 
                 ' The write-address query below runs on this same command and connection, so
                 ' this assignment serves both sub-queries of this master.
-                SQLcmdSub.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
+                If SQLcmdSub.Connection Is Nothing Then SQLcmdSub.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
                 SQLReaderSub = SQLcmdSub.ExecuteReader
 
@@ -398,7 +398,7 @@ Partial Public Class SQLDBHandlingFirebird
             If modbusSlave.DKAddrs.Count > 0 Then
 
                 SQLcmd.CommandText = "DELETE FROM TCONFIGNMODBUSSLAVEDKADDR WHERE REFSNAME = @refsname"
-                SQLcmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
+                If SQLcmd.Connection Is Nothing Then SQLcmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
                 SQLcmd.Parameters.Clear()
                 SQLcmd.Parameters.AddWithValue("@refsname", modbusSlave.SName)
                 tCount = SQLcmd.ExecuteNonQuery
