@@ -298,10 +298,10 @@ Partial Public Class SQLDBHandlingFirebird
             Else
                 sql_command.ExecuteNonQuery()
 
-                ' An empty list skips the cleanup entirely, so existing detail and result rows for
-                ' this rule stay in the database when the rule now has none.
-                If Regel.RegelDetails.Count > 0 Then HandleRegelDetails(sql_command, Regel)
-                If Regel.RegelErg.Count > 0 Then HandleRegelErg(sql_command, Regel)
+                ' An empty list runs the cleanup with no exclusions, so existing detail and result
+                ' rows for this rule are removed when the rule now has none.
+                HandleRegelDetails(sql_command, Regel)
+                HandleRegelErg(sql_command, Regel)
             End If
 
             Return 1
