@@ -123,7 +123,10 @@ Partial Public Class SQLDBHandlingFirebird
             res = schreibeS7WriteConfig(S7Main.WriteConfigs)
 
             ' A sub-write counts only when the list is non-empty and the result is positive. A -1
-            ' from a failed sub-write therefore never lowers the total.
+            ' from a failed write of the write configs or read bases ends the save with -1.
+            If res < 0 Then
+                Return -1
+            End If
             If S7Main.WriteConfigs.Count > 0 AndAlso res > 0 Then
                 tmpres = tmpres + res
             End If
@@ -135,6 +138,9 @@ Partial Public Class SQLDBHandlingFirebird
 
             res = schreibeS7ReadBase(S7Main.ReadConfigs)
 
+            If res < 0 Then
+                Return -1
+            End If
             If S7Main.ReadConfigs.Count > 0 AndAlso res > 0 Then
                 tmpres = tmpres + res
             End If
@@ -209,8 +215,8 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             Dim tmpsqlupdate As String
             Dim tmpsqlstring As String
-            ' The update matches on refsName alone.
-            tmpsqlupdate = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName"
+            ' The update matches on refsName together with dbnumber.
+            tmpsqlupdate = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName and dbnumber=@dbnumber"
             tmpsqlstring = "INSERT INTO TS7ReadBase (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)"
             For Each clsS7 As clsConfigS7ReadMainConfig In ReadBase
                 cmd.CommandText = tmpsqlupdate
@@ -337,7 +343,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(dbcommand.Connection, dbcommand, Nothing)
+            ReleaseFBObjects(dbcommand.Connection, dbcommand, reader)
         End Try
 
         Return Result
@@ -412,6 +418,7 @@ Partial Public Class SQLDBHandlingFirebird
                     Dim i As Integer
                     Dim _sName As String = ""
                     Dim _rep As String = ""
+                    Dim _incTitel As String = ""
 
                     ' Expands every include tag in the text. Each pass replaces one tag, then
                     ' searches again from the start, so the loop ends only when no include tag is
@@ -440,7 +447,7 @@ Partial Public Class SQLDBHandlingFirebird
                             j = tmpString.IndexOf("""", i + 15)
                             _sName = tmpString.Substring(i + 15, j - i - 15)
                             'Hier Schema Laden und klären ob es sonst noch include gibt
-                            _rep = LoadSchemaXAMLBySName(_sName, _titel)
+                            _rep = LoadSchemaXAMLBySName(_sName, _incTitel)
                             ' 12 is the length of ReplaceTag=" (10 letters plus the equals sign
                             ' and the quote).
                             i = tmpString.IndexOf("ReplaceTag=""")
