@@ -468,36 +468,31 @@ Partial Public Class SQLDBHandlingFirebird
 
             '##########################################################################
 
-            If snmpManager.ReadAddrs.Count > 0 Then
-                ' Read addresses are deleted by SName, not per item, but only when the passed
-                ' object has read addresses. With an empty list, the stored read addresses
-                ' stay. Zero deleted rows is only logged as a warning.
-                cmdFB.CommandText = "DELETE FROM TCONFIGSNMPREADADDR WHERE REFSNAME = @refsname"
-                cmdFB.Parameters.Clear()
-                cmdFB.Parameters.AddWithValue("@refsname", snmpManager.SName)
+            ' Read addresses are deleted by SName, not per item, whatever the passed object
+            ' holds. Zero deleted rows is only logged as a warning when the passed object has
+            ' read addresses.
+            cmdFB.CommandText = "DELETE FROM TCONFIGSNMPREADADDR WHERE REFSNAME = @refsname"
+            cmdFB.Parameters.Clear()
+            cmdFB.Parameters.AddWithValue("@refsname", snmpManager.SName)
 
-                cmdCountSingle = cmdFB.ExecuteNonQuery
-                If cmdCountSingle = 0 Then 'there are no readaddress but the snmp-manager does have readaddress
-                    LogInfo($"WARNING: There were no read-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
-                End If
-                cmdCount = cmdCount + cmdCountSingle
+            cmdCountSingle = cmdFB.ExecuteNonQuery
+            If cmdCountSingle = 0 AndAlso snmpManager.ReadAddrs IsNot Nothing AndAlso snmpManager.ReadAddrs.Count > 0 Then 'there are no readaddress but the snmp-manager does have readaddress
+                LogInfo($"WARNING: There were no read-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
             End If
+            cmdCount = cmdCount + cmdCountSingle
 
             '##########################################################################
 
-            If snmpManager.WriteAddrs.Count > 0 Then
-                ' Write addresses follow the same rule: they are deleted by SName only when
-                ' the passed object has write addresses.
-                cmdFB.CommandText = "DELETE FROM TCONFIGSNMPWRITEADDR WHERE REFSNAME = @refsname"
-                cmdFB.Parameters.Clear()
-                cmdFB.Parameters.AddWithValue("@refsname", snmpManager.SName)
+            ' Write addresses follow the same rule: they are always deleted by SName.
+            cmdFB.CommandText = "DELETE FROM TCONFIGSNMPWRITEADDR WHERE REFSNAME = @refsname"
+            cmdFB.Parameters.Clear()
+            cmdFB.Parameters.AddWithValue("@refsname", snmpManager.SName)
 
-                cmdCountSingle = cmdFB.ExecuteNonQuery
-                If cmdCountSingle = 0 Then 'there are no writeaddress but the snmp-manager does have writeaddress
-                    LogInfo($"WARNING: There were no write-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
-                End If
-                cmdCount = cmdCount + cmdCountSingle
+            cmdCountSingle = cmdFB.ExecuteNonQuery
+            If cmdCountSingle = 0 AndAlso snmpManager.WriteAddrs IsNot Nothing AndAlso snmpManager.WriteAddrs.Count > 0 Then 'there are no writeaddress but the snmp-manager does have writeaddress
+                LogInfo($"WARNING: There were no write-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
             End If
+            cmdCount = cmdCount + cmdCountSingle
             '##########################################################################
 
             Return cmdCount
