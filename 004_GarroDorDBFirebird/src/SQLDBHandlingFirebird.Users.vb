@@ -291,7 +291,7 @@ Partial Public Class SQLDBHandlingFirebird
             'nachricht und exit...
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(Cmd.Connection, Cmd, Nothing)
+            ReleaseFBObjects(Cmd.Connection, Cmd, Reader)
         End Try
         ' On an error, the rows read before it are still returned, so an incomplete list looks
         ' like a successful load.
