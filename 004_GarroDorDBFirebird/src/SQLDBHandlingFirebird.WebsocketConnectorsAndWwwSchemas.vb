@@ -232,7 +232,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' ErrorMessage
             LogError(ex, True, False)
         Finally
-            Me.ReleaseFBObjects(cmdDB.Connection, cmdDB, Nothing)
+            Me.ReleaseFBObjects(cmdDB.Connection, cmdDB, readDB)
         End Try
 
         Return functionReturnValue
@@ -272,7 +272,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' ErrorMessage
             LogError(ex, True, False)
         Finally
-            Me.ReleaseFBObjects(cmdDB.Connection, cmdDB, Nothing)
+            Me.ReleaseFBObjects(cmdDB.Connection, cmdDB, readDB)
         End Try
 
         Return functionReturnValue
