@@ -46,7 +46,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "WHERE refID=@ID "
                 ' BETWEEN includes both bounds, so values stamped exactly at Von or Bis are
                 ' counted.
-                CommandString += "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+                CommandString += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
                 CommandString += "GROUP BY Wochentag, Stunde "
                 CommandString += "ORDER BY Wochentag, Stunde "
 
@@ -63,7 +63,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "FROM TDataWerteNumeric "
                 CommandString += "WHERE refID=@ID "
                 CommandString += "AND EXTRACT(WEEKDAY FROM Datum) = 0 "
-                CommandString += "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+                CommandString += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
                 CommandString += "GROUP BY Wochentag, Stunde "
                 CommandString += "ORDER BY Wochentag, Stunde "
 
@@ -93,7 +93,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "            OR EXTRACT(WEEKDAY FROM datum) = 4 "
                 CommandString += "            OR EXTRACT(WEEKDAY FROM datum) = 5 "
                 CommandString += "    ) "
-                CommandString += "    AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+                CommandString += "    AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
 
                 CommandString += "  GROUP BY Wochentag, Stunde "
                 CommandString += "  ORDER BY Wochentag, Stunde "
@@ -113,7 +113,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "FROM TDataWerteNumeric "
                 CommandString += "WHERE refID=@ID "
                 CommandString += "AND EXTRACT(WEEKDAY FROM Datum) = 6 "
-                CommandString += "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+                CommandString += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
                 CommandString += "GROUP BY Wochentag, Stunde "
                 CommandString += "ORDER BY Wochentag, Stunde "
 
@@ -137,7 +137,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandStringWeekday += "FROM TDataWerteNumeric "
                 CommandStringWeekday += "WHERE refID=@ID "
                 CommandStringWeekday += "AND EXTRACT(WEEKDAY FROM Datum) = 0 "
-                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
                 CommandStringWeekday += "GROUP BY Wochentag, Stunde "
                 CommandStringWeekday += "ORDER BY Wochentag, Stunde "
 
@@ -153,7 +153,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandStringWeekday += "FROM TDataWerteNumeric "
                 CommandStringWeekday += "WHERE refID=@ID "
                 CommandStringWeekday += "AND EXTRACT(WEEKDAY FROM Datum) = 6 "
-                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
                 CommandStringWeekday += "GROUP BY Wochentag, Stunde "
                 CommandStringWeekday += "ORDER BY Wochentag, Stunde "
 
@@ -175,7 +175,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandStringWeekday += "FROM TDataWerteNumeric "
                 CommandStringWeekday += "WHERE refID=@ID "
                 CommandStringWeekday += "AND (EXTRACT(WEEKDAY FROM Datum) = 1 or EXTRACT(WEEKDAY FROM Datum) = 2 or EXTRACT(WEEKDAY FROM Datum) = 3 or EXTRACT(WEEKDAY FROM Datum) = 4 or EXTRACT(WEEKDAY FROM Datum) = 5) "
-                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
                 CommandStringWeekday += "GROUP BY Wochentag, Stunde "
                 CommandStringWeekday += "ORDER BY Wochentag, Stunde "
 
@@ -195,7 +195,7 @@ Partial Public Class SQLDBHandlingFirebird
                     End If
                 Next
 
-                For i = 1 To 12
+                For i = 0 To 23
                     If tmpResult.ContainsKey(i) Then
                         tmpResult(i).Value = tmpResult(i).Value / 5
                         history.Add(tmpResult(i))
@@ -210,7 +210,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "Select  SUM(Wert) As Wertsumme, EXTRACT(HOUR FROM Datum) As Stunde "
                 CommandString += "From TDataWerteNumeric "
                 CommandString += "WHERE refID=@ID "
-                CommandString += "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+                CommandString += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
                 CommandString += "Group By Stunde "
                 CommandString += "Order By Stunde "
 
@@ -310,6 +310,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Reuses the command with @Datum still bound. Int values go into the same numeric
             ' slot, converted to Double. If a refID has rows in both tables, the int row wins
             ' because it is read last.
+            reader.Close()
             cmd.CommandText = "SELECT * FROM TDataWerteInt WHERE Datum=@Datum"
             reader = cmd.ExecuteReader
 
