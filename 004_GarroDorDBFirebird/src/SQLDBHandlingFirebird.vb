@@ -210,7 +210,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Function
 
     ''' <summary>
-    ''' Packs all rows of the data point into one string as datum$wert pairs joined by '#'. For
+    ''' Packs all rows of the data point between Von and Bis into one string as datum$wert pairs joined by '#'. For
     ''' example, two rows give "d1$w1#d2$w2". Returns "" when there are no rows or the query fails.
     ''' </summary>
     Public Overrides Function GetHistoryValuesSingleString(ID As Long, Von As DateTime, Bis As DateTime) As String
@@ -222,9 +222,21 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
+            If Von = Nothing Then
+
+                Von = DateTime.MinValue
+
+            End If
+
+            If Bis = Nothing Then
+
+                Bis = DateTime.MaxValue
+
+            End If
+
             ' LIST is an aggregate, so the reader gets a single row. It yields NULL when no row
             ' matches, which the IsDBNull check turns into "".
-            cmd.CommandText = "SELECT List(datum||'$'||wert, '#') AS ResultString"
+            cmd.CommandText = "SELECT List(datum||'$'||Wert2, '#') AS ResultString FROM (SELECT datum"
 
             Dim tmpSpez As String = ""
 
@@ -252,11 +264,15 @@ Partial Public Class SQLDBHandlingFirebird
 
             End Select
 
-            cmd.CommandText &= " WHERE refID=@ID"
+            cmd.CommandText &= " WHERE refID=@ID AND (Datum BETWEEN @von AND @bis)) AS T"
 
             cmd.Parameters.Clear()
 
             cmd.Parameters.AddWithValue("@ID", ID)
+
+            cmd.Parameters.AddWithValue("@von", Von)
+
+            cmd.Parameters.AddWithValue("@bis", Bis)
 
             cmd.Connection = GetNewFBConnection(DBConnectionType.History)
 
