@@ -1,7 +1,8 @@
 Imports Microsoft.Extensions.DependencyInjection
 
 Public Module ServiceCollectionExtensions
-    Public Function AddFirebirdDatabaseServices(services As IServiceCollection)
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function AddFirebirdDatabaseServices(services As IServiceCollection) As IServiceCollection
         ' Singletons, so every consumer shares one connection service and its configuration.
         services.AddSingleton(Of IFirebirdConnectionService, FirebirdConnectionService)()
         services.AddSingleton(Of IFirebirdQueryService, FirebirdQueryService)()
