@@ -92,10 +92,6 @@ Public Class CacheImportContainer(Of T)
         End If
 
         If printDebug Then
-            PrintAddToCacheResult(builder, cacheAddSuccessful)
-        End If
-
-        If printDebug Then
             PrintDebugMessage(settings, builder)
         End If
 
