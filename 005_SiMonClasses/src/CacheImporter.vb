@@ -224,10 +224,10 @@ Public Class CacheImporter
 		' Files are then read as plain XML.
 		If Not skipEncryption Then
 			Dim tempPassword = cryptPass
-			' A cryptPass of Nothing reuses the instance passed to the constructor. Any other
-			' value builds a new decrypter from that password and the stored _Salt, so files
+			' A cryptPass of Nothing or empty reuses the instance passed to the constructor. Any
+			' other value builds a new decrypter from that password and the stored _Salt, so files
 			' encrypted with another password can be read.
-			If tempPassword Is Nothing Then
+			If String.IsNullOrEmpty(tempPassword) Then
 				tempAes = _AES
 			Else
 				tempAes = New CryptWithSalt(SecureStrings.ConvertToSecureString(tempPassword), _Salt)
@@ -280,9 +280,10 @@ Public Class CacheImporter
 			Dim fileReader = New StreamReader(file2Convert)
 
 			If crypt Is Nothing Then
-				reader = New StreamReader(file2Convert)
+				reader = fileReader
 			Else
 				reader = ConvertAndDecryptForImport(fileReader, crypt)
+				fileReader.Dispose()
 			End If
 
 			' The XML root has to match XmlSerializer's default for List(Of T), which is "ArrayOf"
