@@ -87,6 +87,7 @@ Public Class FormattedTableBuilder
     ''' Builds the table
     ''' </summary>
     Public Function Build() As String
+        Me._Builder.Clear()
         'Calculate the overall fixed width of the entire table
         Dim Width As Integer = CalculateWidth()
 
@@ -215,12 +216,12 @@ Public Class FormattedTableBuilder
     ''' <param name="cellValues">The list of values to append. Each value will be assigned per column</param>
     ''' <returns>this</returns>
     Private Function AppendRow(cellValues As IEnumerable(Of String)) As FormattedTableBuilder
-        AppendLeftSidedWhitespace()
         With Me._Builder
             'Make Value table adjustable
             Dim Values As List(Of String) = cellValues.ToList
             ' A row with no values writes no border and no line break.
             If (Values.Count = 0) Then Return Me
+            AppendLeftSidedWhitespace()
 
             'Begin row
             .Append("|"c)
