@@ -21,16 +21,16 @@ Public Module PortingFromFramework
     ' An interval not listed below leaves the result at 0.
     Select Case Interval
       Case DateInterval.Second
-        ' Under Option Strict Off the Double total is rounded to the nearest even integer, not
-        ' truncated. For example, 90 seconds as minutes gives 2, and 150 seconds also gives 2. The
+        ' The Double total is truncated toward zero, so only completed units are counted. For
+        ' example, 90 seconds as minutes gives 1, and 150 seconds gives 2. The
         ' result is negative when EndDate is before StartDate.
-        lngDateDiffValue = TS.TotalSeconds
+        lngDateDiffValue = Math.Truncate(TS.TotalSeconds)
       Case DateInterval.Minute
-        lngDateDiffValue = TS.TotalMinutes
+        lngDateDiffValue = Math.Truncate(TS.TotalMinutes)
       Case DateInterval.Hour
-        lngDateDiffValue = TS.TotalHours
+        lngDateDiffValue = Math.Truncate(TS.TotalHours)
       Case DateInterval.Day
-        lngDateDiffValue = TS.TotalDays
+        lngDateDiffValue = Math.Truncate(TS.TotalDays)
       Case DateInterval.Month
         ' Month and Year count calendar boundaries and are made absolute, so they are never
         ' negative. January 31 to February 1 gives 1 month.
