@@ -281,7 +281,8 @@ Public Class clsImportSettings
     Public Property DebugMessageHandler As Action(Of String)
 
     Public Shared Function FromFile(path As String, Optional basePath As String = Nothing, Optional encrypter As ICrypt = Nothing, Optional threadContext As Threading.SynchronizationContext = Nothing) As clsImportSettings
-        Return New clsImportSettings(path, encrypter, threadContext)
+        Dim fullPath = If(String.IsNullOrEmpty(basePath) OrElse path Is Nothing, path, System.IO.Path.Combine(basePath, path))
+        Return New clsImportSettings(fullPath, encrypter, threadContext)
     End Function
 
     Public Shared Function FromResource(Of TAssembly)(resourceName As String) As clsImportSettings
