@@ -140,6 +140,6 @@ Public Class clsBACnetProperty
     End Function
 
     Public Function GetIdentifierProperties() As IEnumerable(Of String) Implements IDevOpsChangeable.GetIdentifierProperties
-        Return {NameOf(device)}
+        Return {NameOf(refDK), NameOf(instance)}
     End Function
 End Class
