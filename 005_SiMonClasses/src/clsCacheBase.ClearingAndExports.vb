@@ -171,7 +171,7 @@ Partial Public MustInherit Class clsCacheBase
             Return changeable.GetDevOpsSaveType()
 
         Catch ex As Exception
-            Trace.TraceWarning($"Failed to create an instance for type {elementType.Name}")
+            Trace.TraceWarning($"Failed to create an instance for type {elementType?.Name}")
         End Try
 
         Return defaultSaveType
