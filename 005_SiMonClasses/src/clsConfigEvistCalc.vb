@@ -40,7 +40,8 @@ Public Class clsConfigEvistCalc
 
     ''' <summary>
     ''' Moves nextRun to the first point on a grid of wdhPar1-sized steps that is not before
-    ''' Date.Now. The grid starts from whichever is later, nextRun or wdhStart. Example: wdhStart
+    ''' Date.Now. The grid starts from whichever is later, nextRun or wdhStart; monthly steps are
+    ''' always counted from wdhStart and never before the later of the two. Example: wdhStart
     ''' 08:00, wdhTyp Minute, wdhPar1 15 and Date.Now 08:40 step through 08:15 and 08:30 to 08:45,
     ''' so nextRun becomes 08:45. Any exception is swallowed and nextRun keeps its old value,
     ''' because it is assigned only as the last step.
@@ -82,8 +83,13 @@ Public Class clsConfigEvistCalc
             ' 
             ' wenn die Wiederholung einmalig oder NewRuntimeMenge 0 ist, entfällt eine Berechnung
             If NewRuntimeMenge >= 1 Then
-                Do While tmpTime < Date.Now
-                    tmpTime = PortingFromFramework.DateAdd(DI, NewRuntimeMenge, tmpTime)
+                Dim baseTime As Date = If(wdhTyp = CalcWdhTyp.Monat, wdhStart, tmpTime)
+                Dim minTime As Date = tmpTime
+                Dim stepCount As Integer = 0
+                tmpTime = baseTime
+                Do While tmpTime < minTime OrElse tmpTime < Date.Now
+                    stepCount += 1
+                    tmpTime = PortingFromFramework.DateAdd(DI, NewRuntimeMenge * stepCount, baseTime)
                 Loop
             End If
             nextRun = tmpTime
