@@ -124,6 +124,7 @@ Partial Public Class clsConfigNModBusMaster
         Set(value As ModbusDataFormat)
 
             _crossregdataformat = value
+            OnPropertyChanged(NameOf(CrossRegDataFormat))
 
         End Set
     End Property
