@@ -144,7 +144,7 @@ Public Class clsConfigS7Base
                 Case S7Types._Bit
                     Return 1
                 Case S7Types._Byte
-                    Return 2
+                    Return 1
                 Case S7Types._Char
                     Return 1
                 Case S7Types._Counter
@@ -584,6 +584,7 @@ Public Class clsConfigS7ReadSubConfig
         End Get
         Set(ByVal value As Integer)
             _BitPosition = value
+            NotifyPropertyChanged(MethodBase.GetCurrentMethod().Name)
         End Set
     End Property
     Private _BitPosition As Integer
