@@ -13,7 +13,7 @@ Public Class clsFormel
 
     Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
 
-    Private Sub NotifyPropertyChanged(Optional ByVal info As String = Nothing)
+    Private Sub NotifyPropertyChanged(<CallerMemberName> Optional ByVal info As String = Nothing)
         RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(info))
     End Sub
 
