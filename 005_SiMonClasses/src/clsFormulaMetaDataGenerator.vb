@@ -136,6 +136,10 @@ Public Class clsFormulaMetaDataGenerator
 
         Next
 
+        If metaCodeLine >= oldCodeLines.Length Then
+            resultBuilder.AppendLine(newMetaString) 'code is shorter than the meta line, append meta data at the end
+        End If
+
         ' AppendLine leaves a trailing newline after the last line.
         output = resultBuilder.ToString()
         Return True
