@@ -409,7 +409,7 @@ Public Class clsConfigMQTTBroker
     End Function
 
     Public Function GetDevOpsSaveType() As DevOpsSaveType Implements IDevOpsChangeable.GetDevOpsSaveType
-        Return DevOpsSaveType.ModbusMaster
+        Return DevOpsSaveType.MQTTBroker
     End Function
 
     Public Function GetIdentifierProperties() As IEnumerable(Of String) Implements IDevOpsChangeable.GetIdentifierProperties
