@@ -218,6 +218,10 @@ Public Class clsMacroMetaDataGenerator
 
         Next
 
+        If metaCodeLine >= oldCodeLines.Length Then
+            resultBuilder.AppendLine(newMetaString) 'code is shorter than the meta line, append meta data at the end
+        End If
+
         output = resultBuilder.ToString()
         Return True
     End Function
