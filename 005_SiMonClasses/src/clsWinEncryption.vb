@@ -16,7 +16,7 @@ Public Class clsWinEncryption
         Encrypt = ""
         Try
             ' Umwandlung in ein byte array
-            Dim data As Byte() = System.Text.Encoding.ASCII.GetBytes(input)
+            Dim data As Byte() = System.Text.Encoding.UTF8.GetBytes(input)
 
             ' Hier verschlüsselt man die Daten, dabei kann man einen Entropie-Array benutzen
             ' Der ist optional und auch nur zusätzliche Absicherung. Der Array und der Scope, hier User wird
@@ -48,7 +48,7 @@ Public Class clsWinEncryption
 
             Dim encrypted As Byte() = System.Convert.FromBase64String(input)
             Dim originalData As Byte() = ProtectedData.Unprotect(encrypted, s_additionalEntropy, DataProtectionScope.CurrentUser)
-            Decrypt = Encoding.ASCII.GetString(originalData)
+            Decrypt = Encoding.UTF8.GetString(originalData)
 
         Catch ex As Exception
             LogError(ex, True)
