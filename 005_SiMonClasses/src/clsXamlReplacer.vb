@@ -322,7 +322,7 @@ Partial Public MustInherit Class XamlReplacer
 			' operator, 3 version, 4 optional third part, 5 "!", 6 content, 7 else section with
 			' marker, 8 else body. The content sits inside the comment, so a true condition
 			' uncomments it and a false one without else removes the whole block.
-			Dim myRegex As Regex = New Regex("(\<\!--\s*\@VIEWERVERSION ([<>!=]=?)?\s*?(\d+\.\d+(\.\d+)?)(!)?\s*([\s\S]*?)@VIEWERVERSION\s*-->(([\S\s]*)\<\!--\s*\@VIEWERVERSION ELSE\s*--\>)?)")
+			Dim myRegex As Regex = New Regex("(\<\!--\s*\@VIEWERVERSION ([<>!=]=?)?\s*?(\d+\.\d+(\.\d+)?)(!)?\s*([\s\S]*?)@VIEWERVERSION\s*-->(((?:(?!\<\!--\s*\@VIEWERVERSION)[\S\s])*)\<\!--\s*\@VIEWERVERSION ELSE\s*--\>)?)")
 			Dim VersionMatchEvaluator As MatchEvaluator = New MatchEvaluator(
 					Function(match As Match) As String
 						Dim groups As GroupCollection = match.Groups
@@ -438,9 +438,9 @@ Partial Public MustInherit Class XamlReplacer
 				Dim xmlValueOverideName As String = match.Groups(3).Value
 
 				' Group.Value is never Nothing; it is "" for an unmatched group. So with
-				' useFallbackValue set, a binding without a FallbackValue part becomes an empty
-				' string.
-				If useFallbackValue AndAlso xmlValueOverideName IsNot Nothing Then
+				' useFallbackValue set, a binding without a FallbackValue part keeps the
+				' parameter name.
+				If useFallbackValue AndAlso match.Groups(3).Success Then
 					Return xmlValueOverideName
 				End If
 
