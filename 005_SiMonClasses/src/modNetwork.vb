@@ -52,7 +52,7 @@ Public Module modNetwork
             ' DontRoute keeps the datagram on directly attached networks, so it never passes a
             ' gateway.
             uClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.DontRoute, 1)
-            uClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
+            uClient.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.IpTimeToLive, True)
             uClient.EnableBroadcast = True
 
             ' Prepare payload
