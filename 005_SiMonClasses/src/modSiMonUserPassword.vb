@@ -14,7 +14,7 @@ Public Module modSiMonUserPassword
   ''' <param name="RngLengthMaxIfEmpty">Max. Value for random password length generation if passwordLength is invalid</param>
   ''' <returns></returns>
   Function GenerateRandomPassword(Optional passwordLength As Integer = 15,
-                                  Optional allowedChars As String = "ABCDEFGHIJKLMNOPQRSTUFWXYZabcdefghijklmnopqrstuvwxyz1234567890!?&%$-_.",
+                                  Optional allowedChars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz1234567890!?&%$-_.",
                                   Optional RngObj As Random = Nothing,
                                   Optional RngLengthMinIfEmpty As Integer = 15,
                                   Optional RngLengthMaxIfEmpty As Integer = 20) As String
