@@ -256,8 +256,8 @@ Partial Public Class SQLDBHandlingSQLite
             ' If no slave row matched, its address rows are not touched.
             If tmpCounter = 0 Then Return 0  ' we shall only continue if we were successfully in deleting the slave
             counter += tmpCounter
-            ' The address rows are deleted only when DKAddrs has entries in memory.
-            If modbusSlave.DKAddrs.Count > 0 Then ' modbus dk-addresses have to be deleted
+            ' The address rows are deleted when DKAddrs has entries in memory or could not be loaded.
+            If modbusSlave.DKAddrs Is Nothing OrElse modbusSlave.DKAddrs.Count > 0 Then ' modbus dk-addresses have to be deleted
                 cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFSNAME = @refsname",
                                                     "TCONFIGNMODBUSSLAVEDKADDR")
                 cmd.Parameters.Clear()
