@@ -352,7 +352,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' Both sides went through the same parsing function, so "1" and 1 compare equal. An
             ' unchanged value returns True without a database write, a client push or a
             ' write-action rebuild.
-            If parsedChangeValueForComparison.Equals(parsedChangeValue) Then Return True
+            If Object.Equals(parsedChangeValueForComparison, parsedChangeValue) Then Return True
 
             ' zuerst nur Datenbank beschreiben, da nur bei darauffolgendem Erfolg das Objekt selbst verändert wird
             ' Datenbank
