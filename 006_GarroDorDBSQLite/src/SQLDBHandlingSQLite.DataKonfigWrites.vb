@@ -412,7 +412,7 @@ Partial Public Class SQLDBHandlingSQLite
         Dim sqlcommand As New SqliteCommand
 
         Try
-            sqlcommand.Connection = connConfig
+            sqlcommand.Connection = connHistory
             ' A history row is matched by refID and Datum, so a repeated timestamp replaces the
             ' stored value.
             sqlcommand.CommandText = $"UPDATE {TableNames.GetHistoryDBNameByType(myItem.MyDK.valuetyp)} set Wert=@Wert where refID=@refID and Datum=@Datum"
