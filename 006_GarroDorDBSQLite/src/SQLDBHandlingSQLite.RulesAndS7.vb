@@ -326,10 +326,12 @@ Partial Public Class SQLDBHandlingSQLite
                 For Each Item As clsRegelDetail In Regel.RegelDetails
                     Item.refsName = Regel.sName
                     Item.ID = schreibeRegelDetail(Item)
+                    If Item.ID <= 0 Then Return -1
                 Next
                 For Each Item1 As clsRegelErg In Regel.RegelErg
                     Item1.refsName = Regel.sName
                     Item1.ID = schreibeRegelErg(Item1)
+                    If Item1.ID <= 0 Then Return -1
                 Next
             Else
                 sql_command.NullsAsDBNull.ExecuteNonQuery()
@@ -362,9 +364,11 @@ Partial Public Class SQLDBHandlingSQLite
         sql_command.Parameters.AddWithValue("@refsName", regel.sName)
         For Each item As clsRegelDetail In regel.RegelDetails
             item.refsName = regel.sName
-            ' A failed write sets item.ID to -1, so the item is not kept, and an existing row with
-            ' its former ID is removed by the delete below.
-            item.ID = schreibeRegelDetail(item)
+            ' A failed write throws before the delete below, so the item keeps its former ID and
+            ' no stored row is removed.
+            Dim newID As Long = schreibeRegelDetail(item)
+            If newID <= 0 Then Throw New InvalidOperationException("RegelDetail konnte nicht geschrieben werden.")
+            item.ID = newID
             If item.ID > 0 Then
                 Dim index As Integer = regel.RegelDetails.IndexOf(item)
                 ' Each kept ID gets its own parameter named by list position. For example, IDs 7
@@ -388,7 +392,9 @@ Partial Public Class SQLDBHandlingSQLite
         sql_command.Parameters.AddWithValue("@refsName", regel.sName)
         For Each item As clsRegelErg In regel.RegelErg
             item.refsName = regel.sName
-            item.ID = schreibeRegelErg(item)
+            Dim newID As Long = schreibeRegelErg(item)
+            If newID <= 0 Then Throw New InvalidOperationException("RegelErg konnte nicht geschrieben werden.")
+            item.ID = newID
             If item.ID > 0 Then
                 Dim index As Integer = regel.RegelErg.IndexOf(item)
                 sb.Append(" AND ID!=@ID").Append(index)
