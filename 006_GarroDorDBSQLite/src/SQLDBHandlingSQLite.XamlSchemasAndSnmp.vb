@@ -63,9 +63,10 @@ Partial Public Class SQLDBHandlingSQLite : Inherits SIMON.SQLDBHandlingBase
                     tpos = pattern.IndexOf(""""c, spos + 15)
                     schemaname = pattern.Substring(spos + 15, tpos - spos - 15)
                     ' Recursion expands includes nested inside the included schema before it
-                    ' is inserted here. _titel is passed on, so each included schema that
-                    ' loads overwrites the title with its own bez.
-                    replacePattern = LoadSchemaXAMLBySName(schemaname, _titel)
+                    ' is inserted here. The included schema's bez goes to a separate
+                    ' variable, so _titel keeps the title of the requested schema.
+                    Dim includeTitel As String = ""
+                    replacePattern = LoadSchemaXAMLBySName(schemaname, includeTitel)
 
                     spos = pattern.IndexOf("ReplaceTag=""")
                     If spos > 0 Then
