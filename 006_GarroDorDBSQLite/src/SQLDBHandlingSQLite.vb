@@ -183,7 +183,7 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             '#Wert1(Datum,Wert)#Wert2(Datum,Wert)
 
-            cmd.CommandText = "SELECT group_concat(datum||'$'||wert, '#') AS ResultString"
+            cmd.CommandText = "SELECT group_concat(datum||'$'||Wert2, '#') AS ResultString FROM (SELECT datum"
             Dim CustomDatumWert As String = ""
 
             ' Any type not listed adds no FROM clause, so the statement fails, the error is
@@ -208,7 +208,7 @@ Partial Public Class SQLDBHandlingSQLite
                                                                      " FROM TDataWerteDateTime"
             End Select
 
-            cmd.CommandText &= " WHERE refID=@ID"
+            cmd.CommandText &= " WHERE refID=@ID)"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
 
