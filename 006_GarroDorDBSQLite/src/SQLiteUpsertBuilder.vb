@@ -43,9 +43,9 @@ Public Class SQLiteUpsertBuilder
         Dim insertValues = _ParameterCollection.Where(Function(x) Not x.OmitFromInsertColumns).Select(Function(x) x.ColumnName)
         Dim keyColumns = _ParameterCollection.Where(Function(x) x.IsKeyParameter).Select(Function(x) x.ColumnName)
         ' Key columns are never overwritten on conflict. Each other column takes the value the
-        ' insert proposed, read through excluded.
+        ' insert proposed, read through excluded, or its own parameter value if omitted from the insert.
         Dim updateColumns = _ParameterCollection.Where(Function(x) Not x.IsKeyParameter).Select(Function(x) x.ColumnName)
-        Dim updates = updateColumns.Select(Function(x) $"{x}=excluded.{x}")
+        Dim updates = _ParameterCollection.Where(Function(x) Not x.IsKeyParameter).Select(Function(x) If(x.OmitFromInsertColumns, $"{x.ColumnName}={x.ParameterValue}", $"{x.ColumnName}=excluded.{x.ColumnName}"))
         Dim values = _ParameterCollection.Where(Function(x) Not x.OmitFromInsertColumns).Select(Function(x) x.ParameterValue)
 
         If String.IsNullOrWhiteSpace(_TableName) Then
