@@ -130,9 +130,9 @@ Public Class SqliteTableService
             Dim nIndiciesNotCreated As Integer = -3
             ' These indices refer to TDATAKONFIG and TLASTGANG, so this step must run after
             ' CreateConfigDbTables.
-            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATAKONFIG"" ON ""TDATAKONFIG"" (""ID"")", DBConnectionType.Config, Nothing)
-            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX ""INDEXSNAMEDATAKONFIG"" ON ""TDATAKONFIG"" (""SNAME"")", DBConnectionType.Config, Nothing)
-            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE UNIQUE INDEX ""RDB$1"" ON ""TLASTGANG"" (""ID"")", DBConnectionType.Config, Nothing)
+            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX IF NOT EXISTS ""INDEXIDDATAKONFIG"" ON ""TDATAKONFIG"" (""ID"")", DBConnectionType.Config, Nothing)
+            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX IF NOT EXISTS ""INDEXSNAMEDATAKONFIG"" ON ""TDATAKONFIG"" (""SNAME"")", DBConnectionType.Config, Nothing)
+            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE UNIQUE INDEX IF NOT EXISTS ""RDB$1"" ON ""TLASTGANG"" (""ID"")", DBConnectionType.Config, Nothing)
 
             If nIndiciesNotCreated <> 0 Then
                 LogInfo("[WARN] Not all config table indices have been created!")
@@ -183,10 +183,10 @@ Public Class SqliteTableService
             ' One less per statement, as in CreateConfigDbTableIndices: four indices, so the
             ' sum is 0 when each adds 1.
             Dim nIndiciesNotCreated As Integer = -4
-            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATUMBOOL"" ON ""TDATAWERTEBOOL"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
-            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATUMINT"" ON ""TDATAWERTEINT"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
-            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATUMNUMERIC"" ON ""TDATAWERTENUMERIC"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
-            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX ""INDEXIDDATUMTEXT"" ON ""TDATAWERTETEXT"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
+            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX IF NOT EXISTS ""INDEXIDDATUMBOOL"" ON ""TDATAWERTEBOOL"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
+            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX IF NOT EXISTS ""INDEXIDDATUMINT"" ON ""TDATAWERTEINT"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
+            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX IF NOT EXISTS ""INDEXIDDATUMNUMERIC"" ON ""TDATAWERTENUMERIC"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
+            nIndiciesNotCreated += _QueryService.DoExecuteNonQuery("CREATE INDEX IF NOT EXISTS ""INDEXIDDATUMTEXT"" ON ""TDATAWERTETEXT"" (""REFID"", ""DATUM"")", DBConnectionType.History, Nothing)
 
             If nIndiciesNotCreated <> 0 Then
                 LogInfo("[WARN] Not all history table indices have been created!")
@@ -372,6 +372,8 @@ Public Class SqliteTableService
         Catch ex As Exception
             LogError(ex)
             Return -1
+        Finally
+            _ConnectionService.ReleaseDbObjects(cmd.Connection)
         End Try
     End Function
 
