@@ -27,7 +27,7 @@ Public Class AdministratorUserService
                 adminUser = New clsUser()
             End If
 
-            UpdateAdminUser(adminUser)
+            If Not UpdateAdminUser(adminUser) Then Return False
 
             ' Deleting runs after the update, so the kept user already holds the admin data. A
             ' failed delete makes the whole call return False.
