@@ -110,6 +110,7 @@ Public Class BasicUDPModule
 
 
                 Dim udpClient As New UdpClient()
+                MyUDP.MyClients.Add(udpClient)
                 ''zählt die Hops, wenn verbindungen über Router bestehen  - text 
 
                 udpClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
@@ -121,7 +122,6 @@ Public Class BasicUDPModule
                 udpClient.Client.ReceiveBufferSize = 500000   'noch genauer dimensonieren , versuchen aber 500000 sind 1/2 MB
 
                 MyUDP.MyReadThreads.Add(xThread)
-                MyUDP.MyClients.Add(udpClient)
 
                 ' Each thread gets its own client and the job, and reads only that client.
                 xThread.Start(New SimpleUDP With {._Thread = xThread, ._UDPClient = udpClient, ._Object = MyUDP})
@@ -134,6 +134,7 @@ Public Class BasicUDPModule
 
 
                     Dim udpClient As New UdpClient()
+                    MyUDP.MyClients.Add(udpClient)
 
                     udpClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
 
@@ -145,7 +146,6 @@ Public Class BasicUDPModule
                     udpClient.Client.ReceiveBufferSize = 500000   'noch genauer dimensonieren , versuchen aber 500000 sind 1/2 MB
 
                     MyUDP.MyReadThreads.Add(xThread)
-                    MyUDP.MyClients.Add(udpClient)
 
                     xThread.Start(New SimpleUDP With {._Thread = xThread, ._UDPClient = udpClient, ._Object = MyUDP})
                 Next
@@ -153,7 +153,7 @@ Public Class BasicUDPModule
 
             '' dann Objekt UDP übergeben
         Catch ex As Exception
-
+            LogErrorAndPush(ex, False)
         End Try
     End Sub
     '''' <summary>
@@ -168,15 +168,14 @@ Public Class BasicUDPModule
 
             Dim endPoint As New System.Net.IPEndPoint(Net.IPAddress.Any, data._Object.Port)
             Dim b As Byte() '' es geht nur Bytes zu empfangen
-            Dim asciiEnc As New ASCIIEncoding()
 
             While data._Object.Running
                 Try 'MyUDP.Running = True, z.B. bei ständig wiederholenden Bedingungen
                     ' This blocks until a datagram arrives or the client is closed. The endpoint
                     ' is overwritten with the sender's address.
                     b = data._UDPClient.Receive(endPoint)
-                    ' ASCII decoding turns every byte above 127 into "?" before any decryption.
-                    Werte = asciiEnc.GetString(b)
+                    ' The bytes are decoded as UTF-8 before any decryption.
+                    Werte = Encoding.UTF8.GetString(b)
                     If data._Object.Crypt = 1 Then
                         '' Decrypt 
                         Try
