@@ -86,10 +86,16 @@ Public Class CommunicationModule
                 If IsValidEmailAddress(emailAddress) Then mail.To.Add(emailAddress) Else If HostSettings.DebuggerVersion Then LogInfo($"[Notification] SendMail {emailAddress} is no valid e-mail address")
             Next
             If _attachments IsNot Nothing Then
-                For Each _attachment In _attachments
-                    Dim attachment = New System.Net.Mail.Attachment(_attachment, System.Net.Mime.MediaTypeNames.Application.Octet)
-                    mail.Attachments.Add(attachment)
-                Next
+                Try
+                    For Each _attachment In _attachments
+                        Dim attachment = New System.Net.Mail.Attachment(_attachment, System.Net.Mime.MediaTypeNames.Application.Octet)
+                        mail.Attachments.Add(attachment)
+                    Next
+                Catch
+                    mail.Dispose()
+                    SmtpClient.Dispose()
+                    Throw
+                End Try
             End If
 
             Try
@@ -136,7 +142,7 @@ Public Class CommunicationModule
                 Append("<pwd>").Append(SecurityElement.Escape(BasicSiMonCrypt.DecryptWithParameters(myCache.SMSPwd, myCache.xNetDB.FullInitInfo.CryptPW, Nothing))).Append("</pwd> ").
                 Append("<custid>").Append(SecurityElement.Escape(myCache.SMSCustID)).Append("</custid> ").
                 Append("<details>2</details> ")
-            oSms.Append("<test>1</test> ")
+            If HostSettings.DebuggerVersion Then oSms.Append("<test>1</test> ")
             oSms.Append("<job> ").Append("<msg>").Append(SecurityElement.Escape(msg)).Append("</msg> ")
             If Not String.IsNullOrEmpty(sender) Then
                 If sender.Length > 11 Then sender = sender.Substring(0, 11)
@@ -188,14 +194,17 @@ Public Class CommunicationModule
                 dataStream = resp.GetResponseStream()
                 ' Open the stream using a StreamReader for easy access
                 Dim reader As New StreamReader(dataStream)
-                ' Read the content, this is what gets parsed for the exception
-                Dim responseFromServer As String = reader.ReadToEnd()
-                Dim xmlreturn As XElement = XElement.Load(New StringReader(responseFromServer))
-                If xmlreturn.Value.Substring(0, 3) <> "0OK" Then
-                    myCache.xNetDB.schreibeDataWert2DB($"{_sName}ErrorLog", 4, Date.Now, 0, 0, 0.0, xmlreturn.Value)
-                End If
-                reader.Close()
-                resp.Close()
+                Try
+                    ' Read the content, this is what gets parsed for the exception
+                    Dim responseFromServer As String = reader.ReadToEnd()
+                    Dim xmlreturn As XElement = XElement.Load(New StringReader(responseFromServer))
+                    If xmlreturn.Value.Substring(0, 3) <> "0OK" Then
+                        myCache.xNetDB.schreibeDataWert2DB($"{_sName}ErrorLog", 4, Date.Now, 0, 0, 0.0, xmlreturn.Value)
+                    End If
+                Finally
+                    reader.Close()
+                    resp.Close()
+                End Try
             End If
             dataStream.Close()
 
