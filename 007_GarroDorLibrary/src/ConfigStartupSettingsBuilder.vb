@@ -81,7 +81,7 @@ Public Class ConfigStartupSettingsBuilder
     Private Sub EvaluateHostWebSettings(section As IConfigurationSection)
         Dim ipString = section.GetValue(Of String)("IP")
         Dim portNumber = section.GetValue(Of Integer)("Port")
-        Dim bindingIPs = section.GetValue(Of List(Of String))("BindingIPs")
+        Dim bindingIPs = section.GetSection("BindingIPs").Get(Of List(Of String))()
 
         ' A blank or missing IP keeps the default, which is empty.
         If Not String.IsNullOrWhiteSpace(ipString) Then
