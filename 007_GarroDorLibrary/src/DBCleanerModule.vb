@@ -66,8 +66,12 @@ Public Class DBCleanerModule
 		Try
 
 			_IsWorking = False
-			RemoveHandler Me._CleaningBW.DoWork, AddressOf Me.CleaningBW_DoWork
+			_CleaningTimer.Stop()
 			RemoveHandler _CleaningTimer.Elapsed, AddressOf Me.CleaningTimer_Tick
+			If Me._CleaningBW IsNot Nothing Then
+				Me._CleaningBW.CancelAsync()
+				RemoveHandler Me._CleaningBW.DoWork, AddressOf Me.CleaningBW_DoWork
+			End If
 
 		Catch ex As Exception
 			LogError(ex)
@@ -155,6 +159,7 @@ Public Class DBCleanerModule
 			If DirectCast(e.Argument, Boolean) Then
 
 				For Each _myDK As clsDataKonfig In myCache.NewDKCacheDictionary.Values.Where(Function(x) x.ID >= 1 And x.Revisionssicher = 0)
+					If DirectCast(sender, System.ComponentModel.BackgroundWorker).CancellationPending Then Exit For
 					DoCleaning(_myDK)
 				Next
 			Else
@@ -165,6 +170,7 @@ Public Class DBCleanerModule
 				Next
 
 				For Each dk As String In tempList
+					If DirectCast(sender, System.ComponentModel.BackgroundWorker).CancellationPending Then Exit For
 					If Me._DbCache.DKChangedList.ContainsKey(dk) Then
 						Dim s As String = ""
 						Me._DbCache.DKChangedList.TryRemove(dk, s)
