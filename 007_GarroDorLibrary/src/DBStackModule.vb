@@ -74,6 +74,8 @@ Public Class DBStackModule
             Await Me.ConsumerTask.WaitAsync(New TimeSpan(0, 1, 0))
             'Consumer wurde beendet, jetzt können die Items im Stack komplett abgearbeitet werden
             Me._DbStackCache.DBStackCancellationTokenSource.Cancel()
+            Me._stackConnectionHistory?.Dispose()
+            Me._stackConnectionConfig?.Dispose()
 
         Catch ex As Exception
             Me.LogError(ex)
@@ -124,7 +126,7 @@ Public Class DBStackModule
             If HostSettings.DebugDBStack Then Me.LogInfo($"{Me.SystemName}<{DateTime.Now:HH:mm:ss.fff}>:Done writing {DataList.Count} values, took: {clock.ElapsedMilliseconds}ms")
             ' Clear is reached only after every item was written. If a write throws, the
             ' received batch is not requeued, and the exception propagates to BasicConsumer,
-            ' whose catch logs it and ends the loop.
+            ' which logs it and starts the next round after a delay.
             DataList.Clear()
         Finally
             clock.Stop()
@@ -231,6 +233,18 @@ Public Class DBStackModule
                             End If
                         End If
                     End If
+                    If Not WriteHistory Then
+                        For Each older In lstOrdered.Where(Function(x) x IsNot op).ToList()
+                            Select Case older.myType
+                                Case SIMON.DbDkWriteType.doLastValue
+                                    input.Remove(older)
+                                Case SIMON.DbDkWriteType.pwritewerte
+                                    older.myType = SIMON.DbDkWriteType.pwritewerteWOL
+                                Case SIMON.DbDkWriteType.revisionsave
+                                    older.myType = SIMON.DbDkWriteType.revisionsaveWOL
+                            End Select
+                        Next
+                    End If
                 End If
 
                 If WriteHistory Then
@@ -328,6 +342,7 @@ Public Class DBStackModule
     Private ConsumerExecFunction As DelGroupExecute = Nothing
     Private ConsumerExecInfo As strctDBStackExecutionInfo = Nothing
     Private Async Sub xNetDKDBStackExecute_ValueChanged(sender As Object, e As PropertyChangedEventArgs)
+        Try
         Dim xCache As clsCache = Me.HostCacheInstance
         If xCache.xNetDKDBStackExecute.lastvaluebool Then
             Dim DataBlock As BufferBlock(Of SIMON.DbDkWriteArgs) = Me._DbStackCache.DBStack
@@ -339,6 +354,9 @@ Public Class DBStackModule
             ' Date.Parse uses the current culture and throws when LastValue cannot be parsed.
             Dim Ret = xCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(xCache.xNetDKDBStackExecute, xCache.xNetDKDBStackExecute.valuetyp, Date.Parse(xCache.xNetDKDateTime.LastValue))
         End If
+        Catch ex As Exception
+            Me.LogError(ex)
+        End Try
     End Sub
 
 
@@ -356,7 +374,11 @@ Public Class DBStackModule
             ' ConsumeDataLoop returns only once _ct is cancelled, so this delay runs once
             ' before the loop ends.
             Do Until _ct.IsCancellationRequested
-                Await Me.ConsumeDataLoop(execInfo, DataBlock, Me.ConsumerExecFunction, _ct)
+                Try
+                    Await Me.ConsumeDataLoop(execInfo, DataBlock, Me.ConsumerExecFunction, _ct)
+                Catch ex As Exception When Not _ct.IsCancellationRequested
+                    Me.LogError(ex)
+                End Try
 
                 Await Task.Delay(execInfo.WaitingForCancelDelayMS)
             Loop
