@@ -49,9 +49,13 @@ Public Class DevconModule
                 .RedirectStandardOutput = True
             End With
             devconprocess = Process.Start(devconBatstartinfo)
-            ' ReadToEnd blocks until the script closes its output, normally when it exits, so this
-            ' call waits for the whole restart.
-            LogInfo(devconprocess.StandardOutput.ReadToEnd())
+            Try
+                ' ReadToEnd blocks until the script closes its output, normally when it exits, so this
+                ' call waits for the whole restart.
+                LogInfo(devconprocess.StandardOutput.ReadToEnd())
+            Finally
+                devconprocess.Dispose()
+            End Try
             devconprocess = Nothing
         Catch ex As System.Exception
             LogError(ex)
