@@ -55,7 +55,7 @@ Public Class ExportService
                         Dim filename As String = IO.Path.Combine(exportItem.pfad,
                                                      exportItem.filename & "_" & exportItem.TargetDataKonfigs.IndexOf(v))
                         filename = IO.Path.ChangeExtension(filename, fileTypeExtension)
-                        ' A missing file throws; the catch only logs, so the client gets no
+                        ' A missing file throws; the catch logs it and sends an empty
                         ' answer.
                         Dim bytes As Byte() = IO.File.ReadAllBytes(filename)
                         Dim base64 As String = Convert.ToBase64String(bytes)
@@ -83,6 +83,11 @@ Public Class ExportService
             End If
         Catch ex As Exception
             LogError(ex, False, False)
+            Try
+                _WebsocketSender.SendMessageToSingleClient(answerSocket, "exportanswer", "", "value", callbackID)
+            Catch sendEx As Exception
+                LogError(sendEx, False, False)
+            End Try
         End Try
     End Sub
 
