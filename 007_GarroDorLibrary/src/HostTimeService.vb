@@ -1,6 +1,7 @@
 Imports PrinoMex_Classes
 Imports System.Collections.Concurrent
 Imports System.ComponentModel
+Imports System.Globalization
 Imports System.Threading
 
 Public Class HostTimeService
@@ -14,6 +15,7 @@ Public Class HostTimeService
     Private _StartupTriggerCancellationTokenSource As System.Threading.CancellationTokenSource = Nothing
     Private ReadOnly _CurrentStartupTriggerTasks As New List(Of Task)
     Private _HostThreadingTimer As Timer
+    Private ReadOnly _TimerLock As New Object
 
     Private _Cache As clsCache
 
@@ -43,7 +45,11 @@ Public Class HostTimeService
     Private Sub DateTime_Changed(sender As Object, e As PropertyChangedEventArgs)
         Try
             ' Throws exception if sender is not a dk
-            Dim currentTime As DateTime = Convert.ToDateTime(DirectCast(sender, clsDataKonfig).LastValue)
+            Dim dkValue = DirectCast(sender, clsDataKonfig).LastValue
+            Dim currentTime As DateTime
+            If Not DateTime.TryParseExact(Convert.ToString(dkValue, CultureInfo.InvariantCulture), _DateTimeFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, currentTime) Then
+                currentTime = Convert.ToDateTime(dkValue)
+            End If
 
             ' Values are evaluated before the first-run check, so the first call after a start or
             ' reload still stores the current parts. Only their triggers are skipped.
@@ -184,11 +190,15 @@ Public Class HostTimeService
     ''' </summary>
     ''' <param name="sender"></param>
     Public Sub ThreadingTimerDate_Tick(sender As Object) Implements IHostTimeService.ThreadingTimerDate_Tick
-        Dim currentTimer = _HostThreadingTimer
-        If currentTimer Is Nothing Then Return
-        ' Stops the timer while this callback runs, so a slow write cannot overlap the next tick.
-        ' The Finally block restarts it with a 10 ms period, even on the early returns.
-        currentTimer.Change(Timeout.Infinite, _TimerTick)
+        Dim currentTimer As Timer
+        SyncLock _TimerLock
+            currentTimer = _HostThreadingTimer
+            If currentTimer Is Nothing Then Return
+            ' Stops the timer while this callback runs, so a slow write cannot overlap the next tick.
+            ' The Finally block restarts it with a 10 ms period, even on the early returns, unless
+            ' the timer was stopped or replaced meanwhile.
+            currentTimer.Change(Timeout.Infinite, _TimerTick)
+        End SyncLock
 
         Try
             ' Any nonzero value of TimeTriggerActiveDK means active. When it is zero, no time is
@@ -199,13 +209,15 @@ Public Class HostTimeService
             Dim timeDateDK = DateTimeDK
             If timeDateDK Is Nothing Then Return
 
-            ' DateTime_Changed reads this text back with Convert.ToDateTime, so the format must
+            ' DateTime_Changed reads this text back with the same format, so the format must
             ' stay parseable there.
-            timeDateDK.lastvaluetext(True, 1) = DateTime.Now.ToString(_DateTimeFormat)
+            timeDateDK.lastvaluetext(True, 1) = DateTime.Now.ToString(_DateTimeFormat, CultureInfo.InvariantCulture)
         Catch ex As Exception
             LogError(ex, False, False)
         Finally
-            currentTimer.Change(_TimerTick, _TimerTick)
+            SyncLock _TimerLock
+                If _HostThreadingTimer Is currentTimer Then currentTimer.Change(_TimerTick, _TimerTick)
+            End SyncLock
         End Try
     End Sub
 
@@ -279,9 +291,13 @@ Public Class HostTimeService
         _HostThreadingTimer = New Timer(AddressOf Me.ThreadingTimerDate_Tick, Nothing, 0, 100)
     End Sub
     Public Sub StopTimeBasedTriggers() Implements IHostTimeService.StopTimeBasedTriggers
-        Dim currentTimer = _HostThreadingTimer
-        ' Only pauses the timer. StartTimeBasedTriggers replaces the instance.
-        currentTimer?.Change(Timeout.Infinite, Timeout.Infinite)
+        Dim currentTimer As Timer
+        SyncLock _TimerLock
+            currentTimer = _HostThreadingTimer
+            _HostThreadingTimer = Nothing
+        End SyncLock
+        ' Releases the timer. StartTimeBasedTriggers creates a new instance.
+        currentTimer?.Dispose()
     End Sub
 
     Private Shared Function GetTotalMinutesFromTicks(currentTime As DateTime) As Long
