@@ -71,6 +71,7 @@ Public Class HostWebsocketSender
         If ws Is Nothing Then
             Return WebsocketSendingResult.AsFailure("Webserver not initialised")
         End If
+        Dim sendError As Exception = Nothing
         Try
             For Each client As SimonWebSocketService In ws.OpenConnections
                 ' Only redundancy hosts are sent to. A failure on one host does not stop the loop.
@@ -81,6 +82,8 @@ Public Class HostWebsocketSender
                     LogError(New Exception($"Trying to send to redundanzhost: {stringToSend}"), pushToClients:=False)
                     client.SendJObjectAfterEncryption(stringToSend)
                 Catch ex As Exception
+                    sendError = ex
+                    LogError(ex, pushToClients:=False)
                 End Try
                 TraceWebsocketSender()
             Next
@@ -88,6 +91,9 @@ Public Class HostWebsocketSender
             LogError(ex, pushToClients:=False)
             Return WebsocketSendingResult.AsFailure($"Error while sending to redundancy host", ex)
         End Try
+        If sendError IsNot Nothing Then
+            Return WebsocketSendingResult.AsFailure($"Error while sending to redundancy host", sendError)
+        End If
         Return WebsocketSendingResult.AsSuccess()
     End Function
 
