@@ -490,9 +490,7 @@ Partial Public Class IO_BACnetModule
             myBACNetserverDP.ObjectType = myBACNetserverDP.ObjectType
             PropertyNumber += 1
 
-            Dim fullInstance As UInteger = BACNetServerEncodeObjectIdentifier(myBACNetserverDP.ObjectType, PropertyNumber)
-
-            myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_OBJECT_IDENTIFIER, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, fullInstance)}, True)
+            myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_OBJECT_IDENTIFIER, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_OBJECT_ID, objID)}, True)
             myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_OBJECT_NAME, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_CHARACTER_STRING, myBACNetserverDP.Key)}, True)
             myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_OBJECT_TYPE, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_ENUMERATED, myBACNetserverDP.ObjectType)}, True)
             myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_DESCRIPTION, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_CHARACTER_STRING, myBACNetserverDP.myDK.bez)}, True)
@@ -559,7 +557,7 @@ Partial Public Class IO_BACnetModule
             myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_UNITS, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_ENUMERATED, CUInt(BACnetUnitIDfromDK(myBACNetserverDP.myDK)))}, True)
             myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_STATUS_FLAGS, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BIT_STRING, GetStatusFlagsOK)}, True)
             myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_ALL, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_BIT_STRING, GetStatusFlagsOK)}, True)
-            myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_DESCRIPTION, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_CHARACTER_STRING, "SiMon variable")}, True)
+            myBACnetServerStorage.WriteProperty(objID, BacnetPropertyIds.PROP_DESCRIPTION, 0, {New BacnetValue(BacnetApplicationTags.BACNET_APPLICATION_TAG_CHARACTER_STRING, myBACNetserverDP.myDK.bez)}, True)
 
         Next
     End Sub
@@ -812,7 +810,7 @@ Partial Public Class IO_BACnetModule
                     Dim status = myBACnetServerStorage.ReadProperty(objectId, CType(_Property.propertyIdentifier, BacnetPropertyIds), _Property.propertyArrayIndex, value)
                     If status = DeviceStorage.ErrorCodes.Good Then
                         sender.ReadPropertyResponse(adr, invokeId, sender.GetSegmentBuffer(maxSegments), objectId, _Property, value)
-                        LogInfo($"{SystemName} answered readpropertyrequest for object:{objectId} pi:{_Property.propertyIdentifier} value:{value(0).ToString()}")
+                        LogInfo($"{SystemName} answered readpropertyrequest for object:{objectId} pi:{_Property.propertyIdentifier} value:{If(value.Count > 0, value(0).ToString(), String.Empty)}")
                     Else
                         sender.ErrorResponse(adr, BacnetConfirmedServices.SERVICE_CONFIRMED_READ_PROPERTY, invokeId, BacnetErrorClasses.ERROR_CLASS_DEVICE, BacnetErrorCodes.ERROR_CODE_OTHER)
                         If HostSettings.DebugBACnet = True Then LogInfo($"{SystemName} answered readpropertyrequest for object:{objectId} pi:{_Property.propertyIdentifier} index:{_Property.propertyArrayIndex} with error")
@@ -881,6 +879,7 @@ Partial Public Class IO_BACnetModule
             For Each s As ServerSubscription In l
                 If s.reciever.Equals(sender) AndAlso s.reciever_address.Equals(adr) AndAlso s.monitoredObjectIdentifier.Equals(monitoredObjectIdentifier) AndAlso s.monitoredProperty.propertyIdentifier = property_id Then
                     [sub] = s
+                    subToRemove = s
                     Exit For
                 End If
             Next
@@ -1003,10 +1002,10 @@ Partial Public Class IO_BACnetModule
                         If HostSettings.DebugBACnet = True Then LogInfo($"{SystemName} write error no object_id instance {object_id.Instance} found")
                     End If
                 Else
-                    sender.ErrorResponse(adr, BacnetConfirmedServices.SERVICE_CONFIRMED_WRITE_PROPERTY, invoke_id, BacnetErrorClasses.ERROR_CLASS_OBJECT, BacnetErrorCodes.ERROR_CODE_READ_ACCESS_DENIED)
+                    sender.ErrorResponse(adr, BacnetConfirmedServices.SERVICE_CONFIRMED_WRITE_PROPERTY, invoke_id, BacnetErrorClasses.ERROR_CLASS_OBJECT, BacnetErrorCodes.ERROR_CODE_WRITE_ACCESS_DENIED)
                 End If
             Catch ex As Exception
-                sender.ErrorResponse(adr, BacnetConfirmedServices.SERVICE_CONFIRMED_WRITE_PROPERTY, invoke_id, BacnetErrorClasses.ERROR_CLASS_OBJECT, BacnetErrorCodes.ERROR_CODE_READ_ACCESS_DENIED)
+                sender.ErrorResponse(adr, BacnetConfirmedServices.SERVICE_CONFIRMED_WRITE_PROPERTY, invoke_id, BacnetErrorClasses.ERROR_CLASS_OBJECT, BacnetErrorCodes.ERROR_CODE_WRITE_ACCESS_DENIED)
                 If HostSettings.DebugBACnet = True Then LogInfo($"{SystemName} exception {ex.Message}")
             End Try
         End SyncLock
@@ -1115,6 +1114,7 @@ Partial Public Class IO_BACnetModule
                             Next
 
                         Catch ex As Exception
+                            LogError(ex)
                         End Try
                     Case BacnetPropertyIds.PROP_STATUS_FLAGS
                         If prop.value IsNot Nothing AndAlso prop.value.Count > 0 Then
@@ -1249,7 +1249,7 @@ Partial Public Class IO_BACnetModule
                                     Continue For
                                 End If
                             Else
-                                If relevantProp.ip <> ipadress AndAlso relevantProp.device <> objectName Then
+                                If relevantProp.ip <> ipadress OrElse relevantProp.device <> objectName Then
                                     Continue For
                                 End If
                             End If
@@ -1450,7 +1450,11 @@ Partial Public Class IO_BACnetModule
     Private Sub myBACnetTimerrefreshSubscriptions_tick(ByVal sender As Object, ByVal e As EventArgs)
         Try
 
-            For Each mySubscription In BACnetClient_subscription_list
+            Dim mySubscriptions As List(Of KeyValuePair(Of String, Subscription))
+            SyncLock BACnetClient_subscription_list
+                mySubscriptions = BACnetClient_subscription_list.ToList()
+            End SyncLock
+            For Each mySubscription In mySubscriptions
                 Try
                     If mySubscription.Value.is_active_subscription = True Then
 
@@ -1682,7 +1686,7 @@ Partial Public Class IO_BACnetModule
                         mySub.monitoredObjectIdentifier = serversub.monitoredObjectIdentifier
                         mySub.monitoredProperty = serversub.monitoredProperty
                         mySub.IssueConfirmedNotifications = serversub.issueConfirmedNotifications
-                        mySub.TimeRemaining = serversub.lifetime - (DateTime.Now - serversub.start).TotalMinutes
+                        mySub.TimeRemaining = CUInt(Math.Max(0, serversub.GetTimeRemaining()))
                         mySub.COVIncrement = serversub.covIncrement
 
                         ASN1.encode_cov_subscription(myEncodeBuffer, mySub)
@@ -1700,6 +1704,8 @@ Partial Public Class IO_BACnetModule
                 handled = False
             End If
         Catch ex As Exception
+            handled = False
+            LogError(ex)
         End Try
     End Sub
 
