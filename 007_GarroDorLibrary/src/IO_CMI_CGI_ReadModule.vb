@@ -130,7 +130,7 @@ Public Class IO_CMI_CGI_ReadModule
                                             Exit Select
                                         Case clsDataKonfig.DataKonfigTyp._DateTime
                                             Dim wertDate As Date
-                                            If Date.TryParse(currentWertValue, wertDate) Then
+                                            If Date.TryParse(currentWertValueSafe.Trim, wertDate) Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(cgiLesePoint.RealDKRef, 0, DateOfStatus, 0, 0, 0, "", False, False, Nothing, wertDate)
                                             End If
 
@@ -171,7 +171,7 @@ Public Class IO_CMI_CGI_ReadModule
                                             Exit Select
                                         Case clsDataKonfig.DataKonfigTyp._DateTime
                                             Dim wertDate As Date
-                                            If Date.TryParse(currentWertValue, wertDate) = True Then
+                                            If Date.TryParse(currentWertValueSafe.Trim, wertDate) = True Then
                                                 hcach.xNetDB.SchreibeDataWert2DB_ByDataKonfig(RealDatapoint, 0, DateOfStatus, 0, 0, 0, "", False, False, Nothing, (wertDate))
                                             End If
                                             Exit Select
@@ -434,6 +434,9 @@ Public Class IO_CMI_CGI_ReadModule
 
             If shallLogAsNotReachable Then
                 LogInfoAndPush(String.Format("{0} CMI Not reachable {1}{2}:{3}", Me.SystemName, _ConfigNet.ip, _ConfigNet.cgi, _uri), False)
+            Else
+                LogInfoAndPush(String.Format("{0} Error reading {1}{2}:{3}", Me.SystemName, _ConfigNet.ip, _ConfigNet.cgi, _uri), False)
+                LogError(hr)
             End If
 
         Catch tce As TaskCanceledException
