@@ -152,8 +152,9 @@ Public Class IO_CMI_UDP_WriteModule
                         ' The packet is dequeued before sending. If the address does not parse or
                         ' the send throws, the packet is logged and dropped, not retried.
                         If xKnotenQueue.Value.TryDequeue(myNextWrite) Then
+                            Dim udpc As UdpClient = Nothing
                             Try
-                                Dim udpc As New UdpClient
+                                udpc = New UdpClient
                                 If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPWRITE Then LogInfo(String.Format("{0} try connect {1}", Me.SystemName, myNextWrite.ipadresse))
                                 ' Connect on a UDP client only fixes the target, so the send goes
                                 ' to this address and the configured port.
@@ -174,6 +175,8 @@ Public Class IO_CMI_UDP_WriteModule
                                 End If
                             Catch ex As Exception
                                 LogError(ex)
+                            Finally
+                                If udpc IsNot Nothing Then udpc.Close()
                             End Try
                         End If
                     End If
