@@ -27,6 +27,7 @@ Public Class IO_KNXModule
     Public Overrides Property ShutDownOrderNumber As Long = 4
     Public Overrides Property SystemName As String = "[KNX]"
     Dim myTimerKNXrequest As Timers.Timer
+    Private ReadOnly reconnectLock As New Object
 
 #Region "load and unload"
 
@@ -253,7 +254,9 @@ Public Class IO_KNXModule
                     If HostSettings.DebugKNX Then LogInfo($"{SystemName} Write2IO: KNX not connected ({myKNXconnection.State.ToString()})")
                     ' This rebuilds all ipTyp 0 lines, not just this one. In one tick, each
                     ' further entry that finds its line not connected starts it again.
-                    KNXreconnect()
+                    SyncLock reconnectLock
+                        If _ConfigKNXData.myKNXNet.myKNXconnection Is myKNXconnection Then KNXreconnect()
+                    End SyncLock
                 End If
                 myKNXconnection = Nothing
             End If
@@ -286,11 +289,11 @@ Public Class IO_KNXModule
                         'no IP for connection found
                     End If
                 Next
-                ' This leaves the whole method, so lines that come after this one in the
-                ' collection are not connected either.
+                ' This skips only this line; lines that come after this one in the
+                ' collection are still connected.
                 If item.localIP = "" Then
                     modLogWrapperHost.LogInfoForHostStartUpAndPush($"{SystemName} no local IP found for KNX-Net " & item.sname)
-                    Exit Sub
+                    Continue For
                 End If
 
                 'disconnect if already connected (can be also called from KNXStateChanged())
@@ -358,7 +361,10 @@ Public Class IO_KNXModule
                         Select Case item.myDK.valuetyp
                             Case clsDataKonfig.DataKonfigTyp._Bool
                                 Dim newValueBool As Integer
-                                If Integer.TryParse(myDPT.ToValue(e.Value).ToString(), newValueBool) Then
+                                Dim receivedBool As Boolean
+                                Dim receivedText As String = myDPT.ToValue(e.Value).ToString()
+                                If Boolean.TryParse(receivedText, receivedBool) Then receivedText = If(receivedBool, "1", "0")
+                                If Integer.TryParse(receivedText, newValueBool) Then
                                     ' Any nonzero value is stored as 1, e.g. 5 becomes 1.
                                     If newValueBool <> 0 Then newValueBool = 1
                                     ' Each value goes into the argument slot for its type; the
@@ -504,7 +510,7 @@ Public Class IO_KNXModule
                         result = False
                         Return True
                     End If
-                    If (Not String.IsNullOrEmpty(_value) AndAlso _value <> "0") AndAlso _value.ToUpper <> "FALSE" Then
+                    If (Not String.IsNullOrEmpty(_value) AndAlso _value <> "0") AndAlso _value.ToString.ToUpper <> "FALSE" Then
                         result = True
                     Else
                         result = False
@@ -523,14 +529,14 @@ Public Class IO_KNXModule
                 Case mainNumber = 6 'sBYTE
                     Return TryParseValue(Of SByte)(CStr(_value), result)
                 Case mainNumber = 7 'TimeSpan - 2 byte unsigned
-                    If subNumber < 2 AndAlso subNumber > 7 Then
+                    If subNumber < 2 OrElse subNumber > 7 Then
                         result = _value
                         Return True
                     Else
                         Return TryParseValue(Of TimeSpan)(CStr(_value), result)
                     End If
                 Case mainNumber = 8 'sTimeSpan - 2 byte unsigned
-                    If subNumber < 2 AndAlso subNumber > 7 Then
+                    If subNumber < 2 OrElse subNumber > 7 Then
                         result = _value
                         Return True
                     Else
@@ -549,11 +555,11 @@ Public Class IO_KNXModule
                     Select Case subNumber
                         Case 0
                             Dim ascii = New ASCIIEncoding
-                            result = ascii.GetString(ascii.GetBytes(TryCast(_value, Char())))
+                            result = ascii.GetString(ascii.GetBytes(CStr(_value)))
                             Return True
                         Case 1
                             Dim Encoding_8859_1 As Encoding = Encoding.GetEncoding("ISO-8859-1")
-                            result = Encoding_8859_1.GetString(Encoding_8859_1.GetBytes(TryCast(_value, Char())))
+                            result = Encoding_8859_1.GetString(Encoding_8859_1.GetBytes(CStr(_value)))
                             Return True
                     End Select
                 Case mainNumber = 18
