@@ -15,6 +15,7 @@ Public Class IO_MQTTBroker
     Private myMQTTClientID As String = ""
     Private MyConfig As clsConfigMQTTBroker = Nothing
     Dim MyCancellationToken As Threading.CancellationToken = Nothing
+    Private ReadOnly _ClientLock As New Threading.SemaphoreSlim(1, 1)
 
     Private ReadOnly _Cache As clsCache
     Private ReadOnly _HostModules As IHostModuleFactory
@@ -97,7 +98,7 @@ Public Class IO_MQTTBroker
 
     End Function
 
-    Public Function stopWorkAsync() As Task
+    Public Async Function stopWorkAsync() As Task
 
         Try
             ' The handlers are detached first so the disconnect below does not run
@@ -109,7 +110,11 @@ Public Class IO_MQTTBroker
             For Each actaddr In MyConfig.ReadAddrs
                 Dim TopicFilter As String = actaddr.Topic
                 Dim unsubscribeOptions = factory.CreateUnsubscribeOptionsBuilder().WithTopicFilter(TopicFilter).Build()
-                myMQTTClient.UnsubscribeAsync(unsubscribeOptions, System.Threading.CancellationToken.None)
+                Try
+                    Await myMQTTClient.UnsubscribeAsync(unsubscribeOptions, System.Threading.CancellationToken.None)
+                Catch ex As Exception
+                    LogError(ex)
+                End Try
             Next
 
             For Each actwaddr In MyConfig.WriteAddrs
@@ -122,18 +127,21 @@ Public Class IO_MQTTBroker
                 End Try
 
             Next
+            Await _ClientLock.WaitAsync()
             Try
-                myMQTTClient.TryDisconnectAsync()
+                Await myMQTTClient.TryDisconnectAsync()
                 myMQTTClient.Dispose()
                 ' Cleared so that a later connect or push creates a new client.
                 myMQTTClient = Nothing
             Catch
+            Finally
+                _ClientLock.Release()
             End Try
         Catch ex As Exception
             LogError(ex)
         End Try
 
-        Return Task.CompletedTask
+        Return
     End Function
 
     Private Async Function DoSubscriptions() As System.Threading.Tasks.Task
@@ -148,6 +156,7 @@ Public Class IO_MQTTBroker
 
         For Each actwaddr In MyConfig.WriteAddrs
             If actwaddr.DataKonfig IsNot Nothing Then
+                RemoveHandler actwaddr.DataKonfig.ValueChanged, AddressOf PushMessage2Broker
                 AddHandler actwaddr.DataKonfig.ValueChanged, AddressOf PushMessage2Broker
                 ' Publishes the current values right after subscribing, so the broker gets them
                 ' without waiting for a change. The event args are Nothing because only the sender
@@ -166,16 +175,15 @@ Public Class IO_MQTTBroker
         If m Is Nothing Then Exit Function
         Dim mqttFactory As MQTTnet.MqttClientFactory = New MQTTnet.MqttClientFactory
 
-
+        Await _ClientLock.WaitAsync()
+        Try
         If myMQTTClient Is Nothing Then
             myMQTTClient = mqttFactory.CreateMqttClient()
         End If
 
-        ' This connect path sets only host, port and the client ID.
+        ' This connect path uses the same options as the initial connect.
         If myMQTTClient.IsConnected = False Then
-            Dim mqttClientOptions = New MqttClientOptionsBuilder().WithTcpServer(MyConfig.IPadresse, MyConfig.Port, Net.Sockets.AddressFamily.Unspecified).Build()
-            mqttClientOptions.ClientId = myMQTTClientID
-            Dim connres = Await myMQTTClient.ConnectAsync(mqttClientOptions, System.Threading.CancellationToken.None)
+            Dim connres = Await DoMQTTClientConnect()
         End If
 
         ' Entries are matched by data point name, and each one publishes the LastValue of its own
@@ -192,6 +200,9 @@ Public Class IO_MQTTBroker
             Await myMQTTClient.PublishAsync(applicationMessage, Threading.CancellationToken.None)
 
         Next
+        Finally
+            _ClientLock.Release()
+        End Try
 
 
     End Function
@@ -200,7 +211,11 @@ Public Class IO_MQTTBroker
     Public Async Function InitializeObject() As Task
 
 
-        Await DoMQTTClientConnect()
+        Try
+            Await DoMQTTClientConnect()
+        Catch ex As Exception
+            LogError(ex)
+        End Try
 
         If myMQTTClient.IsConnected Then
             LogInfoForHostStartUpAndPush($"{Systemname} success connection to {MyConfig.IPadresse}:{MyConfig.Port}")
@@ -218,7 +233,12 @@ Public Class IO_MQTTBroker
         LogInfoAndPush($"{Systemname} disconnected event {args.ReasonString}")
         ' Reconnects with the full options, then subscribes again and republishes the write
         ' values.
-        Await DoMQTTClientConnect()
+        Await _ClientLock.WaitAsync()
+        Try
+            If myMQTTClient Is Nothing OrElse Not myMQTTClient.IsConnected Then Await DoMQTTClientConnect()
+        Finally
+            _ClientLock.Release()
+        End Try
 
         If myMQTTClient.IsConnected Then
             LogInfoForHostStartUpAndPush($"{Systemname} success connection to {MyConfig.IPadresse}:{MyConfig.Port}")
