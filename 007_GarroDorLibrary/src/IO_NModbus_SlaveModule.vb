@@ -61,6 +61,7 @@ Public Class IO_NModbus_SlaveModule
 
         Catch ex As Exception
             modLogWrapperHost.LogErrorForHostStartUpAndPush(ex)
+            Throw
         End Try
 
     End Sub
@@ -108,10 +109,14 @@ Public Class IO_NModbus_SlaveModule
     Public Overrides Async Function LoadModuleAsync(ct As Threading.CancellationToken) As Task(Of SiMonModuleResult)
         Dim retVal As SiMonModuleResult
 
-        ' CopiedLoad runs on a thread-pool thread and catches its own exceptions, so success
-        ' is returned even when init failed.
-        Await Task.Run(AddressOf Me.CopiedLoad)
-        retVal = SiMonModuleResult.success
+        ' CopiedLoad runs on a thread-pool thread; it logs and rethrows init errors, so a
+        ' failed init is reported as fail.
+        Try
+            Await Task.Run(AddressOf Me.CopiedLoad)
+            retVal = SiMonModuleResult.success
+        Catch
+            retVal = SiMonModuleResult.fail
+        End Try
 
         Return retVal
     End Function
@@ -119,7 +124,7 @@ Public Class IO_NModbus_SlaveModule
     Public Overrides Async Function UnloadModuleAsync(ct As Threading.CancellationToken) As Task(Of SiMonModuleResult)
         Dim retVal As SiMonModuleResult
 
-        ' As with load, errors are caught inside CopiedUnLoad, so unload always reports
+        ' Errors are caught inside CopiedUnLoad, so unload always reports
         ' success.
         Await Task.Run(AddressOf Me.CopiedUnLoad)
         retVal = SiMonModuleResult.success
