@@ -36,7 +36,6 @@ Public Class IO_OPC_ClientModule
             modLogWrapperHost.LogInfoForHostStartUpAndPush($"{SystemName} init")
 
             LokalerCache.ConfigOPCClient_Collect.Clear()
-            LokalerCache.ConfigOPCClient_Active = 1
             If LokalerCache.ConfigOPCClient_Active = 1 Then
                 Call readConfig()
                 For Each OPCClientEntry As clsConfigOPCClient In LokalerCache.ConfigOPCClient_Collect
