@@ -51,10 +51,14 @@ Public Class IO_SNMPManagerModule
 
                 For Each csnmpmanagerconfig As clsConfigSNMPManager In cache.ConfigSNMPManager_Collect
                     ' Each manager starts polling in its constructor. If one constructor throws,
-                    ' such as on an unparsable address, the loop ends and later entries get no
-                    ' manager.
-                    Dim csnmpmanager = New SNMPManager(cache:=cache, hostModules:=hostModules, config:=csnmpmanagerconfig)
-                    _SNMPManagerCollection.Add(csnmpmanager)
+                    ' such as on an unparsable address, the error is logged and later entries
+                    ' still get a manager.
+                    Try
+                        Dim csnmpmanager = New SNMPManager(cache:=cache, hostModules:=hostModules, config:=csnmpmanagerconfig)
+                        _SNMPManagerCollection.Add(csnmpmanager)
+                    Catch ex As Exception
+                        modLogWrapperHost.LogErrorForHostStartUpAndPush(ex)
+                    End Try
                 Next
             End If
 
@@ -72,6 +76,7 @@ Public Class IO_SNMPManagerModule
             For Each jobManager As SNMPManager In _SNMPManagerCollection
                 jobManager.stopWork()
             Next
+            _SNMPManagerCollection.Clear()
         Catch ex As Exception
             LogError(ex)
         End Try
@@ -148,7 +153,9 @@ Public Class SNMPManager
 
         ' Add watching for value changed events
         For Each item In managerConfig.WriteAddrs
-            AddHandler item.DK.ValueChanged, AddressOf WriteValue2IO
+            If item.DK IsNot Nothing Then
+                AddHandler item.DK.ValueChanged, AddressOf WriteValue2IO
+            End If
         Next
     End Sub
 
@@ -203,9 +210,9 @@ Public Class SNMPManager
                 Dim s = New Variable(New ObjectIdentifier(ciWa.Oid), src)
                 varColl.Add(s)
 
-                ' Uses the write item's own Timeout. There is no fallback to the manager timeout
-                ' here.
-                Messenger.Set(GetVersionCode(), IPAddress, community, varColl, ciWa.Timeout)
+                ' Uses the write item's own Timeout. An item Timeout of 0 means the manager's
+                ' Timeout is used.
+                Messenger.Set(GetVersionCode(), IPAddress, community, varColl, If(ciWa.Timeout = 0, managerConfig.Timeout, ciWa.Timeout))
             End If
         Catch ex As Exception
             modLogWrapperHost.LogError(ex, False, False)
@@ -274,6 +281,12 @@ Public Class SNMPManager
     Public Sub stopWork()
         readTimer.Stop()
         RemoveHandler readTimer.Elapsed, AddressOf readTimer_Elapsed
+        readTimer.Dispose()
+        For Each item In managerConfig.WriteAddrs
+            If item.DK IsNot Nothing Then
+                RemoveHandler item.DK.ValueChanged, AddressOf WriteValue2IO
+            End If
+        Next
     End Sub
 
 End Class
