@@ -133,7 +133,7 @@ Public Class MacroModule
             ' Clears IsTrigger on the macro's entry with the same name.
             outofmacroTriggerDK.IsTrigger = False
         End If
-        If deregisterMacroTriggerIfNeeded AndAlso macro.UsedInputAndTriggerDKs.Any(Function(x) x.IsTrigger) Then
+        If deregisterMacroTriggerIfNeeded AndAlso Not macro.UsedInputAndTriggerDKs.Any(Function(x) x.IsTrigger) Then
             UnregisterMacroForTriggers(macro)
             Trace.TraceInformation($"Unregistered trigger {dk.sName} for macro: {macro.sName}")
         End If
@@ -344,7 +344,7 @@ Public Class MacroModule
             ' the catch logs it and an empty list is returned.
             Dim tmp As String = _Text.Substring(11, _Text.IndexOf(vbLf) - 11)
             Debug.WriteLine(tmp)
-            tmp = tmp.Replace(" ", "")
+            tmp = tmp.Replace(" ", "").Replace(vbCr, "")
             Dim dks = tmp.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
             For Each dk In dks
                 RC.Add(dk)
@@ -419,7 +419,11 @@ Public Class MacroModule
 
             freeWorker.RunWorkerAsync(New Object() {macro, trigger})
 
-            _DbHandler.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(cache.xNetDKBWCountMacros, 1, Date.Now, BWDictionary.Count, 0, 0.0, "", False, False, Nothing, DateTime.MinValue)
+            Try
+                _DbHandler.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(cache.xNetDKBWCountMacros, 1, Date.Now, BWDictionary.Count, 0, 0.0, "", False, False, Nothing, DateTime.MinValue)
+            Catch ex As Exception
+                LogError(ex)
+            End Try
             Return True
 
         Catch ex As Exception
@@ -980,8 +984,8 @@ Public Class MacroModule
                 ' added.
                 If sName.Contains("Macro.") AndAlso sName.Contains("Param") Then
                     Try
-                        t.SName = t.SName.Replace("Macro.", "")
-                        Dim tmp = macro.GetType.GetProperty(t.SName).GetValue(macro, Reflection.BindingFlags.GetProperty, Nothing, Nothing, Nothing)
+                        Dim propName As String = sName.Replace("Macro.", "")
+                        Dim tmp = macro.GetType.GetProperty(propName).GetValue(macro, Reflection.BindingFlags.GetProperty, Nothing, Nothing, Nothing)
                         macro.UsedInputAndTriggerDKs.Add(tmp)
 
                     Catch ex As Exception
