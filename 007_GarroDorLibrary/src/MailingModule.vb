@@ -59,6 +59,9 @@ Public Class MailingModule
 
             MailTimer.Stop()
             RemoveHandler MailTimer.Elapsed, AddressOf MailTimer_Tick
+            Do While MailBW.IsBusy
+                Thread.Sleep(100)
+            Loop
             RemoveHandler MailBW.DoWork, AddressOf MailBW_DoWork
 
             ' Keys are copied first because closing a client changes its dictionary entry.
@@ -144,7 +147,11 @@ Public Class MailingModule
 
             Dim mailClientsList As List(Of clsMail) = lokalCache.CachedMailClients.ToList()
             For Each client As clsMail In mailClientsList
-                InitialiseMailClient(client)
+                Try
+                    InitialiseMailClient(client)
+                Catch ex As Exception
+                    LogError(ex)
+                End Try
             Next
 
 
@@ -241,12 +248,8 @@ Public Class MailingModule
             If lokalCache.NewDKCacheDictionary.TryGetValue(mailDataKonfig & "Text", DK3) Then
                 Dim MailText As String = ""
 
-                ' If the body's string form is empty, the plain-text part is used instead.
-                If message.Body.ToString = "" Then
-                    MailText = message.GetTextBody(MimeKit.Text.TextFormat.Plain)
-                Else
-                    MailText = message.Body.ToString
-                End If
+                ' The plain-text part is used; a message without one gives an empty text.
+                MailText = If(message.GetTextBody(MimeKit.Text.TextFormat.Plain), "")
 
                 lokalCache.xNetDB.schreibeDataWert2DB(DK3.sName, CInt(DK3.valuetyp), DateTime.Now, 0, 0, 0, MailText, False)
             End If
@@ -270,7 +273,7 @@ Public Class MailingModule
             ' adding it again.
             _Clients(mailItem) = Nothing
         Catch ex As Exception
-
+            LogError(ex)
         End Try
 
     End Sub
