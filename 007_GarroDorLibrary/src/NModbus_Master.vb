@@ -123,13 +123,18 @@ Public Class NModbus_Master
                             If we.myMBConnection Is Nothing Then we.myMBConnection = myMBconnection
                             ' The countdown is already reset, so a failed check delays the next
                             ' attempt by a full write interval.
-                            If Await we.myMBConnection.checkConnectionAsync Then
-                                Await we.WriteValue2IOAsync
-                            End If
+                            Try
+                                If Await we.myMBConnection.checkConnectionAsync Then
+                                    Await we.WriteValue2IOAsync
+                                End If
+                            Catch exWrite As Exception
+                                LogError(exWrite)
+                            End Try
                         End If
                     End If
                 Next
             Catch ex As Exception
+                LogError(ex)
             End Try
             ' Cancellation is only seen between passes, so the loop can take up to a second to
             ' end.
