@@ -88,7 +88,7 @@ Public Class NModbus_Slave
 
             ModbusStartAddress = e.Message.MessageFrame(3) + e.Message.MessageFrame(2) * 256
 
-            Dim ModbusDataLength As Byte = e.Message.MessageFrame(5)
+            Dim ModbusDataLength As Integer = e.Message.MessageFrame(5) + e.Message.MessageFrame(4) * 256
 
             ' Clear modbus slave values
             For Counter As Integer = ModbusStartAddress + 1 To ModbusStartAddress + ModbusDataLength
@@ -108,6 +108,7 @@ Public Class NModbus_Slave
             Dim ModbusAddressCount As Integer
             ModbusAddressCount = ModbusStartAddress + 1
             For n As Long = 1 To ModbusDataLength
+                ModbusAddressCount = CInt(ModbusStartAddress + n)
 
                 'search DKAddrs of this device
                 Dim resDevice = DKAddrs.Where(Function(item) item.FuncType = ModbusFunctionCode And item.UnitID = e.Message.SlaveAddress And item.StartAddress = ModbusStartAddress + n)
@@ -240,6 +241,12 @@ Public Class NModbus_Slave
     Public Sub stopWork()
         Try
             tcpListener.Stop()
+            For Each slave As ModbusTcpSlave In slaves
+                RemoveHandler slave.ModbusSlaveRequestReceived, AddressOf OnModbusSlaveRequestReceived
+                RemoveHandler slave.WriteComplete, AddressOf OnModbusSlaveWriteComplete
+                slave.Dispose()
+            Next
+            slaves.Clear()
         Catch ex As Exception
             LogError(ex, False, False)
         End Try

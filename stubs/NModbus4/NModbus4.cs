@@ -214,7 +214,7 @@ namespace Modbus.Device
     /// a request goes to the slave whose unit id it names (or to the only slave).
     /// ModbusSlaveRequestReceived is raised before a request is applied, WriteComplete after a write.
     /// </summary>
-    public class ModbusTcpSlave
+    public class ModbusTcpSlave : IDisposable
     {
         private static readonly ConcurrentDictionary<TcpListener, List<ModbusTcpSlave>> Groups = new();
         private readonly TcpListener _listener;
@@ -249,6 +249,13 @@ namespace Modbus.Device
             }
             if (Groups.TryGetValue(_listener, out var g)) lock (g) g.Remove(this);
             lock (_clients) { _clients.ForEach(c => c.Close()); _clients.Clear(); } // a stopped slave drops its masters
+        }
+
+        /// <summary>Leaves the listener's group and drops the slave's masters.</summary>
+        public void Dispose()
+        {
+            if (Groups.TryGetValue(_listener, out var g)) lock (g) g.Remove(this);
+            lock (_clients) { _clients.ForEach(c => c.Close()); _clients.Clear(); }
         }
 
         private async Task ServeAsync(TcpClient client)
