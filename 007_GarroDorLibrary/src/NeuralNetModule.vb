@@ -171,7 +171,7 @@ Public Class NeuralNetModule
             Next
 
         Catch ex As Exception
-
+            LogError(ex)
         End Try
 
         'Zeilen mit leeren Werten entfernen, da sonst die Matrix ungültig wird
