@@ -27,7 +27,9 @@ Public Class OPCClient
         _HostModules = hostModules
         clientConfig = config
 
-        CreateSessionAsync(config).ContinueWith(Sub(session)
+        Dim createTask = CreateSessionAsync(config)
+        createTask.ContinueWith(Sub(t) LogError(t.Exception), TaskContinuationOptions.OnlyOnFaulted)
+        createTask.ContinueWith(Sub(session)
                                                     clientSession = session.Result
 
                                                     Dim subscription As Subscription = New Subscription(clientSession.DefaultSubscription) With {
@@ -100,8 +102,11 @@ Public Class OPCClient
 
         Try
             ClientSession.Write(Nothing, request, results, diagnosticInfos)
-        Catch
-            'Nix machen
+            If results IsNot Nothing AndAlso results.Count > 0 AndAlso results(0) <> StatusCodes.Good Then
+                LogError("OPC write " & item.DKName & ": " & results(0).ToString())
+            End If
+        Catch ex As Exception
+            LogError("OPC write " & item.DKName & ": " & ex.ToString())
         End Try
     End Sub
 
@@ -114,6 +119,10 @@ Public Class OPCClient
 
     Public Sub stopWork()
         RemoveHandler appConfig.CertificateValidator.CertificateValidation, AddressOf OnCertificateValidation
+        For Each item In clientConfig.WriteAddrs
+            RemoveHandler item.DK.ValueChanged, AddressOf WriteValue2IO
+        Next
+        If ClientSession Is Nothing Then Exit Sub
         For Each item In ClientSession.Subscriptions(0).MonitoredItems
             RemoveHandler item.Notification, AddressOf OnItemValue
         Next
