@@ -52,6 +52,12 @@ Public Class PunchThroughMessageHandler
                 ' latest data.
                 Select Case newPunchThrough.PunchThroughInfo.CurrentStep
                     Case 2
+                        If newPunchThrough.PunchClient IsNot Nothing Then
+                            RemoveHandler newPunchThrough.PunchClient.TextReceived, AddressOf PunchClient_TextReceived
+                            RemoveHandler newPunchThrough.PunchClient.ConnectionStateChanged, AddressOf PunchClient_ConnectionStateChanged
+                            RemoveHandler newPunchThrough.PunchClient.ConnectTimeoutReached, AddressOf PunchClient_ConnectTimeoutReached
+                            newPunchThrough.PunchClient.ManuallyClose()
+                        End If
                         InitNewPunchClient(newPunchThrough)
                 End Select
             Finally
@@ -138,7 +144,7 @@ Public Class PunchThroughMessageHandler
                 semaphore.Wait()
 
                 Dim clientBase As Simon_MobileAppWebsocketVBHandler.clsWSBase = DirectCast(client, Simon_MobileAppWebsocketVBHandler.clsWSBase)
-                Dim foundClient As Simon_MobileAppWebsocketVBHandler.clsActivePunchThrough = clients.FirstOrDefault(Function(x) x.PunchClient.MyGUID = clientBase.MyGUID)
+                Dim foundClient As Simon_MobileAppWebsocketVBHandler.clsActivePunchThrough = clients.FirstOrDefault(Function(x) x.PunchClient IsNot Nothing AndAlso x.PunchClient.MyGUID = clientBase.MyGUID)
                 If foundClient Is Nothing Then Return
                 ' The connection is closed before the entry leaves the collection.
                 foundClient.PunchClient.ManuallyClose()
