@@ -37,6 +37,7 @@ Public Class RESTApiModule
             LogInfoForHostStartUpAndPush($"{SystemName} init done")
         Catch ex As Exception
             LogErrorForHostStartUpAndPush(ex)
+            Throw
         End Try
     End Sub
 
@@ -63,9 +64,10 @@ Public Class RESTApiModule
             End With
 
         Catch ex As Exception
-            ' The error is handled here, so CopiedLoad goes on to log "init done" after a failed
+            ' The error is logged and rethrown, so CopiedLoad does not log "init done" after a failed
             ' DB read.
             LogErrorForHostStartUpAndPush(ex)
+            Throw
         End Try
     End Sub
 
@@ -147,8 +149,8 @@ Public Class RESTApiModule
     End Sub
 
     Public Overrides Async Function LoadModuleAsync(ct As Threading.CancellationToken) As Task(Of SiMonModuleResult)
-        ' CopiedLoad catches and logs its own exceptions, so this task completes normally and the
-        ' module reports success even when loading failed.
+        ' CopiedLoad logs and rethrows its exceptions, so this task faults and the module does not
+        ' report success when loading failed.
         Await Task.Run(Sub() CopiedLoad())
 
         Return SiMonModuleResult.success
