@@ -145,6 +145,7 @@ Public Class RedundanzModule
         ' Stopping before starting restarts the full 10 s interval, so repeated close events do
         ' not shorten the grace period before promotion.
         _ReconnectTimer.Stop()
+        _FirstInitTimer.Stop()
         'starte reconnecttimer
         _ReconnectTimer.Start()
         redundanzClient.skipPingTimer = True
