@@ -164,7 +164,7 @@ Partial Public Class RegelModule
 
                 Dim _OK As Boolean = False
 
-                ' Retries until a worker has been started and the busy count written. Every failed
+                ' Retries until a worker has been started. Every failed
                 ' attempt is logged before the loop runs again.
                 While _OK = False
                     Try
@@ -188,15 +188,15 @@ Partial Public Class RegelModule
                         ' If a concurrent caller started this worker first, RunWorkerAsync throws
                         ' because the worker is busy, and the loop picks another one.
                         xBWRegel.RunWorkerAsync(R)
+                        _OK = True
 
                         With Macros
                             _xCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(_xCache.xNetDKBWCountRegeln, 1, Date.Now,
-                                .macroList.Where(Function(x As clsSiMonMFRBackgroundWorker)
-                                                     Return x.BWIsBusy
+                                RegelList.Where(Function(x As clsBWRegeln)
+                                                     Return x.IsBusy
                                                  End Function).Count, 0, 0D, "", False, False, Nothing, Date.MinValue)
                         End With
 
-                        _OK = True
                     Catch ex As Exception
                         LogError(ex)
                     End Try
@@ -353,8 +353,8 @@ Partial Public Class RegelModule
                            Return x.FValue
                        End Function)
 
+            Dim val As Long = 1
             For Each Det As clsRegelDetail In R.RegelDetails
-                Dim val As Long = 1
                 If _xTargetDic.Contains(Det.refDataKonfig) _
                     Or ffC.Contains(Det.refDataKonfig) _
                     Or ffCVC.Contains(Det.refDataKonfig) _
@@ -363,9 +363,8 @@ Partial Public Class RegelModule
                     If _xCache.CachedRegeln.Select(Function(x As clsRegel)
                                                        Return x.sName
                                                    End Function).Contains(Det.refDataKonfig) = False Then
-                        ' The name is a target or rule field value but belongs to no rule, so this
-                        ' rule counts as level 1.
-                        Return 1
+                        ' The name is a target or rule field value but belongs to no rule, so it
+                        ' adds no level.
                     Else
                         ' Single throws when two cached rules share this name. The exception is
                         ' logged and this rule falls back to level 1.
@@ -385,7 +384,6 @@ Partial Public Class RegelModule
                         If _xCache.CachedRegeln.Select(Function(x As clsRegel)
                                                            Return x.sName
                                                        End Function).Contains(Det.CValue) = False Then
-                            Return 1
                         Else
                             Dim FC As Long = FindRec(_xCache.CachedRegeln.Single(Function(x As clsRegel)
                                                                                      Return x.sName = Det.CValue
@@ -394,14 +392,14 @@ Partial Public Class RegelModule
                         End If
                     End If
                 End If
-                LRec.Remove(R.sName)
-                Return val
             Next
+            LRec.Remove(R.sName)
+            Return val
         Catch ex As Exception
             LogError(ex)
         End Try
 
-        ' Reached for a rule without details and after a logged exception.
+        ' Reached after a logged exception.
         Return 1
     End Function
 
