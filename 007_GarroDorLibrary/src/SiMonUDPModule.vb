@@ -242,6 +242,8 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
 
         Next
 
+        Debug.WriteLine(String.Format(_CurrentDataFormat, sb.ToString()))
+
     End Sub
 
     Private Sub ParseCurrentUdpData(currentData As List(Of UdpListenerData))
@@ -364,7 +366,7 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
         If broadcast Then
             BroadcastMessage(fullMessage)
         ElseIf messageReceiver?.Count > 0 Then
-            SendMessageToReceiver(message, messageReceiver)
+            SendMessageToReceiver(fullMessage, messageReceiver)
         End If
 
     End Sub
@@ -406,7 +408,7 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
                     ' DontRoute keeps the datagram on directly attached networks instead of
                     ' passing it to a gateway.
                     sender.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.DontRoute, 1)
-                    sender.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.IpTimeToLive, True)
+                    sender.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.IP, Net.Sockets.SocketOptionName.IpTimeToLive, True)
                     sender.EnableBroadcast = True
 
 
@@ -461,7 +463,7 @@ Public Class SiMonUDPModule : Inherits SiMonModuleBase
                     End If
 
                     sender.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.DontRoute, 1)
-                    sender.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.IpTimeToLive, True)
+                    sender.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.IP, Net.Sockets.SocketOptionName.IpTimeToLive, True)
 
                     For Each ipReceiver In messageReceiver
                         Dim hostEndpoint As Net.IPEndPoint = New Net.IPEndPoint(ipReceiver, UDP_Host_ListenPort)
