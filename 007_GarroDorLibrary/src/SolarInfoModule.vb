@@ -93,7 +93,10 @@ Public Class SolarInfoModule
 			Dim julianCentury As Double = Me.JulianCentury(julianDay)
 			Dim tmpTimeZone As Integer = CalculateTimeZone(timezone)
 
-			Return CorrSolarElevation(time, julianCentury, longitude, latitude, tmpTimeZone)
+			Dim tz As TimeZoneInfo = If(timezone, TimeZoneInfo.Local)
+			Dim stdTime As Date = time.AddMinutes(tmpTimeZone * 60 - tz.GetUtcOffset(time).TotalMinutes)
+
+			Return CorrSolarElevation(stdTime, julianCentury, longitude, latitude, tmpTimeZone)
 		Catch ex As Exception
 			LogError(ex)
 		End Try
@@ -105,7 +108,10 @@ Public Class SolarInfoModule
 			Dim julianCentury As Double = Me.JulianCentury(julianDay)
 			Dim tmpTimeZone As Integer = CalculateTimeZone(timezone)
 
-			Return SolarAzimuthAngle(time, julianCentury, longitude, latitude, tmpTimeZone)
+			Dim tz As TimeZoneInfo = If(timezone, TimeZoneInfo.Local)
+			Dim stdTime As Date = time.AddMinutes(tmpTimeZone * 60 - tz.GetUtcOffset(time).TotalMinutes)
+
+			Return SolarAzimuthAngle(stdTime, julianCentury, longitude, latitude, tmpTimeZone)
 		Catch ex As Exception
 			LogError(ex)
 		End Try
@@ -513,6 +519,9 @@ Public Class SolarInfoModule
 
 	Public Function GetDateTime(ByVal time As Double, ByVal day As Date, Optional ByVal timezone As TimeZoneInfo = Nothing) As Date?
 		Dim jDay As Double
+		If Double.IsNaN(time) Then
+			Return Nothing
+		End If
 		Try
 			If timezone Is Nothing Then
 				timezone = TimeZoneInfo.Local
@@ -523,15 +532,15 @@ Public Class SolarInfoModule
 			' join to the time passed
 			Dim actual As Double
 			' BaseUtcOffset (used by CalculateTimeZone) excludes daylight saving, so one hour is
-			' added here when the date at midnight falls in DST. On a switchover day the offset in
-			' force at midnight applies.
-			If timezone.IsDaylightSavingTime(day) Then
+			' added here when the computed time falls in DST. On a switchover day the offset in
+			' force at that time applies. The minutes of the base offset are added as well.
+			If timezone.IsDaylightSavingTime(day.AddDays(time)) Then
 				actual = 60
 			Else
 				actual = 0
 			End If
 			' time is a fraction of the day, and 60 / 60 / 24 adds 1/24 day.
-			jDay = jDay + time + actual / 60 / 24
+			jDay = jDay + time + (actual + timezone.BaseUtcOffset.Minutes) / 60 / 24
 		Catch ex As Exception
 			LogError(ex)
 		End Try
@@ -542,7 +551,7 @@ Public Class SolarInfoModule
 		Try
 			' Diferencia entre la fecha Juliana y Unix (01/01/1970), en segundos
 			Dim jul As Double = (julianDate - 2440587.5) * 86400
-			Dim UnixTime As New Date(1970, 1, 1, 0, 0, 0, 0, DateTimeKind.Utc)
+			Dim UnixTime As New Date(1970, 1, 1, 0, 0, 0, 0, DateTimeKind.Unspecified)
 			UnixTime = UnixTime.AddSeconds(jul)
 			Return UnixTime
 		Catch ex As Exception
