@@ -143,15 +143,15 @@ Public Class WebsocketConnectorModule
                     If String.IsNullOrEmpty(dkResult) Then Exit Sub
                     ' The payload is "name|value" with an optional trailing time, e.g.
                     ' "Pump1|1" gives name Pump1, value 1 and the current time. Empty segments
-                    ' are dropped before indexing.
-                    Dim dkResultSplit = dkResult.Split({"|"}, StringSplitOptions.RemoveEmptyEntries)
+                    ' are kept, so an empty value stays in its place.
+                    Dim dkResultSplit = dkResult.Split({"|"}, StringSplitOptions.None)
                     Dim dkResultName As String = dkResultSplit(0)
                     Dim dkResultValue = dkResultSplit(1)
                     Dim dkDateTime As Date = DateTime.Now
                     ' Only used when there are more than two parts. If the last part does not
-                    ' parse, TryParse sets dkDateTime to Date.MinValue, not to the current
+                    ' parse, dkDateTime falls back to the current
                     ' time.
-                    If dkResultSplit.Count > 2 Then Date.TryParse(dkResultSplit.Last, dkDateTime)
+                    If dkResultSplit.Count > 2 AndAlso Not Date.TryParse(dkResultSplit.Last, dkDateTime) Then dkDateTime = DateTime.Now
                     Dim matchingDK As clsDataKonfig = Nothing
                     ' Reads are matched by the remote name, but the local datapoint is looked
                     ' up by DKNewName when set. With read-all, an unlisted name is looked up
@@ -260,6 +260,7 @@ Public Class WebsocketConnectorModule
 
             If dkInstance Is Nothing Then Continue For
 
+            Try
             Select Case dkInstance.valuetyp
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), Integer.Parse(returnedDK.LastValue), 0, 0.0, "", True)
@@ -274,6 +275,9 @@ Public Class WebsocketConnectorModule
                 Case clsDataKonfig.DataKonfigTyp._DateTime
                     CacheInstance.xNetDB.SchreibeDataWert2DB_ByDataKonfig(dkInstance, dkInstance.valuetyp, returnedDK.lastvalueupdate(True, DateTimeKind.Local), 0, 0, 0.0, "", True, False, Nothing, DateTime.Parse(returnedDK.LastValue))
             End Select
+            Catch ex As Exception
+                LogError(ex)
+            End Try
         Next
     End Sub
 
