@@ -546,6 +546,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
             'DK adden
             DKCacheAdd(Ret)
         Catch ex As Exception
+            LogError(ex, False, False)
             Ret = Nothing
         End Try
         Return Ret
