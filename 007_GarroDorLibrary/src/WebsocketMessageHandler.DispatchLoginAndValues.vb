@@ -260,7 +260,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         End If
 
         'Datetime
-        Dim valueDate As DateTime
+        Dim valueDate As DateTime = DateTime.Now
         If messageData.ContainsKey("dt") Then
             If DateTime.TryParse(messageData("dt").ToString, valueDate) = False Then valueDate = DateTime.Now
         End If
