@@ -334,7 +334,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
             Dim fromDate As DateTime = Nothing
             Dim toDate As DateTime = DateTime.MaxValue
 
-            ' A parse failure is only logged and the request goes on. The parts are parsed in
+            ' A parse failure is logged and the request ends without starting a worker. The parts are parsed in
             ' order, so if the from date fails, the to date also keeps its default of
             ' DateTime.MaxValue.
             Try
@@ -344,6 +344,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
             Catch ex As Exception
                 LogError(ex, False, False)
+                Return
 
             End Try
 
@@ -488,6 +489,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
             Catch ex As Exception
                 LogError(ex, False, False)
+                Return
 
             End Try
 
@@ -528,6 +530,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
                 Catch ex As Exception
                     LogError(ex, False, False)
+                    Return
 
                 End Try
 
