@@ -24,6 +24,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         ' 1. SAVING
         Dim incomingToken As JToken = Nothing
         ' Without a "v" value the handler does nothing and sends no import count.
+        Try
         If messageArgs.MyData.TryGetValue("v", incomingToken) Then
 
                 ' first deserialize into local collection
@@ -76,6 +77,9 @@ Partial Public MustInherit Class WebsocketMessageHandler
                 messageArgs.MyAnswer = Nothing
 
             End If
+        Catch ex As Exception
+            LogInfo($"[{NameOf(CreateDKFromWS)}] Failed to write datakonfigs to database: {ex.Message}", False, False)
+        End Try
 ' Early exits jump here and skip the import-count message and the client push.
 finish:
     End Sub
