@@ -220,6 +220,7 @@ Public Class WetterSammlerModule
             Dim dl As Double = 0
             Dim gr As Double = 0
             Dim hr As Double = 0
+            SyncLock _WeatherList
             _WeatherList.Clear()
             ' GetWeather takes latitude first, then longitude.
             _WeatherList.AddRange(GetWeather(oCache.xNetDKWetterLat.LastValue, oCache.xNetDKWetterLong.LastValue))
@@ -282,6 +283,7 @@ Public Class WetterSammlerModule
                 End If
 
             Next
+            End SyncLock
 
         Catch ex As Exception
             LogError(ex)
@@ -304,6 +306,7 @@ Public Class WetterSammlerModule
             Dim dl As Double = 0
             Dim gr As Double = 0
             Dim hr As Double = 0
+            SyncLock _WeatherList
             _WeatherList.Clear()
             ' GetWeather takes latitude first, although this method's own parameters list
             ' longitude first.
@@ -398,6 +401,7 @@ Public Class WetterSammlerModule
                 oCache.xNetDB.schreibeDataWert2DB(oCache.PressName & Daystamp, clsDataKonfig.DataKonfigTyp._Numeric, de.RealDate, 0, 0, ldr)
 
             Next
+            End SyncLock
         Catch ex As Exception
             LogError(ex)
         End Try
