@@ -324,6 +324,7 @@ Partial Public Class clsCache
                                                         .sName = _sName,
                                                         .ID = -1337
                                                     })
+                        Try
 
                         If bez = "" Then bez = _sName
 
@@ -371,6 +372,11 @@ Partial Public Class clsCache
                         ' Clients are notified for temporary and stored data points alike, still
                         ' inside the lock.
                         Call DirectCast(GetModule(SiMonModuleID.HostWebSocket), WebSocketModule).PushSingleDKToClients(myDK)
+                        Catch
+                            Dim myPlaceholder As clsDataKonfig = Nothing
+                            If NewDKCacheDictionary.TryGetValue(_sName, myPlaceholder) AndAlso myPlaceholder.ID = -1337 Then NewDKCacheDictionary.TryRemove(_sName, myPlaceholder)
+                            Throw
+                        End Try
 
                     End SyncLock
                 End If
@@ -387,7 +393,7 @@ Partial Public Class clsCache
 
     ''' <summary>
     ''' The value goes into the argument slot matching the data point's type and the other slots get
-    ''' zeros. notnull and unknown types write nothing. Errors are swallowed without logging.
+    ''' zeros. notnull and unknown types write nothing. Errors are logged and not rethrown.
     ''' </summary>
     Public Sub SchreibeFunctionFrMacroDK(ByRef mydk As clsDataKonfig, myWert As Object)
         Try
@@ -420,7 +426,7 @@ Partial Public Class clsCache
 
 
         Catch ex As Exception
-            'nichts
+            LogError(ex)
 
         End Try
 
