@@ -306,7 +306,7 @@ Partial Public Class clsCache
                         Using udpSender As New UdpClient(New IPEndPoint(bip, SourcePort))
                             udpSender.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
                             udpSender.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.DontRoute, 1) ' 1 -> True / 0 -> False
-                            udpSender.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
+                            udpSender.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.IpTimeToLive, True)
 
                             udpSender.EnableBroadcast = True
 
@@ -330,7 +330,7 @@ Partial Public Class clsCache
                 Using udpSender As New UdpClient(New IPEndPoint(IPAddress.Parse(LocalIP), SourcePort))
                     udpSender.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
                     udpSender.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.DontRoute, 1) ' 1 -> True / 0 -> False
-                    udpSender.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
+                    udpSender.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.IpTimeToLive, True)
 
                     udpSender.EnableBroadcast = True
 
