@@ -90,7 +90,7 @@ Partial Public Class clsCache
         Dim dummy = CachedMacros.FirstOrDefault(Function(x) x.sName = macro)
         If IsNothing(dummy) Then Return False
 
-        Return DBWregisterMacroTrigger(dk, dummy)
+        Return DBWregisterMacroTrigger(dk, dummy, skipIfRegistered)
     End Function
 
     Public Overrides Function DBWregisterMacroTrigger(dk As String, macro As clsMacro, Optional skipIfRegistered As Boolean = True) As Boolean
@@ -99,7 +99,7 @@ Partial Public Class clsCache
         Dim dummy As clsDataKonfig = Nothing
         ' A DK name that is not in the data config cache returns False.
         If xNetDB._newDataConfigCache.TryGetValue(dk, dummy) Then
-            Return DBWregisterMacroTrigger(dummy, macro)
+            Return DBWregisterMacroTrigger(dummy, macro, skipIfRegistered)
         End If
 
         Return False
@@ -113,7 +113,7 @@ Partial Public Class clsCache
         If IsNothing(dummy) Then Return False
         Dim dummy_DataKonfig As clsDataKonfig = Nothing
         If xNetDB._newDataConfigCache.TryGetValue(dk, dummy_DataKonfig) Then
-            Return DBWregisterMacroTrigger(dummy_DataKonfig, dummy)
+            Return DBWregisterMacroTrigger(dummy_DataKonfig, dummy, skipIfRegistered)
         End If
 
         Return False
