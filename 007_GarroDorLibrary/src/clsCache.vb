@@ -415,6 +415,9 @@ Partial Public Class clsCache
                                     meldungsText = meldungsText.Remove(CInt(startPos), CInt(endPos - startPos + 1))
                                     meldungsText = meldungsText.Insert(CInt(startPos), "$DataKonfig:" & dkName & "$")
                                 End If
+                            Else
+                                meldungsText = meldungsText.Remove(CInt(startPos), CInt(endPos - startPos + 1))
+                                meldungsText = meldungsText.Insert(CInt(startPos), "$DataKonfig:" & dkName & "$")
                             End If
                         Else
                             Dim valueDK As clsDataKonfig = Nothing
