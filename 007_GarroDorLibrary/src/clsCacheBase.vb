@@ -66,7 +66,7 @@ Partial Public Class clsCache
         xNetDKPush.Bez = "Push"
         ' This sName has no "@" prefix, unlike most points here. Lookups must use "Push" exactly.
         xNetDKPush.sName = "Push"
-        xNetDKPush.lastvalueint = DateTime.Now.Year
+        xNetDKPush.lastvaluetext = ""
         xNetDKPush.valuetyp = clsDataKonfig.DataKonfigTyp._String
         DKCacheAdd(xNetDKPush, False)
 
@@ -577,7 +577,7 @@ Partial Public Class clsCache
         xNetDKDebuggerMQTT.ToRefresh = 0
         xNetDKDebuggerMQTT.history = 0
         xNetDKDebuggerMQTT.Bez = "DebuggerMQTT"
-        xNetDKDebuggerMQTT.sName = "@DebuggerMQTTt"
+        xNetDKDebuggerMQTT.sName = "@DebuggerMQTT"
         xNetDKDebuggerMQTT.lastvaluebool = tmp10
         xNetDKDebuggerMQTT.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerMQTT, False)
