@@ -80,7 +80,7 @@ Public Class clsNModbusItem
             Case ModbusDataType.BoolCoded
                 Me.NumberOfPoints = configItem.NumberOfPoints * DKs.Count
                 If Me.NumberOfPoints = 0 Then Me.NumberOfPoints = DKs.Count
-                Me.NumberOfWords = Me.NumberOfPoints
+                Me.NumberOfWords = Me.NumberOfPoints \ DKs.Count
             Case Else
                 Me.NumberOfPoints = DKs.Count
                 Me.NumberOfWords = 1
@@ -119,8 +119,8 @@ Friend Class clsNModbusReadItem
             Else
                 result = DirectCast(Me._HostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule).BytesToValue(values, Me.RegDataFormat, Me.CrossRegDataFormat, Me.DataType, Me.NumberOfWords, j)
                 DirectCast(Me._HostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule).WriteValue2DB(myDK, result, Me.Faktor)
-                j += Me.NumberOfWords
             End If
+            j += Me.NumberOfWords
         Next
     End Sub
 End Class
@@ -243,13 +243,12 @@ Friend Class clsNModbusWriteItem 'für Masterklasse
                                         End If
                                     End If
 
-                                    ' Inside the Try: after a failed write the address does not
-                                    ' advance, so the next DK goes to the same address.
-                                    myAddress += Me.NumberOfWords
                                     Me.CycleCountDown = Me.CyclesIntervalWrite
                                 Catch ex As Exception
                                     LogError(ex, False, False)
                                 End Try
+                                ' Advances even when the write failed.
+                                myAddress += Me.NumberOfWords
                         End Select
                     Next
                 End If
