@@ -99,6 +99,9 @@ Public Module VBAssemblyCreator
             For Each currentAssembly In referencedAssemblies
                 AddAssemblyToReferences(assembliesCollection, currentAssembly)
             Next
+            For Each currentAssembly In totalAssemblies.Values
+                AddAssemblyToReferences(assembliesCollection, currentAssembly)
+            Next
 
             'Create list of compile references
             Dim compileReferences = assembliesCollection.Values.Where(Function(x) x.HasReference) _
@@ -209,6 +212,7 @@ Public Module VBAssemblyCreator
             ' Add cannot hit a duplicate key, because the name was put into the checked set
             ' before loading.
             assembliesWeFound.Add(referencedAssemblyNameWithoutVersion, foundAssembly)
+            FindAssembliesRecursively(assembliesWeFound, assembliesWeAlreadyChecked, foundAssembly)
         Next
     End Sub
 
