@@ -88,14 +88,18 @@ Partial Public Class SQLDBHandlingSQLServer
 				Dim _params As New List(Of DbParameter)
 				Dim _MissingWhereValue As Boolean = False
 				' The WHERE clause and its parameters are added only when generation succeeded and
-				' no identifier value was missing.
+				' gave a clause. Otherwise the item is skipped, so no update runs without WHERE.
 				If Me.GenerateWhereString(input.IdentifierInformationUpdate, dk, "IdfU", _where, _params, _MissingWhereValue) Then
 
-					If (Not _MissingWhereValue) Then
+					If (Not _MissingWhereValue) AndAlso _where <> "" Then
 						sb.Append(_where)
 						_sql_holder.Command.Parameters.AddRange(_params.ToArray)
+					Else
+						Continue For
 					End If
 
+				Else
+					Continue For
 				End If
 
 				_sql_holder.Command.CommandText = sb.ToString
@@ -146,11 +150,15 @@ Partial Public Class SQLDBHandlingSQLServer
 			Dim _MissingWhereValue As Boolean = False
 			If Me.GenerateWhereString(input.IdentifierInformationDelete, dk, "IdfD", _where, _params, _MissingWhereValue) Then
 
-				If (Not _MissingWhereValue) Then
+				If (Not _MissingWhereValue) AndAlso _where <> "" Then
 					sb.Append(_where)
 					_sql_holder.Command.Parameters.AddRange(_params.ToArray)
+				Else
+					Continue For
 				End If
 
+			Else
+				Continue For
 			End If
 
 			_sql_holder.Command.CommandText = sb.ToString
