@@ -292,6 +292,7 @@ Public Class SQLDBHandlingSQLServer
         ' of clsExport untouched.
         Dim listExports As New ObservableCollection(Of clsExport)
         Dim cmd As New SqlClient.SqlCommand
+        Dim result As SqlClient.SqlDataReader = Nothing
 
         Try
 
@@ -300,7 +301,7 @@ Public Class SQLDBHandlingSQLServer
             cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             ' The reader stays open while LoadExportDataKonfigs runs once per row, each time
             ' on a separate connection.
-            Dim result As SqlClient.SqlDataReader = cmd.ExecuteReader
+            result = cmd.ExecuteReader
 
             While result.Read
                 Dim Exp As New clsExport
@@ -326,7 +327,7 @@ Public Class SQLDBHandlingSQLServer
             ' After an exception the list holds the exports read so far, not an empty list.
             LogError(ex, True, False)
         Finally
-            ReleaseSQLObjects(cmd.Connection, cmd, Nothing)
+            ReleaseSQLObjects(cmd.Connection, cmd, result)
         End Try
         Return listExports
 
