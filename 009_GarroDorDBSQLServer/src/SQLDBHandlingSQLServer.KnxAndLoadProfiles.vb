@@ -234,10 +234,10 @@ Partial Public Class SQLDBHandlingSQLServer
 
             Dim ir As Integer = 0
 
-            ' The update matches on REFNET alone, so every read point row of that gateway gets
-            ' these values and ir counts all of them. The insert runs only when the gateway
-            ' has no read point row yet.
-            cmdNew.CommandText = "UPDATE TCONFIGKNXR SET REFNET=@refnet, ADDRESS=@address, KNXTYP=@knxtyp, REFDK=@refdk, DOREQUEST=@dorequest where REFNET=@refnet"
+            ' The update matches on REFNET and REFDK, so only the read point of that data
+            ' point on that gateway gets these values. The insert runs only when no such
+            ' read point row exists yet.
+            cmdNew.CommandText = "UPDATE TCONFIGKNXR SET REFNET=@refnet, ADDRESS=@address, KNXTYP=@knxtyp, REFDK=@refdk, DOREQUEST=@dorequest where REFNET=@refnet AND REFDK=@refdk"
             cmdNew.Parameters.Clear()
             cmdNew.Parameters.AddWithValue("@refnet", knxRead.refNet)
             cmdNew.Parameters.AddWithValue("@address", knxRead.address)
@@ -269,9 +269,9 @@ Partial Public Class SQLDBHandlingSQLServer
 
             Dim ir As Integer = 0
 
-            ' As with read points, the update matches on REFNET alone and overwrites every
-            ' write point row of that gateway.
-            cmdNew.CommandText = "UPDATE TCONFIGKNXW SET REFNET=@refnet, ADDRESS=@address, KNXTYP=@knxtyp, REFDK=@refdk where REFNET=@refnet"
+            ' As with read points, the update matches on REFNET and REFDK and overwrites
+            ' only the write point of that data point on that gateway.
+            cmdNew.CommandText = "UPDATE TCONFIGKNXW SET REFNET=@refnet, ADDRESS=@address, KNXTYP=@knxtyp, REFDK=@refdk where REFNET=@refnet AND REFDK=@refdk"
             cmdNew.Parameters.Clear()
             cmdNew.Parameters.AddWithValue("@refnet", knxWrite.refNet)
             cmdNew.Parameters.AddWithValue("@address", knxWrite.address)
