@@ -83,9 +83,9 @@ Partial Public Class SQLDBHandlingSQLServer
                 ' The SName is bound as a parameter, so any characters in a master name reach the
                 ' query as data.
                 cmdReadAddr.Parameters.AddWithValue("@sname", actModbusMaster.SName)
-                ' The outer reader is still open on cmd's connection, so the address queries for
-                ' each master run on a connection of their own.
-                cmdReadAddr.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
+                ' The outer reader is still open on cmd's connection, so the address queries run
+                ' on a second connection, shared by all masters.
+                If cmdReadAddr.Connection Is Nothing Then cmdReadAddr.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
 
                 readerReadAddr = cmdReadAddr.ExecuteReader
 
@@ -512,13 +512,13 @@ Partial Public Class SQLDBHandlingSQLServer
             End If
 
             ' DK rows are deleted only when the loaded slave holds at least one DK address.
-            If Not modbusSlave.DKAddrs.Count = 0 Then
+            If modbusSlave.DKAddrs Is Nothing OrElse Not modbusSlave.DKAddrs.Count = 0 Then
                 'if DK-addresses exist then delete them too
                 cmd.CommandText = "DELETE FROM TCONFIGNMODBUSSLAVEDKADDR WHERE REFSNAME = @refsname"
 
                 cmd.Parameters.Clear()
                 'Hint: DK-addresses have this own SName that is different from the Slave; other tables refer to the slave
-                cmd.Parameters.AddWithValue("@refsname", modbusSlave.DKAddrs(0).RefSName)
+                cmd.Parameters.AddWithValue("@refsname", If(modbusSlave.DKAddrs Is Nothing, modbusSlave.SName, modbusSlave.DKAddrs(0).RefSName))
 
                 tmpintSingle = cmd.ExecuteNonQuery
                 If tmpintSingle = 0 Then
