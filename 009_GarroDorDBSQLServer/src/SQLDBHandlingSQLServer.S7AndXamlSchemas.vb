@@ -93,9 +93,9 @@ Partial Public Class SQLDBHandlingSQLServer
 
             iCount += iRet
 
-            ' A failed child write returns -1. It is added only when positive, so a child
-            ' failure lowers nothing and is visible only in the log.
+            ' A failed child write returns -1, which ends the save with -1.
             iRet = schreibeS7WriteConfig(S7Main.WriteConfigs)
+            If iRet < 0 Then Return -1
             If S7Main.WriteConfigs.Count > 0 Then
                 If iRet > 0 Then
                     iCount += iRet
@@ -113,6 +113,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' schreibeS7ReadBase and schreibeS7ReadSub matches nothing, and each entry is
             ' inserted fresh.
             iRet = schreibeS7ReadBase(S7Main.ReadConfigs)
+            If iRet < 0 Then Return -1
             If S7Main.ReadConfigs.Count > 0 Then
                 If iRet > 0 Then
                     iCount += iRet
@@ -168,7 +169,7 @@ Partial Public Class SQLDBHandlingSQLServer
         End Try
     End Function
     ''' <summary>
-    ''' Upserts each read base, matched on refsName only, and then writes its sub configs.
+    ''' Upserts each read base, matched on refsName plus dbnumber, and then writes its sub configs.
     ''' Returns the affected row count or -1. A -1 from a sub write is left out of the count,
     ''' not propagated.
     ''' </summary>
@@ -178,7 +179,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             mycommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
-            Dim sqlCMDUpdate As String = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName"
+            Dim sqlCMDUpdate As String = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName and dbnumber=@dbnumber"
             Dim sqlCMDInsert As String = "INSERT INTO TS7ReadBase (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)"
             For Each oReadBase In ReadBase
                 mycommand.CommandText = sqlCMDUpdate
@@ -308,7 +309,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             LogError(ex)
         Finally
-            ReleaseSQLObjects(mycommand.Connection, mycommand, Nothing)
+            ReleaseSQLObjects(mycommand.Connection, mycommand, myDatareader)
         End Try
         Return mySchemataXAML
     End Function
@@ -378,8 +379,8 @@ Partial Public Class SQLDBHandlingSQLServer
                 If Not IsDBNull(myDatareader("bXAML")) Then
 
                     output = myDatareader("bXAML").ToString()
-                    ' _titel is passed on to the recursive call below, so after an include it
-                    ' holds that included schema's bez.
+                    ' The recursive call below gets its own title variable, so _titel keeps
+                    ' the requested schema's bez.
                     _titel = myDatareader("bez").ToString()
 
                     Dim sToInclude As String = ""
@@ -387,6 +388,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     Dim SchemaTagStart As Integer
                     Dim sIncludeSch As String = ""
                     Dim sReplace As String = ""
+                    Dim sIncludeTitel As String = ""
                     SchemaTagStart = output.IndexOf("<SimonVis:simonInclude")
                     Dim SchemaTagEnd As Integer = 0
                     ' Only a match at index greater than 0 is expanded, so the loop stops when
@@ -412,7 +414,7 @@ Partial Public Class SQLDBHandlingSQLServer
                             ' attribute value.
                             SchemaTagEnd = sToInclude.IndexOf("""", SchemaTagStart + 15)
                             sIncludeSch = sToInclude.Substring(SchemaTagStart + 15, SchemaTagEnd - SchemaTagStart - 15)
-                            sSchemaInclude = LoadSchemaXAMLBySName(sIncludeSch, _titel)
+                            sSchemaInclude = LoadSchemaXAMLBySName(sIncludeSch, sIncludeTitel)
 
                             SchemaTagStart = sToInclude.IndexOf("ReplaceTag=""")
                             If SchemaTagStart > 0 Then
