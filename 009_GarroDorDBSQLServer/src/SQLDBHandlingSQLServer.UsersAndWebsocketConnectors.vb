@@ -110,9 +110,9 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             cmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
             If User.ID = 0 Then
-                cmd.CommandText = "INSERT INTO TUser (benutzername,startupSchema,UserXamlTag,PasswortHash,HashSalt,HashIterations) VALUES (@benutzername,@startupSchema,@UserXamlTag,@PasswortHash,@HashSalt,@HashIterations) RETURNING id"
+                cmd.CommandText = "INSERT INTO TUser (benutzername,startupSchema,UserXamlTag,PasswortHash,HashSalt,HashIterations) OUTPUT INSERTED.id VALUES (@benutzername,@startupSchema,@UserXamlTag,@PasswortHash,@HashSalt,@HashIterations)"
             Else
-                cmd.CommandText = "UPDATE TUser SET benutzername=@benutzername, startupSchema=@startupSchema,UserXamlTag=@UserXamlTag,PasswortHash=@PasswortHash,HashSalt=@HashSalt,HashIterations=@HashIterations where ID=@ID RETURNING id"
+                cmd.CommandText = "UPDATE TUser SET benutzername=@benutzername, startupSchema=@startupSchema,UserXamlTag=@UserXamlTag,PasswortHash=@PasswortHash,HashSalt=@HashSalt,HashIterations=@HashIterations OUTPUT INSERTED.id where ID=@ID"
             End If
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@Benutzername", User.Benutzername)
