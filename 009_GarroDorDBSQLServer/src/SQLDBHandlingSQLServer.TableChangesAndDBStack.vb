@@ -344,9 +344,9 @@ Partial Public Class SQLDBHandlingSQLServer
                 ' below their caps. With three parameters per item, 699 items hold 2097
                 ' parameters; the 700th would reach 2100, so the block runs first and that item
                 ' opens the next one.
-                If ExecuteBlockMaxLength > currentBlockTotalLength + currentItem.GetFullLength AndAlso
+                If currentBlockStatements = 0 OrElse (ExecuteBlockMaxLength > currentBlockTotalLength + currentItem.GetFullLength AndAlso
                     ExecuteBlockGroupCount > currentBlockStatements AndAlso
-                    ExecuteBlockMaxParams > cmd.Parameters.Count + currentItem.params.Count Then
+                    ExecuteBlockMaxParams > cmd.Parameters.Count + currentItem.params.Count) Then
                     'CurrentBlock passt noch
 
                 Else
@@ -381,6 +381,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             ' The last block is executed after the loop, since the loop only flushes when an item
             ' no longer fits.
+            If currentBlockStatements = 0 Then Return 1
             Block.AppendLine(StatementBlock.ToString)
             Block.AppendLine("End")
             cmd.CommandText = Block.ToString
