@@ -62,14 +62,14 @@ Partial Public Class SQLDBHandlingSQLServer
 
                 For Each cfgitem In clist
                     ' The column name goes in unquoted, so the subquery matches each row's own DK
-                    ' or REFSNAME value against TDATAKONFIG.SNAME. A row with no match gets NULL
+                    ' or REFSNAME value against TDATAKONFIG.SNAME. A row with no match keeps 1
                     ' as its factor. More than one match raises an error, which ends the loop and
                     ' leaves the remaining tables at factor 1.
                     Dim selquery = String.Format("(SELECT DEZIMALEN FROM TDATAKONFIG WHERE SNAME={0})", cfgitem.Item2)
                     Dim newquery = String.Format(cfgitem.Item3, selquery)
-                    ' This has no WHERE clause, so it overwrites every row's FAKTOR, including the
-                    ' 1 written above.
-                    Dim updquery = String.Format("UPDATE {0} SET FAKTOR=({1})", cfgitem.Item1, newquery)
+                    ' This has no WHERE clause, so it overwrites every row's FAKTOR; a NULL result
+                    ' falls back to the 1 written above.
+                    Dim updquery = String.Format("UPDATE {0} SET FAKTOR=ISNULL(({1}),1)", cfgitem.Item1, newquery)
                     DoExecuteNonQuery(updquery)
                 Next
 
@@ -139,7 +139,7 @@ Partial Public Class SQLDBHandlingSQLServer
             Try
                 output = 1
                 output += DoExecuteNonQuery($"ALTER TABLE TCONFIGBACNETTRANSPORT ADD BBMD varchar(50)")
-                output = 0
+                output = Math.Min(output, 0)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
@@ -404,7 +404,7 @@ Partial Public Class SQLDBHandlingSQLServer
             Case clsDataKonfig.DataKonfigTyp._XAML
                 Return "ntext"
             Case clsDataKonfig.DataKonfigTyp._DateTime
-                Return "timespan"
+                Return timestampFunction
             Case Else
                 Return ""
         End Select
