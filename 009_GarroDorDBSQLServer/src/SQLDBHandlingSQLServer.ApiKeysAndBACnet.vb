@@ -160,14 +160,14 @@ End Function
                 "validfrom=@validfrom, validto=@validto, apikey=@apikey, access=@access where id=@id"
             jobCommand.Parameters.Clear()
             jobCommand.Parameters.AddWithValue("@id", key.ID)
-            jobCommand.Parameters.AddWithValue("@name", key.SName)
-            jobCommand.Parameters.AddWithValue("@description", key.Description)
+            jobCommand.Parameters.AddWithValue("@name", If(CObj(key.SName), DBNull.Value))
+            jobCommand.Parameters.AddWithValue("@description", If(CObj(key.Description), DBNull.Value))
             ' Stored as 1/0 so the read side's "<> 0" check maps it back to the same flag.
             jobCommand.Parameters.AddWithValue("@isactive", If(key.IsActive, 1, 0))
             jobCommand.Parameters.AddWithValue("@validfrom", key.ValidFrom)
             jobCommand.Parameters.AddWithValue("@validto", key.ValidTo)
             jobCommand.Parameters.AddWithValue("@apikey", key.Key)
-            jobCommand.Parameters.AddWithValue("@access", key.Access)
+            jobCommand.Parameters.AddWithValue("@access", If(CObj(key.Access), DBNull.Value))
             jobCommand.Connection = GetNewSqlConnection(DBConnectionType.Config, True)
 
             ' Zero affected rows means no row has this id, for example a new key whose ID is still
