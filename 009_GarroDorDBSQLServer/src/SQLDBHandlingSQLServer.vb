@@ -159,7 +159,8 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Typ As clsDataKonfig.DataKonfigTyp
 
         Try
-            com.CommandText = "SELECT List(datum||'$'||wert, '#') AS ResultString"
+            If Bis = Nothing Then Bis = Date.MaxValue
+            com.CommandText = "SELECT STUFF((SELECT '#' + CONVERT(NVARCHAR(30), datum, 121) + '$' + CONVERT(NVARCHAR(4000), Wert2) FROM (SELECT datum"
             Dim CustomDatumWert As String = ""
             Select Case getValueTypDataKonfigFromID(ID)
                 Case clsDataKonfig.DataKonfigTyp._Integer
@@ -171,11 +172,13 @@ Partial Public Class SQLDBHandlingSQLServer
                 Case clsDataKonfig.DataKonfigTyp._String
                     com.CommandText &= " " & CustomDatumWert & ",Wert as Wert2 FROM TDataWerteText"
                 Case clsDataKonfig.DataKonfigTyp._DateTime
-                    com.CommandText &= " " & CustomDatumWert & ",Wert as Wert2 FROM TDataWerteDateTime"
+                    com.CommandText &= " " & CustomDatumWert & ",CONVERT(NVARCHAR(30), Wert, 121) as Wert2 FROM TDataWerteDateTime"
             End Select
-            com.CommandText &= " WHERE refID=@ID"
+            com.CommandText &= " WHERE refID=@ID AND (datum BETWEEN @Von AND @Bis)) AS t FOR XML PATH(''), TYPE).value('.', 'NVARCHAR(MAX)'), 1, 1, '') AS ResultString"
             com.Parameters.Clear()
             com.Parameters.AddWithValue("@ID", ID)
+            com.Parameters.Add("@Von", SqlDbType.DateTime2).Value = Von
+            com.Parameters.Add("@Bis", SqlDbType.DateTime2).Value = Bis
             com.Connection = GetNewSqlConnection(DBConnectionType.history, True)
             dr = com.ExecuteReader
 
