@@ -263,7 +263,8 @@ Partial Public Class DiagramBase
     ''' The base only marks the legend entry; hiding the plotted series itself is left to overrides.
     ''' </summary>
     Protected Overridable Sub SwitchSeriesVisibility(ByVal seriesWrapper As clsDiagramSeriesWrapper, ByVal isHidden As Boolean)
-        seriesWrapper.LegendEntry.IsCurrentlyHidden = isHidden
+        Dim entry As clsDiagramLegendEntry = seriesWrapper.LegendEntry
+        If entry IsNot Nothing Then entry.IsCurrentlyHidden = isHidden
     End Sub
     Protected Overridable Sub ChangeHighlightItemColor(ByVal clsDiagramSeriesWrapper As clsDiagramSeriesWrapper, ByVal colorBrush As SolidColorBrush)
     End Sub
