@@ -25,7 +25,7 @@ Public Class GlobalResourceService
     End Sub
 
     Public Sub CheckForGlobalResources() Implements IGlobalResourceService.CheckForGlobalResources
-        ' Every exception is caught and dropped, so this method never throws to its caller.
+        ' Every exception is caught and logged, so this method never throws to its caller.
         Try
             'Search for a particular schema: "_GlobalResources". This schema will contain a ResourceDictionary, which needs to be added to the global resources.
             Dim _schema As clsSchemaXAML = _Cache.CachedSchemaXAML.FirstOrDefault(Function(s) String.Equals(s.sName, "_GlobalResources", StringComparison.InvariantCultureIgnoreCase))
@@ -61,9 +61,9 @@ Public Class GlobalResourceService
                 For Each key In resourceDictionary.Keys
                     ' Existing keys are removed first because Add throws on a duplicate key, so a
                     ' later save replaces the old entries.
-                    If Application.Current.Resources.Contains(key) Then Application.Current.Resources.Remove(key)
                     ' Only string keys are copied into the global resources.
                     If Not key.GetType = GetType(String) Then Continue For
+                    If Application.Current.Resources.Contains(key) Then Application.Current.Resources.Remove(key)
                     Application.Current.Resources.Add(key, resourceDictionary(key))
                 Next
                 ' This count also includes keys that were skipped.
@@ -73,6 +73,7 @@ Public Class GlobalResourceService
             End If
         Catch ex As Exception
             'Can't do anything about this anyways
+            Logging.LogError(ex)
         End Try
     End Sub
 
