@@ -255,8 +255,8 @@ Partial Public Class LineChart
             ' and is now restored.
             RemoveHighlights()
 
-            Dim minX = data.Min(Function(x) x.Datum)
-            Dim maxX = data.Max(Function(x) x.Datum)
+            Dim minX = If(data.Count > 0, data.Min(Function(x) x.Datum), DateTime.MinValue)
+            Dim maxX = If(data.Count > 0, data.Max(Function(x) x.Datum), DateTime.MaxValue)
 
             ' Set dates from the settings override the range taken from the data.
             AdjustMinAndMaxDatesForSettings(minX, maxX)
@@ -544,7 +544,7 @@ Partial Public Class LineChart
             ' zooms nothing.
             _SelectionStartPoint = pos
             _SelectionEndPoint = pos
-            SelectionGrid.Margin = New Thickness(pos.X, 0, 0, 0)
+            SelectionGrid.Margin = New Thickness(pos.X, 20, 0, 20)
             SelectionGrid.Width = 0
             SelectionGrid.Fill = ColorParser.ParseStringColorToBrush("LimeGreen", CByte(128))
             SelectionGrid.Visibility = Visibility.Visible
@@ -597,7 +597,7 @@ Partial Public Class LineChart
                     Dim selectionWidth = pos.X - _SelectionStartPoint.X
                     SelectionGrid.Width = selectionWidth
                 ElseIf pos.X < _SelectionStartPoint.X Then
-                    SelectionGrid.Margin = New Thickness(pos.X, 0, 0, 0)
+                    SelectionGrid.Margin = New Thickness(pos.X, 20, 0, 20)
                     SelectionGrid.Width = _SelectionStartPoint.X - pos.X
                 End If
 
