@@ -61,7 +61,9 @@ Public Class PieChart
         Dim newSeriesEntry As New clsDiagramSeriesWrapper With {.DK = dk, .DKSName = sname, .Series = _PieSeries, .LegendEntry = legendEntry}
         DiagramSeries.Add(sname, newSeriesEntry)
 
-        _PieSliceCollection.Add(diagdk, currentSlice)
+        SyncLock _PieSliceCollectionLock
+            _PieSliceCollection.Add(diagdk, currentSlice)
+        End SyncLock
 
         ' Added straight to the series, hidden items included with value 0. The next Redraw drops
         ' the hidden ones.
@@ -129,7 +131,9 @@ Public Class PieChart
             Exit Sub
         End If
 
-        _PieSliceCollection(diagdk) = currentSlice
+        SyncLock _PieSliceCollectionLock
+            _PieSliceCollection(diagdk) = currentSlice
+        End SyncLock
 
         'Updating legend
         Dim newSeriesEntry As clsDiagramSeriesWrapper = DiagramSeries(dksname)
