@@ -8,7 +8,7 @@ Imports SiMon_Languages
 
 Public Class SiMonXamlLoader
     Private ReadOnly _XamlReader As XamlReader = New XamlReader()
-    Private ReadOnly _XamlReplacer As RegexXamlReplacer
+    Private ReadOnly _XamlReplacer As IXamlReplacer
     Private ReadOnly _SchemaProvider As XamlSchemaProvider
     Private _IsCacheable As Boolean = True
 
@@ -115,8 +115,9 @@ Public Class SiMonXamlLoader
         Next
 
         Dim msgList As List(Of String) = _XamlReplacer.GetErrorMessages()
-        If msgList Is Nothing OrElse msgList.Count > 0 Then
+        If msgList IsNot Nothing AndAlso msgList.Count > 0 Then
             For Each msg As String In msgList
+                Logging.LogError(New Exception(msg))
             Next
         End If
         ' Messages are cleared so they do not carry over into the next load.
