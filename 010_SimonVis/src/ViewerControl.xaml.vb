@@ -475,7 +475,7 @@ Public Class ViewerControl
 
         Try
             ' cache only could e filled in case the viewer runs INSIDE VS. Otherwise we have a another instance of cache running inside the HOST part
-            If cache Is Nothing Then
+            If cache IsNot Nothing Then
                 ' in case we start the viewer from inside SS, a common ciphersalt will be used. After "login", the original ciphersalt will be  loaded from the host, and thus replated in cache update
 
                 '' cryptwithsalt is used to be able to read it after restart
