@@ -760,10 +760,12 @@ Public Class XamlDisplay
                                                             True)
             ' Passed as a pop-out, so that display never caches its schema. It shares this
             ' control's cache, replacer, providers and version.
-            subWindow.Content = New XamlDisplay(_Cache, schemaName, replaceColl.ToArray, True, False, simonDialogService, False, True,
+            Dim subDisplay = New XamlDisplay(_Cache, schemaName, replaceColl.ToArray, True, False, simonDialogService, False, True,
                                                 Nothing, False,
                                                 _XamlReplacer, _DatakonfigProvider, _XamlSchemaProvider,
                                                 ViewerVersion, False)
+            subWindow.Content = subDisplay
+            AddHandler subWindow.Closed, Sub() subDisplay.CleanUp()
             subWindow.Show()
         Catch ex As Exception
             Logging.LogError(ex)
@@ -855,7 +857,7 @@ Public Class XamlDisplay
     Friend Async Function ManuallyUpdateXamlContent() As Task
         Try
             _Cache.CheckForGlobalResources()
-            _Cache.xNetDKPush.LastValue = SiMon_Languages.Resources.refresh_pressed
+            If _Cache.xNetDKPush IsNot Nothing Then _Cache.xNetDKPush.LastValue = SiMon_Languages.Resources.refresh_pressed
             ' If the start schema is in the element cache, it is reused instead of parsed again.
             ' Call ClearCachedSchemas first to force a new parse.
             Await LoadInitialSchema()
