@@ -2,6 +2,7 @@ Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Text
 Imports System.Threading
+Imports System.Threading.Tasks
 Imports System.Windows
 Imports SiMon_Classes
 Imports PelroVan.WPF.Business
@@ -166,6 +167,7 @@ Public Class clsCache
             End If
 
         Catch ex As Exception
+            Logging.LogError(ex)
         End Try
     End Sub
 
@@ -193,11 +195,11 @@ Public Class clsCache
             End If
 
             Dim imageDir = ImagePath
-            Dim bildnameXNSystemPath = CachedXNSystem.FirstOrDefault(Function(x) x.BEZ = "tdb").WERTTEXT
+            Dim bildnameXNSystemPath = CachedXNSystem.FirstOrDefault(Function(x) x.BEZ = "tdb")?.WERTTEXT
 
             Directory.CreateDirectory(imageDir)
 
-            LocalImageHandler.SynchronizeCachedImages(imageDir, Me, WebsocketSender, New CancellationTokenSource().Token)
+            LocalImageHandler.SynchronizeCachedImages(imageDir, Me, WebsocketSender, New CancellationTokenSource().Token).ContinueWith(Sub(t) Logging.LogError(t.Exception), TaskContinuationOptions.OnlyOnFaulted)
         Catch ex As Exception
             Logging.LogError(ex)
         End Try
@@ -423,7 +425,7 @@ Public Class clsCache
             End If
 
             Dim imageDir = ImagePath
-            Dim bildnameXNSystemPath = CachedXNSystem.FirstOrDefault(Function(x) x.BEZ = "tdb").WERTTEXT
+            Dim bildnameXNSystemPath = CachedXNSystem.FirstOrDefault(Function(x) x.BEZ = "tdb")?.WERTTEXT
 
             Directory.CreateDirectory(imageDir)
 
