@@ -99,6 +99,7 @@ Public Class clsDKDiagramData
                 ' which is still inside the lock.
                 Dim filteredData = If(fromDate Is Nothing, tmp, tmp.Where(Function(x) minDate <= x.Datum)) 'Filter fromDate
                 filteredData = If(toDate Is Nothing, filteredData, filteredData.Where(Function(x) x.Datum <= maxDate)) 'Filter toDate
+                filteredData = filteredData.GroupBy(Function(x) x.Datum).Select(Function(g) g.First()) 'Distinct by Datum, stored point wins
 
                 diagramData = New clsDiagramDataRange(minDate, maxDate, filteredData.ToList, True)
                 ' A new range object replaces the old one. A range obtained earlier from
@@ -198,7 +199,7 @@ Public Class clsDKDiagramData
 
     Public Sub ClearOldDataForEachDiagram(ByVal clearDataUpUntil As Date)
         SyncLock _DataLock
-            For Each item In DiagramHashData
+            For Each item In DiagramHashData.ToList()
                 Dim diagramKey = item.Key
                 Dim diagramValue = item.Value
                 Dim data = diagramValue.Data
