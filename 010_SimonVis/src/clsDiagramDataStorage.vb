@@ -464,6 +464,7 @@ Public Class clsDiagramDataStorage
                 If Not _SubscribedDKToDiagramDictionary.ContainsKey(dksname) Then Continue For
                 _SubscribedDKToDiagramDictionary(dksname).Remove(diagram)
                 If _SubscribedDKToDiagramDictionary(dksname).Count = 0 Then
+                    _SubscribedDKToDiagramDictionary.Remove(dksname)
                 End If
             Next
             If Not _SubscribedSettingsHashesDiagramDict.ContainsKey(settingsHash) Then Return
@@ -806,13 +807,17 @@ Public Class clsDiagramDataStorage
         If diagram Is Nothing Then Return
 
         Dim dataChanged As Boolean
-        Select Case refreshBehaviour
-            Case RefreshBehaviour.All
-                dataChanged = Await UpdateAllDiagramValuesAsync(diagram, settings)
-            Case RefreshBehaviour.Missing
-            Case Else
+        Try
+            Select Case refreshBehaviour
+                Case RefreshBehaviour.All
+                    dataChanged = Await UpdateAllDiagramValuesAsync(diagram, settings)
+                Case RefreshBehaviour.Missing
+                Case Else
 
-        End Select
+            End Select
+        Catch ex As Exception
+            Logging.LogError(ex)
+        End Try
     End Sub
 
     ''' <summary>
