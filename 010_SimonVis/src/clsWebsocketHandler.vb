@@ -281,7 +281,7 @@ Public Class clsWebsocketHandler
         Dim ov = TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsValueDate))(jData, "value")
 
         'Wird als ConcurrentQueue benötigt
-        Dim cqData As New ConcurrentQueue(Of clsValueDate)(ov)
+        Dim cqData As New ConcurrentQueue(Of clsValueDate)(If(ov, New ObservableCollection(Of clsValueDate)))
         Dim hCBH As clsCallBackHandler = Nothing
         If cache.CachedCallBacks.TryGetValue(callbackid, hCBH) Then
             If Not IsNothing(hCBH) Then
