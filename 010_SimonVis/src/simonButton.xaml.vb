@@ -250,8 +250,8 @@ Public Class simonButton
 
     'this is the only mouse event which cannot be disabled by adding "handled" 
     Private Async Sub Control_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)        'disable mouse and touch here to prevent double call
-        Await HandleButtonClick()
         e.Handled = True
+        Await HandleButtonClick()
     End Sub
     
     ''' <summary>
