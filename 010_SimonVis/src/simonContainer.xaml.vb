@@ -204,7 +204,7 @@ Public Class simonContainer
         Dim doubleValue As Double = 0
         ' A value that is not numeric counts as out of range, so it is hidden, or shown when
         ' Inverted.
-        If Double.TryParse(Me.VisibilityValue, doubleValue) = False Then
+        If modCultureExtensions.TryParseDoubleForViewerCulture(Me.VisibilityValue, doubleValue) = False Then
             VisVal = ApplyInversionIfParameterIsSet(GetCollapsedOrHidden())
             Exit Sub
         End If
