@@ -167,6 +167,7 @@ Public Class simonDiagramDataExport : Inherits OptionBase
             IO.File.WriteAllText(location, dataString)
         Catch ex As Exception
             Logging.LogError(ex)
+            Throw
         End Try
 
     End Sub
@@ -387,6 +388,7 @@ Public Class simonDiagramDataExport : Inherits OptionBase
             ' OnlyExportVisibleItems and Diagram from there.
             Await Task.Run(Sub()
                                Dim exportData As String = GetExportData(Diagram)
+                               If exportData Is Nothing Then Throw New InvalidOperationException("No diagram data available for export.")
                                SaveData(exportFilepath, exportData)
                            End Sub)
 
