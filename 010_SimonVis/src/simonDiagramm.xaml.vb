@@ -133,6 +133,9 @@ Public Class simonDiagramm
             ' In preview nothing is built: no axes, series or requests.
             If IsPreviewView Then Exit Sub
 
+            RemoveHandler Unloaded, AddressOf UserControl_Unloaded
+            AddHandler Unloaded, AddressOf UserControl_Unloaded
+
             Dim plotController As IPlotController = MainModel_PlotView.ActualController
             ' Left clicks go to the overlay's range selection instead of OxyPlot's default
             ' left-button action.
@@ -185,6 +188,11 @@ Public Class simonDiagramm
 
             MyModel.Series.Clear()
             LegendItems.Clear()
+            ColumnSeriesList.Clear()
+            EllipsesList.ForEach(Sub(x) HighlightEllipses_Grid.Children.Remove(x))
+            EllipsesList.Clear()
+            RectangleList.ForEach(Sub(x) HighlightRectangle_Grid.Children.Remove(x))
+            RectangleList.Clear()
 
             'Colors is validated before used as parameter
             For i As Integer = 0 To targetSchemaColl.Count - 1
@@ -197,6 +205,7 @@ Public Class simonDiagramm
                     Continue For
                 End If
                 If ShowLiveChanges Then
+                    RemoveHandler myDk.ValueChanged, AddressOf DKPropertyChangedHandler
                     AddHandler myDk.ValueChanged, AddressOf DKPropertyChangedHandler
                     AreLiveChangesActive = True
                     'Reset Button anzeigen
@@ -227,8 +236,22 @@ Public Class simonDiagramm
         End Try
 
         ' Outside the Try, so a configured timer starts even if later setup fails.
-        If IsTimerSet Then RefreshDTimer.Start()
+        If IsTimerSet AndAlso RefreshDTimer.Interval > TimeSpan.Zero Then RefreshDTimer.Start()
 
+    End Sub
+
+    Private Sub UserControl_Unloaded(sender As Object, e As RoutedEventArgs)
+        Try
+            RefreshDTimer.Stop()
+            For Each serie In MyModel.Series
+                Dim myDk As clsDataKonfig = Nothing
+                If CacheInstance.NewDKCacheDictionary.TryGetValue(serie.Tag.ToString, myDk) Then
+                    RemoveHandler myDk.ValueChanged, AddressOf DKPropertyChangedHandler
+                End If
+            Next
+        Catch ex As Exception
+            Logging.LogError(ex)
+        End Try
     End Sub
 
     ''' <summary>
@@ -418,6 +441,7 @@ Public Class simonDiagramm
         If RefreshTimer <> "0" AndAlso RefreshTimer <> "" Then
             Try
                 Dim interval As TimeSpan = GetTimeSpanFromString(RefreshTimer)
+                RemoveHandler RefreshDTimer.Tick, AddressOf RefreshDTimer_Tick
                 AddHandler RefreshDTimer.Tick, AddressOf RefreshDTimer_Tick
                 RefreshDTimer.Interval = interval
             Catch ex As Exception
@@ -489,7 +513,7 @@ Public Class simonDiagramm
     ''' </summary>
     Private Sub DKPropertyChangedHandler(sender As Object, e As PropertyChangedEventArgs)
         Try
-            ' The handler stays attached for the control's lifetime. This flag alone switches
+            ' The handler stays attached while the control is loaded. This flag alone switches
             ' it off (Reload with picked dates) and on again (ResetAll).
             If Not AreLiveChangesActive Then Exit Sub
 
@@ -497,9 +521,9 @@ Public Class simonDiagramm
                 Dim changedDK = CType(sender, clsDataKonfig)
                 Dim myQ = GetSeriesItemSource(changedDK.sName)
                 If myQ IsNot Nothing Then
-                    ' On an empty queue Last throws. The error is logged and that value is not
+                    ' On an empty queue the default point is used, so the value is still
                     ' added.
-                    Dim lastDateInQ = myQ.Last
+                    Dim lastDateInQ = myQ.LastOrDefault
                     Dim newDouble As Double = changedDK.lastvaluenumeric
                     Dim newDateAxisDoubleValue As Double = DateTimeAxis.ToDouble(changedDK.lastvalueupdate)
                     Dim newDataPoint As New DataPoint(newDateAxisDoubleValue, newDouble)
@@ -508,6 +532,7 @@ Public Class simonDiagramm
                     'das dazu führt, dass die Werte nicht mehr geordnet sind und Probleme machen
                     If lastDateInQ.X > newDataPoint.X Then
                         myQ = New ConcurrentQueue(Of DataPoint)(myQ.OrderBy(Function(item) item.X))
+                        CType(MyModel.Series.FirstOrDefault(Function(s) s.Tag.ToString.Equals(changedDK.sName)), LineSeries).ItemsSource = myQ
                     End If
                     Dim myXAxis = MyModel.Axes.FirstOrDefault(Function(ax) ax.Position = AxisPosition.Bottom)
                     ' Measured before AbsoluteMaximum grows. Afterwards the old view would
@@ -728,7 +753,7 @@ Public Class simonDiagramm
 
             If IsTimerSet Then
                 IsTimerActive = False
-                RefreshActive_Grid.Visibility = Visibility.Visible
+                RefreshActive_Grid.Visibility = Visibility.Collapsed
                 RefreshInactive_Grid.Visibility = Visibility.Visible
             End If
 
@@ -1173,11 +1198,11 @@ Public Class simonDiagramm
                 ElseIf seriesPoint.GetType() Is GetType(ColumnSeries) Then
                     Dim myColumnSerie As ColumnSeries = CType(seriesPoint, ColumnSeries)
 
-                    Dim catIndex = GetNearestColumnSeriesIndexFromX(myColumnSerie, dp.X)
-                    If Not catIndex.HasValue Then Continue For
-                    Dim myCatIndex = catIndex.Value
                     Dim columnItems = CType(myColumnSerie.ItemsSource, List(Of ColumnItem))
                     If columnItems Is Nothing OrElse Not columnItems.Any Then Continue For
+                    Dim catIndex = GetNearestColumnItemIndexFromX(columnItems, dp.X)
+                    If Not catIndex.HasValue Then Continue For
+                    Dim myCatIndex = catIndex.Value
                     Dim myValue = columnItems(myCatIndex).Value
                     ' For bars, X is the category index, not a time; UpdateLegend maps it back
                     ' through the axis labels.
@@ -1429,7 +1454,7 @@ Public Class simonDiagramm
         If columnSerie Is Nothing Then Return Nothing
         Dim mySeriesWrapper = ColumnSeriesList.FirstOrDefault(Function(wr) wr.MyDK.sName = columnSerie.Tag)
         If mySeriesWrapper Is Nothing OrElse mySeriesWrapper.ValueColl Is Nothing Then Return Nothing
-        Dim catIndexList = Enumerable.Range(0, mySeriesWrapper.ValueColl.Count - 1).ToList
+        Dim catIndexList = Enumerable.Range(0, mySeriesWrapper.ValueColl.Count).ToList
 
         ' Indizes der Elemente ohne Double.NaN im Y-Wert
         Dim inRangeIndex = catIndexList.Where(Function(item) Not Double.IsNaN(mySeriesWrapper.ValueColl(item).Y)).ToList
@@ -1437,6 +1462,12 @@ Public Class simonDiagramm
                                                                    Return CInt(IIf(Math.Abs(a - X) < Math.Abs(b - X), a, b))
                                                                End Function)
         Return gesuchterIndex
+    End Function
+
+    Private Function GetNearestColumnItemIndexFromX(columnItems As List(Of ColumnItem), X As Double) As Integer?
+        Dim inRangeIndex = Enumerable.Range(0, columnItems.Count).Where(Function(item) Not Double.IsNaN(columnItems(item).Value)).ToList
+        If Not inRangeIndex.Any Then Return Nothing
+        Return inRangeIndex.Aggregate(Function(a, b) If(Math.Abs(a - X) < Math.Abs(b - X), a, b))
     End Function
 
     ''' <summary>
@@ -1461,8 +1492,8 @@ Public Class simonDiagramm
     End Sub
 
     ''' <summary>
-    ''' Category labels use dateTimeFormat. Removing "-" turns "dd.MM.yy - HH:mm:ss" into a date
-    ''' and time that Date.Parse reads with the current culture. An index outside the labels
+    ''' Category labels use dateTimeFormat and are read back with that format and the current
+    ''' culture they were written with. An index outside the labels
     ''' returns an empty Date.
     ''' </summary>
     Private Function GetCategoryAxisDateTime(index As Integer) As Date
@@ -1472,7 +1503,7 @@ Public Class simonDiagramm
                 Dim catAxis = CType(myXAxis, CategoryAxis)
                 Dim myItemSource As List(Of String) = CType(catAxis.ItemsSource, List(Of String))
                 If myItemSource Is Nothing OrElse Not myItemSource.Any OrElse Not index < myItemSource.Count Then Return Nothing
-                Return Date.Parse(myItemSource(index).Replace("-", ""))
+                Return Date.ParseExact(myItemSource(index), dateTimeFormat, System.Globalization.CultureInfo.CurrentCulture)
             End If
         Catch ex As Exception
             Logging.LogError(ex)
@@ -1904,9 +1935,9 @@ Public Class simonDiagramm
             Case 5 '"Jahr" 5
                 result = New TimeSpan(365, 0, 0, 0, 0)
             Case 6 '"1/10tel Sekunde" 6
-                result = New TimeSpan(0, 0, 1, 0, 0)
+                result = New TimeSpan(0, 0, 0, 0, 100)
             Case 7 '"5 Sekunden" 7
-                result = New TimeSpan(0, 0, 1)
+                result = New TimeSpan(0, 0, 5)
             Case Else
                 result = New TimeSpan(0, 0, 0, 0, 1)
         End Select
