@@ -145,8 +145,8 @@ Public Class simonJogButton
                 TargetDataKonfigs.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries).ToList
             End If
 
-            If Input.Keyboard.IsKeyDown(Key.LeftCtrl) OrElse
-               Input.Keyboard.IsKeyDown(Key.RightCtrl) Then
+            If Not isMouseUp AndAlso (Input.Keyboard.IsKeyDown(Key.LeftCtrl) OrElse
+               Input.Keyboard.IsKeyDown(Key.RightCtrl)) Then
 
                 'Info Realtime
                 Dim infoDK As String() = userControl.GetValue(TargetDataKonfigProperty).ToString.Split("|")
