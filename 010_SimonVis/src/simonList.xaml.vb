@@ -66,6 +66,7 @@ Public Class simonList
 			Next
 			lstMain.View = view
 
+			lstMain.Items.Clear()
 			Dim arrNames() As String = TargetDataKonfigs.Split("|")
 			For Each sName As String In arrNames
 				Try
