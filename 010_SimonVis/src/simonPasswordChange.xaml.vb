@@ -61,8 +61,8 @@ Public Class simonPasswordChange
             Dim pWebsocketSender As IViewerWebsocketSender = CacheInstance.WebsocketSender
             Dim statusMsg As String = ""
 
-            ' Two empty new passwords are equal and pass this check.
-            If tbNewPw.Password = tbNewPwRepeat.Password Then
+            ' Two empty new passwords are equal, but an empty new password does not pass this check.
+            If tbNewPw.Password = tbNewPwRepeat.Password AndAlso Not String.IsNullOrEmpty(tbNewPw.Password) Then
                 ' Disabling the whole control blocks a second Save while the check runs. Finally
                 ' re-enables it on every path, including exceptions.
                 Me.IsEnabled = False
