@@ -561,14 +561,23 @@ Public Class simonRangeSlider
         _WebsocketSender = cache.WebsocketSender
 
         ' Set min and max, swap if reversed
-        Minimum = CDbl(MinValue)
-        Maximum = CDbl(MaxValue)
-        If IsDirectionReversed Then
-            DisplayMinimum = CDbl(MaxValue)
-            DisplayMaximum = CDbl(MinValue)
-        Else
-            DisplayMinimum = CDbl(MinValue)
-            DisplayMaximum = CDbl(MaxValue)
+        Dim minParsed As Double = 0
+        Dim maxParsed As Double = 0
+        If modCultureExtensions.TryParseDoubleForViewerCulture(MinValue, minParsed) Then
+            Minimum = minParsed
+            If IsDirectionReversed Then
+                DisplayMaximum = minParsed
+            Else
+                DisplayMinimum = minParsed
+            End If
+        End If
+        If modCultureExtensions.TryParseDoubleForViewerCulture(MaxValue, maxParsed) Then
+            Maximum = maxParsed
+            If IsDirectionReversed Then
+                DisplayMinimum = maxParsed
+            Else
+                DisplayMaximum = maxParsed
+            End If
         End If
 
         Dim lowerDKs As List(Of clsDataKonfig) = ParseDataKonfigs(TargetDataKonfigsStart)
