@@ -140,20 +140,24 @@ Public Class simonSlider : Inherits SimonControlBase
         _WebsocketSender = myCache.WebsocketSender
 
 
-        ' CDbl throws InvalidCastException when the text cannot be read as a number in the
-        ' current culture.
-        Minimum = CDbl(MinValue)
-        Maximum = CDbl(MaxValue)
+        ' Read with the viewer culture, like MinValueChanged and MaxValueChanged; text that
+        ' cannot be read as a number keeps the current bound.
+        Dim myMin As Double = 0.0
+        Dim myMax As Double = 0.0
+        If Not MinValue.TryParseDoubleForViewerCulture(myMin) Then myMin = Minimum
+        If Not MaxValue.TryParseDoubleForViewerCulture(myMax) Then myMax = Maximum
+        Minimum = myMin
+        Maximum = myMax
 
         ' Minimum and Maximum always keep the configured range for clamping and the min/max
         ' buttons. Only the Display pair, which the inner Slider binds to, is swapped when
         ' reversed, the same way MinValueChanged and MaxValueChanged do it.
         If IsDirectionReversed = True Then
-            DisplayMinimum = CDbl(MaxValue)
-            DisplayMaximum = CDbl(MinValue)
+            DisplayMinimum = myMax
+            DisplayMaximum = myMin
         Else
-            DisplayMinimum = CDbl(MinValue)
-            DisplayMaximum = CDbl(MaxValue)
+            DisplayMinimum = myMin
+            DisplayMaximum = myMax
         End If
 
         Dim myTempList = ParseDataKonfigs()
