@@ -348,6 +348,7 @@ Public Class simonTextBox
         ' Pipe-separated, with empty entries dropped. For example "A||B|" gives A and B, and an
         ' empty string gives no entries, so the plain text box is shown.
         Dim entries() As String = suggestions.Split("|", StringSplitOptions.RemoveEmptyEntries)
+        Dim hadSuggestions As Boolean = _HasSuggestions
 
         If entries.Any(Function(x) Not x.IsNullOrEmpty()) Then
             InputComboBox.ItemsSource = entries
@@ -367,7 +368,9 @@ Public Class simonTextBox
             InputTextBox.Visibility = Visibility.Visible
             InputComboBox.Visibility = Visibility.Collapsed
 
-            InputTextBox.Text = InputComboBox.Text
+            If hadSuggestions Then
+                InputTextBox.Text = InputComboBox.Text
+            End If
         End If
     End Sub
 
@@ -377,7 +380,17 @@ Public Class simonTextBox
 
                               If Not CacheInstance.NewDKCacheDictionary.TryGetValue(TargetActiveDataKonfig, activeDK) Then
                                   'Data konfig not part of the data cache --> probably removed manually from DK
+                              Else
+                                  RemoveHandler activeDK.ValueChanged, AddressOf ActiveDKValueChanged
                               End If
+
+                              Dim inputDK As clsDataKonfig = Nothing
+
+                              If CacheInstance.NewDKCacheDictionary.TryGetValue(TargetDataKonfig, inputDK) Then
+                                  RemoveHandler inputDK.ValueChanged, AddressOf InputDKValueChanged
+                              End If
+
+                              _InitDKsDone = False
 
                           End Sub)
     End Sub
@@ -387,7 +400,9 @@ Public Class simonTextBox
     ''' </summary>
     Private Sub SuggestionsComboBox_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         Dispatcher.Invoke(Sub()
-                              InputComboBox.Text = CStr(e.AddedItems(0))
+                              If e.AddedItems.Count > 0 Then
+                                  InputComboBox.Text = CStr(e.AddedItems(0))
+                              End If
                           End Sub)
     End Sub
 
