@@ -139,9 +139,13 @@ Public Class simonValueList
                 ' The request runs off the UI thread, so waiting for the answer does not freeze
                 ' the view.
                 Dim lastValueList As List(Of clsWertMig) = Await Task.Run(Function() websocket.RequestValueListAndWaitForAnswer(targetDk, targetListLength, Nothing, 60))
-                ' The lambda above captures the valueList variable rather than its value, so later
-                ' live values go into this replacement collection.
-                If Not lastValueList Is Nothing Then valueList = New Collections.ObjectModel.ObservableCollection(Of clsWertMig)(lastValueList)
+                ' Live values that arrived while waiting are already at the front of valueList, so
+                ' the history is appended after them.
+                If Not lastValueList Is Nothing Then
+                    For Each wertMig In lastValueList
+                        valueList.Add(wertMig)
+                    Next
+                End If
             Else
                 ' The key is wrapped in $ signs so an unresolved target can be seen in the view.
                 lbDK.Content = $"${targetDk}$"
