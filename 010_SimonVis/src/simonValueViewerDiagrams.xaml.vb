@@ -205,7 +205,9 @@ Public Class simonValueViewerDiagrams : Inherits SimonControlBase
 
         ' DoDragDrop blocks until the drop ends or is cancelled. The payload is the selected list
         ' item, which is a clsDataKonfig from the cache.
-        DragDrop.DoDragDrop(Me, DKsListView.SelectedItem, DragDropEffects.Copy)
+        If Not IsNothing(DKsListView.SelectedItem) Then
+            DragDrop.DoDragDrop(Me, DKsListView.SelectedItem, DragDropEffects.Copy)
+        End If
         _CurrentlyDragging = False
 
     End Sub
