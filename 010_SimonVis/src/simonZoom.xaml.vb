@@ -297,7 +297,11 @@ Public Class simonZoom
         If searchText = "" Then
             Return Nothing
         End If
-        Dim foundElements = FindMatchingChildren(InnerContent, searchText).ToArray
+        Dim root = TryCast(InnerContent, DependencyObject)
+        If root Is Nothing Then
+            Return New FrameworkElement() {}
+        End If
+        Dim foundElements = FindMatchingChildren(root, searchText).ToArray
         Return foundElements
     End Function
 
