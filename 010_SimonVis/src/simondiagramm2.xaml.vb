@@ -379,13 +379,15 @@ Public Class simonDiagramm2
     End Sub
 
     ''' <summary>
-    ''' Only the cache subscription is ended. A later Loaded creates a new Guid and rebuilds
-    ''' everything from scratch.
+    ''' The cache subscription is ended and any option window is closed. A later Loaded creates a
+    ''' new Guid and rebuilds everything from scratch.
     ''' </summary>
     Private Sub Control_Unloaded(sender As Object, e As RoutedEventArgs) Handles Control.Unloaded
 
         Try
             CacheInstance.DiagramDataStorage.UnsubscribeWithDiagram(Me)
+
+            If Me._OptionWindow IsNot Nothing Then Me.CloseOptionControl()
 
         Catch ex As Exception
             Logging.LogError(ex)
