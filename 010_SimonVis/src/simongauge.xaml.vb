@@ -178,9 +178,9 @@ Partial Public Class simonGauge
             range = maxVal - minVal
             offset = currentValue - minVal
             ratio = offset / range
-            ' The needle sweeps 0 to 241 degrees across the range. For example, with min 0, max
-            ' 100 and value 25, the ratio is 0.25 and the angle is 60.25.
-            angle = ratio * 241
+            ' The needle sweeps -120 to 121 degrees across the range. For example, with min 0, max
+            ' 100 and value 25, the ratio is 0.25 and the angle is -59.75.
+            angle = ratio * 241 - 120
         Catch ex As Exception
             Logging.LogError(ex)
         End Try
@@ -507,8 +507,8 @@ Partial Public Class simonGauge
             ' ValuePropertyChanged needs min below max.
             Dim startValue As Double = firstActiveColorSegment.StartValue
             Dim endValue As Double = lastActiveColorSegment.EndValue
-            d.SetValue(MinValueProperty, startValue)
-            d.SetValue(MaxValueProperty, endValue)
+            d.SetValue(MinValueProperty, startValue.ToViewerInputString())
+            d.SetValue(MaxValueProperty, endValue.ToViewerInputString())
         Catch ex As Exception
             Logging.LogError(ex)
         End Try
