@@ -83,9 +83,8 @@ Public Class simonValueViewerMeter
             ' always subtracted. With Months, "current-2" from month 3 gives month 1.
             modificator = presetString.Substring(1)
             If modificator.IsNullOrEmpty Then Return Nothing
-            ' A non-numeric entry throws here. The exception ends the whole initialization in the
-            ' catch of InitializeMeterAnalasys; it does not just skip this entry.
-            modVal = Convert.ToInt32(modificator)
+            ' A non-numeric entry is skipped.
+            If Not Integer.TryParse(modificator, modVal) Then Return Nothing
             If modVal = 0 Then Return Nothing
 
             Select Case Aggregation
@@ -98,10 +97,9 @@ Public Class simonValueViewerMeter
                 Case AggregationLevel.Years
                     referenceDate = referenceDate.AddYears(-modVal)
                     Return (referenceDate.Year, Nothing, Nothing)
-                ' Decades shift by years, not by tens of years, so "current-1" means the previous
-                ' year.
+                ' Decades shift by tens of years, so "current-1" means the previous decade.
                 Case AggregationLevel.Decades
-                    referenceDate = referenceDate.AddYears(-modVal)
+                    referenceDate = referenceDate.AddYears(-modVal * 10)
                     Return (referenceDate.Year, Nothing, Nothing)
                 Case Else
                     Return Nothing
@@ -109,8 +107,9 @@ Public Class simonValueViewerMeter
         End If
         ' A plain number is absolute. For Days it is a day of the current month, for Months a
         ' month of the current year, and for Years and Decades the year itself. Zero, negative and
-        ' out-of-range values are skipped.
-        Dim timePeriod = Convert.ToInt32(presetString)
+        ' out-of-range values are skipped, as are entries that are not a number.
+        Dim timePeriod As Integer
+        If Not Integer.TryParse(presetString, timePeriod) Then Return Nothing
         If Not timePeriod > 0 Then
             Return Nothing
         Else
