@@ -93,6 +93,9 @@ Public Class ucDebugDKDetail
     Public Event WantsToClose As EventHandler(Of WantsToCloseEventArgs)
 
     Private Sub CloseButton_Click(sender As Object, e As RoutedEventArgs)
+        If _SelectedDK IsNot Nothing Then
+            RemoveHandler _SelectedDK.ValueChanged, AddressOf clsDataKonfig_LastValueChanged
+        End If
         RaiseWantsToClose()
     End Sub
 
