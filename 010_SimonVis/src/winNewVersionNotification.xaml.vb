@@ -36,6 +36,8 @@ Public Class winNewVersionNotification
             Process.Start(New ProcessStartInfo(e.Uri.AbsoluteUri) With {.UseShellExecute = True})
 
         Catch ex As Exception
+            Logging.LogError(ex)
+            MessageBox.Show(Me, e.Uri.AbsoluteUri & Environment.NewLine & ex.Message, Me.Title, MessageBoxButton.OK, MessageBoxImage.Warning)
         End Try
         ' Marks the navigation as handled so nothing else tries to act on the link.
         e.Handled = True
