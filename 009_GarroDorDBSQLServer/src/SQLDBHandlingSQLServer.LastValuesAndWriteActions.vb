@@ -224,9 +224,8 @@ Partial Public Class SQLDBHandlingSQLServer
                 If oldvalue Is Nothing Then oldvalue = dkobjtype.GetValue(dkobj)
                 ' Values are compared after parsing when a parsing function exists, and raw values
                 ' are used when parsing fails. An unchanged value returns True with no write, no
-                ' push and no refresh. If oldvalue is still Nothing, Equals throws and the catch
-                ' returns False.
-                If oldvalue.Equals(newvalue) Then Return True
+                ' push and no refresh.
+                If Object.Equals(oldvalue, newvalue) Then Return True
 
                 ' Only objects with a positive ID and an attribute SQL name are written to the
                 ' database. All others change in memory only.
