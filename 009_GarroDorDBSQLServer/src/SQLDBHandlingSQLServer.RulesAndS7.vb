@@ -247,15 +247,10 @@ Partial Public Class SQLDBHandlingSQLServer
                 Next
             Else
                 sql_command.ExecuteNonQuery()
-                ' Children are synced only when the list has items. With an empty list, the
-                ' existing detail or outcome rows in the database are left untouched.
-                If Regel.RegelDetails.Count > 0 Then
-                    HandleRegelDetails(sql_command, Regel)
-                End If
-
-                If Regel.RegelErg.Count > 0 Then
-                    HandleRegelErg(sql_command, Regel)
-                End If
+                ' Children are always synced. With an empty list, the existing detail or
+                ' outcome rows in the database are deleted.
+                HandleRegelDetails(sql_command, Regel)
+                HandleRegelErg(sql_command, Regel)
             End If
             Return 1
         Catch ex As Exception
