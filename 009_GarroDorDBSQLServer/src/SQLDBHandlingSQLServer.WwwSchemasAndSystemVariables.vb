@@ -79,7 +79,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
         Finally
-            ReleaseSQLObjects(cmd.Connection, cmd)
+            ReleaseSQLObjects(cmd.Connection, cmd, reader)
         End Try
         Return lstDOs
     End Function
@@ -111,7 +111,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
         Finally
-            ReleaseSQLObjects(cmd.Connection, cmd)
+            ReleaseSQLObjects(cmd.Connection, cmd, reader)
         End Try
         Return lstDOs
     End Function
