@@ -303,30 +303,26 @@ Partial Public Class SQLDBHandlingSQLServer
 			If affectedRows = 0 Then Return 0  'if there is noting to delete, we step back
 
 			retVal += affectedRows
-			' Address rows are deleted only when the passed object still lists items. With an
-			' empty list, rows under that name stay in the table.
-			If snmpManager.ReadAddrs.Count > 0 Then
-				'Now we delete all existing ReadAddrs
-				oCMD.CommandText = "DELETE FROM TCONFIGSNMPREADADDR WHERE REFSNAME = @refsname"
-				oCMD.Parameters.Clear()
-				oCMD.Parameters.AddWithValue("@refsname", snmpManager.SName)
-				affectedRows = oCMD.ExecuteNonQuery
+			' Address rows under that name are always deleted. Zero deleted rows is only logged
+			' when the passed object still lists items.
+			'Now we delete all existing ReadAddrs
+			oCMD.CommandText = "DELETE FROM TCONFIGSNMPREADADDR WHERE REFSNAME = @refsname"
+			oCMD.Parameters.Clear()
+			oCMD.Parameters.AddWithValue("@refsname", snmpManager.SName)
+			affectedRows = oCMD.ExecuteNonQuery
 
-				If affectedRows = 0 Then LogInfo($"WARNING: There were no read-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
+			If affectedRows = 0 AndAlso snmpManager.ReadAddrs.Count > 0 Then LogInfo($"WARNING: There were no read-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
 
-				retVal += affectedRows
-			End If
-			If snmpManager.WriteAddrs.Count > 0 Then
-				'Now we delete all existing WriteAddrs
-				oCMD.CommandText = "DELETE FROM TCONFIGSNMPWRITEADDR WHERE REFSNAME = @refsname"
-				oCMD.Parameters.Clear()
-				oCMD.Parameters.AddWithValue("@refsname", snmpManager.SName)
-				affectedRows = oCMD.ExecuteNonQuery
+			retVal += affectedRows
+			'Now we delete all existing WriteAddrs
+			oCMD.CommandText = "DELETE FROM TCONFIGSNMPWRITEADDR WHERE REFSNAME = @refsname"
+			oCMD.Parameters.Clear()
+			oCMD.Parameters.AddWithValue("@refsname", snmpManager.SName)
+			affectedRows = oCMD.ExecuteNonQuery
 
-				If affectedRows = 0 Then LogInfo($"WARNING: There were no write-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
+			If affectedRows = 0 AndAlso snmpManager.WriteAddrs.Count > 0 Then LogInfo($"WARNING: There were no write-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
 
-				retVal += affectedRows
-			End If
+			retVal += affectedRows
 			DeleteSingleConfigSNMP = retVal
 
 		Catch ex As Exception
