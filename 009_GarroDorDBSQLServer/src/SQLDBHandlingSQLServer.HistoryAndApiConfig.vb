@@ -138,7 +138,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "WHERE refID=@ID "
                 ' Von and Bis go into the text through Date.ToString, so the literal follows the
                 ' current culture's date format.
-                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString}' AND '{Bis.ToString}') "
+                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
                 mySqlCommand &= "GROUP BY Wochentag, Stunde "
                 mySqlCommand &= "ORDER BY Wochentag, Stunde "
 
@@ -150,7 +150,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "FROM TDataWerteNumeric "
                 mySqlCommand &= "WHERE refID=@ID "
                 mySqlCommand &= "AND EXTRACT(WEEKDAY FROM Datum) = 0 "
-                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString}' AND '{Bis.ToString}') "
+                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
                 mySqlCommand &= "GROUP BY Wochentag, Stunde "
                 mySqlCommand &= "ORDER BY Wochentag, Stunde "
 
@@ -178,7 +178,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "	        OR EXTRACT(WEEKDAY FROM datum) = 4 "
                 mySqlCommand &= "	        OR EXTRACT(WEEKDAY FROM datum) = 5 "
                 mySqlCommand &= "	) "
-                mySqlCommand &= $"	AND (Datum BETWEEN '{Von.ToString}' AND '{Bis.ToString}') "
+                mySqlCommand &= $"	AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
                 mySqlCommand &= "  GROUP BY Wochentag, Stunde "
                 mySqlCommand &= "  ORDER BY Wochentag, Stunde "
                 mySqlCommand &= ") "
@@ -196,7 +196,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "FROM TDataWerteNumeric "
                 mySqlCommand &= "WHERE refID=@ID "
                 mySqlCommand &= "AND EXTRACT(WEEKDAY FROM Datum) = 6 "
-                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString}' AND '{Bis.ToString}') "
+                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
                 mySqlCommand &= "GROUP BY Wochentag, Stunde "
                 mySqlCommand &= "ORDER BY Wochentag, Stunde "
 
@@ -211,7 +211,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "Select  SUM(Wert) As Wertsumme, EXTRACT(HOUR FROM Datum) As Stunde "
                 mySqlCommand &= "From TDataWerteNumeric "
                 mySqlCommand &= "WHERE refID=@ID "
-                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString}' AND '{Bis.ToString}') "
+                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
                 mySqlCommand &= "Group By Stunde "
                 mySqlCommand &= "Order By Stunde "
 
@@ -299,6 +299,7 @@ Partial Public Class SQLDBHandlingSQLServer
             End While
 
             ' Reuses the same command and its @Datum and @IDS parameters for the int table.
+            mySqlDataReader.Close()
             mySqlCommand.CommandText = "SELECT * FROM TDataWerteInt WHERE Datum=@Datum AND refid in @IDS"
             mySqlDataReader = mySqlCommand.ExecuteReader()
             While mySqlDataReader.Read
