@@ -73,10 +73,10 @@ Partial Public Class SQLDBHandlingFirebird
                 For Each conf In ConfList
                     ' Join is a column name, not a value, so the subquery correlates with each row
                     ' being updated. A row with no match in TDATAKONFIG gets POWER(10, NULL),
-                    ' which leaves FAKTOR NULL.
+                    ' which COALESCE turns back into the 1 written above.
                     Dim SubQuery As String = String.Format("(SELECT DEZIMALEN FROM TDATAKONFIG WHERE SNAME={0})", conf.Join)
                     Dim sqle As String = String.Format(conf.Expression, SubQuery)
-                    Dim sqlf As String = String.Format("UPDATE {0} SET FAKTOR=({1})", conf.Table, sqle)
+                    Dim sqlf As String = String.Format("UPDATE {0} SET FAKTOR=COALESCE(({1}),1)", conf.Table, sqle)
                     DoExecuteNonQuery(sqlf, DBConnectionType.Config)
                 Next
             Catch ex As Exception
