@@ -109,7 +109,7 @@ Partial Public Class SQLDBHandlingFirebird
             Try
                 output = 1
                 output += DoExecuteNonQuery("ALTER TABLE TCONFIGBACNETTRANSPORT ADD BBMD varchar(50)", DBConnectionType.Config)
-                output = 0
+                output = Math.Min(output, 0)
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
