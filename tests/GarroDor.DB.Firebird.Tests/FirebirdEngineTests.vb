@@ -89,6 +89,9 @@ Public Class FirebirdEngineTests
         Assert.Equal(21.5, Assert.Single(db.LoadAllWerteByDataKonfig(dk.ID)).WertNumeric)
         Assert.Equal(21.5, Assert.Single(db.LoadAllWerteByDataKonfigAndREALTime(dk.ID, at.AddHours(-1), at.AddHours(1))).WertNumeric)
         Assert.Equal(21.5, CDbl(Assert.Single(db.LoadWerteByDataKonfigAndTop(dk.ID, 10)).Wert))
+        ' the export's history string, inside and outside the range
+        Assert.Equal("2026-01-02 03:04:05.0000$21.500000", db.GetHistoryValuesSingleString(dk.ID, at.AddHours(-1), at.AddHours(1)))
+        Assert.Equal("", db.GetHistoryValuesSingleString(dk.ID, at.AddHours(1), at.AddHours(2)))
 
         ' a user, found by login
         Dim anna As New clsUser With {.Benutzername = "anna"}
