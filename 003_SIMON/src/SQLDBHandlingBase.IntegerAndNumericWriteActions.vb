@@ -265,7 +265,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 			' Uebertragung is set on every pass, whether or not DontTrigger is set.
 			myDK.Uebertragung = 1
 			If Not Input.DontTrigger Then
-				myDK.lastvalueint = 0
+				myDK.lastvalueint(True, Nothing) = Nothing
 			End If
 
 		Catch ex As Exception
