@@ -309,9 +309,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' trigger is suppressed.
             myDK.Uebertragung = 1
             If Input.DontTrigger = False Then
-                ' Resetting the cached value to MinValue makes the next CheckForOnlyOnChange see a
-                ' difference, unless that reading is MinValue itself.
-                myDK.lastvaluedatetime = DateTime.MinValue
+                myDK.lastvaluedatetime(True, Nothing) = Nothing
             End If
         Catch ex As Exception
             modLogWrapperDB.LogError(ex)
