@@ -57,4 +57,55 @@ Public Class WSClientTests
         End Using
     End Sub
 
+    ''' <summary>Runs body against a client connected to a local server whose answer to a request is made by answerFor (Nothing: no answer).</summary>
+    Private Shared Sub WithServer(answerFor As Func(Of JObject, JObject), body As Action(Of clsWSClient))
+        Dim logger As New WebSocketLogger(New clsMainLogger(False, False, "WSClientTest"))
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Using server As New WebServer(New ServiceFactory(AppContext.BaseDirectory, logger), logger)
+            AddHandler server.NewTextFrame,
+                Sub(s, e)
+                    Dim answer = answerFor(CType(e.Data(1), JObject))
+                    If answer IsNot Nothing Then CType(e.Data(2), SimonWebSocketService).SendJObjectAfterEncryption(answer)
+                End Sub
+            server.Listen(port, IPAddress.Loopback, "", "")
+            Dim client As New clsWSClient(New clsWSInitInfo With {.targetIP = "127.0.0.1", .targetPort = port, .logginObj = logger})
+            client.ChangeSyncContext(Nothing)
+            client.InitConnection()
+            Try
+                Assert.True(SpinWait.SpinUntil(Function() client.ConnectionUsable, 10000))
+                body(client)
+            Finally
+                client.ManuallyClose()
+            End Try
+        End Using
+    End Sub
+
+    Private Shared Function ModuleLoginAnswer(request As JObject, data As String) As JObject
+        If CStr(request("m")) <> "modulelogin" Then Return Nothing
+        Return New JObject From {{"c_id", request("c_id")}, {"m", "modulelogin"}, {"d", data}}
+    End Function
+
+    <Fact>
+    Public Sub ModuleLoginReturnsTheSocketThatLoggedIn()
+        WithServer(Function(r) ModuleLoginAnswer(r, SerialiseAndCompress(New HostModuleLoginResult With {.Success = True, .ServiceID = "svc1"})),
+                   Sub(client)
+                       Dim result = New clsModuleLogin(Nothing, 5000).SendAndWaitForLoginRequest(client, "mod", "key", HostAuthenticationType.ApiKey)
+                       Assert.True(result.WasSuccessful)
+                       Assert.Same(client, result.ResultingSocket)
+                   End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ModuleLoginWithUnreadableAnswerEndsByTimeout()
+        WithServer(Function(r) ModuleLoginAnswer(r, "not a payload"),
+                   Sub(client)
+                       Dim login = Task.Run(Function() New clsModuleLogin(client, 1000).SendAndWaitForLoginRequest("mod", "key", HostAuthenticationType.ApiKey))
+                       Assert.True(login.Wait(10000))
+                       Assert.Equal(UnsuccessfulHostRequestReason.Timeout, login.Result.UnsuccessfulDetailReason)
+                   End Sub)
+    End Sub
+
 End Class
