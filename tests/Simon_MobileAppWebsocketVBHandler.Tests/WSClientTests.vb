@@ -108,4 +108,16 @@ Public Class WSClientTests
                    End Sub)
     End Sub
 
+    <Fact>
+    Public Sub DataRequestSentTwiceWaitsForTheSecondAnswer()
+        Dim answered = 0
+        WithServer(Function(r) If(CStr(r("m")) = "requestinitconfigcomp" AndAlso Interlocked.Increment(answered) = 1,
+                                  New JObject From {{"m", r("m")}, {"d", "first"}}, Nothing),
+                   Sub(client)
+                       Dim request As New clsDataRequest(client, clsCacheBase.WebsocketMessageType.configrequestinitconfigcomp, CancellationToken.None, 1, Nothing, 500)
+                       Assert.True(request.SendAndWaitForAnswer().WasSuccessful)
+                       Assert.Equal(UnsuccessfulRequestReason.Timeout, request.SendAndWaitForAnswer().UnsuccessfulReason)
+                   End Sub)
+    End Sub
+
 End Class
