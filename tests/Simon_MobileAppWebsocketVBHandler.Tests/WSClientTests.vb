@@ -120,4 +120,15 @@ Public Class WSClientTests
                    End Sub)
     End Sub
 
+    <Fact>
+    Public Sub InitRequestCancelledWhileWaitingReportsCancelled()
+        WithServer(Function(r) Nothing,
+                   Sub(client)
+                       Using cts As New CancellationTokenSource(300)
+                           Dim result = New clsInitRequest(client, clsCacheBase.WebsocketMessageType.configrequestinitconfigcomp, 1, cts.Token, Nothing, 5000).SendAndWaitForInitRequest()
+                           Assert.Equal(UnsuccessfulRequestReason.Cancelled, result.UnsuccessfulReason)
+                       End Using
+                   End Sub)
+    End Sub
+
 End Class
