@@ -105,6 +105,19 @@ Public Class SQLiteEngineTests
     End Sub
 
     <Fact>
+    Public Sub HistoryOnlyValue_LandsInHistory()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "T2", .bez = "Temp", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
+                                                                                            .history = clsDataKonfig.enumHistory.HistoryOnly}})
+        Dim dk = db._newDataConfigCache("T2")
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, New Date(2026, 1, 2, 3, 4, 5), _WertNumeric:=21.5)
+        DrainStack()
+        Assert.Equal(21.5, Assert.Single(db.LoadAllWerteByDataKonfig(dk.ID)).WertNumeric)
+    End Sub
+
+    <Fact>
     Public Sub UsersMacrosAndSystemValues_AreSavedAndReadBack()
         Dim db = OpenDb()
         Dim user = Filled(New clsUser With {.Benutzername = "anna"})
