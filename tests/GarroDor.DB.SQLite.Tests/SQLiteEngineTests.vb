@@ -118,6 +118,16 @@ Public Class SQLiteEngineTests
     End Sub
 
     <Fact>
+    Public Sub SchemaWithInclude_KeepsItsOwnTitle()
+        Dim db = OpenDb()
+        db.schreibeSchemaXAML(New clsSchemaXAML With {.sName = "Inner", .bez = "Inner title", .bXAML = "<TextBlock Text=""in""/>"})
+        db.schreibeSchemaXAML(New clsSchemaXAML With {.sName = "Outer", .bez = "Outer title", .bXAML = "<Grid><SimonVis:simonInclude IncludeSchema=""Inner""/></Grid>"})
+        Dim title As String = ""
+        Assert.Equal("<Grid><TextBlock Text=""in""/></Grid>", db.LoadSchemaXAMLBySName("Outer", title))
+        Assert.Equal("Outer title", title)
+    End Sub
+
+    <Fact>
     Public Sub UsersMacrosAndSystemValues_AreSavedAndReadBack()
         Dim db = OpenDb()
         Dim user = Filled(New clsUser With {.Benutzername = "anna"})
