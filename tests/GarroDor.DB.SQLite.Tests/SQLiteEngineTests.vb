@@ -128,6 +128,20 @@ Public Class SQLiteEngineTests
     End Sub
 
     <Fact>
+    Public Sub IntegerHistoryString_GivesScaledValues()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "I1", .bez = "Level", .valuetyp = clsDataKonfig.DataKonfigTyp._Integer, .Dezimalen = 1,
+                                                                                            .history = clsDataKonfig.enumHistory.HistoryOnly}})
+        Dim dk = db._newDataConfigCache("I1")
+        Dim at = New Date(2026, 1, 2, 3, 4, 5)
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at, _WertInt:=215)
+        DrainStack()
+        Assert.Equal("2026-01-02 03:04:05$21.5", db.GetHistoryValuesSingleString(dk.ID, at.AddDays(-1), at.AddDays(1)))
+    End Sub
+
+    <Fact>
     Public Sub UsersMacrosAndSystemValues_AreSavedAndReadBack()
         Dim db = OpenDb()
         Dim user = Filled(New clsUser With {.Benutzername = "anna"})
