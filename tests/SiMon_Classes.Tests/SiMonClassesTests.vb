@@ -101,6 +101,14 @@ Public Class SiMonClassesTests
         Assert.False(New clsMacroMetaDataParser(New clsMacro With {.MacroText = "x = 1"}, True).HasMetaData())
     End Sub
 
+    <Fact>
+    Public Sub MacroMetaDataGenerator_TemplateWithOnlyTriggerLine_GetsMetaLine()
+        Dim generator As New clsMacroMetaDataGenerator(New clsMacroTemplateMetaDataParser("T1", "'TriggerDK: a"))
+        Dim code As String = Nothing
+        Assert.True(generator.TryGenerateFullMacroTemplateCode(code))
+        Assert.Equal({"'TriggerDK: a", generator.GenerateMacroTemplateMetaDataString()}, code.Split(Environment.NewLine, StringSplitOptions.RemoveEmptyEntries))
+    End Sub
+
     Private Class TestReplacer
         Inherits XamlReplacer
         Public Sub New(cache As clsCacheBase, provider As IDatakonfigProvider)
