@@ -117,6 +117,15 @@ Public Class SiMonClassesTests
     End Class
 
     <Fact>
+    Public Sub XamlReplacer_TwoVersionBlocksWithElse_EachTakesItsOwnElse()
+        Dim cache = New Mock(Of clsCacheBase)() With {.CallBase = True}.Object
+        Dim replacer As New TestReplacer(cache, New DatakonfigProvider(cache))
+        Dim xaml = "<!-- @VIEWERVERSION >= 9.0 <A/> @VIEWERVERSION --><B/><!-- @VIEWERVERSION ELSE --><M/>" &
+                   "<!-- @VIEWERVERSION >= 9.0 <C/> @VIEWERVERSION --><D/><!-- @VIEWERVERSION ELSE -->"
+        Assert.Equal("<B/><M/><D/>", replacer.ReplaceVersionTags(xaml, New Version(1, 0)))
+    End Sub
+
+    <Fact>
     Public Sub XamlReplacer_PutsDataKonfigValueIntoXaml()
         Dim cache = New Mock(Of clsCacheBase)() With {.CallBase = True}.Object
         Dim dk As New clsDataKonfig With {.sName = "Temp"}
