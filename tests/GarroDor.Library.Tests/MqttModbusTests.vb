@@ -158,4 +158,32 @@ Public Class MqttModbusTests
         End Using
         HostFixture.WaitFor(Function() DK("slvIn").lastvalueint = 99, 10000)
     End Function
+
+    <Fact>
+    Public Async Function HostModbusSlaveAnswersARangeStartingBeforeItsDataPoint() As Task
+        Dim port = HostFixture.FreePort()
+        NewDK("slvRange")
+        Dim cfg As New clsConfigNModbusSlave With {.SName = "slave2", .Bez = "", .Port = port, .Aktiv = 1, .UnitIDs = "1",
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
+        cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave2", .DKName = "slvRange", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.UInt16, .UnitID = 1, .StartAddress = 6,
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian})
+        Cache.xNetDB.schreibeConfigNModBusSlave(cfg)
+        Cache.xNetDB.updatexnsystem("NModBusSlave_aktiv", "1")
+        ReloadHost()
+        SetInt("slvRange", 555)
+
+        Using client As New TcpClient()
+            HostFixture.WaitFor(Function()
+                                    Try
+                                        client.Connect(IPAddress.Loopback, port)
+                                    Catch ex As SocketException
+                                    End Try
+                                    Return client.Connected
+                                End Function, 10000)
+            Using master = ModbusIpMaster.CreateIp(client)
+                ' Register 4 has no data point, so the data point's value stays at register 5.
+                Assert.Equal({CUShort(0), CUShort(555)}, Await master.ReadHoldingRegistersAsync(1, 4, 2))
+            End Using
+        End Using
+    End Function
 End Class
