@@ -128,6 +128,19 @@ Public Class HostWebsocketTests
     End Sub
 
     <Fact>
+    Public Sub Base64ValueWithoutTimeIsStoredAtTheCurrentTime()
+        Dim name = "WsB64_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim dk As New clsDataKonfig With {.ID = -1, .sName = name, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric}
+        Request("createdk", New Dictionary(Of String, String) From {{"v", modWebsocket.CompressString(modSerialization.Serialize(New List(Of clsDataKonfig) From {dk}))}}, 2000)
+        Dim hostDK As clsDataKonfig = Nothing
+        HostFixture.WaitFor(Function() HostService.Services.GetRequiredService(Of clsCache)().NewDKCacheDictionary.TryGetValue(name, hostDK), 10000)
+
+        Request("realtimedkbase64", New Dictionary(Of String, String) From {{"dk", name}, {"d", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("3"))}}, 500)
+        HostFixture.WaitFor(Function() hostDK.LastValue = "3", 10000)
+        Assert.True(hostDK.lastvalueupdate > Date.Now.AddHours(-1))
+    End Sub
+
+    <Fact>
     Public Sub SavedDataPointIsThereAfterReloadHost()
         Dim name = "WsSaved_" & Guid.NewGuid().ToString("N").Substring(0, 8)
         ' save_datakonfigs takes the full list: points left out are deleted from TDATAKONFIG.
