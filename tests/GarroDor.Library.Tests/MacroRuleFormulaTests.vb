@@ -103,6 +103,13 @@ Public Class MacroRuleFormulaTests
     End Sub
 
     <Fact>
+    Public Sub PlaceholderWithTwoCommasBecomesTheMarker()
+        Dim replaced = Task.Run(Function() Cache.MeldungTextReplace("a {Unknown,1,2} b"))
+        Assert.True(replaced.Wait(5000))
+        Assert.Equal("a $DataKonfig:Unknown$ b", replaced.Result)
+    End Sub
+
+    <Fact>
     Public Sub RuleWritesSnapshotFileAndRunsMacro()
         SaveAndReload()
         Cache.MacroWert("WIn", asTemp:=False) = 9
