@@ -208,9 +208,11 @@ Partial Public Class SQLDBHandlingSQLite
                                                                      " FROM TDataWerteDateTime"
             End Select
 
-            cmd.CommandText &= " WHERE refID=@ID)"
+            cmd.CommandText &= " WHERE refID=@ID AND (Datum BETWEEN @von AND @bis))"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
+            cmd.Parameters.AddWithValue("@von", Von)
+            cmd.Parameters.AddWithValue("@bis", Bis)
 
             cmd.Connection = Me.GetNewSqliteConnection(DBConnectionType.History)
             dr = cmd.ExecuteReader
