@@ -335,14 +335,10 @@ Partial Public Class SQLDBHandlingSQLite
                 Next
             Else
                 sql_command.NullsAsDBNull.ExecuteNonQuery()
-                ' An empty list skips the reconciliation, so existing children stay in the
-                ' database. They are only deleted when at least one item is present.
-                If Regel.RegelDetails.Count > 0 Then
-                    HandleRegelDetails(sql_command, Regel)
-                End If
-                If Regel.RegelErg.Count > 0 Then
-                    HandleRegelErg(sql_command, Regel)
-                End If
+                ' An empty list runs the reconciliation with no kept IDs, so the existing
+                ' children are deleted.
+                HandleRegelDetails(sql_command, Regel)
+                HandleRegelErg(sql_command, Regel)
             End If
             Return 1
         Catch ex As Exception
