@@ -31,30 +31,26 @@ Partial Public Class SQLDBHandlingSQLite
 
             iRetVal += iRet
 
-            ' The read-address rows are deleted only when the passed object holds read
-            ' addresses. If the table has no matching rows, a warning is logged and the
+            ' The address rows are always deleted by SName. When the passed object holds
+            ' addresses but the table has no matching rows, a warning is logged and the
             ' manager row still counts.
-            If snmpManager.ReadAddrs.Count > 0 Then
-                dbCmd.CommandText = String.Format("DELETE FROM {0} WHERE REFSNAME = @refsname", "TCONFIGSNMPREADADDR")
-                dbCmd.Parameters.Clear()
-                dbCmd.Parameters.AddWithValue("@refsname", snmpManager.SName)
-                iRet = dbCmd.ExecuteNonQuery
-                If iRet = 0 Then
-                    LogInfo($"WARNING: There were no read-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
-                End If
-                iRetVal += iRet
+            dbCmd.CommandText = String.Format("DELETE FROM {0} WHERE REFSNAME = @refsname", "TCONFIGSNMPREADADDR")
+            dbCmd.Parameters.Clear()
+            dbCmd.Parameters.AddWithValue("@refsname", snmpManager.SName)
+            iRet = dbCmd.ExecuteNonQuery
+            If iRet = 0 AndAlso snmpManager.ReadAddrs.Count > 0 Then
+                LogInfo($"WARNING: There were no read-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
             End If
+            iRetVal += iRet
 
-            If snmpManager.WriteAddrs.Count > 0 Then
-                dbCmd.CommandText = String.Format("DELETE FROM {0} WHERE REFSNAME = @refsname", "TCONFIGSNMPWRITEADDR")
-                dbCmd.Parameters.Clear()
-                dbCmd.Parameters.AddWithValue("@refsname", snmpManager.SName)
-                iRet = dbCmd.ExecuteNonQuery
-                If iRet = 0 Then
-                    LogInfo($"WARNING: There were no write-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
-                End If
-                iRetVal += iRet
+            dbCmd.CommandText = String.Format("DELETE FROM {0} WHERE REFSNAME = @refsname", "TCONFIGSNMPWRITEADDR")
+            dbCmd.Parameters.Clear()
+            dbCmd.Parameters.AddWithValue("@refsname", snmpManager.SName)
+            iRet = dbCmd.ExecuteNonQuery
+            If iRet = 0 AndAlso snmpManager.WriteAddrs.Count > 0 Then
+                LogInfo($"WARNING: There were no write-addresses found to delete while deleting Snmp-Manager: {snmpManager.SName}.", True, False)
             End If
+            iRetVal += iRet
 
             Return iRetVal
 
