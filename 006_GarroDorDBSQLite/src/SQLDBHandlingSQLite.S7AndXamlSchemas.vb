@@ -273,10 +273,9 @@ Partial Public Class SQLDBHandlingSQLite
             With sqliteDBCommand
                 .Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
 
-                ' The UPDATE key is refsName only, with no DB number in it. Any existing row
-                ' with this refsName gets dbnumber, buffersize and istaktiv overwritten
-                ' instead of a new row being inserted.
-                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName", S7Tables.ReadBase.ToString())
+                ' The UPDATE key is refsName together with the DB number, so each read base
+                ' of a connection keeps its own row.
+                Dim strUpdateCmd As String = String.Format("UPDATE {0} SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName and dbnumber=@dbnumber", S7Tables.ReadBase.ToString())
                 Dim strInsertCmd As String = String.Format("INSERT INTO {0} (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)", S7Tables.ReadBase.ToString())
                 Dim CurrentRowCount As Integer
 
