@@ -73,11 +73,11 @@ Partial Public Class SQLDBHandlingSQLite
             For Each tuple In dictionary
                 ' Item2 is a column of the outer table, so this is a correlated subselect
                 ' matching each row's DK or REFSNAME against TDATAKONFIG.SNAME. A row with no
-                ' match gets NULL from the subselect, and FAKTOR becomes NULL in place of the
-                ' 1 set above.
+                ' match gets NULL from the subselect, which COALESCE turns back into the 1 set
+                ' above.
                 Dim SNameSubSelect As String = $"(SELECT DEZIMALEN FROM TDATAKONFIG WHERE SNAME={tuple.Item2})"
                 Dim formel As String = String.Format(tuple.Item3, SNameSubSelect)
-                Dim sqlCommand = $"UPDATE {tuple.Item1} SET FAKTOR=({formel})"
+                Dim sqlCommand = $"UPDATE {tuple.Item1} SET FAKTOR=COALESCE(({formel}),1)"
                 DoExecuteNonQuery(sqlCommand)
             Next
 
@@ -162,9 +162,6 @@ Partial Public Class SQLDBHandlingSQLite
         Try
             output = -1
             output += AddColumn("TCONFIGBACNETTRANSPORT", "BBMD", TextDatatype, DBConnectionType.Config)
-            ' This assignment discards the AddColumn result. Output stays nonzero only when an
-            ' exception skips this line.
-            output = 0
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
