@@ -572,12 +572,12 @@ Public Class SqliteUpdateService
                 For Each item In updateList
                     ' The subquery is matched against the row being updated through its DK or
                     ' REFSNAME column. A row with no TDATAKONFIG entry of that SNAME gets NULL
-                    ' from the subquery, so POWER yields NULL and FAKTOR becomes NULL,
-                    ' replacing the 1 set above.
+                    ' from the subquery, so POWER yields NULL, which COALESCE turns back into
+                    ' the 1 set above.
                     Dim subSelect = $"(SELECT DEZIMALEN FROM {DatakonfigTables.Config} WHERE SNAME={item.ValueColumnName})"
                     Dim formula = String.Format(item.FormulaFormat, subSelect)
                     ' There is no WHERE clause, so every row of the table is recalculated.
-                    Dim query = $"UPDATE {item.TableName} SET FAKTOR=({formula})"
+                    Dim query = $"UPDATE {item.TableName} SET FAKTOR=COALESCE(({formula}),1)"
                     _QueryService.DoExecuteNonQuery(query, DBConnectionType.Config, Nothing)
                 Next
             Catch ex As Exception
@@ -654,9 +654,6 @@ Public Class SqliteUpdateService
             Try
                 output = -1
                 output += _TableService.AddColumn(BACNetTables.Transport.ToString, "BBMD", TextDatatype, DBConnectionType.Config)
-                ' A successful add always reports 0, whatever AddColumn returned. An exception
-                ' inside AddColumn leaves output at -1.
-                output = 0
             Catch ex As Exception
                 LogError(ex, True, False)
             End Try
