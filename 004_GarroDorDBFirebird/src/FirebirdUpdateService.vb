@@ -727,9 +727,6 @@ Public Class FirebirdUpdateService
             Try
                 output = -1
                 output = output + _TableService.AddColumn("TCONFIGBACNETTRANSPORT", "BBMD", DBSymbols.Varchar50, DBConnectionType.Config)
-                ' output ends at 0 whatever AddColumn returned. Only an exception from AddColumn
-                ' leaves it at -1.
-                output = 0
             Catch ex As Exception
                 LogError(ex, True, False) 'Fehler loggen
 #If DEBUG Then
