@@ -395,7 +395,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             '############################
 
-            If modbusSlave.DKAddrs.Count > 0 Then
+            If modbusSlave.DKAddrs Is Nothing OrElse modbusSlave.DKAddrs.Count > 0 Then
 
                 SQLcmd.CommandText = "DELETE FROM TCONFIGNMODBUSSLAVEDKADDR WHERE REFSNAME = @refsname"
                 If SQLcmd.Connection Is Nothing Then SQLcmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
