@@ -290,10 +290,12 @@ Partial Public Class SQLDBHandlingFirebird
                 For Each atRegelDetail In Regel.RegelDetails
                     atRegelDetail.refsName = Regel.sName
                     atRegelDetail.ID = schreibeRegelDetail(atRegelDetail)
+                    If atRegelDetail.ID <= 0 Then Return -1
                 Next
                 For Each atRegelErg In Regel.RegelErg
                     atRegelErg.refsName = Regel.sName
                     atRegelErg.ID = schreibeRegelErg(atRegelErg)
+                    If atRegelErg.ID <= 0 Then Return -1
                 Next
             Else
                 sql_command.ExecuteNonQuery()
@@ -324,8 +326,11 @@ Partial Public Class SQLDBHandlingFirebird
 
         For Each atRegelDetail In regel.RegelDetails
             atRegelDetail.refsName = regel.sName
-            atRegelDetail.ID = schreibeRegelDetail(atRegelDetail)
-            ' Items whose write returned 0 or -1 add no exclusion to the delete.
+            ' A failed write throws before the delete below, so the item keeps its former ID and
+            ' no stored row is removed.
+            Dim newID As Long = schreibeRegelDetail(atRegelDetail)
+            If newID <= 0 Then Throw New InvalidOperationException("RegelDetail konnte nicht geschrieben werden.")
+            atRegelDetail.ID = newID
             If atRegelDetail.ID > 0 Then
                 Dim idx As Integer = regel.RegelDetails.IndexOf(atRegelDetail)
                 sb.Append(" AND ID!=@ID").Append(idx)
@@ -350,7 +355,9 @@ Partial Public Class SQLDBHandlingFirebird
 
         For Each atRegelErg In regel.RegelErg
             atRegelErg.refsName = regel.sName
-            atRegelErg.ID = schreibeRegelErg(atRegelErg)
+            Dim newID As Long = schreibeRegelErg(atRegelErg)
+            If newID <= 0 Then Throw New InvalidOperationException("RegelErg konnte nicht geschrieben werden.")
+            atRegelErg.ID = newID
             If atRegelErg.ID > 0 Then
                 Dim idx As Integer = regel.RegelErg.IndexOf(atRegelErg)
                 sb.Append(" AND ID!=@ID").Append(idx)
