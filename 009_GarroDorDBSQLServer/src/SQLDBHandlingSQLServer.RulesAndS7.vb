@@ -240,10 +240,12 @@ Partial Public Class SQLDBHandlingSQLServer
                 For Each rDetail In Regel.RegelDetails
                     rDetail.refsName = Regel.sName
                     rDetail.ID = schreibeRegelDetail(rDetail)
+                    If rDetail.ID <= 0 Then Return -1
                 Next
                 For Each rergItem In Regel.RegelErg
                     rergItem.refsName = Regel.sName
                     rergItem.ID = schreibeRegelErg(rergItem)
+                    If rergItem.ID <= 0 Then Return -1
                 Next
             Else
                 sql_command.ExecuteNonQuery()
@@ -273,9 +275,11 @@ Partial Public Class SQLDBHandlingSQLServer
         sql_command.Parameters.AddWithValue("@refsName", regel.sName)
         For Each rDetail In regel.RegelDetails
             rDetail.refsName = regel.sName
-            rDetail.ID = schreibeRegelDetail(rDetail)
-            ' Only items written with a positive ID are excluded from the delete. Any other
-            ' row under this refsName is removed.
+            ' A failed write throws before the delete below, so the item keeps its former ID
+            ' and no stored row is removed. Any row under this refsName not written here is.
+            Dim newID As Long = schreibeRegelDetail(rDetail)
+            If newID <= 0 Then Throw New InvalidOperationException("RegelDetail konnte nicht geschrieben werden.")
+            rDetail.ID = newID
             If rDetail.ID > 0 Then
                 Dim idx As Integer = regel.RegelDetails.IndexOf(rDetail)
                 ' Parameter names come from the list position. Example: items at index 0 and 2
@@ -287,7 +291,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim sDeleteipSQL As String = extDeleteSql.ToString
         ' The delete runs only after all writes, so newly inserted items already have IDs to
-        ' exclude. When no item was saved, the filter is refsName alone and every detail of
+        ' exclude. When the list is empty, the filter is refsName alone and every detail of
         ' the rule is deleted.
         sql_command.CommandText = "DELETE FROM TRegelDetail WHERE refsName=@refsName" & sDeleteipSQL
         sql_command.ExecuteNonQuery()
@@ -304,7 +308,9 @@ Partial Public Class SQLDBHandlingSQLServer
         sql_command.Parameters.AddWithValue("@refsName", regel.sName)
         For Each rErgItem In regel.RegelErg
             rErgItem.refsName = regel.sName
-            rErgItem.ID = schreibeRegelErg(rErgItem)
+            Dim newID As Long = schreibeRegelErg(rErgItem)
+            If newID <= 0 Then Throw New InvalidOperationException("RegelErg konnte nicht geschrieben werden.")
+            rErgItem.ID = newID
             If rErgItem.ID > 0 Then
                 Dim idx As Integer = regel.RegelErg.IndexOf(rErgItem)
                 extDeleteSql.Append(" AND ID!=@ID").Append(idx)
