@@ -170,6 +170,16 @@ Public Class SQLiteEngineTests
     End Sub
 
     <Fact>
+    Public Sub S7WithTwoReadBlocks_KeepsBoth()
+        Dim db = OpenDb()
+        Dim plc = Filled(New clsConfigS7Base With {.sName = "PLC1", .IP = "127.0.0.1"})
+        plc.ReadConfigs.Add(Filled(New clsConfigS7ReadMainConfig With {.refsName = "PLC1", .DBNumber = 1, .BufferSize = 10}))
+        plc.ReadConfigs.Add(Filled(New clsConfigS7ReadMainConfig With {.refsName = "PLC1", .DBNumber = 2, .BufferSize = 20}))
+        db.schreibeS7BySName(plc)
+        Assert.Equal({1, 2}, Assert.Single(db.LoadS7()).ReadConfigs.Select(Function(r) r.DBNumber).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
     Public Sub MemoryStore_AnswersAsNullStore()
         Dim mem As New SQLDBHandlingMemory(New clsIniOutput(), New DBHandlerServiceManager(Nothing, Nothing, _StackCache, New DBCache(), Nothing, Nothing), CallBaseInit:=False)
         Assert.Empty(mem.LoadUser())
