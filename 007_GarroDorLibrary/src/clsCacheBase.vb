@@ -458,127 +458,107 @@ Partial Public Class clsCache
 
         ''''=======================Ausgabedebug von bestimmten Funktionen
 
-        Dim tmp1 As Integer
         ' The settings are Boolean, but lastvaluebool takes 1 or 0. The If maps True to 1. A plain
         ' CInt(True) would give -1 in VB, and Option Strict On would not allow the Boolean to be
-        ' assigned directly. The tmp2 to tmp10 blocks below follow the same rule.
-        tmp1 = If(HostSettings.DebuggerVersion = True, 1, 0)
+        ' assigned directly. Each debug point below follows the same rule.
         xNetDKDebuggerVersion = New clsDataKonfig
         xNetDKDebuggerVersion.ID = -999
         xNetDKDebuggerVersion.ToRefresh = 0
         xNetDKDebuggerVersion.history = 0
         xNetDKDebuggerVersion.Bez = "DebuggerVersion"
         xNetDKDebuggerVersion.sName = "@DebuggerVersion"
-        xNetDKDebuggerVersion.lastvaluebool = tmp1
+        xNetDKDebuggerVersion.lastvaluebool = If(HostSettings.DebuggerVersion = True, 1, 0)
         xNetDKDebuggerVersion.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerVersion, False)
 
-        Dim tmp2 As Integer
-        tmp2 = If(HostSettings.DebugShowMacros = True, 1, 0)
         xNetDKDebuggerShowMacros = New clsDataKonfig
         xNetDKDebuggerShowMacros.ID = -999
         xNetDKDebuggerShowMacros.ToRefresh = 0
         xNetDKDebuggerShowMacros.history = 0
         xNetDKDebuggerShowMacros.Bez = "DebuggerShowMacros"
         xNetDKDebuggerShowMacros.sName = "@DebuggerShowMacros"
-        xNetDKDebuggerShowMacros.lastvaluebool = tmp2
+        xNetDKDebuggerShowMacros.lastvaluebool = If(HostSettings.DebugShowMacros = True, 1, 0)
         xNetDKDebuggerShowMacros.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerShowMacros, False)
 
-        Dim tmp3 As Integer
-        tmp3 = If(HostSettings.DebugTA = True, 1, 0)
         xNetDKDebuggerTA = New clsDataKonfig
         xNetDKDebuggerTA.ID = -999
         xNetDKDebuggerTA.ToRefresh = 0
         xNetDKDebuggerTA.history = 0
         xNetDKDebuggerTA.Bez = "DebuggerTA"
         xNetDKDebuggerTA.sName = "@DebuggerTA"
-        xNetDKDebuggerTA.lastvaluebool = tmp3
+        xNetDKDebuggerTA.lastvaluebool = If(HostSettings.DebugTA = True, 1, 0)
         xNetDKDebuggerTA.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerTA, False)
 
 
-        Dim tmp4 As Integer
-        tmp4 = If(HostSettings.DebugKNX = True, 1, 0)
         xNetDKDebuggerKNX = New clsDataKonfig
         xNetDKDebuggerKNX.ID = -999
         xNetDKDebuggerKNX.ToRefresh = 0
         xNetDKDebuggerKNX.history = 0
         xNetDKDebuggerKNX.Bez = "DebuggerKNX"
         xNetDKDebuggerKNX.sName = "@DebuggerKNX"
-        xNetDKDebuggerKNX.lastvaluebool = tmp4
+        xNetDKDebuggerKNX.lastvaluebool = If(HostSettings.DebugKNX = True, 1, 0)
         xNetDKDebuggerKNX.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerKNX, False)
 
-        Dim tmp5 As Integer
-        tmp5 = If(HostSettings.DebugModBus = True, 1, 0)
         xNetDKDebuggerModBus = New clsDataKonfig
         xNetDKDebuggerModBus.ID = -999
         xNetDKDebuggerModBus.ToRefresh = 0
         xNetDKDebuggerModBus.history = 0
         xNetDKDebuggerModBus.Bez = "DebuggerModBus"
         xNetDKDebuggerModBus.sName = "@DebuggerModBus"
-        xNetDKDebuggerModBus.lastvaluebool = tmp5
+        xNetDKDebuggerModBus.lastvaluebool = If(HostSettings.DebugModBus = True, 1, 0)
         xNetDKDebuggerModBus.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerModBus, False)
 
-        Dim tmp6 As Integer
-        tmp6 = If(HostSettings.DebugDBStack = True, 1, 0)
         xNetDKDebuggerDBStack = New clsDataKonfig
         xNetDKDebuggerDBStack.ID = -999
         xNetDKDebuggerDBStack.ToRefresh = 0
         xNetDKDebuggerDBStack.history = 0
         xNetDKDebuggerDBStack.Bez = "DebuggerDBStack"
         xNetDKDebuggerDBStack.sName = "@DebuggerDBStack"
-        xNetDKDebuggerDBStack.lastvaluebool = tmp6
+        xNetDKDebuggerDBStack.lastvaluebool = If(HostSettings.DebugDBStack = True, 1, 0)
         xNetDKDebuggerDBStack.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerDBStack, False)
 
-        Dim tmp7 As Integer
-        tmp7 = If(HostSettings.DebugUDP = True, 1, 0)
         xNetDKDebuggerUDP = New clsDataKonfig
         xNetDKDebuggerUDP.ID = -999
         xNetDKDebuggerUDP.ToRefresh = 0
         xNetDKDebuggerUDP.history = 0
         xNetDKDebuggerUDP.Bez = "DebuggerUDP"
         xNetDKDebuggerUDP.sName = "@DebuggerUDP"
-        xNetDKDebuggerUDP.lastvaluebool = tmp7
+        xNetDKDebuggerUDP.lastvaluebool = If(HostSettings.DebugUDP = True, 1, 0)
         xNetDKDebuggerUDP.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerUDP, False)
 
-        Dim tmp8 As Integer
-        tmp8 = If(HostSettings.DebugBeckhoff = True, 1, 0)
         xNetDKDebuggerBeckhoff = New clsDataKonfig
         xNetDKDebuggerBeckhoff.ID = -999
         xNetDKDebuggerBeckhoff.ToRefresh = 0
         xNetDKDebuggerBeckhoff.history = 0
         xNetDKDebuggerBeckhoff.Bez = "DebuggerBeckhoff"
         xNetDKDebuggerBeckhoff.sName = "@DebuggerBeckhoff"
-        xNetDKDebuggerBeckhoff.lastvaluebool = tmp8
+        xNetDKDebuggerBeckhoff.lastvaluebool = If(HostSettings.DebugBeckhoff = True, 1, 0)
         xNetDKDebuggerBeckhoff.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerBeckhoff, False)
 
-        Dim tmp9 As Integer
-        tmp9 = If(HostSettings.DebugBACnet = True, 1, 0)
         xNetDKDebuggerBacNet = New clsDataKonfig
         xNetDKDebuggerBacNet.ID = -999
         xNetDKDebuggerBacNet.ToRefresh = 0
         xNetDKDebuggerBacNet.history = 0
         xNetDKDebuggerBacNet.Bez = "DebuggerBacNet"
         xNetDKDebuggerBacNet.sName = "@DebuggerBacNet"
-        xNetDKDebuggerBacNet.lastvaluebool = tmp9
+        xNetDKDebuggerBacNet.lastvaluebool = If(HostSettings.DebugBACnet = True, 1, 0)
         xNetDKDebuggerBacNet.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerBacNet, False)
 
-        Dim tmp10 As Integer
-        tmp10 = If(HostSettings.DebugMQTT = True, 1, 0)
         Dim xNetDKDebuggerMQTT As New clsDataKonfig
         xNetDKDebuggerMQTT.ID = -999
         xNetDKDebuggerMQTT.ToRefresh = 0
         xNetDKDebuggerMQTT.history = 0
         xNetDKDebuggerMQTT.Bez = "DebuggerMQTT"
         xNetDKDebuggerMQTT.sName = "@DebuggerMQTT"
-        xNetDKDebuggerMQTT.lastvaluebool = tmp10
+        xNetDKDebuggerMQTT.lastvaluebool = If(HostSettings.DebugMQTT = True, 1, 0)
         xNetDKDebuggerMQTT.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
         DKCacheAdd(xNetDKDebuggerMQTT, False)
 
