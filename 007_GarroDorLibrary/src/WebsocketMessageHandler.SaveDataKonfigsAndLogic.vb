@@ -41,7 +41,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
         If _InitInfoX Is Nothing Then Return
 
         ' build sNames
-        Dim strangeVariableName = New Text.StringBuilder()
+        Dim quotedNames = New Text.StringBuilder()
 
         For Each MyItem In mailItems
             'Einschreiben
@@ -49,12 +49,12 @@ Partial Public MustInherit Class WebsocketMessageHandler
             If Not MyItem.PwIsCrypted Then MyItem.Passwort = BasicSiMonCrypt.EncryptWithParameters(MyItem.Passwort, _InitInfoX.CryptPW, Nothing)
             _DB.Mailings.schreibeMailForImport(MyItem)
 
-            If strangeVariableName.Length <> 0 Then strangeVariableName.Append(","c)
-            strangeVariableName.Append("'"c).Append(Replace(MyItem.sName, "'", "''")).Append("'"c)
+            If quotedNames.Length <> 0 Then quotedNames.Append(","c)
+            quotedNames.Append("'"c).Append(Replace(MyItem.sName, "'", "''")).Append("'"c)
         Next
 
         'Löschen
-        Dim names As String = strangeVariableName.ToString
+        Dim names As String = quotedNames.ToString
         If Not String.IsNullOrEmpty(names) Then
             _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMAILING WHERE SNAME NOT IN ({names})", DBConnectionType.Config, Nothing)
         Else
@@ -74,20 +74,20 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveDatakonfigsComp(messageArgs As WebsocketMessageArgs)
         Dim datakonfigs = modSerialization.Deserialize(Of ObservableCollection(Of clsDataKonfig))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        Dim strangeVariableName As String = ""
+        Dim quotedNames As String = ""
 
         For Each ITEM In datakonfigs
             If ITEM.ID < 0 Or ITEM.sName(0) = "@" Then Continue For
             _DB.DataKonfigs.WriteDataKonfigs(SIMON.Extensions.GetDKWriteInput(enumDKWriteType.upsertFullBySName), ITEM.ToList)
-            If String.IsNullOrEmpty(strangeVariableName) Then
-                strangeVariableName = "'" & Replace(ITEM.sName, "'", "''") & "'"
+            If String.IsNullOrEmpty(quotedNames) Then
+                quotedNames = "'" & Replace(ITEM.sName, "'", "''") & "'"
             Else
-                strangeVariableName &= ",'" & Replace(ITEM.sName, "'", "''") & "'"
+                quotedNames &= ",'" & Replace(ITEM.sName, "'", "''") & "'"
             End If
         Next
 
-        If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TDATAKONFIG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+        If Not String.IsNullOrEmpty(quotedNames) Then
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TDATAKONFIG WHERE SNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TDATAKONFIG", DBConnectionType.Config)
         End If
@@ -97,20 +97,20 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveDatakonfigs(messageArgs As WebsocketMessageArgs)
         Dim datakonfigs = modSerialization.Deserialize(Of ObservableCollection(Of clsDataKonfig))(messageArgs.MyData.GetValue("value").ToString)
-        Dim strangeVariableName As String = ""
+        Dim quotedNames As String = ""
 
         For Each ITEM In datakonfigs
             If ITEM.ID < 0 Or ITEM.sName(0) = "@" Then Continue For
             _DB.DataKonfigs.WriteDataKonfigs(SIMON.Extensions.GetDKWriteInput(enumDKWriteType.upsertFullBySName), ITEM.ToList)
-            If String.IsNullOrEmpty(strangeVariableName) Then
-                strangeVariableName = "'" & Replace(ITEM.sName, "'", "''") & "'"
+            If String.IsNullOrEmpty(quotedNames) Then
+                quotedNames = "'" & Replace(ITEM.sName, "'", "''") & "'"
             Else
-                strangeVariableName &= ",'" & Replace(ITEM.sName, "'", "''") & "'"
+                quotedNames &= ",'" & Replace(ITEM.sName, "'", "''") & "'"
             End If
         Next
 
-        If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TDATAKONFIG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+        If Not String.IsNullOrEmpty(quotedNames) Then
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TDATAKONFIG WHERE SNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TDATAKONFIG", DBConnectionType.Config)
         End If
@@ -177,20 +177,20 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveFormelnComp(messageArgs As WebsocketMessageArgs)
         Dim Formeln = modSerialization.Deserialize(Of ObservableCollection(Of clsFormel))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        Dim strangeVariableName As String = ""
+        Dim quotedNames As String = ""
 
         For Each MyItem In Formeln
             MyItem.ID = 0
             _DB.Formeln.schreibeFormelBySName(MyItem)
-            If String.IsNullOrEmpty(strangeVariableName) Then
-                strangeVariableName = "'" & Replace(MyItem.sName, "'", "''") & "'"
+            If String.IsNullOrEmpty(quotedNames) Then
+                quotedNames = "'" & Replace(MyItem.sName, "'", "''") & "'"
             Else
-                strangeVariableName &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
+                quotedNames &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
             End If
         Next
 
-        If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TFORMEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+        If Not String.IsNullOrEmpty(quotedNames) Then
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TFORMEL WHERE SNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TFORMEL", DBConnectionType.Config)
         End If
@@ -200,20 +200,20 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveFormeln(messageArgs As WebsocketMessageArgs)
         Dim Formeln = modSerialization.Deserialize(Of ObservableCollection(Of clsFormel))(messageArgs.MyData.GetValue("value").ToString)
-        Dim strangeVariableName As String = ""
+        Dim quotedNames As String = ""
 
         For Each MyItem In Formeln
             MyItem.ID = 0
             _DB.Formeln.schreibeFormelBySName(MyItem)
-            If String.IsNullOrEmpty(strangeVariableName) Then
-                strangeVariableName = "'" & Replace(MyItem.sName, "'", "''") & "'"
+            If String.IsNullOrEmpty(quotedNames) Then
+                quotedNames = "'" & Replace(MyItem.sName, "'", "''") & "'"
             Else
-                strangeVariableName &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
+                quotedNames &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
             End If
         Next
 
-        If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TFORMEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+        If Not String.IsNullOrEmpty(quotedNames) Then
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TFORMEL WHERE SNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TFORMEL", DBConnectionType.Config)
         End If
@@ -223,20 +223,20 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveMeldungComp(messageArgs As WebsocketMessageArgs)
         Dim Meldungen = modSerialization.Deserialize(Of ObservableCollection(Of clsMeldung))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        Dim strangeVariableName As String = ""
+        Dim quotedNames As String = ""
 
         For Each MyItem In Meldungen
             MyItem.ID = 0
             _DB.Meldungen.schreibeMeldung(MyItem)
-            If String.IsNullOrEmpty(strangeVariableName) Then
-                strangeVariableName = "'" & Replace(MyItem.sName, "'", "''") & "'"
+            If String.IsNullOrEmpty(quotedNames) Then
+                quotedNames = "'" & Replace(MyItem.sName, "'", "''") & "'"
             Else
-                strangeVariableName &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
+                quotedNames &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
             End If
         Next
 
-        If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMELDUNG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+        If Not String.IsNullOrEmpty(quotedNames) Then
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMELDUNG WHERE SNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TMELDUNG", DBConnectionType.Config)
         End If
@@ -307,20 +307,20 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveMeldung(messageArgs As WebsocketMessageArgs)
         Dim Meldungen = modSerialization.Deserialize(Of ObservableCollection(Of clsMeldung))(messageArgs.MyData.GetValue("value").ToString)
-        Dim strangeVariableName As String = ""
+        Dim quotedNames As String = ""
 
         For Each MyItem In Meldungen
             MyItem.ID = 0
             _DB.Meldungen.schreibeMeldung(MyItem)
-            If String.IsNullOrEmpty(strangeVariableName) Then
-                strangeVariableName = "'" & Replace(MyItem.sName, "'", "''") & "'"
+            If String.IsNullOrEmpty(quotedNames) Then
+                quotedNames = "'" & Replace(MyItem.sName, "'", "''") & "'"
             Else
-                strangeVariableName &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
+                quotedNames &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
             End If
         Next
 
-        If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMELDUNG WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+        If Not String.IsNullOrEmpty(quotedNames) Then
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TMELDUNG WHERE SNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TMELDUNG", DBConnectionType.Config)
         End If
@@ -330,7 +330,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveRegelnComp(messageArgs As WebsocketMessageArgs)
         Dim Regeln = modSerialization.Deserialize(Of ObservableCollection(Of clsRegel))(modWebsocket.DecompressString(messageArgs.MyData.GetValue("value").ToString))
-        Dim strangeVariableName As String = ""
+        Dim quotedNames As String = ""
 
         For Each MyItem In Regeln
             MyItem.ID = 0
@@ -347,17 +347,17 @@ Partial Public MustInherit Class WebsocketMessageHandler
             _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELERG WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.Config, Nothing)
             _DB.Regeln.schreibeRegel(MyItem)
 
-            If String.IsNullOrEmpty(strangeVariableName) Then
-                strangeVariableName = "'" & Replace(MyItem.sName, "'", "''") & "'"
+            If String.IsNullOrEmpty(quotedNames) Then
+                quotedNames = "'" & Replace(MyItem.sName, "'", "''") & "'"
             Else
-                strangeVariableName &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
+                quotedNames &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
             End If
         Next
 
-        If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELDETAIL WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELERG WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+        If Not String.IsNullOrEmpty(quotedNames) Then
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGEL WHERE SNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELDETAIL WHERE REFSNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELERG WHERE REFSNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TREGEL", DBConnectionType.Config)
             _DB.Queries.DeleteAllFromTable("TREGELDETAIL", DBConnectionType.Config)
@@ -369,7 +369,7 @@ Partial Public MustInherit Class WebsocketMessageHandler
 
     Private Sub SaveRegeln(messageArgs As WebsocketMessageArgs)
         Dim Regeln = modSerialization.Deserialize(Of ObservableCollection(Of clsRegel))(messageArgs.MyData.GetValue("value").ToString)
-        Dim strangeVariableName As String = ""
+        Dim quotedNames As String = ""
 
         For Each MyItem In Regeln
             MyItem.ID = 0
@@ -386,17 +386,17 @@ Partial Public MustInherit Class WebsocketMessageHandler
             _DB.Queries.DoExecuteNonQuery("DELETE FROM TREGELERG WHERE REFSNAME = '" & Replace(MyItem.sName, "'", "''") & "'", DBConnectionType.Config, Nothing)
             _DB.Regeln.schreibeRegel(MyItem)
 
-            If String.IsNullOrEmpty(strangeVariableName) Then
-                strangeVariableName = "'" & Replace(MyItem.sName, "'", "''") & "'"
+            If String.IsNullOrEmpty(quotedNames) Then
+                quotedNames = "'" & Replace(MyItem.sName, "'", "''") & "'"
             Else
-                strangeVariableName &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
+                quotedNames &= ",'" & Replace(MyItem.sName, "'", "''") & "'"
             End If
         Next
 
-        If Not String.IsNullOrEmpty(strangeVariableName) Then
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGEL WHERE SNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELDETAIL WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
-            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELERG WHERE REFSNAME NOT IN ({strangeVariableName})", DBConnectionType.Config, Nothing)
+        If Not String.IsNullOrEmpty(quotedNames) Then
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGEL WHERE SNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELDETAIL WHERE REFSNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
+            _DB.Queries.DoExecuteNonQuery($"DELETE FROM TREGELERG WHERE REFSNAME NOT IN ({quotedNames})", DBConnectionType.Config, Nothing)
         Else
             _DB.Queries.DeleteAllFromTable("TREGEL", DBConnectionType.Config)
             _DB.Queries.DeleteAllFromTable("TREGELDETAIL", DBConnectionType.Config)
