@@ -204,11 +204,11 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         ' for SI.DKBeforeLastValue(", so the substring is the reference between
                         ' the quotes. For SI.Wert("A1") at index 0 the closing quote sits at 11,
                         ' giving Substring(9, 2) = "A1".
-                        Dim yourData = formelText.Substring(Convert.ToInt32(startindex + checkLength), Convert.ToInt32(stopindex - startindex - checkLength))
+                        Dim dkReference = formelText.Substring(Convert.ToInt32(startindex + checkLength), Convert.ToInt32(stopindex - startindex - checkLength))
                         ' Each reference is listed once, in order of first appearance: SI calls
                         ' first, then <<...>>, then {{...}}.
-                        If Not result.Contains(yourData) Then
-                            result.Add(yourData)
+                        If Not result.Contains(dkReference) Then
+                            result.Add(dkReference)
                         End If
                         ' The removed length adds 2 so the closing ") is removed too; in the
                         ' example Remove(0, 13) drops the whole call.
@@ -216,7 +216,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         ' The call is rewritten to a $DataKonfig:...$ token so the rescan from the
                         ' start no longer matches it and the loop ends. The rewritten text stays
                         ' local; only the list of references is returned.
-                        formelText = formelText.Insert(Convert.ToInt32(startindex), "$DataKonfig:" & yourData & "$")
+                        formelText = formelText.Insert(Convert.ToInt32(startindex), "$DataKonfig:" & dkReference & "$")
 
                         ' SI.Wert calls are taken first; SI.DKBeforeLastValue calls are looked for
                         ' only once no SI.Wert( remains.
@@ -250,12 +250,12 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     If stopindex > startindex Then
                         ' Same scheme as the SI calls, with 2-character markers: "<<A1>>" yields
                         ' "A1", and Remove takes the 2 characters of ">>" as well.
-                        Dim yourData = formelText.Substring(Convert.ToInt32(startindex + 2), Convert.ToInt32(stopindex - startindex - 2))
-                        If Not result.Contains(yourData) Then
-                            result.Add(yourData)
+                        Dim dkReference = formelText.Substring(Convert.ToInt32(startindex + 2), Convert.ToInt32(stopindex - startindex - 2))
+                        If Not result.Contains(dkReference) Then
+                            result.Add(dkReference)
                         End If
                         formelText = formelText.Remove(Convert.ToInt32(startindex), Convert.ToInt32(stopindex - startindex + 2))
-                        formelText = formelText.Insert(Convert.ToInt32(startindex), "$DataKonfig:" & yourData & "$")
+                        formelText = formelText.Insert(Convert.ToInt32(startindex), "$DataKonfig:" & dkReference & "$")
 
                         startindex = formelText.IndexOf("<<")
                         stopindex = formelText.IndexOf(">>")
@@ -281,12 +281,12 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 While (startindex >= 0 AndAlso stopindex >= 0)
                     If stopindex > startindex Then
                         ' Same scheme again for {{...}} markers.
-                        Dim yourData = formelText.Substring(Convert.ToInt32(startindex + 2), Convert.ToInt32(stopindex - startindex - 2))
-                        If Not result.Contains(yourData) Then
-                            result.Add(yourData)
+                        Dim dkReference = formelText.Substring(Convert.ToInt32(startindex + 2), Convert.ToInt32(stopindex - startindex - 2))
+                        If Not result.Contains(dkReference) Then
+                            result.Add(dkReference)
                         End If
                         formelText = formelText.Remove(Convert.ToInt32(startindex), Convert.ToInt32(stopindex - startindex + 2))
-                        formelText = formelText.Insert(Convert.ToInt32(startindex), "$DataKonfig:" & yourData & "$")
+                        formelText = formelText.Insert(Convert.ToInt32(startindex), "$DataKonfig:" & dkReference & "$")
 
                         startindex = formelText.IndexOf("{{")
                         stopindex = formelText.IndexOf("}}")
