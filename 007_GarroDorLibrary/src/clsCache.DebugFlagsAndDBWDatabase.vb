@@ -243,15 +243,15 @@ Partial Public Class clsCache
                 Return Nothing
             End If
 
-            Dim newtst As clsDataKonfig = Nothing
+            Dim foundDK As clsDataKonfig = Nothing
 
             If IsNothing(Me.NewDKCacheDictionary) = False Then
-                ' TryGetValue leaves newtst at Nothing when the name is absent, so a miss and
+                ' TryGetValue leaves foundDK at Nothing when the name is absent, so a miss and
                 ' a missing dictionary both return Nothing.
-                Me.NewDKCacheDictionary.TryGetValue(_sname, newtst)
+                Me.NewDKCacheDictionary.TryGetValue(_sname, foundDK)
             End If
 
-            Return newtst
+            Return foundDK
 
         Catch
             Return Nothing
