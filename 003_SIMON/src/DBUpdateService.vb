@@ -129,7 +129,7 @@ Public MustInherit Class DBUpdateService
     ''' </summary>
     Public Function CheckDatabaseVersion(Optional ignoreVersionMismatch As Boolean = False) As Integer Implements IDBUpdater.CheckDatabaseVersion
 
-        Dim err99 As Integer = 0
+        Dim resultCode As Integer = 0
 
         Try
 
@@ -143,8 +143,8 @@ Public MustInherit Class DBUpdateService
             ' mismatch is ignored, the two databases can be on different versions and are then
             ' updated separately below.
             If Not ignoreVersionMismatch AndAlso verConf <> verHist Then
-                err99 = -999
-                Return err99
+                resultCode = -999
+                Return resultCode
             End If
 
             Dim dbUpdates = DatabaseUpdates
@@ -210,16 +210,16 @@ Public MustInherit Class DBUpdateService
             Next
 
             If err <> 0 Then
-                err99 = -999
+                resultCode = -999
             End If
 
         Catch ex As Exception
             LogError(ex, True, True)
-            err99 = -1
+            resultCode = -1
 
         End Try
 
-        Return err99
+        Return resultCode
 
     End Function
 
