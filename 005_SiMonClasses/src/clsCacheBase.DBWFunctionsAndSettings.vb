@@ -759,16 +759,16 @@ Partial Public MustInherit Class clsCacheBase
     Function GetEnhancedMacroErrorLog(ex As Exception, _macro As clsMacro) As String
         Dim msg As String = ""
         Try
-            Dim iNWhereError = GetLineOfException(ex)
+            Dim errorLineNumber = GetLineOfException(ex)
             Dim errorCode = "No line found"
-            If iNWhereError > 0 Then
+            If errorLineNumber > 0 Then
                 ' Stack-frame line numbers are 1-based, hence the -1. GetLineOfException gives 0
                 ' when no line information exists and -999 when it fails; both skip the lookup. A
                 ' line past the end of the list throws into the Catch below, and the method then
                 ' returns an empty string.
-                errorCode = LastCompiledMacroCodeLines(iNWhereError - 1)
+                errorCode = LastCompiledMacroCodeLines(errorLineNumber - 1)
             End If
-            msg = $"Macro: '{_macro.sName}' MacroV: '{_macro.refMacroVorlage}' Error Line: '{iNWhereError}' Error Code: '{errorCode}'"
+            msg = $"Macro: '{_macro.sName}' MacroV: '{_macro.refMacroVorlage}' Error Line: '{errorLineNumber}' Error Code: '{errorCode}'"
         Catch ex2 As Exception
             'error from the errorhandling
             LogError(ex2, True)
