@@ -90,12 +90,12 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                 case Type typ when typeof(TValueType) == typeof(clsUser.UserTyp):
                     if (_UnsavedUserTypStorages.TryGetValue(saveableObject, out var dictTypUserTyp))
                     {
-                        if (dictTypUserTyp.TryGetValue(key, out var User_TypStorage))
+                        if (dictTypUserTyp.TryGetValue(key, out var userTypStorage))
                         {
                             // No null check in this branch, so a stored value goes straight to the
                             // conversion.
-                            var clsUserTyp = User_TypStorage.GetValue();
-                            return (TValueType)Convert.ChangeType(clsUserTyp, typeof(TValueType));
+                            var userTypRes = userTypStorage.GetValue();
+                            return (TValueType)Convert.ChangeType(userTypRes, typeof(TValueType));
                         }
                     }
                     break;
@@ -129,7 +129,7 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                     // is a snapshot and does not follow later edits.
                     var stringKeys = _UnsavedStringStorages.Where(x => x.Value.Keys.Contains(key)).ToList().ConvertAll(x => (TSaveableObject)x.Key);
                     return stringKeys;
-                case Type DicOfIntStringTyp when typeof(TValueType) == typeof(bool):
+                case Type boolTyp when typeof(TValueType) == typeof(bool):
                     var boolKeys = _UnsavedBoolStorages.Where(x => x.Value.Keys.Contains(key)).ToList().ConvertAll(x => (TSaveableObject)x.Key);
                     return boolKeys;
                 case Type DicOfIntStringTyp when typeof(TValueType) == typeof(Dictionary<int, string>):
@@ -142,8 +142,8 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                     var macroVorlageKeys = _UnsavedClsMacroVorlageStorages.Where(x => x.Value.Keys.Contains(key)).ToList().ConvertAll(x => (TSaveableObject)x.Key);
                     return macroVorlageKeys;
                 case Type typ when typeof(TValueType) == typeof(clsUser.UserTyp):
-                    var User_TypKeys = _UnsavedUserTypStorages.Where(x => x.Value.Keys.Contains(key)).ToList().ConvertAll(x => (TSaveableObject)x.Key);
-                    return User_TypKeys;
+                    var userTypKeys = _UnsavedUserTypStorages.Where(x => x.Value.Keys.Contains(key)).ToList().ConvertAll(x => (TSaveableObject)x.Key);
+                    return userTypKeys;
                 default:
                     break;
             }
@@ -234,8 +234,8 @@ public class UnsavedContentStorage : IUnsavedContentStorage
                     {
                         if (dictTypuserTyp.TryGetValue(key, out var userTypStorage))
                         {
-                            var clskUserTypTtyp = userTypStorage.GetValue();
-                            defaultValue = (TValueType)Convert.ChangeType(clskUserTypTtyp, typeof(TValueType));
+                            var userTypRes = userTypStorage.GetValue();
+                            defaultValue = (TValueType)Convert.ChangeType(userTypRes, typeof(TValueType));
                             return true;
                         }
                     }
