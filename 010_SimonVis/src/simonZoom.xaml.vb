@@ -153,12 +153,11 @@ Public Class simonZoom
     End Sub
 
     Private Sub Control_ManipulationDelta(sender As Object, e As ManipulationDeltaEventArgs)
-        Dim zommControlSender As simonZoom = TryCast(sender, simonZoom)
-        If zommControlSender Is Nothing Then
+        Dim zoomControlSender As simonZoom = TryCast(sender, simonZoom)
+        If zoomControlSender Is Nothing Then
             Exit Sub
         End If
-        Dim simon = zommControlSender
-        Dim senderZoomControl As ZoomControl = simon.ZoomControl
+        Dim senderZoomControl As ZoomControl = zoomControlSender.ZoomControl
 
 
         If _GestureDetector.IsScalingAllowed Then
