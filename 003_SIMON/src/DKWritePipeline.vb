@@ -276,10 +276,9 @@ Public MustInherit Class DKWritePipeline
       With _DbHandler.Value
         Dim conns As IDBHandlerConnections = .Connections
         Dim dkHandler As IDBHandlerDataKonfigs = .DataKonfigs
-        Dim trans As IDBHandlerConnections = conns
         ' One connection is opened per connection type, and both are passed to DbDkWrite.
-        Dim con1 As IDbConnection = trans.GetNewConnection(DBConnectionType.Config, True, "")
-        Dim con2 As IDbConnection = trans.GetNewConnection(DBConnectionType.History, True, "")
+        Dim con1 As IDbConnection = conns.GetNewConnection(DBConnectionType.Config, True, "")
+        Dim con2 As IDbConnection = conns.GetNewConnection(DBConnectionType.History, True, "")
 
         Try
           Dim args As New DbDkWriteArgs(myDK) With {
@@ -303,8 +302,8 @@ Public MustInherit Class DKWritePipeline
             Case clsDataKonfig.DataKonfigTyp._DateTime
               args.Wert = Input.InputValueDateTime
             Case Else
-              trans.ReleaseDBObject(con1)
-              trans.ReleaseDBObject(con2)
+              conns.ReleaseDBObject(con1)
+              conns.ReleaseDBObject(con2)
               Return False
           End Select
 
@@ -314,8 +313,8 @@ Public MustInherit Class DKWritePipeline
           LogError(ex, True, False)
           Return False
         Finally
-          If Not con1 Is Nothing Then trans.ReleaseDBObject(con1)
-          If Not con2 Is Nothing Then trans.ReleaseDBObject(con2)
+          If Not con1 Is Nothing Then conns.ReleaseDBObject(con1)
+          If Not con2 Is Nothing Then conns.ReleaseDBObject(con2)
         End Try
       End With
 
