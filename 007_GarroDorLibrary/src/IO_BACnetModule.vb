@@ -263,9 +263,9 @@ Partial Public Class IO_BACnetModule
                 End Try
             Next
             For Each btCD In BACnetClientTransports
-                Dim ibtCD = btCD.Key
+                Dim client = btCD.Key
                 Try
-                    ibtCD.Dispose()
+                    client.Dispose()
 
                 Catch ex As Exception
                 End Try
@@ -1460,9 +1460,9 @@ Partial Public Class IO_BACnetModule
 
 
                         If HostSettings.DebugBACnet = True Then LogInfo($"{SystemName} refresh subscription " & mySubscription.Value.sub_key)
-                        Dim lres = mySubscription.Value.comm.SubscribeCOVRequest(mySubscription.Value.adr, mySubscription.Value.object_id, mySubscription.Value.subscribe_id, False, False, lifetimeBACNetSubscription, 0)
+                        Dim refreshResult = mySubscription.Value.comm.SubscribeCOVRequest(mySubscription.Value.adr, mySubscription.Value.object_id, mySubscription.Value.subscribe_id, False, False, lifetimeBACNetSubscription, 0)
 
-                        If HostSettings.DebugBACnet = True Then LogInfo($"{SystemName} {lres}")
+                        If HostSettings.DebugBACnet = True Then LogInfo($"{SystemName} {refreshResult}")
 
                     End If
                 Catch ex As Exception
@@ -1522,12 +1522,12 @@ Partial Public Class IO_BACnetModule
     End Sub
     Private Function GetServerObjectListAll() As BacnetValue()
         Try
-            Dim bathis(myBACnetServerStorage.Objects.Length - 1) As BacnetValue
-            For i = 0 To bathis.Length - 1
-                bathis(i).Tag = BacnetApplicationTags.BACNET_APPLICATION_TAG_OBJECT_ID
-                bathis(i).Value = New BacnetObjectId(myBACnetServerStorage.Objects(i).Type, myBACnetServerStorage.Objects(i).Instance)
+            Dim objectIds(myBACnetServerStorage.Objects.Length - 1) As BacnetValue
+            For i = 0 To objectIds.Length - 1
+                objectIds(i).Tag = BacnetApplicationTags.BACNET_APPLICATION_TAG_OBJECT_ID
+                objectIds(i).Value = New BacnetObjectId(myBACnetServerStorage.Objects(i).Type, myBACnetServerStorage.Objects(i).Instance)
             Next
-            Return bathis
+            Return objectIds
         Catch ex As Exception
             Return Nothing
         End Try
@@ -1690,10 +1690,10 @@ Partial Public Class IO_BACnetModule
                         mySub.COVIncrement = serversub.covIncrement
 
                         ASN1.encode_cov_subscription(myEncodeBuffer, mySub)
-                        Dim insertMe As New BacnetValue
-                        insertMe.Tag = BacnetApplicationTags.BACNET_APPLICATION_TAG_OCTET_STRING
-                        insertMe.Value = myEncodeBuffer.ToArray
-                        myvalues.Add(insertMe)
+                        Dim covSubscriptionValue As New BacnetValue
+                        covSubscriptionValue.Tag = BacnetApplicationTags.BACNET_APPLICATION_TAG_OCTET_STRING
+                        covSubscriptionValue.Value = myEncodeBuffer.ToArray
+                        myvalues.Add(covSubscriptionValue)
 
                     Next
                 Next
