@@ -180,26 +180,26 @@ Public Class SNMPManager
 
             Dim dk = CType(sender, clsDataKonfig)
 
-            Dim cwa = From loc In managerConfig.WriteAddrs _
+            Dim matchingWriteAddrs = From loc In managerConfig.WriteAddrs _
                       Where loc.DKName = dk.sName
 
             ' Only the first write address that matches the data point name is used.
-            If cwa.Count = 0 Then Return
+            If matchingWriteAddrs.Count = 0 Then Return
 
-            Dim ciWa = cwa(0)
+            Dim writeAddr = matchingWriteAddrs(0)
 
             Dim varColl As New List(Of Variable)
             Dim src As ISnmpData = Nothing
 
-            Select Case ciWa.DK.valuetyp
+            Select Case writeAddr.DK.valuetyp
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Integer is sent as an integer scaled by Faktor. The other types are sent as raw
                     ' bytes in machine byte order, or as text.
-                    src = New Integer32(dk.lastvalueint(True, 1) * ciWa.Faktor)
+                    src = New Integer32(dk.lastvalueint(True, 1) * writeAddr.Faktor)
                 Case clsDataKonfig.DataKonfigTyp._Bool
                     src = New OctetString(BitConverter.GetBytes(dk.lastvaluebool(True, 1)))
                 Case clsDataKonfig.DataKonfigTyp._Numeric
-                    src = New OctetString(BitConverter.GetBytes(dk.lastvaluenumeric(True, 1) * ciWa.Faktor))
+                    src = New OctetString(BitConverter.GetBytes(dk.lastvaluenumeric(True, 1) * writeAddr.Faktor))
                 Case clsDataKonfig.DataKonfigTyp._String
                     src = New OctetString(dk.lastvaluetext(True, 1))
                 Case Else
@@ -207,12 +207,12 @@ Public Class SNMPManager
             End Select
 
             If src IsNot Nothing Then
-                Dim s = New Variable(New ObjectIdentifier(ciWa.Oid), src)
+                Dim s = New Variable(New ObjectIdentifier(writeAddr.Oid), src)
                 varColl.Add(s)
 
                 ' Uses the write item's own Timeout. An item Timeout of 0 means the manager's
                 ' Timeout is used.
-                Messenger.Set(GetVersionCode(), IPAddress, community, varColl, If(ciWa.Timeout = 0, managerConfig.Timeout, ciWa.Timeout))
+                Messenger.Set(GetVersionCode(), IPAddress, community, varColl, If(writeAddr.Timeout = 0, managerConfig.Timeout, writeAddr.Timeout))
             End If
         Catch ex As Exception
             modLogWrapperHost.LogError(ex, False, False)
@@ -222,10 +222,10 @@ Public Class SNMPManager
     Public Sub WriteValues2DB(value As Variable, dk As clsDataKonfig, teiler As Integer)
         modLogWrapperHost.LogInfo($"SNMP has read {dk.sName}, value: {value}", False, False)
 
-        Dim ioNMb = CType(_HostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule)
+        Dim converterModule = CType(_HostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule)
         ' Storing goes through the NModbus converter module, so that module must be registered
         ' with the host. Faktor is passed on as teiler.
-        ioNMb.WriteValue2DB(dk, value.Data.ToString, teiler)
+        converterModule.WriteValue2DB(dk, value.Data.ToString, teiler)
     End Sub
 
     Private Sub readAllDoWork()
