@@ -334,10 +334,10 @@ Partial Public Class RegelModule
 
             LRec.Add(R.sName)
             Dim _xTargetDic As ObservableCollection(Of String) = GetTargetDKs()
-            Dim ffC As IEnumerable(Of String) = _xCache.CachedRegeln.Select(Function(x As clsRegel)
+            Dim ruleNames As IEnumerable(Of String) = _xCache.CachedRegeln.Select(Function(x As clsRegel)
                                                                                Return x.sName
                                                                            End Function)
-            Dim ffCVC As IEnumerable(Of String) = _xCache.CachedRegeln.
+            Dim ruleTValueNames As IEnumerable(Of String) = _xCache.CachedRegeln.
                 Where(Function(x As clsRegel)
                           Return x.TTyp = clsRegel.RegelCTyp.ctypDataKonfigName
                       End Function).
@@ -345,7 +345,7 @@ Partial Public Class RegelModule
                            Return x.TValue
                        End Function)
 
-            Dim ffFVC As IEnumerable(Of String) = _xCache.CachedRegeln.
+            Dim ruleFValueNames As IEnumerable(Of String) = _xCache.CachedRegeln.
                 Where(Function(x As clsRegel)
                           Return x.FTyp = clsRegel.RegelCTyp.ctypDataKonfigName
                       End Function).
@@ -356,9 +356,9 @@ Partial Public Class RegelModule
             Dim val As Long = 1
             For Each Det As clsRegelDetail In R.RegelDetails
                 If _xTargetDic.Contains(Det.refDataKonfig) _
-                    Or ffC.Contains(Det.refDataKonfig) _
-                    Or ffCVC.Contains(Det.refDataKonfig) _
-                    Or ffFVC.Contains(Det.refDataKonfig) Then
+                    Or ruleNames.Contains(Det.refDataKonfig) _
+                    Or ruleTValueNames.Contains(Det.refDataKonfig) _
+                    Or ruleFValueNames.Contains(Det.refDataKonfig) Then
 
                     If _xCache.CachedRegeln.Select(Function(x As clsRegel)
                                                        Return x.sName
@@ -377,9 +377,9 @@ Partial Public Class RegelModule
 
                 If Det.CTyp = clsRegel.RegelCTyp.ctypDataKonfigName Then
                     If _xTargetDic.Contains(Det.CValue) _
-                    Or ffC.Contains(Det.CValue) _
-                    Or ffCVC.Contains(Det.CValue) _
-                    Or ffFVC.Contains(Det.CValue) Then
+                    Or ruleNames.Contains(Det.CValue) _
+                    Or ruleTValueNames.Contains(Det.CValue) _
+                    Or ruleFValueNames.Contains(Det.CValue) Then
 
                         If _xCache.CachedRegeln.Select(Function(x As clsRegel)
                                                            Return x.sName
