@@ -443,10 +443,10 @@ Public Class WetterSammlerModule
             ' clearing it while the worker still iterates it.
             _MaybeBusy = True
             zwList.Clear()
-            Dim zw As New WetterStackStruct
+            Dim stackItem As New WetterStackStruct
             ' At most one queued location is taken per tick. With the 5-minute stack timer, a
             ' queue of 12 locations takes about an hour to drain.
-            If WetterStack.TryTake(zw) Then zwList.Add(zw)
+            If WetterStack.TryTake(stackItem) Then zwList.Add(stackItem)
             If zwList.Count > 0 Then
                 _StackWorker.RunWorkerAsync(zwList)
 
