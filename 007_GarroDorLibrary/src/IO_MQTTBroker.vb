@@ -151,7 +151,7 @@ Public Class IO_MQTTBroker
         For Each actaddr In MyConfig.ReadAddrs
             Dim TopicFilter As String = actaddr.Topic
             Dim subscribeOptions As MQTTnet.MqttClientSubscribeOptions = mqttFactory.CreateSubscribeOptionsBuilder().WithTopicFilter(TopicFilter).Build()
-            Dim subsri = Await myMQTTClient.SubscribeAsync(subscribeOptions, System.Threading.CancellationToken.None)
+            Dim subscribeResult = Await myMQTTClient.SubscribeAsync(subscribeOptions, System.Threading.CancellationToken.None)
         Next
 
         For Each actwaddr In MyConfig.WriteAddrs
