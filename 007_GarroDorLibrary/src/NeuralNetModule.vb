@@ -213,10 +213,10 @@ Public Class NeuralNetModule
         Try
             Dim cache As clsCache = HostCacheInstance
 
-            Dim What As ComponentModel.BackgroundWorker = sender
+            Dim Worker As ComponentModel.BackgroundWorker = sender
             ' One handler serves all nets, so the net is found through its own worker
             ' instance.
-            Dim Net = Me._CachedNeuralNetworks.FirstOrDefault(Function(x) x.TrainingBW.Equals(What))
+            Dim Net = Me._CachedNeuralNetworks.FirstOrDefault(Function(x) x.TrainingBW.Equals(Worker))
             Dim TrainConfig = cache.CachedNeuralNetConfig.FirstOrDefault(Function(x) x.sname = Net.Name)
             Dim GotTrainData As Boolean = FetchTrainData(Net, TrainConfig.InputDK)
 
@@ -235,8 +235,8 @@ Public Class NeuralNetModule
     Private Sub TrainingDone(sender As Object, e As ComponentModel.RunWorkerCompletedEventArgs)
         Dim cache As clsCache = HostCacheInstance
 
-        Dim What As ComponentModel.BackgroundWorker = sender
-        Dim Net = Me._CachedNeuralNetworks.FirstOrDefault(Function(x) x.TrainingBW.Equals(What))
+        Dim Worker As ComponentModel.BackgroundWorker = sender
+        Dim Net = Me._CachedNeuralNetworks.FirstOrDefault(Function(x) x.TrainingBW.Equals(Worker))
         If Net Is Nothing Then Exit Sub
         Dim TrainConfig = cache.CachedNeuralNetConfig.FirstOrDefault(Function(x) x.sname = Net.Name)
         If TrainConfig Is Nothing Then Exit Sub
