@@ -112,12 +112,12 @@ Partial Public MustInherit Class WebsocketMessageHandler
         messageArgs.MyAnswer.Add("m", messageArgs.MyMethod)
     End Sub
     Private Sub PWChange(messageArgs As WebsocketMessageArgs)
-        Dim USerArray As String() = messageArgs.MyData.GetValue("value").ToString.Split(New String() {"|simonsplit|"}, StringSplitOptions.RemoveEmptyEntries)
+        Dim userArray As String() = messageArgs.MyData.GetValue("value").ToString.Split(New String() {"|simonsplit|"}, StringSplitOptions.RemoveEmptyEntries)
         Dim user As ObservableCollection(Of clsUser) = _DB.Users.LoadUser(False)
-        Dim gefundenerUser As clsUser = user.FirstOrDefault(Function(m) m.Benutzername = USerArray(0))
+        Dim gefundenerUser As clsUser = user.FirstOrDefault(Function(m) m.Benutzername = userArray(0))
 
         If IsNothing(gefundenerUser) = False Then
-            gefundenerUser.SetPassword(USerArray(1))
+            gefundenerUser.SetPassword(userArray(1))
             _DB.Users.schreibeUserByUsername(gefundenerUser)
         End If
     End Sub
