@@ -87,11 +87,11 @@ Partial Public Class clsCache
             Dim myArgs() As Object
             myArgs = {Me}
 
-            Dim myb As Reflection.BindingFlags
-            myb = Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Static
+            Dim invokeFlags As Reflection.BindingFlags
+            invokeFlags = Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Static
             ' Calls the public static method "Func" & sName with the cache as its only argument. A
             ' formula named "X1" runs FuncX1(Me). On any failure baseRetval is returned.
-            retval = DirectCast(GetModule(SiMonModuleID.Formel), FormelModule).FormelAssembly.InvokeMember("Func" & sName, myb, Nothing, Nothing, myArgs, Nothing)
+            retval = DirectCast(GetModule(SiMonModuleID.Formel), FormelModule).FormelAssembly.InvokeMember("Func" & sName, invokeFlags, Nothing, Nothing, myArgs, Nothing)
 
         Catch ex As Exception
             LogError(ex)
