@@ -380,8 +380,7 @@ Public Class IO_CMI_UDP_WriteModule
             For Each xknoten As CANKnoten In myCANKnoten
                 ' Packet layout: byte 0 is the node, byte 1 the block number (0 and 9 digital, 1
                 ' to 8 analog), bytes 2 to 9 the data, and bytes 10 to 13 always 0.
-                Dim mycanaddress As Byte = xknoten.Knoten
-                senddata(0) = mycanaddress
+                senddata(0) = xknoten.Knoten
                 Dim xFound As Boolean
 
 
@@ -411,11 +410,11 @@ Public Class IO_CMI_UDP_WriteModule
                     senddata(11) = 0
                     senddata(12) = 0
                     senddata(13) = 0
-                    Dim neu2send As New clsUDPData2Send
+                    Dim packet As New clsUDPData2Send
                     For index As Integer = 0 To 13
-                        neu2send.data(index) = senddata(index)
+                        packet.data(index) = senddata(index)
                     Next
-                    neu2send.ipadresse = xknoten.ipadresse
+                    packet.ipadresse = xknoten.ipadresse
 
                     If Not myUDPData2Send.ContainsKey(xknoten.ipadresse) Then
                         Dim xVorhanden As Boolean
@@ -424,7 +423,7 @@ Public Class IO_CMI_UDP_WriteModule
                             If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPWRITE Then LogInfo(String.Format("{0} problem creating entry in UDPData2Send Dictionary", Me.SystemName))
                         End If
                     End If
-                    myUDPData2Send(xknoten.ipadresse).Enqueue(neu2send)
+                    myUDPData2Send(xknoten.ipadresse).Enqueue(packet)
                     If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPWRITE Then LogInfo(String.Format("{0} enqueued d1 - {1}", Me.SystemName, xknoten.ipadresse))
                     xknoten.lastDigitalSent = Date.Now
 
@@ -453,13 +452,13 @@ Public Class IO_CMI_UDP_WriteModule
                     senddata(11) = 0
                     senddata(12) = 0
                     senddata(13) = 0
-                    Dim neu2send As New clsUDPData2Send
+                    Dim packet As New clsUDPData2Send
                     For index As Integer = 0 To 13
-                        neu2send.data(index) = senddata(index)
+                        packet.data(index) = senddata(index)
                     Next
-                    neu2send.ipadresse = xknoten.ipadresse
+                    packet.ipadresse = xknoten.ipadresse
 
-                    myUDPData2Send(xknoten.ipadresse).Enqueue(neu2send)
+                    myUDPData2Send(xknoten.ipadresse).Enqueue(packet)
                     If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPWRITE Then LogInfo(String.Format("{0} enqueued d2 - {1}", Me.SystemName, xknoten.ipadresse))
                     xknoten.lastDigitalSent2 = Date.Now
                 End If
@@ -482,12 +481,12 @@ Public Class IO_CMI_UDP_WriteModule
                         senddata(12) = 0
                         senddata(13) = 0
 
-                        Dim neu2send As New clsUDPData2Send
+                        Dim packet As New clsUDPData2Send
                         For index As Integer = 0 To 13
-                            neu2send.data(index) = senddata(index)
+                            packet.data(index) = senddata(index)
                         Next
-                        neu2send.ipadresse = xknoten.ipadresse
-                        myUDPData2Send(xknoten.ipadresse).Enqueue(neu2send)
+                        packet.ipadresse = xknoten.ipadresse
+                        myUDPData2Send(xknoten.ipadresse).Enqueue(packet)
                         If HostSettings.DebugTA OrElse HostSettings.DebugTAUDPWRITE Then LogInfo(String.Format("{0} enqueued a{1} - {2}", Me.SystemName, idxb, xknoten.ipadresse))
                         ' Only blocks actually queued get a new timestamp, so an unchanged block
                         ' is resent only once its own interval runs out.
