@@ -116,18 +116,18 @@ Public Class NModbus_Slave
                 'get Siemens DB value for this function output
                 If resDevice.Count >= 1 Then
 
-                    Dim Device0 As clsConfigNModbusDKAddr
-                    Device0 = resDevice.ElementAtOrDefault(0)
+                    Dim DKAddr As clsConfigNModbusDKAddr
+                    DKAddr = resDevice.ElementAtOrDefault(0)
 
                     Dim clsDataKonfServer As clsDataKonfig = Nothing
-                    If Not _Cache.NewDKCacheDictionary.TryGetValue(Device0.DKName, clsDataKonfServer) Then
+                    If Not _Cache.NewDKCacheDictionary.TryGetValue(DKAddr.DKName, clsDataKonfServer) Then
                         clsDataKonfServer = New clsDataKonfig With {.valuetyp = clsDataKonfig.DataKonfigTyp._nix}
                     End If
 
                     ' ... read access to Siemens DB and to convert modbus value
                     Dim ModbusValues() As UInt16
                     ModbusValues = NModBusConverter.DKValueToBytes(
-                        clsDataKonfServer, Device0.RegDataFormat, Device0.CrossRegDataFormat, Device0.DataType, Device0.Faktor, False)
+                        clsDataKonfServer, DKAddr.RegDataFormat, DKAddr.CrossRegDataFormat, DKAddr.DataType, DKAddr.Faktor, False)
 
                     ' ... set Modbus value to modbus slave/master
                     For k As Long = 0 To ModbusValues.Count - 1
@@ -206,23 +206,23 @@ Public Class NModbus_Slave
             'get Siemens DB value for this function output
             If res.Count = 1 Then
 
-                Dim Device0 As clsConfigNModbusDKAddr
-                Device0 = res.ElementAtOrDefault(0)
+                Dim DKAddr As clsConfigNModbusDKAddr
+                DKAddr = res.ElementAtOrDefault(0)
 
                 ' ... write into siemens DB 
                 Dim sValue As Object
 
                 Dim clsDataKonfServer As clsDataKonfig = Nothing
-                If _Cache.NewDKCacheDictionary.TryGetValue(Device0.DKName, clsDataKonfServer) Then
+                If _Cache.NewDKCacheDictionary.TryGetValue(DKAddr.DKName, clsDataKonfServer) Then
 
                     ' ... convert modbus value to offset float value
-                    sValue = CType(_HostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule).BytesToValue(Values, Device0.RegDataFormat, Device0.CrossRegDataFormat, Device0.DataType, nValues, 0)
+                    sValue = CType(_HostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule).BytesToValue(Values, DKAddr.RegDataFormat, DKAddr.CrossRegDataFormat, DKAddr.DataType, nValues, 0)
 
                     If HostSettings.DebuggerVersion OrElse HostSettings.DebugModBus Then
-                        LogInfo($"{SystemName} writing to DB {clsDataKonfServer.sName}, value: {(sValue * Device0.Faktor).ToString}", False, False)
+                        LogInfo($"{SystemName} writing to DB {clsDataKonfServer.sName}, value: {(sValue * DKAddr.Faktor).ToString}", False, False)
                     End If
 
-                    CType(_HostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule).WriteValue2DB(clsDataKonfServer, sValue, Device0.Faktor)
+                    CType(_HostModules.Modules_TryGetSingle(SiMonModuleID.IO_NModbusConverter), IO_NModbus_ConverterModule).WriteValue2DB(clsDataKonfServer, sValue, DKAddr.Faktor)
 
                 End If
 
