@@ -514,7 +514,7 @@ Partial Public Class clsCache
 
     Public Overrides ReadOnly Property SiMon_UDP_Sender_Port As String
         Get
-            Return "18978"
+            Return SiMonUDPModule.UDP_Viewer_ListenPort.ToString
         End Get
     End Property
 
