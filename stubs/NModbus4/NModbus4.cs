@@ -247,8 +247,7 @@ namespace Modbus.Device
                 lock (_clients) _clients.Add(client);
                 _ = Task.Run(() => ServeAsync(client));
             }
-            if (Groups.TryGetValue(_listener, out var g)) lock (g) g.Remove(this);
-            lock (_clients) { _clients.ForEach(c => c.Close()); _clients.Clear(); } // a stopped slave drops its masters
+            Dispose(); // a stopped slave drops its masters
         }
 
         /// <summary>Leaves the listener's group and drops the slave's masters.</summary>
