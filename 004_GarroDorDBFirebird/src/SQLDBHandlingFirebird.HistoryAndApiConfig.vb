@@ -16,6 +16,9 @@ Partial Public Class SQLDBHandlingFirebird
         ' query fails. Later failures return whatever rows were collected up to that point.
         Dim history As New List(Of LastgangHistoryValue)
         Dim values As New List(Of String)
+        ' Von and Bis go into the queries as invariant date literals.
+        Dim vonText As String = Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture)
+        Dim bisText As String = Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture)
 
         Dim aConnection As FbConnection = Nothing
 
@@ -46,7 +49,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "WHERE refID=@ID "
                 ' BETWEEN includes both bounds, so values stamped exactly at Von or Bis are
                 ' counted.
-                CommandString += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
+                CommandString += "AND (Datum BETWEEN '" & vonText & "' AND '" & bisText & "') "
                 CommandString += "GROUP BY Wochentag, Stunde "
                 CommandString += "ORDER BY Wochentag, Stunde "
 
@@ -63,7 +66,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "FROM TDataWerteNumeric "
                 CommandString += "WHERE refID=@ID "
                 CommandString += "AND EXTRACT(WEEKDAY FROM Datum) = 0 "
-                CommandString += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
+                CommandString += "AND (Datum BETWEEN '" & vonText & "' AND '" & bisText & "') "
                 CommandString += "GROUP BY Wochentag, Stunde "
                 CommandString += "ORDER BY Wochentag, Stunde "
 
@@ -93,7 +96,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "            OR EXTRACT(WEEKDAY FROM datum) = 4 "
                 CommandString += "            OR EXTRACT(WEEKDAY FROM datum) = 5 "
                 CommandString += "    ) "
-                CommandString += "    AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
+                CommandString += "    AND (Datum BETWEEN '" & vonText & "' AND '" & bisText & "') "
 
                 CommandString += "  GROUP BY Wochentag, Stunde "
                 CommandString += "  ORDER BY Wochentag, Stunde "
@@ -113,7 +116,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "FROM TDataWerteNumeric "
                 CommandString += "WHERE refID=@ID "
                 CommandString += "AND EXTRACT(WEEKDAY FROM Datum) = 6 "
-                CommandString += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
+                CommandString += "AND (Datum BETWEEN '" & vonText & "' AND '" & bisText & "') "
                 CommandString += "GROUP BY Wochentag, Stunde "
                 CommandString += "ORDER BY Wochentag, Stunde "
 
@@ -137,7 +140,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandStringWeekday += "FROM TDataWerteNumeric "
                 CommandStringWeekday += "WHERE refID=@ID "
                 CommandStringWeekday += "AND EXTRACT(WEEKDAY FROM Datum) = 0 "
-                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
+                CommandStringWeekday += "AND (Datum BETWEEN '" & vonText & "' AND '" & bisText & "') "
                 CommandStringWeekday += "GROUP BY Wochentag, Stunde "
                 CommandStringWeekday += "ORDER BY Wochentag, Stunde "
 
@@ -153,7 +156,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandStringWeekday += "FROM TDataWerteNumeric "
                 CommandStringWeekday += "WHERE refID=@ID "
                 CommandStringWeekday += "AND EXTRACT(WEEKDAY FROM Datum) = 6 "
-                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
+                CommandStringWeekday += "AND (Datum BETWEEN '" & vonText & "' AND '" & bisText & "') "
                 CommandStringWeekday += "GROUP BY Wochentag, Stunde "
                 CommandStringWeekday += "ORDER BY Wochentag, Stunde "
 
@@ -175,7 +178,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandStringWeekday += "FROM TDataWerteNumeric "
                 CommandStringWeekday += "WHERE refID=@ID "
                 CommandStringWeekday += "AND (EXTRACT(WEEKDAY FROM Datum) = 1 or EXTRACT(WEEKDAY FROM Datum) = 2 or EXTRACT(WEEKDAY FROM Datum) = 3 or EXTRACT(WEEKDAY FROM Datum) = 4 or EXTRACT(WEEKDAY FROM Datum) = 5) "
-                CommandStringWeekday += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
+                CommandStringWeekday += "AND (Datum BETWEEN '" & vonText & "' AND '" & bisText & "') "
                 CommandStringWeekday += "GROUP BY Wochentag, Stunde "
                 CommandStringWeekday += "ORDER BY Wochentag, Stunde "
 
@@ -210,7 +213,7 @@ Partial Public Class SQLDBHandlingFirebird
                 CommandString += "Select  SUM(Wert) As Wertsumme, EXTRACT(HOUR FROM Datum) As Stunde "
                 CommandString += "From TDataWerteNumeric "
                 CommandString += "WHERE refID=@ID "
-                CommandString += "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", Globalization.CultureInfo.InvariantCulture) & "') "
+                CommandString += "AND (Datum BETWEEN '" & vonText & "' AND '" & bisText & "') "
                 CommandString += "Group By Stunde "
                 CommandString += "Order By Stunde "
 

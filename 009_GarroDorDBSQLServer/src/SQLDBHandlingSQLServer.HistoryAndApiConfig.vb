@@ -122,6 +122,9 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function LoadFormattedHistoryByDKIDWithinTimeframe(ID As Long, Modus As clsLastgang.CalculationMode, Von As Date, Bis As Date) As List(Of LastgangHistoryValue)
         Dim result As New List(Of LastgangHistoryValue)
         Dim sWhereConditionList As List(Of String) = New List(Of String)
+        ' Von and Bis go into the queries as invariant date literals.
+        Dim vonText As String = Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
+        Dim bisText As String = Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
         'Limit: At the moment only valid for num-values
         Dim myDBConnection As SqlConnection = Nothing
         Try
@@ -136,9 +139,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "SELECT SUM(Wert) as Wertsumme, EXTRACT(HOUR FROM Datum) AS Stunde, EXTRACT(WEEKDAY FROM Datum) AS Wochentag "
                 mySqlCommand &= "FROM TDataWerteNumeric "
                 mySqlCommand &= "WHERE refID=@ID "
-                ' Von and Bis go into the text through Date.ToString, so the literal follows the
-                ' current culture's date format.
-                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
+                mySqlCommand &= $"AND (Datum BETWEEN '{vonText}' AND '{bisText}') "
                 mySqlCommand &= "GROUP BY Wochentag, Stunde "
                 mySqlCommand &= "ORDER BY Wochentag, Stunde "
 
@@ -150,7 +151,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "FROM TDataWerteNumeric "
                 mySqlCommand &= "WHERE refID=@ID "
                 mySqlCommand &= "AND EXTRACT(WEEKDAY FROM Datum) = 0 "
-                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
+                mySqlCommand &= $"AND (Datum BETWEEN '{vonText}' AND '{bisText}') "
                 mySqlCommand &= "GROUP BY Wochentag, Stunde "
                 mySqlCommand &= "ORDER BY Wochentag, Stunde "
 
@@ -178,7 +179,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "	        OR EXTRACT(WEEKDAY FROM datum) = 4 "
                 mySqlCommand &= "	        OR EXTRACT(WEEKDAY FROM datum) = 5 "
                 mySqlCommand &= "	) "
-                mySqlCommand &= $"	AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
+                mySqlCommand &= $"	AND (Datum BETWEEN '{vonText}' AND '{bisText}') "
                 mySqlCommand &= "  GROUP BY Wochentag, Stunde "
                 mySqlCommand &= "  ORDER BY Wochentag, Stunde "
                 mySqlCommand &= ") "
@@ -196,7 +197,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "FROM TDataWerteNumeric "
                 mySqlCommand &= "WHERE refID=@ID "
                 mySqlCommand &= "AND EXTRACT(WEEKDAY FROM Datum) = 6 "
-                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
+                mySqlCommand &= $"AND (Datum BETWEEN '{vonText}' AND '{bisText}') "
                 mySqlCommand &= "GROUP BY Wochentag, Stunde "
                 mySqlCommand &= "ORDER BY Wochentag, Stunde "
 
@@ -211,7 +212,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 mySqlCommand &= "Select  SUM(Wert) As Wertsumme, EXTRACT(HOUR FROM Datum) As Stunde "
                 mySqlCommand &= "From TDataWerteNumeric "
                 mySqlCommand &= "WHERE refID=@ID "
-                mySqlCommand &= $"AND (Datum BETWEEN '{Von.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}' AND '{Bis.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)}') "
+                mySqlCommand &= $"AND (Datum BETWEEN '{vonText}' AND '{bisText}') "
                 mySqlCommand &= "Group By Stunde "
                 mySqlCommand &= "Order By Stunde "
 
