@@ -563,20 +563,6 @@ Partial Public Class IO_BACnetModule
     End Sub
 
 
-    Private Function BACNetServerEncodeObjectIdentifier(ByVal objectType As Integer, ByVal instance As Integer) As UInteger
-        If objectType < 0 OrElse objectType > 1023 Then
-            If HostSettings.DebugBACnet = True Then
-                LogInfo($"{SystemName} BACNetServerEncodeObjectIdentifier wrong objecttype")
-            End If
-        End If
-        If instance < 0 OrElse instance > 4194303 Then
-            If HostSettings.DebugBACnet = True Then
-                LogInfo($"{SystemName} BACNetServerEncodeObjectIdentifier wrong instance")
-            End If
-        End If
-        Return CUInt(objectType << 22 Or instance)
-    End Function
-
     Private Sub SetBACnetServerPortAndHandler()
         Dim myCache As clsCache = HostCacheInstance
         If myCache.CachedXNSystem.Select(Function(x) x.BEZ).Contains("BACnetServerPort") Then
