@@ -149,9 +149,13 @@ Public Class RESTApiModule
     End Sub
 
     Public Overrides Async Function LoadModuleAsync(ct As Threading.CancellationToken) As Task(Of SiMonModuleResult)
-        ' CopiedLoad logs and rethrows its exceptions, so this task faults and the module does not
-        ' report success when loading failed.
-        Await Task.Run(Sub() CopiedLoad())
+        ' CopiedLoad logs and rethrows its exceptions, so a failed load is reported as fail,
+        ' which HostService logs, and the modules after it still load.
+        Try
+            Await Task.Run(Sub() CopiedLoad())
+        Catch
+            Return SiMonModuleResult.fail
+        End Try
 
         Return SiMonModuleResult.success
     End Function
