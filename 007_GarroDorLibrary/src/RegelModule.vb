@@ -190,12 +190,10 @@ Partial Public Class RegelModule
                         xBWRegel.RunWorkerAsync(R)
                         _OK = True
 
-                        With Macros
-                            _xCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(_xCache.xNetDKBWCountRegeln, 1, Date.Now,
-                                RegelList.Where(Function(x As clsBWRegeln)
-                                                     Return x.IsBusy
-                                                 End Function).Count, 0, 0D, "", False, False, Nothing, Date.MinValue)
-                        End With
+                        _xCache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(_xCache.xNetDKBWCountRegeln, 1, Date.Now,
+                            RegelList.Where(Function(x As clsBWRegeln)
+                                                 Return x.IsBusy
+                                             End Function).Count, 0, 0D, "", False, False, Nothing, Date.MinValue)
 
                     Catch ex As Exception
                         LogError(ex)
