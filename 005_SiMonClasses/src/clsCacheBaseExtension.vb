@@ -243,7 +243,10 @@ Partial Public MustInherit Class clsCacheBase
 
             If NewDKCacheDictionary.TryGetValue(DK.sName, existingDK) Then
                 'An DK with the same name is already registered in the cache, we want to update the settings of it
-                If existingDK.ID <> -1337 Then Return 'Otherwise, we will overwrite previously loaded Values regularly
+                If existingDK.ID <> -1337 Then 'Otherwise, we will overwrite previously loaded Values regularly
+                    DK = existingDK
+                    Return
+                End If
                 ' The trigger is off for the whole copy and back on afterwards. Each property copy
                 ' has its own Try, so one failing setter cannot leave it switched off.
                 existingDK.LastValueTriggerEnabled = False
@@ -297,7 +300,7 @@ Partial Public MustInherit Class clsCacheBase
 
             DK.bez = Bez
             ' ID -1 means a cached DK of the same name is only updated from this object if that
-            ' cached DK has ID -1337. Otherwise this new, uncached object is returned.
+            ' cached DK has ID -1337. Otherwise the cached DK is returned unchanged.
             DK.ID = -1
             DK.sName = sName
             DK.ToRefresh = 0

@@ -134,4 +134,14 @@ Public Class SiMonClassesTests
         Dim replacer As New TestReplacer(cache, New DatakonfigProvider(cache))
         Assert.Equal("<TextBlock Text=""21""/>", replacer.ReplaceSimonDKs("<TextBlock Text=""$|SimonDK:Temp|$""/>"))
     End Sub
+
+    <Fact>
+    Public Sub DKCacheAdd_NameCachedWithRegularID_HandsBackTheCachedDK()
+        Dim cache = New Mock(Of clsCacheBase)() With {.CallBase = True}.Object
+        Dim cached As New clsDataKonfig With {.sName = "Temp", .ID = 5}
+        cache.NewDKCacheDictionary.TryAdd(cached.sName, cached)
+        Dim dk As New clsDataKonfig With {.sName = "Temp", .ID = -1}
+        cache.DKCacheAdd(dk)
+        Assert.Same(cached, dk)
+    End Sub
 End Class
