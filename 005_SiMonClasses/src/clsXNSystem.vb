@@ -81,7 +81,7 @@ Public MustInherit Class clsXNSystemBase
     ''' Shallow copy: the event's backing delegate is copied too, so the clone keeps the original's
     ''' subscribers.
     ''' </summary>
-    Public Function Clone() As clsXNSystem
+    Public Function Clone() As clsXNSystemBase
         Return MemberwiseClone()
     End Function
 End Class

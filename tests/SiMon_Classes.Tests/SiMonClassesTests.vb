@@ -87,6 +87,14 @@ Public Class SiMonClassesTests
     End Sub
 
     <Fact>
+    Public Sub XNSystemHistory_Clone_GivesAHistoryCopy()
+        Dim history As New clsXNSystemHistory With {.BEZ = "b", .WERTTEXT = "v"}
+        Dim copy = history.Clone()
+        Assert.IsType(Of clsXNSystemHistory)(copy)
+        Assert.Equal("v", copy.WERTTEXT)
+    End Sub
+
+    <Fact>
     Public Sub MacroMetaDataParser_ReadsHeaderAfterTriggerLine()
         Dim macro As New clsMacro With {.sName = "m1", .MacroText =
             "'TriggerDK: a" & vbLf &
