@@ -188,12 +188,13 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function DeleteSingleConfigKNXReadFromDB(knxRead As clsConfigKNXData) As Integer
         Dim fbCom As New FbCommand
         Try
-            ' Every read address of the network is deleted, whatever its refDK, because only
-            ' refNet is matched. The return value is the number of rows removed.
-            fbCom.CommandText = "DELETE FROM TCONFIGKNXR WHERE REFNET = @refnet"
+            ' The row is matched on REFNET and REFDK, the key writeConfigKNXReadtoDB matches on.
+            ' The return value is the number of rows removed.
+            fbCom.CommandText = "DELETE FROM TCONFIGKNXR WHERE REFNET = @refnet AND REFDK = @refdk"
             fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbCom.Parameters.Clear()
             fbCom.Parameters.AddWithValue("@refnet", knxRead.refNet)
+            fbCom.Parameters.AddWithValue("@refdk", knxRead.refDK)
             return fbCom.ExecuteNonQuery()
         Catch ex As Exception
             LogError(ex, True, False)
@@ -206,12 +207,12 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function DeleteSingleConfigKNXWriteFromDB(knxWrite As clsConfigKNXData) As Integer
         Dim fbCom As New FbCommand
         Try
-            ' Every write address of the network is deleted, whatever its refDK, because only
-            ' refNet is matched.
-            fbCom.CommandText = "DELETE FROM TCONFIGKNXW WHERE REFNET = @refnet"
+            ' The row is matched on REFNET and REFDK, the key writeConfigKNXWritetoDB matches on.
+            fbCom.CommandText = "DELETE FROM TCONFIGKNXW WHERE REFNET = @refnet AND REFDK = @refdk"
             fbCom.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
             fbCom.Parameters.Clear()
             fbCom.Parameters.AddWithValue("@refnet", knxWrite.refNet)
+            fbCom.Parameters.AddWithValue("@refdk", knxWrite.refDK)
             return fbCom.ExecuteNonQuery()
         Catch ex As Exception
             LogError(ex, True, False)

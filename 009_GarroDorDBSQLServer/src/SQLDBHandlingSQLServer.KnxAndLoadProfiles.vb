@@ -312,15 +312,17 @@ Partial Public Class SQLDBHandlingSQLServer
         End Try
     End Function
     ''' <summary>
-    ''' Deletes every read point row with this refNet, not just one address. Returns the count.
+    ''' Deletes the read point row with this refNet and refDK, the key writeConfigKNXReadtoDB
+    ''' matches on. Returns the count.
     ''' </summary>
     Public Overrides Function DeleteSingleConfigKNXReadFromDB(knxRead As clsConfigKNXData) As Integer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
-            cmdNew.CommandText = "DELETE FROM TCONFIGKNXR WHERE REFNET = @refnet"
+            cmdNew.CommandText = "DELETE FROM TCONFIGKNXR WHERE REFNET = @refnet AND REFDK = @refdk"
             cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmdNew.Parameters.Clear()
             cmdNew.Parameters.AddWithValue("@refnet", knxRead.refNet)
+            cmdNew.Parameters.AddWithValue("@refdk", knxRead.refDK)
             Return cmdNew.ExecuteNonQuery
         Catch ex As Exception
             LogError(ex, True, False)
@@ -330,15 +332,16 @@ Partial Public Class SQLDBHandlingSQLServer
         End Try
     End Function
     ''' <summary>
-    ''' Deletes every write point row with this refNet. Returns the count.
+    ''' Deletes the write point row with this refNet and refDK. Returns the count.
     ''' </summary>
     Public Overrides Function DeleteSingleConfigKNXWriteFromDB(knxWrite As clsConfigKNXData) As Integer
         Dim cmdNew As New SqlClient.SqlCommand
         Try
-            cmdNew.CommandText = "DELETE FROM TCONFIGKNXW WHERE REFNET = @refnet"
+            cmdNew.CommandText = "DELETE FROM TCONFIGKNXW WHERE REFNET = @refnet AND REFDK = @refdk"
             cmdNew.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmdNew.Parameters.Clear()
             cmdNew.Parameters.AddWithValue("@refnet", knxWrite.refNet)
+            cmdNew.Parameters.AddWithValue("@refdk", knxWrite.refDK)
             Return cmdNew.ExecuteNonQuery
         Catch ex As Exception
             LogError(ex, True, False)

@@ -108,4 +108,55 @@ Public Class FirebirdEngineTests
         Assert.Equal(1, db.schreibeNeuralNetwork(net))
         Assert.Equal("second", Assert.Single(db.LoadNeuralNetConfig()).bez)
     End Sub
+
+    ''' <summary>
+    ''' Two empty databases and a SQLDBHandlingFirebird on them, as the first test sets them up,
+    ''' but named with the suffix beside SIMON_FB_DATABASE, so that no test's open connections
+    ''' hold another's database; Nothing when SIMON_FB_DATABASE or SIMON_FB_PASSWORD is unset.
+    ''' </summary>
+    Private Function OpenEmptyDatabases(suffix As String) As SQLDBHandlingBase
+        Dim dbName = Environment.GetEnvironmentVariable("SIMON_FB_DATABASE")
+        Dim pass = Environment.GetEnvironmentVariable("SIMON_FB_PASSWORD")
+        If String.IsNullOrEmpty(dbName) OrElse String.IsNullOrEmpty(pass) Then Return Nothing
+        dbName = IO.Path.ChangeExtension(dbName, $".{suffix}.fdb")
+        Dim host = If(Environment.GetEnvironmentVariable("SIMON_FB_HOST"), "127.0.0.1")
+        Dim user = If(Environment.GetEnvironmentVariable("SIMON_FB_USER"), "SYSDBA")
+        Dim histName = IO.Path.ChangeExtension(dbName, ".history.fdb")
+        For Each name In {dbName, histName}
+            Dim one = New FbConnectionStringBuilder With {.DataSource = host, .Database = name, .UserID = user, .Password = pass, .Pooling = False}.ToString()
+            Try
+                FbConnection.DropDatabase(one)
+            Catch ex As Exception ' a database not there yet
+            End Try
+            FbConnection.CreateDatabase(one, pageSize:=16384)
+        Next
+        Dim ini As New clsIniOutput()
+        ini.GLOBAL.DBType = enumDBType.firebird
+        ini.GLOBAL.DBServerC = host : ini.GLOBAL.DBNameC = dbName : ini.GLOBAL.DBUserC = user : ini.GLOBAL.DBPassC = pass
+        ini.GLOBAL.DBServerH = host : ini.GLOBAL.DBNameH = histName : ini.GLOBAL.DBUserH = user : ini.GLOBAL.DBPassH = pass
+        ini.GLOBAL.DBServerD = host : ini.GLOBAL.DBNameD = dbName : ini.GLOBAL.DBUserD = user : ini.GLOBAL.DBPassD = pass
+        Dim sender = DispatchProxy.Create(Of IHostWebsocketSender, SilentSender)()
+        Dim dbCache As New DBCache()
+        Dim services As New ServiceCollection()
+        services.AddSingleton(Of IDBHandler)(Function(p) New SQLDBHandler(_Db))
+        Dim pipelines As New DKWritePipelineFactory(New DKWritePipelineServiceManager(_StackCache, sender, dbCache, New SimpleLazy(Of IDBHandler)(services.BuildServiceProvider())))
+        _Db = New SQLDBHandlingFirebird(ini, New DBHandlerServiceManager(sender, Nothing, _StackCache, dbCache, Nothing, pipelines))
+        Return _Db
+    End Function
+
+    <Fact>
+    Public Sub ConfigRows_OneRowOfANetOrDeviceIsDeletedAlone()
+        Dim db = OpenEmptyDatabases("rows")
+        If db Is Nothing Then Return
+
+        ' two read and two write addresses of one KNX net: deleting one keeps the other
+        For Each refDK In {"A", "B"}
+            db.writeConfigKNXReadtoDB(New clsConfigKNXData With {.refNet = "Net1", .refDK = refDK, .address = "1/1/1"})
+            db.writeConfigKNXWritetoDB(New clsConfigKNXData With {.refNet = "Net1", .refDK = refDK, .address = "1/1/2"})
+        Next
+        Assert.Equal(1, db.DeleteSingleConfigKNXReadFromDB(New clsConfigKNXData With {.refNet = "Net1", .refDK = "A"}))
+        Assert.Equal(1, db.DeleteSingleConfigKNXWriteFromDB(New clsConfigKNXData With {.refNet = "Net1", .refDK = "A"}))
+        Assert.Equal("B", Assert.Single(db.readConfigKNXrfromDB()).refDK)
+        Assert.Equal("B", Assert.Single(db.readConfigKNXwfromDB()).refDK)
+    End Sub
 End Class
