@@ -257,8 +257,7 @@ Partial Public Class SQLDBHandlingFirebird
                     'statements for insert
                     vorbereiteteStatements.Add(New DBStackStatementAufbereitet(currentItem,
                                                     $"IF (NOT EXISTS (SELECT FIRST 1 * FROM {TableNames.GetHistoryDBNameByType(currentItem.MyDK.valuetyp)} WHERE REFID=:{IArg} AND DATUM=:{DArg})) THEN{Environment.NewLine}" &
-                                                    $"INSERT INTO {TableNames.GetHistoryDBNameByType(currentItem.MyDK.valuetyp)} (REFID, WERT, DATUM) VALUES (:{IArg}, :{VArg}, :{DArg});{Environment.NewLine}" &
-                                                    "exit;",
+                                                    $"INSERT INTO {TableNames.GetHistoryDBNameByType(currentItem.MyDK.valuetyp)} (REFID, WERT, DATUM) VALUES (:{IArg}, :{VArg}, :{DArg});",
                                                     New List(Of (String, Object, String)) From {(IArg, currentItem.MyDK.ID, "Integer"),
                                                         (VArg, currentItem.Wert, GetDKKonfigTableValueType(currentItem.MyDK.valuetyp)),
                                                         (DArg, currentItem.Datum, "TIMESTAMP")}))

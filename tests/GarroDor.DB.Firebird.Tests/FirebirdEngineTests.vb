@@ -159,4 +159,22 @@ Public Class FirebirdEngineTests
         Assert.Equal("B", Assert.Single(db.readConfigKNXrfromDB()).refDK)
         Assert.Equal("B", Assert.Single(db.readConfigKNXwfromDB()).refDK)
     End Sub
+
+    <Fact>
+    Public Sub HistoryBlock_EveryRevisionSafeValueIsWritten()
+        Dim db = OpenEmptyDatabases("block")
+        If db Is Nothing Then Return
+
+        db.WriteDataKonfigs(enumDKWriteType.upsertFullBySName.GetDKWriteInput(),
+                            New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "T1", .bez = "Temp", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
+                                                                                    .history = clsDataKonfig.enumHistory.HistoryAndLastValue}})
+        db._newDataConfigCache = New clsObservableConcurrentDictionary(Of String, clsDataKonfig)(db.LoadDataKonfig()) ' as the host's cache does
+        Dim dk = db._newDataConfigCache("T1")
+        Dim at = New Date(2026, 1, 2, 3, 4, 5)
+        ' two revision-safe values in one execute block: both rows are inserted
+        db.ExecuteDBStackHistoryBlock({New DbDkWriteArgs(dk) With {.myType = DbDkWriteType.revisionsaveWOL, .Wert = 1.5, .Datum = at},
+                                       New DbDkWriteArgs(dk) With {.myType = DbDkWriteType.revisionsaveWOL, .Wert = 2.5, .Datum = at.AddMinutes(1)}},
+                                      db.GetNewConnection(DBConnectionType.History), False)
+        Assert.Equal({1.5, 2.5}, db.LoadAllWerteByDataKonfig(dk.ID).Select(Function(w) w.WertNumeric).OrderBy(Function(v) v))
+    End Sub
 End Class
