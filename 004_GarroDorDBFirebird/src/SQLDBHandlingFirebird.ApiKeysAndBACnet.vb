@@ -247,12 +247,13 @@ Partial Public Class SQLDBHandlingFirebird
         Dim sql_command As New FbCommand
         Try
             sql_command.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
-            ' MATCHING (DEVICE) makes DEVICE the key: a row with the same device is overwritten,
-            ' including its refDK, IP, interval and rw, and otherwise a new row is added.
+            ' MATCHING (REFDK, INSTANCE) makes the property's identifier the key: a row with the
+            ' same refDK and instance is overwritten, including its device, IP, interval and rw,
+            ' and otherwise a new row is added, so one device can hold several properties.
             sql_command.CommandText = "UPDATE Or INSERT INTO TCONFIGBACNETPROP " _
                     & "(DEVICE, INSTANCE, REFDK, IP, INTERVAL, RW) " _
                     & "VALUES (@device, @instance, @refdk, @ip, @interval, @rw) " _
-                    & "MATCHING (DEVICE)"
+                    & "MATCHING (REFDK, INSTANCE)"
             sql_command.Parameters.Clear()
             sql_command.Parameters.Add("@device", BACnetProperty.device)
             sql_command.Parameters.Add("@instance", BACnetProperty.instance)

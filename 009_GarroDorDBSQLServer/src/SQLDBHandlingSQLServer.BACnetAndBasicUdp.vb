@@ -5,8 +5,8 @@ Partial Public Class SQLDBHandlingSQLServer
 #Region "clsbacnet"
 
     ''' <summary>
-    ''' Upserts one row keyed on device. Returns the rows touched by the UPDATE, or by the
-    ''' INSERT if the UPDATE matched none, or -1 after logging any error.
+    ''' Upserts one row keyed on refDK and instance. Returns the rows touched by the UPDATE, or
+    ''' by the INSERT if the UPDATE matched none, or -1 after logging any error.
     ''' </summary>
     Public Overrides Function writeConfigBACnetProptoDB(BACnetProperty As SiMon_Classes.clsBACnetProperty) As Integer
         Dim command As SqlClient.SqlCommand = New SqlClient.SqlCommand
@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingSQLServer
             command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1, mySQLConnectionString)
 
             'initaler Test ob objekt schon vorhanden  
-            command.CommandText = "UPDATE TConfigBACnetProp SET device=@device, instance=@instance, refDK=@refDK, IP=@IP, interval=@interval, rw=@rw where device=@device"
+            command.CommandText = "UPDATE TConfigBACnetProp SET device=@device, instance=@instance, refDK=@refDK, IP=@IP, interval=@interval, rw=@rw where refDK=@refDK AND instance=@instance"
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@device", BACnetProperty.device)
             command.Parameters.AddWithValue("@instance", BACnetProperty.instance)
@@ -26,8 +26,8 @@ Partial Public Class SQLDBHandlingSQLServer
             command.Parameters.AddWithValue("@interval", BACnetProperty.interval)
             command.Parameters.AddWithValue("@rw", BACnetProperty.rw)
 
-            ' A result of 0 means no row with this device exists yet. In that case the INSERT
-            ' below runs with the parameters already bound.
+            ' A result of 0 means no row with this refDK and instance exists yet. In that case
+            ' the INSERT below runs with the parameters already bound.
             i = command.ExecuteNonQuery()
 
             'kein eintrag vorhanden -> insert
@@ -130,8 +130,8 @@ Partial Public Class SQLDBHandlingSQLServer
     End Function
 
     ''' <summary>
-    ''' Deletes every row whose refDK matches. This is not the device key that
-    ''' writeConfigBACnetProptoDB matches on. Returns the rows removed, 0 if none matched, or -1
+    ''' Deletes every row whose refDK matches, whatever its instance, although
+    ''' writeConfigBACnetProptoDB matches on both. Returns the rows removed, 0 if none matched, or -1
     ''' on error.
     ''' </summary>
     Public Overrides Function DeleteSingleBACnetPropFromDB(prop As SiMon_Classes.clsBACnetProperty) As Integer

@@ -145,7 +145,7 @@ Public Class FirebirdEngineTests
     End Function
 
     <Fact>
-    Public Sub ConfigRows_OneRowOfANetOrDeviceIsDeletedAlone()
+    Public Sub ConfigRows_OneRowOfANetOrDeviceIsSavedAndDeletedAlone()
         Dim db = OpenEmptyDatabases("rows")
         If db Is Nothing Then Return
 
@@ -158,6 +158,12 @@ Public Class FirebirdEngineTests
         Assert.Equal(1, db.DeleteSingleConfigKNXWriteFromDB(New clsConfigKNXData With {.refNet = "Net1", .refDK = "A"}))
         Assert.Equal("B", Assert.Single(db.readConfigKNXrfromDB()).refDK)
         Assert.Equal("B", Assert.Single(db.readConfigKNXwfromDB()).refDK)
+
+        ' two BACnet properties of one device, for two data points: both rows are kept
+        For Each refDK In {"A", "B"}
+            db.writeConfigBACnetProptoDB(New clsBACnetProperty With {.device = "Dev1", .instance = $"AI {refDK}", .refDK = refDK, .ip = "*"})
+        Next
+        Assert.Equal({"A", "B"}, db.readConfigBACnetPropfromDB().Select(Function(p) p.refDK).OrderBy(Function(r) r))
     End Sub
 
     <Fact>
