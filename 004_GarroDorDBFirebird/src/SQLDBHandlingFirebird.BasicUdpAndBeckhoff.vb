@@ -22,14 +22,15 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True)
 
-            ' Every row with this DEVICE is deleted, so all properties of the device are removed,
-            ' not only the one passed in.
+            ' The row is matched on REFDK and INSTANCE, the key writeConfigBACnetProptoDB matches
+            ' on, so the device's other properties stay.
             cmd.CommandText = "DELETE FROM TCONFIGBACNETPROP " &
-                              "WHERE DEVICE = @device"
+                              "WHERE REFDK = @refdk AND INSTANCE = @instance"
 
             cmd.Parameters.Clear()
 
-            cmd.Parameters.AddWithValue("@device", prop.device)
+            cmd.Parameters.AddWithValue("@refdk", prop.refDK)
+            cmd.Parameters.AddWithValue("@instance", prop.instance)
 
             ' This is the number of deleted rows. It is 0 when nothing matched and -1 after an
             ' error.

@@ -130,19 +130,20 @@ Partial Public Class SQLDBHandlingSQLServer
     End Function
 
     ''' <summary>
-    ''' Deletes every row whose refDK matches, whatever its instance, although
-    ''' writeConfigBACnetProptoDB matches on both. Returns the rows removed, 0 if none matched, or -1
+    ''' Deletes the row whose refDK and instance match, the key writeConfigBACnetProptoDB
+    ''' matches on. Returns the rows removed, 0 if none matched, or -1
     ''' on error.
     ''' </summary>
     Public Overrides Function DeleteSingleBACnetPropFromDB(prop As SiMon_Classes.clsBACnetProperty) As Integer
         Dim command As SqlClient.SqlCommand = New SqlClient.SqlCommand
         Try
-            command.CommandText = "DELETE FROM TCONFIGBACNETPROP WHERE REFDK = @refdk"
+            command.CommandText = "DELETE FROM TCONFIGBACNETPROP WHERE REFDK = @refdk AND INSTANCE = @instance"
 
             command.Connection = GetNewSqlConnection(SiMon_Classes.DBConnectionType.Config, 1)
 
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@refdk", prop.refDK)
+            command.Parameters.AddWithValue("@instance", prop.instance)
             Return command.ExecuteNonQuery()
 
         Catch e As Exception

@@ -164,6 +164,8 @@ Public Class FirebirdEngineTests
             db.writeConfigBACnetProptoDB(New clsBACnetProperty With {.device = "Dev1", .instance = $"AI {refDK}", .refDK = refDK, .ip = "*"})
         Next
         Assert.Equal({"A", "B"}, db.readConfigBACnetPropfromDB().Select(Function(p) p.refDK).OrderBy(Function(r) r))
+        Assert.Equal(1, db.DeleteSingleBACnetPropFromDB(New clsBACnetProperty With {.device = "Dev1", .instance = "AI A", .refDK = "A"}))
+        Assert.Equal("B", Assert.Single(db.readConfigBACnetPropfromDB()).refDK)
     End Sub
 
     <Fact>
