@@ -75,13 +75,13 @@ Partial Public Class SQLDBHandlingSQLite
 
   ''' <summary>
   ''' columnName is inserted unquoted into the SQL, so it must be a column name or expression.
-  ''' Example: Hour with "Datum" gives strftime('%H', Datum), which is the hour 00–23 as text. %w
-  ''' gives the weekday 0–6 with Sunday as 0. Any other value throws.
+  ''' Example: Hour with "Datum" gives CAST(strftime('%H', Datum) AS INTEGER), which is the hour
+  ''' 0–23 as an integer. %w gives the weekday 0–6 with Sunday as 0. Any other value throws.
   ''' </summary>
   Private Function GetExtractFromSqlBuilder(extractWhat As ExtractParameter, columnName As String) As System.Text.StringBuilder
     Dim ExtractFromSql As New System.Text.StringBuilder()
 
-    ExtractFromSql.Append("strftime('")
+    ExtractFromSql.Append("CAST(strftime('")
     Select Case extractWhat
       Case ExtractParameter.Hour
         ExtractFromSql.Append("%H")
@@ -91,7 +91,7 @@ Partial Public Class SQLDBHandlingSQLite
         Throw New InvalidOperationException("Invalid parameter")
     End Select
 
-    ExtractFromSql.Append("', ").Append(columnName).Append(")")
+    ExtractFromSql.Append("', ").Append(columnName).Append(") AS INTEGER)")
 
     Return ExtractFromSql
   End Function

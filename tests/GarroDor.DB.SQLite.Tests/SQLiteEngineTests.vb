@@ -186,4 +186,18 @@ Public Class SQLiteEngineTests
         Assert.Equal(0, mem.schreibeUser(New clsUser With {.Benutzername = "x"}))
         Assert.Null(mem.GetNewConnection(DBConnectionType.Config))
     End Sub
+
+    <Fact>
+    Public Sub LoadProfileThreeDays_SaturdayValueInSaturdayGroup()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "L0", .bez = "Meter", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
+                                                                                            .history = clsDataKonfig.enumHistory.HistoryOnly}})
+        Dim dk = db._newDataConfigCache("L0")
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, New Date(2026, 1, 10, 8, 0, 0), _WertNumeric:=7) ' Saturday
+        DrainStack()
+        Dim rows = db.LoadFormattedHistoryByDKIDWithinTimeframe(dk.ID, clsLastgang.CalculationMode.ThreeDays24HoursPerWeek, New Date(2026, 1, 4), New Date(2026, 1, 11))
+        Assert.Equal(7.0, Assert.Single(rows, Function(r) r.Weekday = 2 AndAlso r.Hour = 8).Value)
+    End Sub
 End Class
