@@ -73,6 +73,7 @@ Partial Public Class SQLDBHandlingSQLite
                     sqlAddHours.Append("         OR ").Append(weekdayPart).Append(" = 4 ")
                     sqlAddHours.Append("         OR ").Append(weekdayPart).Append(" = 5 ")
                     sqlAddHours.Append(" ) ")
+                    sqlAddHours.Append(" AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss") & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss") & "') ")
 
                     sqlAddHours.Append("  GROUP BY Wochentag, Stunde ")
                     sqlAddHours.Append("  ORDER BY Wochentag, Stunde ")

@@ -200,4 +200,19 @@ Public Class SQLiteEngineTests
         Dim rows = db.LoadFormattedHistoryByDKIDWithinTimeframe(dk.ID, clsLastgang.CalculationMode.ThreeDays24HoursPerWeek, New Date(2026, 1, 4), New Date(2026, 1, 11))
         Assert.Equal(7.0, Assert.Single(rows, Function(r) r.Weekday = 2 AndAlso r.Hour = 8).Value)
     End Sub
+
+    <Fact>
+    Public Sub LoadProfileThreeDays_WorkdaysKeepToTimeframe()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "L1", .bez = "Meter", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
+                                                                                            .history = clsDataKonfig.enumHistory.HistoryOnly}})
+        Dim dk = db._newDataConfigCache("L1")
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, New Date(2026, 1, 5, 8, 0, 0), _WertNumeric:=10) ' Monday, inside
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, New Date(2026, 1, 12, 8, 0, 0), _WertNumeric:=5) ' Monday, after Bis
+        DrainStack()
+        Dim rows = db.LoadFormattedHistoryByDKIDWithinTimeframe(dk.ID, clsLastgang.CalculationMode.ThreeDays24HoursPerWeek, New Date(2026, 1, 4), New Date(2026, 1, 10))
+        Assert.Equal(10.0, Assert.Single(rows, Function(r) r.Weekday = 1 AndAlso r.Hour = 8).Value)
+    End Sub
 End Class
