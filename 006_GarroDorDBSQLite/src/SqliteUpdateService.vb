@@ -111,7 +111,7 @@ Public Class SqliteUpdateService
             While reader.Read
                 ' Rows whose ID is NULL or 0 are skipped and keep their plaintext password.
                 If IsDBNull(reader("id")) Then Continue While
-                Dim ID As Integer = DirectCast(reader("id"), Integer)
+                Dim ID As Integer = CInt(reader("id"))
                 If ID = 0 Then Continue While
                 ' A NULL password reads as an empty string through DBNull.ToString, so it is
                 ' hashed as "" and then cleared.
@@ -142,7 +142,7 @@ Public Class SqliteUpdateService
             readerMailing = _QueryService.DoExecuteReader(commandMailing)
             While readerMailing.Read
                 If IsDBNull(readerMailing("id")) Then Continue While
-                Dim ID As Integer = DirectCast(readerMailing("id"), Integer)
+                Dim ID As Integer = CInt(readerMailing("id"))
                 If ID = 0 Then Continue While
                 Dim Pass = readerMailing("passwort").ToString
                 ' Unlike the XNSystem loop below, empty passwords are encrypted too. Rerunning
