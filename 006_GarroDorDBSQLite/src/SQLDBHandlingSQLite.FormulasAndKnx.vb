@@ -469,12 +469,12 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
 
-            ' Removes every read data point of this refNet, whatever its refDK. This is broader
-            ' than the refNet+refDK key used when writing.
-            cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFNET = @refnet", KNXTables.Read)
+            ' Removes the read data point of this refNet and refDK, the key used when writing.
+            cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFNET = @refnet AND REFDK = @refdk", KNXTables.Read)
             cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@refnet", knxRead.refNet)
+            cmd.Parameters.AddWithValue("@refdk", knxRead.refDK)
 
             Return cmd.ExecuteNonQuery
 
@@ -493,11 +493,12 @@ Partial Public Class SQLDBHandlingSQLite
 
         Try
 
-            ' Removes every write data point of this refNet, whatever its refDK.
-            cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFNET = @refnet", KNXTables.Write)
+            ' Removes the write data point of this refNet and refDK.
+            cmd.CommandText = String.Format("DELETE FROM {0} WHERE REFNET = @refnet AND REFDK = @refdk", KNXTables.Write)
             cmd.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@refnet", knxWrite.refNet)
+            cmd.Parameters.AddWithValue("@refdk", knxWrite.refDK)
 
             Return cmd.ExecuteNonQuery
 

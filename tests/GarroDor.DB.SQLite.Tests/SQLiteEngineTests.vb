@@ -215,4 +215,17 @@ Public Class SQLiteEngineTests
         Dim rows = db.LoadFormattedHistoryByDKIDWithinTimeframe(dk.ID, clsLastgang.CalculationMode.ThreeDays24HoursPerWeek, New Date(2026, 1, 4), New Date(2026, 1, 10))
         Assert.Equal(10.0, Assert.Single(rows, Function(r) r.Weekday = 1 AndAlso r.Hour = 8).Value)
     End Sub
+
+    <Fact>
+    Public Sub KnxAddresses_DeletingOneOfANetKeepsTheOther()
+        Dim db = OpenDb()
+        For Each refDK In {"A", "B"}
+            db.writeConfigKNXReadtoDB(Filled(New clsConfigKNXData With {.refNet = "Net1", .refDK = refDK, .address = "1/1/1"}))
+            db.writeConfigKNXWritetoDB(Filled(New clsConfigKNXData With {.refNet = "Net1", .refDK = refDK, .address = "1/1/2"}))
+        Next
+        Assert.Equal(1, db.DeleteSingleConfigKNXReadFromDB(New clsConfigKNXData With {.refNet = "Net1", .refDK = "A"}))
+        Assert.Equal(1, db.DeleteSingleConfigKNXWriteFromDB(New clsConfigKNXData With {.refNet = "Net1", .refDK = "A"}))
+        Assert.Equal("B", Assert.Single(db.readConfigKNXrfromDB()).refDK)
+        Assert.Equal("B", Assert.Single(db.readConfigKNXwfromDB()).refDK)
+    End Sub
 End Class
