@@ -207,10 +207,10 @@ Partial Public Class SQLDBHandlingSQLServer
             Dim currentParamIndex As Long = 0
 
             For Each myDkWriteArgsItem As SIMON.DbDkWriteArgs In myItems
-                ' Standard and Textdatei values are never written to a history table by this
+                ' Untyped and XAML values are never written to a history table by this
                 ' method.
                 If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._nix Then Continue For
-                If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._String Then Continue For
+                If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then Continue For
 
                 ' The index runs across the whole call rather than per block, so parameter names
                 ' never repeat within any block.
@@ -276,16 +276,16 @@ Partial Public Class SQLDBHandlingSQLServer
                     Dim prmname As String = $"@N{currentParamIndex}"
                     Dim prmdate As String = $"@D{currentParamIndex}"
 
-                    ' Textdatei values are stored in TDATAKONFIGBLOB, while their timestamp stays
+                    ' XAML values are stored in TDATAKONFIGBLOB, while their timestamp stays
                     ' in TDATAKONFIG. Both statements match on the same name parameter.
-                    If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._String Then
+                    If myDkWriteArgsItem.MyDK.valuetyp = SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML Then
                         aufbereiteteItems.Add(New SIMON.DBStackStatementAufbereitet(
                                                    myDkWriteArgsItem,
                                                        $"UPDATE TDATAKONFIGBLOB SET LASTVALUE={prmvalue} WHERE SNAME={prmname};{Environment.NewLine}" &
                                                        $"UPDATE TDATAKONFIG SET LASTVALUEUPDATE={prmdate} WHERE SNAME={prmname};",
                                                        New List(Of (String, Object, String)) From {
                                                            (prmname, myDkWriteArgsItem.MyDK.sName, varchar255Function),
-                                                           (prmvalue, myDkWriteArgsItem.Wert, GetDKKonfigTableValueType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._String)),
+                                                           (prmvalue, myDkWriteArgsItem.Wert, GetDKKonfigTableValueType(SiMon_Classes.clsDataKonfig.DataKonfigTyp._XAML)),
                                                            (prmdate, myDkWriteArgsItem.Datum, "TIMESTAMP")
                                                            }))
                     Else
