@@ -158,7 +158,7 @@ Public Class CommunicationModule
                 oSms.Append("</job> ")
                 oSms.Append(" </httptosms>")
                 Dim SmsToSend As String = oSms.ToString
-                DoSMSPost("http://www.sms4.de/cgi-bin/sms_xml.pl", "xml=" & WebUtility.UrlEncode(SmsToSend), "application/x-www-form-urlencoded", sName, "", "")
+                DoSMSPost("https://www.sms4.de/cgi-bin/sms_xml.pl", "xml=" & WebUtility.UrlEncode(SmsToSend), "application/x-www-form-urlencoded", sName, "", "")
             End If
         Catch ex As Exception
             LogError(ex)
