@@ -261,8 +261,8 @@ Public Class IO_MQTTBroker
 
         Dim ipadresse As String = MyConfig.IPadresse
 
-        ' TLS is used only when the setting converts to 1. Only TLS 1.3 is offered, and
-        ' certificate revocation errors do not stop the handshake.
+        ' TLS is used only when the setting converts to 1. Only TLS 1.3 is offered. A revoked
+        ' certificate stops the handshake; a revocation status that cannot be fetched does not.
         Dim ischeckTLS As Boolean = (MyConfig.TLS = 1)
 
         Dim mqttClientTlsOptions As MqttClientTlsOptions
@@ -270,7 +270,7 @@ Public Class IO_MQTTBroker
 
             mqttClientTlsOptions = New MqttClientTlsOptionsBuilder().UseTls(ischeckTLS) _
                 .WithSslProtocols(Security.Authentication.SslProtocols.Tls13) _
-                .WithIgnoreCertificateRevocationErrors(True) _
+                .WithCertificateValidationHandler(Function(e) e.SslPolicyErrors = Net.Security.SslPolicyErrors.None OrElse (e.SslPolicyErrors = Net.Security.SslPolicyErrors.RemoteCertificateChainErrors AndAlso e.Chain.ChainStatus.All(Function(c) c.Status = Security.Cryptography.X509Certificates.X509ChainStatusFlags.RevocationStatusUnknown OrElse c.Status = Security.Cryptography.X509Certificates.X509ChainStatusFlags.OfflineRevocation))) _
                 .Build()
         Else
             mqttClientTlsOptions = New MqttClientTlsOptionsBuilder().UseTls(ischeckTLS).Build()
