@@ -308,7 +308,7 @@ Public Class IO_S7Module
                 ' daten in buffer schreiben.
 
                 If Not WriteSomeStuffToBuffer(readBuffer, MyConfig) Then
-                    MyResult = 1
+                    Exit While
                 Else
                     MyResult = myEnhancedObj.MyS7Client.DBWrite(MyConfig.DBNumber, MyConfig.Position, readBuffer.Length, readBuffer)
                     LogInfo($"writeresult:{MyResult}")

@@ -81,6 +81,27 @@ Public Class DeviceModuleTests
     End Sub
 
     <Fact>
+    Public Sub S7_AValueThatDoesNotConvertDoesNotHoldUpTheNextWrite()
+        NewDK("p12S7Frac") : NewDK("p12S7Next")
+        _Fixture.Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 0, 1)", "p12plcfrac", "127.0.0.1")
+        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 8, 0, @p2, 1)", "p12plcfrac", "p12S7Frac", CInt(S7Types._Int))
+        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 8, 2, @p2, 1)", "p12plcfrac", "p12S7Next", CInt(S7Types._Int))
+        Dim plc As New Sharp7.S7Client
+        plc.ConnectTo("127.0.0.1", 0, 1)
+        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
+
+        ' 21,5 is no Int: that write is dropped, and the next write to the same PLC still goes out.
+        _Cache.MacroWert("p12S7Frac") = 21.5
+        Threading.Thread.Sleep(500)
+        _Cache.MacroWert("p12S7Next") = 7
+        HostFixture.WaitFor(Function()
+                                Dim b(1) As Byte
+                                plc.DBRead(8, 2, 2, b)
+                                Return Sharp7.S7.GetIntAt(b, 0) = 7
+                            End Function, 20000)
+    End Sub
+
+    <Fact>
     Public Sub SNMP_PollsAgentIntoDataPointAndSetsChangedDataPoint()
         NewDK("p12SnmpIn") : NewDK("p12SnmpOut")
         _Cache.MacroWert("p12SnmpInt", True, False, valuetyp:=clsDataKonfig.DataKonfigTyp._Integer) = 0
