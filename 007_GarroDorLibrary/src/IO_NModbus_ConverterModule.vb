@@ -36,7 +36,7 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
         Dim neubyte(2 * NumberOfWords - 1) As Byte
         Try
             '"Schiebe die Registerwerte rum damit das passt -> z.B. für den INPUT "
-            If crossregdataformat = ModbusDataFormat.littleendian Then Array.Reverse(Values)
+            If crossregdataformat = ModbusDataFormat.littleendian Then Values = Enumerable.Reverse(Values).ToArray()
             For i = 0 To NumberOfWords - 1
                 ' GetBytes gives the word in host byte order, and the swap below flips it when
                 ' regdataformat differs from the host. On a little-endian host with bigendian,

@@ -128,6 +128,31 @@ Public Class MqttModbusTests
     End Function
 
     <Fact>
+    Public Async Function ModbusMasterReadsTwoFloatsFromOneBlockWithSwappedWords() As Task
+        Dim port = HostFixture.FreePort()
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        Dim slave = ModbusTcpSlave.CreateTcp(1, listener)
+        ' 21.5 (0x41AC0000) and -3.25 (0xC0500000), each high word first.
+        slave.DataStore.HoldingRegisters(31) = &H41AC : slave.DataStore.HoldingRegisters(32) = 0
+        slave.DataStore.HoldingRegisters(33) = &HC050 : slave.DataStore.HoldingRegisters(34) = 0
+        Dim listening = slave.ListenAsync()
+
+        NewDK("mbF1", clsDataKonfig.DataKonfigTyp._Numeric) : NewDK("mbF2", clsDataKonfig.DataKonfigTyp._Numeric)
+        Dim master As New clsConfigNModBusMaster With {.SName = "master2", .Bez = "", .IPadresse = "127.0.0.1", .Port = port, .Aktiv = 1, .SlaveId = 1, .Interval = 100,
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.LittleEndian}
+        master.ReadAddrs.Add(New clsConfigNModBusReadAddr With {.RefSName = "master2", .DKNames = "mbF1|mbF2", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.Float, .StartAddress = 30, .Faktor = 1, .Cyclesinterval = 1})
+        Cache.xNetDB.schreibeConfigNModBusMaster(master)
+        Cache.xNetDB.updatexnsystem("NModBusMaster_aktiv", "1")
+        ReloadHost()
+
+        HostFixture.WaitFor(Function() DK("mbF2").LastValue.Replace(",", ".") = "-3.25", 10000)
+        HostFixture.WaitFor(Function() DK("mbF1").LastValue.Replace(",", ".") = "21.5", 10000)
+        Cache.xNetDB.updatexnsystem("NModBusMaster_aktiv", "0") ' off from the next reload on
+        listener.Stop()
+        Await listening
+    End Function
+
+    <Fact>
     Public Async Function HostModbusSlaveAnswersAndTakesWrites() As Task
         Dim port = HostFixture.FreePort()
         NewDK("slvOut") : NewDK("slvIn")
