@@ -43,16 +43,15 @@ Public Class DevconModule
                 .Verb = "runas"
                 .Arguments = ""
                 .WindowStyle = ProcessWindowStyle.Normal
-                ' Must stay False for RedirectStandardOutput to work, because the shell-execute
-                ' path cannot redirect streams.
-                .UseShellExecute = False
-                .RedirectStandardOutput = True
+                ' The "runas" verb elevates only through the shell, and the shell path cannot
+                ' redirect streams, so the script's output is not captured.
+                .UseShellExecute = True
+                .RedirectStandardOutput = False
             End With
             devconprocess = Process.Start(devconBatstartinfo)
             Try
-                ' ReadToEnd blocks until the script closes its output, normally when it exits, so this
-                ' call waits for the whole restart.
-                LogInfo(devconprocess.StandardOutput.ReadToEnd())
+                ' Waits for the whole restart.
+                devconprocess.WaitForExit()
             Finally
                 devconprocess.Dispose()
             End Try
