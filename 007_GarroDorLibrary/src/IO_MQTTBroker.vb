@@ -16,6 +16,9 @@ Public Class IO_MQTTBroker
     Private MyConfig As clsConfigMQTTBroker = Nothing
     Dim MyCancellationToken As Threading.CancellationToken = Nothing
     Private ReadOnly _ClientLock As New Threading.SemaphoreSlim(1, 1)
+    ' Held once, so RemoveHandler finds the handler that AddHandler attached: each AddressOf of
+    ' this Function makes a new delegate.
+    Private ReadOnly _PushHandler As System.ComponentModel.PropertyChangedEventHandler = AddressOf PushMessage2Broker
 
     Private ReadOnly _Cache As clsCache
     Private ReadOnly _HostModules As IHostModuleFactory
@@ -121,7 +124,7 @@ Public Class IO_MQTTBroker
                 Try
                     ' Each entry has its own Try so one failing data point does not stop the rest
                     ' from being detached.
-                    If actwaddr.DataKonfig IsNot Nothing Then RemoveHandler actwaddr.DataKonfig.ValueChanged, AddressOf PushMessage2Broker
+                    If actwaddr.DataKonfig IsNot Nothing Then RemoveHandler actwaddr.DataKonfig.ValueChanged, _PushHandler
                 Catch ex As Exception
 
                 End Try
@@ -156,8 +159,8 @@ Public Class IO_MQTTBroker
 
         For Each actwaddr In MyConfig.WriteAddrs
             If actwaddr.DataKonfig IsNot Nothing Then
-                RemoveHandler actwaddr.DataKonfig.ValueChanged, AddressOf PushMessage2Broker
-                AddHandler actwaddr.DataKonfig.ValueChanged, AddressOf PushMessage2Broker
+                RemoveHandler actwaddr.DataKonfig.ValueChanged, _PushHandler
+                AddHandler actwaddr.DataKonfig.ValueChanged, _PushHandler
                 ' Publishes the current values right after subscribing, so the broker gets them
                 ' without waiting for a change. The event args are Nothing because only the sender
                 ' is read.

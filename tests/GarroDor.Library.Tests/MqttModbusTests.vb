@@ -98,6 +98,36 @@ Public Class MqttModbusTests
         End Using
     End Function
 
+    <Fact>
+    Public Async Function MqttWriteDKIsPublishedOnceAfterTheHostReconnects() As Task
+        Dim port = HostFixture.FreePort()
+        Dim factory As New MqttServerFactory()
+        Dim options = factory.CreateServerOptionsBuilder().WithDefaultEndpoint().WithDefaultEndpointBoundIPAddress(IPAddress.Loopback).WithDefaultEndpointPort(port).Build()
+        Using server = factory.CreateMqttServer(options)
+            Dim published As New Concurrent.ConcurrentQueue(Of String)
+            AddHandler server.InterceptingPublishAsync, Function(e)
+                                                            published.Enqueue(e.ApplicationMessage.Topic & "=" & e.ApplicationMessage.ConvertPayloadToString())
+                                                            Return Task.CompletedTask
+                                                        End Function
+            Await server.StartAsync()
+            NewDK("mqttOnce")
+            Sql("INSERT INTO TConfigMQTTBroker (sname, bez, ip, port, tls) VALUES ('broker2', '', '127.0.0.1', @p0, 0)", port)
+            Sql("INSERT INTO TConfigMQTTWrite (refsname, dk, Topic) VALUES ('broker2', 'mqttOnce', 'simon/once')")
+            ReloadHost()
+            HostFixture.WaitFor(Function() published.Contains("simon/once=0"), 10000)
+
+            ' The broker drops the host; the host reconnects and publishes the current value again.
+            Await server.DisconnectClientAsync((Await server.GetClientsAsync())(0).Id)
+            HostFixture.WaitFor(Function() published.Where(Function(p) p = "simon/once=0").Count() = 2, 10000)
+            SetInt("mqttOnce", 8)
+            HostFixture.WaitFor(Function() published.Contains("simon/once=8"), 10000)
+            Threading.Thread.Sleep(500)
+            Assert.Equal(1, published.Where(Function(p) p = "simon/once=8").Count())
+            Sql("DELETE FROM TConfigMQTTBroker WHERE sname = 'broker2'") ' no broker for later reloads
+            Await server.StopAsync()
+        End Using
+    End Function
+
     Private Shared Function Inject(server As MqttServer, topic As String, payload As String) As Task
         Return server.InjectApplicationMessage(New InjectedMqttApplicationMessage(New MqttApplicationMessageBuilder().WithTopic(topic).WithPayload(payload).Build()) With {.SenderClientId = "test"})
     End Function
