@@ -71,10 +71,10 @@ Public Class clsNModbusItem
         ' Example: three names as floatSingle give NumberOfPoints 6 and NumberOfWords 2 per DK.
         ' For boolCoded, a configured NumberOfPoints of 0 falls back to one point per DK.
         Select Case configItem.DataType
-            Case ModbusDataType.Float
+            Case ModbusDataType.Float, ModbusDataType.Int32, ModbusDataType.UInt32
                 Me.NumberOfPoints = 2 * DKs.Count
                 Me.NumberOfWords = 2
-            Case ModbusDataType.Float64
+            Case ModbusDataType.Float64, ModbusDataType.Int64, ModbusDataType.UInt64
                 Me.NumberOfPoints = 4 * DKs.Count
                 Me.NumberOfWords = 4
             Case ModbusDataType.BoolCoded

@@ -183,6 +183,29 @@ Public Class MqttModbusTests
     End Function
 
     <Fact>
+    Public Async Function ModbusMasterReadsAnInt32FromTwoRegisters() As Task
+        Dim port = HostFixture.FreePort()
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        Dim slave = ModbusTcpSlave.CreateTcp(1, listener)
+        ' 100000 (0x000186A0), high word first.
+        slave.DataStore.HoldingRegisters(41) = &H1 : slave.DataStore.HoldingRegisters(42) = &H86A0
+        Dim listening = slave.ListenAsync()
+
+        NewDK("mbI32")
+        Dim master As New clsConfigNModBusMaster With {.SName = "master3", .Bez = "", .IPadresse = "127.0.0.1", .Port = port, .Aktiv = 1, .SlaveId = 1, .Interval = 100,
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.LittleEndian}
+        master.ReadAddrs.Add(New clsConfigNModBusReadAddr With {.RefSName = "master3", .DKNames = "mbI32", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.Int32, .StartAddress = 40, .Faktor = 1, .Cyclesinterval = 1})
+        Cache.xNetDB.schreibeConfigNModBusMaster(master)
+        Cache.xNetDB.updatexnsystem("NModBusMaster_aktiv", "1")
+        ReloadHost()
+
+        HostFixture.WaitFor(Function() DK("mbI32").lastvalueint = 100000, 10000)
+        Cache.xNetDB.updatexnsystem("NModBusMaster_aktiv", "0") ' off from the next reload on
+        listener.Stop()
+        Await listening
+    End Function
+
+    <Fact>
     Public Async Function HostModbusSlaveAnswersAndTakesWrites() As Task
         Dim port = HostFixture.FreePort()
         NewDK("slvOut") : NewDK("slvIn")
