@@ -178,8 +178,9 @@ Public Class IO_S7Module
                     End If
                 Case S7Types._Byte
                     MyProcessedValue = Sharp7.S7.GetByteAt(readBuffer, MyInfo.Position)
-                Case S7Types._Char
-                Case S7Types._S5Time
+                Case S7Types._Char, S7Types._S5Time
+                    ' No value is read for these, so the data point stays untouched.
+                    Exit Sub
                 Case S7Types._DInt
                     MyProcessedValue = Sharp7.S7.GetDIntAt(readBuffer, MyInfo.Position)
 

@@ -58,6 +58,29 @@ Public Class DeviceModuleTests
     End Sub
 
     <Fact>
+    Public Sub S7_ReadOfATypeWithNoValueLeavesTheDataPoint()
+        NewDK("p12S7Timer") : NewDK("p12S7Tick")
+        _Fixture.Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 200, 1)", "p12plctimer", "127.0.0.1")
+        _Fixture.Exec("INSERT INTO TS7READBASE (REFSNAME, DBNUMBER, BUFFERSIZE, ISTAKTIV) VALUES (@p0, 9, 4, 1)", "p12plctimer")
+        _Fixture.Exec("INSERT INTO TS7READCONFIGS (REFSNAME, REFDBNUMBER, MPOSITION, TYP, REFDK, ISTAKTIV) VALUES (@p0, 9, 0, @p1, @p2, 1)", "p12plctimer", CInt(S7Types._S5Time), "p12S7Timer")
+        _Fixture.Exec("INSERT INTO TS7READCONFIGS (REFSNAME, REFDBNUMBER, MPOSITION, TYP, REFDK, ISTAKTIV) VALUES (@p0, 9, 2, @p1, @p2, 1)", "p12plctimer", CInt(S7Types._Int), "p12S7Tick")
+        Dim plc As New Sharp7.S7Client
+        Assert.Equal(0, plc.ConnectTo("127.0.0.1", 0, 1))
+        Dim buf(3) As Byte
+        Sharp7.S7.SetIntAt(buf, 2, 77)
+        plc.DBWrite(9, 0, 4, buf)
+
+        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
+        HostFixture.WaitFor(Function() Value("p12S7Tick") = 77, 20000)
+        _Cache.MacroWert("p12S7Timer") = 5
+        Sharp7.S7.SetIntAt(buf, 2, 78)
+        plc.DBWrite(9, 0, 4, buf)
+        HostFixture.WaitFor(Function() Value("p12S7Tick") = 78, 20000)
+        Threading.Thread.Sleep(600) ' a few more polls
+        Assert.Equal(5.0, Value("p12S7Timer"))
+    End Sub
+
+    <Fact>
     Public Sub S7_BitWriteSendsTheWholeByteWithItsNeighbourBits()
         NewDK("p12S7Bit0") : NewDK("p12S7Bit3")
         _Fixture.Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 0, 1)", "p12plcbits", "127.0.0.1")
