@@ -29,37 +29,11 @@ Public Class FirebirdEngineTests
 
     <Fact>
     Public Sub EmptyDatabases_GetSchema_ValueUserAndNeuralNetAreWrittenAndReadBack()
-        Dim dbName = Environment.GetEnvironmentVariable("SIMON_FB_DATABASE")
-        Dim pass = Environment.GetEnvironmentVariable("SIMON_FB_PASSWORD")
-        If String.IsNullOrEmpty(dbName) OrElse String.IsNullOrEmpty(pass) Then Return
-        Dim host = If(Environment.GetEnvironmentVariable("SIMON_FB_HOST"), "127.0.0.1")
-        Dim user = If(Environment.GetEnvironmentVariable("SIMON_FB_USER"), "SYSDBA")
-
-        ' Two empty databases on every run.
-        Dim histName = IO.Path.ChangeExtension(dbName, ".history.fdb")
-        Dim cs = New FbConnectionStringBuilder With {.DataSource = host, .Database = dbName, .UserID = user, .Password = pass, .Pooling = False}.ToString()
-        For Each name In {dbName, histName}
-            Dim one = New FbConnectionStringBuilder With {.DataSource = host, .Database = name, .UserID = user, .Password = pass, .Pooling = False}.ToString()
-            Try
-                FbConnection.DropDatabase(one)
-            Catch ex As Exception ' a database not there yet
-            End Try
-            FbConnection.CreateDatabase(one, pageSize:=16384)
-        Next
-
-        ' As the host does: a clsIniOutput of DB type Firebird, then New SQLDBHandlingFirebird as DBGenerationService.GetDB makes it.
-        Dim ini As New clsIniOutput()
-        ini.GLOBAL.DBType = enumDBType.firebird
-        ini.GLOBAL.DBServerC = host : ini.GLOBAL.DBNameC = dbName : ini.GLOBAL.DBUserC = user : ini.GLOBAL.DBPassC = pass
-        ini.GLOBAL.DBServerH = host : ini.GLOBAL.DBNameH = histName : ini.GLOBAL.DBUserH = user : ini.GLOBAL.DBPassH = pass
-        ini.GLOBAL.DBServerD = host : ini.GLOBAL.DBNameD = dbName : ini.GLOBAL.DBUserD = user : ini.GLOBAL.DBPassD = pass
-        Dim sender = DispatchProxy.Create(Of IHostWebsocketSender, SilentSender)()
-        Dim dbCache As New DBCache()
-        Dim services As New ServiceCollection()
-        services.AddSingleton(Of IDBHandler)(Function(p) New SQLDBHandler(_Db))
-        Dim pipelines As New DKWritePipelineFactory(New DKWritePipelineServiceManager(_StackCache, sender, dbCache, New SimpleLazy(Of IDBHandler)(services.BuildServiceProvider())))
-        _Db = New SQLDBHandlingFirebird(ini, New DBHandlerServiceManager(sender, Nothing, _StackCache, dbCache, Nothing, pipelines))
-        Dim db = _Db
+        ' Two empty databases on every run; as the host does: a clsIniOutput of DB type Firebird, then New SQLDBHandlingFirebird as DBGenerationService.GetDB makes it.
+        Dim db = OpenEmptyDatabases("")
+        If db Is Nothing Then Return
+        Dim cs = New FbConnectionStringBuilder With {.DataSource = If(Environment.GetEnvironmentVariable("SIMON_FB_HOST"), "127.0.0.1"), .Database = Environment.GetEnvironmentVariable("SIMON_FB_DATABASE"),
+                                                     .UserID = If(Environment.GetEnvironmentVariable("SIMON_FB_USER"), "SYSDBA"), .Password = Environment.GetEnvironmentVariable("SIMON_FB_PASSWORD"), .Pooling = False}.ToString()
 
         ' schema
         Assert.True(db.ConnectionTestSuccessful)
@@ -110,15 +84,15 @@ Public Class FirebirdEngineTests
     End Sub
 
     ''' <summary>
-    ''' Two empty databases and a SQLDBHandlingFirebird on them, as the first test sets them up,
-    ''' but named with the suffix beside SIMON_FB_DATABASE, so that no test's open connections
-    ''' hold another's database; Nothing when SIMON_FB_DATABASE or SIMON_FB_PASSWORD is unset.
+    ''' Two empty databases and a SQLDBHandlingFirebird on them: SIMON_FB_DATABASE itself, or, with a
+    ''' suffix, a name beside it, so that no test's open connections hold another's database;
+    ''' Nothing when SIMON_FB_DATABASE or SIMON_FB_PASSWORD is unset.
     ''' </summary>
     Private Function OpenEmptyDatabases(suffix As String) As SQLDBHandlingBase
         Dim dbName = Environment.GetEnvironmentVariable("SIMON_FB_DATABASE")
         Dim pass = Environment.GetEnvironmentVariable("SIMON_FB_PASSWORD")
         If String.IsNullOrEmpty(dbName) OrElse String.IsNullOrEmpty(pass) Then Return Nothing
-        dbName = IO.Path.ChangeExtension(dbName, $".{suffix}.fdb")
+        If suffix <> "" Then dbName = IO.Path.ChangeExtension(dbName, $".{suffix}.fdb")
         Dim host = If(Environment.GetEnvironmentVariable("SIMON_FB_HOST"), "127.0.0.1")
         Dim user = If(Environment.GetEnvironmentVariable("SIMON_FB_USER"), "SYSDBA")
         Dim histName = IO.Path.ChangeExtension(dbName, ".history.fdb")
