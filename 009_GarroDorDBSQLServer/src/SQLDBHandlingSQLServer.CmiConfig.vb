@@ -367,12 +367,13 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function DeleteSingleConfigCMICGIDataFromDB(cmgcgidata As clsConfigCMICGIDATA) As Integer
         Dim cmd As New SqlCommand
         Try
-            ' Matches on refSName, so every row with that name is removed, not only the passed
-            ' entry. The result is the number of rows deleted, or -1 after a logged exception.
-            cmd.CommandText = "DELETE FROM TCONFIGCMICGIDATA WHERE REFSNAME = @refsname"
+            ' Matches on divtag, the same key that schreibeConfigCMICGIDATA uses for its UPDATE,
+            ' so only the passed entry is removed. The result is the number of rows deleted, or
+            ' -1 after a logged exception.
+            cmd.CommandText = "DELETE FROM TCONFIGCMICGIDATA WHERE DIVTAG = @divtag"
             cmd.Connection = GetNewSqlConnection(DBConnectionType.Config, True, "")
             cmd.Parameters.Clear()
-            cmd.Parameters.AddWithValue("@refsname", cmgcgidata.refSName)
+            cmd.Parameters.AddWithValue("@divtag", cmgcgidata.divTag)
 
             Return cmd.ExecuteNonQuery()
         Catch ex As Exception
