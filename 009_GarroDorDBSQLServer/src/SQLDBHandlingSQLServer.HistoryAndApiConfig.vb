@@ -66,21 +66,25 @@ Partial Public Class SQLDBHandlingSQLServer
                 ' Series 0 is the anchor table T0, and every later series is joined on T0.Datum.
                 ' The order of IDs therefore decides which series the join keys to.
                 If cnt <> 0 Then
-                    sTmpSQL &= "||';'||REPLACE(COALESCE(Wert" & cnt & ",' '),'.',',')"
+                    sTmpSQL &= "+';'+REPLACE(COALESCE(CAST(Wert" & cnt & " AS VARCHAR(4000)),' '),'.',',')"
 
                     sTmpSQL2 &= ", T" & cnt.ToString & ".Datum as Datum" & cnt & ", T" & cnt.ToString & ".Wert as Wert" & cnt & ""
 
-                    sTmpSQLFrom2 &= " FULL OUTER JOIN (SELECT * FROM " & sTableName & " WHERE refID=" & currDKID & " AND (Datum BETWEEN @Von AND @Bis) ORDER BY Datum asc) " & "T" & cnt.ToString & ""
+                    sTmpSQLFrom2 &= " FULL OUTER JOIN (SELECT TOP 100 PERCENT * FROM " & sTableName & " WHERE refID=" & currDKID & " AND (Datum BETWEEN @Von AND @Bis) ORDER BY Datum asc) " & "T" & cnt.ToString & ""
 
-                    sTmpSQLWhere2 &= " ON T0.Datum=T" & cnt.ToString & ".Datum"
+                    ' The ON clause follows its own join, since SQL Server binds ON clauses listed
+                    ' after all joins to the inner joins, where T0 is not in scope.
+                    sTmpSQLFrom2 &= " ON T0.Datum=T" & cnt.ToString & ".Datum"
 
                     tmpString &= ";" & _newDataConfigCache.Values.First(Function(x) x.ID = currDKID).sName & ""
                 Else
-                    sTmpSQL &= sTmpCOALESCE & "||';'||REPLACE(COALESCE(Wert" & cnt & ",' '),'.',',')"
+                    ' SQL Server joins text with +, so the date and each value are turned into
+                    ' text first; the date as yyyy-mm-dd hh:mi:ss.mmm (style 121).
+                    sTmpSQL &= "CONVERT(VARCHAR(23)," & sTmpCOALESCE & ",121)+';'+REPLACE(COALESCE(CAST(Wert" & cnt & " AS VARCHAR(4000)),' '),'.',',')"
 
                     sTmpSQL2 &= "T" & cnt.ToString & ".Datum as Datum" & cnt.ToString & ", T" & cnt.ToString & ".Wert as Wert" & cnt & ""
 
-                    sTmpSQLFrom2 &= "(SELECT * FROM " & sTableName & " WHERE refID=" & currDKID & " AND (Datum BETWEEN @Von AND @Bis) ORDER BY Datum asc) " & "T" & cnt.ToString & ""
+                    sTmpSQLFrom2 &= "(SELECT TOP 100 PERCENT * FROM " & sTableName & " WHERE refID=" & currDKID & " AND (Datum BETWEEN @Von AND @Bis) ORDER BY Datum asc) " & "T" & cnt.ToString & ""
 
                     ' Assigned rather than appended, so the header always starts with "Datum".
                     ' First throws if an ID is missing from _newDataConfigCache, and the Catch
@@ -92,7 +96,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             sTmpSQL &= " as Txt FROM ("
             sTmpSQL2 &= " FROM "
-            sTmpSQLTaskErgebnis &= ")"
+            sTmpSQLTaskErgebnis &= ") Ergebnis"
 
             mySqlCommand.CommandText = sTmpSQL & sTmpSQL2 & sTmpSQLFrom2 & sTmpSQLWhere2 & sTmpSQLTaskErgebnis
             ' All subqueries share @Von and @Bis, and BETWEEN includes both ends.

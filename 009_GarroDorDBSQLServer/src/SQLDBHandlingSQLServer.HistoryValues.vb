@@ -302,21 +302,22 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             cmd.CommandText = "SELECT"
-            Dim spcColums As String = "refID||';'||DATUM||';'||"
+            ' SQL Server joins text with +, so refID and DATUM are turned into text first.
+            Dim spcColums As String = "CAST(refID AS VARCHAR(20))+';'+CONVERT(VARCHAR(23),DATUM,121)+';'+"
             Select Case getValueTypDataKonfigFromID(ID)
                 Case DataKonfigTyp._Integer
                     ' The decimal point is replaced by a comma so numbers use a comma as the
                     ' decimal separator. Because of this, the field separator must stay a
                     ' semicolon.
-                    cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',') AS Wert) as Txt" & " FROM TDataWerteInt"
+                    cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',')) as Txt" & " FROM TDataWerteInt"
                 Case DataKonfigTyp._Bool
-                    cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',') AS Wert) as Txt " & " FROM TDataWerteBool"
+                    cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',')) as Txt " & " FROM TDataWerteBool"
                 Case DataKonfigTyp._Numeric
                     cmd.CommandText &= " " & spcColums & "REPLACE(Wert,'.',',') as Txt " & " FROM TDataWerteNumeric"
                 Case DataKonfigTyp._String
                     cmd.CommandText &= " " & spcColums & "Wert as Txt" & " FROM TDataWerteText"
                 Case DataKonfigTyp._DateTime
-                    cmd.CommandText &= " " & spcColums & "Wert as Txt" & " FROM TDataWerteDateTime"
+                    cmd.CommandText &= " " & spcColums & "CONVERT(VARCHAR(23),Wert,121) as Txt" & " FROM TDataWerteDateTime"
             End Select
             cmd.CommandText &= " WHERE refID=@ID"
             cmd.CommandText &= " AND (Datum BETWEEN @VONDATE AND @BISDATE) ORDER BY DATUM ASC"
