@@ -174,6 +174,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
         End Try
+        ReleaseSQLObjects(cmd.Connection, cmd, dr)
         If Not IsNothing(cmd) Then
             cmd.Dispose()
             cmd = Nothing
