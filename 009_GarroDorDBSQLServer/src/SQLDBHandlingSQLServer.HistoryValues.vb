@@ -209,7 +209,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     ' Integer values are stored as scaled whole numbers and divided by
                     ' 10^getDez(ID). For example, a stored 12345 with 2 decimals becomes
                     ' 123.450000.
-                    cmd.CommandText &= " " & spcColums & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
+                    cmd.CommandText &= " " & spcColums & ",CAST(Wert / POWER(CAST(10 as numeric(18,6)), " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
                 Case DataKonfigTyp._Bool
                     cmd.CommandText &= " " & spcColums & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
                 Case DataKonfigTyp._Numeric
@@ -310,7 +310,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     ' The decimal point is replaced by a comma so numbers use a comma as the
                     ' decimal separator. Because of this, the field separator must stay a
                     ' semicolon.
-                    cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',')) as Txt" & " FROM TDataWerteInt"
+                    cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert / POWER(CAST(10 as numeric(18,6)), " & getDez(ID) & ") as numeric(18,6)),'.',',')) as Txt" & " FROM TDataWerteInt"
                 Case DataKonfigTyp._Bool
                     cmd.CommandText &= " " & spcColums & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',')) as Txt " & " FROM TDataWerteBool"
                 Case DataKonfigTyp._Numeric
