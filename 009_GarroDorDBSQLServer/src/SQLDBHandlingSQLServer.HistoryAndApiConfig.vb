@@ -251,7 +251,7 @@ Partial Public Class SQLDBHandlingSQLServer
             mySqlCommand.Connection = GetNewSqlConnection(DBConnectionType.History, True, "")
 
             With mySqlCommand
-                .CommandText &= $"DELETE FROM {valueTable} WHERE DATUM <= ( SELECT TOP(1) SKIP @valuesToKeep DATUM FROM {valueTable} WHERE refid=@ID ORDER BY DATUM DESC ) AND refid=@ID"
+                .CommandText &= $"DELETE FROM {valueTable} WHERE DATUM <= ( SELECT DATUM FROM {valueTable} WHERE refid=@ID ORDER BY DATUM DESC OFFSET @valuesToKeep ROWS FETCH NEXT 1 ROWS ONLY ) AND refid=@ID"
             End With
 
             With mySqlCommand.Parameters
