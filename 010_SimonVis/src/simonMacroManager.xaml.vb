@@ -18,7 +18,7 @@ Public Class simonMacroManager
 
 #Region "Dependency Properties"
 	Public Shared ReadOnly TargetMacroProperty As DependencyProperty = DependencyProperty.Register(
-		"TargetMacro", GetType(String), GetType(simonButton), New FrameworkPropertyMetadata("", FrameworkPropertyMetadataOptions.AffectsRender, New PropertyChangedCallback(AddressOf TargetMacroChanged)))
+		"TargetMacro", GetType(String), GetType(simonMacroManager), New FrameworkPropertyMetadata("", FrameworkPropertyMetadataOptions.AffectsRender, New PropertyChangedCallback(AddressOf TargetMacroChanged)))
 	Public Property TargetMacro As String
 		Get
 			Return DirectCast(GetValue(TargetMacroProperty), String)
