@@ -98,7 +98,7 @@ public class ConfigIssuesService : IConfigIssuesService
         EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.KNXData, cache.ConfigKNXDataW_Collect);
         EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BACNetProperty, cache.ConfigBACnetProperty_Collect);
         EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BACNetTransport, cache.ConfigBACnetTransport_Collect);
-        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BACNetServerProperty, cache.ConfigBACnetProperty_Collect);
+        EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.BACNetServerProperty, cache.ConfigBACnetServerProperty_Collect);
         EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ModbusMaster, cache.ConfigNModBusMaster_Collect);
         EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.ModbusSlave, cache.ConfigNModBusSlave_Collect);
         EvaluateIdentifierDuplicates(duplicates, DevOpsSaveType.REST_API_Classes, cache.ConfigApiClass_Collect);
