@@ -634,6 +634,9 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
             case SavableContent.MacroTemplate:
                 await UpdateEditorItemCollection(false, true, false);
                 break;
+            case SavableContent.Unspecified:
+                await UpdateEditorItemCollection();
+                break;
         }
     }
 
@@ -1049,8 +1052,8 @@ public partial class MacroEditorViewModel : DevOpsViewModelCacheBase,
 
     private async void HandleItemsHaveBeenSavedMessage(object receiver, ItemsHaveBeenSavedMessage message)
     {
-        // Only template, datakonfig and "all" saves trigger a refresh; the "all" type matches none
-        // of the switch cases below, so it refreshes nothing.
+        // Only template, datakonfig and "all" saves trigger a refresh; the "all" type reloads
+        // datakonfigs, templates and pages.
         if (_RelevantSaveTypesForRefresh.Contains(message.ItemType) == false) return;
         AddToActivityLog("The current page should be reloaded, because relevant items have been saved.");
         await UpdateEditorCollectionsAfterItemsHaveBeenSaved(message);
