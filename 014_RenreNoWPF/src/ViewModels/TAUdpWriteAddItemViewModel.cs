@@ -83,7 +83,7 @@ namespace RenreNo.WPF.ViewModels
             clsConfigUDPCMI item = new clsConfigUDPCMI
             { 
                 aktiv = 1,
-                analogdigital = clsConfigUDPCMI.CMIvalueType.analog,
+                analogdigital = AnalogueDigital,
                 DataKonfig = _RealDkRef,
                 Faktor = Multiplier,
                 ipadresse = ipA,
