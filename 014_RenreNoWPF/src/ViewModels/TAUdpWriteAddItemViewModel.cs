@@ -90,7 +90,7 @@ namespace RenreNo.WPF.ViewModels
                 knoten = (byte)Node,
                 pdo = this.Pdo,
                 ReadOrWrite = clsConfigUDPCMI.CMIReadWrite.write,
-                refSName = RefSName,
+                refSName = refSname,
                 raw = Raw,
                 raw_value = RawValue,
             };
