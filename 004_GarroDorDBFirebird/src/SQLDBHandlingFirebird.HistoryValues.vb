@@ -93,6 +93,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Errors are logged, not thrown; callers get the rows read so far.
             LogError(ex, True, False)
         End Try
+        ReleaseFBObjects(_myFBCommand.Connection, _myFBCommand, _myFBDataReader)
         If IsNothing(_myFBCommand) = False Then
             _myFBCommand.Dispose()
             _myFBCommand = Nothing

@@ -159,4 +159,24 @@ Public Class FirebirdEngineTests
                                       db.GetNewConnection(DBConnectionType.History), False)
         Assert.Equal({1.5, 2.5}, db.LoadAllWerteByDataKonfig(dk.ID).Select(Function(w) w.WertNumeric).OrderBy(Function(v) v))
     End Sub
+
+    <Fact>
+    Public Sub HistoryRead_LeavesNoConnectionToTheHistoryDatabaseOpen()
+        Dim db = OpenEmptyDatabases("leak")
+        If db Is Nothing Then Return
+
+        db.WriteDataKonfigs(enumDKWriteType.upsertFullBySName.GetDKWriteInput(),
+                            New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "T1", .bez = "Temp", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
+                                                                                    .history = clsDataKonfig.enumHistory.HistoryAndLastValue}})
+        db._newDataConfigCache = New clsObservableConcurrentDictionary(Of String, clsDataKonfig)(db.LoadDataKonfig()) ' as the host's cache does
+        Dim attachments = Function() As Integer
+                              Using conn = db.GetNewConnection(DBConnectionType.History), cmd = conn.CreateCommand()
+                                  cmd.CommandText = "SELECT COUNT(*) FROM MON$ATTACHMENTS"
+                                  Return CInt(cmd.ExecuteScalar())
+                              End Using
+                          End Function
+        Dim before = attachments()
+        db.LoadAllWerteByDataKonfig(db._newDataConfigCache("T1").ID)
+        Assert.Equal(before, attachments())
+    End Sub
 End Class
