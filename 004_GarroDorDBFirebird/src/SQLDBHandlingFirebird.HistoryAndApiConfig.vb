@@ -310,9 +310,9 @@ Partial Public Class SQLDBHandlingFirebird
 
             End While
 
-            ' Reuses the command with @Datum still bound. Int values go into the same numeric
-            ' slot, converted to Double. If a refID has rows in both tables, the int row wins
-            ' because it is read last.
+            ' Reuses the command with @Datum still bound. Int values go into the int slot, the
+            ' one an int item takes initial data through. If a refID has rows in both tables,
+            ' the int row wins because it is read last.
             reader.Close()
             cmd.CommandText = "SELECT * FROM TDataWerteInt WHERE Datum=@Datum"
             reader = cmd.ExecuteReader
@@ -322,7 +322,7 @@ Partial Public Class SQLDBHandlingFirebird
                 If Not IsDBNull(reader("Wert")) Then
                     Dim _DataKonfigTMP = _dataKonfigs.FirstOrDefault(Function(x) x.ID = reader("refID"))
                     If _DataKonfigTMP IsNot Nothing Then
-                        _DataKonfigTMP.lastvaluenumeric(True, 1) = Convert.ToDouble(reader("Wert"))
+                        _DataKonfigTMP.lastvalueint(True, 1) = Convert.ToInt64(reader("Wert"))
                         _DataKonfigTMP.lastvalueupdate(True, 1) = _datum
                     End If
                 End If

@@ -179,4 +179,23 @@ Public Class FirebirdEngineTests
         db.LoadAllWerteByDataKonfig(db._newDataConfigCache("T1").ID)
         Assert.Equal(before, attachments())
     End Sub
+
+    <Fact>
+    Public Sub DataKonfigByDatum_AppliesAnIntValueStoredAtThatTime()
+        Dim db = OpenEmptyDatabases("bydate")
+        If db Is Nothing Then Return
+
+        db.WriteDataKonfigs(enumDKWriteType.upsertFullBySName.GetDKWriteInput(),
+                            New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "C1", .bez = "Count", .valuetyp = clsDataKonfig.DataKonfigTyp._Integer,
+                                                                                    .history = clsDataKonfig.enumHistory.HistoryOnly}})
+        db._newDataConfigCache = New clsObservableConcurrentDictionary(Of String, clsDataKonfig)(db.LoadDataKonfig()) ' as the host's cache does
+        Dim dk = db._newDataConfigCache("C1")
+        Dim at = New Date(2026, 1, 2, 3, 4, 5)
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at, _WertInt:=7)
+        Dim item As DbDkWriteArgs = Nothing
+        While _StackCache.DBStack.TryReceive(item)
+            db.ExecuteDBStackItem(item, db.GetNewConnection(DBConnectionType.Config), db.GetNewConnection(DBConnectionType.History), False)
+        End While
+        Assert.Equal(7L, Assert.Single(db.LoadDataKonfigByDatum(at)).lastvalueint)
+    End Sub
 End Class
