@@ -178,7 +178,7 @@ Partial Public Class SQLDBHandlingSQLite
             ' Only saldo and level configurations are kept, because only those two history
             ' tables are read below.
             For Each value In dataKonfig.Values.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric _
-                OrElse x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric)
+                OrElse x.valuetyp = clsDataKonfig.DataKonfigTyp._Integer)
 
                 dataKonfigList.Add(value)
             Next
@@ -216,7 +216,7 @@ Partial Public Class SQLDBHandlingSQLite
 
             ' Saldo rows are read after level rows, so for a refID found in both tables the
             ' saldo value wins.
-            command.CommandText = String.Format("SELECT * FROM {0} WHERE Datum=@Datum", SIMON.TableNames.GetHistoryDBNameByType(clsDataKonfig.DataKonfigTyp._Numeric))
+            command.CommandText = String.Format("SELECT * FROM {0} WHERE Datum=@Datum", SIMON.TableNames.GetHistoryDBNameByType(clsDataKonfig.DataKonfigTyp._Integer))
             reader = command.ExecuteReader()
 
             While reader.Read()
@@ -227,7 +227,7 @@ Partial Public Class SQLDBHandlingSQLite
 
                 Dim item = dataKonfigList.FirstOrDefault(Function(x) x.ID = CLng(reader.Item("refID")))
                 If item IsNot Nothing Then
-                    item.lastvaluenumeric(1) = CDbl(reader.Item("Wert"))
+                    item.lastvalueint(1) = CLng(reader.Item("Wert"))
                     item.lastvalueupdate(1) = _datum
                 End If
 

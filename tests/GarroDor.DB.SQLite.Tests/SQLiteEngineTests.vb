@@ -228,4 +228,18 @@ Public Class SQLiteEngineTests
         Assert.Equal("B", Assert.Single(db.readConfigKNXrfromDB()).refDK)
         Assert.Equal("B", Assert.Single(db.readConfigKNXwfromDB()).refDK)
     End Sub
+
+    <Fact>
+    Public Sub DataKonfigByDatum_AppliesAnIntValueStoredAtThatTime()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "C1", .bez = "Count", .valuetyp = clsDataKonfig.DataKonfigTyp._Integer,
+                                                                                            .history = clsDataKonfig.enumHistory.HistoryOnly}})
+        Dim dk = db._newDataConfigCache("C1")
+        Dim at = New Date(2026, 1, 2, 3, 4, 5)
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at, _WertInt:=7)
+        DrainStack()
+        Assert.Equal(7L, Assert.Single(db.LoadDataKonfigByDatum(at)).lastvalueint)
+    End Sub
 End Class
