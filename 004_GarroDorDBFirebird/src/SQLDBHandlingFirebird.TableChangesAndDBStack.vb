@@ -410,6 +410,8 @@ Partial Public Class SQLDBHandlingFirebird
                 executeDataLength += currentItem.data.GetDataLength
             End While
 
+            ' Nothing left to write (an empty list, or only skipped types): no block is sent.
+            If statementCounter = 0 Then Return 1
             executeBlock.AppendLine(executeBlockParams.Remove(executeBlockParams.Length - 1, 1).Insert(0, "(").Append(")").ToString)
             executeBlock.AppendLine("AS")
             executeBlock.AppendLine("BEGIN")
