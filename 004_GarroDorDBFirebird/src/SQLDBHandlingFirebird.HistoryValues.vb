@@ -224,9 +224,9 @@ Partial Public Class SQLDBHandlingFirebird
             Select Case getValueTypDataKonfigFromID(ID)
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     ' The '.' of the scaled number becomes ',' in the exported text.
-                    _myFBCommand.CommandText &= " " & _sField & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',') AS Wert) as Txt FROM TDataWerteInt"
+                    _myFBCommand.CommandText &= " " & _sField & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',')) as Txt FROM TDataWerteInt"
                 Case clsDataKonfig.DataKonfigTyp._Bool
-                    _myFBCommand.CommandText &= " " & _sField & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',') AS Wert) as Txt  FROM TDataWerteBool"
+                    _myFBCommand.CommandText &= " " & _sField & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',')) as Txt  FROM TDataWerteBool"
                 Case clsDataKonfig.DataKonfigTyp._Numeric
                     _myFBCommand.CommandText &= " " & _sField & "REPLACE(Wert,'.',',') as Txt  FROM TDataWerteNumeric"
                 Case clsDataKonfig.DataKonfigTyp._String
@@ -391,12 +391,12 @@ Partial Public Class SQLDBHandlingFirebird
                     ' including text values.
                     _SQLTEXT &= "||';'||REPLACE(COALESCE(Wert" & _JoinCount & ",' '),'.',',')"
                     _SQLCOLUMNS &= ", T" & _JoinCount & ".Datum as Datum" & _JoinCount & ", T" & _JoinCount & ".Wert as Wert" & _JoinCount & ""
-                    ' Each later ID is added as a FULL OUTER JOIN, and the ON clauses
-                    ' collected in _SQLJOINS are appended after all joins. Every ON compares
-                    ' with T0.Datum, so rows line up across columns only on timestamps of the
+                    ' Each later ID is added as a FULL OUTER JOIN with its own ON clause right
+                    ' after it, so T0 is in scope for every join. Every ON compares with
+                    ' T0.Datum, so rows line up across columns only on timestamps of the
                     ' first ID.
                     _SQLACTIONS &= " FULL OUTER JOIN (SELECT * FROM " & _Sel & " WHERE refID=@ID" & _JoinCount & " AND (Datum BETWEEN @VONDATE" & _JoinCount & " AND @BISDATE" & _JoinCount & ") ORDER BY Datum asc) T" & _JoinCount & ""
-                    _SQLJOINS &= " ON T0.Datum=T" & _JoinCount & ".Datum"
+                    _SQLACTIONS &= " ON T0.Datum=T" & _JoinCount & ".Datum"
                     ' First throws when the ID is not in _newDataConfigCache; the catch logs
                     ' it and the header built so far is returned without data lines.
                     _myDT &= ";" & _newDataConfigCache.Values.First(Function(x) x.ID = _ID).sName & ""

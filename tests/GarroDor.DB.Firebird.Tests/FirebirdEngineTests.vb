@@ -158,6 +158,8 @@ Public Class FirebirdEngineTests
                                        New DbDkWriteArgs(dk) With {.myType = DbDkWriteType.revisionsaveWOL, .Wert = 2.5, .Datum = at.AddMinutes(1)}},
                                       db.GetNewConnection(DBConnectionType.History), False)
         Assert.Equal({1.5, 2.5}, db.LoadAllWerteByDataKonfig(dk.ID).Select(Function(w) w.WertNumeric).OrderBy(Function(v) v))
+        ' a block with nothing to write sends nothing and succeeds
+        Assert.Equal(1, db.ExecuteDBStackHistoryBlock(New List(Of DbDkWriteArgs), db.GetNewConnection(DBConnectionType.History), False))
     End Sub
 
     <Fact>
@@ -197,5 +199,23 @@ Public Class FirebirdEngineTests
             db.ExecuteDBStackItem(item, db.GetNewConnection(DBConnectionType.Config), db.GetNewConnection(DBConnectionType.History), False)
         End While
         Assert.Equal(7L, Assert.Single(db.LoadDataKonfigByDatum(at)).lastvalueint)
+    End Sub
+
+    <Fact>
+    Public Sub SeriesExport_AnIntSeriesAndThreeJoinedSeriesGiveTheirLines()
+        Dim db = OpenEmptyDatabases("export")
+        If db Is Nothing Then Return
+
+        Dim names = {"A", "B", "C"}
+        db.WriteDataKonfigs(enumDKWriteType.upsertFullBySName.GetDKWriteInput(),
+                            names.Select(Function(n) New clsDataKonfig With {.sName = n, .bez = n, .valuetyp = clsDataKonfig.DataKonfigTyp._Integer,
+                                                                             .history = clsDataKonfig.enumHistory.HistoryOnly}).ToList())
+        db._newDataConfigCache = New clsObservableConcurrentDictionary(Of String, clsDataKonfig)(db.LoadDataKonfig()) ' as the host's cache does
+        Dim at = New Date(2026, 1, 2, 3, 4, 5)
+        db.ExecuteDBStackHistoryBlock(names.Select(Function(n, i) New DbDkWriteArgs(db._newDataConfigCache(n)) With {.myType = DbDkWriteType.revisionsaveWOL, .Wert = i + 1, .Datum = at}).ToList(),
+                                      db.GetNewConnection(DBConnectionType.History), False)
+        Dim ids = names.Select(Function(n) CLng(db._newDataConfigCache(n).ID)).ToArray()
+        Assert.Equal(2, db.LoadAllWerteByDataKonfigAndREALTimeIntoDataTable(ids(0), at.AddDays(-1), at.AddDays(1)).Split(Environment.NewLine).Length)
+        Assert.EndsWith(";1;2;3", db.LoadAllWerteByDataKonfigAndREALTimeIntoDataTable(ids, at.AddDays(-1), at.AddDays(1)))
     End Sub
 End Class
