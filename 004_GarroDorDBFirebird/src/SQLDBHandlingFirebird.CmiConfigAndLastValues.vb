@@ -157,12 +157,12 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            ' Every row with this refSName is deleted, not only one.
-            sql_Cmd.CommandText = "DELETE FROM TCONFIGCMICGIDATA WHERE REFSNAME = @refsname"
+            ' Matches on divtag, the key that schreibeConfigCMICGIDATA saves on, so only this entry is deleted.
+            sql_Cmd.CommandText = "DELETE FROM TCONFIGCMICGIDATA WHERE DIVTAG = @divtag"
             sql_Cmd.Connection = GetNewFBConnection(DBConnectionType.Config, True, "")
 
             sql_Cmd.Parameters.Clear()
-            sql_Cmd.Parameters.AddWithValue("@refsname", cmgcgidata.refSName)
+            sql_Cmd.Parameters.AddWithValue("@divtag", cmgcgidata.divTag)
 
             Ergebnis = sql_Cmd.ExecuteNonQuery()
             Return Ergebnis

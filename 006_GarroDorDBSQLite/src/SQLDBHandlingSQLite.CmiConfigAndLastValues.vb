@@ -151,11 +151,11 @@ Partial Public Class SQLDBHandlingSQLite
 
         Dim sql_command As New SqliteCommand
         Try
-            ' All rows sharing this refsname are deleted together.
-            sql_command.CommandText = String.Format("DELETE FROM {0} WHERE REFSNAME = @refsname", "TCONFIGCMICGIDATA")
+            ' Matches on divtag, the key that schreibeConfigCMICGIDATA saves on, so only this entry is deleted.
+            sql_command.CommandText = String.Format("DELETE FROM {0} WHERE DIVTAG = @divtag", "TCONFIGCMICGIDATA")
             sql_command.Connection = GetNewSqliteConnection(DBConnectionType.Config, True, "")
             sql_command.Parameters.Clear()
-            sql_command.Parameters.AddWithValue("@refsname", cmgcgidata.refSName)
+            sql_command.Parameters.AddWithValue("@divtag", cmgcgidata.divTag)
             DeleteSingleConfigCMICGIDataFromDB = sql_command.ExecuteNonQuery()
         Catch ex As Exception
             LogError(ex, True, False)

@@ -242,4 +242,13 @@ Public Class SQLiteEngineTests
         DrainStack()
         Assert.Equal(7L, Assert.Single(db.LoadDataKonfigByDatum(at)).lastvalueint)
     End Sub
+
+    <Fact>
+    Public Sub CmiCgiData_DeletingOneOfADataPointKeepsTheOther()
+        Dim db = OpenDb()
+        db.schreibeConfigCMICGIDATA(New clsConfigCMICGIDATA With {.divTag = "[1,2]", .refSName = "dp"})
+        db.schreibeConfigCMICGIDATA(New clsConfigCMICGIDATA With {.divTag = "[1,3]", .refSName = "dp"})
+        Assert.Equal(1, db.DeleteSingleConfigCMICGIDataFromDB(New clsConfigCMICGIDATA With {.divTag = "[1,2]", .refSName = "dp"}))
+        Assert.Equal("[1,3]", Assert.Single(db.readConfigCMICGIDATAfromDB()).divTag)
+    End Sub
 End Class
