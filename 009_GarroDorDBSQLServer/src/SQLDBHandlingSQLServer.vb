@@ -164,7 +164,7 @@ Partial Public Class SQLDBHandlingSQLServer
             Dim CustomDatumWert As String = ""
             Select Case getValueTypDataKonfigFromID(ID)
                 Case clsDataKonfig.DataKonfigTyp._Integer
-                    com.CommandText &= " " & CustomDatumWert & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
+                    com.CommandText &= " " & CustomDatumWert & ",CAST(Wert / POWER(CAST(10 as numeric(18,6)), " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
                 Case clsDataKonfig.DataKonfigTyp._Bool
                     com.CommandText &= " " & CustomDatumWert & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
                 Case clsDataKonfig.DataKonfigTyp._Numeric
