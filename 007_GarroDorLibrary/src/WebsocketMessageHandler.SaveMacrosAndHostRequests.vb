@@ -402,6 +402,13 @@ Partial Public MustInherit Class WebsocketMessageHandler
            Not String.IsNullOrEmpty(DK.lastvaluetext) AndAlso
            DK.lastvaluetext.Contains(value) Then Exit Sub
 
+        ' A missing entry is created as the cache creates it at start; the push module reads it.
+        If DK Is Nothing Then
+            _Cache.addRealDataKonfig("@PushTokens", "PushTokens", 0, 1, clsDataKonfig.DataKonfigTyp._String, "", 0)
+            DKs.TryGetValue("@PushTokens", DK)
+            _Cache.xNetDKPushIds = DK
+        End If
+
         _DB.DataKonfigs.SchreibeDataWert2DB_ByDataKonfig(DK, DK.valuetyp, Date.Now, , , , DK.lastvaluetext & value & ";")
 
         messageArgs.MyAnswer = Nothing

@@ -156,6 +156,20 @@ Public Class HostWebsocketTests
     End Sub
 
     <Fact>
+    Public Sub PushTokenIsStoredWhenItsDataPointIsNotInTheCache()
+        Dim cache = HostService.Services.GetRequiredService(Of clsCache)()
+        Dim removed As clsDataKonfig = Nothing
+        cache.NewDKCacheDictionary.TryRemove("@PushTokens", removed)
+
+        Request("registerpushtoken", New Dictionary(Of String, String) From {{"value", "token1"}}, 1000)
+
+        Dim dk As clsDataKonfig = Nothing
+        HostFixture.WaitFor(Function() cache.NewDKCacheDictionary.TryGetValue("@PushTokens", dk), 10000)
+        Assert.Contains("token1;", dk.lastvaluetext)
+        Assert.Same(dk, cache.xNetDKPushIds)
+    End Sub
+
+    <Fact>
     Public Sub RequestHostVersionAnswersTheVersion()
         Dim answer = Request("requesthostversion", New Dictionary(Of String, String))
         Assert.Equal("hostversion", CStr(answer("m")))
