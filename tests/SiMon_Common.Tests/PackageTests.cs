@@ -124,6 +124,22 @@ public class PackageTests
     }
 
     [Fact]
+    public async Task ImageAddedAndRemovedThroughTheSettingsCacheLeavesIt()
+    {
+        using var provider = Services(s => s.EnablePackageInstallation());
+        var own = new DummyCache();
+        var updater = ActivatorUtilities.CreateInstance<ImageCacheUpdater>(provider);
+        var settings = new CacheUpdateSettings { CacheInstance = own, PackageInfo = new clsPaketBeschreibung() };
+
+        await updater.Add(new LoadingResult<PMimageEntry, clsBilder>(new PMimageEntry { sname = "logo.png" }, new clsBilder { Orgname = "logo.png", Binary = [1] }), settings);
+        Assert.Single(own.CachedImages);
+        var removed = await updater.Remove(new PMimageEntry { sname = "logo.png" }, settings);
+
+        Assert.Single(removed.RemovedItems);
+        Assert.Empty(own.CachedImages);
+    }
+
+    [Fact]
     public async Task CommonMacroCodeUpdaterCopesWithMacroStorageWithoutText()
     {
         using var provider = Services(s => s.EnablePackageInstallation());

@@ -63,7 +63,7 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
     public override async Task<RemoveResults<TEntry>> Remove(TEntry item, CacheUpdateSettings settings)
     {
         var progress = settings.Progress;
-        var result = RemoveFromCacheCollection(item, progress);
+        var result = RemoveFromCacheCollection(item, GetCache(settings), progress);
         await Task.CompletedTask;
         return RemoveResults<TEntry>.FromSingle(result, item);
     }
@@ -71,7 +71,7 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
     {
         var progress = settings.Progress;
         await Task.CompletedTask;
-        return RemoveFromCacheCollection(items, progress);
+        return RemoveFromCacheCollection(items, GetCache(settings), progress);
     }
 
     protected virtual async Task<AddOrUpdateResults<TEntry, TSimonType>> AddToCacheCollection(
@@ -153,12 +153,13 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
 
     protected RemoveResults<TEntry> RemoveFromCacheCollection(
         IEnumerable<TEntry> configEntries,
+        clsCacheBase cache,
         IProgress<clsDateString> progress)
     {
         RemoveResults<TEntry> results = new();
         foreach (var configEntry in configEntries)
         {
-            var result = RemoveFromCacheCollection(configEntry, progress);
+            var result = RemoveFromCacheCollection(configEntry, cache, progress);
             results.Add(result, configEntry);
         }
 
@@ -169,7 +170,7 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
         return results;
     }
 
-    protected RemoveResult RemoveFromCacheCollection(TEntry configEntry, IProgress<clsDateString> progress)
+    protected RemoveResult RemoveFromCacheCollection(TEntry configEntry, clsCacheBase cache, IProgress<clsDateString> progress)
     {
         // Removal honours the same overwrite flag as updating, so entries that cannot be
         // overwritten are never deleted.
@@ -182,9 +183,9 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
             return new NotRemoved(reason);
         }
 
-        // Unlike adding, removal always works on the injected cache and never on
-        // settings.CacheInstance. The identifier match here is case-sensitive.
-        var itemToRemove = GetCacheCollection(_Cache).FirstOrDefault(x => string.Equals(x.GetIdentifier(), itemName));
+        // Like adding, removal works on the cache given in the settings, else the injected one.
+        // The identifier match here is case-sensitive.
+        var itemToRemove = GetCacheCollection(cache).FirstOrDefault(x => string.Equals(x.GetIdentifier(), itemName));
         if(itemToRemove == null)
         {
             const MessagePriority importance = MessagePriority.Error;
@@ -193,7 +194,7 @@ public abstract class AbstractCacheCollectionUpdater<TEntry, TSimonType>
             return new NotRemoved(message);
         }
 
-        bool success = GetCacheCollection(_Cache).Remove(itemToRemove);
+        bool success = GetCacheCollection(cache).Remove(itemToRemove);
         // Remove returning false after the item was found is reported as not removed, not as an
         // error.
         return success ? new Removed() : new NotRemoved("Unknown reason");

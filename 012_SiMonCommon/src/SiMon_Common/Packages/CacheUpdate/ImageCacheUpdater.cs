@@ -75,9 +75,7 @@ namespace SiMon_Common.Packages.CacheUpdate
                 return await HandleConflictingImages(cachedImage!, loadingResult, settings);
 
             settings.Progress.Report($"Adding item with identifier ({loadingResult.Orgname})");
-            // This writes to _Cache, not to the cache returned by GetCache(settings) that the
-            // lookup came from.
-            _Cache.CachedImages.Add(loadingResult);
+            cache.CachedImages.Add(loadingResult);
 
             return new Added();
         }
@@ -100,7 +98,7 @@ namespace SiMon_Common.Packages.CacheUpdate
                 return await HandleConflictingImages(cachedImage!, loadingResult, settings);
 
             settings.Progress.Report($"Adding item with identifier ({loadingResult.Orgname})");
-            _Cache.CachedImages.Add(loadingResult);
+            cache.CachedImages.Add(loadingResult);
 
             return new Added();
         }
