@@ -349,9 +349,12 @@ public partial class MacroPageTabContainerViewModel : ObservableRecipient, IActi
 
     public void CleanUp()
     {
-        // CleanUp only unregisters from the workspace service. Pages, messenger registration and
-        // other manager registrations are left as they are.
+        // CleanUp unregisters from the workspace service and, by clearing IsActive, from the
+        // messenger, so a closed container no longer takes add, highlight or busy messages. Pages
+        // and the registrations with this container's own menu, flyout and preview view models
+        // are left as they are.
         _EditorWorkspaceService.UnregisterWorkspaceManager(this);
+        IsActive = false;
     }
 
     public void OpenItemSelectionFlyout(IEditorWorkspaceItem item)
