@@ -2,6 +2,8 @@ using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using CryptoLib;
+using Microsoft.Extensions.DependencyInjection;
+using SiMon_Common.Extensions;
 using SiMon_Common.Models;
 using SiMon_Common.Services;
 using SiMon_Common.Utility;
@@ -75,5 +77,28 @@ public class CommonTests
         await sender.SendAsync(Encoding.ASCII.GetBytes("hello"), new IPEndPoint(IPAddress.Loopback, port));
         Assert.Equal("hello", await received.Task.WaitAsync(TimeSpan.FromSeconds(5)));
         second.Cancel();
+    }
+
+    private sealed class DisposableService : IDisposable
+    {
+        public bool IsDisposed { get; private set; }
+        public void Dispose() => IsDisposed = true;
+    }
+
+    [Fact]
+    public void LazilyResolvedServiceIsDisposedWithTheScopeThatResolvedTheLazy()
+    {
+        var services = new ServiceCollection();
+        services.AddTransient<DisposableService>().AllowLazyInitialization();
+        using var provider = services.BuildServiceProvider();
+
+        DisposableService service;
+        using (var scope = provider.CreateScope())
+        {
+            service = scope.ServiceProvider.GetRequiredService<Lazy<DisposableService>>().Value;
+            Assert.False(service.IsDisposed);
+        }
+
+        Assert.True(service.IsDisposed);
     }
 }
