@@ -271,7 +271,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                             Case clsDataKonfig.DataKonfigTyp._XAML
                                 _item.lastvaluetext(True) = _item.InitWert.ToString()
                             Case clsDataKonfig.DataKonfigTyp._DateTime
-                                _item.lastvaluedatetime(True) = Convert.ToDateTime(_item.InitWert)
+                                _item.lastvaluedatetime(True) = New DateTime(Convert.ToInt64(_item.InitWert))
                         End Select
                     Catch ex As Exception
 

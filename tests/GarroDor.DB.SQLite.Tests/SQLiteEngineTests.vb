@@ -118,6 +118,17 @@ Public Class SQLiteEngineTests
     End Sub
 
     <Fact>
+    Public Sub DateTimeInitValue_IsTakenAsTicksOnLoad()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        Dim start = New Date(2026, 1, 2, 3, 4, 5)
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "D1", .bez = "Start", .valuetyp = clsDataKonfig.DataKonfigTyp._DateTime,
+                                                                                            .InitWertVerwenden = True, .InitWert = start.Ticks}})
+        Assert.Equal(start, db.LoadDataKonfig()("D1").lastvaluedatetime)
+    End Sub
+
+    <Fact>
     Public Sub SchemaWithInclude_KeepsItsOwnTitle()
         Dim db = OpenDb()
         db.schreibeSchemaXAML(New clsSchemaXAML With {.sName = "Inner", .bez = "Inner title", .bXAML = "<TextBlock Text=""in""/>"})
