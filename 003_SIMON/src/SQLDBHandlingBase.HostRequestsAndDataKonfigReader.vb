@@ -226,6 +226,10 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 _item.lastvaluetext(True) = Convert.ToString(_reader("lastvaluetext"))
                 _item.lastvaluetext(True) = _item.lastvaluetext(True) 'setting IsDirty to false
             End If
+            If Not PortingFromFramework.IsDBNull(_reader("lastvaluedatetime")) Then
+                _item.lastvaluedatetime(True) = Convert.ToDateTime(_reader("lastvaluedatetime"))
+                _item.lastvaluedatetime(True) = _item.lastvaluedatetime(True) 'setting IsDirty to false
+            End If
             If Not PortingFromFramework.IsDBNull(_reader("lastvalueupdate")) Then
                 _item.lastvalueupdate(True) = Convert.ToDateTime(_reader("lastvalueupdate"))
                 _item.lastvalueupdate(True) = _item.lastvalueupdate(True) 'setting IsDirty to false

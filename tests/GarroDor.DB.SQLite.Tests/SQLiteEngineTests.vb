@@ -118,6 +118,20 @@ Public Class SQLiteEngineTests
     End Sub
 
     <Fact>
+    Public Sub DateTimeLastValue_IsReadBackOnLoad()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "D2", .bez = "Due", .valuetyp = clsDataKonfig.DataKonfigTyp._DateTime,
+                                                                                            .history = clsDataKonfig.enumHistory.HistoryAndLastValue}})
+        Dim dk = db._newDataConfigCache("D2")
+        Dim due = New Date(2026, 5, 1, 6, 30, 0)
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, New Date(2026, 1, 2, 3, 4, 5), _WertDate:=due)
+        DrainStack()
+        Assert.Equal(due, db.LoadDataKonfig()("D2").lastvaluedatetime)
+    End Sub
+
+    <Fact>
     Public Sub DateTimeInitValue_IsTakenAsTicksOnLoad()
         Dim db = OpenDb()
         Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
