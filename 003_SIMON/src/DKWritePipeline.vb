@@ -633,7 +633,7 @@ Public MustInherit Class DKWritePipeline
             Dim args As New DbDkWriteArgs(myDK) With {
             .Datum = Input.InputDate,
             .Wert = GetInputValue(Input),
-            .myType = DbDkWriteType.revisionsave
+            .myType = If(Input.DateIsOld, DbDkWriteType.revisionsaveWOL, DbDkWriteType.revisionsave)
             }
             StackOrDirectWrite(myDK, Input, args)
           End If

@@ -14,8 +14,8 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Try
             If Input.IsLastValueDifferentFromNewValue Then
                 addToChangeList(myDK.sName)
-                ' For revision-safe points, a changed value always uses revisionsave, whatever
-                ' DateIsOld is.
+                ' For revision-safe points, a changed value uses revisionsave, or revisionsaveWOL
+                ' when DateIsOld is set.
                 If myDK.Revisionssicher = 0 Then
                     If Input.DateIsOld = False Then
                         StackOrDirectWrite(myDK, Input,
@@ -32,7 +32,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     StackOrDirectWrite(myDK, Input,
                                         New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate,
                                         .Wert = Input.InputValueString,
-                                        .myType = DbDkWriteType.revisionsave})
+                                        .myType = If(Input.DateIsOld, DbDkWriteType.revisionsaveWOL, DbDkWriteType.revisionsave)})
                 End If
             Else
                 ' The value is unchanged. If the cached update is not older than the input date,

@@ -31,8 +31,8 @@ Partial Public MustInherit Class SQLDBHandlingBase
             Me.StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueIntBool, .myType = DbDkWriteType.pwritewerteWOL})
           End If
         Else
-          ' The revision-safe branch writes with last value even when DateIsOld is set.
-          Me.StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueIntBool, .myType = DbDkWriteType.revisionsave})
+          ' The revision-safe branch writes without last value when DateIsOld is set.
+          Me.StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueIntBool, .myType = If(Input.DateIsOld, DbDkWriteType.revisionsaveWOL, DbDkWriteType.revisionsave)})
         End If
       Else
         'get last value and write if last value has to old date

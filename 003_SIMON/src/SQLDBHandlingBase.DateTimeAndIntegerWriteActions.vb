@@ -126,9 +126,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = DbDkWriteType.pwritewerteWOL})
                     End If
                 Else
-                    ' With audit-proof storage, a changed value is written as revisionsave whether
-                    ' or not its date is old.
-                    StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = DbDkWriteType.revisionsave})
+                    ' With audit-proof storage, a changed value with an old date is written in WOL
+                    ' form, so it cannot replace the newer last value.
+                    StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueDateTime, .myType = If(Input.DateIsOld, DbDkWriteType.revisionsaveWOL, DbDkWriteType.revisionsave)})
                 End If
 
             Else

@@ -130,9 +130,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueNumeric, .myType = DbDkWriteType.pwritewerteWOL})
                     End If
                 Else
-                    ' With Revisionssicher set, a changed value is written revision-safe
-                    ' whether its date is old or not.
-                    StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueNumeric, .myType = DbDkWriteType.revisionsave})
+                    ' With Revisionssicher set, a changed value is written revision-safe, in WOL
+                    ' form when its date is old.
+                    StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueNumeric, .myType = If(Input.DateIsOld, DbDkWriteType.revisionsaveWOL, DbDkWriteType.revisionsave)})
                 End If
             Else
                 'wenn zeit nicht größer als letzte Updatezeit aus lastwert dann in die Historie schreiben

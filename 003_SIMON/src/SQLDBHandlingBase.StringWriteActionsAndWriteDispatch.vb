@@ -108,7 +108,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueString, .myType = DbDkWriteType.pwritewerteWOL}) 'old date: dont first to first place
                     End If
                 Else
-                    StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueString, .myType = DbDkWriteType.revisionsave})
+                    StackOrDirectWrite(myDK, Input, New DbDkWriteArgs(myDK) With {.Datum = Input.InputDate, .Wert = Input.InputValueString, .myType = If(Input.DateIsOld, DbDkWriteType.revisionsaveWOL, DbDkWriteType.revisionsave)})
                 End If
             Else
                 ' An unchanged value whose date is not newer than the last update still goes

@@ -143,6 +143,30 @@ Public Class SQLiteEngineTests
     End Sub
 
     <Fact>
+    Public Sub RevisionSafeDateChangedWithOldDate_KeepsNewerLastValue()
+        Dim db = OpenDb()
+        Dim create = enumDKWriteType.upsertFullBySName.GetDKWriteInput()
+        create.ReloadCache = True
+        db.WriteDataKonfigs(create, New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "R1", .bez = "Due", .valuetyp = clsDataKonfig.DataKonfigTyp._DateTime,
+                                                                                            .history = clsDataKonfig.enumHistory.HistoryAndLastValue, .onlyOnChange = 1, .Revisionssicher = 1}})
+        Dim dk = db._newDataConfigCache("R1")
+        Dim at = New Date(2026, 1, 2, 3, 4, 5), newer = New Date(2026, 5, 1), older = New Date(2026, 4, 1)
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at, _WertDate:=newer)
+        ' a changed reading dated before the stored one, flagged old
+        Dim input As New clsWriteAction_Input(older, at.AddMinutes(-5), False, False) With {.DateIsOld = True}
+        Assert.True(db.WriteAction_DateTime_OnlyOnChangeDBStackAdd(dk, input))
+        ' as the host's DB stack writes them in blocks: the config table gets the items that target it
+        Dim items As IList(Of DbDkWriteArgs) = Nothing
+        _StackCache.DBStack.TryReceiveAll(items)
+        Dim config = _Db.GetNewConnection(DBConnectionType.Config)
+        db.ExecuteDBStackConfigBlock(items.Where(Function(x) x.myType.GetEnumAttribute(Of DbDkWriteTypeInfoAttribute).TargetsConfigDB), config, True)
+        db.ReleaseDBObjects(config, Nothing, Nothing)
+        Dim stored = db.LoadDataKonfig()("R1")
+        Assert.Equal(newer, stored.lastvaluedatetime)
+        Assert.Equal(at, stored.lastvalueupdate)
+    End Sub
+
+    <Fact>
     Public Sub SchemaWithInclude_KeepsItsOwnTitle()
         Dim db = OpenDb()
         db.schreibeSchemaXAML(New clsSchemaXAML With {.sName = "Inner", .bez = "Inner title", .bXAML = "<TextBlock Text=""in""/>"})
