@@ -145,7 +145,16 @@ Public Class clsDataKonfig
 
     ''' <summary>1 = the DK is refreshed in views.</summary>
     Public Property ToRefresh As Integer
+    ''' <summary>The date of the last value: lastvalueupdate, which the old-date checks, messages and date adjustment read under this name.</summary>
+    <Newtonsoft.Json.JsonIgnore>
     Public Property Datum As Date
+        Get
+            Return _lastvalueupdate
+        End Get
+        Set(value As Date)
+            _lastvalueupdate = value
+        End Set
+    End Property
     Public Property Uebertragung As Integer
     Public Property backup As Integer
     Public Property LastValueTriggerEnabled As Boolean = True

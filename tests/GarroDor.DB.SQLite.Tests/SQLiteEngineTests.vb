@@ -152,9 +152,8 @@ Public Class SQLiteEngineTests
         Dim dk = db._newDataConfigCache("R1")
         Dim at = New Date(2026, 1, 2, 3, 4, 5), newer = New Date(2026, 5, 1), older = New Date(2026, 4, 1)
         db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at, _WertDate:=newer)
-        ' a changed reading dated before the stored one, flagged old
-        Dim input As New clsWriteAction_Input(older, at.AddMinutes(-5), False, False) With {.DateIsOld = True}
-        Assert.True(db.WriteAction_DateTime_OnlyOnChangeDBStackAdd(dk, input))
+        ' a changed reading dated before the stored one
+        db.SchreibeDataWert2DB_ByDataKonfig(dk, dk.valuetyp, at.AddMinutes(-5), _WertDate:=older)
         ' as the host's DB stack writes them in blocks: the config table gets the items that target it
         Dim items As IList(Of DbDkWriteArgs) = Nothing
         _StackCache.DBStack.TryReceiveAll(items)
