@@ -348,7 +348,6 @@ Partial Public Class SQLDBHandlingFirebird
 
             Dim _SQLTEXT As String = "SELECT "
             Dim _SQLCOLUMNS As String = "SELECT "
-            Dim _SQLJOINS As String = ""
             Dim _SQLACTIONS As String = ""
             Dim _SQLENDE As String = ""
 
@@ -419,7 +418,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' For two IDs the shape is SELECT COALESCE(..)||';'||..Wert0..||';'||..Wert1.. as
             ' Txt FROM (SELECT T0.Datum as Datum0, T0.Wert as Wert0, T1.Datum as Datum1,
             ' T1.Wert as Wert1 FROM (..) T0 FULL OUTER JOIN (..) T1 ON T0.Datum=T1.Datum).
-            _myFBCommand.CommandText = _SQLTEXT & _SQLCOLUMNS & _SQLACTIONS & _SQLJOINS & _SQLENDE
+            _myFBCommand.CommandText = _SQLTEXT & _SQLCOLUMNS & _SQLACTIONS & _SQLENDE
 
             _myFBDataReader = _myFBCommand.ExecuteReader
             While _myFBDataReader.Read

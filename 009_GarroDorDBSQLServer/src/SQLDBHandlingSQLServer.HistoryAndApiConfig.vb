@@ -26,7 +26,6 @@ Partial Public Class SQLDBHandlingSQLServer
             Dim sTmpSQL As String = "SELECT "
             Dim sTmpSQL2 As String = "SELECT "
             Dim sTmpSQLFrom2 As String = ""
-            Dim sTmpSQLWhere2 As String = ""
             Dim sTmpSQLTaskErgebnis As String = ""
             Dim cnt As Integer = -1
             Dim sTmpCOALESCE As String = ""
@@ -98,7 +97,7 @@ Partial Public Class SQLDBHandlingSQLServer
             sTmpSQL2 &= " FROM "
             sTmpSQLTaskErgebnis &= ") Ergebnis"
 
-            mySqlCommand.CommandText = sTmpSQL & sTmpSQL2 & sTmpSQLFrom2 & sTmpSQLWhere2 & sTmpSQLTaskErgebnis
+            mySqlCommand.CommandText = sTmpSQL & sTmpSQL2 & sTmpSQLFrom2 & sTmpSQLTaskErgebnis
             ' All subqueries share @Von and @Bis, and BETWEEN includes both ends.
             mySqlCommand.Parameters.AddWithValue("@Von", Von)
             mySqlCommand.Parameters.AddWithValue("@Bis", Bis)
