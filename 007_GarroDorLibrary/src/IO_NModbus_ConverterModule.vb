@@ -243,11 +243,14 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
             'Sometimes the registers are bundled in wrong order. Change wordwise.
             Dim neubyte((resultByte.Length \ 2) * 2 + resultByte.Length Mod 2 - 1) As Byte
             resultByte.CopyTo(neubyte, 0)
-            ' Unlike BytesToValue, which swaps bytes inside each word, this reverses the whole
-            ' byte array, so multi-word values also flip their word order. For example, UInt32
-            ' 0x11223344 with bigendian on a little-endian host becomes the words 0x2211 and
-            ' 0x4433 before the cross swap.
-            If (regdataformat = ModbusDataFormat.littleendian And Not BitConverter.IsLittleEndian) Or (regdataformat = ModbusDataFormat.bigendian And BitConverter.IsLittleEndian) Then Array.Reverse(neubyte)
+            ' As in BytesToValue, the bytes are swapped inside each word. For example, UInt32
+            ' 0x11223344 with bigendian on a little-endian host becomes the words 0x4433 and
+            ' 0x2211 before the cross swap.
+            If (regdataformat = ModbusDataFormat.littleendian And Not BitConverter.IsLittleEndian) Or (regdataformat = ModbusDataFormat.bigendian And BitConverter.IsLittleEndian) Then
+                For i = 0 To neubyte.Length - 2 Step 2
+                    Array.Reverse(neubyte, i, 2)
+                Next
+            End If
             ' Min caps the output at the register count sized above and drops surplus bytes.
             ' Digital produces the four bytes of Integer -1 or 0, so it yields one register of
             ' 0xFFFF or 0. A one-byte resultByte yields no words, so the register stays 0.

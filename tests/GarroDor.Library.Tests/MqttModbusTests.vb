@@ -264,4 +264,33 @@ Public Class MqttModbusTests
             End Using
         End Using
     End Function
+
+    <Fact>
+    Public Async Function HostModbusSlaveAnswersABigEndianFloatAsItsReadSideDecodesIt() As Task
+        Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("de-DE") ' values are written as the host (de-DE) stores them
+        Dim port = HostFixture.FreePort()
+        NewDK("slvFloat", clsDataKonfig.DataKonfigTyp._Numeric)
+        Dim cfg As New clsConfigNModbusSlave With {.SName = "slave3", .Bez = "", .Port = port, .Aktiv = 1, .UnitIDs = "1",
+            .RegDataFormat = ModbusDataFormat.BigEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
+        cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave3", .DKName = "slvFloat", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.Float, .UnitID = 1, .StartAddress = 11,
+            .RegDataFormat = ModbusDataFormat.BigEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian})
+        Cache.xNetDB.schreibeConfigNModBusSlave(cfg)
+        Cache.xNetDB.updatexnsystem("NModBusSlave_aktiv", "1")
+        ReloadHost()
+        Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK("slvFloat"), clsDataKonfig.DataKonfigTyp._Numeric, Date.Now, 0, 0, 21.5)
+
+        Using client As New TcpClient()
+            HostFixture.WaitFor(Function()
+                                    Try
+                                        client.Connect(IPAddress.Loopback, port)
+                                    Catch ex As SocketException
+                                    End Try
+                                    Return client.Connected
+                                End Function, 10000)
+            Using master = ModbusIpMaster.CreateIp(client)
+                Dim regs = Await master.ReadHoldingRegistersAsync(1, 10, 2)
+                Assert.Equal(21.5F, CSng(New IO_NModbus_ConverterModule(Cache).BytesToValue(regs, ModbusDataFormat.BigEndian, ModbusDataFormat.BigEndian, ModbusDataType.Float, 2)))
+            End Using
+        End Using
+    End Function
 End Class
