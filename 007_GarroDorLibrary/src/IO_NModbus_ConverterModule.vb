@@ -241,7 +241,7 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
 
 
             'Sometimes the registers are bundled in wrong order. Change wordwise.
-            Dim neubyte((resultByte.Length \ 2) * 2 + resultByte.Length Mod 2 - 1) As Byte
+            Dim neubyte((resultByte.Length \ 2 + resultByte.Length Mod 2) * 2 - 1) As Byte
             resultByte.CopyTo(neubyte, 0)
             ' As in BytesToValue, the bytes are swapped inside each word. For example, UInt32
             ' 0x11223344 with bigendian on a little-endian host becomes the words 0x4433 and
@@ -253,7 +253,7 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
             End If
             ' Min caps the output at the register count sized above and drops surplus bytes.
             ' Digital produces the four bytes of Integer -1 or 0, so it yields one register of
-            ' 0xFFFF or 0. A one-byte resultByte yields no words, so the register stays 0.
+            ' 0xFFFF or 0. An odd byte count is padded with a zero byte to a whole word.
             For i = 0 To Math.Min(neubyte.Length \ 2 - 1, result_Convert.Length - 1)
                 result_Convert(i) = BitConverter.ToUInt16(neubyte, i * 2)
             Next

@@ -293,4 +293,32 @@ Public Class MqttModbusTests
             End Using
         End Using
     End Function
+
+    <Fact>
+    Public Async Function HostModbusSlaveAnswersATextOfOddLengthWithItsLastCharacter() As Task
+        Dim port = HostFixture.FreePort()
+        NewDK("slvText", clsDataKonfig.DataKonfigTyp._String)
+        Dim cfg As New clsConfigNModbusSlave With {.SName = "slave4", .Bez = "", .Port = port, .Aktiv = 1, .UnitIDs = "1",
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
+        cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave4", .DKName = "slvText", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.ASCII, .UnitID = 1, .StartAddress = 21,
+            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian})
+        Cache.xNetDB.schreibeConfigNModBusSlave(cfg)
+        Cache.xNetDB.updatexnsystem("NModBusSlave_aktiv", "1")
+        ReloadHost()
+        Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK("slvText"), clsDataKonfig.DataKonfigTyp._String, Date.Now, 0, 0, 0, "abc")
+
+        Using client As New TcpClient()
+            HostFixture.WaitFor(Function()
+                                    Try
+                                        client.Connect(IPAddress.Loopback, port)
+                                    Catch ex As SocketException
+                                    End Try
+                                    Return client.Connected
+                                End Function, 10000)
+            Using master = ModbusIpMaster.CreateIp(client)
+                Dim regs = Await master.ReadHoldingRegistersAsync(1, 20, 2)
+                Assert.Equal("abc" & ChrW(0), CStr(New IO_NModbus_ConverterModule(Cache).BytesToValue(regs, ModbusDataFormat.LittleEndian, ModbusDataFormat.BigEndian, ModbusDataType.ASCII, 2)))
+            End Using
+        End Using
+    End Function
 End Class
