@@ -236,12 +236,12 @@ Public Class IO_S7Module
             SyncLock MyEnhancedObj._LockObjectWrite
                 ' Sind wir Byte alignend?
                 If MyConfig.Typ = S7Types._Bit Then
-                    ' Bits are sent as a whole byte. Every write config at the same byte Position
-                    ' is rebuilt from its data point, so sending one bit also resends its
+                    ' Bits are sent as a whole byte. Every active bit config at the same DB and byte
+                    ' Position is rebuilt from its data point, so sending one bit also resends its
                     ' neighbours. Example: bits 0 and 3 at Position 4 with values "1" and "0" give
                     ' byte 0x01, written to DB byte 4.
                     SendByteBlock(MyConfig.Parent.WriteConfigs.Where(Function(x)
-                                                                         Return x.Position = MyConfig.Position
+                                                                         Return x.Position = MyConfig.Position AndAlso x.DBNumber = MyConfig.DBNumber AndAlso x.Typ = S7Types._Bit AndAlso x.istAktiv = 1
                                                                      End Function), MyEnhancedObj)
                 Else
                     SendSingle(MyConfig, MyEnhancedObj)
