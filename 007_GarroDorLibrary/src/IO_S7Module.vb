@@ -32,7 +32,7 @@ Public Class IO_S7Module
             LogInfoForHostStartUpAndPush(String.Format("{0} init", Me.SystemName))
 
             ' Set before any timer starts. Every retry loop below checks this flag, and clearing
-            ' it in unload is the only way those loops end.
+            ' it in unload is the only way those loops end while the PLC cannot be reached.
             AllowWorking = True
 
             ' Sammle einmal alle relevanten Configs und erstelle enhancedConfigs.
@@ -128,8 +128,9 @@ Public Class IO_S7Module
 
                 ' DB nummer 
                 Dim MyResult As Integer = -1
-                ' Retries the same DB until DBRead returns 0. Later read configs wait behind a
-                ' failing DB until it succeeds or unload clears AllowWorking.
+                ' Retries the same DB, reconnecting first, while the client is not connected. A read
+                ' that fails while connected (e.g. a missing DB) is left to the next tick, so later
+                ' read configs are still read and Finally restarts the timer.
                 While MyResult <> 0
                     If Not AllowWorking Then
                         Exit While
@@ -148,7 +149,8 @@ Public Class IO_S7Module
                             ReadSingleAndWriteDoDK(readBuffer, readSubConfigItem)
                         Next
 
-                    Else
+                    ElseIf MyEnhancedObject.MyS7Client.Connected Then
+                        Exit While
                     End If
                 End While
             Next
@@ -278,6 +280,7 @@ Public Class IO_S7Module
                     InfiniteS7Connect(myEnhancedObj)
                     MyResult = myEnhancedObj.MyS7Client.DBWrite(MyList(0).DBNumber, MyList(0).Position, readBuffer.Length, readBuffer)
                     LogInfo($"writeresult:{MyResult}")
+                    If MyResult <> 0 AndAlso myEnhancedObj.MyS7Client.Connected Then Exit While
                 End While
 
             End If
@@ -313,6 +316,7 @@ Public Class IO_S7Module
                 Else
                     MyResult = myEnhancedObj.MyS7Client.DBWrite(MyConfig.DBNumber, MyConfig.Position, readBuffer.Length, readBuffer)
                     LogInfo($"writeresult:{MyResult}")
+                    If MyResult <> 0 AndAlso myEnhancedObj.MyS7Client.Connected Then Exit While
 
                 End If
             End While
