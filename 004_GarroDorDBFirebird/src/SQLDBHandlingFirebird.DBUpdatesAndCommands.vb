@@ -196,7 +196,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
     Public Overrides Function DoExecuteReader(ByVal _statement As String, ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.Config) As DbDataReader
-        Return DoFBExecuteReader(_statement, CType(commandobj, FbCommand), ConnType)
+        Return DoFBExecuteReader(_statement, commandobj, ConnType)
     End Function
 
     ''' <summary>

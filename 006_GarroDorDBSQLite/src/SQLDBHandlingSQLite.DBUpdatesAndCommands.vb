@@ -285,7 +285,7 @@ Partial Public Class SQLDBHandlingSQLite
         ' The connection opened here is not released, because the returned reader still reads
         ' through it. The caller reaches it through commandobj.Connection and must release it
         ' once the reader is done.
-        Return DoSQLExecuteReader(_statement, DirectCast(commandobj, SqliteCommand), ConnType)
+        Return DoSQLExecuteReader(_statement, commandobj, ConnType)
     End Function
 
 

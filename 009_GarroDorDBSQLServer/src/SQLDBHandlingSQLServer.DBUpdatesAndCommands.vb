@@ -240,7 +240,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 #Region "Execute"
     Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Common.DbDataReader
-        Return DoSQLExecuteReader(_statement, DirectCast(commandobj, SqlClient.SqlCommand), ConnType)
+        Return DoSQLExecuteReader(_statement, commandobj, ConnType)
     End Function
 
     ''' <summary>

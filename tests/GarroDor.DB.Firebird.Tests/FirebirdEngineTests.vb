@@ -218,4 +218,18 @@ Public Class FirebirdEngineTests
         Assert.Equal(2, db.LoadAllWerteByDataKonfigAndREALTimeIntoDataTable(ids(0), at.AddDays(-1), at.AddDays(1)).Split(Environment.NewLine).Length)
         Assert.EndsWith(";1;2;3", db.LoadAllWerteByDataKonfigAndREALTimeIntoDataTable(ids, at.AddDays(-1), at.AddDays(1)))
     End Sub
+
+    <Fact>
+    Public Sub ExecuteReader_HandsTheCommandItCreatesBackToTheCaller()
+        Dim db = OpenEmptyDatabases("reader")
+        If db Is Nothing Then Return
+
+        Dim cmd As System.Data.Common.DbCommand = Nothing
+        Dim reader = db.DoExecuteReader("SELECT 1 FROM RDB$DATABASE", cmd)
+        Assert.True(reader.Read())
+        ' the caller gets the command, and with it the connection to release
+        Assert.NotNull(cmd?.Connection)
+        reader.Close()
+        cmd.Connection.Close()
+    End Sub
 End Class
