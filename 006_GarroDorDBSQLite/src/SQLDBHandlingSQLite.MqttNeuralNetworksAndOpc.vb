@@ -85,6 +85,7 @@ Partial Public Class SQLDBHandlingSQLite
 
         Catch ex As Exception
             LogError(ex, True, False)
+        Finally
             ReleaseSqliteObjects(cmd.Connection, cmd, r)
             ReleaseSqliteObjects(cmditem.Connection, cmditem, ri)
         End Try
