@@ -80,6 +80,7 @@ Partial Public Class SQLDBHandlingSQLite
                 End While
                 ri.Close()
                 ri = Nothing
+                ReleaseSqliteObject(cmditem.Connection)
                 retList.Add(config)
             End While
 

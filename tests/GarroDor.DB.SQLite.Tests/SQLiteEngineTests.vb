@@ -299,4 +299,24 @@ Public Class SQLiteEngineTests
         Assert.Equal(1, db.DeleteSingleConfigCMICGIDataFromDB(New clsConfigCMICGIDATA With {.divTag = "[1,2]", .refSName = "dp"}))
         Assert.Equal("[1,3]", Assert.Single(db.readConfigCMICGIDATAfromDB()).divTag)
     End Sub
+
+    <Fact>
+    Public Sub MqttBrokers_LoadLeavesNoConnectionToTheConfigFileOpen()
+        Dim db = OpenDb()
+        Dim config = Path.Combine(_Dir, "config.db")
+        Using conn As New SqliteConnection($"Data Source={config}"), cmd = conn.CreateCommand()
+            conn.Open()
+            cmd.CommandText = "INSERT INTO TConfigMQTTBroker (sname) VALUES ('B1'), ('B2')"
+            cmd.ExecuteNonQuery()
+        End Using
+        ' handles on the file once pooled connections are closed: only a connection still open keeps one
+        Dim openHandles = Function() As Integer
+                              SqliteConnection.ClearAllPools()
+                              Return Directory.GetFiles("/proc/self/fd").Count(Function(fd) New FileInfo(fd).LinkTarget = config)
+                          End Function
+        GC.Collect() : GC.WaitForPendingFinalizers() ' closes what opening the database dropped unreleased
+        Dim before = openHandles()
+        Assert.Equal(2, db.readConfigMQTTBroker().Count)
+        Assert.Equal(before, openHandles())
+    End Sub
 End Class
