@@ -86,6 +86,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
+        Finally
             ReleaseFBObjects(objfbCMDMain.Connection, objfbCMDMain, objReaderLoop)
             ReleaseFBObjects(objfbCMDWork.Connection, objfbCMDWork, objReaderWork)
         End Try
