@@ -80,6 +80,7 @@ Partial Public Class SQLDBHandlingFirebird
                 Loop
                 objReaderWork.Close()
                 objReaderWork = Nothing
+                ReleaseFBObject(objfbCMDWork.Connection)
 
                 retCol.Add(newConfig)
             Loop

@@ -232,4 +232,22 @@ Public Class FirebirdEngineTests
         reader.Close()
         cmd.Connection.Close()
     End Sub
+
+    <Fact>
+    Public Sub MqttBrokers_LoadLeavesNoConnectionToTheConfigDatabaseOpen()
+        Dim db = OpenEmptyDatabases("mqtt")
+        If db Is Nothing Then Return
+
+        Dim sql = Function(text As String) As Integer
+                      Using conn = db.GetNewConnection(DBConnectionType.Config), cmd = conn.CreateCommand()
+                          cmd.CommandText = text
+                          Return CInt(cmd.ExecuteScalar())
+                      End Using
+                  End Function
+        sql("INSERT INTO TConfigMQTTBroker (sname) VALUES ('B1')")
+        sql("INSERT INTO TConfigMQTTBroker (sname) VALUES ('B2')")
+        Dim before = sql("SELECT COUNT(*) FROM MON$ATTACHMENTS")
+        Assert.Equal(2, db.readConfigMQTTBroker().Count)
+        Assert.Equal(before, sql("SELECT COUNT(*) FROM MON$ATTACHMENTS"))
+    End Sub
 End Class
