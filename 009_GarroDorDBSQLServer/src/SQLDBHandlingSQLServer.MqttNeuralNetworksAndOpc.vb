@@ -94,6 +94,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
+        Finally
             ' Both command chains are released here so that a failure partway through a broker
             ' leaves no reader open.
             ReleaseSQLObjects(Cmd.Connection, Cmd, Reader0)
