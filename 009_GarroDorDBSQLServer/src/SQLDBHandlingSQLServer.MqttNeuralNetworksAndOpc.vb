@@ -88,6 +88,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
                 Reader1.Close()
                 Reader1 = Nothing
+                ReleaseSQLObject(Cmd0.Connection)
 
                 ret.Add(Broker)
             Loop
