@@ -111,9 +111,11 @@ Public MustInherit Class DBQueryService
 
     ''' <summary>
     ''' The statement is used only when no command is given. A supplied command keeps its own
-    ''' CommandText.
+    ''' CommandText. A command made here cannot be reached by the caller, so closing the reader
+    ''' closes its connection, and a failure releases it here.
     ''' </summary>
     Public Function DoExecuteReader(statement As String, command As IDbCommand, Optional connectionType As DBConnectionType = DBConnectionType.Config) As IDataReader Implements IDBQueryService.DoExecuteReader
+        Dim ownCommand As Boolean = command Is Nothing
         Try
             If command Is Nothing Then
                 command = GetDBCommand()
@@ -124,10 +126,11 @@ Public MustInherit Class DBQueryService
                 command.Connection = _ConnectionService.GetNewConnection(connectionType, True, "")
             End If
 
-            Return command.ExecuteReader()
+            Return command.ExecuteReader(If(ownCommand, CommandBehavior.CloseConnection, CommandBehavior.Default))
 
         Catch ex As Exception
             LogError(ex, True, False)
+            If ownCommand Then _ConnectionService.ReleaseDbObject(command)
         End Try
 
         Return Nothing

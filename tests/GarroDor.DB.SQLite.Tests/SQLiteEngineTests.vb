@@ -319,4 +319,29 @@ Public Class SQLiteEngineTests
         Assert.Equal(2, db.readConfigMQTTBroker().Count)
         Assert.Equal(before, openHandles())
     End Sub
+
+    <Fact>
+    Public Sub StatementReaderWithoutCommand_ReleasesTheConnectionItOpens()
+        Dim ini As New clsIniOutput()
+        ini.GLOBAL.DBNameC = Path.Combine(_Dir, "config.db")
+        Dim connections As New RecordingConnectionService(ini)
+        Dim queries As New SqliteQueryService(connections)
+        queries.DoExecuteReader("SELECT 1", Nothing).Close()
+        Assert.Equal(Data.ConnectionState.Closed, connections.Made(0).State)
+        Assert.Null(queries.DoExecuteReader("SELECT * FROM nosuchtable", Nothing))
+        Assert.Equal(Data.ConnectionState.Closed, connections.Made(1).State)
+    End Sub
+
+    ''' <summary>Keeps each connection it hands out, so a test can see whether it was closed.</summary>
+    Private Class RecordingConnectionService
+        Inherits SqliteConnectionService
+        Public ReadOnly Made As New List(Of Data.IDbConnection)
+        Public Sub New(ini As clsIniOutput)
+            MyBase.New(ini)
+        End Sub
+        Public Overrides Function GetNewConnection(ConnType As DBConnectionType, Optional GenerateLogOnException As Boolean = True, Optional ByRef ExMessage As String = "") As Data.IDbConnection
+            Made.Add(MyBase.GetNewConnection(ConnType, GenerateLogOnException, ExMessage))
+            Return Made.Last()
+        End Function
+    End Class
 End Class
