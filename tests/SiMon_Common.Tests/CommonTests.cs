@@ -101,4 +101,13 @@ public class CommonTests
 
         Assert.True(service.IsDisposed);
     }
+
+    [Fact]
+    public void ChangedSystemEntriesAreSavedAsSystemAndCommonMacroCodeAsCommonMacroCode()
+    {
+        var result = SaveHostDataService.TransformTypeToDevOpsTypeDictionary(
+            new Dictionary<Type, int> { [typeof(SiMon_Classes.clsXNSystem)] = 2, [typeof(SiMon_Classes.clsCommonMacroCode)] = 1 });
+        Assert.Equal(2, result[SiMon_Classes.DevOpsSaveType.XNSystem]);
+        Assert.Equal(1, result[SiMon_Classes.DevOpsSaveType.CommonMacroCode]);
+    }
 }

@@ -197,7 +197,7 @@ public class SaveHostDataService : ISaveHostDataService
             _ when type == typeof(clsBilder) => DevOpsSaveType.Images,
             _ when type == typeof(clsMacro) => DevOpsSaveType.Macros,
             _ when type == typeof(clsMacroVorlage) => DevOpsSaveType.MacroTemplates,
-            _ when type == typeof(clsXNSystem) => DevOpsSaveType.CommonMacroCode,
+            _ when type == typeof(clsCommonMacroCode) => DevOpsSaveType.CommonMacroCode,
             _ when type == typeof(clsSchemaXAML) => DevOpsSaveType.XAML,
             _ when type == typeof(clsUser) => DevOpsSaveType.Users,
             _ when type == typeof(clsDataKonfig) => DevOpsSaveType.Datakonfigs,
