@@ -75,4 +75,32 @@ Public Class CompilationTests
         Assert.Contains("= 1 2", err.GetCompiledCodeLines()(line))
     End Sub
 
+    ' Records what the rule passes to MeldungTextReplace; everything else as DataPointCache.
+    Private Class MailTextCache
+        Implements IInterceptor
+        Public ReadOnly Texts As New List(Of String)
+        Public Sub Intercept(inv As IInvocation) Implements IInterceptor.Intercept
+            If inv.Method.Name = "MeldungTextReplace" Then Texts.Add(CStr(inv.Arguments(0))) Else Call New DataPointCache().Intercept(inv)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub RuleMailWithAQuoteAndCrLfInItsTextCompilesAndKeepsTheText()
+        Dim recorder = New MailTextCache
+        Dim cache = CType(New ProxyGenerator().CreateClassProxy(GetType(clsCacheBase), recorder), clsCacheBase)
+        cache.NewDKCacheDictionary("A") = New clsDataKonfig With {.sName = "A", .LastValue = "7"}
+        cache.NewDKCacheDictionary("R1") = New clsDataKonfig With {.sName = "R1", .LastValue = "0"}
+        Dim rule = New clsRegel With {.sName = "R1", .IstAktiv = 1, .BOperator = "And"}
+        rule.RegelDetails.Add(New clsRegelDetail With {.refDataKonfig = "A", .COperator = ">", .CTyp = clsRegel.RegelCTyp.Value, .CValue = "5"})
+        rule.RegelErg.Add(New clsRegelErg With {.RegTyp = clsRegel.RegelCTyp.Meldung, .ErgTyp = True, .TargetDataKonfig = "M1"})
+        Dim text = "Say ""hi""" & vbCrLf & "line 2"
+        Dim notifications = New ObjectModel.ObservableCollection(Of clsMeldung) From {New clsMeldung With {.sName = "M1", .Typ = clsMeldung.MeldungTyp.Email, .Text1 = text, .Ziel = "a@b.c"}}
+        Dim code As String = Nothing
+        Assert.True(modSimonCompiler.GetRegelCode({rule}, notifications, code))
+        Dim type As Type = Nothing, obj As Object = Nothing, err As clsCodeCompileError = Nothing
+        Assert.True(modSimonCompiler.CompileCode(code, "rule", type, obj, cache, err, Nothing))
+        modSimonCompiler.InvokeRegel("R1", type, obj, cache)
+        Assert.Equal(text, recorder.Texts(0))
+    End Sub
+
 End Class
