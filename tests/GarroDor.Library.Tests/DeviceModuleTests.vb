@@ -283,6 +283,8 @@ Public Class DeviceModuleTests
                        End Function
         _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
 
+        _Cache.MacroWert("p12S7DbA") = 0 : _Cache.MacroWert("p12S7DbB") = 0
+
         ' Bit 3 of DB 14 shares byte 4 with bit 0 of DB 13: it lands in DB 14 alone.
         _Cache.MacroWert("p12S7DbB") = 1
         HostFixture.WaitFor(Function() readByte(14) = &H8, 20000)
