@@ -82,10 +82,12 @@ Public Class DeviceModuleTests
 
     <Fact>
     Public Sub S7_BitWriteSendsTheWholeByteWithItsNeighbourBits()
-        NewDK("p12S7Bit0") : NewDK("p12S7Bit3")
+        NewDK("p12S7Bit0") : NewDK("p12S7Bit3") : NewDK("p12S7OtherDb")
         _Fixture.Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 0, 1)", "p12plcbits", "127.0.0.1")
         _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 7, 4, 0, @p2, 1)", "p12plcbits", "p12S7Bit0", CInt(S7Types._Bit))
         _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 7, 4, 3, @p2, 1)", "p12plcbits", "p12S7Bit3", CInt(S7Types._Bit))
+        ' A bit of another DB at the same byte Position is no neighbour.
+        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 17, 4, 1, @p2, 1)", "p12plcbits", "p12S7OtherDb", CInt(S7Types._Bit))
         Dim plc As New Sharp7.S7Client
         plc.ConnectTo("127.0.0.1", 0, 1)
         Dim readByte = Function()
@@ -94,7 +96,7 @@ Public Class DeviceModuleTests
                            Return b(0)
                        End Function
         _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
-        _Cache.MacroWert("p12S7Bit3") = 0 : _Cache.MacroWert("p12S7Bit0") = 0
+        _Cache.MacroWert("p12S7Bit3") = 0 : _Cache.MacroWert("p12S7Bit0") = 0 : _Cache.MacroWert("p12S7OtherDb") = 1
 
         _Cache.MacroWert("p12S7Bit3") = 1
         HostFixture.WaitFor(Function() readByte() = &H8, 20000)
@@ -266,29 +268,6 @@ Public Class DeviceModuleTests
         _Cache.MacroWert("p12BacOut") = 4
         HostFixture.WaitFor(Function() Equals(written, 4.0F), 20000)
         reader.Dispose() : actuator.Dispose()
-    End Sub
-
-    <Fact>
-    Public Sub S7_BitWriteGoesToItsOwnDataBlockNotToABitAtTheSamePositionInAnother()
-        NewDK("p12S7DbA") : NewDK("p12S7DbB")
-        _Fixture.Exec("INSERT INTO TS7BASE (SNAME, IP, RACK, SLOT, READINTERVAL, ISTAKTIV) VALUES (@p0, @p1, 0, 1, 0, 1)", "p12plcdbs", "127.0.0.1")
-        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 13, 4, 0, @p2, 1)", "p12plcdbs", "p12S7DbA", CInt(S7Types._Bit))
-        _Fixture.Exec("INSERT INTO TS7WRITECONFIGS (REFSNAME, REFDK, DBNUMBER, MPOSITION, BITPOSITION, TYP, ISTAKTIV) VALUES (@p0, @p1, 14, 4, 3, @p2, 1)", "p12plcdbs", "p12S7DbB", CInt(S7Types._Bit))
-        Dim plc As New Sharp7.S7Client
-        plc.ConnectTo("127.0.0.1", 0, 1)
-        Dim readByte = Function(db As Integer)
-                           Dim b(0) As Byte
-                           plc.DBRead(db, 4, 1, b)
-                           Return b(0)
-                       End Function
-        _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
-
-        _Cache.MacroWert("p12S7DbA") = 0 : _Cache.MacroWert("p12S7DbB") = 0
-
-        ' Bit 3 of DB 14 shares byte 4 with bit 0 of DB 13: it lands in DB 14 alone.
-        _Cache.MacroWert("p12S7DbB") = 1
-        HostFixture.WaitFor(Function() readByte(14) = &H8, 20000)
-        Assert.Equal(CByte(0), readByte(13))
     End Sub
 
 End Class

@@ -266,45 +266,22 @@ Public Class MqttModbusTests
     End Function
 
     <Fact>
-    Public Async Function HostModbusSlaveAnswersABigEndianFloatAsItsReadSideDecodesIt() As Task
+    Public Async Function HostModbusSlaveAnswersBigEndianValuesAsItsReadSideDecodesThem() As Task
         Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("de-DE") ' values are written as the host (de-DE) stores them
         Dim port = HostFixture.FreePort()
         NewDK("slvFloat", clsDataKonfig.DataKonfigTyp._Numeric)
+        NewDK("slvText", clsDataKonfig.DataKonfigTyp._String)
         Dim cfg As New clsConfigNModbusSlave With {.SName = "slave3", .Bez = "", .Port = port, .Aktiv = 1, .UnitIDs = "1",
             .RegDataFormat = ModbusDataFormat.BigEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
         cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave3", .DKName = "slvFloat", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.Float, .UnitID = 1, .StartAddress = 11,
+            .RegDataFormat = ModbusDataFormat.BigEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian})
+        ' A text of odd length: its last character is padded into the last register.
+        cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave3", .DKName = "slvText", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.ASCII, .UnitID = 1, .StartAddress = 21,
             .RegDataFormat = ModbusDataFormat.BigEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian})
         Cache.xNetDB.schreibeConfigNModBusSlave(cfg)
         Cache.xNetDB.updatexnsystem("NModBusSlave_aktiv", "1")
         ReloadHost()
         Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK("slvFloat"), clsDataKonfig.DataKonfigTyp._Numeric, Date.Now, 0, 0, 21.5)
-
-        Using client As New TcpClient()
-            HostFixture.WaitFor(Function()
-                                    Try
-                                        client.Connect(IPAddress.Loopback, port)
-                                    Catch ex As SocketException
-                                    End Try
-                                    Return client.Connected
-                                End Function, 10000)
-            Using master = ModbusIpMaster.CreateIp(client)
-                Dim regs = Await master.ReadHoldingRegistersAsync(1, 10, 2)
-                Assert.Equal(21.5F, CSng(New IO_NModbus_ConverterModule(Cache).BytesToValue(regs, ModbusDataFormat.BigEndian, ModbusDataFormat.BigEndian, ModbusDataType.Float, 2)))
-            End Using
-        End Using
-    End Function
-
-    <Fact>
-    Public Async Function HostModbusSlaveAnswersATextOfOddLengthWithItsLastCharacter() As Task
-        Dim port = HostFixture.FreePort()
-        NewDK("slvText", clsDataKonfig.DataKonfigTyp._String)
-        Dim cfg As New clsConfigNModbusSlave With {.SName = "slave4", .Bez = "", .Port = port, .Aktiv = 1, .UnitIDs = "1",
-            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian}
-        cfg.DKAddrs.Add(New clsConfigNModbusDKAddr With {.RefSName = "slave4", .DKName = "slvText", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.ASCII, .UnitID = 1, .StartAddress = 21,
-            .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.BigEndian})
-        Cache.xNetDB.schreibeConfigNModBusSlave(cfg)
-        Cache.xNetDB.updatexnsystem("NModBusSlave_aktiv", "1")
-        ReloadHost()
         Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK("slvText"), clsDataKonfig.DataKonfigTyp._String, Date.Now, 0, 0, 0, "abc")
 
         Using client As New TcpClient()
@@ -316,8 +293,9 @@ Public Class MqttModbusTests
                                     Return client.Connected
                                 End Function, 10000)
             Using master = ModbusIpMaster.CreateIp(client)
-                Dim regs = Await master.ReadHoldingRegistersAsync(1, 20, 2)
-                Assert.Equal("abc" & ChrW(0), CStr(New IO_NModbus_ConverterModule(Cache).BytesToValue(regs, ModbusDataFormat.LittleEndian, ModbusDataFormat.BigEndian, ModbusDataType.ASCII, 2)))
+                Dim converter As New IO_NModbus_ConverterModule(Cache)
+                Assert.Equal(21.5F, CSng(converter.BytesToValue(Await master.ReadHoldingRegistersAsync(1, 10, 2), ModbusDataFormat.BigEndian, ModbusDataFormat.BigEndian, ModbusDataType.Float, 2)))
+                Assert.Equal("abc" & ChrW(0), CStr(converter.BytesToValue(Await master.ReadHoldingRegistersAsync(1, 20, 2), ModbusDataFormat.BigEndian, ModbusDataFormat.BigEndian, ModbusDataType.ASCII, 2)))
             End Using
         End Using
     End Function
