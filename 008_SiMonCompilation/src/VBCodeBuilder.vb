@@ -430,6 +430,11 @@ Public Module VBCodeBuilder
 
 #Region "Common Code"
 
+    ''' <summary>The text with its quotes doubled, so it stands inside a generated string literal.</summary>
+    Private Function QuotesDoubled(ByVal text As String) As String
+        Return text?.Replace("""", """""")
+    End Function
+
     Friend Function RegelToCode(ByVal rule As clsRegel, ByVal notifications As ObjectModel.ObservableCollection(Of clsMeldung)) As String
 
         Dim ReturnValue As New Text.StringBuilder
@@ -538,8 +543,8 @@ Public Module VBCodeBuilder
                                     ' LF & "B" becomes "A" & / "B", which gives AB. The body keeps
                                     ' it: "A" & vbLf & / "B" gives A, LF, B. Both rely on line
                                     ' continuation after &.
-                                    Dim mailSubject As String = notification.Text1.Replace("""", """""").Replace(vbLf, """ &" & vbLf & """")
-                                    regelTmp.Append(Environment.NewLine).Append("Mail").Append(rule.RegelErg.IndexOf(regelerg)).Append(".SendMacroMail(Cache.MeldungTextReplace(""").Append(notification.getFullTextForEmail.Replace("""", """""").Replace(vbLf, """ & vbLf &" & vbLf & """")).Append("""), Cache.MailZielReplace(""").Append(notification.Ziel).Append("""), Cache.MeldungTextReplace(""").Append(mailSubject).Append("""))")
+                                    Dim mailSubject As String = QuotesDoubled(notification.Text1).Replace(vbLf, """ &" & vbLf & """")
+                                    regelTmp.Append(Environment.NewLine).Append("Mail").Append(rule.RegelErg.IndexOf(regelerg)).Append(".SendMacroMail(Cache.MeldungTextReplace(""").Append(QuotesDoubled(notification.getFullTextForEmail).Replace(vbLf, """ & vbLf &" & vbLf & """")).Append("""), Cache.MailZielReplace(""").Append(notification.Ziel).Append("""), Cache.MeldungTextReplace(""").Append(mailSubject).Append("""))")
                                     regelTmp.Append(Environment.NewLine).Append("Mail").Append(rule.RegelErg.IndexOf(regelerg)).Append(" = Nothing")
                                 Case clsMeldung.MeldungTyp.PNP_WCF
                                     ' For this type and the next two, the emitted line starts with
@@ -556,9 +561,9 @@ Public Module VBCodeBuilder
                                     regelTmp.Append(Environment.NewLine).Append("Dim M").Append(rule.RegelErg.IndexOf(regelerg)).Append(" = Cache.ReturnMeldungSingleForRegeln(""").Append(regelerg.TargetDataKonfig).Append(""")")
                                     regelTmp.Append(Environment.NewLine).Append("Cache.MeldungToFile(M").Append(rule.RegelErg.IndexOf(regelerg)).Append(")")
                                 Case clsMeldung.MeldungTyp.SMS
-                                    regelTmp.Append(Environment.NewLine).Append("Cache.SendSMSForRegeln(""").Append(notification.Ziel).Append(""", """).Append(notification.Text1?.Replace("""", """""")).Append(Environment.NewLine).Append(notification.Text2?.Replace("""", """""")).Append(Environment.NewLine).Append(notification.Text3?.Replace("""", """""")).Append(Environment.NewLine).Append(notification.Text4?.Replace("""", """""")).Append(""", """).Append(notification.Text5?.Replace("""", """""")).Append(""", """).Append(notification.sName).Append(""")")
+                                    regelTmp.Append(Environment.NewLine).Append("Cache.SendSMSForRegeln(""").Append(notification.Ziel).Append(""", """).Append(QuotesDoubled(notification.Text1)).Append(Environment.NewLine).Append(QuotesDoubled(notification.Text2)).Append(Environment.NewLine).Append(QuotesDoubled(notification.Text3)).Append(Environment.NewLine).Append(QuotesDoubled(notification.Text4)).Append(""", """).Append(QuotesDoubled(notification.Text5)).Append(""", """).Append(notification.sName).Append(""")")
                                 Case clsMeldung.MeldungTyp.PUSH
-                                    regelTmp.Append(Environment.NewLine).Append("Cache.SendPUSHForRegeln(Cache.MeldungTextReplace(""").Append(notification.Text1?.Replace("""", """""")).Append("""), Cache.MeldungTextReplace(""").Append(notification.Text2?.Replace("""", """""")).Append("""), Cache.MeldungTextReplace(""").Append(notification.Text3?.Replace("""", """""")).Append("""))")
+                                    regelTmp.Append(Environment.NewLine).Append("Cache.SendPUSHForRegeln(Cache.MeldungTextReplace(""").Append(QuotesDoubled(notification.Text1)).Append("""), Cache.MeldungTextReplace(""").Append(QuotesDoubled(notification.Text2)).Append("""), Cache.MeldungTextReplace(""").Append(QuotesDoubled(notification.Text3)).Append("""))")
                             End Select
 
                             If regelerg.ErgTyp Then
