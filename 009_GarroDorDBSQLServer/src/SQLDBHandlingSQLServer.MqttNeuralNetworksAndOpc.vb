@@ -96,8 +96,8 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             modLogWrapperDB.LogError(ex, True, False)
         Finally
-            ' Both command chains are released here so that a failure partway through a broker
-            ' leaves no reader open.
+            ' Both command chains are released here, after a success as after a failure partway
+            ' through a broker, so that no reader stays open.
             ReleaseSQLObjects(Cmd.Connection, Cmd, Reader0)
             ReleaseSQLObjects(Cmd0.Connection, Cmd0, Reader1)
         End Try
