@@ -118,6 +118,14 @@ Public Class FirebirdEngineTests
         Return _Db
     End Function
 
+    ''' <summary>Runs one statement on a new connection of the given type; its first value (0 for none).</summary>
+    Private Shared Function Scalar(db As SQLDBHandlingBase, connType As DBConnectionType, text As String) As Integer
+        Using conn = db.GetNewConnection(connType), cmd = conn.CreateCommand()
+            cmd.CommandText = text
+            Return CInt(cmd.ExecuteScalar())
+        End Using
+    End Function
+
     <Fact>
     Public Sub ConfigRows_OneRowOfANetOrDeviceIsSavedAndDeletedAlone()
         Dim db = OpenEmptyDatabases("rows")
@@ -171,15 +179,9 @@ Public Class FirebirdEngineTests
                             New List(Of clsDataKonfig) From {New clsDataKonfig With {.sName = "T1", .bez = "Temp", .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric,
                                                                                     .history = clsDataKonfig.enumHistory.HistoryAndLastValue}})
         db._newDataConfigCache = New clsObservableConcurrentDictionary(Of String, clsDataKonfig)(db.LoadDataKonfig()) ' as the host's cache does
-        Dim attachments = Function() As Integer
-                              Using conn = db.GetNewConnection(DBConnectionType.History), cmd = conn.CreateCommand()
-                                  cmd.CommandText = "SELECT COUNT(*) FROM MON$ATTACHMENTS"
-                                  Return CInt(cmd.ExecuteScalar())
-                              End Using
-                          End Function
-        Dim before = attachments()
+        Dim before = Scalar(db, DBConnectionType.History, "SELECT COUNT(*) FROM MON$ATTACHMENTS")
         db.LoadAllWerteByDataKonfig(db._newDataConfigCache("T1").ID)
-        Assert.Equal(before, attachments())
+        Assert.Equal(before, Scalar(db, DBConnectionType.History, "SELECT COUNT(*) FROM MON$ATTACHMENTS"))
     End Sub
 
     <Fact>
@@ -238,16 +240,10 @@ Public Class FirebirdEngineTests
         Dim db = OpenEmptyDatabases("mqtt")
         If db Is Nothing Then Return
 
-        Dim sql = Function(text As String) As Integer
-                      Using conn = db.GetNewConnection(DBConnectionType.Config), cmd = conn.CreateCommand()
-                          cmd.CommandText = text
-                          Return CInt(cmd.ExecuteScalar())
-                      End Using
-                  End Function
-        sql("INSERT INTO TConfigMQTTBroker (sname) VALUES ('B1')")
-        sql("INSERT INTO TConfigMQTTBroker (sname) VALUES ('B2')")
-        Dim before = sql("SELECT COUNT(*) FROM MON$ATTACHMENTS")
+        Scalar(db, DBConnectionType.Config, "INSERT INTO TConfigMQTTBroker (sname) VALUES ('B1')")
+        Scalar(db, DBConnectionType.Config, "INSERT INTO TConfigMQTTBroker (sname) VALUES ('B2')")
+        Dim before = Scalar(db, DBConnectionType.Config, "SELECT COUNT(*) FROM MON$ATTACHMENTS")
         Assert.Equal(2, db.readConfigMQTTBroker().Count)
-        Assert.Equal(before, sql("SELECT COUNT(*) FROM MON$ATTACHMENTS"))
+        Assert.Equal(before, Scalar(db, DBConnectionType.Config, "SELECT COUNT(*) FROM MON$ATTACHMENTS"))
     End Sub
 End Class

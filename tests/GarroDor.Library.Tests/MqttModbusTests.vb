@@ -53,6 +53,19 @@ Public Class MqttModbusTests
         Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK(name), clsDataKonfig.DataKonfigTyp._Integer, Date.Now, value)
     End Sub
 
+    ''' <summary>A client connected to the host's Modbus slave on the port, once it listens.</summary>
+    Private Shared Function ConnectToSlave(port As Integer) As TcpClient
+        Dim client As New TcpClient()
+        HostFixture.WaitFor(Function()
+                                Try
+                                    client.Connect(IPAddress.Loopback, port)
+                                Catch ex As SocketException
+                                End Try
+                                Return client.Connected
+                            End Function, 10000)
+        Return client
+    End Function
+
     Private Sub ReloadHost()
         _Fixture.Host.SendHostCommand(HostCommandType.Reload).Wait()
     End Sub
@@ -220,14 +233,7 @@ Public Class MqttModbusTests
         ReloadHost()
         SetInt("slvOut", 555)
 
-        Using client As New TcpClient()
-            HostFixture.WaitFor(Function()
-                                    Try
-                                        client.Connect(IPAddress.Loopback, port)
-                                    Catch ex As SocketException
-                                    End Try
-                                    Return client.Connected
-                                End Function, 10000)
+        Using client = ConnectToSlave(port)
             Using master = ModbusIpMaster.CreateIp(client)
                 Assert.Equal(CUShort(555), (Await master.ReadHoldingRegistersAsync(1, 5, 1))(0))
                 Assert.Equal(CUShort(0), (Await master.ReadHoldingRegistersAsync(1, 100, 1))(0)) ' no data point there: answered with 0
@@ -250,14 +256,7 @@ Public Class MqttModbusTests
         ReloadHost()
         SetInt("slvRange", 555)
 
-        Using client As New TcpClient()
-            HostFixture.WaitFor(Function()
-                                    Try
-                                        client.Connect(IPAddress.Loopback, port)
-                                    Catch ex As SocketException
-                                    End Try
-                                    Return client.Connected
-                                End Function, 10000)
+        Using client = ConnectToSlave(port)
             Using master = ModbusIpMaster.CreateIp(client)
                 ' Register 4 has no data point, so the data point's value stays at register 5.
                 Assert.Equal({CUShort(0), CUShort(555)}, Await master.ReadHoldingRegistersAsync(1, 4, 2))
@@ -284,14 +283,7 @@ Public Class MqttModbusTests
         Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK("slvFloat"), clsDataKonfig.DataKonfigTyp._Numeric, Date.Now, 0, 0, 21.5)
         Cache.xNetDB.SchreibeDataWert2DB_ByDataKonfig(DK("slvText"), clsDataKonfig.DataKonfigTyp._String, Date.Now, 0, 0, 0, "abc")
 
-        Using client As New TcpClient()
-            HostFixture.WaitFor(Function()
-                                    Try
-                                        client.Connect(IPAddress.Loopback, port)
-                                    Catch ex As SocketException
-                                    End Try
-                                    Return client.Connected
-                                End Function, 10000)
+        Using client = ConnectToSlave(port)
             Using master = ModbusIpMaster.CreateIp(client)
                 Dim converter As New IO_NModbus_ConverterModule(Cache)
                 Assert.Equal(21.5F, CSng(converter.BytesToValue(Await master.ReadHoldingRegistersAsync(1, 10, 2), ModbusDataFormat.BigEndian, ModbusDataFormat.BigEndian, ModbusDataType.Float, 2)))
