@@ -279,10 +279,10 @@ Public Class IO_NModbus_ConverterModule : Inherits SiMonModuleBase
             Dim NewNumericValue As Double
             Select Case DK.valuetyp
                 Case clsDataKonfig.DataKonfigTyp._Integer
-                    ' The cast rounds the raw value to Integer before scaling, and the product
-                    ' is rounded again on assignment, with halves going to even. For example,
-                    ' raw 2.6 with Faktor 0.5 gives 3 * 0.5 = 1.5, which becomes 2.
-                    NewIntValue = CType(_newValue, Integer) * Faktor
+                    ' The raw value is scaled as it is, and only the product is rounded on
+                    ' assignment, with halves going to even. For example, raw 2.6 with Faktor 0.5
+                    ' gives 1.3, which becomes 1.
+                    NewIntValue = CType(_newValue, Double) * Faktor
                     ' A write happens only when the scaled value differs from the cached one,
                     ' so repeated polls of the same value write nothing.
                     If DK.lastvalueint <> NewIntValue Then

@@ -180,16 +180,19 @@ Public Class MqttModbusTests
         slave.DataStore.HoldingRegisters(33) = &HC050 : slave.DataStore.HoldingRegisters(34) = 0
         Dim listening = slave.ListenAsync()
 
-        NewDK("mbF1", clsDataKonfig.DataKonfigTyp._Numeric) : NewDK("mbF2", clsDataKonfig.DataKonfigTyp._Numeric)
+        NewDK("mbF1", clsDataKonfig.DataKonfigTyp._Numeric) : NewDK("mbF2", clsDataKonfig.DataKonfigTyp._Numeric) : NewDK("mbF1Int")
         Dim master As New clsConfigNModBusMaster With {.SName = "master2", .Bez = "", .IPadresse = "127.0.0.1", .Port = port, .Aktiv = 1, .SlaveId = 1, .Interval = 100,
             .RegDataFormat = ModbusDataFormat.LittleEndian, .CrossRegDataFormat = ModbusDataFormat.LittleEndian}
         master.ReadAddrs.Add(New clsConfigNModBusReadAddr With {.RefSName = "master2", .DKNames = "mbF1|mbF2", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.Float, .StartAddress = 30, .Faktor = 1, .Cyclesinterval = 1})
+        ' An integer data point scales the float itself: 21.5 * 10 is 215, not 22 * 10.
+        master.ReadAddrs.Add(New clsConfigNModBusReadAddr With {.RefSName = "master2", .DKNames = "mbF1Int", .FuncType = ModbusFunctionType.HoldingRegister, .DataType = ModbusDataType.Float, .StartAddress = 30, .Faktor = 10, .Cyclesinterval = 1})
         Cache.xNetDB.schreibeConfigNModBusMaster(master)
         Cache.xNetDB.updatexnsystem("NModBusMaster_aktiv", "1")
         ReloadHost()
 
         HostFixture.WaitFor(Function() DK("mbF2").LastValue.Replace(",", ".") = "-3.25", 10000)
         HostFixture.WaitFor(Function() DK("mbF1").LastValue.Replace(",", ".") = "21.5", 10000)
+        HostFixture.WaitFor(Function() DK("mbF1Int").lastvalueint = 215, 10000)
         Cache.xNetDB.updatexnsystem("NModBusMaster_aktiv", "0") ' off from the next reload on
         listener.Stop()
         Await listening
