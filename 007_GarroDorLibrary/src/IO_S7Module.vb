@@ -350,6 +350,9 @@ Public Class IO_S7Module
                     Sharp7.S7.SetCharsAt(db1Buffer, 0, MyChar)
                 Case S7Types._S5Time
                     Dim MyS5Time As Integer = Convert.ToInt32(MyConfig.realDKRef.LastValue)
+                    ' No S5Time is put into the buffer (the read side reads none either), so the
+                    ' write is reported as failed and not sent.
+                    MyReturn = False
                 Case S7Types._DInt
                     Dim MyDINT As Integer = Convert.ToInt32(MyConfig.realDKRef.LastValue)
                     Sharp7.S7.SetDIntAt(db1Buffer, 0, MyDINT)

@@ -270,4 +270,10 @@ Public Class DeviceModuleTests
         reader.Dispose() : actuator.Dispose()
     End Sub
 
+    <Fact>
+    Public Sub S7_AnS5TimeWriteIsNotReportedAsWritten()
+        ' No S5Time is put into the buffer, so the write must not count as done (SendSingle would send zero bytes).
+        Dim config As New clsConfigS7WriteConfig With {.Typ = S7Types._S5Time, .realDKRef = New clsDataKonfig With {.LastValue = "500"}}
+        Assert.False(New IO_S7Module(_Cache).WriteSomeStuffToBuffer(New Byte(clsConfigS7Base.GetSizeByS7Type(S7Types._S5Time) - 1) {}, config))
+    End Sub
 End Class
